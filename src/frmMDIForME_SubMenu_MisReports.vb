@@ -1,0 +1,2 @@
+Partial Class frmMDIForME
+End Class
