@@ -8,7 +8,7 @@ Partial Public Class EvneVex
     ''' quantity plus every movement from the company's yearfrom through the day before cdtt. The
     ''' value returned is a Double held in an Object.
     ''' </summary>
-    Public Function ReturnOpeningStockGodown_g08022018(ByVal constring As String, ByVal pco As Integer, ByVal cdtt As Date, ByVal ggg) As Object
+    Public Function ReturnOpeningStockGodown_g08022018(ByVal constring As String, ByVal pco As Integer, ByVal cdtt As Date, ByVal ggg As Object) As Object
         ' Errors are not raised to the caller. Execution carries on with the next statement, so
         ' the caller cannot tell a failed step from a movement that summed to nothing.
         On Error Resume Next

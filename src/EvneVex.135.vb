@@ -2,7 +2,6 @@ Option Strict Off
 Option Explicit On
 Imports AxMSHierarchicalFlexGridLib
 Imports ADODB
-Imports ADODB.DataTypeEnum
 Imports VB = Microsoft.VisualBasic
 Partial Public Class EvneVex
 

@@ -45,11 +45,11 @@ Partial Public Class EvneVex
             ' A midnight-only value counts as an unset date, so the financial year from the
             ' company row is used instead.
             If Not IsDate(cdt1) Or cdt1 = "12:00:00 AM" Or Not IsDate(cdt2) Or cdt2 = "12:00:00 AM" Then
-                cdt1 = CVDate(dummyrset("yearfrom").Value)
+                cdt1 = CDate(dummyrset("yearfrom").Value)
                 cdt1.AddDays(-1)
-                cdt2 = CVDate(dummyrset("yearto").Value)
+                cdt2 = CDate(dummyrset("yearto").Value)
                 cdt1.AddDays(+1)
-                td = CVDate(dummyrset("yearfrom").Value)
+                td = CDate(dummyrset("yearfrom").Value)
                 cdt1.AddDays(-1)
             Else
                 cdt1 = cddt1

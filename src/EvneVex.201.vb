@@ -2,7 +2,6 @@ Option Strict Off
 Option Explicit On
 Imports VB = Microsoft.VisualBasic
 Imports Microsoft.VisualBasic.Compatibility
-Imports System.Text.StringBuilder
 Imports System.Threading.Thread
 Imports System.IO
 Partial Public Class EvneVex

@@ -197,7 +197,7 @@ Partial Public Class EvneVex
             End If
             pt = 0
             ' p6 is the product list used in every query's pno1 filter. It is comma-joined and
-            ' passed through SqlNumberList.
+            ' passed through SqlDigitList.
             For j = 1 To SK_FrmCusparty.MSHFlexGrid2.Rows - 1
                 If SK_FrmCusparty.MSHFlexGrid2.TextMatrix(j, 1) = 1 Then
                     If p6 = "" Then
@@ -329,16 +329,16 @@ Partial Public Class EvneVex
 
                     If typall <> "" Then
                         ' Date literals use #MM/dd/yyyy# because the SQL date literal is read
-                        ' month first, whatever the display format. SqlNumberList keeps only
+                        ' month first, whatever the display format. SqlDigitList keeps only
                         ' all-digit items, so curpro(I) and p6 enter the IN lists as bare numbers.
-                        p3 = " where debit.creditdate between #" & Format(cdt1, "MM/dd/yyyy") & "# and #" & Format(cdt2, "MM/dd/yyyy") & "# and debit.pcode in (" & SqlNumberList(curpro(I)) & ") and debitdetail.pno1 in (" & SqlNumberList(p6) & ") AND debitdetail.status in (" & typall & ")"
-                        cr = " where purchase.sdate between #" & Format(cdt1, "MM/dd/yyyy") & "# and #" & Format(cdt2, "MM/dd/yyyy") & "# and purchase.pcode in (" & SqlNumberList(curpro(I)) & ") and purreturndetail.pno1 in (" & SqlNumberList(p6) & ") AND purreturndetail.status in (" & typall & ")"
-                        trin = " where transferin.sdate between #" & Format(cdt1, "MM/dd/yyyy") & "# and #" & Format(cdt2, "MM/dd/yyyy") & "# and transferin.pcode in (" & SqlNumberList(curpro(I)) & ") and tinreturndetail.pno1 in (" & SqlNumberList(p6) & ") AND tinreturndetail.status in (" & typall & ")"
+                        p3 = " where debit.creditdate between #" & Format(cdt1, "MM/dd/yyyy") & "# and #" & Format(cdt2, "MM/dd/yyyy") & "# and debit.pcode in (" & SqlDigitList(curpro(I)) & ") and debitdetail.pno1 in (" & SqlDigitList(p6) & ") AND debitdetail.status in (" & typall & ")"
+                        cr = " where purchase.sdate between #" & Format(cdt1, "MM/dd/yyyy") & "# and #" & Format(cdt2, "MM/dd/yyyy") & "# and purchase.pcode in (" & SqlDigitList(curpro(I)) & ") and purreturndetail.pno1 in (" & SqlDigitList(p6) & ") AND purreturndetail.status in (" & typall & ")"
+                        trin = " where transferin.sdate between #" & Format(cdt1, "MM/dd/yyyy") & "# and #" & Format(cdt2, "MM/dd/yyyy") & "# and transferin.pcode in (" & SqlDigitList(curpro(I)) & ") and tinreturndetail.pno1 in (" & SqlDigitList(p6) & ") AND tinreturndetail.status in (" & typall & ")"
                     Else
                         ' With no type ticked, every status except 'P' is included.
-                        p3 = " where debit.creditdate between #" & Format(cdt1, "MM/dd/yyyy") & "# and #" & Format(cdt2, "MM/dd/yyyy") & "# and debit.pcode in (" & SqlNumberList(curpro(I)) & ") and debitdetail.pno1 in (" & SqlNumberList(p6) & ") AND debitdetail.status <>'P'"
-                        cr = " where purchase.sdate between #" & Format(cdt1, "MM/dd/yyyy") & "# and #" & Format(cdt2, "MM/dd/yyyy") & "# and purchase.pcode in (" & SqlNumberList(curpro(I)) & ") and purreturndetail.pno1 in (" & SqlNumberList(p6) & ") AND purreturndetail.status <>'P'"
-                        trin = " where transferin.sdate between #" & Format(cdt1, "MM/dd/yyyy") & "# and #" & Format(cdt2, "MM/dd/yyyy") & "# and transferin.pcode in (" & SqlNumberList(curpro(I)) & ") and tinreturndetail.pno1 in (" & SqlNumberList(p6) & ") AND tinreturndetail.status <>'P'"
+                        p3 = " where debit.creditdate between #" & Format(cdt1, "MM/dd/yyyy") & "# and #" & Format(cdt2, "MM/dd/yyyy") & "# and debit.pcode in (" & SqlDigitList(curpro(I)) & ") and debitdetail.pno1 in (" & SqlDigitList(p6) & ") AND debitdetail.status <>'P'"
+                        cr = " where purchase.sdate between #" & Format(cdt1, "MM/dd/yyyy") & "# and #" & Format(cdt2, "MM/dd/yyyy") & "# and purchase.pcode in (" & SqlDigitList(curpro(I)) & ") and purreturndetail.pno1 in (" & SqlDigitList(p6) & ") AND purreturndetail.status <>'P'"
+                        trin = " where transferin.sdate between #" & Format(cdt1, "MM/dd/yyyy") & "# and #" & Format(cdt2, "MM/dd/yyyy") & "# and transferin.pcode in (" & SqlDigitList(curpro(I)) & ") and tinreturndetail.pno1 in (" & SqlDigitList(p6) & ") AND tinreturndetail.status <>'P'"
 
                     End If
                     ' The debit, purchase-return and transfer-return selects must keep the same
@@ -618,10 +618,10 @@ Partial Public Class EvneVex
     End Sub
 
     ''' <summary>
-    ''' SqlNumberList trims each comma-separated item and keeps only those made entirely of digits.
+    ''' SqlDigitList trims each comma-separated item and keeps only those made entirely of digits.
     ''' Example: " 12, 3a, ,45" gives "12,45". Empty input, or input with no such item, returns "".
     ''' </summary>
-    Private Function SqlNumberList(ByVal list As String) As String
+    Private Function SqlDigitList(ByVal list As String) As String
         Dim part As String
         Dim item As String
         Dim result As String = ""

@@ -5,7 +5,6 @@ Imports VB = Microsoft.VisualBasic
 Imports Microsoft.VisualBasic.Compatibility
 
 Partial Public Class EvneVex
-    Inherits System.Windows.Forms.Form
 
     Private Sub as_GrandTotal301012(ByVal myform As Object, ByVal gTotSale As Object, ByVal gTotSaleValue As Object, ByVal amtformat As Object, ByVal gTotSalesColl As Object, ByVal gTotBackColl As Object, ByVal gTotBackCollAmt As Object, ByVal gTotColl As Object, ByVal gTotTaxAmt As Object, ByVal gTotCollLessTax As Object, ByVal gTotExp As Object, ByVal gTotChequeBounce As Object, ByVal gTotBounceAmt As Object, ByVal gTotChequeRecovered As Object, ByVal gTotRecoveredAmt As Object, ByVal gTotReturned As Object, ByVal gTotReturnedAmt As Object, ByVal gTotNetColl As Object, ByVal gRemBill As Object, ByVal gRemAmt As Object, ByVal gTarAmt As Object, ByVal gTotOthColl As Object, ByVal gTotOthAmt As Object)
         ' Any failing step is skipped and the rest of the row is still written, so one bad value

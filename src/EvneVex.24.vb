@@ -4,7 +4,7 @@ Option Explicit On
 Partial Public Class EvneVex
     Public Sub SK_SalesmanOutstandingsAnalysis(ByVal myform As Object, ByVal constring As String, ByVal p_Dt1 As String, ByVal p_Dt2 As String, ByVal cdt1 As Date, ByVal cdt2 As Date, ByVal P_RTYPE As Integer, ByVal P_TName As Object, ByVal P_THQR As Object, ByVal P_Ndays As Object, ByVal P_HSB As Object, ByVal P_Ln As Object, ByVal P_OBP As Object, ByVal LoginOperator As String)
         On Error Resume Next
-        Dim ErrObj As New clsDorlelioErrorLog
+        Dim ErrObj As New clsPmsErrorLog
         Dim cncmain As New ADODB.Connection
         cncmain.Open(constring)
         Dim vShow As Object
@@ -160,9 +160,9 @@ Partial Public Class EvneVex
                     iprog = iz1
                     Xlp = "SalesMan Wise / Route Wise OutStanding Report From : " & Format(cdt1, "dd/MM/yy") & " To " & Format(cdt2, "dd/MM/yy")
                     If Val(iprog) = 1 Then
-                        xsic = dorlelioSetProcess("Please Wait !!! Preparing Report.....", Xlp)
+                        xsic = pmsSetProcess("Please Wait !!! Preparing Report.....", Xlp)
                     Else
-                        If dorlelioProcessStatus(xsic, "") = True Then
+                        If pmsProcessStatus(xsic, "") = True Then
                             Exit Sub
                         End If
                     End If
@@ -394,7 +394,7 @@ Partial Public Class EvneVex
             .MSHFlexGrid1.Row = 1
             .MSHFlexGrid1.Col = 1
             WriteUserlog(.Text, Mid(.Label3.Text, 1, 200), constring, LoginOperator)
-            dorlelioCloseProcess(xsic)
+            pmsCloseProcess(xsic)
         End With
         cncmain.Close()
         rs1 = Nothing

@@ -1,6 +1,7 @@
 Partial Public Class EvneVex
 
     Function MR_StockReportDetail_Main_Original(ByVal myform As Object, ByVal constring As String, ByVal UseReportDateUniv As Object, ByVal cddt1 As Date, ByVal cddt2 As Date, ByVal DispStack As Object, ByVal DispRecord(,) As Object, ByVal LoginOperator As String, Optional ByVal D_pwd As String = "", Optional ByVal WArea1 As String = "") As Object
+        Dim i1, j1, k1 As Integer
         On Error Resume Next
         Dim TMPRec11 As New ADODB.Recordset
         Dim TMPRec12 As New ADODB.Recordset

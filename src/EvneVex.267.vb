@@ -99,7 +99,7 @@ Partial Public Class EvneVex
         tslqty2 = 0
         ' Builds KK as a comma list of column 3 codes from the ticked rows, for example "S01,S07".
         For i = 1 To SK_FrmCusparty.MSHFlexGrid1.Rows - 1
-            If SK_FrmCusparty.MSHFlexGrid1.get_TextMatrix(i, 1) = vbChecked Then
+            If SK_FrmCusparty.MSHFlexGrid1.get_TextMatrix(i, 1) = 1 Then
                 If KK = "" Then
                     KK = SK_FrmCusparty.MSHFlexGrid1.get_TextMatrix(i, 3)
                 Else
@@ -233,7 +233,7 @@ Partial Public Class EvneVex
         Dim returnlevel = 0
         If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then Return Nothing
         ' A tick in row 1 of the choice grid picks Summary (1). Anything else gives Detail (2).
-        If SK_FrmCusparty.MSHFlexGrid2.get_TextMatrix(1, 1) = vbChecked Then
+        If SK_FrmCusparty.MSHFlexGrid2.get_TextMatrix(1, 1) = 1 Then
             returnlevel = 1
         Else
             returnlevel = 2
@@ -244,7 +244,7 @@ Partial Public Class EvneVex
         tslqty1 = 0
         tslqty2 = 0
         For i = 1 To SK_FrmCusparty.MSHFlexGrid1.Rows - 1
-            If SK_FrmCusparty.MSHFlexGrid1.get_TextMatrix(i, 1) = vbChecked Then
+            If SK_FrmCusparty.MSHFlexGrid1.get_TextMatrix(i, 1) = 1 Then
                 If KK = "" Then
                     KK = SK_FrmCusparty.MSHFlexGrid1.get_TextMatrix(i, 3)
                 Else

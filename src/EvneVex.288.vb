@@ -11,6 +11,7 @@ Partial Public Class EvneVex
     ''' history array. Nothing is returned when the user stops early.
     ''' </summary>
     Function CompProductWiseSaleReportCompany_All_Main(ByVal Form11 As Object, ByVal constring As String, ByVal UseReportDateUniv As Object, ByVal cddt1 As Date, ByVal cddt2 As Date, ByVal DispStack As Object, ByVal DispRecord(,) As Object, ByVal LoginOperator As String, Optional ByVal RptMenuPath As String = "", Optional ByVal RptLegend As String = "", Optional ByVal letterformat As Integer = 0)
+        Dim strwid As String
 
         Dim i As Object
         Dim str1 As String

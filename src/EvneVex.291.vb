@@ -1,8 +1,8 @@
 Partial Public Class EvneVex
-    Public Sub CompProductWiseSaleReportCompany_All(ByVal myform, ByVal constring, _
-ByVal p_Dt1, ByVal p_Dt2, ByVal cdt1, ByVal cdt2, _
-ByVal P_Date1, ByVal c_code, ByVal LoginOperator, _
-ByVal RptMenuPath, ByVal RptLegend, ByVal rlessdiswsamt, Optional ByVal c_cmnth As String = "")
+    Public Sub CompProductWiseSaleReportCompany_All(ByVal myform As Object, ByVal constring As Object, _
+ByVal p_Dt1 As Object, ByVal p_Dt2 As Object, ByVal cdt1 As Object, ByVal cdt2 As Object, _
+ByVal P_Date1 As Object, ByVal c_code As Object, ByVal LoginOperator As Object, _
+ByVal RptMenuPath As Object, ByVal RptLegend As Object, ByVal rlessdiswsamt As Object, Optional ByVal c_cmnth As String = "")
 
         ' Any failing statement is skipped and the next one runs. A failed query leaves its cells
         ' as they were.

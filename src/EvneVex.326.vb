@@ -94,7 +94,6 @@ Partial Public Class EvneVex
 		Dim mcc As Double
 		Dim mpcramt As Double
 		Dim mpdramt As Double
-		Dim mcramt As Double
 		Dim mtype As String
 		Dim mpdramt1 As Double
 		Dim mcdrtot, mccrtot, mpdrtot1, mpcrtot1, mgdrtot, mgcrtot, mgparttot As Double

@@ -6,8 +6,8 @@ Partial Public Class EvneVex
         ' Any failing statement is skipped and execution continues with the next one, so this sub
         ' never raises an error to its caller.
         On Error Resume Next
-        Dim clsPmsErrorLog As en_ErrorLogNet.clsPmsErrorLog
-        clsPmsErrorLog = New en_ErrorLogNet.clsPmsErrorLog
+        Dim clsPmsErrorLog As clsPmsErrorLog
+        clsPmsErrorLog = New clsPmsErrorLog
         '******************************************
         Dim cn As New ADODB.Connection
         With cn

@@ -7,7 +7,7 @@ Partial Public Class EvneVex
         Dim gAmt As Double
         On Error Resume Next
 
-        Dim obj As New clsDorlelioErrorLog
+        Dim obj As New clsPmsErrorLog
         Dim cn As New ADODB.Connection
         Dim M2 As String, mstr As String
         Dim i As Integer, x As Long, st As String
@@ -64,9 +64,9 @@ Partial Public Class EvneVex
             x = i
             mstr = ("Party Wise CS Point Account Register From : " & Format(cdt1, "dd/MM/yy") & " To " & Format(cdt2, "dd/MM/yy"))
             If Val(x) = 1 Then
-                rcnt = dorlelioSetProcess("Please Wait !!! Preparing Report.....", mstr)
+                rcnt = pmsSetProcess("Please Wait !!! Preparing Report.....", mstr)
             Else
-                If dorlelioProcessStatus(rcnt, "") Then
+                If pmsProcessStatus(rcnt, "") Then
                     Exit Sub
                 End If
             End If
@@ -247,7 +247,7 @@ Partial Public Class EvneVex
             Form11.MSHFlexGrid1.TextMatrix(snor, 1) = Format(Val(pValue), "#####0.00")
         End If
 
-        dorlelioCloseProcess(rcnt)
+        pmsCloseProcess(rcnt)
         WriteUserlog(Form11.Text, Mid(Form11.Label3.Text, 1, 200), constring, LoginOperator)
         cn.Close()
         RSsmN = Nothing

@@ -78,7 +78,7 @@ Partial Public Class EvneVex
 
         Const Adf = ",,,,,"
         cn.Open(constring)
-        Prod_or_Stk_Active = VB6.Format(GetProdOutWithStock, "0")
+        Prod_or_Stk_Active = VB.Format(GetProdOutWithStock, "0")
         If LetterFormat = 0 Then
             myform.Show()
         Else

@@ -12,9 +12,9 @@ Partial Public Class EvneVex
 #Region "Replacement"
 
 
-    Public Sub AS_ReplaceInOutBillCopyRegister_150911_MAIN_g160318(ByVal myform, ByVal constring As String, _
-                                                         ByVal UseReportDateUniv, ByVal cddt1 As Date, ByVal cddt2 As Date, _
-                                                         ByVal DispStack, ByVal DispRecord, ByVal LoginOperator As String, _
+    Public Sub AS_ReplaceInOutBillCopyRegister_150911_MAIN_g160318(ByVal myform As Object, ByVal constring As String, _
+                                                         ByVal UseReportDateUniv As Object, ByVal cddt1 As Date, ByVal cddt2 As Date, _
+                                                         ByVal DispStack As Object, ByVal DispRecord As Object, ByVal LoginOperator As String, _
                                                          Optional ByVal RptMenuPath As String = "", Optional ByVal RptLegend As String = "", Optional ByVal letterformat As Integer = 0)
     
         On Error Resume Next

@@ -71,13 +71,13 @@ AS_CheckItemIsSelectedInGrid_Err:
         Resume AS_CheckItemIsSelectedInGrid_Exit
     End Function
     Function as_invoiceprintreport_200911_MAIN( _
-ByVal myform, _
+ByVal myform As Object, _
 ByVal constring As String, _
-ByVal UseReportDateUniv, _
+ByVal UseReportDateUniv As Object, _
 ByVal cddt1 As Date, _
 ByVal cddt2 As Date, _
-ByVal DispStack, _
-ByVal DispRecord, _
+ByVal DispStack As Object, _
+ByVal DispRecord As Object, _
 ByVal LoginOperator As String, _
 Optional ByVal RptMenuPath As String = "", _
 Optional ByVal RptLegend As String = "", Optional ByVal letterformat As Integer = 0 _

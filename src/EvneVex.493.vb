@@ -6,6 +6,7 @@ Partial Public Class EvneVex
     ''' leaves the stack unchanged.
     ''' </summary>
     Function MR_GstInputOutput_Main(ByVal myform As Object, ByVal constring As String, ByVal UseReportDateUniv As Object, ByVal cddt1 As Date, ByVal cddt2 As Date, ByVal DispStack As Object, ByVal DispRecord As Object, ByVal LoginOperator As String, Optional ByVal RptMenuPath As String = "", Optional ByVal RptLegend As String = "")
+        Dim i As Integer
         ' Errors from here on do not stop the function; each failing statement is skipped and the
         ' next one runs.
         On Error Resume Next

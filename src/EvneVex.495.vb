@@ -28,7 +28,7 @@ Partial Public Class EvneVex
         Dim LastOrdDate As Object
         Dim LastOrdDate2 As Object
         Dim LastFactor As Object
-        Dim mrec As New PmsErrorLog.clsPmsErrorLog
+        Dim mrec As New clsPmsErrorLog
         Dim ocn As New ADODB.Connection
         ocn.Open(constring)
         prtcnt = 0

@@ -4,6 +4,7 @@ Partial Public Class EvneVex
 
 
     Public Function MR_EmiDueList(ByVal myform As Object, ByVal constring As String, ByVal UseReportDateUniv As Object, ByVal cddt1 As Date, ByVal cddt2 As Date, ByVal DispStack As Object, ByVal DispRecord(,) As Object, ByVal LoginOperator As String, Optional ByVal RptMenuPath As String = "", Optional ByVal RptLegend As String = "", Optional ByVal letterformat As Integer = 0)
+        Dim i As Integer
         ' Errors never stop this routine; after a failing statement, execution carries on with the
         ' next one.
         On Error Resume Next

@@ -221,7 +221,7 @@ Partial Public Class EvneVex
             ' pmsProcessStatus, and a True result leaves at once. The grid then keeps only the
             ' rows written so far, with no totals row.
             InRecNo = rsed8.AbsolutePosition
-            ProcStr = " Ledger With Product Detail From : " & Format(cdt1, "dd/MM/yy") & " To " & Format(cdt2, "dd/MM/yy")
+            ProcStr = " Ledger With Product Detail From : " & VB.Format(cdt1, "dd/MM/yy") & " To " & VB.Format(cdt2, "dd/MM/yy")
             If Val(InRecNo) = 1 Then
                 ProcNo = pmsSetProcess("Please Wait !!! Preparing Report.....", ProcStr)
             Else
@@ -318,7 +318,7 @@ Partial Public Class EvneVex
             ' Grid columns: 0 date, 1 To/By party with amount, 2 prefixed number, 3 debit, 4
             ' credit, 5 running balance, 6 remarks, 7 adjustments, 8 payment details, 9 item
             ' summary.
-            myform.MSHFlexGrid1.set_TextMatrix(ProcRowNo, 0, Format(rsed8.Fields("mdate").Value, "dd/MM/yy"))
+            myform.MSHFlexGrid1.set_TextMatrix(ProcRowNo, 0, VB.Format(rsed8.Fields("mdate").Value, "dd/MM/yy"))
             If rsed8.Fields("type").Value <> "1" Or _
                 rsed8.Fields("type").Value <> "2" Or _
                 rsed8.Fields("type").Value <> "3" Or _
@@ -1133,7 +1133,7 @@ Partial Public Class EvneVex
 
         myform.Label3.Font = New Font(myform.Label3.Font.name.ToString, myform.Label3.Font.size, FontStyle.Bold)
         myform.Text = "|| Ledger With Product Detail Accounts Special ||"
-        myform.Label3.Text = "Ledger With Product Detail From : " & Format(cdt1, "dd/MM/yy") & " To " & Format(cdt2, "dd/MM/yy")
+        myform.Label3.Text = "Ledger With Product Detail From : " & VB.Format(cdt1, "dd/MM/yy") & " To " & VB.Format(cdt2, "dd/MM/yy")
 
         If Not (IsNothing(rsed1)) Then
             If rsed1.State = 1 Then rsed1.Close()

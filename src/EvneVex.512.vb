@@ -1,3 +1,4 @@
+Imports VB = Microsoft.VisualBasic
 Imports ADODB.CursorTypeEnum
 Imports ADODB.LockTypeEnum
 
@@ -308,9 +309,9 @@ Partial Public Class EvneVex
         ' A zero opening balance leaves column 8 empty. A negative one is shown as its absolute
         ' value with Cr., so -1250.5 becomes "1250.50 Cr.".
         If op_bal > 0 Then
-            myform.MSHFlexGrid1.set_TextMatrix(I, 8, Format(Val(op_bal), "########0.00") & " Dr.")
+            myform.MSHFlexGrid1.set_TextMatrix(I, 8, VB.Format(Val(op_bal), "########0.00") & " Dr.")
         ElseIf op_bal < 0 Then
-            myform.MSHFlexGrid1.set_TextMatrix(I, 8, Format(Val(op_bal * -1), "########0.00") & " Cr.")
+            myform.MSHFlexGrid1.set_TextMatrix(I, 8, VB.Format(Val(op_bal * -1), "########0.00") & " Cr.")
         End If
         Dim C_AT As String
         Dim C_TP As String
@@ -362,7 +363,7 @@ Partial Public Class EvneVex
                             GoTo Skip1
                         End If
                         myform.MSHFlexGrid1.Rows = myform.MSHFlexGrid1.Rows + 1
-                        myform.MSHFlexGrid1.set_TextMatrix(I, 0, Format(dD1, "dd/MM/yy"))
+                        myform.MSHFlexGrid1.set_TextMatrix(I, 0, VB.Format(dD1, "dd/MM/yy"))
 
                         ' Uses the party of the purchase or transfer row itself, not PC, for the
                         ' name in column 1.
@@ -384,7 +385,7 @@ Partial Public Class EvneVex
                                 op_bal = op_bal + T_pt
                                 myform.MSHFlexGrid1.set_TextMatrix(I, 7, "")
                             Else
-                                myform.MSHFlexGrid1.set_TextMatrix(I, 7, Format((T_pt * -1), "#########0.00"))
+                                myform.MSHFlexGrid1.set_TextMatrix(I, 7, VB.Format((T_pt * -1), "#########0.00"))
                                 col2amt = col2amt + T_pt * -1
                                 op_bal = op_bal - T_pt * -1
                                 myform.MSHFlexGrid1.set_TextMatrix(I, 6, "")
@@ -393,9 +394,9 @@ Partial Public Class EvneVex
                         ' Here a zero balance shows as "0.00 Cr." because only a positive balance
                         ' takes the Dr. branch.
                         If op_bal > 0 Then
-                            myform.MSHFlexGrid1.set_TextMatrix(I, 8, Format(Val(op_bal), "########0.00") & " Dr.")
+                            myform.MSHFlexGrid1.set_TextMatrix(I, 8, VB.Format(Val(op_bal), "########0.00") & " Dr.")
                         Else
-                            myform.MSHFlexGrid1.set_TextMatrix(I, 8, Format(Val(op_bal * -1), "########0.00") & " Cr.")
+                            myform.MSHFlexGrid1.set_TextMatrix(I, 8, VB.Format(Val(op_bal * -1), "########0.00") & " Cr.")
                         End If
                         myform.MSHFlexGrid1.set_TextMatrix(I, 9, c_tpdc.Fields("remarks").Value)
                         I = I + 1
@@ -439,7 +440,7 @@ Skip1:
                             GoTo Skip21
                         End If
                         myform.MSHFlexGrid1.Rows = myform.MSHFlexGrid1.Rows + 1
-                        myform.MSHFlexGrid1.set_TextMatrix(I, 0, Format(dD1, "dd/MM/yy"))
+                        myform.MSHFlexGrid1.set_TextMatrix(I, 0, VB.Format(dD1, "dd/MM/yy"))
 
                         rs_pass.Filter = "pcode=" & c_tpdc.Fields("pcode").Value
                         If rs_pass.RecordCount > 0 Then
@@ -472,9 +473,9 @@ Skip1:
                         End If
 
                         If op_bal > 0 Then
-                            myform.MSHFlexGrid1.set_TextMatrix(I, 8, Format(Val(op_bal), "########0.00") & " Dr.")
+                            myform.MSHFlexGrid1.set_TextMatrix(I, 8, VB.Format(Val(op_bal), "########0.00") & " Dr.")
                         Else
-                            myform.MSHFlexGrid1.set_TextMatrix(I, 8, Format(Val(op_bal * -1), "########0.00") & " Cr.")
+                            myform.MSHFlexGrid1.set_TextMatrix(I, 8, VB.Format(Val(op_bal * -1), "########0.00") & " Cr.")
                         End If
                         myform.MSHFlexGrid1.set_TextMatrix(I, 9, c_tpdc.Fields("remarks").Value)
                         I = I + 1
@@ -501,7 +502,7 @@ Skip21:
                         GoTo Skip22
                     End If
                     myform.MSHFlexGrid1.Rows = myform.MSHFlexGrid1.Rows + 1
-                    myform.MSHFlexGrid1.set_TextMatrix(I, 0, Format(dD1, "dd/MM/yy"))
+                    myform.MSHFlexGrid1.set_TextMatrix(I, 0, VB.Format(dD1, "dd/MM/yy"))
                     rs_pass.Filter = "pcode=" & rs_credit.Fields("pcode").Value
                     myform.MSHFlexGrid1.set_TextMatrix(I, 1, "By - " & LTrim(RTrim(rs_credit.Fields("pname").Value)) & " " & Val(rs_credit.Fields("gross").Value))
 
@@ -522,9 +523,9 @@ Skip21:
                         End If
                     End If
                     If op_bal > 0 Then
-                        myform.MSHFlexGrid1.set_TextMatrix(I, 8, Format(Val(op_bal), "########0.00") & " Dr.")
+                        myform.MSHFlexGrid1.set_TextMatrix(I, 8, VB.Format(Val(op_bal), "########0.00") & " Dr.")
                     Else
-                        myform.MSHFlexGrid1.set_TextMatrix(I, 8, Format(Val(op_bal * -1), "########0.00") & " Cr.")
+                        myform.MSHFlexGrid1.set_TextMatrix(I, 8, VB.Format(Val(op_bal * -1), "########0.00") & " Cr.")
 
                     End If
                     myform.MSHFlexGrid1.set_TextMatrix(I, 9, rs_credit.Fields("remarks").Value)
@@ -553,7 +554,7 @@ Skip22:
 
 
                     myform.MSHFlexGrid1.Rows = myform.MSHFlexGrid1.Rows + 1
-                    myform.MSHFlexGrid1.set_TextMatrix(I, 0, Format(dD1, "dd/MM/yy"))
+                    myform.MSHFlexGrid1.set_TextMatrix(I, 0, VB.Format(dD1, "dd/MM/yy"))
                     rs_pass.Filter = "pcode=" & rs_debit.Fields("pcode").Value
                     myform.MSHFlexGrid1.set_TextMatrix(I, 1, "To - " & LTrim(RTrim(rs_debit.Fields("pname").Value)) & " " & Val(rs_debit.Fields("gross").Value))
 
@@ -575,9 +576,9 @@ Skip22:
                         End If
                     End If
                     If op_bal > 0 Then
-                        myform.MSHFlexGrid1.set_TextMatrix(I, 8, Format(Val(op_bal), "########0.00") & " Dr.")
+                        myform.MSHFlexGrid1.set_TextMatrix(I, 8, VB.Format(Val(op_bal), "########0.00") & " Dr.")
                     Else
-                        myform.MSHFlexGrid1.set_TextMatrix(I, 8, Format(Val(op_bal * -1), "########0.00") & " Cr.")
+                        myform.MSHFlexGrid1.set_TextMatrix(I, 8, VB.Format(Val(op_bal * -1), "########0.00") & " Cr.")
                     End If
                     myform.MSHFlexGrid1.set_TextMatrix(I, 9, rs_debit.Fields("remarks").Value)
                     I = I + 1
@@ -645,7 +646,7 @@ Skip23:
                         If c_tpdc.Fields("pcode").Value = PC Then
 
                             myform.MSHFlexGrid1.Rows = myform.MSHFlexGrid1.Rows + 1
-                            myform.MSHFlexGrid1.set_TextMatrix(I, 0, Format(dD1, "dd/MM/yy"))
+                            myform.MSHFlexGrid1.set_TextMatrix(I, 0, VB.Format(dD1, "dd/MM/yy"))
 
 
                             ' Footer lines take their prefix from their own type field rather than
@@ -710,9 +711,9 @@ Skip23:
 przn:
                             End If
                             If op_bal > 0 Then
-                                myform.MSHFlexGrid1.set_TextMatrix(I, 8, Format(Val(op_bal), "########0.00") & " Dr.")
+                                myform.MSHFlexGrid1.set_TextMatrix(I, 8, VB.Format(Val(op_bal), "########0.00") & " Dr.")
                             Else
-                                myform.MSHFlexGrid1.set_TextMatrix(I, 8, Format(Val(op_bal * -1), "########0.00") & " Cr.")
+                                myform.MSHFlexGrid1.set_TextMatrix(I, 8, VB.Format(Val(op_bal * -1), "########0.00") & " Cr.")
                             End If
                             ' Narration and instrument details come from the header row with the
                             ' same mno. Footer lines have no header and use their remarks instead.
@@ -729,7 +730,7 @@ przn:
                                     ' Instrument number, date, payee, bank and clearing date go to
                                     ' column 11 unless mop is "C".
                                     If rs_com.Fields("mop").Value.ToString <> "C" Then
-                                        myform.MSHFlexGrid1.set_TextMatrix(I, 11, "No. " & LTrim(RTrim(rs_glumain.Fields("mopno").Value)) & " Dt." & Format(rs_glumain.Fields("mopdate").Value, "dd/MM/yy") & ", " & LTrim(RTrim(rs_glumain.Fields("moppay").Value)) & ", " & LTrim(RTrim(rs_glumain.Fields("mopbank").Value)) & " C. Dt." & Format(rs_glumain.Fields("cleardate").Value, "dd/MM/yy"))
+                                        myform.MSHFlexGrid1.set_TextMatrix(I, 11, "No. " & LTrim(RTrim(rs_glumain.Fields("mopno").Value)) & " Dt." & VB.Format(rs_glumain.Fields("mopdate").Value, "dd/MM/yy") & ", " & LTrim(RTrim(rs_glumain.Fields("moppay").Value)) & ", " & LTrim(RTrim(rs_glumain.Fields("mopbank").Value)) & " C. Dt." & VB.Format(rs_glumain.Fields("cleardate").Value, "dd/MM/yy"))
                                     End If
                                 End If
                             Else
@@ -774,9 +775,9 @@ przn:
         myform.MSHFlexGrid1.CellFontBold = True
 
         If op_bal > 0 Then
-            myform.MSHFlexGrid1.set_TextMatrix(I, 8, Format(Val(op_bal), "########0.00") & " Dr.")
+            myform.MSHFlexGrid1.set_TextMatrix(I, 8, VB.Format(Val(op_bal), "########0.00") & " Dr.")
         Else
-            myform.MSHFlexGrid1.set_TextMatrix(I, 8, Format(Val(op_bal * -1), "########0.00") & " Cr.")
+            myform.MSHFlexGrid1.set_TextMatrix(I, 8, VB.Format(Val(op_bal * -1), "########0.00") & " Cr.")
 
         End If
         ' Returns the index of the total row, so the caller knows where the grid ends.

@@ -1,7 +1,7 @@
 Partial Public Class EvneVex
     Public Sub AS_PrepairReport_061211(ByVal myform As Object, ByVal constring As String, ByVal cdt1 As Date, ByVal cdt2 As Date, ByVal p_Dt1 As String, ByVal p_Dt2 As String, ByVal SaleManCode As String, ByVal tblfrom As Long, ByVal loginoperator As String)
         On Error Resume Next
-        SaleManCode = ToSqlInList(SaleManCode)
+        SaleManCode = ToSqlCodeInList(SaleManCode)
         Dim adminBlockLevel As Object
         Dim pmserrorlog As New clsPmsErrorLog
         Dim cnSmPost As New ADODB.Connection
@@ -560,7 +560,7 @@ Partial Public Class EvneVex
 
     End Sub
 
-    Private Shared Function ToSqlInList(ByVal codes As String) As String
+    Private Shared Function ToSqlCodeInList(ByVal codes As String) As String
         If String.IsNullOrEmpty(codes) Then Return codes
         Dim items() As String = codes.Split(","c)
         For k As Integer = 0 To items.Length - 1

@@ -274,9 +274,9 @@ Partial Public Class EvneVex
                 rssep = Nothing
             End If
 
-            ' Both code lists pass through SqlInList before they are placed in the IN clauses.
-            Dim SaleManList As String = SqlInList(SaleManCode)
-            Dim hqtrList As String = SqlInList(hqtrCode)
+            ' Both code lists pass through SqlQuotedInList before they are placed in the IN clauses.
+            Dim SaleManList As String = SqlQuotedInList(SaleManCode)
+            Dim hqtrList As String = SqlQuotedInList(hqtrCode)
             ' Dates go in as #...# literals written month first. BETWEEN includes both end dates.
             dd14 = "SELECT SalesMan.pname AS SMName, sale.invdate, sale.invno, party.pname, district.districtname, Sum(saledetail.quantity*saledetail.rate) AS SaleAmt, sum(saledetail.discountrs+saledetail.disfornet) as ODis,sale.prodwisetax as tax, sale.cashdiscount, sale.roundedoff, sale.gross, sale.remarks,'" & SChar & "' AS TTYPE ,SUM(SALEDETAIL.discount1Amt) as Dis1Amt,SUM(SALEDETAIL.discount2Amt) as Dis2Amt,SUM(SALEDETAIL.discount3Amt) as Dis3Amt,SUM(SALEDETAIL.discount4Amt) as Dis4Amt FROM ((district RIGHT JOIN party ON district.districtno = party.partydistrict) RIGHT JOIN (sale INNER JOIN saledetail ON sale.invno = saledetail.invno) ON party.pcode = sale.pcode) LEFT JOIN party AS SalesMan ON sale.salespersonno = SalesMan.pcode where sale.salespersonno in (" & SaleManList & ") and party.partydistrict in (" & hqtrList & ") and sale.invdate between #" & Format(cdt1, "MM/dd/yyyy") & "# and #" & Format(cdt2, "MM/dd/yyyy") & "# GROUP BY SalesMan.pname, sale.invdate, sale.invno, party.pname, district.districtname, saledetail.tax, sale.cashdiscount, sale.roundedoff, sale.gross, sale.remarks, saledetail.batchtoprint, saledetail.discountper,sale.prodwisetax "
             dd12 = "SELECT SalesMan.pname AS SMName, transferout.invdate, transferout.invno, party.pname, district.districtname, Sum(transferoutdetail.quantity*transferoutdetail.rate) AS SaleAmt,sum(transferoutdetail.discountrs+transferoutdetail.disfornet) as ODis, transferout.prodwisetax as tax, transferout.cashdiscount, transferout.roundedoff, transferout.gross, transferout.remarks,'" & TChar & "' AS TTYPE ,SUM(TransferoutDETAIL.discount1Amt) as Dis1Amt,SUM(TransferoutDETAIL.discount2Amt) as Dis2Amt,SUM(TransferoutDETAIL.discount3Amt) as Dis3Amt,SUM(TransferoutDETAIL.discount4Amt) as Dis4Amt FROM ((district RIGHT JOIN party ON district.districtno = party.partydistrict) RIGHT JOIN (transferout INNER JOIN transferoutdetail ON transferout.invno = transferoutdetail.invno) ON party.pcode = transferout.pcode) LEFT JOIN party AS SalesMan ON transferout.salespersonno = SalesMan.pcode where transferout.salespersonno in (" & SaleManList & ") and party.partydistrict in (" & hqtrList & ") and transferout.invdate between #" & Format(cdt1, "MM/dd/yyyy") & "# and #" & Format(cdt2, "MM/dd/yyyy") & "# GROUP BY SalesMan.pname, transferout.invdate, transferout.invno, party.pname, district.districtname, transferoutdetail.tax, transferout.cashdiscount, transferout.roundedoff, transferout.gross, transferout.remarks, transferoutdetail.batchtoprint, transferoutdetail.discountper,transferout.prodwisetax "
@@ -735,7 +735,7 @@ Partial Public Class EvneVex
     ''' a quote and are written back quoted, with quotes doubled. Unquoted items must be plain
     ''' numbers. For example, "'A''B', 12" gives "'A''B',12". Nothing or a blank string gives "".
     ''' </summary>
-    Private Function SqlInList(ByVal list As String) As String
+    Private Function SqlQuotedInList(ByVal list As String) As String
         Dim items As New System.Collections.Generic.List(Of String)
         Dim pos As Integer = 0
         If list Is Nothing Then Return ""

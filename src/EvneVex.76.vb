@@ -93,8 +93,8 @@ Partial Public Class EvneVex
             Dim icount As Long = UBound(myArr) + 1
             ' This moves cdt1 back to the first day of its month, so whole months are always
             ' covered.
-            sdate = DateAdd("d", -Day(cdt1) + 1, cdt1)
-            tdate = DateAdd("d", -Day(cdt2) + 1, cdt2)
+            sdate = DateAdd("d", -DateAndTime.Day(cdt1) + 1, cdt1)
+            tdate = DateAdd("d", -DateAndTime.Day(cdt2) + 1, cdt2)
             tdate = DateAdd("m", 1, tdate)
             tdate = DateAdd("d", -1, tdate)
             ' These strings put the day first. Option Strict Off converts them to Date using the

@@ -1,5 +1,4 @@
 Partial Public Class EvneVex
-    Inherits System.Windows.Forms.Form
 
 
     ''' <summary>

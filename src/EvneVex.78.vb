@@ -29,8 +29,8 @@ Partial Public Class EvneVex
         Rpttitle = "Contribution Analysis Party Vs Company"
 
         Dim mfromCdt, mtoCdt As Date
-        mfromCdt = DateAdd("d", -(Day(cdt1) - 1), cdt1)
-        mtoCdt = DateAdd("d", -(Day(cdt2) - 1), cdt2)
+        mfromCdt = DateAdd("d", -(DateAndTime.Day(cdt1) - 1), cdt1)
+        mtoCdt = DateAdd("d", -(DateAndTime.Day(cdt2) - 1), cdt2)
 
         mtoCdt = DateAdd("m", 1, mtoCdt)
         mtoCdt = DateAdd("d", -1, mtoCdt)

@@ -11,7 +11,7 @@ Partial Public Class EvneVex
     ''' opening stock and nets every movement dated from the company's yearfrom through the day
     ''' before cdtt. The result is a Double returned as Object.
     ''' </summary>
-    Public Function ReturnOpeningStockGodown(ByVal constring As String, ByVal pco As Integer, ByVal cdtt As Date, ByVal ggg) As Object
+    Public Function ReturnOpeningStockGodown(ByVal constring As String, ByVal pco As Integer, ByVal cdtt As Date, ByVal ggg As Object) As Object
         ' Errors do not stop the function. A failing statement is skipped and the running total
         ' carries on with whatever it already holds.
         On Error Resume Next

@@ -6,6 +6,7 @@ Partial Public Class EvneVex
     ''' empty pick returns Nothing, so callers must handle Nothing as well as retval11.
     ''' </summary>
     Public Function SK_SalesCoMMissionCompGroupWise_MAIN_U16_12092020(ByVal myform As Object, ByVal constring As String, ByVal UseReportDateUniv As Boolean, ByVal cddt1 As Date, ByVal cddt2 As Date, ByVal DispStack As Integer, ByVal DispRecord(,) As Object, ByVal LoginOperator As String, Optional ByVal RptMenuPath As String = "", Optional ByVal RptLegend As String = "", Optional ByVal LetterFormat As Integer = 0)
+        Dim cnt1 As Integer
 
         Dim Resp As Object
         Dim Err1 As New clsPmsErrorLog

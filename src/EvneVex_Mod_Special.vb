@@ -11,7 +11,7 @@ Partial Public Class EvneVex
         ' With errors resumed, a failing query or grid call is skipped and the next statement
         ' runs. A month whose query fails keeps its cells unchanged and the loop goes on.
         On Error Resume Next
-        Dim g As New clsDorlelioErrorLog
+        Dim g As New clsPmsErrorLog
         Dim constr As New ADODB.Connection
         constr.Open(constring)
         Dim i As Integer, j As Integer, k As Integer, l As Integer, l1 As Integer, I1 As Integer
@@ -184,9 +184,9 @@ Partial Public Class EvneVex
             nl = I1
             Tit = "SD Mnthwse SKUwise Clsg Vol Val From : " & VB.Format(cdt1, "dd/MM/yy") & " To " & VB.Format(cdt2, "dd/MM/yy")
             If Val(nl) = 1 Then
-                sno = dorlelioSetProcess("Please Wait !!! Preparing Report.....", Tit)
+                sno = pmsSetProcess("Please Wait !!! Preparing Report.....", Tit)
             Else
-                If dorlelioProcessStatus(sno, "") Then Exit Sub
+                If pmsProcessStatus(sno, "") Then Exit Sub
             End If
             Tit1 = "Gathering Information....."
             i = 0
@@ -394,7 +394,7 @@ Partial Public Class EvneVex
         End If
         ' Set after filling so the four header rows stay fixed while scrolling.
         myform.MSHFlexGrid1.FixedRows = 4
-        Call dorlelioCloseProcess(sno)
+        Call pmsCloseProcess(sno)
         ' The label text is cut to 200 characters for the user log.
         Call WriteUserlog(myform.Text, Mid(myform.Label3.Text, 1, 200), "", "")
         constr.Close()

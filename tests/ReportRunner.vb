@@ -1,0 +1,122 @@
+Imports System.IO
+
+''' <summary>
+''' Runs a MIS Reports entry as the user does: the main window, its menu item, and the dialogs
+''' answered in turn from a timer. Each test gets a fresh data file built from src/schema.sql and tests/data.
+''' </summary>
+Public Module ReportRunner
+    Public Messages As New List(Of String)
+
+    Public Function RepoFile(ByVal relative As String) As String
+        Dim dir As String = AppDomain.CurrentDomain.BaseDirectory
+        Do Until IO.File.Exists(Path.Combine(dir, "src", "schema.sql"))
+            dir = Path.GetDirectoryName(dir.TrimEnd(Path.DirectorySeparatorChar))
+        Loop
+        Return Path.Combine(dir, relative)
+    End Function
+
+    ' Builds D:\Sample\PMSWNET\pms17.accdb (the file Module1.LoadMain names) under a new ADODB_DRIVES folder.
+    Public Sub NewDatabase()
+        Dim root As String = Path.Combine(Path.GetTempPath(), "evnevex-" & Guid.NewGuid().ToString("N"))
+        Dim dir As String = Path.Combine(root, "D", "Sample", "PMSWNET")
+        Directory.CreateDirectory(dir)
+        Environment.SetEnvironmentVariable("ADODB_DRIVES", root)
+        Dim sql As String = IO.File.ReadAllText(RepoFile("src/schema.sql"))
+        For Each seed As String In Directory.GetFiles(RepoFile("tests/data"), "*.sql").OrderBy(Function(f) f)
+            sql &= vbLf & IO.File.ReadAllText(seed)
+        Next
+        Dim p As New Process
+        p.StartInfo = New ProcessStartInfo("sqlite3", Path.Combine(dir, "pms17.accdb")) With {.UseShellExecute = False, .RedirectStandardInput = True}
+        p.Start()
+        p.StandardInput.Write(sql)
+        p.StandardInput.Close()
+        p.WaitForExit()
+        Module1.cdt1 = Nothing
+        Module1.cdt2 = Nothing
+    End Sub
+
+    ' Runs one entry from the menu; each dialog that opens is handed to the next answer, and
+    ' a dialog beyond the answers (a message) is recorded in Messages and closed.
+    Public Function RunEntry(ByVal routine As String, ByVal ParamArray answers() As Action(Of Form)) As Extra1New
+        NewDatabase()
+        Messages.Clear()
+        Dim main As New frmMDIForME
+        main.Show()
+        Dim item As ToolStripMenuItem = FindItem(main.MainMenuStrip.Items, routine)
+        Dim pending As New Queue(Of Action(Of Form))(answers)
+        Dim seen As New HashSet(Of Form)
+        Dim timer As New Timer With {.Interval = 30}
+        AddHandler timer.Tick,
+            Sub()
+                For Each f As Form In Application.OpenForms.Cast(Of Form)().ToList()
+                    If f.Modal AndAlso f.Visible AndAlso seen.Add(f) Then
+                        If pending.Count > 0 Then
+                            pending.Dequeue()(f)
+                        Else
+                            Messages.Add(f.Text & ": " & String.Join(" ", f.Controls.Cast(Of Control)().Select(Function(c) c.Text)))
+                            f.Close()
+                        End If
+                    End If
+                Next
+            End Sub
+        timer.Start()
+        item.PerformClick()
+        timer.Stop()
+        Dim report As Extra1New = main.MdiChildren.OfType(Of Extra1New)().Last()
+        Return report
+    End Function
+
+    Private Function FindItem(ByVal items As ToolStripItemCollection, ByVal routine As String) As ToolStripMenuItem
+        For Each item As ToolStripMenuItem In items.OfType(Of ToolStripMenuItem)()
+            If String.Equals(CStr(item.Tag), routine, StringComparison.OrdinalIgnoreCase) Then Return item
+            Dim inner As ToolStripMenuItem = FindItem(item.DropDownItems, routine)
+            If inner IsNot Nothing Then Return inner
+        Next
+        Return Nothing
+    End Function
+
+    Private Function Find(ByVal f As Form, ByVal name As String) As Object
+        Return CallByName(f, name, CallType.Get)
+    End Function
+
+    ' Answers the date dialog with the period d1..d2.
+    Public Function Period(ByVal d1 As Date, ByVal d2 As Date) As Action(Of Form)
+        Return Sub(f As Form)
+                   Find(f, "dtpFrom").Value = d1
+                   Find(f, "dtpTo").Value = d2
+                   Find(f, "cmdOK").PerformClick()
+               End Sub
+    End Function
+
+    ' Answers the selection dialog: ticks the rows whose name (column 2) is given, in any list, and presses OK.
+    Public Function Tick(ByVal ParamArray names() As String) As Action(Of Form)
+        Return Sub(f As Form)
+                   For g As Integer = 1 To 5
+                       Dim grid As Object = Find(f, "MSHFlexGrid" & g)
+                       For r As Integer = 1 To grid.Rows - 1
+                           If names.Contains(CStr(grid.get_TextMatrix(r, 2)).Trim()) Then grid.set_TextMatrix(r, 1, "1")
+                       Next
+                   Next
+                   Find(f, "cmdOK").PerformClick()
+               End Sub
+    End Function
+
+    ' Presses Cancel on whatever dialog comes.
+    Public Function Cancel() As Action(Of Form)
+        Return Sub(f As Form) Find(f, "cmdCancel").PerformClick()
+    End Function
+
+    ' The grid's cells, one tab-joined line a row.
+    Public Function Cells(ByVal report As Extra1New) As List(Of String)
+        Dim rows As New List(Of String)
+        Dim grid = report.MSHFlexGrid1
+        For r As Integer = 0 To grid.Rows - 1
+            Dim line As New List(Of String)
+            For c As Integer = 0 To grid.get_Cols() - 1
+                line.Add(grid.get_TextMatrix(r, c))
+            Next
+            rows.Add(String.Join(vbTab, line))
+        Next
+        Return rows
+    End Function
+End Module

@@ -1,0 +1,18 @@
+<TestFixture, Apartment(Threading.ApartmentState.STA)>
+Public Class ReportTests
+    ' The state list ticked, the period answered: the grid shows each Kerala party's bills aged by due date.
+    <Test>
+    Public Sub AgeOutState()
+        Dim rows = Cells(RunEntry("AgeOutState_main", Period(#4/1/2024#, #3/31/2025#), Tick("KERALA")))
+        Assert.That(rows, Has.Some.StartsWith("Name:LIFE CARE PHARMACY, KOCHI" & vbTab & "SALE-1002" & vbTab & "1680.00"))
+        Assert.That(rows, Has.Some.Contains("G TOTAL : " & vbTab & vbTab & vbTab & "-180.00" & vbTab & "0.00" & vbTab & "0.00" & vbTab & "5180.00" & vbTab & "5000.00"))
+        Assert.That(Messages, [Is].Empty)
+    End Sub
+
+    ' Cancelling the period dialog ends the entry before it writes its grid.
+    <Test>
+    Public Sub AgeOutStateCancelled()
+        Dim report = RunEntry("AgeOutState_main", Cancel())
+        Assert.That(report.MSHFlexGrid1.Rows, [Is].EqualTo(0))
+    End Sub
+End Class
