@@ -11,8 +11,7 @@ Partial Class frmMDIForME
         "CashFlow|CASH FLOW ACCOUNT SPECIAL|Sk_CashFlow_240310_main", _
         "ClaimRegister|OTHER REPORT CLAIM REGISTER|SK_ClaimRegister_Main", _
         "Co_SDSKUwiseMnthwiseValVol|Co_SD SKUwise Mnthwise Val Vol|Nk_Co_SDSKUwiseMnthwiseValVol_Main", _
-        "CommodityWiseSale|Sale HSN Summary Report - RG_CommodityWiseSale_Main|RG_CommodityWiseSale_Main", _
-        "CommodityWiseSale|Sale HSN Summary Report - RG_CommodityWiseSale_Main_g27052019|RG_CommodityWiseSale_Main_g27052019", _
+        "CommodityWiseSale|Sale HSN Summary Report|RG_CommodityWiseSale_Main_g27052019", _
         "CompanyPartySaleReport|Party Wise Company Sale Report|SK_CompanyPartySaleReport_main", _
         "CompanyPartyWiseSaleSummary|BILLING TREND COMPANY/ PARTY WISE|AS_CompanyPartyWiseSaleSummary_241111_Main", _
         "CompanyProductwise|Purchase Order Product Wise|NK_CompanyProductwise220713_Main", _
@@ -62,7 +61,6 @@ Partial Class frmMDIForME
         "Lorryledger|OTHER REPORT>ADDITIONAL REPORT>LC Number Report|MR_Lorryledger_Main", _
         "LoyaltyDetail|Loyalty Program, Loyalty Detail Summary - LoyaltyDetailDetail|LoyaltyDetailDetail", _
         "LoyaltyDetail|Loyalty Program, Loyalty Detail Summary - LoyaltyDetailSummary|LoyaltyDetailSummary", _
-        "MainWithDetailCompare|DATA DIFF|Sk_MainWithDetailCompare_main_g170318", _
         "ManualReceiptIssueDetailReport|Company/Product Wise Debit Register|As_ManualReceiptIssueDetailReport_240511_Main", _
         "MasterMonthlyReportAREA||| Master Monthly [State / Area] Wise (Other Report) |||SK_MasterMonthlyReportAREA_Main", _
         "MasterMonthlyReportHQR||| Master Monthly HQtr Wise (Other Report) |||SK_MasterMonthlyReportHQR_Main", _
@@ -96,8 +94,7 @@ Partial Class frmMDIForME
         "ProcessingReportDateWiseProduct|Production Report Date Wise - ProcessingReportDateWiseProduct_MAIN_g170318|ProcessingReportDateWiseProduct_MAIN_g170318", _
         "PRODUCT_WISE_RETURN_SUPPLIER|RETURN TO SUPPLIER PRODUCT WISE|NK_PRODUCT_WISE_RETURN_SUPPLIER_MAIN", _
         "ProductChallan|Product Wise Report For Sales Man|ProductChallan_MAIN", _
-        "ProductLedgerBySalesMan_Time|Road Challan - ProductLedgerBySalesMan_Time_Main|ProductLedgerBySalesMan_Time_Main", _
-        "ProductLedgerBySalesMan_Time|Road Challan - ProductLedgerBySalesMan_Time_Main_Original|ProductLedgerBySalesMan_Time_Main_Original", _
+        "ProductLedgerBySalesMan_Time|Road Challan|ProductLedgerBySalesMan_Time_Main_Original", _
         "ProductStockReport|Comparative Analysis, Stock Report (Transacted Product)|SK_ProductStockReport_g221218", _
         "ProductStockReport|Transacted Products Stock Report|SK_ProductStockReport_Main", _
         "ProductWiseDebitNoteRegister|PURCHASE RETURN PRODUCT WISE/COMPANY WISE|AS_ProductWiseDebitNoteRegister_090311_MAIN", _
@@ -121,8 +118,7 @@ Partial Class frmMDIForME
         "ReplaceInOutBillCopy_status|REPLACEMENT REPORTS-BILL COPY STATUS WISE|NK_ReplaceInOutBillCopy_status_MAIN", _
         "ReplaceInOutBillCopyRegister|REPLACEMENT REPORTS->BILL COPY|AS_ReplaceInOutBillCopyRegister_150911_MAIN", _
         "ReplaceInOutBillCopyRegister|Replacement In Bill Copy Register|AS_ReplaceInOutBillCopyRegister_150911_MAIN_g160318", _
-        "ReplacementStockLedger|REPLACEMENT STOCK LEDGER - NK_ReplacementStockLedger_main|NK_ReplacementStockLedger_main", _
-        "ReplacementStockLedger|REPLACEMENT STOCK LEDGER - NK_ReplacementStockLedger_main_g160318|NK_ReplacementStockLedger_main_g160318", _
+        "ReplacementStockLedger|REPLACEMENT STOCK LEDGER|NK_ReplacementStockLedger_main_g160318", _
         "ReplInRegister|Replace In Report All|ReplInRegister_main", _
         "ReplInReplOutRegister||ReplInReplOutRegister", _
         "ReplInReplOutRegister|Replace In And Replace Out Report|ReplInReplOutRegister_MAIN_g160318", _
@@ -141,19 +137,14 @@ Partial Class frmMDIForME
         "RsWiseMnthwisePBbillVolVal|SD-RS MONTH SR Wise Val Report|nk_RsWiseMnthwisePBbillVolVal_Main", _
         "SALEOUTSTANDING_COMPANY_MONTH|SALE OUTSTANDING REPORT|NK_SALEOUTSTANDING_COMPANY_MONTH_Main", _
         "SaleReport_Party_BrandWise|BRAND PARTY WISE REPORT|AS_SaleReport_Party_BrandWise_231111_Main", _
-        "SaleReportBillAllBillBySalesMan|BILL WISE SALE BY SALES EXEC SPECIAL REPORT|SaleReportBillAllBillBySalesMan_Main", _
-        "SaleReportCompHqrPartyDetail|HQR/Party Wise Sale Report|SK_SaleReportCompHqrPartyDetail_MAIN", _
         "SaleReportCompHqrPartySuMMary|HQtr/Party Wise Sale Report|SK_SaleReportCompHqrPartySuMMary_MAIN", _
         "SaleReportHqtr_ProductGroupWise|SALE-HQtr-Party Group Report|as_SaleReportHqtr_ProductGroupWise_191111_Main", _
         "SaleReportHqtr_ProductGroupWise|Product Wise Report For Sales Man|as_SaleReportHqtr_ProductGroupWise_191111_Main_g170318", _
         "SaleReportInMonthBasis|SALESMAN-HQtr-PARTY BRAND QTY WISE SALE REPORT (MONTH)|as_SaleReportInMonthBasis_301111_Main", _
         "SalesCoMMissionPartyWise|PRODUCT WISE …|NK_SalesCoMMissionPartyWise_201114", _
-        "SalesCoMMissionPartyWise|COMMISSION REPORT PRODUCT WISE - SK_SalesCoMMissionPartyWise_Main|SK_SalesCoMMissionPartyWise_Main", _
         "SalesCoMMissionPartyWise|COMMISSION REPORT PRODUCT WISE - SK_SalesCoMMissionPartyWise_Main_g160318|SK_SalesCoMMissionPartyWise_Main_g160318", _
         "SalesCoMMissionPartyWise|COMMISSION REPORT PRODUCT WISE - SK_SalesCoMMissionPartyWise_Main_Original12102020|SK_SalesCoMMissionPartyWise_Main_Original12102020", _
         "SalesmanBillWiseComReport|COMMISSION REPORT BILL WISE|SK_SalesmanBillWiseComReport_050408_MAIN_Original_06102020", _
-        "SalesmanBillWiseComReport_050408PARTY|COMMISSION REPORT PARTY WISE|SK_SalesmanBillWiseComReport_050408PARTY_main", _
-        "SalesmanBillWiseComReport_050408PARTY|COMMISSION REPORT SUMMARY|SK_SalesmanBillWiseComReport_050408PARTY_main_g160318", _
         "SalesmanBillWiseComReport_050408PARTY||| SalesMan Commission Party Wise (Other Report) |||SK_SalesmanBillWiseComReport_050408PARTY_Original10102020", _
         "SalesmanHqtrCompanySummary|Daily-Salesman-HQtr-Company|as_SalesmanHqtrCompanySummary_Main", _
         "SALESMANLEDGER|Sales Man Wise Ledger|NK_SALESMANLEDGER_MAIN", _
@@ -164,8 +155,7 @@ Partial Class frmMDIForME
         "SalesManProdCompReport|Sales Man Wise All SalesMan|SalesManProdCompReport_MAIN", _
         "SalesmanSaleReportCombined| - Sk_SalesmanSaleReportCombined_250310|Sk_SalesmanSaleReportCombined_250310", _
         "SalesmanSaleReportCombined| - Sk_SalesmanSaleReportCombined_250310_g170318|Sk_SalesmanSaleReportCombined_250310_g170318", _
-        "SalesmanWiseComReportSuMMary|COMMISSION REPORT SUMMARY - SK_SalesmanWiseComReportSuMMary_050408_MAIN|SK_SalesmanWiseComReportSuMMary_050408_MAIN", _
-        "SalesmanWiseComReportSuMMary|COMMISSION REPORT SUMMARY - SK_SalesmanWiseComReportSuMMary_050408_MAIN_g140318|SK_SalesmanWiseComReportSuMMary_050408_MAIN_g140318", _
+        "SalesmanWiseComReportSuMMary|COMMISSION REPORT SUMMARY|SK_SalesmanWiseComReportSuMMary_050408_MAIN", _
         "SalesmanWiseHqtrSummary|SM-DATE-HQ SALE SUMMARY|as_SalesmanWiseHqtrSummary_061211_Main", _
         "SalesManWiseMonthlyCollection|Collection Details SalesMan Wise Special Report|RG_SalesManWiseMonthlyCollection_Detail", _
         "SalesManWiseMonthlyCollection||| SalesMan Wise Monthly Collection Special Report |||RG_SalesManWiseMonthlyCollection_Summary", _
@@ -178,7 +168,6 @@ Partial Class frmMDIForME
         "SaleWithoutLrnoReport|OTHER REPORT-NOT HAVING LR REPORT|SK_SaleWithoutLrnoReport_Main", _
         "SaleWithoutLrnoReport|Bill wise Report for Not Having Lr No. from : … To : …|SK_SaleWithoutLrnoReport_Main_g160318", _
         "SchemeCircularCompParty|Scheme Circular Company/Party wise Detail Report|MR_SchemeCircularCompParty_main", _
-        "SchemeCircularCompParty|Scheme Circular Company/Party wise Summary Report / Scheme Circular Company/Party wise Detail Report|MR_SchemeCircularCompParty_main_g06072019", _
         "SchemeDiff|Scheme Master|NK_SchemeDiff_Main", _
         "SchemeVerifying|Scheme verifying Report|RG_SchemeVerifying", _
         "SchemeVerifying|Scheme Verifying Report|RG_SchemeVerifying_g01082018", _
@@ -190,7 +179,6 @@ Partial Class frmMDIForME
         "sm_hqtr_party_WiseProfitAnalysis|SM-HQ-PY WISE NET SALE RPT|AS_sm_hqtr_party_WiseProfitAnalysis_271111_Main", _
         "StateCollMonthlyMYear|State Wise Monthly Collection Report(Multi Year)|SK_StateCollMonthlyMYear_090210", _
         "StatReportDatewise|Daily Check LIST|SK_StatReportDatewise_main", _
-        "StatReportDatewise||SK_StatReportDatewise_main_g210318", _
         "StockRecGodownGroup|Sales & Stock Statement Group Wise Summary|StockRecGodownGroup_Main", _
         "StockRecGodownGroup|Sales & Stock Statement (Summary) Report All Godown For Group|StockRecGodownGroup_Main_g170318", _
         "StockReconciliationAllBreakageComp|STOCK BREKAGE RECONCILIATION REPORT|StockReconciliationAllBreakageComp_main", _
