@@ -169,7 +169,7 @@ Partial Public Class EvneVex
         ' The ledger routine gets the connection string rather than this connection, so this
         ' connection is closed first.
         If lscon.State = 1 Then lscon.Close()
-        StockLedgerProductGodown_g170318(myform, constring, cdt1, cdt2, lwcdt1, lwcdt2, lsg26, AllProduct, LoginOperator)
+        StockLedgerProductGodown(myform, constring, cdt1, cdt2, lwcdt1, lwcdt2, lsg26, AllProduct, LoginOperator)
     End Sub
 
 End Class

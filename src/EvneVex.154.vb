@@ -356,7 +356,7 @@ Partial Public Class EvneVex
                     ' TestPartyDisp here is the salespersonshow setting, not a selection count.
                     DispRecord(DispStack, 14) = CStr(TestPartyDisp)
                     DispRecord(DispStack, 15) = spnatrcn1
-                    Call SK_SalesCoMMissionProductWise(myform, constring, cdtcdt1, cdtcdt2, cdt1, cdt2, TrClick, SpNaHeCo, SlsInCode, SpCodeHeCo, MaxTmp, P_Qtype, size_reportfooter, TestPartyDisp, spnatrcn1, LoginOperator, RptMenuPath, RptLegend, LetterFormat)
+                    Call SK_SalesCoMMissionPartyWise_Original12102020(myform, constring, cdtcdt1, cdtcdt2, cdt1, cdt2, TrClick, SpNaHeCo, SlsInCode, SpCodeHeCo, MaxTmp, P_Qtype, size_reportfooter, TestPartyDisp, spnatrcn1, LoginOperator, RptMenuPath, RptLegend, LetterFormat)
                 Else
                     DispStack = DispStack + 1
                     DispRecord(DispStack, 0) = "COMMISSION REPORT PRODUCT WISE" & "|PMS|" & 5
@@ -376,7 +376,7 @@ Partial Public Class EvneVex
                     DispRecord(DispStack, 13) = size_reportfooter
                     DispRecord(DispStack, 14) = CStr(TestPartyDisp)
                     DispRecord(DispStack, 15) = spnatrcn1
-                    Call NK_SalesCoMMissionProductWise(myform, constring, cdtcdt1, cdtcdt2, cdt1, cdt2, TrClick, SpNaHeCo, SlsInCode, SpCodeHeCo, MaxTmp, P_Qtype, size_reportfooter, TestPartyDisp, spnatrcn1, LoginOperator, RptMenuPath, RptLegend, LetterFormat)
+                    Call NK_SalesCoMMissionPartyWise_Original12102020(myform, constring, cdtcdt1, cdtcdt2, cdt1, cdt2, TrClick, SpNaHeCo, SlsInCode, SpCodeHeCo, MaxTmp, P_Qtype, size_reportfooter, TestPartyDisp, spnatrcn1, LoginOperator, RptMenuPath, RptLegend, LetterFormat)
                 End If
                 ' retval11 is a shared field, so each call clears and refills it. It holds only
                 ' the latest result.

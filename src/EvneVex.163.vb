@@ -285,7 +285,7 @@ Partial Public Class EvneVex
                 cdt1, cdt2, z, ParStr, SortOrder, ind1, RepName, ShowDetailRecord, ParStr2, Lan1, LoginOperator, RptMenuPath, RptLegend)
 
         Else
-            SK_SalesmanWiseComReportSuMMary_050408_g140318(myform, constring, fday, tday, _
+            SK_SalesmanWiseComReportSuMMary_050408(myform, constring, fday, tday, _
                             cdt1, cdt2, z, ParStr, SortOrder, ind1, RepName, ShowDetailRecord, ParStr2, LoginOperator, RptMenuPath, RptLegend, LetterFormat)
 
 

@@ -207,7 +207,7 @@ Partial Public Class EvneVex
             DispRecord(DispStack, 10) = CStr(salesrptform)
             DispRecord(DispStack, 11) = smcodestring2
 
-            SK_SalesmanBillWiseComReport_050408PARTY(myform, constring, SInv, D3, cdt1, cdt2, toption, partycodestring2, tcheck1, salesrptform, smcodestring2, LoginOperator, RptMenuPath, RptLegend, LetterFormat)
+            SK_SalesmanBillWiseComReport_050408PARTY_Original10102020(myform, constring, SInv, D3, cdt1, cdt2, toption, partycodestring2, tcheck1, salesrptform, smcodestring2, LoginOperator, RptMenuPath, RptLegend, LetterFormat)
         End If
         retval11.Clear()
         retval11.Add("1", DispStack)

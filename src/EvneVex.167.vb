@@ -224,7 +224,7 @@ Partial Public Class EvneVex
             DispRecord(DispStack, 8) = CStr(AC1)  'ADD PARTY
 
 
-            Call SK_SalesmanBillWiseComReport_050408PARTY_g160318(myform, constring, mydate1, mydate2, cdt1, cdt2, ValSlsTfOutOPT, AC1, S2, SalespersonShow, CDNT, LoginOperator, RptMenuPath, RptLegend, LetterFormat)
+            Call SK_SalesmanBillWiseComReport_050408PARTY_Original10102020(myform, constring, mydate1, mydate2, cdt1, cdt2, ValSlsTfOutOPT, AC1, S2, SalespersonShow, CDNT, LoginOperator, RptMenuPath, RptLegend, LetterFormat)
 
         End If
 

@@ -189,7 +189,7 @@ Partial Public Class EvneVex
             DispRecord(DispStack, 9) = CStr(OptionSubTitleIncludeCase)
             DispRecord(DispStack, 10) = CStr(xyz)
 
-            NK_ReplacementStockLedger(myform, constring, datepickervalue1, datepickervalue2, cdt1, cdt2, OptionSubTitleIncludeWeight, compname, OptionSubTitleIncludeCase, xyz, LoginOperator, RptMenuPath, RptLegend, LetterFormat)
+            NK_ReplacementStockLedger_g160318(myform, constring, datepickervalue1, datepickervalue2, cdt1, cdt2, OptionSubTitleIncludeWeight, compname, OptionSubTitleIncludeCase, xyz, LoginOperator, RptMenuPath, RptLegend, LetterFormat)
 
             ' Key "1" holds the new stack depth, and key "2" holds the record array.
             retval11.Add("1", DispStack)

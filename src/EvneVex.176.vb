@@ -108,7 +108,7 @@ Partial Public Class EvneVex
         DispRecord(DispStack, 6) = zcdt2
         DispRecord(DispStack, 7) = CStr(eCol)
 
-        Sk_MainWithDetailCompare_g170318(myform, constring, zcdt1, zcdt2, cdt1, cdt2, eCol, LoginOperator, RptMenuPath, RptLegend, LetterFormat)
+        Sk_MainWithDetailCompare(myform, constring, zcdt1, zcdt2, cdt1, cdt2, eCol, LoginOperator, RptMenuPath, RptLegend, LetterFormat)
 
     End Sub
 End Class

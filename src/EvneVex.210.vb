@@ -147,7 +147,7 @@ Partial Public Class EvneVex
         DispRecord(DispStack, 8) = WithHSN
         DispRecord(DispStack, 9) = HSNOnly
 
-        RG_HSNSummary(myform, constring, fromdate, Todate, cdt1, cdt2, ItemTrnType, WithHSN, HSNOnly, LoginOperator)
+        RG_HSNSummary_g27052019(myform, constring, fromdate, Todate, cdt1, cdt2, ItemTrnType, WithHSN, HSNOnly, LoginOperator)
 
         ' retval11 is shared and reused, so it is cleared before the two results are added.
         retval11.Clear()

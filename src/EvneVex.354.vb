@@ -477,7 +477,7 @@ StartHere:
 		' list was already saved in DispRecord slot 7 for back-navigation. The ledger opens
 		' for this one salesperson only.
 		salesmani = rs.Fields("pcode").Value
-		ProductLedgerBySalesMan_Time(myform, constring, alphadatefrom, alphadateto1, cdt1, cdt2, salesmani, slen, BarCd, investment, cmd, ratetype, retvalstring, pcodetempstring, TY, LoginOperator, RptMenuPath, RptLegend)
+		ProductLedgerBySalesMan_Time_Original(myform, constring, alphadatefrom, alphadateto1, cdt1, cdt2, salesmani, slen, BarCd, investment, cmd, ratetype, retvalstring, pcodetempstring, TY, LoginOperator, RptMenuPath, RptLegend)
 
 		rs.Close()
 

@@ -68,6 +68,6 @@ Partial Public Class EvneVex
         If cn.State = 1 Then
             cn.Close()
         End If
-        Call SK_StatReportDatewise_g210318(myform, constring, cdt1, cdt2, frd, tod, LoginOperator)
+        Call SK_StatReportDatewise(myform, constring, cdt1, cdt2, frd, tod, LoginOperator)
     End Sub
 End Class

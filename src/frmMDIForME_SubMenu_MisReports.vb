@@ -1,6 +1,7 @@
 Partial Class frmMDIForME
     ' MIS Reports: family | caption | routine of EvneVex. Every entry opens a new Extra1New.
     Private Shared ReadOnly MisReports() As String = { _
+        "AgeOutMASTERParty|AGE OUTSTANDING MASTER PARTY WISE|NK_AgeOutMASTERParty_MAIN", _
         "AgeOutState|State Wise Age Wise Outstanding|AgeOutState_main", _
         "AreaCollMonthlyMYear|Area Wise Monthly Collection Report(Multi Year)|MR_AreaCollMonthlyMYear_060116", _
         "bankreport|Bank Copy Report [Party Wise]|bankreport_main", _
@@ -11,7 +12,8 @@ Partial Class frmMDIForME
         "CashFlow|CASH FLOW ACCOUNT SPECIAL|Sk_CashFlow_240310_main", _
         "ClaimRegister|OTHER REPORT CLAIM REGISTER|SK_ClaimRegister_Main", _
         "Co_SDSKUwiseMnthwiseValVol|Co_SD SKUwise Mnthwise Val Vol|Nk_Co_SDSKUwiseMnthwiseValVol_Main", _
-        "CommodityWiseSale|Sale HSN Summary Report|RG_CommodityWiseSale_Main_g27052019", _
+        "CommodityWiseSale|Sale HSN Summary Report - RG_CommodityWiseSale_Main|RG_CommodityWiseSale_Main", _
+        "CommodityWiseSale|Sale HSN Summary Report - RG_CommodityWiseSale_Main_g27052019|RG_CommodityWiseSale_Main_g27052019", _
         "CompanyPartySaleReport|Party Wise Company Sale Report|SK_CompanyPartySaleReport_main", _
         "CompanyPartyWiseSaleSummary|BILLING TREND COMPANY/ PARTY WISE|AS_CompanyPartyWiseSaleSummary_241111_Main", _
         "CompanyProductwise|Purchase Order Product Wise|NK_CompanyProductwise220713_Main", _
@@ -35,17 +37,25 @@ Partial Class frmMDIForME
         "EmiList||| EMI Listing Interest Calculation |||MR_EmiList", _
         "ExpenseReport|Expense Monthly Accounts Special|SK_ExpenseReport_NOV2009_Main", _
         "ExpenseReport_SaleType_State_SalesManWise|Sale type wise Report|as_ExpenseReport_SaleType_State_SalesManWise_main", _
-        "ExtractRegister|EXTRACT OF WAREHOUSE STOCK REGISTER|MR_ExtractRegister_Main", _
+        "ExtractRegister|EXTRACT OF WAREHOUSE STOCK REGISTER - MR_ExtractRegister_Main|MR_ExtractRegister_Main", _
+        "ExtractRegister|EXTRACT OF WAREHOUSE STOCK REGISTER - MR_ExtractRegister_Main_Original|MR_ExtractRegister_Main_Original", _
         "FreeRplDiscountReport|Scheme Ledger(Product Wise)|FreeRplDiscountReport_MAIN", _
+        "GodownTransactionProductWise|Godown Wise Stock Ledger|Sk_GodownTransactionProductWise_MAIN", _
+        "GodownTransactionProductWise|DAILY SALES TRACKER|Sk_GodownTransactionProductWise_MAIN_g300418", _
+        "GodownWiseStock|Comapny Wise Godown Wise Stock / Godown Wise Stock|RG_GodownWiseStock", _
         "GPDetail|GP DETAIL REPORT - MR_GPDetail_g26042018|MR_GPDetail_g26042018", _
         "GPDetail|GP DETAIL REPORT - MR_GPDetail_Main|MR_GPDetail_Main", _
+        "GPDetail|LC REGISTER|MR_GPDetail_Main_Original", _
         "GroupProductDetailReport|GROUP WISE STOCK REPORT|Sk_GroupProductDetailReport_main", _
-        "GstInputOutput|GST SALE BASED TAX REPORT|MR_GstInputOutput_g23022019", _
+        "GstInputOutput|GST SALE BASED TAX REPORT - MR_GstInputOutput_g23022019|MR_GstInputOutput_g23022019", _
+        "GstInputOutput|GST SALE BASED TAX REPORT - MR_GstInputOutput_Main|MR_GstInputOutput_Main", _
+        "GstInputOutput|GST SALE BASED TAX REPORT - MR_GstInputOutput_Main_SingleYear|MR_GstInputOutput_Main_SingleYear", _
         "HeadQtrOutstandings|HQtr Outstandings SuMMary|SK_HeadQtrOutstandings_NOV2009_main", _
         "HQRLevelPartySale|HQtr/LEVEL/PARTY WISE SALE REPORT|Sk_HQRLevelPartySale_280510_main", _
         "HQRLevelProdSale|HQtr/Level Wise Product Sale Report|Sk_HQRLevelProdSale_280510_main", _
         "HQRMBODetailReport|HQtr WISE MBO REPORT|Sk_HQRMBODetailReport_MAIN", _
         "HQRWiseSalesmanPayment|SALES MAN BILL PAYMENT DETAIL|Sk_HQRWiseSalesmanPayment_250310_Main", _
+        "HSNBillCopyDateWise|HSN BILL COPY|RG_HSNBillCopyDateWise_Main", _
         "ImportantDateAndMeetingReport|Important Date && Meeting Report|As_ImportantDateAndMeetingReport_240511_Main", _
         "IncomeReportAREA|Income Report Area Wise|NK_IncomeReportAREA_MAIN", _
         "interest_DueDate|OUTSTANDING INTEREST CALCULATION [ MSG PRINTING ] - NK_interest_DueDate_Main|NK_interest_DueDate_Main", _
@@ -61,6 +71,9 @@ Partial Class frmMDIForME
         "Lorryledger|OTHER REPORT>ADDITIONAL REPORT>LC Number Report|MR_Lorryledger_Main", _
         "LoyaltyDetail|Loyalty Program, Loyalty Detail Summary - LoyaltyDetailDetail|LoyaltyDetailDetail", _
         "LoyaltyDetail|Loyalty Program, Loyalty Detail Summary - LoyaltyDetailSummary|LoyaltyDetailSummary", _
+        "LoyaltyDetail|LoyaltyProgram, LoyaltyDetailSummary|LoyaltyDetailSummary_main_Original", _
+        "MainWithDetailCompare|DATA DIFF - Sk_MainWithDetailCompare_main|Sk_MainWithDetailCompare_main", _
+        "MainWithDetailCompare|DATA DIFF - Sk_MainWithDetailCompare_main_g170318|Sk_MainWithDetailCompare_main_g170318", _
         "ManualReceiptIssueDetailReport|Company/Product Wise Debit Register|As_ManualReceiptIssueDetailReport_240511_Main", _
         "MasterMonthlyReportAREA||| Master Monthly [State / Area] Wise (Other Report) |||SK_MasterMonthlyReportAREA_Main", _
         "MasterMonthlyReportHQR||| Master Monthly HQtr Wise (Other Report) |||SK_MasterMonthlyReportHQR_Main", _
@@ -86,6 +99,7 @@ Partial Class frmMDIForME
         "PartyProdCreditRegister||| Party/Product Wise Credit Register[P DIFF] Accounts |||Sk_PartyProdCreditRegister_NOV2009_g25022019", _
         "PartyPurchTranSferInReport|SUPPLIER WISE BILL DETAIL|SK_PartyPurchTranSferInReport_Main", _
         "PartySaleTranSferOutReport|PARTYWISE BILL DETAIL|SK_PartySaleTranSferOutReport_Main", _
+        "PartySummaryReport|Party Summary Report With Opening / Party Summary Report|SK_PartySummaryReport_Main", _
         "PartyWiseQtyWiseSaleReport|Party Qty Wise Sale Report|SK_PartyWiseQtyWiseSaleReport_MAIN", _
         "PrepairReport_041211 (bill salesman-wise)||| Bill SalesMan Wise Sales Specail Report |||AS_PrepairReport_041211", _
         "ProcessingReportDateWise|Production Report Date Wise - ProcessingReportDateWise_MAIN|ProcessingReportDateWise_MAIN", _
@@ -94,15 +108,18 @@ Partial Class frmMDIForME
         "ProcessingReportDateWiseProduct|Production Report Date Wise - ProcessingReportDateWiseProduct_MAIN_g170318|ProcessingReportDateWiseProduct_MAIN_g170318", _
         "PRODUCT_WISE_RETURN_SUPPLIER|RETURN TO SUPPLIER PRODUCT WISE|NK_PRODUCT_WISE_RETURN_SUPPLIER_MAIN", _
         "ProductChallan|Product Wise Report For Sales Man|ProductChallan_MAIN", _
-        "ProductLedgerBySalesMan_Time|Road Challan|ProductLedgerBySalesMan_Time_Main_Original", _
+        "ProductLedgerBySalesMan_Time|Road Challan - ProductLedgerBySalesMan_Time_Main|ProductLedgerBySalesMan_Time_Main", _
+        "ProductLedgerBySalesMan_Time|Road Challan - ProductLedgerBySalesMan_Time_Main_Original|ProductLedgerBySalesMan_Time_Main_Original", _
         "ProductStockReport|Comparative Analysis, Stock Report (Transacted Product)|SK_ProductStockReport_g221218", _
         "ProductStockReport|Transacted Products Stock Report|SK_ProductStockReport_Main", _
         "ProductWiseDebitNoteRegister|PURCHASE RETURN PRODUCT WISE/COMPANY WISE|AS_ProductWiseDebitNoteRegister_090311_MAIN", _
+        "ProductWiseDebitNoteRegister|Company Wise / Supplier Wise Debit Note Register|AS_ProductWiseDebitNoteRegister_090311_MAIN_G140318", _
         "ProductWiseStock|PRODUCT WISE DAY WISE STOCK REPORT - MR_ProductWiseStock_Main|MR_ProductWiseStock_Main", _
         "ProductWiseStock|PRODUCT WISE DAY WISE STOCK REPORT - MR_ProductWiseStock_Main_Original|MR_ProductWiseStock_Main_Original", _
         "ProdwiseRInRegister|HQtr/Party Wise Sale Report|ProdwiseRInRegister_MAIN", _
         "ProdwiseRInROutegister|HQtr / Party Wise Sale Report|ProdwiseRInROutegister_MAIN", _
         "ProdwiseRInROutegisterPustakP|Replace In Product Wise Report|ProdwiseRInROutegisterPustakP_main", _
+        "ProdwiseROutRegister|Replace Out Product Wise Report|ProdwiseROutRegister_main", _
         "PurchaseOrderReport|PURCHASE ORDER->ORDER REPORT|As_PurchaseOrderReport_200511_MAIN", _
         "PurchasePendingOrderReport|PURCHASE ORDER PENDING ORDER|As_PurchasePendingOrderReport_220511_main", _
         "PurchaseRegisterAccount|PURCHASE RAGISTER ACCOUNT|PurchaseRegisterAccount_MAIN", _
@@ -118,7 +135,8 @@ Partial Class frmMDIForME
         "ReplaceInOutBillCopy_status|REPLACEMENT REPORTS-BILL COPY STATUS WISE|NK_ReplaceInOutBillCopy_status_MAIN", _
         "ReplaceInOutBillCopyRegister|REPLACEMENT REPORTS->BILL COPY|AS_ReplaceInOutBillCopyRegister_150911_MAIN", _
         "ReplaceInOutBillCopyRegister|Replacement In Bill Copy Register|AS_ReplaceInOutBillCopyRegister_150911_MAIN_g160318", _
-        "ReplacementStockLedger|REPLACEMENT STOCK LEDGER|NK_ReplacementStockLedger_main_g160318", _
+        "ReplacementStockLedger|REPLACEMENT STOCK LEDGER - NK_ReplacementStockLedger_main|NK_ReplacementStockLedger_main", _
+        "ReplacementStockLedger|REPLACEMENT STOCK LEDGER - NK_ReplacementStockLedger_main_g160318|NK_ReplacementStockLedger_main_g160318", _
         "ReplInRegister|Replace In Report All|ReplInRegister_main", _
         "ReplInReplOutRegister||ReplInReplOutRegister", _
         "ReplInReplOutRegister|Replace In And Replace Out Report|ReplInReplOutRegister_MAIN_g160318", _
@@ -137,14 +155,24 @@ Partial Class frmMDIForME
         "RsWiseMnthwisePBbillVolVal|SD-RS MONTH SR Wise Val Report|nk_RsWiseMnthwisePBbillVolVal_Main", _
         "SALEOUTSTANDING_COMPANY_MONTH|SALE OUTSTANDING REPORT|NK_SALEOUTSTANDING_COMPANY_MONTH_Main", _
         "SaleReport_Party_BrandWise|BRAND PARTY WISE REPORT|AS_SaleReport_Party_BrandWise_231111_Main", _
+        "SaleReportCompHqrPartyDetail|HQR/Party Wise Sale Report|SK_SaleReportCompHqrPartyDetail_MAIN", _
         "SaleReportCompHqrPartySuMMary|HQtr/Party Wise Sale Report|SK_SaleReportCompHqrPartySuMMary_MAIN", _
         "SaleReportHqtr_ProductGroupWise|SALE-HQtr-Party Group Report|as_SaleReportHqtr_ProductGroupWise_191111_Main", _
         "SaleReportHqtr_ProductGroupWise|Product Wise Report For Sales Man|as_SaleReportHqtr_ProductGroupWise_191111_Main_g170318", _
         "SaleReportInMonthBasis|SALESMAN-HQtr-PARTY BRAND QTY WISE SALE REPORT (MONTH)|as_SaleReportInMonthBasis_301111_Main", _
+        "SalesCoMMissionCompGroupWise|COMMISSION REPORT - SK_SalesCoMMissionCompGroupWise_MAIN|SK_SalesCoMMissionCompGroupWise_MAIN", _
+        "SalesCoMMissionCompGroupWise|COMMISSION REPORT - SK_SalesCoMMissionCompGroupWise_MAIN_BillByBill12122020|SK_SalesCoMMissionCompGroupWise_MAIN_BillByBill12122020", _
+        "SalesCoMMissionCompGroupWise|COMMISSION REPORT - SK_SalesCoMMissionCompGroupWise_MAIN_g21092020|SK_SalesCoMMissionCompGroupWise_MAIN_g21092020", _
+        "SalesCoMMissionCompGroupWise|COMMISSION REPORT - SK_SalesCoMMissionCompGroupWise_MAIN_OriginalRunningWorksBeforeMOdifiedbyU16_11092020|SK_SalesCoMMissionCompGroupWise_MAIN_OriginalRunningWorksBeforeMOdifiedbyU16_11092020", _
+        "SalesCoMMissionCompGroupWise|COMMISSION REPORT - SK_SalesCoMMissionCompGroupWise_MAIN_U16_12092020|SK_SalesCoMMissionCompGroupWise_MAIN_U16_12092020", _
+        "SalesCoMMissionCompGroupWise|COMMISSION REPORT - SK_SalesCoMMissionCompGroupWise_MAIN_WorkingCopyChangedForMultiYear_17092020|SK_SalesCoMMissionCompGroupWise_MAIN_WorkingCopyChangedForMultiYear_17092020", _
         "SalesCoMMissionPartyWise|PRODUCT WISE …|NK_SalesCoMMissionPartyWise_201114", _
+        "SalesCoMMissionPartyWise|COMMISSION REPORT PRODUCT WISE - SK_SalesCoMMissionPartyWise_Main|SK_SalesCoMMissionPartyWise_Main", _
         "SalesCoMMissionPartyWise|COMMISSION REPORT PRODUCT WISE - SK_SalesCoMMissionPartyWise_Main_g160318|SK_SalesCoMMissionPartyWise_Main_g160318", _
         "SalesCoMMissionPartyWise|COMMISSION REPORT PRODUCT WISE - SK_SalesCoMMissionPartyWise_Main_Original12102020|SK_SalesCoMMissionPartyWise_Main_Original12102020", _
         "SalesmanBillWiseComReport|COMMISSION REPORT BILL WISE|SK_SalesmanBillWiseComReport_050408_MAIN_Original_06102020", _
+        "SalesmanBillWiseComReport_050408PARTY|COMMISSION REPORT PARTY WISE|SK_SalesmanBillWiseComReport_050408PARTY_main", _
+        "SalesmanBillWiseComReport_050408PARTY|COMMISSION REPORT SUMMARY|SK_SalesmanBillWiseComReport_050408PARTY_main_g160318", _
         "SalesmanBillWiseComReport_050408PARTY||| SalesMan Commission Party Wise (Other Report) |||SK_SalesmanBillWiseComReport_050408PARTY_Original10102020", _
         "SalesmanHqtrCompanySummary|Daily-Salesman-HQtr-Company|as_SalesmanHqtrCompanySummary_Main", _
         "SALESMANLEDGER|Sales Man Wise Ledger|NK_SALESMANLEDGER_MAIN", _
@@ -155,7 +183,8 @@ Partial Class frmMDIForME
         "SalesManProdCompReport|Sales Man Wise All SalesMan|SalesManProdCompReport_MAIN", _
         "SalesmanSaleReportCombined| - Sk_SalesmanSaleReportCombined_250310|Sk_SalesmanSaleReportCombined_250310", _
         "SalesmanSaleReportCombined| - Sk_SalesmanSaleReportCombined_250310_g170318|Sk_SalesmanSaleReportCombined_250310_g170318", _
-        "SalesmanWiseComReportSuMMary|COMMISSION REPORT SUMMARY|SK_SalesmanWiseComReportSuMMary_050408_MAIN", _
+        "SalesmanWiseComReportSuMMary|COMMISSION REPORT SUMMARY - SK_SalesmanWiseComReportSuMMary_050408_MAIN|SK_SalesmanWiseComReportSuMMary_050408_MAIN", _
+        "SalesmanWiseComReportSuMMary|COMMISSION REPORT SUMMARY - SK_SalesmanWiseComReportSuMMary_050408_MAIN_g140318|SK_SalesmanWiseComReportSuMMary_050408_MAIN_g140318", _
         "SalesmanWiseHqtrSummary|SM-DATE-HQ SALE SUMMARY|as_SalesmanWiseHqtrSummary_061211_Main", _
         "SalesManWiseMonthlyCollection|Collection Details SalesMan Wise Special Report|RG_SalesManWiseMonthlyCollection_Detail", _
         "SalesManWiseMonthlyCollection||| SalesMan Wise Monthly Collection Special Report |||RG_SalesManWiseMonthlyCollection_Summary", _
@@ -167,8 +196,14 @@ Partial Class frmMDIForME
         "SalesVsCompanyVsSalesMan|Product Wise Report For Sales Man|as_SalesVsCompanyVsSalesMan_111211_Main", _
         "SaleWithoutLrnoReport|OTHER REPORT-NOT HAVING LR REPORT|SK_SaleWithoutLrnoReport_Main", _
         "SaleWithoutLrnoReport|Bill wise Report for Not Having Lr No. from : … To : …|SK_SaleWithoutLrnoReport_Main_g160318", _
+        "SchemeCircular|Scheme Circular Detail Report|MR_SchemeCircular_main", _
+        "SchemeCircular|Scheme Circular Summary Report / Scheme Circular Detail Report|MR_SchemeCircular_main_g06072019", _
         "SchemeCircularCompParty|Scheme Circular Company/Party wise Detail Report|MR_SchemeCircularCompParty_main", _
+        "SchemeCircularCompParty|Scheme Circular Company/Party wise Summary Report / Scheme Circular Company/Party wise Detail Report|MR_SchemeCircularCompParty_main_g06072019", _
+        "SchemeCircularPartyComp|Scheme Circular Group Wise Party Wise Detail Report|MR_SchemeCircularPartyComp_main", _
+        "SchemeCircularPartyComp|Scheme Circular Party Wise Company Wise Summary Report / Scheme Circular Party Wise Company Wise Detail Report|MR_SchemeCircularPartyComp_main_g06072019", _
         "SchemeDiff|Scheme Master|NK_SchemeDiff_Main", _
+        "SchemeLedger|SCHEME LEDGER BILL WISE|SK_SchemeLedger_MAIN", _
         "SchemeVerifying|Scheme verifying Report|RG_SchemeVerifying", _
         "SchemeVerifying|Scheme Verifying Report|RG_SchemeVerifying_g01082018", _
         "SD_Mnthwse_SKUwise_Clsg_VolVal|SD Mnthwse SKUwise Clsg Vol Val|nk_SD_Mnthwse_SKUwise_Clsg_VolVal_Main", _
@@ -179,6 +214,9 @@ Partial Class frmMDIForME
         "sm_hqtr_party_WiseProfitAnalysis|SM-HQ-PY WISE NET SALE RPT|AS_sm_hqtr_party_WiseProfitAnalysis_271111_Main", _
         "StateCollMonthlyMYear|State Wise Monthly Collection Report(Multi Year)|SK_StateCollMonthlyMYear_090210", _
         "StatReportDatewise|Daily Check LIST|SK_StatReportDatewise_main", _
+        "StatReportDatewise||SK_StatReportDatewise_main_g210318", _
+        "StockLedgerProductGodown|GODOWN WISE PRODUCT LEDGER|StockLedgerProductGodown_Main", _
+        "StockLedgerProductGodown||StockLedgerProductGodown_Main_g170318", _
         "StockRecGodownGroup|Sales & Stock Statement Group Wise Summary|StockRecGodownGroup_Main", _
         "StockRecGodownGroup|Sales & Stock Statement (Summary) Report All Godown For Group|StockRecGodownGroup_Main_g170318", _
         "StockReconciliationAllBreakageComp|STOCK BREKAGE RECONCILIATION REPORT|StockReconciliationAllBreakageComp_main", _
@@ -186,6 +224,8 @@ Partial Class frmMDIForME
         "STOCKRegister|Stock Register|MR_STOCKRegister_Main", _
         "StockReportDetail|MULTIHEAD->ALL SOPC - MR_StockReportDetail_Main|MR_StockReportDetail_Main", _
         "StockReportDetail|MULTIHEAD->ALL SOPC - MR_StockReportDetail_Main_Original|MR_StockReportDetail_Main_Original", _
+        "StockReportDetail|Comparative Analysis, All SOPC Report|SK_StockReportDetail_Main", _
+        "StockTransferReport|Godown Wise Godown Transfer|StockTransferReport_MAIN", _
         "TargetSalesWise|Sales Man Wise Ledger|TargetSalesWiseMain", _
         "TopCustomerReport|TOP PARTY ANALYSIS|as_TopCustomerReport_031211_Main_Original", _
         "TrailBalanceHqtr||| Account Special Party Summary (Special Report) |||TrailBalanceHqtr", _
@@ -225,7 +265,13 @@ Partial Class frmMDIForME
         form.Show()
         Dim params() As Reflection.ParameterInfo = entry.GetParameters()
         Dim args(params.Length - 1) As Object
-        For i As Integer = 0 To params.Length - 1
+        ' An entry that takes its period and selections as parameters has them asked by Args_<entry>.
+        Dim ask As Reflection.MethodInfo = GetType(frmMDIForME).GetMethod("Args_" & CStr(item.Tag), Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance Or Reflection.BindingFlags.IgnoreCase)
+        If ask IsNot Nothing Then
+            args = ask.Invoke(Me, New Object() {form})
+            If args Is Nothing Then Exit Sub
+        End If
+        For i As Integer = 0 To If(ask Is Nothing, params.Length - 1, -1)
             Select Case params(i).Name.ToLower()
                 Case "myform", "form11" : args(i) = form
                 Case "constring", "adostrcnn" : args(i) = ADOStrcnn

@@ -1109,7 +1109,7 @@ CREATE TABLE IF NOT EXISTS stockgodown (
   batchno TEXT COLLATE NOCASE,
   godownname TEXT COLLATE NOCASE,
   pno1 INTEGER,
-  quantity REAL
+  quantity REAL DEFAULT 0
 );
 CREATE TABLE IF NOT EXISTS stocktransfer (
   batchno TEXT COLLATE NOCASE,

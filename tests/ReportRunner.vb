@@ -6,6 +6,9 @@ Imports System.IO
 ''' </summary>
 Public Module ReportRunner
     Public Messages As New List(Of String)
+    ' Set by a test to press Stop on the "please wait" window as soon as it shows.
+    Public StopOnProcess As Boolean
+    Private Main As frmMDIForME
 
     Public Function RepoFile(ByVal relative As String) As String
         Dim dir As String = AppDomain.CurrentDomain.BaseDirectory
@@ -16,7 +19,7 @@ Public Module ReportRunner
     End Function
 
     ' Builds D:\Sample\PMSWNET\pms17.accdb (the file Module1.LoadMain names) under a new ADODB_DRIVES folder.
-    Public Sub NewDatabase()
+    Public Sub NewDatabase(ByVal ParamArray extra() As String)
         Dim root As String = Path.Combine(Path.GetTempPath(), "evnevex-" & Guid.NewGuid().ToString("N"))
         Dim dir As String = Path.Combine(root, "D", "Sample", "PMSWNET")
         Directory.CreateDirectory(dir)
@@ -24,6 +27,9 @@ Public Module ReportRunner
         Dim sql As String = IO.File.ReadAllText(RepoFile("src/schema.sql"))
         For Each seed As String In Directory.GetFiles(RepoFile("tests/data"), "*.sql").OrderBy(Function(f) f)
             sql &= vbLf & IO.File.ReadAllText(seed)
+        Next
+        For Each name As String In extra
+            sql &= vbLf & IO.File.ReadAllText(RepoFile("tests/data/extra/" & name & ".sql"))
         Next
         Dim p As New Process
         p.StartInfo = New ProcessStartInfo("sqlite3", Path.Combine(dir, "pms17.accdb")) With {.UseShellExecute = False, .RedirectStandardInput = True}
@@ -38,11 +44,18 @@ Public Module ReportRunner
     ' Runs one entry from the menu; each dialog that opens is handed to the next answer, and
     ' a dialog beyond the answers (a message) is recorded in Messages and closed.
     Public Function RunEntry(ByVal routine As String, ByVal ParamArray answers() As Action(Of Form)) As Extra1New
-        NewDatabase()
+        Return RunEntryOn(Nothing, routine, answers)
+    End Function
+
+    ' The same, on the shared seed plus tests/data/extra/<data>.sql.
+    Public Function RunEntryOn(ByVal data As String, ByVal routine As String, ByVal ParamArray answers() As Action(Of Form)) As Extra1New
+        If data Is Nothing Then NewDatabase() Else NewDatabase(data)
         Messages.Clear()
-        Dim main As New frmMDIForME
-        main.Show()
-        Dim item As ToolStripMenuItem = FindItem(main.MainMenuStrip.Items, routine)
+        If Main IsNot Nothing Then Main.Close()
+        Main = New frmMDIForME
+        Main.Show()
+        Dim item As ToolStripMenuItem = FindItem(Main.MainMenuStrip.Items, routine)
+        Assert.That(item, [Is].Not.Null, routine & " is not on the MIS Reports menu")
         Dim pending As New Queue(Of Action(Of Form))(answers)
         Dim seen As New HashSet(Of Form)
         Dim timer As New Timer With {.Interval = 30}
@@ -58,12 +71,17 @@ Public Module ReportRunner
                         End If
                     End If
                 Next
+                If StopOnProcess Then
+                    For Each f As SK_FrmProcess In Application.OpenForms.OfType(Of SK_FrmProcess)().ToList()
+                        f.cmdStop.PerformClick()
+                    Next
+                End If
             End Sub
         timer.Start()
         item.PerformClick()
         timer.Stop()
-        Dim report As Extra1New = main.MdiChildren.OfType(Of Extra1New)().Last()
-        Return report
+        StopOnProcess = False
+        Return Main.MdiChildren.OfType(Of Extra1New)().Last()
     End Function
 
     Private Function FindItem(ByVal items As ToolStripItemCollection, ByVal routine As String) As ToolStripMenuItem
@@ -99,6 +117,16 @@ Public Module ReportRunner
                    Next
                    Find(f, "cmdOK").PerformClick()
                End Sub
+    End Function
+
+    ' Presses the n-th button (from 1) of the program's own message box.
+    Public Function Press(ByVal n As Integer) As Action(Of Form)
+        Return Sub(f As Form) DirectCast(DirectCast(f, JK_FrmCustomeMsgBox).pnlButtons.Controls(n - 1), Button).PerformClick()
+    End Function
+
+    ' Closes a dialog without an answer (for a message the test expects).
+    Public Function Dismiss() As Action(Of Form)
+        Return Sub(f As Form) f.Close()
     End Function
 
     ' Presses Cancel on whatever dialog comes.
