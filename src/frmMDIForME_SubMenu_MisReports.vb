@@ -6,6 +6,8 @@ Partial Class frmMDIForME
         "AreaCollMonthlyMYear|Area Wise Monthly Collection Report(Multi Year)|MR_AreaCollMonthlyMYear_060116", _
         "bankreport|Bank Copy Report [Party Wise]|bankreport_main", _
         "BillCollectionReport|Product Wise Report For Sales Man|Sk_BillCollectionReport_250310_Main", _
+        "BillWiseCollectionReport|Bill Collection Detail Report|as_BillWiseCollectionReport_230911_Main", _
+        "BillWiseCollectionReport|Product Wise Report For Sales Man|as_BillWiseCollectionReport_230911_Main_g170318", _
         "BrandWiseMonthlyReport|BRAND SM-HQ-PY WISE SALE RPT (M)|AS_BrandWiseMonthlyReport_201111_Main", _
         "CardList|Loyalty Program CardList|MR_CardList_Main", _
         "CardTypeReport|LoyaltyProgram, Loyalty CardType Wise|MR_CardTypeReport_Main", _
@@ -51,6 +53,7 @@ Partial Class frmMDIForME
         "GstInputOutput|GST SALE BASED TAX REPORT - MR_GstInputOutput_Main|MR_GstInputOutput_Main", _
         "GstInputOutput|GST SALE BASED TAX REPORT - MR_GstInputOutput_Main_SingleYear|MR_GstInputOutput_Main_SingleYear", _
         "HeadQtrOutstandings|HQtr Outstandings SuMMary|SK_HeadQtrOutstandings_NOV2009_main", _
+        "HQRCompLevelProdSale|Company Wise Level Product Sale Report|Sk_HQRCompLevelProdSale_280510_MAIN", _
         "HQRLevelPartySale|HQtr/LEVEL/PARTY WISE SALE REPORT|Sk_HQRLevelPartySale_280510_main", _
         "HQRLevelProdSale|HQtr/Level Wise Product Sale Report|Sk_HQRLevelProdSale_280510_main", _
         "HQRMBODetailReport|HQtr WISE MBO REPORT|Sk_HQRMBODetailReport_MAIN", _
@@ -80,6 +83,7 @@ Partial Class frmMDIForME
         "MasterMonthlyReportParty||| HQtr Party Wise Master Monthly Report |||SK_MasterMonthlyReportParty", _
         "MasterMonthlyReportParty|Master Monthly Report Party|SK_MasterMonthlyReportParty_g13022019", _
         "MoneyReceiptRegister||Sk_MoneyReceiptRegister_NOV2009_g311218", _
+        "MonthExecutiveProductGroupWiseSummary|EXUCITIVE GROUP SALES SUMMARY|as_MonthExecutiveProductGroupWiseSummary_Main", _
         "MonthExecutiveProductGroupWiseSummary||| EXECUTIVE GROUP SALES SUMMARY-TE (Special Report) |||as_Report2_SummaryEXP", _
         "MonthlyCompanyReport|Comparative Analysis,Company Wise (Monthly)|SK_MonthlyCompanyReport_MAIN", _
         "MonthlyPartyReportnew|Company/Product Wise Debit Register|SK_MonthlyPartyReportnew_Main", _
@@ -94,6 +98,7 @@ Partial Class frmMDIForME
         "OrderinBillwise|Godown Transfer Product Wise|NK_OrderinBillwise210713_Main", _
         "OrderinProductwise|Sale Order Product Wise [Special Other Report]|NK_OrderinProductwise220713_Main", _
         "OutletTraker|OUTLET CONVERTER SALESMAN WISE|as_OutletTraker_290712_Main", _
+        "OutStandingsSalesManWise|Salesman Wise Outstandings|SK_OutStandingsSalesManWise_Main", _
         "PartyBirthDateAndImportantDateReport|OTHER REPORT->PARTY BIRTH DAY/IMP. DAY REPORT|As_PartyBirthDateAndImportantDateReport_040611_MAIN", _
         "PartyCompReport|Party Wise/Company Wise Product Sale Report|SK_PartyCompReport_Main", _
         "PartyProdCreditRegister||| Party/Product Wise Credit Register[P DIFF] Accounts |||Sk_PartyProdCreditRegister_NOV2009_g25022019", _
@@ -114,12 +119,14 @@ Partial Class frmMDIForME
         "ProductStockReport|Transacted Products Stock Report|SK_ProductStockReport_Main", _
         "ProductWiseDebitNoteRegister|PURCHASE RETURN PRODUCT WISE/COMPANY WISE|AS_ProductWiseDebitNoteRegister_090311_MAIN", _
         "ProductWiseDebitNoteRegister|Company Wise / Supplier Wise Debit Note Register|AS_ProductWiseDebitNoteRegister_090311_MAIN_G140318", _
+        "ProductWiseSalesmanSale|Salesman By Product[SpecialReport]|Sk_ProductWiseSalesmanSale_250310_MAIN_g10012019", _
         "ProductWiseStock|PRODUCT WISE DAY WISE STOCK REPORT - MR_ProductWiseStock_Main|MR_ProductWiseStock_Main", _
         "ProductWiseStock|PRODUCT WISE DAY WISE STOCK REPORT - MR_ProductWiseStock_Main_Original|MR_ProductWiseStock_Main_Original", _
         "ProdwiseRInRegister|HQtr/Party Wise Sale Report|ProdwiseRInRegister_MAIN", _
         "ProdwiseRInROutegister|HQtr / Party Wise Sale Report|ProdwiseRInROutegister_MAIN", _
         "ProdwiseRInROutegisterPustakP|Replace In Product Wise Report|ProdwiseRInROutegisterPustakP_main", _
         "ProdwiseROutRegister|Replace Out Product Wise Report|ProdwiseROutRegister_main", _
+        "ProfitBillWiseSalesExe|Bill Wise Profit By Sales Exec|ProfitBillWiseSalesExe_Main", _
         "PurchaseOrderReport|PURCHASE ORDER->ORDER REPORT|As_PurchaseOrderReport_200511_MAIN", _
         "PurchasePendingOrderReport|PURCHASE ORDER PENDING ORDER|As_PurchasePendingOrderReport_220511_main", _
         "PurchaseRegisterAccount|PURCHASE RAGISTER ACCOUNT|PurchaseRegisterAccount_MAIN", _
@@ -153,8 +160,10 @@ Partial Class frmMDIForME
         "RplInOutReport|Party Wise Rpl-In/Out|Sk_RplInOutReport_071009_main", _
         "RS_OS_Val_Report_Daywise|RS OS Val Report Daywise|NK_RS_OS_Val_Report_Daywise_MAIN", _
         "RsWiseMnthwisePBbillVolVal|SD-RS MONTH SR Wise Val Report|nk_RsWiseMnthwisePBbillVolVal_Main", _
+        "SalemanPartyProdReport|SALESMAN HQtr/PARTY/PRODUCT WISE REPORT|SK_SalemanPartyProdReport_250310_Main", _
         "SALEOUTSTANDING_COMPANY_MONTH|SALE OUTSTANDING REPORT|NK_SALEOUTSTANDING_COMPANY_MONTH_Main", _
         "SaleReport_Party_BrandWise|BRAND PARTY WISE REPORT|AS_SaleReport_Party_BrandWise_231111_Main", _
+        "SaleReportBillAllBillBySalesMan|BILL WISE SALE BY SALES EXEC SPECIAL REPORT|SaleReportBillAllBillBySalesMan_Main", _
         "SaleReportCompHqrPartyDetail|HQR/Party Wise Sale Report|SK_SaleReportCompHqrPartyDetail_MAIN", _
         "SaleReportCompHqrPartySuMMary|HQtr/Party Wise Sale Report|SK_SaleReportCompHqrPartySuMMary_MAIN", _
         "SaleReportHqtr_ProductGroupWise|SALE-HQtr-Party Group Report|as_SaleReportHqtr_ProductGroupWise_191111_Main", _
@@ -170,19 +179,27 @@ Partial Class frmMDIForME
         "SalesCoMMissionPartyWise|COMMISSION REPORT PRODUCT WISE - SK_SalesCoMMissionPartyWise_Main|SK_SalesCoMMissionPartyWise_Main", _
         "SalesCoMMissionPartyWise|COMMISSION REPORT PRODUCT WISE - SK_SalesCoMMissionPartyWise_Main_g160318|SK_SalesCoMMissionPartyWise_Main_g160318", _
         "SalesCoMMissionPartyWise|COMMISSION REPORT PRODUCT WISE - SK_SalesCoMMissionPartyWise_Main_Original12102020|SK_SalesCoMMissionPartyWise_Main_Original12102020", _
+        "Salesman_BillSeriesWiseCollectionSheet|SALES MAN DAILY SALES COLL SHEET|AS_Salesman_BillSeriesWiseCollectionSheet_141211_Main", _
+        "SalesmanBIllwise|SALES MAN /ROUTE WISE BILL REPORT|SK_SalesmanBIllwise_MAIN", _
         "SalesmanBillWiseComReport|COMMISSION REPORT BILL WISE|SK_SalesmanBillWiseComReport_050408_MAIN_Original_06102020", _
         "SalesmanBillWiseComReport_050408PARTY|COMMISSION REPORT PARTY WISE|SK_SalesmanBillWiseComReport_050408PARTY_main", _
         "SalesmanBillWiseComReport_050408PARTY|COMMISSION REPORT SUMMARY|SK_SalesmanBillWiseComReport_050408PARTY_main_g160318", _
         "SalesmanBillWiseComReport_050408PARTY||| SalesMan Commission Party Wise (Other Report) |||SK_SalesmanBillWiseComReport_050408PARTY_Original10102020", _
+        "SalesmanCollection|Scheme Ledger|SK_SalesmanCollection_Main", _
+        "SalesmanCompLevelProdSale|SalesMan/Company Wise Level Product Sale Report|Sk_SalesmanCompLevelProdSale_280510_MAIN", _
         "SalesmanHqtrCompanySummary|Daily-Salesman-HQtr-Company|as_SalesmanHqtrCompanySummary_Main", _
         "SALESMANLEDGER|Sales Man Wise Ledger|NK_SALESMANLEDGER_MAIN", _
         "SalesmanLevelPartySale|SALESMAN/LEVEL/PARTY WISE SALE REPORT|Sk_SalesmanLevelPartySale_280510_main", _
         "SalesmanLevelProdSale|Level Wise Salesman/Product|Sk_SalesmanLevelProdSale_280510_Main", _
         "SalesmanLevelProdSale||Sk_SalesmanLevelProdSale_280510_Main_g210318", _
+        "SalesmanLevelProdSaleParty|Level Wise SalesMan/Party/Product|Sk_SalesmanLevelProdSaleParty_280510_Main", _
         "SalesmanOutstandingsAnalysis|SALESMAN/ROUTE WISE OUTSTANDING|SK_SalesmanOutstandingsAnalysis_Main", _
         "SalesManProdCompReport|Sales Man Wise All SalesMan|SalesManProdCompReport_MAIN", _
+        "SalesmanSaleReport|SalesMan Summary|Sk_SalesmanSaleReport_250310_Main", _
+        "SalesmanSaleReport||Sk_SalesmanSaleReport_250310_Main_g170318", _
         "SalesmanSaleReportCombined| - Sk_SalesmanSaleReportCombined_250310|Sk_SalesmanSaleReportCombined_250310", _
         "SalesmanSaleReportCombined| - Sk_SalesmanSaleReportCombined_250310_g170318|Sk_SalesmanSaleReportCombined_250310_g170318", _
+        "SalesmanwiseCollection|Product Wise Report For Sales Man|Sk_SalesmanwiseCollection_250310_Main", _
         "SalesmanWiseComReportSuMMary|COMMISSION REPORT SUMMARY - SK_SalesmanWiseComReportSuMMary_050408_MAIN|SK_SalesmanWiseComReportSuMMary_050408_MAIN", _
         "SalesmanWiseComReportSuMMary|COMMISSION REPORT SUMMARY - SK_SalesmanWiseComReportSuMMary_050408_MAIN_g140318|SK_SalesmanWiseComReportSuMMary_050408_MAIN_g140318", _
         "SalesmanWiseHqtrSummary|SM-DATE-HQ SALE SUMMARY|as_SalesmanWiseHqtrSummary_061211_Main", _
