@@ -39,7 +39,7 @@ Public Module Module1
                "User Id=test; " & _
                "password=test"
         ' G_con1 is only constructed here, not opened.
-        ' G_con1 = New OleDbConnection(aconnet)   (no OleDb provider under Mono; nothing reads G_con1)
+        ' G_con1 = New OleDbConnection(aconnet)   (no OleDb provider under Mono; only the uncalled asDatabaseDetailForCrystalReport reads G_con1)
         ' Stays False if G_con.Open throws before reaching this line.
         UseDateInDMY = True
 

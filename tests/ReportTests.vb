@@ -3,7 +3,9 @@ Public Class ReportTests
     ' The state list ticked, the period answered: the grid shows each Kerala party's bills aged by due date.
     <Test>
     Public Sub AgeOutState()
-        Dim rows = Cells(RunEntry("AgeOutState_main", Period(#4/1/2024#, #3/31/2025#), Tick("KERALA")))
+        Dim report = RunEntry("AgeOutState_main", Period(#4/1/2024#, #3/31/2025#), Tick("KERALA"))
+        Dim rows = Cells(report)
+        Assert.That(report.Label3.Text, Does.Contain("From : 01/04/24 To 31/03/25"))
         Assert.That(rows, Has.Some.StartsWith("Name:LIFE CARE PHARMACY, KOCHI" & vbTab & "SALE-1002" & vbTab & "1680.00"))
         Assert.That(rows, Has.Some.Contains("G TOTAL : " & vbTab & vbTab & vbTab & "-180.00" & vbTab & "0.00" & vbTab & "0.00" & vbTab & "5180.00" & vbTab & "5000.00"))
         Assert.That(Messages, [Is].Empty)
@@ -14,5 +16,18 @@ Public Class ReportTests
     Public Sub AgeOutStateCancelled()
         Dim report = RunEntry("AgeOutState_main", Cancel())
         Assert.That(report.MSHFlexGrid1.Rows, [Is].EqualTo(0))
+    End Sub
+
+    ' BatchName and DecimalUpto24Num read the parameter row; a NULL print name falls back to BATCH.
+    <Test>
+    Public Sub ParameterRow()
+        NewDatabase("parameter")
+        LoadMain()
+        Assert.That(New EvneVex().BatchName(ADOStrcnn), [Is].EqualTo("LOT"))
+        Assert.That(DecimalUpto24Num(12.5), [Is].EqualTo("12.500"))
+        NewDatabase("nobatchname")
+        LoadMain()
+        Assert.That(New EvneVex().BatchName(ADOStrcnn), [Is].EqualTo("BATCH"))
+        Assert.That(DecimalUpto24Num("x"), [Is].EqualTo("0.00"))
     End Sub
 End Class

@@ -1,0 +1,2 @@
+-- A parameter row with no print name.
+UPDATE parameter SET batchprintname = NULL;
