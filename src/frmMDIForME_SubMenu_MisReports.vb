@@ -264,8 +264,8 @@ Partial Class frmMDIForME
                 family = New ToolStripMenuItem(part(0))
                 top.DropDownItems.Add(family)
             End If
-            Dim item As New ToolStripMenuItem(part(1))
-            item.Tag = part(2)
+            Dim item As New ToolStripMenuItem(String.Join("|", part, 1, part.Length - 2))
+            item.Tag = part(part.Length - 1)
             AddHandler item.Click, AddressOf MisReport_Click
             family.DropDownItems.Add(item)
         Next
