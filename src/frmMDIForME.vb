@@ -11,6 +11,7 @@ Partial Public Class frmMDIForME
     Public Sub New()
         Text = "EvneVex"
         IsMdiContainer = True
+        Size = New Size(1024, 700)
         WindowState = FormWindowState.Maximized
         MainMenuStrip = MainMenu
         Controls.Add(MainMenu)

@@ -153,10 +153,10 @@ Namespace ADODB
 
         ' ---- rewriting, one nesting level at a time -----------------------------------------------
         Private Function Process(seq As List(Of Tok)) As List(Of Tok)
-            ' (SELECT ...) UNION (SELECT ...): the members lose their parentheses.
+            ' (SELECT ...) UNION (SELECT ...): the members lose their parentheses (a table after FROM keeps them).
             Dim i As Integer = 0
             While i < seq.Count
-                If StartsSelect(seq(i)) AndAlso (At(seq, i + 1).Is_("union") OrElse At(seq, i - 1).Is_("union") OrElse (At(seq, i - 1).Is_("all") AndAlso At(seq, i - 2).Is_("union"))) Then
+                If StartsSelect(seq(i)) AndAlso Not At(seq, i - 1).Is_("from") AndAlso (At(seq, i + 1).Is_("union") OrElse At(seq, i - 1).Is_("union") OrElse (At(seq, i - 1).Is_("all") AndAlso At(seq, i - 2).Is_("union"))) Then
                     Dim g As Tok = seq(i)
                     seq.RemoveAt(i)
                     g.Kids(0).Ws = g.Ws & " " & g.Kids(0).Ws
