@@ -19,6 +19,7 @@ Partial Class frmMDIForME
         "CompanyPartySaleReport|Party Wise Company Sale Report|SK_CompanyPartySaleReport_main", _
         "CompanyPartyWiseSaleSummary|BILLING TREND COMPANY/ PARTY WISE|AS_CompanyPartyWiseSaleSummary_241111_Main", _
         "CompanyProductwise|Purchase Order Product Wise|NK_CompanyProductwise220713_Main", _
+        "CompanyProfitReport|HQtr/Party Wise Sale Report|SK_CompanyProfitReport_MAIN", _
         "CompanySalesSalesmanWise||| SalesMan Wise Company Wise Special Report |||Sk_CompanySalesSalesmanWise_G27052022", _
         "CompanySalesSalesmanWise|SALES MAN WISE COMPANY WISE SALE|Sk_CompanySalesSalesmanWise_Main", _
         "CompanyWiseInvestment|Investment Analysis, Company Wise|CompanyWiseInvestment_Main", _
@@ -41,6 +42,7 @@ Partial Class frmMDIForME
         "ExpenseReport_SaleType_State_SalesManWise|Sale type wise Report|as_ExpenseReport_SaleType_State_SalesManWise_main", _
         "ExtractRegister|EXTRACT OF WAREHOUSE STOCK REGISTER - MR_ExtractRegister_Main|MR_ExtractRegister_Main", _
         "ExtractRegister|EXTRACT OF WAREHOUSE STOCK REGISTER - MR_ExtractRegister_Main_Original|MR_ExtractRegister_Main_Original", _
+        "Form11Registers||Form11Registers", _
         "FreeRplDiscountReport|Scheme Ledger(Product Wise)|FreeRplDiscountReport_MAIN", _
         "GodownTransactionProductWise|Godown Wise Stock Ledger|Sk_GodownTransactionProductWise_MAIN", _
         "GodownTransactionProductWise|DAILY SALES TRACKER|Sk_GodownTransactionProductWise_MAIN_g300418", _
@@ -94,6 +96,7 @@ Partial Class frmMDIForME
         "MultipleYearSaleReportComp|MULTIYEAR->SALE COMPANY/PRODUCT|SK_MultipleYearSaleReportComp_090210_Main", _
         "MultipleYearSaleReportHqr|MULTIYEAR->SALE HQTR/PRODUCT|SK_MultipleYearSaleReportHqr_090210_Main", _
         "MultipleYearSaleReportHqrParty|Multi Year Sale HQtr / Party|SK_MultipleYearSaleReportHqrParty_090210_main", _
+        "MultiYearSaleStateMonthly|MULTIYEAR SALE COLL CREDIT[STATE/PARTY WISE]|SK_MultiYearSaleStateMonthly_090210_Main", _
         "NonMvngStkReportVolVal||| RSwise Mnthwse PB Bill Vol Val (Special Report) |||nk_NonMvngStkReportVolVal", _
         "OrderinBillwise|Godown Transfer Product Wise|NK_OrderinBillwise210713_Main", _
         "OrderinProductwise|Sale Order Product Wise [Special Other Report]|NK_OrderinProductwise220713_Main", _
@@ -207,6 +210,9 @@ Partial Class frmMDIForME
         "SalesManWiseMonthlyCollection||| SalesMan Wise Monthly Collection Special Report |||RG_SalesManWiseMonthlyCollection_Summary", _
         "SalesManWiseSalesReport|SalesMan Wise Sales Return Report|AS_SalesManWiseSalesReport_030411_Main", _
         "SalesRegister||| Sales Register Multi Disc [Account Special] |||SalesRegister", _
+        "SalesRegisterParty|MULTIHEAD SALE REGISTER PARTY|MR_SalesRegisterParty_main", _
+        "SalesRegisterPartyDetail|Sales Register Party Detail|SalesRegisterPartyDetail_Main", _
+        "SalesRegisterR|COMPARATIVE ANALYSIS SALE R|MR_SalesRegisterR_Main", _
         "SalesReportSalesMan|Sales Man Product Wise|SK_SalesReportSalesMan_MAIN", _
         "SalesStockCompany|Company Wise Sales && Stock Report Analysis|SalesStockCompany_Main", _
         "SaleSummary_SalesMan_Hqtr_Party_MRPWise|SM-HQ-PY MRP WISE SALE RPT|AS_SaleSummary_SalesMan_Hqtr_Party_MRPWise_241111_Main", _
@@ -225,10 +231,13 @@ Partial Class frmMDIForME
         "SchemeVerifying|Scheme Verifying Report|RG_SchemeVerifying_g01082018", _
         "SD_Mnthwse_SKUwise_Clsg_VolVal|SD Mnthwse SKUwise Clsg Vol Val|nk_SD_Mnthwse_SKUwise_Clsg_VolVal_Main", _
         "SD_RS_MONTH_SR|SD-RS MONTH SR Wise Val Report|nk_SD_RS_MONTH_SR_Main", _
+        "SD_RS_MONTHWISE_SRRSVOL|SD-RS Mnthwise SR RS Vol Report|nk_SD_RS_MONTHWISE_SRRSVOL_Main", _
+        "SDRS_DepotMnthSKUwseValVol|SD-RS MONTH SR Wise Val Report|NK_SDRS_DepotMnthSKUwseValVol_Main", _
         "ShortageSurplusBillwise|SHORTAGE/SURPLUS REGISTER|Sk_ShortageSurplusBillwise_main", _
         "ShortageSurplusProductwise|SHORTAGE/SURPLUS REGISTER(PRODUCT WISE)|Sk_ShortageSurplusProductwise", _
         "ShortageSurplusProductwise|Shortage / Surplus Report (Product wise)|Sk_ShortageSurplusProductwise_g01082018", _
         "sm_hqtr_party_WiseProfitAnalysis|SM-HQ-PY WISE NET SALE RPT|AS_sm_hqtr_party_WiseProfitAnalysis_271111_Main", _
+        "SPProdcutwise|Company/Product Wise Debit Register|MR_SPProdcutwise_Main", _
         "StateCollMonthlyMYear|State Wise Monthly Collection Report(Multi Year)|SK_StateCollMonthlyMYear_090210", _
         "StatReportDatewise|Daily Check LIST|SK_StatReportDatewise_main", _
         "StatReportDatewise||SK_StatReportDatewise_main_g210318", _
@@ -243,6 +252,7 @@ Partial Class frmMDIForME
         "StockReportDetail|MULTIHEAD->ALL SOPC - MR_StockReportDetail_Main_Original|MR_StockReportDetail_Main_Original", _
         "StockReportDetail|Comparative Analysis, All SOPC Report|SK_StockReportDetail_Main", _
         "StockTransferReport|Godown Wise Godown Transfer|StockTransferReport_MAIN", _
+        "SupplierProductByPurchaseMULTI|Multi Year Supplier Company Wise Product|SupplierProductByPurchaseMULTI_Main", _
         "TargetSalesWise|Sales Man Wise Ledger|TargetSalesWiseMain", _
         "TopCustomerReport|TOP PARTY ANALYSIS|as_TopCustomerReport_031211_Main_Original", _
         "TrailBalanceHqtr||| Account Special Party Summary (Special Report) |||TrailBalanceHqtr", _

@@ -153,10 +153,10 @@ Namespace ADODB
 
         ' ---- rewriting, one nesting level at a time -----------------------------------------------
         Private Function Process(seq As List(Of Tok)) As List(Of Tok)
-            ' (SELECT ...) UNION (SELECT ...): the members lose their parentheses (a table after FROM keeps them).
+            ' (SELECT ...) UNION (SELECT ...): the members lose their parentheses (a table after FROM and a list after IN keep them).
             Dim i As Integer = 0
             While i < seq.Count
-                If StartsSelect(seq(i)) AndAlso Not At(seq, i - 1).Is_("from") AndAlso (At(seq, i + 1).Is_("union") OrElse At(seq, i - 1).Is_("union") OrElse (At(seq, i - 1).Is_("all") AndAlso At(seq, i - 2).Is_("union"))) Then
+                If StartsSelect(seq(i)) AndAlso Not At(seq, i - 1).Is_("from") AndAlso Not At(seq, i - 1).Is_("in") AndAlso (At(seq, i + 1).Is_("union") OrElse At(seq, i - 1).Is_("union") OrElse (At(seq, i - 1).Is_("all") AndAlso At(seq, i - 2).Is_("union"))) Then
                     Dim g As Tok = seq(i)
                     seq.RemoveAt(i)
                     g.Kids(0).Ws = g.Ws & " " & g.Kids(0).Ws
@@ -172,6 +172,10 @@ Namespace ADODB
                 Dim lw As String = t.Text.ToLowerInvariant()
                 If At(seq, i + 1).Kind = "g"c AndAlso Renamed.ContainsKey(lw) Then
                     t.Text = Renamed(lw)
+                ElseIf lw = "val" AndAlso At(seq, i + 1).Kind = "g"c Then
+                    ' Val(x) = '3' compares as numbers in Access: a numeric cast gives val() that affinity.
+                    t.Text = "cast(val" : t.Kind = "r"c
+                    At(seq, i + 1).CloseWs &= ") as numeric"
                 ElseIf (lw = "true" OrElse lw = "false") AndAlso At(seq, i + 1).Text <> "." Then
                     t.Text = If(lw = "true", "-1", "0")
                     t.Kind = "n"c
