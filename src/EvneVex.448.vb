@@ -162,7 +162,7 @@ Partial Public Class EvneVex
         flex_cnt = flex_cnt + 1
         viarray(flex_cnt) = "SALES"
         flex_cnt = flex_cnt + 1
-        If parameter.Fields("threediscount").Value = False Then
+        If parameter.Fields("threediscount").Value = True Then
             discdetail.MoveFirst()
             If discdetail.RecordCount > 0 Then
                 discdetail.MoveFirst()

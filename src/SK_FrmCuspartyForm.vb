@@ -27,7 +27,7 @@ Public Class SK_FrmCuspartyForm
         StartPosition = FormStartPosition.CenterScreen
         MaximizeBox = False : MinimizeBox = False : ShowInTaskbar = False
         For k As Integer = 0 To 4
-            grids(k) = New AxMSHierarchicalFlexGridLib.AxMSHFlexGrid With {.Visible = False, .Name = "MSHFlexGrid" & (k + 1)}
+            grids(k) = New AxMSHierarchicalFlexGridLib.AxMSHFlexGrid With {.Visible = False, .Name = "MSHFlexGrid" & (k + 1), .Rows = 1}
             AddHandler grids(k).MouseDown, AddressOf GridMouse
             AddHandler grids(k).KeyDown, AddressOf GridKey
             Controls.Add(grids(k))

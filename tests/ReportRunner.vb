@@ -111,6 +111,7 @@ Public Module ReportRunner
         Return Sub(f As Form)
                    For g As Integer = 1 To 5
                        Dim grid As Object = Find(f, "MSHFlexGrid" & g)
+                       If Not grid.Visible Then Continue For
                        For r As Integer = 1 To grid.Rows - 1
                            If names.Contains(CStr(grid.get_TextMatrix(r, 2)).Trim()) Then grid.set_TextMatrix(r, 1, "1")
                        Next

@@ -1,0 +1,244 @@
+' Block R7 (issue 21): the salesman outstanding/sale/commission/collection, sales register,
+' scheme, SD-RS and shortage/surplus entries, run from the MIS Reports menu on the seeded data.
+<TestFixture, Apartment(Threading.ApartmentState.STA)>
+Public Class R7Tests
+    Private ReadOnly FY1 As Date = #4/1/2024#, FY2 As Date = #3/31/2025#
+    Private Const T As String = vbTab
+
+    ' Ticks the named rows in the lists the selection dialog shows, then OK (Tick also reads the unused fifth list).
+    Private Function Pick(ByVal ParamArray names() As String) As Action(Of Form)
+        Return Sub(f As Form)
+                   For Each g In f.Controls.OfType(Of AxMSHierarchicalFlexGridLib.AxMSHFlexGrid)().Where(Function(x) x.Visible)
+                       For r As Integer = 1 To g.Rows - 1
+                           If names.Contains(g.get_TextMatrix(r, 2).Trim()) Then g.set_TextMatrix(r, 1, "1")
+                       Next
+                   Next
+                   DirectCast(f, SK_FrmCuspartyForm).cmdOK.PerformClick()
+               End Sub
+    End Function
+
+    Private Function Run(ByVal routine As String, ByVal ParamArray answers() As Action(Of Form)) As List(Of String)
+        Return Cells(RunEntry(routine, answers))
+    End Function
+
+    Private Function RunR7(ByVal routine As String, ByVal ParamArray answers() As Action(Of Form)) As List(Of String)
+        Return Cells(RunEntryOn("r7", routine, answers))
+    End Function
+
+    ' Outstanding bills by salesman and HQ: 1003 is paid, so four bills remain.
+    <Test>
+    Public Sub SalesmanOutstandingsAnalysis()
+        Dim rows = Run("SK_SalesmanOutstandingsAnalysis_Main", Period(FY1, FY2), Pick())
+        Assert.That(rows, Has.Some.StartsWith("SALE-1001" & T & "06/05/24" & T & "CITY MEDICALS" & T & "05/06/24").And.Contains("2000.00" & T & "1000.00" & T & "1000.00" & T & T & "KOCHI"))
+        Assert.That(rows, Has.None.Contains("SALE-1003"))
+        Assert.That(rows, Has.Some.StartsWith("GRAND TOTAL :").And.Contains("8040.00" & T & "1000.00" & T & "7040.00"))
+        Assert.That(Messages, [Is].Empty)
+    End Sub
+
+    ' Product rows with one quantity/amount pair per salesman.
+    <Test>
+    Public Sub SalesManProdCompReport()
+        Dim rows = Run("SalesManProdCompReport_MAIN", Period(FY1, FY2), Pick())
+        Assert.That(rows, Has.Some.Contains("PARACETAMOL 500 TAB" & T & "10 X 10" & T & "100+5" & T & "2000.00" & T & "40" & T & "800.00"))
+        Assert.That(rows, Has.Some.Contains("TOTAL : 5" & T & T & "212.0" & T & "6180.00" & T & "105.0" & T & "3260.00"))
+    End Sub
+
+    ' Both combined variants ask period, type and load; their bill query tests "(count) <> null",
+    ' which is Null in Access as in SQLite, so the load's bills never qualify and no rows are written.
+    <TestCase("Sk_SalesmanSaleReportCombined_250310")>
+    <TestCase("Sk_SalesmanSaleReportCombined_250310_g170318")>
+    Public Sub SalesmanSaleReportCombined(ByVal routine As String)
+        Dim loads As New List(Of String)
+        Dim pickLoad As Action(Of Form) = Sub(f As Form)
+                                              Dim g = DirectCast(f, SK_FrmCuspartyForm).MSHFlexGrid1
+                                              For r As Integer = 1 To g.Rows - 1 : loads.Add(g.get_TextMatrix(r, 2)) : Next
+                                              Pick("7001")(f)
+                                          End Sub
+        Dim rows = RunR7(routine, Period(FY1, FY2), Pick(), pickLoad)
+        Assert.That(loads, [Is].EqualTo({"7001"}))
+        Assert.That(rows.All(Function(r) r.Trim(ChrW(9)) = ""))
+        Assert.That(Messages, [Is].Empty)
+    End Sub
+
+    ' Commission 7001 (r7 data): 2% on ALPHA LABS products; Sunil sold 800 of them on bill 1003.
+    <Test>
+    Public Sub SalesmanWiseComReportSummary()
+        Dim rows = RunR7("SK_SalesmanWiseComReportSuMMary_050408_MAIN", Period(FY1, FY2), Pick())
+        Assert.That(rows, Has.Some.StartsWith("RAVI KUMAR" & T))
+        Assert.That(rows, Has.Some.EqualTo("SUNIL DAS" & T & "1400.00" & T & "800.00" & T & "16.00"))
+    End Sub
+
+    ' Sales per salesman and date with the HQ, with subtotals per salesman.
+    <Test>
+    Public Sub SalesmanWiseHqtrSummary()
+        Dim rows = Run("as_SalesmanWiseHqtrSummary_061211_Main", Period(FY1, FY2), Pick())
+        Assert.That(rows, Has.Some.StartsWith("15/05/24" & T & "KOCHI" & T & "1680.00"))
+        Assert.That(rows, Has.Some.StartsWith("SM TOTAL : 3" & T & T & "6180.00"))
+        Assert.That(rows, Has.Some.StartsWith("GRAND TOTAL : 2" & T & T & "9440.00"))
+    End Sub
+
+    ' Receipts per salesman with the bill they settle; cash and cheque in their own columns.
+    <Test>
+    Public Sub SalesManWiseMonthlyCollectionDetail()
+        Dim rows = Run("RG_SalesManWiseMonthlyCollection_Detail", Period(FY1, FY2), Pick())
+        Assert.That(rows, Has.Some.StartsWith("10/06/24" & T & "CITY MEDICALS" & T & "MRT -1" & T & "1000.00" & T & "Cash"))
+        Assert.That(rows, Has.Some.Contains("123456" & T & "20/06/24" & T & "SALE-1003"))
+        Assert.That(rows, Has.Some.Contains("GRAND TOTAL : " & T & "2400.00"))
+    End Sub
+
+    ' Months as columns, salesmen and their parties as rows.
+    <Test>
+    Public Sub SalesManWiseMonthlyCollectionSummary()
+        Dim rows = Run("RG_SalesManWiseMonthlyCollection_Summary", Period(FY1, FY2), Pick())
+        Assert.That(rows(0), [Is].EqualTo("PARTY / SALESMAN" & T & "ADDRESS" & T & "Jun 2024" & T & "NET TOTAL"))
+        Assert.That(rows, Has.Some.EqualTo("NEW HEALTH STORES" & T & "TOWN HALL ROAD" & T & "1400.00" & T & "1400.00"))
+        Assert.That(rows, Has.Some.EqualTo("GRAND TOTAL : 2" & T & T & "2400.00" & T & "2400.00"))
+    End Sub
+
+    ' Credit note 1 (Ravi) and the bill return on 1004 (Sunil), bill-wise.
+    <Test>
+    Public Sub SalesManWiseSalesReport()
+        Dim rows = Run("AS_SalesManWiseSalesReport_030411_Main", Period(FY1, FY2), Pick("CREDIT NOTE"), Pick())
+        Assert.That(rows, Has.Some.StartsWith("CDT-1" & T & "12/06/24" & T & "LIFE CARE PHARMACY").And.EndsWith("180.00"))
+        Assert.That(rows, Has.Some.StartsWith("SALE-1004" & T & "05/06/24" & T & "SUN AGENCIES").And.EndsWith("128.00"))
+        Assert.That(rows, Has.Some.StartsWith("GRAND TOTAL : 2").And.EndsWith("308.00"))
+    End Sub
+
+    ' One row per sale bill, the tax account (r7 data) between the discount and cash-discount columns
+    ' (the five discount-split headings show only with the three-discount option, as the rows do).
+    <Test>
+    Public Sub SalesRegister()
+        Dim rows = RunR7("SalesRegister", Period(FY1, FY2), Pick())
+        Assert.That(rows(0), Does.EndWith("SALES" & T & "DISC" & T & "OUTPUT VAT" & T & "CASH DISC" & T & "FREIGHT/OTHER ADJ" & T & "ROUND OFF" & T & "GROSS" & T & "NARRATION"))
+        Assert.That(rows, Has.Some.EqualTo("SALE-EVX1002" & T & "15/05/24" & T & "LIFE CARE PHARMACY" & T & "MARINE DRIVE" & T & "KOCHI" & T & T & T & "0.00" & T & "1680.00" & T & "0.00" & T & "0.00" & T & "0.00" & T & "0.00" & T & "0.00" & T & "1680.00" & T))
+        Dim total() As String = rows.Single(Function(r) r.Contains("TOTAL : ")).Split(ChrW(9))
+        Assert.That({total(2), total(8), total(14)}, [Is].EqualTo({"TOTAL : 4", "9440.00", "9440.00"}))
+    End Sub
+
+    ' Lines are matched to a salesman by the name in saledetail.batchtoprint; the seed's lines carry
+    ' none, so with the unknown-executive option they all come under that heading.
+    <Test>
+    Public Sub SalesReportSalesMan()
+        Dim rows = Run("SK_SalesReportSalesMan_MAIN", Period(FY1, FY2), Pick("RAVI KUMAR", "SALES THROUGH UNKNOWN EXE"))
+        Assert.That(rows, Has.Some.Contains("Sales Through Unknown Executive"))
+        Assert.That(rows, Has.Some.StartsWith("1002" & T & "15/05/24" & T & "COUGH SYRUP 100ML" & T & "30" & T & "1080.00"))
+        Assert.That(rows, Has.Some.EqualTo(T & T & "GRAND TOTAL : 10" & T & "310" & T & "9440.00" & T & T & "0.00" & T))
+    End Sub
+
+    ' One company's products: opening, purchase, sale and closing stock with their shares.
+    <Test>
+    Public Sub SalesStockCompany()
+        Dim rows = Run("SalesStockCompany_Main", Period(FY1, FY2), Pick("ALPHA LABS"), Pick())
+        Assert.That(rows, Has.Some.EqualTo("PARACETAMOL 500 TAB" & T & "100" & T & "1500.00" & T & "27.27" & T & "200.00" & T & "3000.00" & T & "42.86" & T & "145.00" & T & "2800.00" & T & "52.83" & T & "155" & T & "2325.00" & T & "28.20"))
+        Assert.That(rows, Has.Some.StartsWith("TOTAL : " & T & T & "5500.00" & T & T & T & "7000.00" & T & T & T & "5300.00" & T & T & T & "8245.00"))
+        Assert.That(rows, Has.None.Contains("COUGH SYRUP"))
+    End Sub
+
+    ' Products at MRP with quantity, free, amount, cases and weight (the program spells its total "GRNAD").
+    <Test>
+    Public Sub SaleSummarySalesManHqtrPartyMRPWise()
+        Dim rows = Run("AS_SaleSummary_SalesMan_Hqtr_Party_MRPWise_241111_Main", Period(FY1, FY2), Pick("HQtr", "PARTY"), Pick())
+        Assert.That(rows, Has.Some.StartsWith("AMOXYCILLIN 250 CAP" & T & "60.00" & T & "50" & T & "2" & T & "2500.00"))
+        Assert.That(rows, Has.Some.StartsWith("GRNAD TOTAL : 5" & T & T & "310" & T & "7" & T & "9440.00"))
+    End Sub
+
+    ' Overall, per company and per salesman shares of sales, outstanding and credit.
+    <Test>
+    Public Sub SalesVsCompanyVsSalesMan()
+        Dim rows = Run("as_SalesVsCompanyVsSalesMan_111211_Main", Period(FY1, FY2), Pick())
+        Assert.That(rows, Has.Some.EqualTo("Total Outstanding : " & T & "7040.00" & T & T & T & T & T & T))
+        Assert.That(rows, Has.Some.EqualTo("BETA PHARMA" & T & T & "3180.00" & T & "33.69" & T & "2580.00" & T & "37" & T & "180.00" & T & "58.44"))
+        Assert.That(rows, Has.Some.StartsWith("SUNIL DAS" & T & T & "3260.00" & T & "34.53"))
+    End Sub
+
+    ' Both variants list every sale bill without a lorry receipt.
+    <TestCase("SK_SaleWithoutLrnoReport_Main")>
+    <TestCase("SK_SaleWithoutLrnoReport_Main_g160318")>
+    Public Sub SaleWithoutLrnoReport(ByVal routine As String)
+        Dim rows = Run(routine, Period(FY1, FY2), Pick())
+        Assert.That(rows, Has.Some.StartsWith("SALE-1004" & T & "05/06/24" & T & "SUN AGENCIES" & T & "MADURAI" & T & "MADURAI"))
+        Assert.That(rows, Has.Some.StartsWith("GRAND TOTAL").And.EndsWith("9440.00"))
+    End Sub
+
+    ' Company scheme 7001 (r7 data): target 100 PARACETAMOL; City Medicals bought 100, New Health 40.
+    <Test>
+    Public Sub SchemeCircularCompParty()
+        Dim rows = RunR7("MR_SchemeCircularCompParty_main", Period(FY1, FY2), Pick("ALPHA LABS"))
+        Assert.That(rows, Has.Some.StartsWith("301" & T & "CITY MEDICALS" & T & "TABLETS" & T & "PARACETAMOL 500 TAB" & T & "100" & T & "100" & T & "0" & T & "PARACETAMOL 500 TAB" & T & "10"))
+        Assert.That(rows, Has.Some.StartsWith("303" & T & "NEW HEALTH STORES" & T & "TABLETS" & T & "PARACETAMOL 500 TAB" & T & "40" & T & "100" & T & "60"))
+    End Sub
+
+    ' Bills of the scheme product with the scheme defined (10+1) against the free quantity given.
+    <Test>
+    Public Sub SchemeDiff()
+        Dim rows = Run("NK_SchemeDiff_Main", Period(FY1, FY2), Pick(), Pick())
+        Assert.That(rows, Has.Some.StartsWith("1001" & T & "06/05/24" & T & "PARACETAMOL 500 TAB" & T & "10+1" & T & "50 + 5"))
+        Assert.That(rows, Has.Some.StartsWith("1003" & T & "20/05/24" & T & "PARACETAMOL 500 TAB" & T & "10+1" & T & "40 + 0"))
+    End Sub
+
+    ' Free goods received on purchase 7001 (r7 data) against free goods given on sale.
+    <TestCase("RG_SchemeVerifying")>
+    <TestCase("RG_SchemeVerifying_g01082018")>
+    Public Sub SchemeVerifying(ByVal routine As String)
+        Dim rows = RunR7(routine, Period(FY1, FY2))
+        Assert.That(rows, Has.Some.EqualTo("PARACETAMOL 500 TAB" & T & "P1A" & T & "100+2" & T & "140+5" & T & "3" & T & "20" & T & "60"))
+        Assert.That(rows, Has.Some.StartsWith(T & T & T & "G.Total : 1" & T & "3"))
+    End Sub
+
+    ' Per product: closing stock, then per month receipts, outward and physical closing.
+    <Test>
+    Public Sub SDMnthwseSKUwiseClsgVolVal()
+        Dim rows = Run("nk_SD_Mnthwse_SKUwise_Clsg_VolVal_Main", Period(FY1, FY2), Pick())
+        Assert.That(rows, Has.Some.StartsWith("4" & T & "PARACETAMOL 500 TAB" & T & T & "100" & T & "2500.00"))
+    End Sub
+
+    ' Parties by salesman with monthly sale values.
+    <Test>
+    Public Sub SDRSMonthSR()
+        Dim rows = Run("nk_SD_RS_MONTH_SR_Main", Period(FY1, FY2), Pick())
+        Assert.That(rows, Has.Some.StartsWith("1" & T & "NEW HEALTH STORES" & T & "MADURAI" & T & "0" & T & "1400.00"))
+        Assert.That(rows, Has.Some.Contains("SR: RAVI KUMAR"))
+    End Sub
+
+    ' Shortage and surplus vouchers (r7 data), each with its total.
+    <Test>
+    Public Sub ShortageSurplusBillwise()
+        Dim rows = RunR7("Sk_ShortageSurplusBillwise_main", Period(FY1, FY2))
+        Assert.That(rows, Has.Some.EqualTo("SH7001" & T & "25/06/24" & T & "BREAKAGE" & T & "2" & T & "84.00"))
+        Assert.That(rows, Has.Some.EqualTo("SP7001" & T & "26/06/24" & T & "EXCESS FOUND" & T & "1" & T & "48.00"))
+    End Sub
+
+    ' Both product-wise variants net shortage against surplus per product.
+    <TestCase("Sk_ShortageSurplusProductwise")>
+    <TestCase("Sk_ShortageSurplusProductwise_g01082018")>
+    Public Sub ShortageSurplusProductwise(ByVal routine As String)
+        Dim rows = RunR7(routine, Period(FY1, FY2))
+        Assert.That(rows, Has.Some.EqualTo("VITAMIN C TAB" & T & "1" & T & "24.00" & T & "2" & T & "48.00" & T & "-1" & T & "-24.00"))
+        Assert.That(rows, Has.Some.EqualTo("TOTAL : " & T & "4" & T & "84.00" & T & "2" & T & "48.00" & T & "2" & T & "36.00"))
+    End Sub
+
+    ' --- Branches and error paths ---
+
+    ' Cancelling the period of an Args_ entry ends before the report is called.
+    <Test>
+    Public Sub ArgsPeriodCancelled()
+        Dim rows = Run("RG_SalesManWiseMonthlyCollection_Summary", Cancel())
+        Assert.That(rows.All(Function(r) r.Trim(ChrW(9)) = ""))
+        Assert.That(Messages, [Is].Empty)
+    End Sub
+
+    ' Ticking one salesman in the Args_ selection narrows the collection summary to him.
+    <Test>
+    Public Sub CollectionSummaryOneSalesman()
+        Dim rows = Run("RG_SalesManWiseMonthlyCollection_Summary", Period(FY1, FY2), Pick("SUNIL DAS"))
+        Assert.That(rows, Has.None.Contains("CITY MEDICALS"))
+        Assert.That(rows, Has.Some.EqualTo("GRAND TOTAL : 1" & T & T & "1400.00" & T & "1400.00"))
+    End Sub
+
+    ' Cancelling the company list of the stock analysis ends without a report.
+    <Test>
+    Public Sub SalesStockCompanyCancelled()
+        Dim rows = Run("SalesStockCompany_Main", Period(FY1, FY2), Cancel())
+        Assert.That(rows.All(Function(r) r.Trim(ChrW(9)) = ""))
+    End Sub
+End Class
