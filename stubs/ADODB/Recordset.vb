@@ -36,6 +36,7 @@ Namespace ADODB
                 c = New Connection()
                 c.Open(CStr(ActiveConnection))
             End If
+            If c Is Nothing Then c = conn ' as in ADO, a closed recordset keeps its connection
             If c Is Nothing Then Throw New COMException("The connection cannot be used to perform this operation. It is either closed or invalid in this context.", &H800A0E7D)
             Run(c, CStr(Source), params)
         End Sub

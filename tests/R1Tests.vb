@@ -1,0 +1,217 @@
+' Block R1 (issue 15): each entry run from the MIS Reports menu on the seed data (r1 adds bank copy,
+' claim, loyalty card and bill collection rows), dialogs answered in turn.
+<TestFixture, Apartment(Threading.ApartmentState.STA)>
+Public Class R1Tests
+    Private Shared Function Year() As Action(Of Form)
+        Return Period(#4/1/2024#, #3/31/2025#)
+    End Function
+
+    Private Shared Function Row(ByVal ParamArray cells() As String) As String
+        Return String.Join(vbTab, cells)
+    End Function
+
+    ' Nothing ticked in the area list: every party's collection by month, as one year.
+    <Test>
+    Public Sub AreaCollMonthlyMYear()
+        Dim rows = Cells(RunEntry("MR_AreaCollMonthlyMYear_060116", Year(), Tick()))
+        Assert.That(rows, Has.Some.StartsWith(Row("CITY MEDICALS", "0.00", "0.00", "1000.00", "0.00")))
+        Assert.That(rows, Has.Some.StartsWith(Row("G TOTAL : ", "0.00", "0.00", "2400.00")))
+        Assert.That(rows, Has.Some.EndsWith(vbTab & "2400.00"))
+    End Sub
+
+    <Test>
+    Public Sub BankReport()
+        Dim rows = Cells(RunEntryOn("r1", "bankreport_main", Year(), Tick("CITY MEDICALS")))
+        Assert.That(rows, Has.Some.StartsWith(Row("1000", "20/06/24", "CITY MEDICALS", "STATE BANK", "SBI MG ROAD", "MG ROAD", "ERNAKULAM", "KOCHI", "1001", "06/05/24", "2000.00")))
+        Assert.That(rows, Has.Some.StartsWith(Row("", "", "G Total : ", "", "", "", "", "", "", "", "4500.00", "5", "4")))
+    End Sub
+
+    <Test>
+    Public Sub BillCollectionReport()
+        Dim rows = Cells(RunEntryOn("r1", "Sk_BillCollectionReport_250310_Main", Year(), Tick()))
+        Assert.That(rows, Has.Some.EqualTo(Row("1000", "10/06/24", "RAVI KUMAR", "1000.00", "1000.00", "0.00", "0.00", "1", "1", "RAVI KUMAR")))
+        Assert.That(rows, Has.Some.StartsWith(Row("", "", "GRAND TOTAL : ", "2400.00", "1000.00", "1400.00", "0.00")))
+    End Sub
+
+    ' Brand level and salesman wise (the defaults), every brand and salesman.
+    <Test>
+    Public Sub BrandWiseMonthlyReport()
+        Dim rows = Cells(RunEntry("AS_BrandWiseMonthlyReport_201111_Main", Year(), Tick(), Tick()))
+        Assert.That(rows, Has.Some.StartsWith(Row("PHARMA", "0.00", "3680.00", "2500.00", "0.00")))
+        Assert.That(rows, Has.Some.StartsWith(Row("GRAND TOTAL : 2", "0.00", "5080.00", "4360.00")))
+        Assert.That(rows, Has.Some.EndsWith(vbTab & "9440.00"))
+    End Sub
+
+    <Test>
+    Public Sub CardList()
+        Dim rows = Cells(RunEntryOn("r1", "MR_CardList_Main", Year()))
+        Assert.That(rows, Has.Some.EqualTo(Row("1000", "02/05/24", "CITY MEDICALS", "250", "01/05/2025", "GOLD-5001", "GOLD", "5001", "100")))
+        Assert.That(rows, Has.Some.StartsWith(Row("", "", "Total : 1", "250")))
+    End Sub
+
+    <Test>
+    Public Sub CardTypeReport()
+        Dim rows = Cells(RunEntryOn("r1", "MR_CardTypeReport_Main", Year()))
+        Assert.That(rows, Has.Some.StartsWith(Row("1000", "02/05/24", "CITY MEDICALS", "15/01/80", "RAJAN", "M", "OWNER", "9400001000", "1000", "01/05/25", "GOLD-5001", "250")))
+        Assert.That(rows, Has.Some.Contains(Row("Total : 1", "", "", "", "", "", "", "", "", "250", "", "", "40")))
+    End Sub
+
+    <Test>
+    Public Sub CashFlow()
+        Dim rows = Cells(RunEntry("Sk_CashFlow_240310_main", Year()))
+        Assert.That(rows, Has.Some.EqualTo(Row("Jun 24", "1000.00", "0.00", "1000.00")))
+    End Sub
+
+    <Test>
+    Public Sub ClaimRegister()
+        Dim rows = Cells(RunEntryOn("r1", "SK_ClaimRegister_Main", Year(), Tick("ALPHA LABS")))
+        Assert.That(rows, Has.Some.StartsWith("ALPHA LABS"))
+        Assert.That(rows, Has.Some.EqualTo(Row("1000", "10/05/24", "AL/101", "01/05/24", "PUR-1", "02/05/24", "PARACETAMOL 500 TAB", "DAMAGED", "150.00", "BROKEN STRIPS", "100.00", "15/06/2024", "CREDIT NOTE")))
+    End Sub
+
+    ' Purchases by product and month: received invoice count, quantity and value.
+    <Test>
+    Public Sub CoSDSKUwiseMnthwiseValVol()
+        Dim rows = Cells(RunEntry("Nk_Co_SDSKUwiseMnthwiseValVol_Main", Year(), Tick()))
+        Dim line = rows.First(Function(r) r.StartsWith(Row("3", "PARACETAMOL 500 TAB")))
+        Assert.That(line, Does.Contain(Row("1", "200", "3000.00", "0", "0", "0", "1.00", "200.00", "3000.00")))
+    End Sub
+
+    ' Sales by HSN code (product pack) with the tax plan's account columns.
+    <Test>
+    Public Sub CommodityWiseSale()
+        Dim rows = Cells(RunEntryOn("r1", "RG_CommodityWiseSale_Main_g27052019", Year(), Tick("SALE")))
+        Assert.That(rows, Has.Some.EqualTo(Row("3004", "20", "0", "0", "500.00", "0", "500.00", "0", "500.00", "0.00", "0.00", "0.00", "0.00", "500.00", "0.00", "0.00", "0.00")))
+        Assert.That(rows, Has.Some.StartsWith(Row("Total", "20", "0", "0", "500.00")))
+    End Sub
+
+    <Test>
+    Public Sub CompanyPartySaleReport()
+        Dim rows = Cells(RunEntry("SK_CompanyPartySaleReport_main", Year(), Tick()))
+        Assert.That(rows, Has.Some.EqualTo(Row("COUGH SYRUP 100ML", "30", "0", "0", "1080.00", "0.00", "1080.00", "5", "180.00", "25", "900.00")))
+        Assert.That(rows, Has.Some.EqualTo(Row("GRAND TOTAL : ", "310", "7", "0", "9440.00", "0.00", "9440.00", "5", "180.00", "312", "9260.00")))
+    End Sub
+
+    <Test>
+    Public Sub CompanyPartyWiseSaleSummary()
+        Dim rows = Cells(RunEntry("AS_CompanyPartyWiseSaleSummary_241111_Main", Year(), Tick()))
+        Assert.That(rows, Has.Some.EqualTo(Row("CITY MEDICALS", "2", "4", "2", "2")))
+        Assert.That(rows, Has.Some.EqualTo(Row("SUN AGENCIES", "1", "2", "2", "2")))
+    End Sub
+
+    ' The salesman / company / product report, from its own entry and from the one given its selections.
+    <TestCase("Sk_CompanySalesSalesmanWise_Main")>
+    <TestCase("Sk_CompanySalesSalesmanWise_G27052022")>
+    Public Sub CompanySalesSalesmanWise(ByVal routine As String)
+        Dim rows = Cells(RunEntry(routine, Year(), Tick()))
+        Assert.That(rows, Has.Some.EqualTo(Row("COUGH SYRUP 100ML", "0", "0", "0", "0.00", "0", "0.00", "5", "180", "-5", "-180.00")))
+        Assert.That(rows, Has.Some.StartsWith(Row("COMPANY TOTAL : ", "", "", "", "6180.00", "0.00", "6180.00", "", "180.00", "", "6000.00")))
+        Assert.That(rows, Has.Some.StartsWith(Row("COMPANY GRAND TOTAL : ", "", "", "", "9440.00", "0.00", "9440.00", "", "180.00", "", "9260.00")))
+    End Sub
+
+    ' Nothing ticked: the first month of the year (April), stock and dues per company in lakh.
+    <Test>
+    Public Sub CompanyWiseInvestment()
+        Dim rows = Cells(RunEntry("CompanyWiseInvestment_Main", Tick()))
+        Assert.That(rows, Has.Some.StartsWith(Row("1", "ALPHA LABS", "0.07", "0.00", "0.00", "0.07")))
+        Assert.That(rows, Has.Some.StartsWith(Row("", "GRAND TOTAL", "0.19", "0.00", "0.00", "0.19")))
+    End Sub
+
+    <Test>
+    Public Sub CompPartyProductReport()
+        Dim rows = Cells(RunEntry("SK_CompPartyProductReport_Main", Year(), Tick(), Tick()))
+        Assert.That(rows, Has.Some.EqualTo(Row("CITY MEDICALS", "KOCHI", "50", "2500.00", "", "", "", "", "100", "2000.00", "", "", "150", "4500.00")))
+        Assert.That(rows, Has.Some.EqualTo(Row("GRAND TOTAL : ", "", "50", "2500.00", "15", "960.00", "55", "1980.00", "140", "2800.00", "50", "1200.00", "310", "9440.00")))
+    End Sub
+
+    <Test>
+    Public Sub CompPartyWiseSaleReport()
+        Dim rows = Cells(RunEntry("MRV_CompPartyWiseSaleReport_G100821", Year(), Tick()))
+        Assert.That(rows, Has.Some.StartsWith(Row("CITY MEDICALS", "", "2000.00", "2500.00")))
+        Assert.That(rows, Has.Some.StartsWith(Row("COMAPNY TOTAL:3", "0.00", "2280.00", "900.00")))
+        Assert.That(rows, Has.Some.StartsWith(Row("GRAND TOTAL", "", "5080.00", "4360.00")))
+    End Sub
+
+    ' Both monthly comparisons (all companies): month columns of amount and bill amount, and the year total.
+    <TestCase("CompProductWiseSaleReportCompany_All_Main")>
+    <TestCase("CompProductWiseSaleReportCompany_All_Main_OriginalRunning07042021")>
+    Public Sub CompProductWiseSaleReportCompanyAll(ByVal routine As String)
+        Dim rows = Cells(RunEntry(routine, Year(), Tick()))
+        Assert.That(rows, Has.Some.Contains("5080.00"))
+        Assert.That(rows.Where(Function(r) r.StartsWith("GRAND TOTAL : ")).Single(), Does.EndWith(vbTab & "9440.00"))
+    End Sub
+
+    <Test>
+    Public Sub ContributionAnalysisPartyVsCompany()
+        Dim rows = Cells(RunEntry("AS_ContributionAnalysisPartyVsCompany_Report_121211_MAIN", Year(), Tick()))
+        Assert.That(rows, Has.Some.StartsWith(Row("NEW HEALTH STORES", "MADURAI", "1400.00", "27.56", "800.00", "57.14", "600.00", "42.86")))
+        Assert.That(rows, Has.Some.StartsWith(Row("G TOTAL : ", "", "9440.00", "", "5300.00", "", "3180.00", "", "960.00")))
+    End Sub
+
+    <Test>
+    Public Sub ContributionAnalysisBrandWiseMonthly()
+        Dim rows = Cells(RunEntry("AS_ContributionAnalysisPartyVsCompany_Report_121211_MAIN_g170318", Year(), Tick()))
+        Assert.That(rows, Has.Some.StartsWith(Row("May-24", "", "5080.00", "53.81")))
+        Assert.That(rows, Has.Some.StartsWith(Row("CITY MEDICALS", "KOCHI", "2500.00", "57.34")))
+        Assert.That(rows, Has.Some.StartsWith(Row("Grand Total", "", "9440.00")))
+    End Sub
+
+    <Test>
+    Public Sub DailySalesManReport()
+        Dim rows = Cells(RunEntry("SK_DailySalesManReport", Year(), Tick()))
+        Assert.That(rows, Has.Some.EqualTo(Row("06/05/24", "2000.00", "20", "0", "0", "55", "0", "1", "1001")))
+        Assert.That(rows, Has.Some.StartsWith(Row("GRAND TOTAL : ", "9440.00", "52", "15", "55", "145", "50")))
+    End Sub
+
+    ' Weekly columns of bills per salesman, company and HQ.
+    <Test>
+    Public Sub DailySalesTracker()
+        Dim rows = Cells(RunEntry("as_dailysalestracker_290712_Main", Year(), Tick()))
+        Assert.That(rows, Has.Some.StartsWith("RAVI KUMAR"))
+        Assert.That(rows.Single(Function(r) r.StartsWith("GRAND TOTAL : ")), Does.Contain(Row("1.00", "2000.00", "2.00", "", "", "1.00", "1680.00", "2.00", "", "", "2.00", "1400.00", "2.00")))
+    End Sub
+
+    ' ---- Branches the reports above rest on ----
+
+    ' A ticked area narrows the report to its parties.
+    <Test>
+    Public Sub AreaCollOneAreaTicked()
+        Dim rows = Cells(RunEntry("MR_AreaCollMonthlyMYear_060116", Year(), Tick("SOUTH")))
+        Assert.That(rows, Has.Some.StartsWith(Row("NEW HEALTH STORES", "0.00", "0.00", "1400.00")))
+        Assert.That(rows, Has.None.Contains("CITY MEDICALS"))
+        Assert.That(rows, Has.Some.StartsWith(Row("G TOTAL : ", "0.00", "0.00", "1400.00")))
+    End Sub
+
+    ' A ticked salesman in the asked-for selection narrows the daily report to him.
+    <Test>
+    Public Sub DailySalesManOneSalesman()
+        Dim rows = Cells(RunEntry("SK_DailySalesManReport", Year(), Tick("SUNIL DAS")))
+        Assert.That(rows, Has.None.Contains("RAVI KUMAR"))
+        Assert.That(rows, Has.Some.StartsWith(Row("TOTAL : ", "3260.00", "15", "25", "40", "25")))
+    End Sub
+
+    ' Cancelling the period or the selection asked before an entry ends it before the report starts.
+    <Test>
+    Public Sub AskedPeriodCancelled()
+        Assert.That(Cells(RunEntry("MRV_CompPartyWiseSaleReport_G100821", Cancel())), Has.All.Matches(Of String)(Function(r) r.Trim() = ""))
+        Assert.That(Cells(RunEntry("Sk_CompanySalesSalesmanWise_G27052022", Year(), Cancel())), Has.All.Matches(Of String)(Function(r) r.Trim() = ""))
+    End Sub
+
+    ' Without a tax plan for the period's sales the HSN summary says so and leaves the grid alone.
+    <Test>
+    Public Sub CommodityWiseSaleNoTaxPlan()
+        Dim rows = Cells(RunEntry("RG_CommodityWiseSale_Main_g27052019", Year(), Tick("SALE")))
+        Assert.That(Messages, Has.Count.EqualTo(1))
+        Assert.That(rows, Has.All.Matches(Of String)(Function(r) r.Trim() = ""))
+    End Sub
+
+    ' A second selection dialog after the first is answered too (the brand list, then the salesman list):
+    ' ticking one salesman leaves only his row.
+    <Test>
+    Public Sub BrandWiseOneSalesman()
+        Dim rows = Cells(RunEntry("AS_BrandWiseMonthlyReport_201111_Main", Year(), Tick(), Tick("SUNIL DAS")))
+        Assert.That(rows, Has.None.Contains("RAVI KUMAR"))
+        Assert.That(rows, Has.Some.StartsWith(Row("PHARMA", "0.00", "1400.00", "1860.00")))
+        Assert.That(Messages, [Is].Empty)
+    End Sub
+End Class
