@@ -58,7 +58,7 @@ Public Module ReportRunner
         Assert.That(item, [Is].Not.Null, routine & " is not on the MIS Reports menu")
         Dim pending As New Queue(Of Action(Of Form))(answers)
         Dim seen As New HashSet(Of Form)
-        Dim timer As New Timer With {.Interval = 30}
+        Dim timer As New Timer With {.Interval = If(StopOnProcess, 1, 30)}
         AddHandler timer.Tick,
             Sub()
                 For Each f As Form In Application.OpenForms.Cast(Of Form)().ToList()

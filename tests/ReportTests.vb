@@ -30,4 +30,23 @@ Public Class ReportTests
         Assert.That(New EvneVex().BatchName(ADOStrcnn), [Is].EqualTo("BATCH"))
         Assert.That(DecimalUpto24Num("x"), [Is].EqualTo("0.00"))
     End Sub
+
+    ' Stop pressed on the please-wait window: the entry leaves before its grand total.
+    <Test>
+    Public Sub StoppedFromProcessWindow()
+        StopOnProcess = True
+        Dim rows = Cells(RunEntry("CompanyWiseInvestment_Main", Tick()))
+        Assert.That(rows, Has.None.Contains("GRAND TOTAL"))
+    End Sub
+
+    ' A report that ran leaves a row in the user log with its title and the operator.
+    <Test>
+    Public Sub UserLogRow()
+        Dim report = RunEntry("CompanyWiseInvestment_Main", Tick())
+        Dim rs As New ADODB.Recordset
+        rs.Open("select operator, title, details from userlog", ADOStrcnn, 3, 1)
+        Assert.That(rs.RecordCount, [Is].EqualTo(1))
+        Assert.That(rs.Fields("title").Value, [Is].EqualTo(report.Text))
+        Assert.That(rs.Fields("details").Value, [Is].EqualTo(report.Label3.Text))
+    End Sub
 End Class
