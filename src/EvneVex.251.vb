@@ -316,7 +316,7 @@ Partial Public Class EvneVex
         DispRecord(DispStack, 12) = CStr(psw)
 
 
-        SK_StockReportDetail(myform, constring, cdt1, cdt2, bycode, preview11, strD1, strD2, cmptagg, option2, option3, psw, LoginOperator)
+        SK_StockReportDetail(myform, constring, cdt1, cdt2, bycode, preview11, strD1, strD2, psw, cmptagg, option2, option3, LoginOperator)
 
         ' retval11 is a shared field that is never created here, so it must already exist; each
         ' call clears it before returning the stack depth and records.

@@ -188,9 +188,9 @@ Partial Public Class EvneVex
         ' stored and passed on. ao_dayname1 is fed back into each call.
         Do Until ao_frmdate > ao_ddate
             If cddt = "" Then
-                cddt = ao_frmdate
+                cddt = ao_frmdate.Day
             Else
-                cddt = cddt & "," & ao_frmdate
+                cddt = cddt & "," & ao_frmdate.Day
             End If
 
             ao_dayname1 = GetMonth_040611(Month(ao_frmdate), ao_dayname1)

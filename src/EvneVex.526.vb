@@ -113,16 +113,16 @@ Partial Public Class EvneVex
         If SK_FrmCusparty.cbCheckReject.Checked Then Exit Function
 
         Dim rparty11 As String
-        ' Ticked type rows are gathered as row numbers, e.g. rows 1 and 3 give "1,3"; with none
+        ' Ticked type rows are gathered as row numbers, e.g. rows 1 and 3 give "0,2"; with none
         ' ticked, every row is taken.
         For P = 1 To SK_FrmCusparty.MSHFlexGrid1.Rows - 1
             If SK_FrmCusparty.MSHFlexGrid1.TextMatrix(P, 1) = 1 Then
-                rparty11 = rparty11 & P & ","
+                rparty11 = rparty11 & (P - 1) & ","
             End If
         Next
         If rparty11 = "" Then
             For P = 1 To SK_FrmCusparty.MSHFlexGrid1.Rows - 1
-                rparty11 = rparty11 & P & ","
+                rparty11 = rparty11 & (P - 1) & ","
             Next
         End If
         rparty11 = Mid(rparty11, 1, Len(rparty11) - 1)

@@ -78,9 +78,9 @@ Partial Public Class EvneVex
             End If
             mCtr = mCtr + 1
             If PStr = "" Then
-                PStr = "'" & Format(dDate, "MMM/yy") & "'"
+                PStr = "'" & Format(dDate, "MMM yy") & "'"
             Else
-                PStr = PStr & " , '" & Format(dDate, "MMM/yy") & "'"
+                PStr = PStr & " , '" & Format(dDate, "MMM yy") & "'"
             End If
             ' A group is stored only when it holds exactly P_Cl months. Trailing months that do
             ' not fill a group get no column of their own, but they are still in FStr.
@@ -93,9 +93,9 @@ Partial Public Class EvneVex
                 PStr = ""
             End If
             If FStr = "" Then
-                FStr = "'" & Format(dDate, "MMM/yy") & "'"
+                FStr = "'" & Format(dDate, "MMM yy") & "'"
             Else
-                FStr = FStr & " , '" & Format(dDate, "MMM/yy") & "'"
+                FStr = FStr & " , '" & Format(dDate, "MMM yy") & "'"
             End If
             MNDate = Format(dDate, "MMM/yy")
             dDate = DateAdd("m", 1, dDate)
@@ -306,7 +306,7 @@ Partial Public Class EvneVex
                                     " And Val(Sale.Pcode) = '" & mPartyCode & "'" & _
                                     " And Format(Sale.Invdate,'MMM yy') In " & "(" & PCld(I) & ")", CBO, _
                 ADODB.CursorTypeEnum.adOpenStatic)
-                            If Rs.Fields("Qty").Value > 0 Then
+                            If Val(Rs.Fields("Qty").Value & "") > 0 Then
                                 mExpnQty1 = Rs.Fields("Qty").Value
                             Else
                                 mExpnQty1 = 0
@@ -329,7 +329,7 @@ Partial Public Class EvneVex
                                     " And Val(Transferout.Pcode) = '" & mPartyCode & "'" & _
                                     " And Format(Transferout.Invdate,'MMM yy') In " & "(" & PCld(I) & ")", CBO, _
                 ADODB.CursorTypeEnum.adOpenStatic)
-                            If Rs.Fields("Qty").Value > 0 Then
+                            If Val(Rs.Fields("Qty").Value & "") > 0 Then
                                 mExpnQty1 = Rs.Fields("Qty").Value
                             Else
                                 mExpnQty1 = 0
@@ -352,7 +352,7 @@ Partial Public Class EvneVex
                                     " And Val(Sale.Pcode) = '" & mPartyCode & "'" & _
                                     " And Format(Sale.Invdate,'MMM yy') In " & "(" & PCld(I) & ")", CBO, _
                 ADODB.CursorTypeEnum.adOpenStatic)
-                            If Rs.Fields("Qty").Value > 0 Then
+                            If Val(Rs.Fields("Qty").Value & "") > 0 Then
                                 mExpnQty1 = Rs.Fields("Qty").Value
                             Else
                                 mExpnQty1 = 0
@@ -374,7 +374,7 @@ Partial Public Class EvneVex
                                     " And Val(Transferout.Pcode) = '" & mPartyCode & "'" & _
                                     " And Format(Transferout.Invdate,'MMM yy') In " & "(" & PCld(I) & ")", CBO, _
                 ADODB.CursorTypeEnum.adOpenStatic)
-                            If Rs.Fields("Qty").Value > 0 Then
+                            If Val(Rs.Fields("Qty").Value & "") > 0 Then
                                 mExpnQty2 = Rs.Fields("Qty").Value
                             Else
                                 mExpnQty2 = 0

@@ -9,7 +9,9 @@ Partial Public Class EvneVex
         If prdstr = "" Then Exit Sub
         Dim cn As New ADODB.Connection
         cn.Open(constring)
-        Dim w As String = " between #" & fromdate & "# and #" & todate & "# and {0}.pno1 in (" & prdstr & ")"
+        Dim ps() As Object = Rpt_Items(prdstr)
+        Dim w As String = " between ? and ? and {0}.pno1 in (" & Rpt_Marks(ps) & ")"
+        Dim pv() As Object = New Object() {Rpt_MDY(fromdate), Rpt_MDY(todate)}.Concat(ps).ToArray()
         Dim sql As String = "select t.pno1, sum(t.qi) as qin, sum(t.qo) as qout from (" &
             "select purchasedetail.pno1, qtybilled+qtyfree+qtyrepl as qi, 0 as qo from purchasedetail inner join purchase on purchasedetail.sno=purchase.sno where purchase.sdate" & String.Format(w, "purchasedetail") &
             " union all select transferindetail.pno1, qtybilled+qtyfree+qtyrepl, 0 from transferindetail inner join transferin on transferindetail.sno=transferin.sno where transferin.postinginreport=true and transferin.sdate" & String.Format(w, "transferindetail") &
@@ -20,7 +22,7 @@ Partial Public Class EvneVex
             ") as t group by t.pno1"
         Dim mv As New Dictionary(Of String, Double())
         Dim rs As New ADODB.Recordset
-        rs.Open(sql, cn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
+        rs.Open(Rpt_CmdT(cn, sql, pv, pv, pv, pv, pv, pv), cn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
         Do While rs.State = 1 AndAlso Not rs.EOF
             mv(CStr(rs.Fields("pno1").Value)) = New Double() {Val(rs.Fields("qin").Value & ""), Val(rs.Fields("qout").Value & "")}
             rs.MoveNext()
@@ -40,7 +42,7 @@ Partial Public Class EvneVex
         Dim tot(4) As Double
         Dim v(4) As Double
         rs = New ADODB.Recordset
-        rs.Open("select pno1, pname from product where pno1 in (" & prdstr & ") order by pname", cn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
+        rs.Open(Rpt_CmdT(cn, "select pno1, pname from product where pno1 in (" & Rpt_Marks(ps) & ") order by pname", ps), cn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
         Do While rs.State = 1 AndAlso Not rs.EOF
             v(1) = Val(ReturnOpeningStock_g170318(rs.Fields("pno1").Value, cdt1, constring) & "")
             v(2) = 0 : v(3) = 0

@@ -32,10 +32,12 @@ Partial Public Class EvneVex
         Dim key As String = ""
         Dim bal, age As Double
         rs = New ADODB.Recordset
-        rs.Open("select mledger.sno, party.pname, party.city, party.pcode, t.dt, t.bal from (mledger inner join party on mledger.pcode=party.pcode) inner join (" &
-            "select pcode, invdate as dt, gross-paid as bal from sale where paid<gross and invdate<=#" & ToDateC & "# union all " &
-            "select pcode, invdate, gross-paid from transferout where paid<gross and invdate<=#" & ToDateC & "#) as t on t.pcode=party.pcode" &
-            " where mledger.sno in (" & PartyCodes & ") order by mledger.sno, party.pname, party.pcode", cn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
+        Dim td As Date = Rpt_MDY(ToDateC)
+        Dim ms() As Object = Rpt_Items(PartyCodes)
+        rs.Open(Rpt_CmdT(cn, "select mledger.sno, party.pname, party.city, party.pcode, t.dt, t.bal from (mledger inner join party on mledger.pcode=party.pcode) inner join (" &
+            "select pcode, invdate as dt, gross-paid as bal from sale where paid<gross and invdate<=? union all " &
+            "select pcode, invdate, gross-paid from transferout where paid<gross and invdate<=?) as t on t.pcode=party.pcode" &
+            " where mledger.sno in (" & Rpt_Marks(ms) & ") order by mledger.sno, party.pname, party.pcode", td, td, ms), cn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
         Do While rs.State = 1 AndAlso Not rs.EOF
             If key <> rs.Fields("sno").Value & "|" & rs.Fields("pcode").Value Then
                 key = rs.Fields("sno").Value & "|" & rs.Fields("pcode").Value

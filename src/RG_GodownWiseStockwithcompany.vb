@@ -12,15 +12,16 @@ Partial Public Class EvneVex
         Dim sql As String
         sql = "select stockgodown.godownname, party.pname, product.pname" & b & ", sum(stockgodown.quantity) as qty" &
             " from (stockgodown inner join product on stockgodown.pno1=product.pno1) left join party on product.company=party.pcode"
-        If cno <> "" Then sql = sql & " where product.company in (" & cno & ")"
+        Dim cs() As Object = Rpt_Items(cno)
+        If cno <> "" Then sql = sql & " where product.company in (" & Rpt_Marks(cs) & ")"
         sql = sql & " group by stockgodown.godownname, party.pname, product.pname" & b & " having sum(stockgodown.quantity)<>0" &
             " order by stockgodown.godownname, party.pname, product.pname" & b
         myform.Text = IIf(cno = "", "Godown Wise Stock", "Comapny Wise Godown Wise Stock")
         myform.Label3.Text = myform.Text & " From: " & Format(cdt1, "dd/MM/yyyy") & " To: " & Format(cdt2, "dd/MM/yyyy")
         If Summa Then
-            Rpt_FillGrid(myform, cn, sql, "GODOWN,COMPANY,PRODUCT NAME,BATCH NO,QUANTITY", "2000,3000,3500,1500,1500", "1,1,1,1,7", ",4,")
+            Rpt_FillGrid(myform, cn, Rpt_CmdT(cn, sql, cs), "GODOWN,COMPANY,PRODUCT NAME,BATCH NO,QUANTITY", "2000,3000,3500,1500,1500", "1,1,1,1,7", ",4,")
         Else
-            Rpt_FillGrid(myform, cn, sql, "GODOWN,COMPANY,PRODUCT NAME,QUANTITY", "2000,3000,3500,1500", "1,1,1,7", ",3,")
+            Rpt_FillGrid(myform, cn, Rpt_CmdT(cn, sql, cs), "GODOWN,COMPANY,PRODUCT NAME,QUANTITY", "2000,3000,3500,1500", "1,1,1,7", ",3,")
         End If
         cn.Close()
         WriteUserlog(myform.Text, Mid(myform.Label3.Text, 1, 200), constring, LoginOperator)

@@ -9,7 +9,8 @@ Partial Public Class EvneVex
         Dim cn As New ADODB.Connection
         cn.Open(constring)
         Dim f As Boolean = (includefree = 1)
-        Dim w As String = " between #" & headername & "# and #" & fstr & "#"
+        Dim w As String = " between ? and ?"
+        Dim vals As New List(Of Object)
         ' name, sign (1 receipt, -1 issue), select of (k, dt, pno1, q)
         Dim src(,) As String = {
             {"PURCHASE", "1", "select {0} as k, purchase.sdate as dt, purchasedetail.pno1 as pno1, qtybilled" & IIf(f, "+qtyfree", "") & " as q from purchasedetail inner join purchase on purchasedetail.sno=purchase.sno where purchase.sdate" & w},
@@ -30,6 +31,7 @@ Partial Public Class EvneVex
             If use(i) = 1 Then
                 If u <> "" Then u = u & " union all "
                 u = u & String.Format(src(i, 2), i)
+                vals.Add(Rpt_MDY(headername)) : vals.Add(Rpt_MDY(fstr))
                 cols = cols & ", sum(iif(t.k=" & i & ", t.q, 0))"
                 net = net & IIf(src(i, 1) = "1", " + ", " - ") & "sum(iif(t.k=" & i & ", t.q, 0))"
                 heads = heads & "," & src(i, 0)
@@ -42,7 +44,7 @@ Partial Public Class EvneVex
         sums = sums & n & ","
         myform.Text = "Stock Report Product Wise Date Wise"
         myform.Label3.Text = "Stock Report Product Wise Date Wise From: " & Format(cdt1, "dd/MM/yyyy") & " To: " & Format(cdt2, "dd/MM/yyyy")
-        Rpt_FillGrid(myform, cn, sql, heads, "1200,3500" & Replace(Space(n - 1), " ", ",1300"), "1,1" & Replace(Space(n - 1), " ", ",7"), sums)
+        Rpt_FillGrid(myform, cn, Rpt_CmdT(cn, sql, vals.ToArray()), heads, "1200,3500" & Replace(Space(n - 1), " ", ",1300"), "1,1" & Replace(Space(n - 1), " ", ",7"), sums)
         cn.Close()
         WriteUserlog(myform.Text, Mid(myform.Label3.Text, 1, 200), constring, LoginOperator)
     End Sub

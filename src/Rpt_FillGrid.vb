@@ -61,30 +61,4 @@ Partial Public Class EvneVex
         Next
     End Sub
 
-    ' A comma list as the callers build it (codes, or names in quotes) as "?,?,.." marks, its
-    ' items added to vals for Rpt_Cmd.
-    Private Function Rpt_InList(ByVal list As Object, ByVal vals As List(Of Object)) As String
-        Dim item As String
-        Dim marks As String = ""
-        For Each item In Split(CStr(list), ",")
-            item = Trim(item)
-            If Len(item) >= 2 AndAlso (Left(item, 1) = "'" Or Left(item, 1) = """") AndAlso Right(item, 1) = Left(item, 1) Then item = Replace(Mid(item, 2, Len(item) - 2), Left(item, 1) & Left(item, 1), Left(item, 1))
-            vals.Add(item)
-            marks = marks & IIf(marks = "", "?", ",?")
-        Next
-        Return marks
-    End Function
-
-    ' A Command on cn for sql whose ? marks take vals in order.
-    Private Function Rpt_Cmd(ByVal cn As ADODB.Connection, ByVal sql As String, ByVal ParamArray vals() As Object) As ADODB.Command
-        Dim cmd As New ADODB.Command
-        Dim v As Object
-        cmd.ActiveConnection = cn
-        cmd.CommandText = sql
-        For Each v In vals
-            cmd.Parameters.Append(cmd.CreateParameter("", ADODB.DataTypeEnum.adVarWChar, ADODB.ParameterDirectionEnum.adParamInput, Math.Max(1, Len(CStr(v))), CStr(v)))
-        Next
-        Return cmd
-    End Function
-
 End Class

@@ -9,12 +9,12 @@ Partial Public Class EvneVex
         On Error Resume Next
         Dim cn As New ADODB.Connection
         cn.Open(constring)
-        Dim q As String = "select [money].mdate as dt, 'MRT-' + [money].mno as vno, party.pname as pn, [money].narration as nr, moneydetail.cramount as rc, moneydetail.dramount as py from ([money] inner join moneydetail on [money].mno=moneydetail.mno) left join party on moneydetail.pcode=party.pcode where [money].mop='C' and (party.accounttype is null or party.accounttype<>16) and [money].mdate between #{0}# and #{1}#" &
-            " union all select journal.mdate, 'JV-' + journal.mno, party.pname, journal.narration, journaldetail.cramount, journaldetail.dramount from (journal inner join journaldetail on journal.mno=journaldetail.mno) left join party on journaldetail.pcode=party.pcode where journal.mop='C' and (party.accounttype is null or party.accounttype<>16) and journal.mdate between #{0}# and #{1}#"
+        Dim q As String = "select [money].mdate as dt, 'MRT-' + [money].mno as vno, party.pname as pn, [money].narration as nr, moneydetail.cramount as rc, moneydetail.dramount as py from ([money] inner join moneydetail on [money].mno=moneydetail.mno) left join party on moneydetail.pcode=party.pcode where [money].mop='C' and (party.accounttype is null or party.accounttype<>16) and [money].mdate between ? and ?" &
+            " union all select journal.mdate, 'JV-' + journal.mno, party.pname, journal.narration, journaldetail.cramount, journaldetail.dramount from (journal inner join journaldetail on journal.mno=journaldetail.mno) left join party on journaldetail.pcode=party.pcode where journal.mop='C' and (party.accounttype is null or party.accounttype<>16) and journal.mdate between ? and ?"
         Dim bal As Double = 0
         Dim rs As New ADODB.Recordset
         If Year(dt10) > 1900 And dt10 < cdt1 Then
-            rs.Open("select sum(rc) as r, sum(py) as p from (" & String.Format(q, Format(dt10, "MM/dd/yyyy"), Format(cdt1.AddDays(-1), "MM/dd/yyyy")) & ") as t", cn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
+            rs.Open(Rpt_CmdT(cn, "select sum(rc) as r, sum(py) as p from (" & q & ") as t", dt10, cdt1.AddDays(-1), dt10, cdt1.AddDays(-1)), cn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
             If rs.State = 1 Then
                 bal = Val(rs.Fields("r").Value & "") - Val(rs.Fields("p").Value & "")
                 rs.Close()
@@ -38,7 +38,7 @@ Partial Public Class EvneVex
         Dim day As String = ""
         Dim dr, dp, tr, tp As Double
         rs = New ADODB.Recordset
-        rs.Open(String.Format(q, strch1, strch2) & " order by 1, 2", cn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
+        rs.Open(Rpt_CmdT(cn, q & " order by 1, 2", Rpt_MDY(strch1), Rpt_MDY(strch2), Rpt_MDY(strch1), Rpt_MDY(strch2)), cn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
         Do While rs.State = 1 AndAlso Not rs.EOF
             If day <> "" And day <> Format(CDate(rs.Fields("dt").Value), "dd/MM/yyyy") Then
                 Rpt_TotalRow(myform, "DAY TOTAL", ",4,5,6,", New Double() {0, 0, 0, 0, dr, dp, bal})

@@ -31,6 +31,7 @@ Public Module Sk_ModCusparty
 
     Private mForm As SK_FrmCuspartyForm
     Private mShown As Boolean
+    Private mText1Left As String = ""
 
     ' The last dialog (a fresh one before the first call); it stays readable after it closes.
     Public ReadOnly Property SK_FrmCusparty As SK_FrmCuspartyForm
@@ -61,7 +62,12 @@ Public Module Sk_ModCusparty
         Dim a() As Object = {Nothing, MissRange, SelectId, BackGrndGrid, BackGrndGridWidth, BackGrndDispIndex, DuplicateSelectId, frmCaller, OptionBtnCheck, QueryString, MainHeading,
             strPartySelection, OptButtonCheck, BackGrndGrid1, BackGrndGridWidth1, BackGrndDispIndex1, SelectMode2, Conn2, List3, Kind3, Captions3, Widths3, Flags3, SelectMode3, Conn3,
             List4, Kind4, Captions4, Widths4, Flags4, SelectMode4, Conn4, Note, Opt33, Opt34, Opt35, Opt36, Opt37, Opt38, Opt39, Opt40, Caption, Opt42, Check2Caption, Check2Value, Extra45, Extra46}
-        If mForm Is Nothing OrElse mShown OrElse mForm.IsDisposed Then mForm = New SK_FrmCuspartyForm
+        ' A new dialog takes Text1 from the last one when the caller set it after that one closed.
+        If mForm Is Nothing OrElse mShown OrElse mForm.IsDisposed Then
+            Dim preset As String = If(mForm IsNot Nothing AndAlso mForm.Text1.Text <> mText1Left, mForm.Text1.Text, "")
+            mForm = New SK_FrmCuspartyForm
+            mForm.Text1.Text = preset
+        End If
         mShown = True
         Dim f As SK_FrmCuspartyForm = mForm
         ' A few calls put one or two more values before the caption.
@@ -80,6 +86,7 @@ Public Module Sk_ModCusparty
         f.Check2.Text = Txt(a(43 + s)) : f.Check2.Visible = f.Check2.Text <> "" : f.Check2.Checked = Num(a(44 + s)) <> 0
         f.Text = Txt(a(41 + s))
         f.cbCheckReject.Checked = f.ShowDialog() <> DialogResult.OK
+        mText1Left = f.Text1.Text
     End Sub
 
     Private Function Txt(ByVal o As Object) As String

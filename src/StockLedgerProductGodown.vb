@@ -7,7 +7,7 @@ Partial Public Class EvneVex
         On Error Resume Next
         Dim cn As New ADODB.Connection
         cn.Open(constring)
-        Dim d As String = " between #" & vcsdt1 & "# and #" & vcsdt2 & "# and "
+        Dim d As String = " between ? and ? and "
         Dim sql As String
         sql = "select purchase.sdate as dt, 'PURCHASE' as typ, purchase.invno as docno, party.pname as pn, qtybilled+qtyfree+qtyrepl as qin, 0 as qout from (purchasedetail inner join purchase on purchasedetail.sno=purchase.sno) left join party on purchase.pcode=party.pcode where purchase.sdate" & d & "purchasedetail.pno1=? and purchasedetail.godownname=?" &
             " union all select transferin.sdate, 'TRANSFER IN', transferin.invno, party.pname, qtybilled+qtyfree+qtyrepl, 0 from (transferindetail inner join transferin on transferindetail.sno=transferin.sno) left join party on transferin.pcode=party.pcode where transferin.postinginreport=true and transferin.sdate" & d & "transferindetail.pno1=? and transferindetail.godownname=?" &
@@ -29,9 +29,11 @@ Partial Public Class EvneVex
             myform.MSHFlexGrid1.set_ColAlignment(c, IIf(c < 4, 1, 7))
         Next
         Dim prs As New ADODB.Recordset
-        prs.Open("select pno1, pname from product where pno1 in (" & ptcode & ") order by pname", cn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
+        Dim pc() As Object = Rpt_Items(ptcode)
+        prs.Open(Rpt_CmdT(cn, "select pno1, pname from product where pno1 in (" & Rpt_Marks(pc) & ") order by pname", pc), cn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
         Dim bal, tin, tout As Double
         Dim p As Object
+        Dim d1 As Date = Rpt_MDY(vcsdt1), d2 As Date = Rpt_MDY(vcsdt2)
         Dim proc As Object = pmsSetProcess("Please Wait !!! Preparing Report.....", "GODOWN WISE PRODUCT LEDGER")
         Do While prs.State = 1 AndAlso Not prs.EOF
             If pmsProcessStatus(proc, prs.Fields("pname").Value & "") = True Then Exit Do
@@ -47,7 +49,7 @@ Partial Public Class EvneVex
             myform.MSHFlexGrid1.Col = 0
             myform.MSHFlexGrid1.CellFontBold = True
             Dim rs As New ADODB.Recordset
-            rs.Open(Rpt_Cmd(cn, sql, p, gcode, p, gcode, p, gcode, p, gcode, p, gcode, p, gcode), cn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
+            rs.Open(Rpt_CmdT(cn, sql, d1, d2, p, gcode, d1, d2, p, gcode, d1, d2, p, gcode, d1, d2, p, gcode, d1, d2, p, gcode, d1, d2, p, gcode), cn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
             Do While rs.State = 1 AndAlso Not rs.EOF
                 bal = bal + Val(rs.Fields("qin").Value & "") - Val(rs.Fields("qout").Value & "")
                 tin = tin + Val(rs.Fields("qin").Value & "")

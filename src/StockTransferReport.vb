@@ -8,7 +8,7 @@ Partial Public Class EvneVex
         Dim cn As New ADODB.Connection
         cn.Open(constring)
         Dim sql As String
-        Dim vals As New List(Of Object) From {fromdate, todate}
+        Dim vals As New List(Of Object) From {Rpt_MDY(fromdate), Rpt_MDY(todate)}
         sql = "select stocktransfer.sdate, stocktransfer.transferno, g1.godownname, g2.godownname, product.pname, stocktransfer.batchno, stocktransfer.quantity" &
             " from ((stocktransfer left join godown as g1 on stocktransfer.fromgno=g1.godownno) left join godown as g2 on stocktransfer.togno=g2.godownno) left join product on stocktransfer.pno1=product.pno1" &
             " where stocktransfer.sdate between ? and ?"
@@ -16,7 +16,7 @@ Partial Public Class EvneVex
         sql = sql & " order by stocktransfer.sdate, stocktransfer.transferno, product.pname"
         myform.Text = "Godown Wise Godown Transfer"
         myform.Label3.Text = "Godown Wise Godown Transfer From: " & Format(cdt1, "dd/MM/yyyy") & " To: " & Format(cdt2, "dd/MM/yyyy")
-        Rpt_FillGrid(myform, cn, Rpt_Cmd(cn, sql, vals.ToArray()), "DATE,TRANSFER NO,FROM GODOWN,TO GODOWN,PRODUCT NAME,BATCH NO,QUANTITY", "1200,1200,2000,2000,3500,1200,1200", "1,1,1,1,1,1,7", ",6,")
+        Rpt_FillGrid(myform, cn, Rpt_CmdT(cn, sql, vals.ToArray()), "DATE,TRANSFER NO,FROM GODOWN,TO GODOWN,PRODUCT NAME,BATCH NO,QUANTITY", "1200,1200,2000,2000,3500,1200,1200", "1,1,1,1,1,1,7", ",6,")
         cn.Close()
         WriteUserlog(myform.Text, Mid(myform.Label3.Text, 1, 200), constring, LoginOperator)
     End Sub

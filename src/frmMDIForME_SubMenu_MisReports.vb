@@ -302,7 +302,7 @@ Partial Class frmMDIForME
             Select Case params(i).Name.ToLower()
                 Case "myform", "form11" : args(i) = form
                 Case "constring", "adostrcnn" : args(i) = ADOStrcnn
-                Case "usereportdateuniv" : args(i) = UseReportDateUniv
+                Case "usereportdateuniv" : args(i) = Convert.ChangeType(UseReportDateUniv, params(i).ParameterType) ' some entries take it as text
                 Case "cddt1", "cdt1" : args(i) = cdt1
                 Case "cddt2", "cdt2" : args(i) = cdt2
                 Case "dispstack" : args(i) = DispStack

@@ -1095,6 +1095,7 @@ CREATE TABLE IF NOT EXISTS statemaster (
 CREATE TABLE IF NOT EXISTS stock (
   batchno TEXT COLLATE NOCASE,
   entdate DATETIME,
+  excise REAL,
   expdate DATETIME,
   instrate REAL,
   mrp REAL,

@@ -15,4 +15,178 @@ Public Class R8Tests
         Dim rows = Cells(RunEntry("SK_VoucherReportCheque_MAIN", Period(#5/1/2024#, #6/30/2024#), Tick("ALL", "MDATE")))
         Assert.That(rows, Has.Some.StartsWith("RECEIPT-2" & vbTab & "20/06/24" & vbTab & "123456" & vbTab & "20/06/24" & vbTab & "0.00" & vbTab & "1400.00" & vbTab & "NEW HEALTH STORES"))
     End Sub
+    ' Salesman-wise net sale: RAVI KUMAR's products in May-June with the credit note's return on the syrup.
+    <Test>
+    Public Sub SmHqtrPartyWiseProfitAnalysis()
+        Dim rows = Cells(RunEntry("AS_sm_hqtr_party_WiseProfitAnalysis_271111_Main", Period(#5/1/2024#, #6/30/2024#), Tick("SALESMAN", "SALE"), Tick("RAVI KUMAR")))
+        Assert.That(rows, Has.Some.StartsWith("AMOXYCILLIN 250 CAP" & vbTab & "50" & vbTab & "2" & vbTab & "60.00" & vbTab & "2500.00"))
+        Assert.That(rows, Has.Some.StartsWith("COUGH SYRUP 100ML" & vbTab & "30" & vbTab & "0" & vbTab & "45.00" & vbTab & "1080.00"))
+        Assert.That(rows, Has.Some.StartsWith("Total: 4" & vbTab & "205" & vbTab & "7" & vbTab & "" & vbTab & "6180.00"))
+    End Sub
+
+    ' Multi-year state collection (the current year): KERALA's receipts month by month.
+    <Test>
+    Public Sub StateCollMonthlyMYear()
+        Dim rows = Cells(RunEntry("SK_StateCollMonthlyMYear_090210", Period(#5/1/2024#, #6/30/2024#), Tick("KERALA")))
+        Assert.That(rows, Has.Some.EqualTo("CITY MEDICALS" & vbTab & "0.00" & vbTab & "1000.00" & vbTab & "1000.00"))
+        Assert.That(rows, Has.Some.EqualTo("G TOTAL : " & vbTab & "0.00" & vbTab & "1000.00" & vbTab & "1000.00"))
+        Assert.That(rows, Has.None.Contains("NEW HEALTH STORES"))
+    End Sub
+
+    ' Group summary of godown MAIN: the purchase rate the list ticks first values the tablets.
+    <Test>
+    Public Sub StockRecGodownGroup()
+        Dim rows = Cells(RunEntry("StockRecGodownGroup_Main", Period(#5/1/2024#, #6/30/2024#), Tick("MAIN"), Tick("TABLETS")))
+        Assert.That(rows, Has.Some.StartsWith(" 1" & vbTab & "PARACETAMOL 500 TAB" & vbTab & "10X10" & vbTab & "100" & vbTab & "1500.00" & vbTab & "200" & vbTab & "3000.00" & vbTab & "145" & vbTab & "2800.00" & vbTab & "155" & vbTab & "2325.00"))
+        Assert.That(rows, Has.Some.StartsWith("" & vbTab & "TOTAL : 2" & vbTab & "" & vbTab & "" & vbTab & "3300.00" & vbTab & "" & vbTab & "4800.00" & vbTab & "" & vbTab & "4000.00" & vbTab & "" & vbTab & "5025.00"))
+    End Sub
+
+    ' The 2018 summary has no rate ticked first: Sale Rate values the opening and closing stock.
+    <Test>
+    Public Sub StockRecGodownGroupG170318()
+        Dim rows = Cells(RunEntry("StockRecGodownGroup_Main_g170318", Period(#5/1/2024#, #6/30/2024#), Tick("MAIN"), Tick("Sale Rate", "TABLETS")))
+        Assert.That(rows, Has.Some.StartsWith(" 1" & vbTab & "PARACETAMOL 500 TAB" & vbTab & "10X10" & vbTab & "100" & vbTab & "2000.00" & vbTab & "200" & vbTab & "3000.00" & vbTab & "145" & vbTab & "2800.00" & vbTab & "155" & vbTab & "3100.00"))
+        Assert.That(rows, Has.Some.StartsWith("" & vbTab & "Total-2" & vbTab & "" & vbTab & "" & vbTab & "4400.00" & vbTab & "" & vbTab & "4800.00" & vbTab & "" & vbTab & "4000.00" & vbTab & "" & vbTab & "6700.00"))
+    End Sub
+
+    ' Breakage and expiry taken back on credit note 8001, per product of BETA PHARMA.
+    <Test>
+    Public Sub StockReconciliationAllBreakageComp()
+        Dim rows = Cells(RunEntryOn("r8", "StockReconciliationAllBreakageComp_main", Period(#5/1/2024#, #6/30/2024#), Tick("BETA PHARMA")))
+        Assert.That(rows, Has.Some.StartsWith(" 3" & vbTab & "COUGH SYRUP 100ML" & vbTab & "1 X 100" & vbTab & "0" & vbTab & "0.00" & vbTab & "4" & vbTab & "0" & vbTab & "144.00"))
+        Assert.That(rows, Has.Some.StartsWith(" 4" & vbTab & "VITAMIN C TAB" & vbTab & "10 X 15" & vbTab & "0" & vbTab & "0.00" & vbTab & "0" & vbTab & "3" & vbTab & "72.00"))
+        Assert.That(rows, Has.Some.StartsWith("" & vbTab & "GRAND-2" & vbTab & "" & vbTab & "0.0" & vbTab & "0.00" & vbTab & "4.0" & vbTab & "3.0" & vbTab & "216.00"))
+    End Sub
+
+    ' Its SQL names status.CREDITDETAIL (table and column reversed), which Access cannot run either:
+    ' the window shows the heading with no rows, and the run is still logged.
+    <Test>
+    Public Sub StockReconciliationAllSummaryGS()
+        Dim report = RunEntry("StockReconciliationAllSummaryGS_Main", Period(#5/1/2024#, #6/30/2024#), Tick("MAIN"))
+        Assert.That(report.Label3.Text, Does.Contain("Godown : MAIN From : 01/05/24 To 30/06/24"))
+        Assert.That(Cells(report), Has.None.Contains("PARACETAMOL"))
+        Dim rs As New ADODB.Recordset
+        rs.Open("select details from userlog", ADOStrcnn, 3, 1)
+        Assert.That(CStr(rs.Fields("details").Value), Does.Contain("Godown : MAIN"))
+    End Sub
+
+    ' Day-wise stock register: purchases, sales and the credit note on their own days (the Filter's
+    ' dd/MM/yy dates read day first).
+    <Test>
+    Public Sub StockRegister()
+        Dim rows = Cells(RunEntry("MR_STOCKRegister_Main", Period(#5/1/2024#, #6/30/2024#), Tick(), Tick()))
+        Dim para As Integer = rows.IndexOf("PARACETAMOL 500 TAB" & vbTab & "" & vbTab & "" & vbTab & "" & vbTab & "" & vbTab & "" & vbTab & "")
+        Assert.That(rows.GetRange(para + 1, 5), [Is].EqualTo(New String() {"02/05/24" & vbTab & "100.00" & vbTab & "200.00" & vbTab & "0.00" & vbTab & "300.00" & vbTab & "0.00" & vbTab & "300.00", "06/05/24" & vbTab & "300.00" & vbTab & "0.00" & vbTab & "0.00" & vbTab & "300.00" & vbTab & "50.00" & vbTab & "250.00", "20/05/24" & vbTab & "250.00" & vbTab & "0.00" & vbTab & "0.00" & vbTab & "250.00" & vbTab & "40.00" & vbTab & "210.00", "18/06/24" & vbTab & "210.00" & vbTab & "0.00" & vbTab & "0.00" & vbTab & "210.00" & vbTab & "50.00" & vbTab & "160.00", "30/06/24" & vbTab & "160.00" & vbTab & "0.00" & vbTab & "0.00" & vbTab & "160.00" & vbTab & "0.00" & vbTab & "160.00"}))
+        Assert.That(rows, Has.Some.EqualTo("12/06/24" & vbTab & "195.00" & vbTab & "0.00" & vbTab & "5.00" & vbTab & "200.00" & vbTab & "0.00" & vbTab & "200.00"))
+    End Sub
+
+    ' Company-wise ALL SOPC of the current file: opening, sales, closing and collections per maker.
+    <Test>
+    Public Sub StockReportDetail()
+        Dim rows = Cells(RunEntryOn("r8", "MR_StockReportDetail_Main", Period(#5/1/2024#, #6/30/2024#), Tick(), Tick()))
+        Assert.That(rows, Has.Some.StartsWith("TOTAL SALES" & vbTab & "10800.00"))
+        Assert.That(rows, Has.Some.StartsWith("ALPHA LABS" & vbTab & "200.0" & vbTab & "5500.00" & vbTab & "36.42" & vbTab & "300.0" & vbTab & "0.00" & vbTab & "0.00" & vbTab & "217.0" & vbTab & "5700.00"))
+        Assert.That(rows, Has.Some.StartsWith("GAMMA HEALTH" & vbTab & "100.0" & vbTab & "5000.00" & vbTab & "33.11" & vbTab & "0.0" & vbTab & "0.00" & vbTab & "0.00" & vbTab & "15.0" & vbTab & "960.00"))
+    End Sub
+
+    ' The older ALL SOPC lists the current company and each maker's opening stock.
+    <Test>
+    Public Sub StockReportDetailOriginal()
+        Dim rows = Cells(RunEntryOn("r8", "MR_StockReportDetail_Main_Original", Period(#5/1/2024#, #6/30/2024#), Tick(), Tick()))
+        Assert.That(rows, Has.Some.StartsWith("EVNEVEX TEST DISTRIBUTORS"))
+        Assert.That(rows, Has.Some.StartsWith("ALPHA LABS" & vbTab & "200.0" & vbTab & "5500.00"))
+        Assert.That(rows, Has.Some.StartsWith("GAMMA HEALTH" & vbTab & "100.0" & vbTab & "5000.00"))
+    End Sub
+
+    ' Salesman targets: one row a target month (the other cells read ledger fields the target query lacks).
+    <Test>
+    Public Sub TargetSalesWise()
+        Dim rows = Cells(RunEntryOn("r8", "TargetSalesWiseMain", Period(#5/1/2024#, #6/30/2024#), Tick("RAVI KUMAR")))
+        Assert.That(rows, Has.Some.StartsWith("01/05/24"))
+        Assert.That(rows, Has.Some.StartsWith("01/06/24"))
+        Assert.That(rows, Has.Some.Contains("TOTAL : "))
+    End Sub
+
+    ' Top parties of ALPHA LABS (company-wise, sale bills) by net sale.
+    <Test>
+    Public Sub TopCustomerReport()
+        Dim rows = Cells(RunEntry("as_TopCustomerReport_031211_Main_Original", Period(#5/1/2024#, #6/30/2024#), Tick(), Tick("ALPHA LABS")))
+        Assert.That(rows, Has.Some.EqualTo("CITY MEDICALS" & vbTab & "KOCHI" & vbTab & "4500.00"))
+        Assert.That(rows, Has.Some.EqualTo("NEW HEALTH STORES" & vbTab & "MADURAI" & vbTab & "800.00"))
+        Assert.That(rows, Has.Some.EqualTo("TOTAL : 2" & vbTab & "" & vbTab & "5300.00"))
+    End Sub
+
+    ' HQ trial balance of KOCHI: each party's debits and credits in the period.
+    <Test>
+    Public Sub TrailBalanceHqtr()
+        Dim rows = Cells(RunEntry("TrailBalanceHqtr", Period(#5/1/2024#, #6/30/2024#), Tick("KOCHI")))
+        Assert.That(rows, Has.Some.StartsWith("301" & vbTab & "CITY MEDICALS" & vbTab & "MG ROAD" & vbTab & "KOCHI" & vbTab & " 0 Cr." & vbTab & "4500.00" & vbTab & "1000.00" & vbTab & "3500.00 Dr."))
+        Assert.That(rows, Has.Some.StartsWith("" & vbTab & "GRAND TOTAL : " & vbTab & "" & vbTab & "" & vbTab & "0.00 Cr." & vbTab & "8580.00" & vbTab & "8180.00" & vbTab & "400.00 Dr."))
+        Assert.That(rows, Has.None.Contains("HQtr : MADURAI"))
+    End Sub
+
+    ' Parties without an ALPHA LABS sale in June, by HQ; the 2019 entry asks the same and shows the same.
+    <Test>
+    Public Sub UnTransactedParty()
+        For Each routine As String In {"NK_UN_TRANSACTED_PARTY_MAIN", "NK_UN_TRANSACTED_PARTY_g10052019"}
+            Dim rows = Cells(RunEntry(routine, Period(#6/1/2024#, #6/30/2024#), Tick("ALPHA LABS")))
+            Assert.That(rows, Has.Some.StartsWith("LIFE CARE PHARMACY" & vbTab & "MARINE DRIVE" & vbTab & "KOCHI" & vbTab & "0484-200302"), routine)
+            Assert.That(rows, Has.Some.StartsWith("SUN AGENCIES" & vbTab & "WEST MASI STREET" & vbTab & "MADURAI" & vbTab & "0452-200304"), routine)
+            Assert.That(rows, Has.None.StartsWith("CITY MEDICALS"), routine)
+        Next
+    End Sub
+
+    ' Without a GST tax account the tax list is empty and no report is made.
+    <Test>
+    Public Sub VatWiseProductInputCreditNoTaxAccount()
+        Dim report = RunEntry("RG_VatWise_ProductInputCredit", Period(#5/1/2024#, #6/30/2024#), Tick())
+        Assert.That(report.Label3.Text, [Is].Empty)
+        Assert.That(Messages, [Is].Empty)
+    End Sub
+
+    ' Vehicle summary (both entries): June's bills by transport.
+    <Test>
+    Public Sub VehicleSummary()
+        For Each routine As String In {"MR_vehiclesummary", "MR_vehiclesummary_g18102019"}
+            Dim rows = Cells(RunEntryOn("r8", routine, Period(#6/1/2024#, #6/30/2024#), Tick()))
+            Assert.That(rows, Has.Some.EqualTo("KL-07-AB-1234" & vbTab & "1000.00" & vbTab & "2"), routine)
+            Assert.That(rows, Has.Some.EqualTo("TN-59-CD-5678" & vbTab & "360.00" & vbTab & "1"), routine)
+            Assert.That(rows, Has.Some.EqualTo("TOTAL : 2" & vbTab & "1360.00" & vbTab & "3"), routine)
+        Next
+    End Sub
+
+    ' Multi-type voucher register (both entries): the journal's credit line.
+    <Test>
+    Public Sub VoucherTypeMnodetail()
+        For Each routine As String In {"SK_VoucherTypeMnodetail_Main", "SK_VoucherTypeMnodetail_Main_g31072019"}
+            Dim rows = Cells(RunEntryOn("r8", routine, Period(#6/1/2024#, #6/30/2024#), Tick()))
+            Assert.That(rows, Has.Some.StartsWith("JOURNAL"), routine)
+            Assert.That(rows, Has.Some.EqualTo("J8001" & vbTab & "25/06/24" & vbTab & "CITY MEDICALS" & vbTab & "150.00" & vbTab & "0.00" & vbTab & "DISCOUNT ALLOWED"), routine)
+        Next
+    End Sub
+
+    ' No group ticked: the code's own message, and no report.
+    <Test>
+    Public Sub StockRecGodownGroupNoGroup()
+        Dim report = RunEntry("StockRecGodownGroup_Main", Period(#5/1/2024#, #6/30/2024#), Tick("MAIN"), Tick())
+        Assert.That(Messages, Has.Count.EqualTo(1))
+        Assert.That(report.Label3.Text, [Is].Empty)
+    End Sub
+
+    ' Cancelling the selection ends the salesman-wise report before its grid is written.
+    <Test>
+    Public Sub SmHqtrPartyWiseProfitAnalysisCancelled()
+        Dim report = RunEntry("AS_sm_hqtr_party_WiseProfitAnalysis_271111_Main", Period(#5/1/2024#, #6/30/2024#), Cancel())
+        Assert.That(Cells(report), Has.None.Contains("PRODUCT"))
+    End Sub
+
+    ' Stop on the please-wait window: the HQ trial balance ends after the first HQ, without a grand total.
+    <Test>
+    Public Sub TrailBalanceHqtrStopped()
+        StopOnProcess = True
+        Dim rows = Cells(RunEntry("TrailBalanceHqtr", Period(#5/1/2024#, #6/30/2024#), Tick()))
+        Assert.That(rows, Has.Some.Contains("HQtr : KOCHI"))
+        Assert.That(rows, Has.None.Contains("HQtr : MADURAI"))
+        Assert.That(rows, Has.None.Contains("GRAND TOTAL"))
+    End Sub
 End Class

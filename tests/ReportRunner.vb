@@ -39,6 +39,9 @@ Public Module ReportRunner
         p.WaitForExit()
         Module1.cdt1 = Nothing
         Module1.cdt2 = Nothing
+        ' A fresh start: the display stack of earlier reports is empty.
+        Module1.DispStack = 0
+        ReDim Module1.DispRecord(70, 30)
     End Sub
 
     ' Runs one entry from the menu; each dialog that opens is handed to the next answer, and

@@ -388,11 +388,12 @@ Namespace ADODB
             Return Date.ParseExact(s, "yyyy-MM-dd HH:mm:ss", CultureInfo.InvariantCulture)
         End Function
 
-        ' ADO Filter criteria to DataView.RowFilter: only the #date# literals differ.
+        ' ADO Filter criteria to DataView.RowFilter: only the #date# literals differ. Unlike Jet SQL,
+        ' ADO reads a Filter date in the user's locale (the code writes CStr(date) or dd/MM/yy there).
         Friend Function FilterText(s As String) As String
             Return Regex.Replace(s, "#([^#]*)#", Function(m)
                                                      Dim d As Date
-                                                     Return If(ParseAccessDate(m.Groups(1).Value, d), "#" & d.ToString("MM/dd/yyyy HH:mm:ss", CultureInfo.InvariantCulture) & "#", m.Value)
+                                                     Return If(Date.TryParse(m.Groups(1).Value, CultureInfo.CurrentCulture, DateTimeStyles.None, d) OrElse ParseAccessDate(m.Groups(1).Value, d), "#" & d.ToString("MM/dd/yyyy HH:mm:ss", CultureInfo.InvariantCulture) & "#", m.Value)
                                                  End Function)
         End Function
 

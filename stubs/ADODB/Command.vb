@@ -27,6 +27,8 @@ Namespace ADODB
                 Dim v As Object = Parameters(i).Value, d As Date
                 ' Jet reads a text parameter compared with a date column as a date.
                 If TypeOf v Is String AndAlso Text.RegularExpressions.Regex.IsMatch(CStr(v), "^\s*\d{1,2}[/-]\d{1,2}[/-]\d{2,4}\s*$") AndAlso AccessSql.ParseAccessDate(CStr(v), d) Then v = d
+                ' A whole number binds as an integer, so a text code column matches it as "6001", not "6001.0".
+                If TypeOf v Is Double AndAlso CDbl(v) = Math.Floor(CDbl(v)) AndAlso Math.Abs(CDbl(v)) < 1.0E+15 Then v = CLng(v)
                 vals.Add(v)
             Next
             If given IsNot Nothing Then

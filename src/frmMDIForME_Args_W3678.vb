@@ -1,0 +1,19 @@
+' The arguments of the W3, W6, W7 and W8 multi-year entries: the standard parameters, the data
+' files' password and the folder of the open company file (MultiYearArgs).
+Partial Class frmMDIForME
+    Private Function Args_MR_SalesRegisterParty_main(ByVal form As Extra1New) As Object()
+        Return MultiYearArgs(form)
+    End Function
+
+    Private Function Args_MR_SalesRegisterR_Main(ByVal form As Extra1New) As Object()
+        Return MultiYearArgs(form)
+    End Function
+
+    Private Function Args_SK_MultiYearSaleStateMonthly_090210_Main(ByVal form As Extra1New) As Object()
+        Return MultiYearArgs(form)
+    End Function
+
+    Private Function Args_SupplierProductByPurchaseMULTI_Main(ByVal form As Extra1New) As Object()
+        Return MultiYearArgs(form)
+    End Function
+End Class

@@ -1,0 +1,268 @@
+' Block R4: the MIS Reports entries from MultipleYearSaleReportComp to ProductWiseDebitNoteRegister, run from the menu.
+<TestFixture, Apartment(Threading.ApartmentState.STA)>
+Public Class R4Tests
+    Private ReadOnly Year As Action(Of Form) = Period(#4/1/2024#, #3/31/2025#)
+
+    ' Answers the selection dialog: in each list holding one of the names, ticks those rows and unticks the rest;
+    ' lists without a named row keep their ticks. Lists the dialog leaves unfilled are passed by.
+    Private Function Pick(ByVal ParamArray names() As String) As Action(Of Form)
+        Return Sub(f As Form)
+                   Dim dlg As SK_FrmCuspartyForm = DirectCast(f, SK_FrmCuspartyForm)
+                   For Each grid In {dlg.MSHFlexGrid1, dlg.MSHFlexGrid2, dlg.MSHFlexGrid3, dlg.MSHFlexGrid4}
+                       If grid.get_Cols() < 3 Then Continue For
+                       Dim rows = Enumerable.Range(1, grid.Rows - 1)
+                       If Not rows.Any(Function(r) names.Contains(grid.get_TextMatrix(r, 2).Trim())) Then Continue For
+                       For Each r In rows
+                           grid.set_TextMatrix(r, 1, If(names.Contains(grid.get_TextMatrix(r, 2).Trim()), "1", "0"))
+                       Next
+                   Next
+                   dlg.cmdOK.PerformClick()
+               End Sub
+    End Function
+
+    ' The multi-year reports list the years from the company list (r4.sql: this year's file); none ticked = this year alone.
+    <Test>
+    Public Sub MultipleYearSaleReportComp()
+        Dim rows = Cells(RunEntryOn("r4", "SK_MultipleYearSaleReportComp_090210_Main", Pick(), Year, Pick()))
+        Assert.That(rows, Has.Some.Matches("^PARACETAMOL 500 TAB\t0\t0.00\t90\t1800\t50\t1000\t.*\t140\t2800$"))
+        Assert.That(rows, Has.Some.Matches("^COMPANY TOTAL\t0\t0.00\t80\t2280.00\t25\t900.00\t.*\t105\t3180.00$"))
+        Assert.That(rows, Has.Some.Matches("^TOTAL\t0\t0.00\t190\t5080.00\t120\t4360.00\t.*\t310\t9440.00$"))
+    End Sub
+
+    <Test>
+    Public Sub MultipleYearSaleReportHqr()
+        Dim rows = Cells(RunEntryOn("r4", "SK_MultipleYearSaleReportHqr_090210_Main", Pick(), Year, Pick()))
+        Assert.That(rows, Has.Some.Matches("^HQR TOTAL\t0\t0.00\t125\t3680.00\t80\t2500.00\t.*\t205\t6180.00$"))
+        Assert.That(rows, Has.Some.Matches("^HQR TOTAL\t0\t0.00\t65\t1400.00\t40\t1860.00\t.*\t105\t3260.00$"))
+        Assert.That(rows, Has.Some.Matches("^TOTAL\t0\t0.00\t190\t5080.00\t120\t4360.00\t.*\t310\t9440.00$"))
+    End Sub
+
+    <Test>
+    Public Sub MultipleYearSaleReportHqrParty()
+        Dim rows = Cells(RunEntryOn("r4", "SK_MultipleYearSaleReportHqrParty_090210_main", Pick(), Year, Pick()))
+        Assert.That(rows, Has.Some.Matches("^CITY MEDICALS\tKOCHI\t0484-200301\t0\t0.00\t70\t2000\t80\t2500\t.*\t150\t4500\t"))
+        Assert.That(rows, Has.Some.Matches("^TOTAL : \t\t\t0\t0.00\t190\t5080.00\t120\t4360.00\t.*\t310\t9440\t"))
+    End Sub
+
+    <Test>
+    Public Sub OrderinBillwise()
+        Dim rows = Cells(RunEntry("NK_OrderinBillwise210713_Main", Year, Pick()))
+        Assert.That(rows, Has.Some.EqualTo(vbTab & "CITY MEDICALS" & New String(CChar(vbTab), 8)))
+        Assert.That(rows, Has.Some.StartsWith("1" & vbTab & "03/05/24" & vbTab & "2" & vbTab & "2500.00" & vbTab & "0.00" & vbTab & "2500.00" & vbTab & "MONTHLY ORDER"))
+        Assert.That(rows, Has.Some.StartsWith(vbTab & "G TOTAL : 1" & vbTab & vbTab & "2500.00" & vbTab & "0.00" & vbTab & "2500.00"))
+    End Sub
+
+    <Test>
+    Public Sub OrderinProductwise()
+        Dim rows = Cells(RunEntry("NK_OrderinProductwise220713_Main", Year, Pick()))
+        Assert.That(rows, Has.Some.EqualTo("PARACETAMOL 500 TAB" & vbTab & "100.0" & vbTab & "0.0" & vbTab & "2000.00"))
+        Assert.That(rows, Has.Some.EqualTo("AMOXYCILLIN 250 CAP" & vbTab & "10.0" & vbTab & "0.0" & vbTab & "500.00"))
+        Assert.That(rows, Has.Some.EqualTo("G TOTAL : 2" & vbTab & "110.0" & vbTab & "0.0" & vbTab & "2500.00"))
+    End Sub
+
+    <Test>
+    Public Sub OutletTraker()
+        Dim rows = Cells(RunEntry("as_OutletTraker_290712_Main", Year, Pick()))
+        Assert.That(rows, Has.Some.Matches("^CITY MEDICALS\t0.00\t0.00\t.*SALE-1001\t06/05/24\t2000.00\t.*SALE-1005\t18/06/24\t2500.00"))
+        Assert.That(rows, Has.Some.Matches("^SUN AGENCIES\t.*SALE-1004\t05/06/24\t960.00"))
+        Dim total = rows.Single(Function(r) r.StartsWith("G TOTAL : "))
+        Assert.That(total, Does.Contain(vbTab & "1" & vbTab & vbTab & "2000.00" & vbTab & "1" & vbTab & vbTab & "1680.00" & vbTab & "2" & vbTab & vbTab & "1400.00" & vbTab & "0" & vbTab & vbTab & "0.00" & vbTab & "2" & vbTab & vbTab & "1860.00"))
+    End Sub
+
+    <Test>
+    Public Sub PartyCompReport()
+        Dim rows = Cells(RunEntry("SK_PartyCompReport_Main", Year, Pick(), Pick()))
+        Assert.That(rows(0), [Is].EqualTo("PARTY NAME" & vbTab & "ALPHA LABS" & vbTab & "BETA PHARMA" & vbTab & "GAMMA HEALTH" & vbTab & "TOTAL"))
+        Assert.That(rows, Has.Some.EqualTo("NEW HEALTH STORES" & vbTab & "800.00" & vbTab & "600.00" & vbTab & "0.00" & vbTab & "1400.00"))
+        Assert.That(rows, Has.Some.EqualTo("GRAND TOTAL : " & vbTab & "5300.00" & vbTab & "3180.00" & vbTab & "960.00" & vbTab & "9440.00"))
+    End Sub
+
+    <Test>
+    Public Sub PartyPurchTranSferInReport()
+        Dim rows = Cells(RunEntry("SK_PartyPurchTranSferInReport_Main", Year, Pick()))
+        Assert.That(rows, Has.Some.StartsWith("BETA PHARMA" & vbTab & "SIPCOT, " & vbTab & vbTab & "PUR-2" & vbTab & "BP/55" & vbTab & "03/06/24" & vbTab & "01/06/24" & vbTab & "COUGH SYRUP 100ML" & vbTab & "3" & vbTab & "150" & vbTab & "4200.00"))
+        Assert.That(rows, Has.Some.Matches("^\t\tGRAND TOTAL : \t+550\t13000.00\t0.00\t13000.00\t0.00\t0.00\t0.00\t13000.00$"))
+    End Sub
+
+    <Test>
+    Public Sub PartySaleTranSferOutReport()
+        Dim rows = Cells(RunEntry("SK_PartySaleTranSferOutReport_Main", Year, Pick()))
+        Assert.That(rows, Has.Some.StartsWith("SUN AGENCIES" & vbTab & "WEST MASI STREET, " & vbTab & vbTab & "SALE-1004" & vbTab & "05/06/24" & vbTab & "COUGH SYRUP 100ML"))
+        Assert.That(rows, Has.Some.Matches("^\t\tINV TOTAL : \t+80\t2500.00\t0.00\t2500.00\t"))
+        Assert.That(rows, Has.Some.Matches("^\t\tGRAND TOTAL : \t+310\t9440.00\t0.00\t9440.00\t0.00\t0.00\t0.00\t9440.00$"))
+    End Sub
+
+    <Test>
+    Public Sub PartySummaryReport()
+        Dim rows = Cells(RunEntry("SK_PartySummaryReport_Main", Year, Pick()))
+        Assert.That(rows, Has.Some.EqualTo("MRT-1" & vbTab & "10/06/24" & vbTab & vbTab & vbTab & vbTab & "1000.00"))
+        Assert.That(rows, Has.Some.EqualTo("CDT-1" & vbTab & "12/06/24" & vbTab & vbTab & vbTab & "180.00" & vbTab))
+        Assert.That(rows, Has.Some.EqualTo("GRAND TOTAL : " & vbTab & vbTab & "9440.00" & vbTab & "0.00" & vbTab & "180.00" & vbTab & "2400.00"))
+    End Sub
+
+    <Test>
+    Public Sub ProductStockReport()
+        Dim rows = Cells(RunEntry("SK_ProductStockReport_Main", Year, Pick()))
+        Assert.That(rows, Has.Some.Matches("^COUGH SYRUP 100ML\t0\t0.00\t0\t150\t0\t5\t.*\t55\t.*\t200\t5600.00$"))
+        Assert.That(rows, Has.Some.Matches("^GRAND TOTAL : \t\t0.00\t+20895.00$"))
+    End Sub
+
+    ' Asked by Args_SK_ProductStockReport_g221218 as the Transacted Products entry asks: the same report.
+    <Test>
+    Public Sub ProductStockReportComparative()
+        Dim rows = Cells(RunEntry("SK_ProductStockReport_g221218", Year, Pick()))
+        Assert.That(rows, Has.Some.Matches("^PARACETAMOL 500 TAB\t0\t0.00\t0\t200\t.*\t145\t.*\t155\t2325.00$"))
+        Assert.That(rows, Has.Some.Matches("^GRAND TOTAL : \t\t0.00\t+20895.00$"))
+    End Sub
+
+    ' Credit register, the sale-return type ticked: the credit note's line with its rates.
+    <Test>
+    Public Sub PartyProdCreditRegister()
+        Dim rows = Cells(RunEntry("Sk_PartyProdCreditRegister_NOV2009_g25022019", Year, Pick("SALES RETURN")))
+        Assert.That(rows, Has.Some.EqualTo("LIFE CARE PHARMACY" & vbTab & "CDT-1" & vbTab & "12/06/24" & vbTab & "COUGH SYRUP 100ML" & vbTab & "5" & vbTab & "36.00" & vbTab & "36.00" & vbTab & "0.00" & vbTab & "180.00" & vbTab & "SALES RET"))
+    End Sub
+
+    <Test>
+    Public Sub PrepairReportBillSalesmanWise()
+        Dim rows = Cells(RunEntry("AS_PrepairReport_041211", Year, Pick()))
+        Assert.That(rows, Has.Some.StartsWith("18/06/24" & vbTab & "SALE-1005" & vbTab & "CITY MEDICALS" & vbTab & "KOCHI" & vbTab & "2500.00"))
+        Assert.That(rows, Has.Some.StartsWith("SM TOTAL : 2" & vbTab & vbTab & vbTab & vbTab & "3260.00"))
+        Assert.That(rows, Has.Some.StartsWith("GRAND TOTAL : 2" & vbTab & vbTab & vbTab & vbTab & "9440.00"))
+    End Sub
+
+    ' A product is listed when its rate over the period's months is below its rate over twelve: a 14-month period.
+    <Test>
+    Public Sub NonMvngStkReportVolVal()
+        Dim rows = Cells(RunEntry("nk_NonMvngStkReportVolVal", Period(#4/1/2024#, #5/31/2025#), Pick()))
+        Assert.That(rows, Has.Some.StartsWith("4" & vbTab & "PARACETAMOL 500 TAB" & vbTab & vbTab & "145" & vbTab & "12.08" & vbTab & "11.15" & vbTab & vbTab & "0" & vbTab & "95" & vbTab & "2" & vbTab & "50" & vbTab & "1"))
+        Assert.That(rows, Has.Exactly(1).Contains(vbTab & "AMOXYCILLIN 250 CAP" & vbTab & vbTab & "52" & vbTab))
+    End Sub
+
+    ' Birth and important days (r4.sql) within 30 days from the period's start; the age depends on today, so it is not asserted.
+    <Test>
+    Public Sub PartyBirthDateAndImportantDateReport()
+        Dim rows = Cells(RunEntryOn("r4", "As_PartyBirthDateAndImportantDateReport_040611_MAIN", Year, Pick("IN 30 DAYS FROM 01/04/24")))
+        Assert.That(rows, Has.Some.Matches("^03/04\t\t\d+\tCITY MEDICALS\t.*\tKOCHI\tKERALA\t.*\t03/04/80\t$"))
+        Assert.That(rows, Has.Some.Matches("^\t20/04\t\d*\tSUN AGENCIES\t.*\t20/04/15$"))
+    End Sub
+
+    ' The salesman in service (r4.sql) in April 2025: his load less his sale, product by product.
+    <Test>
+    Public Sub ProductChallan()
+        Dim rows = Cells(RunEntryOn("r4", "ProductChallan_MAIN", Period(#4/1/2025#, #4/30/2025#), Pick("ANIL MENON")))
+        Assert.That(rows, Has.Some.EqualTo("PARACETAMOL 500 TAB" & vbTab & "18" & vbTab & vbTab & vbTab))
+        Assert.That(rows, Has.Some.EqualTo("COUGH SYRUP 100ML" & vbTab & "10" & vbTab & vbTab & vbTab))
+    End Sub
+
+    ' Road challan of the same salesman: issued 60, sold 42 (boxes-units), sale amount 840.
+    <Test>
+    Public Sub ProductLedgerBySalesManTime()
+        Dim rows = Cells(RunEntryOn("r4", "ProductLedgerBySalesMan_Time_Main_Original", Period(#4/1/2025#, #4/30/2025#), Pick("ANIL MENON"), Pick()))
+        Assert.That(rows, Has.Some.StartsWith("PARACETAMOL 500 TAB" & vbTab & "840.00" & vbTab & "0-60" & vbTab & "0-18" & vbTab & "0-42" & vbTab & "0-18" & vbTab & "25.00"))
+        Assert.That(rows, Has.Some.StartsWith("TOTAL : " & vbTab & "840.00"))
+    End Sub
+
+    ' Debit note 4001 (r4.sql, April 2025) returned to BETA PHARMA.
+    <Test>
+    Public Sub ProductWiseReturnSupplier()
+        Dim rows = Cells(RunEntryOn("r4", "NK_PRODUCT_WISE_RETURN_SUPPLIER_MAIN", Period(#4/1/2025#, #4/30/2025#), Pick()))
+        Assert.That(rows, Has.Some.EqualTo(vbTab & "BETA PHARMA" & New String(CChar(vbTab), 6)))
+        Assert.That(rows, Has.Some.EqualTo("3" & vbTab & "COUGH SYRUP 100ML" & vbTab & "5" & vbTab & "0.00" & vbTab & "0" & vbTab & "5.00" & vbTab & "0" & vbTab & "5"))
+        Assert.That(rows, Has.Some.EqualTo("4" & vbTab & "VITAMIN C TAB" & vbTab & vbTab & "3" & vbTab & "0" & vbTab & "3.00" & vbTab & "0" & vbTab & "3"))
+    End Sub
+
+    ' Both debit note registers group the same note by kind; the price difference line is left out.
+    <TestCase("AS_ProductWiseDebitNoteRegister_090311_MAIN", "G TOTAL : 1")>
+    <TestCase("AS_ProductWiseDebitNoteRegister_090311_MAIN_G140318", "GRAND TOTAL : 1")>
+    Public Sub ProductWiseDebitNoteRegister(ByVal routine As String, ByVal total As String)
+        Dim rows = Cells(RunEntryOn("r4", routine, Period(#4/1/2025#, #4/30/2025#), Pick(), Pick()))
+        Assert.That(rows, Has.Some.EqualTo("VITAMIN C TAB" & vbTab & "P004" & vbTab & "V4A" & vbTab & "3" & vbTab & "0" & vbTab & "54.00"))
+        Assert.That(rows, Has.Some.EqualTo("COUGH SYRUP 100ML" & vbTab & "P003" & vbTab & "C3A" & vbTab & "5" & vbTab & "0" & vbTab & "140.00"))
+        Assert.That(rows, Has.Some.EqualTo(total & vbTab & vbTab & vbTab & "8" & vbTab & "0" & vbTab & "194.00"))
+    End Sub
+
+    ' Production 4001 under plan PLAN-4001 (r4.sql, April 2025); the two versions of each report take the same path.
+    <TestCase("ProcessingReportDateWise_MAIN")>
+    <TestCase("ProcessingReportDateWise_MAIN_g190318")>
+    Public Sub ProcessingReportDateWise(ByVal routine As String)
+        Dim rows = Cells(RunEntryOn("r4", routine, Period(#4/1/2025#, #4/30/2025#), Pick()))
+        Assert.That(rows, Has.Some.Matches("^PRC-4001\t08/04/25\t\tB4001\t04/2025\t.*\t0\t\t20\tTEST BATCH\t$"))
+        Assert.That(rows, Has.Some.StartsWith("Total-1"))
+    End Sub
+
+    <TestCase("ProcessingReportDateWiseProduct_MAIN")>
+    <TestCase("ProcessingReportDateWiseProduct_MAIN_g170318")>
+    Public Sub ProcessingReportDateWiseProduct(ByVal routine As String)
+        Dim rows = Cells(RunEntryOn("r4", routine, Period(#4/1/2025#, #4/30/2025#), Pick("PLAN-4001")))
+        Assert.That(rows, Has.Some.EqualTo("3" & vbTab & "COUGH SYRUP 100ML" & vbTab & "10" & vbTab))
+        Assert.That(rows, Has.Some.EqualTo("5" & vbTab & "ANTACID GEL 200ML" & vbTab & vbTab & "20"))
+    End Sub
+
+    ' Two-month cycles (the dialog's default): each party's sale quantity per cycle.
+    <Test>
+    Public Sub PartyWiseQtyWiseSaleReport()
+        Dim rows = Cells(RunEntry("SK_PartyWiseQtyWiseSaleReport_MAIN", Year, Pick()))
+        Assert.That(rows, Has.Some.EqualTo("CITY MEDICALS" & vbTab & "KOCHI" & vbTab & "150" & vbTab & "70" & vbTab & "80" & vbTab & "0" & vbTab & "0" & vbTab & "0" & vbTab & "0"))
+        Assert.That(rows, Has.Some.EqualTo("SUN AGENCIES" & vbTab & "MADURAI" & vbTab & "40" & vbTab & "0" & vbTab & "40" & vbTab & "0" & vbTab & "0" & vbTab & "0" & vbTab & "0"))
+        Assert.That(rows, Has.Some.EqualTo("G TOTAL : " & vbTab & vbTab & "310" & vbTab & "190" & vbTab & "120" & vbTab & "0" & vbTab & "0" & vbTab & "0" & vbTab & "0"))
+    End Sub
+
+    ' --- Branches these reports rest on ---
+
+    ' No salesman ticked: the code's own message box (Mono draws its text, so only the box is seen), and no report.
+    <Test>
+    Public Sub ProductChallanNoSalesman()
+        Dim rows = Cells(RunEntryOn("r4", "ProductChallan_MAIN", Period(#4/1/2025#, #4/30/2025#), Pick()))
+        Assert.That(Messages, Has.Count.EqualTo(1))
+        Assert.That(rows, Has.None.Contains("PARACETAMOL"))
+    End Sub
+
+    ' Birth days only, in 7 days: the important day on 20 April is left out.
+    <Test>
+    Public Sub PartyBirthDateOnlyInSevenDays()
+        Dim rows = Cells(RunEntryOn("r4", "As_PartyBirthDateAndImportantDateReport_040611_MAIN", Year, Pick("BIRTH DATE", "IN 7 DAYS FROM 01/04/24")))
+        Assert.That(rows, Has.Some.Contains(vbTab & "CITY MEDICALS" & vbTab))
+        Assert.That(rows, Has.None.Contains("SUN AGENCIES"))
+    End Sub
+
+    ' Bills of one salesman only: his subtotal, and no grand total.
+    <Test>
+    Public Sub PrepairReportOneSalesman()
+        Dim rows = Cells(RunEntry("AS_PrepairReport_041211", Year, Pick("SUNIL DAS")))
+        Assert.That(rows, Has.None.Contains("RAVI KUMAR").And.None.Contains("GRAND TOTAL"))
+        Assert.That(rows, Has.Some.StartsWith("SM TOTAL : 2" & vbTab & vbTab & vbTab & vbTab & "3260.00"))
+    End Sub
+
+    ' Cancelling the period asked by an Args_ function: the entry is not called and the grid stays empty.
+    <Test>
+    Public Sub ArgsPeriodCancelled()
+        Dim report = RunEntry("Sk_PartyProdCreditRegister_NOV2009_g25022019", Cancel())
+        Assert.That(Cells(report), Has.All.Matches("^\s*$"))
+        Assert.That(Messages, [Is].Empty)
+    End Sub
+
+    ' One party ticked in the selection list: that party alone, with its total and no grand total.
+    <Test>
+    Public Sub PartySummaryOneParty()
+        Dim rows = Cells(RunEntry("SK_PartySummaryReport_Main", Year, Pick("NEW HEALTH STORES")))
+        Assert.That(rows, Has.Some.EqualTo("NEW HEALTH STORES" & vbTab & vbTab & vbTab & vbTab & vbTab))
+        Assert.That(rows, Has.None.Contains("CITY MEDICALS").And.None.Contains("GRAND TOTAL"))
+        Assert.That(rows, Has.Some.EqualTo("TOTAL : " & vbTab & vbTab & "1400.00" & vbTab & "0.00" & vbTab & "0.00" & vbTab & "1400.00"))
+    End Sub
+
+    ' Cancelling the selection dialog ends the entry quietly, before the report.
+    <Test>
+    Public Sub PartySummaryCancelled()
+        Dim report = RunEntry("SK_PartySummaryReport_Main", Year, Cancel())
+        Assert.That(Messages, [Is].Empty)
+        Assert.That(Cells(report), Has.None.Contains("TOTAL"))
+    End Sub
+
+    ' COMPANY / PARTY chosen: the second dialog lists companies first, and the grid turns round.
+    <Test>
+    Public Sub PartyCompReportCompanyFirst()
+        Dim rows = Cells(RunEntry("SK_PartyCompReport_Main", Year, Pick("COMPANY / PARTY"), Pick("BETA PHARMA")))
+        Assert.That(rows, Has.Some.StartsWith("BETA PHARMA" & vbTab))
+        Assert.That(rows, Has.None.StartsWith("ALPHA LABS"))
+    End Sub
+End Class

@@ -1,0 +1,293 @@
+' Blocks W3, W6, W7, W8 (issues 9, 12, 13, 14): Form11Registers' registers, the godown, stock
+' ledger and transfer reports, the sales registers and HSN/GST/extract reports, and the other
+' reports, run from the MIS Reports menu on the seed (plus tests/data/extra/w3678.sql).
+<TestFixture, Apartment(Threading.ApartmentState.STA)>
+Public Class W3678Tests
+    Private ReadOnly Year As Action(Of Form) = Period(#4/1/2024#, #3/31/2025#)
+    Private Const T As String = vbTab
+
+    ' In each list holding one of the names, ticks those rows and unticks the rest; then OK.
+    Private Function Pick(ByVal ParamArray names() As String) As Action(Of Form)
+        Return Sub(f As Form)
+                   Dim dlg As SK_FrmCuspartyForm = DirectCast(f, SK_FrmCuspartyForm)
+                   For Each grid In {dlg.MSHFlexGrid1, dlg.MSHFlexGrid2, dlg.MSHFlexGrid3, dlg.MSHFlexGrid4}
+                       If grid.get_Cols() < 3 Then Continue For
+                       Dim rows = Enumerable.Range(1, grid.Rows - 1)
+                       If Not rows.Any(Function(r) names.Contains(grid.get_TextMatrix(r, 2).Trim())) Then Continue For
+                       For Each r In rows
+                           grid.set_TextMatrix(r, 1, If(names.Contains(grid.get_TextMatrix(r, 2).Trim()), "1", "0"))
+                       Next
+                   Next
+                   dlg.cmdOK.PerformClick()
+               End Sub
+    End Function
+
+    Private Function Run(ByVal data As String, ByVal routine As String, ByVal ParamArray answers() As Action(Of Form)) As List(Of String)
+        Dim rows = Cells(RunEntryOn(data, routine, answers))
+        Console.Error.WriteLine(routine & ":" & vbLf & String.Join(vbLf, rows))
+        Return rows
+    End Function
+
+    Private Shared Function Row(ByVal ParamArray cells() As String) As String
+        Return String.Join(T, cells)
+    End Function
+
+    ' ---- W3: the registers Form11Registers offers ----
+
+    ' SALE MONTHLY (ticked at the start): bills and net amount month by month.
+    <Test>
+    Public Sub Form11SaleRegister()
+        Dim rows = Run(Nothing, "Form11Registers", Pick(), Year, Pick())
+        Assert.That(rows, Has.Some.EqualTo(Row("May 2024", "3", "5080.00")))
+        Assert.That(rows, Has.Some.EqualTo(Row("Jun 2024", "2", "4360.00")))
+        Assert.That(rows, Has.Some.EqualTo(Row("Total", "", "9440.00")))
+    End Sub
+
+    ' PURCHASE MONTHLY joins the purchase register: both seeded purchases, 13000 in all.
+    <Test>
+    Public Sub Form11PurchaseRegister()
+        Dim rows = Run(Nothing, "Form11Registers", Pick("PURCHASE MONTHLY"), Year, Pick())
+        Assert.That(rows, Has.Some.StartsWith(Row("PUR-AL/101", "01/05/24", "1", "02/05/24", "ALPHA LABS")))
+        Assert.That(rows, Has.Some.Contains("TOTAL : 2").And.EndsWith("13000.00"))
+    End Sub
+
+    ' CREDIT NOTE BILL: the credit note of June (posted, any adjustment).
+    <Test>
+    Public Sub Form11CreditNoteRegister()
+        Dim rows = Run(Nothing, "Form11Registers", Pick("CREDIT NOTE BILL"), Year, Pick(), Pick("POSTED"))
+        Assert.That(rows, Has.Some.EqualTo(Row("Jun 2024", "1", "180.00")))
+        Assert.That(rows, Has.Some.EqualTo(Row("Total", "", "180.00")))
+    End Sub
+
+    ' DAILY: the cash book; the cash receipt of 10 June with its day total and the balance.
+    <Test>
+    Public Sub Form11CashDaybook()
+        Dim rows = Run(Nothing, "Form11Registers", Pick("DAILY"), Year)
+        Assert.That(rows, Has.Some.EqualTo(Row("", "", "OPENING BALANCE", "", "", "", "0.00")))
+        Assert.That(rows, Has.Some.EqualTo(Row("10/06/2024", "MRT-1", "CITY MEDICALS", "CASH RECEIVED", "1000.00", "0.00", "1000.00")))
+        Assert.That(rows, Has.Some.EqualTo(Row("TOTAL", "", "", "", "1000.00", "0.00", "1000.00")))
+    End Sub
+
+    ' COMPANY WISE SALE: the bills grouped by maker, with company and grand totals.
+    <Test>
+    Public Sub Form11CompanyWiseSaleRegister()
+        Dim rows = Run(Nothing, "Form11Registers", Pick("COMPANY WISE SALE"), Year, Pick())
+        Assert.That(rows, Has.Some.EqualTo(Row("06/05/2024", "1001", "CITY MEDICALS", "70.00", "5.00", "2000.00")))
+        Assert.That(rows, Has.Some.EqualTo(Row("TOTAL : GAMMA HEALTH", "", "", "15.00", "0.00", "960.00")))
+        Assert.That(rows, Has.Some.EqualTo(Row("GRAND TOTAL", "", "", "310.00", "7.00", "9440.00")))
+    End Sub
+
+    ' DATE WISE STOCK SUMMARY: purchases and sales (free included) per day and product.
+    <Test>
+    Public Sub Form11StockDetailProductDateWise()
+        Dim rows = Run(Nothing, "Form11Registers", Pick("DATE WISE STOCK SUMMARY"), Year, Pick())
+        Assert.That(rows, Has.Some.EqualTo(Row("06/05/2024", "PARACETAMOL 500 TAB", "0.00", "55.00", "0.00", "-55.00")))
+        Assert.That(rows, Has.Some.EqualTo(Row("Total", "", "550.00", "317.00", "0.00", "233.00")))
+    End Sub
+
+    ' The register picker cancelled: no report.
+    <Test>
+    Public Sub Form11Cancelled()
+        Dim rows = Run(Nothing, "Form11Registers", Cancel())
+        Assert.That(rows.All(Function(r) r.Trim(ChrW(9)) = ""))
+    End Sub
+
+    ' ---- W6: godown, stock ledger, transfer and replacement ----
+
+    ' Batch-wise stock of every godown: PARACETAMOL 100 + 200 - 145 = 155.
+    <Test>
+    Public Sub GodownWiseStock()
+        Dim rows = Run(Nothing, "RG_GodownWiseStock", Year, Pick())
+        Assert.That(rows, Has.Some.EqualTo(Row("MAIN", "ALPHA LABS", "PARACETAMOL 500 TAB", "P1A", "155.00")))
+        Assert.That(rows, Has.Some.EqualTo(Row("Total", "", "", "", "740.00")))
+    End Sub
+
+    ' Both ledger variants: opening, purchase, sales with the running balance, and the closing.
+    <TestCase("StockLedgerProductGodown_Main")>
+    <TestCase("StockLedgerProductGodown_Main_g170318")>
+    Public Sub StockLedgerProductGodown(ByVal routine As String)
+        Dim rows = Run("w3678", routine, Year, Pick("PARACETAMOL 500 TAB", "SURGICAL GLOVES", "MAIN"))
+        Assert.That(rows, Has.Some.EqualTo(Row("02/05/2024", "PURCHASE", "AL/101", "ALPHA LABS", "200.00", "0.00", "300.00")))
+        Assert.That(rows, Has.Some.EqualTo(Row("CLOSING", "", "", "", "200.00", "145.00", "155.00")))
+        Assert.That(rows, Has.Some.EqualTo(Row("25/06/2024", "SALE", "36001", "LIFE CARE PHARMACY", "0.00", "12.00", "38.00")))
+    End Sub
+
+    ' No godown ticked: the ledger ends without a report.
+    <Test>
+    Public Sub StockLedgerNoGodown()
+        Dim rows = Run(Nothing, "StockLedgerProductGodown_Main", Year, Pick("PARACETAMOL 500 TAB"))
+        Assert.That(rows.All(Function(r) r.Trim(ChrW(9)) = ""))
+    End Sub
+
+    <Test>
+    Public Sub StockTransferReport()
+        Dim rows = Run("w3678", "StockTransferReport_MAIN", Year)
+        Assert.That(rows, Has.Some.EqualTo(Row("22/06/2024", "36001", "MAIN", "BRANCH", "PARACETAMOL 500 TAB", "P1A", "20.00")))
+        Assert.That(rows, Has.Some.EqualTo(Row("Total", "", "", "", "", "", "20.00")))
+    End Sub
+
+    <Test>
+    Public Sub ProdwiseReplaceOutRegister()
+        Dim rows = Run("w3678", "ProdwiseROutRegister_main", Year, Pick())
+        Assert.That(rows, Has.Some.EqualTo(Row("1", "PARACETAMOL 500 TAB", "3", "0", "60.00")))
+        Assert.That(rows, Has.Some.EqualTo(Row("", "Total : 1", "", "", "60.00")))
+    End Sub
+
+    <Test>
+    Public Sub ReplacementStockLedger()
+        Dim rows = Run("w3678", "NK_ReplacementStockLedger_main", Year, Pick())
+        Assert.That(rows, Has.Some.StartsWith(Row("PARACETAMOL 500 TAB", "10x10", "0", "0.00", "0", "0.00", "3", "60.00", "-3", "-60.00")))
+        Assert.That(rows, Has.Some.StartsWith(Row("TOTAL-2", "", "0.00")))
+    End Sub
+
+    ' All SOPC, company-wise: stock, sales and collections per maker.
+    <Test>
+    Public Sub StockReportDetail()
+        Dim rows = Run(Nothing, "SK_StockReportDetail_Main", Year, Pick())
+        Assert.That(rows, Has.Some.StartsWith(Row("TOTAL SALES", "9440.00")))
+        Assert.That(rows, Has.Some.StartsWith(Row("GAMMA HEALTH", "100.0", "5000.00")))
+    End Sub
+
+    ' The period cancelled: no report.
+    <Test>
+    Public Sub GodownPeriodCancelled()
+        Dim rows = Run(Nothing, "StockTransferReport_MAIN", Cancel())
+        Assert.That(rows.All(Function(r) r.Trim(ChrW(9)) = ""))
+    End Sub
+
+    ' ---- W7: sales registers, HSN/GST and extract ----
+
+    ' Sale HSN summary: the seed's bill lines carry tax plan "0", which no tax plan names, so the
+    ' report says no transaction exists and writes no rows.
+    <Test>
+    Public Sub CommodityWiseSaleNoTransaction()
+        Dim report = RunEntry("RG_CommodityWiseSale_Main", Year, Pick())
+        Assert.That(Messages, Has.Count.EqualTo(1))
+        Assert.That(Cells(report).All(Function(r) r.Trim(ChrW(9)) = ""))
+    End Sub
+
+    ' Products of group PHYSICAL: SURGICAL GLOVES 50 opening, 12 issued (10 sold, 2 replaced).
+    <Test>
+    Public Sub ExtractRegisterOriginal()
+        Dim rows = Run("w3678", "MR_ExtractRegister_Main_Original", Year, Pick())
+        Assert.That(rows, Has.Some.EqualTo(Row("SURGICAL GLOVES", "50.00", "0.00", "12.00", "38.00")))
+        Assert.That(rows, Has.Some.EqualTo(Row("TOTAL", "50.00", "0.00", "12.00", "38.00")))
+    End Sub
+
+    ' Both GST entries reach the sale-based tax report; the seed has no GST tax plans.
+    <TestCase("MR_GstInputOutput_Main")>
+    <TestCase("MR_GstInputOutput_Main_SingleYear")>
+    Public Sub GstInputOutput(ByVal routine As String)
+        Dim rows = Run(Nothing, routine, Year, Pick())
+        Assert.That(rows(0), [Is].EqualTo(Row("GST A/C", "PURCHASE AMT", "GST TAX", "PUR AMT+TAX", "PROFIT1% WITHOUT GST")))
+        Assert.That(rows, Has.Some.EqualTo(Row("", "PURCHASE ON SALE BASIS", "", "", "")))
+    End Sub
+
+    ' Every sale line with its HSN column, bill by bill; quantity, free and amount totalled.
+    <Test>
+    Public Sub HSNBillCopyDateWise()
+        Dim rows = Run(Nothing, "RG_HSNBillCopyDateWise_Main", Year, Pick())
+        Assert.That(rows, Has.Some.EqualTo(Row("06/05/2024", "SALE", "1001", "CITY MEDICALS", "", "PARACETAMOL 500 TAB", "50.00", "5.00", "1000.00", "0", "0.00")))
+        Assert.That(rows, Has.Some.EqualTo(Row("Total", "", "", "", "", "", "310.00", "7.00", "9440.00", "", "0.00")))
+    End Sub
+
+    ' The open year's file alone (no other company ticked), registered and unregistered parties.
+    <Test>
+    Public Sub SalesRegisterParty()
+        Dim rows = Run("w3678", "MR_SalesRegisterParty_main", Year, Pick(), Pick("Registered", "Un Registered"))
+        Assert.That(rows, Has.Some.StartsWith(Row("LIFE CARE PHARMACY", "MARINE DRIVE", "KOCHI", "KOCHI", "", "0.00", "", "1980.00")))
+        Assert.That(rows, Has.Some.StartsWith(Row("TOTAL", "", "", "", "", "0.00", "", "9740.00")))
+    End Sub
+
+    ' With no company file listed the comparative register says there is no data.
+    <Test>
+    Public Sub SalesRegisterRNoData()
+        Dim report = RunEntry("MR_SalesRegisterR_Main", Year)
+        Assert.That(Messages, Has.Count.EqualTo(1))
+        Assert.That(Cells(report).All(Function(r) r.Trim(ChrW(9)) = ""))
+    End Sub
+
+    ' Bill series 1 ticked, but no tax plan to pick: the detail register ends without a report.
+    <Test>
+    Public Sub SalesRegisterPartyDetailNoTaxPlan()
+        Dim rows = Run("w3678", "SalesRegisterPartyDetail_Main", Year, Pick("1"), Pick())
+        Assert.That(rows.All(Function(r) r.Trim(ChrW(9)) = ""))
+    End Sub
+
+    ' ---- W8: other reports ----
+
+    ' Master ledger 36001: its two parties' unpaid bills, all older than 90 days on 31/03/25.
+    <Test>
+    Public Sub AgeOutMasterParty()
+        Dim rows = Run("w3678", "NK_AgeOutMASTERParty_MAIN", Year, Pick())
+        Assert.That(rows, Has.Some.EqualTo(Row("36001", "CITY MEDICALS", "KOCHI", "3500.00", "0.00", "0.00", "0.00", "3500.00")))
+        Assert.That(rows, Has.Some.EqualTo(Row("TOTAL", "", "", "5480.00", "0.00", "0.00", "0.00", "5480.00")))
+    End Sub
+
+    <Test>
+    Public Sub CompanyProfitReport()
+        Dim rows = Run(Nothing, "SK_CompanyProfitReport_MAIN", Year, Pick())
+        Assert.That(rows, Has.Some.EqualTo(Row("06/05/2024", "PARACETAMOL 500 TAB", "50.00", "1000.00", "750.00", "250.00")))
+        Assert.That(rows, Has.Some.EqualTo(Row("TOTAL : BETA PHARMA", "", "105.00", "3180.00", "2440.00", "740.00")))
+        Assert.That(rows, Has.Some.EqualTo(Row("GRAND TOTAL", "", "310.00", "9440.00", "7290.00", "2150.00")))
+    End Sub
+
+    ' Batch purchase rates that differ: the seed has one rate a batch, so only the heading.
+    <Test>
+    Public Sub MainWithDetailCompare()
+        Dim report = RunEntry("Sk_MainWithDetailCompare_main_g170318", Year, Pick())
+        Assert.That(report.Label3.Text, [Is].EqualTo("BATCH WISE PURCHASE RATE DIFFERENCE"))
+        Assert.That(Cells(report)(0), [Is].EqualTo(Row("INV NO", "INV DATE", "PRODUCT NAME", "BATCH NO", "PUR RATE(P)")))
+    End Sub
+
+    ' The open year (company list) month by month per state: sale, collection and credit.
+    <Test>
+    Public Sub MultiYearSaleStateMonthly()
+        Dim rows = Run("w3678", "SK_MultiYearSaleStateMonthly_090210_Main", Pick(), Year, Pick())
+        Assert.That(rows, Has.Some.StartsWith(Row("KERALA", "2024-25", "SALE", "0.00", "3680.00", "2800.00")).And.EndsWith("6480.00"))
+        Assert.That(rows, Has.Some.StartsWith(Row("TAMIL NADU", "2024-25", "COLLECTION", "0.00", "0.00", "1400.00")).And.EndsWith("1400.00"))
+    End Sub
+
+    <Test>
+    Public Sub SaleReportCompHqrPartyDetail()
+        Dim rows = Run(Nothing, "SK_SaleReportCompHqrPartyDetail_MAIN", Year, Pick())
+        Assert.That(rows, Has.Some.EqualTo(Row("CITY MEDICALS", "4500.00", "0.00", "0.00", "4500.00")))
+        Assert.That(rows, Has.Some.EqualTo(Row("G TOTAL : ", "5300.00", "3180.00", "960.00", "9440.00")))
+    End Sub
+
+    <Test>
+    Public Sub SdRsMonthwiseSrRsVol()
+        Dim rows = Run(Nothing, "nk_SD_RS_MONTHWISE_SRRSVOL_Main", Year, Pick())
+        Assert.That(rows, Has.Some.EqualTo(Row("Jun 2024", "80.00", "5.00", "75.00", "2320.00")))
+        Assert.That(rows, Has.Some.EqualTo(Row("GRAND TOTAL", "310.00", "5.00", "305.00", "9260.00")))
+    End Sub
+
+    <Test>
+    Public Sub SPProductwise()
+        Dim rows = Run(Nothing, "MR_SPProdcutwise_Main", Year, Pick())
+        Assert.That(rows, Has.Some.EqualTo(Row("PARACETAMOL 500 TAB", "100.00", "5.00", "10.50", "2000.00")))
+        Assert.That(rows, Has.Some.EqualTo(Row("GRAND TOTAL", "310.00", "7.00", "36.70", "9440.00")))
+    End Sub
+
+    <Test>
+    Public Sub StatReportDatewise()
+        Dim rows = Run(Nothing, "SK_StatReportDatewise_main_g210318", Year)
+        Assert.That(rows, Has.Some.EqualTo(Row("SALE", "5", "18/06/24", "5")))
+        Assert.That(rows, Has.Some.EqualTo(Row("CREDIT", "1", "12/06/24", "1")))
+    End Sub
+
+    <Test>
+    Public Sub SupplierProductByPurchaseMulti()
+        Dim rows = Run(Nothing, "SupplierProductByPurchaseMULTI_Main", Year, Pick())
+        Assert.That(rows, Has.Some.EqualTo(Row("ALPHA LABS", "PARACETAMOL 500 TAB", "200.00", "0.00", "3000.00")))
+        Assert.That(rows, Has.Some.EqualTo(Row("TOTAL", "", "550.00", "0.00", "13000.00")))
+    End Sub
+
+    ' A cancelled selection ends these reports with no grid written.
+    <TestCase("SK_CompanyProfitReport_MAIN")>
+    <TestCase("RG_HSNBillCopyDateWise_Main")>
+    Public Sub SelectionCancelled(ByVal routine As String)
+        Dim rows = Run(Nothing, routine, Year, Cancel())
+        Assert.That(rows.All(Function(r) r.Trim(ChrW(9)) = ""))
+    End Sub
+End Class
