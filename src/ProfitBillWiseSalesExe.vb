@@ -15,17 +15,19 @@ Partial Public Class EvneVex
         Sk_ModCusparty.SK_FrmCusparty.Close()
         If Trim(AGN_broker_SMAN & "") = "" Then AGN_broker_SMAN = "0"
         Dim q As String = "", t As String, d As String
+        Dim vals As New List(Of Object)
         For Each t In New String() {"sale", "transferout"}
             If (t = "sale" And sl) Or (t = "transferout" And tr) Then
                 d = t & "detail"
                 If q <> "" Then q = q & " UNION ALL "
-                q = q & "SELECT " & t & ".invno As invno, " & t & ".invdate As invdate, party.pname As party, " & d & ".quantity*" & d & ".rate-" & d & ".discount As saleamt, (" & d & ".quantity+" & d & ".freequantity)*(SELECT Max(stock.netrate) FROM stock WHERE stock.pno1 = " & d & ".pno1 And stock.batchno = " & d & ".batchno) As cost FROM (" & t & " INNER JOIN " & d & " ON " & t & ".invno = " & d & ".invno) LEFT JOIN party ON " & t & ".pcode = party.pcode WHERE " & t & ".salespersonno = " & Val(AGN_broker_SMAN) & " And " & t & ".invdate Between #" & J & "# And #" & K & "#"
+                q = q & "SELECT " & t & ".invno As invno, " & t & ".invdate As invdate, party.pname As party, " & d & ".quantity*" & d & ".rate-" & d & ".discount As saleamt, (" & d & ".quantity+" & d & ".freequantity)*(SELECT Max(stock.netrate) FROM stock WHERE stock.pno1 = " & d & ".pno1 And stock.batchno = " & d & ".batchno) As cost FROM (" & t & " INNER JOIN " & d & " ON " & t & ".invno = " & d & ".invno) LEFT JOIN party ON " & t & ".pcode = party.pcode WHERE " & t & ".salespersonno = ? And " & t & ".invdate Between ? And ?"
+                vals.Add(CLng(Val(AGN_broker_SMAN))) : vals.Add(Rpt_MDY(J)) : vals.Add(Rpt_MDY(K))
             End If
         Next
         Dim rs As New ADODB.Recordset
-        rs.Open(q & " ORDER BY invdate, invno", cn, ADODB.CursorTypeEnum.adOpenStatic)
+        rs.Open(Rpt_CmdT(cn, q & " ORDER BY invdate, invno", vals.ToArray()))
         Dim sm As New ADODB.Recordset
-        sm.Open("select pname from party where pcode = " & Val(AGN_broker_SMAN), cn, ADODB.CursorTypeEnum.adOpenStatic)
+        sm.Open(Rpt_CmdT(cn, "select pname from party where pcode = ?", CLng(Val(AGN_broker_SMAN))))
         Dim h() As String = {"BILL NO", "DATE", "PARTY", "SALE AMT", "COST", "PROFIT", "PROFIT %"}
         Dim w() As Integer = {1500, 1100, 3500, 1400, 1400, 1400, 1000}
         Dim c, r As Integer

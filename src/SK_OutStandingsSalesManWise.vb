@@ -10,10 +10,11 @@ Partial Public Class EvneVex
         cn.Open(constring)
         ' table, bill no, bill date, amount, detail join, date condition
         Dim src(,) As String = {{"Openingbalance", "Openingbalance.no1", "Openingbalance.[date]", "Openingbalance.dramount", "", "Openingbalance.Type = 'Distribution'"},
-            {"sale", "sale.invno", "sale.invdate", "sale.gross", "", "sale.invdate Between #" & sfromdate & "# And #" & stoDate & "#"},
-            {"Transferout", "Transferout.invno", "Transferout.invdate", "Transferout.gross", "", "Transferout.invdate Between #" & sfromdate & "# And #" & stoDate & "#"},
-            {"journal", "journal.mno", "journal.mdate", "journaldetail.dramount", " INNER JOIN journaldetail ON journal.mno = journaldetail.mno", "journal.mdate Between #" & sfromdate & "# And #" & stoDate & "#"}}
+            {"sale", "sale.invno", "sale.invdate", "sale.gross", "", "sale.invdate Between ? And ?"},
+            {"Transferout", "Transferout.invno", "Transferout.invdate", "Transferout.gross", "", "Transferout.invdate Between ? And ?"},
+            {"journal", "journal.mno", "journal.mdate", "journaldetail.dramount", " INNER JOIN journaldetail ON journal.mno = journaldetail.mno", "journal.mdate Between ? And ?"}}
         Dim query As String = ""
+        Dim vals As New List(Of Object)
         Dim t, p As String
         Dim i As Integer
         For i = 0 To 3
@@ -21,13 +22,14 @@ Partial Public Class EvneVex
             t = src(i, 0)
             p = If(i = 3, "journaldetail.paid", t & ".paid")
             If query <> "" Then query = query & " UNION ALL "
-            query = query & "SELECT party.pname" & If(vbrkpg = 1, " & ' / ' & iif(district.districtname Is Null, '', district.districtname)", "") & " As Salesman, " & src(i, 1) & " As billno, " & src(i, 2) & " As billdate, party_1.pname As Party, " & src(i, 3) & " As billamt, " & p & " As paidamt, " & src(i, 3) & "-" & p & " As balance FROM ((" & If(i = 3, "(" & t & src(i, 4) & ")", t) & " LEFT JOIN party AS party_1 ON " & If(i = 3, "journaldetail", t) & ".pcode = party_1.pcode) LEFT JOIN party ON " & t & ".Salespersonno = party.pcode) LEFT JOIN district ON party_1.partydistrict = district.districtno WHERE Ltrim(rtrim(Party.Pname)) In (" & vcus & ") And " & src(i, 3) & " > " & p & " And " & src(i, 5)
-            If Trim(vpro) <> "" Then query = query & " And district.districtname In (" & vpro & ")"
-            If ICusbill = 5 And Trim(vproduct) <> "" Then query = query & " And (" & Replace(vproduct, "Cinvno", src(i, 1)) & ")"
-            If ifoot = 1 And Trim(vcust) <> "" Then query = query & " And party_1.pcode In (" & vcust & ")"
+            query = query & "SELECT party.pname" & If(vbrkpg = 1, " & ' / ' & iif(district.districtname Is Null, '', district.districtname)", "") & " As Salesman, " & src(i, 1) & " As billno, " & src(i, 2) & " As billdate, party_1.pname As Party, " & src(i, 3) & " As billamt, " & p & " As paidamt, " & src(i, 3) & "-" & p & " As balance FROM ((" & If(i = 3, "(" & t & src(i, 4) & ")", t) & " LEFT JOIN party AS party_1 ON " & If(i = 3, "journaldetail", t) & ".pcode = party_1.pcode) LEFT JOIN party ON " & t & ".Salespersonno = party.pcode) LEFT JOIN district ON party_1.partydistrict = district.districtno WHERE Ltrim(rtrim(Party.Pname)) In " & SkIn(vcus, vals) & " And " & src(i, 3) & " > " & p & " And " & src(i, 5)
+            If i > 0 Then vals.Add(Rpt_MDY(sfromdate)) : vals.Add(Rpt_MDY(stoDate))
+            If Trim(vpro) <> "" Then query = query & " And district.districtname In " & SkIn(vpro, vals)
+            If ICusbill = 5 And Trim(vproduct) <> "" Then query = query & " And " & Rpt_LikeAny(src(i, 1), Rpt_Likes(vproduct).Length) : vals.Add(Rpt_Likes(vproduct))
+            If ifoot = 1 And Trim(vcust) <> "" Then query = query & " And party_1.pcode In " & SkIn(vcust, vals)
         Next
         Dim rs As New ADODB.Recordset
-        rs.Open(query & If(vbonus = 1, " ORDER BY Salesman, Party, billdate", " ORDER BY Salesman, billdate, billno"), cn, ADODB.CursorTypeEnum.adOpenStatic)
+        rs.Open(Rpt_CmdT(cn, query & If(vbonus = 1, " ORDER BY Salesman, Party, billdate", " ORDER BY Salesman, billdate, billno"), vals.ToArray()))
         Dim h() As String = {"SALESMAN / BILL NO", "DATE", "PARTY", "BILL AMT", "PAID", "BALANCE"}
         SkFillGroupedGrid(myform, rs, h, New Integer() {2500, 1100, 3500, 1400, 1400, 1400}, 3, "|| Salesman Wise Outstandings ||", "Salesman Wise Outstandings From : " & Format(cdt1, "dd/MM/yyyy") & " To " & Format(cdt2, "dd/MM/yyyy"))
         rs.Close()

@@ -8,9 +8,10 @@ Partial Public Class EvneVex
         cn.Open(constring)
         Dim g As String = If(rettbylevel = 1, "party.pname", If(rettbylevel = 3, "iif(district.districtname Is Null, 'BLANK', district.districtname)", "'ALL PRODUCTS'"))
         If retchkgroupby1 = 1 Then g = "party_1.pname & ' / ' & " & g
-        Dim f As String = "party_1.pname In (" & retbywhat1 & ") And district.districtname In (" & retbywhat2 & ")" & If(Trim(retstring) = "", "", " And " & retstring)
+        Dim fv As New List(Of Object), vals As New List(Of Object)
+        Dim f As String = "party_1.pname In " & SkIn(retbywhat1, fv) & " And district.districtname In " & SkIn(retbywhat2, fv) & If(Trim(retstring) = "", "", " And " & retstring)
         Dim rs As New ADODB.Recordset
-        rs.Open(SkProdSaleSql(retchkby, g, f, strdt1, strdt2), cn, ADODB.CursorTypeEnum.adOpenStatic)
+        rs.Open(Rpt_CmdT(cn, SkProdSaleSql(retchkby, g, f, fv, strdt1, strdt2, vals), vals.ToArray()))
         SkFillGroupedGrid(myform, rs, New String() {If(rettbylevel = 1, "PARTY", If(rettbylevel = 3, "HQtr", "")) & " / LEVEL", "PRODUCT", "QTY", "FREE", "AMOUNT"}, New Integer() {3000, 3500, 1200, 1200, 1500}, 2, "|| SalesMan HQtr / Party / Product Wise Report ||", "SalesMan HQtr / Party / Product Wise Report From : " & Format(cdt1, "dd/MM/yyyy") & " To " & Format(cdt2, "dd/MM/yyyy"))
         rs.Close()
         cn.Close()

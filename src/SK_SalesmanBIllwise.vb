@@ -5,11 +5,17 @@ Partial Public Class EvneVex
         On Error Resume Next
         Dim cn As New ADODB.Connection
         cn.Open(constring)
-        Dim q1 As String = "SELECT party_1.pname & ' / ' & iif(district.districtname Is Null, '', district.districtname) As Salesman, sale.invno As invno, sale.invdate As invdate, party.pname As party, sale.gross As gross, sale.prodwisetax As tax, sale.total As total FROM ((sale LEFT JOIN party ON sale.pcode = party.pcode) LEFT JOIN district ON party.partydistrict = district.districtno) INNER JOIN party AS party_1 ON sale.salespersonno = party_1.pcode WHERE sale.salespersonno In (" & vouchertype & ") And party.partydistrict In (" & csround & ") And sale.invdate Between #" & cs & "# And #" & cs1 & "#"
-        Dim q2 As String = "SELECT party_1.pname & ' / ' & iif(district.districtname Is Null, '', district.districtname) As Salesman, transferout.invno As invno, transferout.invdate As invdate, party.pname As party, transferout.gross As gross, transferout.prodwisetax As tax, transferout.total As total FROM ((transferout LEFT JOIN party ON transferout.pcode = party.pcode) LEFT JOIN district ON party.partydistrict = district.districtno) INNER JOIN party AS party_1 ON transferout.salespersonno = party_1.pcode WHERE transferout.salespersonno In (" & vouchertype & ") And party.partydistrict In (" & csround & ") And transferout.invdate Between #" & cs & "# And #" & cs1 & "#"
-        Dim query As String = IIf(company = 1, q1, IIf(company = 2, q2, q1 & " UNION ALL " & q2))
+        Dim fv As New List(Of Object), vals As New List(Of Object)
+        Dim f As String = " WHERE {t}.salespersonno In " & SkIn(vouchertype, fv) & " And party.partydistrict In " & SkIn(csround, fv) & " And {t}.invdate Between ? And ?"
+        Dim query As String = "", t As String
+        For Each t In New String() {"sale", "transferout"}
+            If (t = "sale" And company = 2) Or (t = "transferout" And company = 1) Then Continue For
+            If query <> "" Then query = query & " UNION ALL "
+            query = query & Replace("SELECT party_1.pname & ' / ' & iif(district.districtname Is Null, '', district.districtname) As Salesman, {t}.invno As invno, {t}.invdate As invdate, party.pname As party, {t}.gross As gross, {t}.prodwisetax As tax, {t}.total As total FROM (({t} LEFT JOIN party ON {t}.pcode = party.pcode) LEFT JOIN district ON party.partydistrict = district.districtno) INNER JOIN party AS party_1 ON {t}.salespersonno = party_1.pcode" & f, "{t}", t)
+            vals.AddRange(fv) : vals.Add(Rpt_MDY(cs)) : vals.Add(Rpt_MDY(cs1))
+        Next
         Dim rs As New ADODB.Recordset
-        rs.Open(query & " ORDER BY Salesman, invdate, invno", cn, ADODB.CursorTypeEnum.adOpenStatic)
+        rs.Open(Rpt_CmdT(cn, query & " ORDER BY Salesman, invdate, invno", vals.ToArray()))
         Dim h() As String = {"SALESMAN / ROUTE / BILL NO", "DATE", "PARTY", "GROSS", "TAX", "BILL AMOUNT"}
         SkFillGroupedGrid(myform, rs, h, New Integer() {2500, 1100, 3500, 1400, 1200, 1500}, 3, "|| Sales Man / Route Wise Bill Report ||", "Sales Man / Route Wise Bill Report From : " & Format(cdt1, "dd/MM/yyyy") & " To " & Format(cdt2, "dd/MM/yyyy"))
         rs.Close()

@@ -5,11 +5,17 @@ Partial Public Class EvneVex
         On Error Resume Next
         Dim cn As New ADODB.Connection
         cn.Open(constring)
-        Dim q1 As String = "SELECT party_1.pname As Salesman, sale.invno As invno, sale.invdate As invdate, party.pname As party, sale.gross As gross, sale.prodwisetax As tax, sale.total As total FROM (sale LEFT JOIN party ON sale.pcode = party.pcode) INNER JOIN party AS party_1 ON sale.salespersonno = party_1.pcode WHERE sale.salespersonno In (" & selectedparty & ") And sale.invdate Between #" & date1 & "# And #" & date2 & "#"
-        Dim q2 As String = "SELECT party_1.pname As Salesman, transferout.invno As invno, transferout.invdate As invdate, party.pname As party, transferout.gross As gross, transferout.prodwisetax As tax, transferout.total As total FROM (transferout LEFT JOIN party ON transferout.pcode = party.pcode) INNER JOIN party AS party_1 ON transferout.salespersonno = party_1.pcode WHERE transferout.salespersonno In (" & selectedparty & ") And transferout.invdate Between #" & date1 & "# And #" & date2 & "#"
-        Dim query As String = IIf(onnumberofcheck = 1, q1, IIf(onnumberofcheck = 2, q2, q1 & " UNION ALL " & q2))
+        Dim fv As New List(Of Object), vals As New List(Of Object)
+        Dim f As String = " WHERE {t}.salespersonno In " & SkIn(selectedparty, fv) & " And {t}.invdate Between ? And ?"
+        Dim query As String = "", t As String
+        For Each t In New String() {"sale", "transferout"}
+            If (t = "sale" And onnumberofcheck = 2) Or (t = "transferout" And onnumberofcheck = 1) Then Continue For
+            If query <> "" Then query = query & " UNION ALL "
+            query = query & Replace("SELECT party_1.pname As Salesman, {t}.invno As invno, {t}.invdate As invdate, party.pname As party, {t}.gross As gross, {t}.prodwisetax As tax, {t}.total As total FROM ({t} LEFT JOIN party ON {t}.pcode = party.pcode) INNER JOIN party AS party_1 ON {t}.salespersonno = party_1.pcode" & f, "{t}", t)
+            vals.AddRange(fv) : vals.Add(Rpt_MDY(date1)) : vals.Add(Rpt_MDY(date2))
+        Next
         Dim rs As New ADODB.Recordset
-        rs.Open(query & " ORDER BY Salesman, invdate, invno", cn, ADODB.CursorTypeEnum.adOpenStatic)
+        rs.Open(Rpt_CmdT(cn, query & " ORDER BY Salesman, invdate, invno", vals.ToArray()))
         Dim h() As String = {"SALES EXEC / BILL NO", "DATE", "PARTY", "GROSS", "TAX", "BILL AMOUNT"}
         SkFillGroupedGrid(myform, rs, h, New Integer() {2500, 1100, 3500, 1400, 1200, 1500}, 3, "|| Bill Wise Sale By Sales Exec ||", "Bill Wise Sale By Sales Exec From : " & Format(cdt1, "dd/MM/yyyy") & " To " & Format(cdt2, "dd/MM/yyyy"))
         rs.Close()

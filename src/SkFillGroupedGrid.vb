@@ -83,14 +83,23 @@ Partial Public Class EvneVex
     ' Product sale lines of d1..d2 (MM/dd/yyyy) summed per grp, level and product: mode 1 = sale, 2 = transfer-out,
     ' 3 = both. grp and filt may name {t} (the bill table), party_1 (salesman), party (customer), district
     ' (customer's HQtr), party_2 (product company), ProdLevel4 and product; lab / prod give the two text columns.
-    Friend Function SkProdSaleSql(ByVal mode As Integer, ByVal grp As String, ByVal filt As String, ByVal d1 As String, ByVal d2 As String, Optional ByVal lab As String = "ProdLevel4.Sname", Optional ByVal prod As String = "product.pname") As String
+    ' filt's ? marks take the values fv; each part's values go into vals (for Rpt_CmdT).
+    Friend Function SkProdSaleSql(ByVal mode As Integer, ByVal grp As String, ByVal filt As String, ByVal fv As List(Of Object), ByVal d1 As String, ByVal d2 As String, ByVal vals As List(Of Object), Optional ByVal lab As String = "ProdLevel4.Sname", Optional ByVal prod As String = "product.pname") As String
         Dim u As String = ""
         Dim t As String
         For Each t In New String() {"sale", "transferout"}
             If (t = "sale" And mode = 2) Or (t = "transferout" And mode = 1) Then Continue For
             If u <> "" Then u = u & " UNION ALL "
-            u = u & Replace("SELECT " & grp & " As grp, " & lab & " As Label, " & prod & " As Product, {d}.quantity As qty, {d}.freequantity As free, {d}.quantity*{d}.rate-{d}.discount As amt FROM (((({t} INNER JOIN {d} ON {t}.invno = {d}.invno) LEFT JOIN party AS party_1 ON {t}.salespersonno = party_1.pcode) LEFT JOIN party ON {t}.pcode = party.pcode) LEFT JOIN district ON party.partydistrict = district.districtno) LEFT JOIN ((product LEFT JOIN party AS party_2 ON product.company = party_2.pcode) LEFT JOIN (LevelProducts LEFT JOIN ProdLevel4 ON LevelProducts.Levelno = ProdLevel4.Sno) ON product.pno1 = LevelProducts.Pno1) ON {d}.pno1 = product.pno1 WHERE {t}.invdate Between #" & d1 & "# And #" & d2 & "# And " & filt, "{d}", t & "detail").Replace("{t}", t)
+            u = u & Replace("SELECT " & grp & " As grp, " & lab & " As Label, " & prod & " As Product, {d}.quantity As qty, {d}.freequantity As free, {d}.quantity*{d}.rate-{d}.discount As amt FROM (((({t} INNER JOIN {d} ON {t}.invno = {d}.invno) LEFT JOIN party AS party_1 ON {t}.salespersonno = party_1.pcode) LEFT JOIN party ON {t}.pcode = party.pcode) LEFT JOIN district ON party.partydistrict = district.districtno) LEFT JOIN ((product LEFT JOIN party AS party_2 ON product.company = party_2.pcode) LEFT JOIN (LevelProducts LEFT JOIN ProdLevel4 ON LevelProducts.Levelno = ProdLevel4.Sno) ON product.pno1 = LevelProducts.Pno1) ON {d}.pno1 = product.pno1 WHERE {t}.invdate Between ? And ? And " & filt, "{d}", t & "detail").Replace("{t}", t)
+            vals.Add(Rpt_MDY(d1)) : vals.Add(Rpt_MDY(d2)) : vals.AddRange(fv)
         Next
         Return "SELECT grp, Label, Product, Sum(qty) As tqty, Sum(free) As tfree, Sum(amt) As tamt FROM (" & u & ") GROUP BY grp, Label, Product ORDER BY grp, Label, Product"
+    End Function
+
+    ' "(?,?..)" for the items of a caller's list ("12,15" or "'A','B'"), the items added to fv.
+    Friend Function SkIn(ByVal list As Object, ByVal fv As List(Of Object)) As String
+        Dim items() As Object = Rpt_Items(list)
+        fv.Add(items)
+        Return "(" & Rpt_Marks(items) & ")"
     End Function
 End Class

@@ -6,7 +6,9 @@ Partial Public Class EvneVex
         Dim cn As New ADODB.Connection
         cn.Open(constring)
         Dim rs As New ADODB.Recordset
-        rs.Open(SkProdSaleSql(Hqcounter, "iif(district.districtname Is Null, 'BLANK', district.districtname) & ' / ' & party_2.pname", "product.company In (" & MzCompNo1 & ") And ProdLevel4.Sno In (" & Sm_LevelNos & ") And party.partydistrict In (" & Sm_HQChoice & ")", MrDateFrom, MrDateTo), cn, ADODB.CursorTypeEnum.adOpenStatic)
+        Dim fv As New List(Of Object), vals As New List(Of Object)
+        Dim f As String = "product.company In " & SkIn(MzCompNo1, fv) & " And ProdLevel4.Sno In " & SkIn(Sm_LevelNos, fv) & " And party.partydistrict In " & SkIn(Sm_HQChoice, fv)
+        rs.Open(Rpt_CmdT(cn, SkProdSaleSql(Hqcounter, "iif(district.districtname Is Null, 'BLANK', district.districtname) & ' / ' & party_2.pname", f, fv, MrDateFrom, MrDateTo, vals), vals.ToArray()))
         SkFillGroupedGrid(myform, rs, New String() {"HQTR / COMPANY / LEVEL", "PRODUCT", "QTY", "FREE", "AMOUNT"}, New Integer() {3000, 3500, 1200, 1200, 1500}, 2, "|| Company Wise Level Product Sale Report ||", "Company Wise Level Product Sale Report From : " & Format(cdt1, "dd/MM/yyyy") & " To " & Format(cdt2, "dd/MM/yyyy"))
         rs.Close()
         cn.Close()

@@ -6,13 +6,14 @@ Partial Public Class EvneVex
         On Error Resume Next
         Dim cn As New ADODB.Connection
         cn.Open(constring)
+        Dim fv As New List(Of Object), vals As New List(Of Object)
         Dim f As String = "1 = 1"
-        If Trim(cd) <> "" Then f = f & " And party_1.pname In (" & cd & ")"
-        If Trim(nh) <> "" Then f = f & " And district.districtname In (" & nh & ")"
-        If ldlcount > 0 Then f = f & " And {t}.invno In (" & cz & "," & cy & ")"
+        If Trim(cd) <> "" Then f = f & " And party_1.pname In " & SkIn(cd, fv)
+        If Trim(nh) <> "" Then f = f & " And district.districtname In " & SkIn(nh, fv)
+        If ldlcount > 0 Then f = f & " And {t}.invno In " & SkIn(cz & "," & cy, fv)
         Dim g As String = "iif(party_1.pname Is Null, 'BLANK', party_1.pname)" & If(ngb = 1, " & ' / ' & iif(district.districtname Is Null, 'BLANK', district.districtname)", "")
         Dim rs As New ADODB.Recordset
-        rs.Open(SkProdSaleSql(nx1, g, f, cdt11, cdt22), cn, ADODB.CursorTypeEnum.adOpenStatic)
+        rs.Open(Rpt_CmdT(cn, SkProdSaleSql(nx1, g, f, fv, cdt11, cdt22, vals), vals.ToArray()))
         SkFillGroupedGrid(myform, rs, New String() {"SALESMAN / LEVEL", "PRODUCT", "QTY", "FREE", "AMOUNT"}, New Integer() {3000, 3500, 1200, 1200, 1500}, 2, "|| Salesman By Product ||", "Salesman By Product [Special Report] From : " & Format(cdt1, "dd/MM/yyyy") & " To " & Format(cdt2, "dd/MM/yyyy"))
         rs.Close()
         cn.Close()

@@ -6,7 +6,9 @@ Partial Public Class EvneVex
         Dim cn As New ADODB.Connection
         cn.Open(constring)
         Dim rs As New ADODB.Recordset
-        rs.Open(SkProdSaleSql(bReportMode, "party_1.pname & ' / ' & party_2.pname", "{t}.salespersonno In (" & bslevel & ") And ProdLevel4.Sno In (" & blevelsno & ") And product.company In (" & bscompsno & ")", bcallfrom, bcallto), cn, ADODB.CursorTypeEnum.adOpenStatic)
+        Dim fv As New List(Of Object), vals As New List(Of Object)
+        Dim f As String = "{t}.salespersonno In " & SkIn(bslevel, fv) & " And ProdLevel4.Sno In " & SkIn(blevelsno, fv) & " And product.company In " & SkIn(bscompsno, fv)
+        rs.Open(Rpt_CmdT(cn, SkProdSaleSql(bReportMode, "party_1.pname & ' / ' & party_2.pname", f, fv, bcallfrom, bcallto, vals), vals.ToArray()))
         SkFillGroupedGrid(myform, rs, New String() {"SALESMAN / COMPANY / LEVEL", "PRODUCT", "QTY", "FREE", "AMOUNT"}, New Integer() {3000, 3500, 1200, 1200, 1500}, 2, "|| SalesMan / Company Wise Level Product Sale Report ||", "SalesMan / Company Wise Level Product Sale Report From : " & Format(cdt1, "dd/MM/yyyy") & " To " & Format(cdt2, "dd/MM/yyyy"))
         rs.Close()
         cn.Close()

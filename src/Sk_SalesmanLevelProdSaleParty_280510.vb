@@ -6,7 +6,10 @@ Partial Public Class EvneVex
         Dim cn As New ADODB.Connection
         cn.Open(constring)
         Dim rs As New ADODB.Recordset
-        rs.Open(SkProdSaleSql(saletype, "party_1.pname & ' / ' & party.pname", "party_1.pname In (" & pcode1 & ") And ProdLevel4.Sname In (" & pcode2 & ") And party.pname In (" & pcode11 & ") And district.districtname In (" & pcode22 & ")" & If(Trim(pcode23) = "", "", " And Exists (SELECT 1 FROM billseries WHERE billseries.seriesname In ('" & Replace(pcode23, ",", "','") & "') And {t}.invno Like billseries.seriesname & '%')"), lycdt1, lycdt2), cn, ADODB.CursorTypeEnum.adOpenStatic)
+        Dim fv As New List(Of Object), vals As New List(Of Object)
+        Dim f As String = "party_1.pname In " & SkIn(pcode1, fv) & " And ProdLevel4.Sname In " & SkIn(pcode2, fv) & " And party.pname In " & SkIn(pcode11, fv) & " And district.districtname In " & SkIn(pcode22, fv)
+        If Trim(pcode23) <> "" Then f = f & " And Exists (SELECT 1 FROM billseries WHERE billseries.seriesname In " & SkIn(pcode23, fv) & " And {t}.invno Like billseries.seriesname & '%')"
+        rs.Open(Rpt_CmdT(cn, SkProdSaleSql(saletype, "party_1.pname & ' / ' & party.pname", f, fv, lycdt1, lycdt2, vals), vals.ToArray()))
         SkFillGroupedGrid(myform, rs, New String() {"SALESMAN / PARTY / LEVEL", "PRODUCT", "QTY", "FREE", "AMOUNT"}, New Integer() {3000, 3500, 1200, 1200, 1500}, 2, "|| Level Wise SalesMan / Party / Product ||", "Level Wise SalesMan / Party / Product From : " & Format(cdt1, "dd/MM/yyyy") & " To " & Format(cdt2, "dd/MM/yyyy"))
         rs.Close()
         cn.Close()

@@ -6,8 +6,10 @@ Partial Public Class EvneVex
         On Error Resume Next
         Dim cn As New ADODB.Connection
         cn.Open(constring)
+        Dim vals As New List(Of Object)
         Dim grp As String = "party.pname" & If(rs = 1, " & ' / ' & iif(district.districtname Is Null, '', district.districtname)", "")
-        Dim frm As String = " FROM (((moneydetail INNER JOIN [money] ON moneydetail.mno = money.mno) INNER JOIN party ON money." & If(rc1 = 1, "collectedby", "salespersonno") & " = party.pcode) LEFT JOIN party AS party_1 ON moneydetail.pcode = party_1.pcode) LEFT JOIN district ON party_1.partydistrict = district.districtno WHERE moneydetail.acctype = 'Cr' And party.pname In (" & hno & ") And moneydetail.mdate Between #" & dt1 & "# And #" & hdg & "#"
+        Dim frm As String = " FROM (((moneydetail INNER JOIN [money] ON moneydetail.mno = money.mno) INNER JOIN party ON money." & If(rc1 = 1, "collectedby", "salespersonno") & " = party.pcode) LEFT JOIN party AS party_1 ON moneydetail.pcode = party_1.pcode) LEFT JOIN district ON party_1.partydistrict = district.districtno WHERE moneydetail.acctype = 'Cr' And party.pname In " & SkIn(hno, vals) & " And moneydetail.mdate Between ? And ?"
+        vals.Add(Rpt_MDY(dt1)) : vals.Add(Rpt_MDY(hdg))
         Dim query As String
         Dim h() As String
         If IvSpliting_Mode = 2 Then
@@ -18,7 +20,7 @@ Partial Public Class EvneVex
             h = New String() {"SALESMAN / PARTY", "RECEIPTS", "AMOUNT"}
         End If
         Dim rst As New ADODB.Recordset
-        rst.Open(query, cn, ADODB.CursorTypeEnum.adOpenStatic)
+        rst.Open(Rpt_CmdT(cn, query, vals.ToArray()))
         Sk_SalesmanwiseCollection_250310_Heading(myform, rc1)
         SkFillGroupedGrid(myform, rst, h, New Integer() {3000, 1200, 3500, 1400, 1400}, If(IvSpliting_Mode = 2, 4, 1), myform.Text, myform.Label3.Text)
         rst.Close()

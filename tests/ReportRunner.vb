@@ -64,6 +64,8 @@ Public Module ReportRunner
         Dim timer As New Timer With {.Interval = If(StopOnProcess, 1, 30)}
         AddHandler timer.Tick,
             Sub()
+                ' A dialog that was closed and is shown again counts as a new one.
+                seen.RemoveWhere(Function(x) Not x.Visible)
                 For Each f As Form In Application.OpenForms.Cast(Of Form)().ToList()
                     If f.Modal AndAlso f.Visible AndAlso seen.Add(f) Then
                         If pending.Count > 0 Then
