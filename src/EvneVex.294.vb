@@ -318,7 +318,7 @@ Partial Public Class EvneVex
                 Else
                     myfrom_evnevex.MSHFlexGrid1.SET_TextMatrix(gname1, co1, Val(tc1))
                 End If
-                myfrom_evnevex.MSHFlexGrid1.SET_TextMatrix(gname1, co1 + 1) = Format(Val(tc3), "########0.00")
+                myfrom_evnevex.MSHFlexGrid1.SET_TextMatrix(gname1, co1 + 1, Format(Val(tc3), "########0.00"))
                 hsplit = Split(myfrom_evnevex.MSHFlexGrid1.GET_ColHeaderCaption(0, co1), ",")
                 hqty = Val(hsplit(0))
                 hfree = Val(hsplit(1))

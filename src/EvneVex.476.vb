@@ -7,7 +7,7 @@ Partial Public Class EvneVex
 
     'This FUNCTION CALCULATEs THE INTEREST OF THE 'PARTICULAR' AMOUNT
 
-    Public Function nk_RetuRNPURINST(ByVal invno As String, ByVal cdt2 As Date, ByVal duedate As Date, ByVal P_Amt As Double, ByVal in_rate As Double, ByVal INTEREST_TYPE As Object, ByVal R_amt As Object, Optional ByVal constring As String = "") As Double
+    Public Function nk_RetuRNPURINST(ByVal invno As String, ByVal cdt2 As Date, ByVal duedate As Date, ByVal P_Amt As Double, ByVal in_rate As Double, ByVal INTEREST_TYPE As Object, ByRef R_amt As Object, Optional ByVal constring As String = "") As Double
         ' Any failing statement is skipped and execution carries on with the next line, so a
         ' failed query leaves the previous values in place.
         On Error Resume Next

@@ -8,9 +8,22 @@ Public Class R3Tests
     End Function
 
     Private Shared Function Run(ByVal routine As String, ByVal ParamArray answers() As Action(Of Form)) As List(Of String)
-        Dim rows = Cells(RunEntry(routine, Year.Concat(answers).ToArray()))
+        Return RunOn(Nothing, routine, answers)
+    End Function
+
+    ' The same on the seed plus tests/data/extra/r3.sql (or the seed alone when data is Nothing).
+    Private Shared Function RunOn(ByVal data As String, ByVal routine As String, ByVal ParamArray answers() As Action(Of Form)) As List(Of String)
+        Dim rows = Cells(RunEntryOn(data, routine, Year.Concat(answers).ToArray()))
         Assert.That(Messages, [Is].Empty)
         Return rows
+    End Function
+
+    ' The level dialog: "USE LEVEL" (Check1) ticked, then OK with every level.
+    Private Shared Function UseLevel() As Action(Of Form)
+        Return Sub(f As Form)
+                   DirectCast(f, SK_FrmCuspartyForm).Check1.Checked = True
+                   Tick()(f)
+               End Sub
     End Function
 
     ' Ledger with product detail: every party's bills with their products, and each party's totals.
@@ -80,5 +93,183 @@ Public Class R3Tests
     Public Sub MasterMonthlyCancelled()
         Dim rows = Run("SK_MasterMonthlyReportHQR_Main", Cancel())
         Assert.That(rows, Has.None.Contains("KOCHI"))
+    End Sub
+
+    ' Due date interest on purchases: DELTA DRUGS (12%) owes 1600 from 09/06/24, simple interest to 31/03/25.
+    <Test>
+    Public Sub InterestPurchase()
+        Dim rows = RunOn("r3", "NK_interest_PURCHASE_Main", Tick())
+        Assert.That(rows, Has.Some.EqualTo(Row("3000", "10/05/24", "09/06/24", "1600.00", "0.00", "1600.00", "12%", "155.18", "1755.18")))
+        Assert.That(rows, Has.Some.EqualTo(Row("", "", "GRAND TOTAL : 1", "1600.00", "0.00", "1600.00", "", "155.18", "1755.18")))
+    End Sub
+
+    ' Invoice print report: the sale bills not yet printed.
+    <Test>
+    Public Sub InvoicePrintNotPrinted()
+        Dim rows = Run("as_invoiceprintreport_200911_MAIN", Tick("NOT PRINTED", "SALE"))
+        Assert.That(rows, Has.Some.EqualTo(Row("SALE-1004", "05/06/24", "SUN AGENCIES", "1860.00", "0")))
+        Assert.That(rows, Has.Some.StartsWith("Total: 5"))
+    End Sub
+
+    ' Label wise sale: every bill line of the products under LABEL A, with the label's total.
+    <Test>
+    Public Sub LabelWiseSale()
+        Dim rows = Run("NK_LableWiseSale_Main", Tick(), UseLevel())
+        Assert.That(rows, Has.Some.EqualTo(Row("1-1004", "05/06/24", "ANTACID GEL 200ML", "G5A", "80.00", "64.00", "15.00", "0.00", "960.00", "SUN AGENCIES")))
+        Assert.That(rows, Has.Some.StartsWith(Row("", "", "GRAND TOTAL : ", "", "", "", "", "", "9440.00")))
+    End Sub
+
+    ' Labour ledger: the unloading charges of each labourer on the purchases.
+    <Test>
+    Public Sub LabourLedger()
+        Dim rows = RunOn("r3", "MR_Labourledger_Main", Tick())
+        Assert.That(rows, Has.Some.EqualTo(Row("", "02/05/2024", "PUR", "MURUGAN", "PARACETAMOL 500 TAB", "P1A", "200", "0.5", "100")))
+        Assert.That(rows, Has.Some.EqualTo(Row("", "03/06/2024", "PUR", "RAJU", "COUGH SYRUP 100ML", "C3A", "150", "1", "150")))
+        Assert.That(rows, Has.Some.EqualTo(Row("", "", "", "Total:", "", "", "450.00", "", "300.00")))
+    End Sub
+
+    ' LC number report (both versions): packing slips without an LC number by default.
+    <Test>
+    Public Sub LCNumber()
+        For Each routine In {"MR_LCNum_Main", "MR_LCNum_Main_G140318"}
+            Dim rows = RunOn("r3", routine, Tick())
+            Assert.That(rows, Has.Some.EqualTo(Row("3001", "08/05/2024", "ROAD", "CITY MEDICALS", "MG ROAD", "2000.00")), routine)
+            Assert.That(rows, Has.None.Contains("LR-77"), routine)
+        Next
+    End Sub
+
+    ' LC register: the order quoted as Q-1 and billed on sale 3001, product by product.
+    <Test>
+    Public Sub LCRegister()
+        Dim rows = RunOn("r3", "MR_LCRegister_Main", Tick(), Tick())
+        Assert.That(rows, Has.Some.StartsWith(Row("25/06/24", "3001", "CITY MEDICALS", "KOCHI", "Q-1", "04/05/24", "ORD-1")).And.Some.EndsWith(Row("100", "", "60", "MAIN")))
+        Assert.That(rows, Has.Some.EqualTo(Row("", "", "TOTAL", "", "", "", "", "", "", "60", "60", "")))
+    End Sub
+
+    ' Lorry ledger: each stock transfer by lorry with its fare.
+    <Test>
+    Public Sub LorryLedger()
+        Dim rows = RunOn("r3", "MR_Lorryledger_Main", Tick())
+        Assert.That(rows, Has.Some.EqualTo(Row("3001", "12/05/2024", "KL-07-1234", "ANIL", "2.00", "70", "140.00")))
+        Assert.That(rows, Has.Some.EqualTo(Row("", "", "Total:", "", "", "110.00", "230.00")))
+    End Sub
+
+    ' Loyalty detail (through Args_): each customer's TABLETS bills with their reward points.
+    <Test>
+    Public Sub LoyaltyDetail()
+        Dim rows = RunOn("r3", "LoyaltyDetailDetail", Tick())
+        Assert.That(rows, Has.Some.EqualTo(Row("", "", "CITY MEDICALS", "0484-200301", "KOCHI", "")))
+        Assert.That(rows, Has.Some.EqualTo(Row("3001", "25/06/24", "TABLETS", "1200.00", "2.00", "4.00")))
+        Assert.That(rows, Has.Some.EqualTo(Row(" ", "", "TOTAL:", "3200.00", "6.00", "12.00")))
+    End Sub
+
+    ' Loyalty summary (through Args_): one row a customer with points and their worth.
+    <Test>
+    Public Sub LoyaltySummary()
+        Dim rows = RunOn("r3", "LoyaltyDetailSummary", Tick())
+        Assert.That(rows(1), [Is].EqualTo(Row("CITY MEDICALS", "0484-200301", "3200.00", "6.00", "12.00", "KOCHI")))
+        Assert.That(rows, Has.Some.EqualTo(Row("NEW HEALTH STORES", "0452-200303", "1400.00", "3.00", "6.00", "MADURAI")))
+    End Sub
+
+    ' Data difference check: a purchase line whose rate differs from its batch's stock rate.
+    <Test>
+    Public Sub MainWithDetailCompare()
+        Dim rows = RunOn("r3", "Sk_MainWithDetailCompare_main", Tick())
+        Assert.That(rows, Has.Some.EqualTo(Row("DD/9", "10/05/24", "PARACETAMOL 500 TAB", "P1A", "16.00", "15.00")))
+    End Sub
+
+    ' Manual receipt issue report: the issue-date worker leaves at its first row, so the code
+    ' shows its title and headings only.
+    <Test>
+    Public Sub ManualReceiptIssue()
+        Dim report = RunEntryOn("r3", "As_ManualReceiptIssueDetailReport_240511_Main", Period(#4/1/2024#, #3/31/2025#), Tick())
+        Assert.That(report.Label3.Text, Does.StartWith("Manual Receipt Issue Report (According to Issue Date)"))
+        Assert.That(Cells(report)(0), Does.StartWith(Row("MANUAL R NO", "MNO", "DATE", "AMT")))
+    End Sub
+
+    ' Master monthly party (2019 version): its worker opens no query, so the month headings only.
+    <Test>
+    Public Sub MasterMonthlyPartyG13022019()
+        Dim rows = Run("SK_MasterMonthlyReportParty_g13022019", Tick())
+        Assert.That(rows(0), Does.StartWith(Row("HQtr / PARTY NAME", "Apr 24", "May 24")).And.EndWith(Row("Mar 25", "TOTAL")))
+    End Sub
+
+    ' Money receipt register (2018 version, through Args_): receipts by month.
+    <Test>
+    Public Sub MoneyReceiptRegister()
+        Dim rows = Run("Sk_MoneyReceiptRegister_NOV2009_g311218", Tick())
+        Assert.That(rows, Has.Some.EqualTo(Row("JUN 24", "2400.00", "2400.00")))
+    End Sub
+
+    ' Executive expense summary (through Args_): each salesman's debit vouchers by month.
+    <Test>
+    Public Sub ExecutiveExpenseSummary()
+        Dim rows = RunOn("r3", "as_Report2_SummaryEXP", Tick())
+        Assert.That(rows, Has.Some.EqualTo(Row("May 24", "750.00")).And.Some.EqualTo(Row("Jun 24", "400.00")))
+        Assert.That(rows, Has.Some.EqualTo(Row("GROSS : 2", "1150.00")))
+    End Sub
+
+    ' Monthly party / product sale: quantity and amount by month under each customer.
+    <Test>
+    Public Sub MonthlyPartyProduct()
+        Dim rows = Run("SK_MonthlyPartyReportnew_Main", Tick())
+        Assert.That(rows, Has.Some.StartsWith(Row("AMOXYCILLIN 250 CAP", "CAPSULES", "ALPHA LABS", "0", "0", "20", "1000.00", "30", "1500.00")))
+        Assert.That(rows, Has.Some.StartsWith(Row("G TOTAL", "", "", "0", "0.00", "190", "5080.00", "120", "4360.00")).And.Some.Contains(Row("310", "9440.00")))
+    End Sub
+
+    ' Monthly sale report: each product's quantity (with free) and amount by month.
+    <Test>
+    Public Sub MonthlySale()
+        Dim rows = Run("SK_MonthlyReport_Main", Tick(), Tick())
+        Assert.That(rows, Has.Some.StartsWith(Row("PARACETAMOL 500 TAB", "0", "0.00", "95", "1900.00", "50", "1000.00")))
+        Assert.That(rows, Has.Some.StartsWith(Row("TOTAL : ", "0", "0.00", "195", "5180.00", "122", "4460.00")).And.Some.EndsWith(Row("317", "9640.00")))
+    End Sub
+
+    ' Most fast moving products: by number of bills, with quantity and value.
+    <Test>
+    Public Sub FastMoving()
+        Dim rows = Run("NK_MOST_FASTMOVINGREPORT_Main", Tick(), Tick())
+        Assert.That(rows(1), [Is].EqualTo(Row("PARACETAMOL 500 TAB", "10x10", "03", "140", "2800.00", "0.00", "2800.00", "ALPHA LABS", "TABLETS")))
+        Assert.That(rows, Has.Some.StartsWith(Row("TOTAL : 5", "", "", "", "9440.00", "0.00", "9440.00")))
+    End Sub
+
+    ' Salesman manual receipt books: each book issued, none used yet.
+    <Test>
+    Public Sub ManualReceiptBills()
+        Dim rows = RunOn("r3", "SK_MReceiptDetail_100710_Main", Tick())
+        Assert.That(rows, Has.Some.StartsWith(Row("RAVI KUMAR", "02/05/24", "MR1 - MR50", "50", "0", "50", "0.00")))
+        Assert.That(rows, Has.Some.StartsWith("G TOTAL : 2"))
+    End Sub
+
+    ' Multi-year collection by headquarters (through Args_): the open file listed as a year.
+    <Test>
+    Public Sub MultiYearCollectionHQtr()
+        Dim rows = Cells(RunEntryOn("r3", "SK_MultipleYearCollectionHqr_090210_Main", Tick(), Year(0), Tick()))
+        Assert.That(Messages, [Is].Empty)
+        Assert.That(rows, Has.Some.EqualTo(Row("KOCHI", "1000.00")).And.Some.EqualTo(Row("MADURAI", "1400.00")))
+        Assert.That(rows, Has.Some.EqualTo(Row("TOTAL : ", "2400.00")))
+    End Sub
+
+    ' Branches: a labour ledger with no labour rows says so and shows nothing.
+    <Test>
+    Public Sub LabourLedgerNoLabour()
+        Dim rows = Cells(RunEntry("MR_Labourledger_Main", Year(0), Tick()))
+        Assert.That(Messages, Has.Count.EqualTo(1))
+        Assert.That(rows, Has.None.Contains("Total:"))
+    End Sub
+
+    ' Both LC choices ticked: every packing slip with its LC number.
+    <Test>
+    Public Sub LCNumberBoth()
+        Dim rows = RunOn("r3", "MR_LCNum_Main_G140318", Tick("With LC No"))
+        Assert.That(rows, Has.Some.StartsWith(Row("3002", "07/06/2024", "VRL", "SUN AGENCIES", "WEST MASI STREET", "1860.00", "LR-77")))
+        Assert.That(rows, Has.Some.StartsWith(Row("3001", "08/05/2024")))
+    End Sub
+
+    ' A period cancelled in an Args_ dialog runs nothing.
+    <Test>
+    Public Sub LoyaltyCancelled()
+        Dim rows = Cells(RunEntryOn("r3", "LoyaltyDetailSummary", Cancel()))
+        Assert.That(rows, Has.None.Contains("CITY MEDICALS"))
     End Sub
 End Class

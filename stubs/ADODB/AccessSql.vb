@@ -176,6 +176,10 @@ Namespace ADODB
                     ' Val(x) = '3' compares as numbers in Access: a numeric cast gives val() that affinity.
                     t.Text = "cast(val" : t.Kind = "r"c
                     At(seq, i + 1).CloseWs &= ") as numeric"
+                ElseIf (lw = "trim" OrElse lw = "ltrim" OrElse lw = "rtrim") AndAlso At(seq, i + 1).Kind = "g"c Then
+                    ' Trim(code) In (301, 302) matches in Access: text affinity makes the numbers compare as text.
+                    t.Text = "cast(" & t.Text
+                    At(seq, i + 1).CloseWs &= ") as text"
                 ElseIf (lw = "true" OrElse lw = "false") AndAlso At(seq, i + 1).Text <> "." Then
                     t.Text = If(lw = "true", "-1", "0")
                     t.Kind = "n"c

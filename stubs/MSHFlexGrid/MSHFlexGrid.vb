@@ -318,10 +318,10 @@ Namespace AxMSHierarchicalFlexGridLib
             For i = 0 To mColumns.Count - 1 : mColumns(i) = New Column : Next
             mHeights.Clear() : mCaptions.Clear() : Changed(True)
         End Sub
-        ' A row from tab-separated text, added at the end or inserted at index.
+        ' A row from tab-separated text, added at the end or inserted at index (not among the fixed rows).
         Public Sub AddItem(item As String, Optional index As Object = Nothing)
             Dim i As Integer = If(index Is Nothing, mCells.Count, CInt(index))
-            If i < 0 OrElse i > mCells.Count Then Bad()
+            If i < 0 OrElse i > mCells.Count OrElse i < mFixedRows Then Bad()
             Dim a(mColumns.Count - 1) As Cell, parts = If(item, "").Split(ControlChars.Tab)
             For c = 0 To Math.Min(parts.Length, a.Length) - 1 : a(c) = New Cell With {.Text = parts(c)} : Next
             mCells.Insert(i, a) : Changed(True)
@@ -358,7 +358,7 @@ Namespace AxMSHierarchicalFlexGridLib
             End Select
             Return String.CompareOrdinal(a, b)
         End Function
-        ' Assigning a recordset fills the grid: a row of field names, then one row a record, field i in column i.
+        ' Assigning a recordset fills the grid: a fixed row of field names, then one row a record, field i in column i.
         Public Property Recordset As Object
             Get
                 Return mRecordset
@@ -369,7 +369,7 @@ Namespace AxMSHierarchicalFlexGridLib
                 mCells.Clear() : Cols = n
                 Dim h(n - 1) As Cell
                 For c = 0 To n - 1 : h(c) = New Cell With {.Text = rs.Fields(c).Name} : Next
-                mCells.Add(h)
+                mCells.Add(h) : mFixedRows = Math.Max(mFixedRows, 1)
                 Try
                     rs.MoveFirst()
                 Catch
