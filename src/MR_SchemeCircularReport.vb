@@ -3,7 +3,8 @@ Partial Public Class EvneVex
     ' when the line's pno1 is 0) it totals the quantity sold inside both the report period and the
     ' scheme's own period, and sets it against the scheme quantity; the free products show once
     ' the target is reached. Rows go by company then party (partyFirst = False) or party then
-    ' company. detail adds one row per invoice line above each scheme line's total.
+    ' company. detail adds one row per invoice line above each scheme line's total. A group line
+    ' counts the products of that group made by the scheme's own company.
     ' P_TCOM: company codes; P_Party: party codes; grpname: quoted group names (empty = all).
     Private Sub MR_SchemeCircularReport(ByVal myform As Object, ByVal constring As String, ByVal p_Dt1 As String, ByVal p_Dt2 As String, ByVal cdt1 As Date, ByVal cdt2 As Date, ByVal title As String, ByVal detail As Boolean, ByVal partyFirst As Boolean, ByVal P_TCOM As String, ByVal P_Party As String, ByVal grpname As String, ByVal LoginOperator As String, ByVal letterformat As Integer)
         On Error Resume Next
@@ -12,14 +13,14 @@ Partial Public Class EvneVex
         Dim cmq As String = "SELECT " & IIf(partyFirst, "prt.pname AS oname, compp.pname AS iname", "compp.pname AS oname, prt.pname AS iname") _
             & ", sc.sno, sc.spno, sc.sgroup, product.groupname, product.pname AS product, sc.schqty, sc.free1, sc.fqty1, sc.free2, sc.fqty2, sc.narration, sale.invno, sale.invdate, saledetail.quantity AS qty" _
             & " FROM ((((sale INNER JOIN saledetail ON sale.invno=saledetail.invno) INNER JOIN product ON saledetail.pno1=product.pno1) INNER JOIN party AS compp ON product.company=compp.pcode) INNER JOIN party AS prt ON sale.pcode=prt.pcode)," _
-            & " (SELECT companyscheme.sno, companyscheme.frmdate, companyscheme.todate, companyscheme.narration, companyschemedetail.pno1 AS spno, companyschemedetail.groupname AS sgroup, companyschemedetail.quantity AS schqty, prd1.pname AS free1, companyschemedetail.firstpno1qty AS fqty1, prd2.pname AS free2, companyschemedetail.secondpno1qty AS fqty2" _
+            & " (SELECT companyscheme.sno, companyscheme.pcode AS scomp, companyscheme.frmdate, companyscheme.todate, companyscheme.narration, companyschemedetail.pno1 AS spno, companyschemedetail.groupname AS sgroup, companyschemedetail.quantity AS schqty, prd1.pname AS free1, companyschemedetail.firstpno1qty AS fqty1, prd2.pname AS free2, companyschemedetail.secondpno1qty AS fqty2" _
             & " FROM ((companyscheme INNER JOIN companyschemedetail ON companyscheme.sno=companyschemedetail.sno) LEFT JOIN product AS prd1 ON companyschemedetail.firstpno1=prd1.pno1) LEFT JOIN product AS prd2 ON companyschemedetail.secondpno1=prd2.pno1) AS sc" _
-            & " WHERE (sc.spno=product.pno1 OR (sc.spno=0 AND sc.sgroup=product.groupname)) AND saledetail.quantity>0" _
-            & " AND sale.invdate BETWEEN #" & p_Dt1 & "# AND #" & p_Dt2 & "# AND sale.invdate BETWEEN sc.frmdate AND sc.todate AND compp.pcode IN (" & P_TCOM & ")" _
-            & IIf(P_Party <> "", " AND prt.pcode IN (" & P_Party & ")", "") & IIf(grpname <> "", " AND product.groupname IN (" & grpname & ")", "") _
+            & " WHERE (sc.spno=product.pno1 OR (sc.spno=0 AND sc.sgroup=product.groupname AND sc.scomp=product.company)) AND saledetail.quantity>0" _
+            & " AND sale.invdate BETWEEN ? AND ? AND sale.invdate BETWEEN sc.frmdate AND sc.todate AND compp.pcode IN (" & Rpt_Marks(Rpt_Items(P_TCOM)) & ")" _
+            & IIf(P_Party <> "", " AND prt.pcode IN (" & Rpt_Marks(Rpt_Items(P_Party)) & ")", "") & IIf(grpname <> "", " AND product.groupname IN (" & Rpt_Marks(Rpt_Items(grpname)) & ")", "") _
             & " ORDER BY 1, 2, sc.sno, sc.sgroup, sc.spno, product.pname, sale.invdate, sale.invno"
         Dim rs As New ADODB.Recordset
-        rs.Open(cmq, sCn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
+        rs.Open(Rpt_CmdT(sCn, cmq, Rpt_MDY(p_Dt1), Rpt_MDY(p_Dt2), Rpt_Items(P_TCOM), Rpt_Items(P_Party), Rpt_Items(grpname)), sCn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
 
         If letterformat = 0 Then myform.Show() Else myform.Hide()
         myform.Text = title

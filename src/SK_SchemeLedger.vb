@@ -10,17 +10,19 @@ Partial Public Class EvneVex
         Dim SqlStr As String = ""
         Dim part As String
         Dim t As Integer
+        Dim vals As New List(Of Object)
         For t = 1 To 2
             If fd = t Or fd = 3 Then
                 part = "SELECT '" & IIf(t = 1, "SALE", "TRANSFEROUT") & "' AS btype, h.invdate, h.invno, party.pname, sum(d.quantity*d.rate) AS amt, sum(d.freequantity) AS fre, sum(d.repqty) AS rpl," _
                     & " sum(d.discount1amt) AS d1, sum(d.discount2amt) AS d2, sum(d.discount3amt) AS d3, sum(d.discount4amt) AS d4, sum(d.discountrs) AS drs" _
                     & " FROM ((" & IIf(t = 1, "sale AS h INNER JOIN saledetail AS d", "transferout AS h INNER JOIN transferoutdetail AS d") & " ON h.invno=d.invno) INNER JOIN product ON d.pno1=product.pno1) LEFT JOIN party ON h.pcode=party.pcode" _
-                    & " WHERE product.company IN (" & Gstring & ") AND h.invdate BETWEEN #" & p_Dt1 & "# AND #" & p_Dt2 & "# GROUP BY h.invdate, h.invno, party.pname"
+                    & " WHERE product.company IN (" & Rpt_Marks(Rpt_Items(Gstring)) & ") AND h.invdate BETWEEN ? AND ? GROUP BY h.invdate, h.invno, party.pname"
+                vals.AddRange(Rpt_Items(Gstring)) : vals.Add(Rpt_MDY(p_Dt1)) : vals.Add(Rpt_MDY(p_Dt2))
                 SqlStr = IIf(SqlStr = "", part, SqlStr & " UNION ALL " & part)
             End If
         Next
         Dim rs As New ADODB.Recordset
-        rs.Open(SqlStr & " ORDER BY 2, 3", MainConn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
+        rs.Open(Rpt_CmdT(MainConn, SqlStr & " ORDER BY 2, 3", vals.ToArray()), MainConn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
 
         Dim names() As String = Split("AMT,FREE,RPL,DISC1 %,DISC1 AMT,DISC2 %,DISC2 AMT,DISC(RS),DISC AMT", ",")
         Dim pick As New List(Of Integer)

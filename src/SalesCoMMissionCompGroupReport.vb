@@ -30,7 +30,7 @@ Partial Public Class EvneVex
             rates.Clear()
             If Val(P_Commper) = 0 And P_Groups & "" <> "" Then
                 rs = New ADODB.Recordset
-                rs.Open("SELECT CoMMission.acGroup, CoMMissiondetail.Company, CoMMissiondetail.Gno, CoMMissiondetail.CoMMissionper FROM CoMMission INNER JOIN CoMMissiondetail ON CoMMission.Sno = CoMMissiondetail.Sno WHERE CoMMission.acGroup IN (" & P_Groups & ") AND CoMMission.Fromdate <= #" & p_Dt2 & "# AND CoMMission.Todate >= #" & p_Dt1 & "#", conns(y), ADODB.CursorTypeEnum.adOpenStatic)
+                rs.Open(Rpt_CmdT(conns(y), "SELECT CoMMission.acGroup, CoMMissiondetail.Company, CoMMissiondetail.Gno, CoMMissiondetail.CoMMissionper FROM CoMMission INNER JOIN CoMMissiondetail ON CoMMission.Sno = CoMMissiondetail.Sno WHERE CoMMission.acGroup IN (" & Rpt_Marks(Rpt_Items(P_Groups)) & ") AND CoMMission.Fromdate <= ? AND CoMMission.Todate >= ?", Rpt_Items(P_Groups), Rpt_MDY(p_Dt2), Rpt_MDY(p_Dt1)), conns(y), ADODB.CursorTypeEnum.adOpenStatic)
                 Do While Not rs.EOF
                     key = rs.Fields("acGroup").Value & IIf(grpWise, "|G" & rs.Fields("Gno").Value, "|C" & rs.Fields("Company").Value)
                     If Not rates.ContainsKey(key) Then rates.Add(key, Val(rs.Fields("CoMMissionper").Value & ""))
@@ -43,10 +43,10 @@ Partial Public Class EvneVex
                 sql = "SELECT h.invno, h.invdate, h.total, h.paid, prt.pname AS party, sp.pname AS person, sp.accounttype AS acgrp, product.company, cmp.pcode AS ccode, cmp.prefby, product.groupname, d.amount" _
                     & " FROM ((((" & IIf(t = 1, "sale AS h INNER JOIN saledetail AS d", "transferout AS h INNER JOIN transferoutdetail AS d") & " ON h.invno=d.invno) INNER JOIN product ON d.pno1=product.pno1)" _
                     & " INNER JOIN party AS cmp ON product.company=cmp.pcode) INNER JOIN party AS prt ON h.pcode=prt.pcode) INNER JOIN party AS sp ON " & IIf(partyComm, "h.pcode", IIf(Val(P_SpShow) = 2, "d.salespersonno", "h.salespersonno")) & "=sp.pcode" _
-                    & " WHERE h.invdate BETWEEN #" & p_Dt1 & "# AND #" & p_Dt2 & "# AND prt.pname IN (" & P_Parties & ") AND h.invno IN (" & P_Bills & ")" _
-                    & IIf(partyComm Or P_Salesmen & "" = "", "", " AND sp.pname IN (" & P_Salesmen & ")")
+                    & " WHERE h.invdate BETWEEN ? AND ? AND prt.pname IN (" & Rpt_Marks(Rpt_Items(P_Parties)) & ") AND h.invno IN (" & Rpt_Marks(Rpt_Items(P_Bills)) & ")" _
+                    & IIf(partyComm Or P_Salesmen & "" = "", "", " AND sp.pname IN (" & Rpt_Marks(Rpt_Items(P_Salesmen)) & ")")
                 rs = New ADODB.Recordset
-                rs.Open(sql, conns(y), ADODB.CursorTypeEnum.adOpenStatic)
+                rs.Open(Rpt_CmdT(conns(y), sql, Rpt_MDY(p_Dt1), Rpt_MDY(p_Dt2), Rpt_Items(P_Parties), Rpt_Items(P_Bills), IIf(partyComm, New Object() {}, Rpt_Items(P_Salesmen))), conns(y), ADODB.CursorTypeEnum.adOpenStatic)
                 Do While Not rs.EOF
                     If grpWise Then
                         colName = rs.Fields("groupname").Value & ""
