@@ -1,6 +1,6 @@
 Option Strict Off
 Option Explicit On
-Imports System.Data.OleDb
+Imports ADODB.OleDb
 Partial Public Class EvneVex
 	''' <summary>
 	''' Lets the user pick salespeople, a period, a report type and a rate basis, then builds

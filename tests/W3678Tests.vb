@@ -207,11 +207,14 @@ Public Class W3678Tests
         Assert.That(Cells(report).All(Function(r) r.Trim(ChrW(9)) = ""))
     End Sub
 
-    ' Bill series 1 ticked, but no tax plan to pick: the detail register ends without a report.
+    ' Bill series 1 ticked, then the tax plans (w3678.sql: CGST 6%, SGST 6%; none ticked = all): the
+    ' series' bills party by party.
     <Test>
-    Public Sub SalesRegisterPartyDetailNoTaxPlan()
+    Public Sub SalesRegisterPartyDetail()
         Dim rows = Run("w3678", "SalesRegisterPartyDetail_Main", Year, Pick("1"), Pick())
-        Assert.That(rows.All(Function(r) r.Trim(ChrW(9)) = ""))
+        Assert.That(rows, Has.Some.EqualTo(Row("15/05/2024", "1002", "1680.00", "0.00", "1680.00")))
+        Assert.That(rows, Has.Some.EqualTo(Row("TOTAL : CITY MEDICALS", "", "4500.00", "0.00", "4500.00")))
+        Assert.That(rows.Last(), [Is].EqualTo(Row("GRAND TOTAL", "", "9440.00", "0.00", "9440.00")))
     End Sub
 
     ' ---- W8: other reports ----
@@ -289,5 +292,48 @@ Public Class W3678Tests
     Public Sub SelectionCancelled(ByVal routine As String)
         Dim rows = Run(Nothing, routine, Year, Cancel())
         Assert.That(rows.All(Function(r) r.Trim(ChrW(9)) = ""))
+    End Sub
+    ' ---- taxed data (w3678.sql: GLUCOSE POWDER, HSN 1702, GST 12% = CGST 6% + SGST 6%) ----
+
+    ' Sale HSN summary: bill 36002's 10 at 30 with its CGST and SGST columns.
+    <Test>
+    Public Sub CommodityWiseSaleTaxed()
+        Dim rows = Run("w3678", "RG_CommodityWiseSale_Main", Year, Pick("SALE"))
+        Assert.That(rows(0), Does.Contain(Row("CGST 6%", "Net Sale", "On Amt.", "SGST 6%")))
+        Assert.That(rows, Has.Some.EqualTo(Row("1702", "10", "0", "0", "300.00", "0", "300.00", "0", "300.00", "300.00", "18.00", "300.00", "300.00", "18.00", "300.00", "36.00", "300.00", "18.00", "18.00", "0.00")))
+        Assert.That(rows, Has.Some.StartsWith(Row("Total", "10", "0", "0", "300.00")).And.EndsWith(Row("36.00", "300.00", "18.00", "18.00", "0.00")))
+    End Sub
+
+    ' Purchase tax of what was sold (10 at the purchase rate 22) against the sale tax; the difference is due.
+    <TestCase("MR_GstInputOutput_Main")>
+    <TestCase("MR_GstInputOutput_Main_SingleYear")>
+    Public Sub GstInputOutputTaxed(ByVal routine As String)
+        Dim rows = Run("w3678", routine, Year, Pick(), Pick())
+        Assert.That(rows, Has.Some.EqualTo(Row("GST 12%", "220.00", "26.40", "246.40", "222.20")))
+        Assert.That(rows, Has.Some.EqualTo(Row("GST 12%", "300.00", "36.00", "336.00", "303.00")))
+        Assert.That(rows, Has.Some.EqualTo(Row("DIFF. AMT TO PAY", "", "9.60", "", "")))
+    End Sub
+
+    ' Purchase 36002 bought batch GP1 at 22, the stock holds it at 20.
+    <Test>
+    Public Sub MainWithDetailCompareRateDiff()
+        Dim rows = Run("w3678", "Sk_MainWithDetailCompare_main_g170318", Year, Pick())
+        Assert.That(rows, Has.Some.EqualTo(Row("GH/36002", "23/06/24", "GLUCOSE POWDER", "GP1", "22.00", "20.00")))
+        Assert.That(rows, Has.None.StartsWith("AL/101").And.None.StartsWith("BP/55"))
+    End Sub
+
+    ' The company file ticked (w3678.sql lists this year's own file): the register reads it as
+    ' <folder>\pms17.mdb, so the test first puts a copy of the year's file there.
+    <Test>
+    Public Sub SalesRegisterR()
+        Dim copyThenPeriod As Action(Of Form) =
+            Sub(f As Form)
+                Dim dir = IO.Path.Combine(Environment.GetEnvironmentVariable("ADODB_DRIVES"), "D", "Sample", "PMSWNET")
+                IO.File.Copy(IO.Path.Combine(dir, "pms17.accdb"), IO.Path.Combine(dir, "pms17.mdb"))
+                Year(f)
+            End Sub
+        Dim rows = Run("w3678", "MR_SalesRegisterR_Main", copyThenPeriod, Pick("EVNEVEX TEST DISTRIBUTORS"), Pick(), Pick())
+        Assert.That(rows, Has.Some.EqualTo(Row("20/05/2024", "1003", "NEW HEALTH STORES", "SALE", "1400.00", "0.00", "1400.00")))
+        Assert.That(rows, Has.Some.EqualTo(Row("TOTAL", "", "", "", "9440.00", "0.00", "9440.00")))
     End Sub
 End Class

@@ -124,4 +124,61 @@ Public Class W45Tests
         Assert.That(report.Label3.Text, [Is].Empty)
         Assert.That(Cells(report), Has.None.Contains("TOTAL"))
     End Sub
+    ' Salesman by product (special report): the selection window, then every listed bill (none ticked = all).
+    <Test>
+    Public Sub ProductWiseSalesmanSale()
+        Dim rows = Run("Sk_ProductWiseSalesmanSale_250310_MAIN_g10012019", Period(FY1, FY2), Tick("RAVI KUMAR", "SUNIL DAS"), Tick())
+        Assert.That(rows, Has.Some.EqualTo("LABEL A" & T & "AMOXYCILLIN 250 CAP" & T & "50.00" & T & "2.00" & T & "2500.00"))
+        Assert.That(rows, Has.Some.EqualTo("TOTAL : SUNIL DAS" & T & T & "105.00" & T & "0.00" & T & "3260.00"))
+        Assert.That(rows.Last(), [Is].EqualTo("GRAND TOTAL" & T & T & "310.00" & T & "7.00" & T & "9440.00"))
+    End Sub
+
+    ' Salesman / HQtr / party / product, party wise (ticked at the start): every party of the list (none ticked = all).
+    <Test>
+    Public Sub SalemanPartyProdReport()
+        Dim rows = Run("SK_SalemanPartyProdReport_250310_Main", Period(FY1, FY2), Tick("RAVI KUMAR", "SUNIL DAS", "KOCHI", "MADURAI"), Tick())
+        Assert.That(rows, Has.Some.EqualTo("TOTAL : CITY MEDICALS" & T & T & "150.00" & T & "7.00" & T & "4500.00"))
+        Assert.That(rows, Has.Some.EqualTo("LABEL A" & T & "ANTACID GEL 200ML" & T & "15.00" & T & "0.00" & T & "960.00"))
+        Assert.That(rows.Last(), [Is].EqualTo("GRAND TOTAL" & T & T & "310.00" & T & "7.00" & T & "9440.00"))
+    End Sub
+
+    ' The g170318 summary reports only with LOAD WISE SELECTION ticked; the load window (w45.sql: load 45001,
+    ' none ticked = all) leaves MOHAN LAL's bill 45001 alone.
+    <Test>
+    Public Sub SalesmanSaleReportLoadWise()
+        Dim rows = Cells(RunEntryOn("w45", "Sk_SalesmanSaleReport_250310_Main_g170318", Period(FY1, FY2), Tick("DISTRIBUTION", "LOAD WISE SELECTION"), Tick()))
+        Assert.That(rows, Has.Some.EqualTo("LIFE CARE PHARMACY" & T & "1" & T & "200.00" & T & "0.00" & T & "200.00"))
+        Assert.That(rows, Has.None.Contains("RAVI KUMAR"))
+        Assert.That(rows.Last(), [Is].EqualTo("GRAND TOTAL" & T & T & "200.00" & T & "0.00" & T & "200.00"))
+    End Sub
+
+    ' Without LOAD WISE SELECTION the g170318 entry ends after its selection window with no report.
+    <Test>
+    Public Sub SalesmanSaleReportNotLoadWise()
+        Dim report = RunEntry("Sk_SalesmanSaleReport_250310_Main_g170318", Period(FY1, FY2), Tick("DISTRIBUTION"))
+        Assert.That(report.Label3.Text, [Is].Empty)
+        Assert.That(Cells(report), Has.None.Contains("TOTAL"))
+    End Sub
+
+    ' Level wise salesman / party / product: the salesmen, then parties, HQtrs and bill series 1 (w45.sql)
+    ' untouched = all.
+    <Test>
+    Public Sub SalesmanLevelProdSaleParty()
+        Dim rows = Cells(RunEntryOn("w45", "Sk_SalesmanLevelProdSaleParty_280510_Main", Period(FY1, FY2), Tick("RAVI KUMAR", "SUNIL DAS"), Tick()))
+        Assert.That(rows, Has.Some.EqualTo("TOTAL : RAVI KUMAR / LIFE CARE PHARMACY" & T & T & "55.00" & T & "0.00" & T & "1680.00"))
+        Assert.That(rows, Has.None.Contains("MOHAN LAL"))
+        Assert.That(rows.Last(), [Is].EqualTo("GRAND TOTAL" & T & T & "310.00" & T & "7.00" & T & "9440.00"))
+    End Sub
+
+    ' Road challan of MOHAN LAL (w45.sql; only salesmen in service are listed): load 45001 issued 30
+    ' PARACETAMOL, his bill sold 10 (200), 20 come back.
+    <Test>
+    Public Sub ProductLedgerBySalesManTime()
+        Dim report = RunEntryOn("w45", "ProductLedgerBySalesMan_Time_Main", Period(FY1, FY2), Tick("MOHAN LAL"), Tick())
+        Dim rows = Cells(report)
+        Assert.That(report.Label3.Text, Does.StartWith("Road Challan Salesman Wise Special Report"))
+        Assert.That(rows, Has.Some.EqualTo("BILLS USED : 45001" & T & T & T & T & T & T & T & T))
+        Assert.That(rows, Has.Some.StartsWith("PARACETAMOL 500 TAB" & T & "200.00" & T & "0-30" & T & "0-20" & T & "0-10"))
+        Assert.That(rows, Has.Some.StartsWith("TOTAL : " & T & "200.00"))
+    End Sub
 End Class

@@ -26,3 +26,27 @@ INSERT INTO companysub (cname, dbname, sno) VALUES ('EVNEVEX TEST DISTRIBUTORS',
 INSERT INTO companylist (companyno, datafile) VALUES ('36001', 'pms17');
 -- Bill series 1 (sale bills numbered 1...).
 INSERT INTO billseries (billtype, serialno, seriesname, seriessize) VALUES ('SALE', 36001, '1', '4');
+-- GST 12% (CGST 6% + SGST 6%, tax accounts 36101 and 36102) on product 36002 GLUCOSE POWDER (HSN 1702,
+-- batch GP1 at purchase rate 20): bought on purchase 36002 (GAMMA HEALTH, 2024-06-24) 40 at 22 = 880 + 105.60
+-- tax, sold on bill 36002 (COUNTER SALE, a cash party of BENGALURU, KARNATAKA, 2024-06-27) 10 at 30 = 300 + 36 tax.
+INSERT INTO [state] (stateno, statename) VALUES (36001, 'KARNATAKA');
+INSERT INTO area (areano, areaname, stateno) VALUES (36001, 'WEST', 36001);
+INSERT INTO district (districtno, districtname, areano) VALUES (36001, 'BENGALURU', 36001);
+INSERT INTO party (pcode, pname, accounttype, partydistrict, city, statecode, [state]) VALUES
+ (36101, 'CGST 6%', 20, 1, 'KOCHI', 1, 'KERALA'), (36102, 'SGST 6%', 20, 1, 'KOCHI', 1, 'KERALA'),
+ (36002, 'COUNTER SALE', 16, 36001, 'BENGALURU', 36001, 'KARNATAKA');
+INSERT INTO taxplanstructure (accountno, gsttype) VALUES (36101, 2), (36102, 0);
+INSERT INTO taxplan (taxname, account, percent, orderby, afterbefore, taxsur, taxonrate, taxonfree, calculateon, lessperonamt, schemewisetaxplan) VALUES
+ ('GST 12%', 36101, 6, 1, 1, 0, 1, 0, '2', 0, '0'), ('GST 12%', 36102, 6, 2, 1, 0, 1, 0, '2', 0, '0');
+INSERT INTO product (pno1, pno, pname, company, groupname, pack1, pack2, mrp, noofcase, unit, saleableno, weight, prodpack) VALUES
+ (36002, 'P36002', 'GLUCOSE POWDER', 103, 'POWDERS', 1, 500, 40, 20, 'JAR', 'S36002', 0.5, '1702');
+INSERT INTO stock (pno1, batchno, mrp, purchaserate, salerate, traderate, netrate, instrate, expdate, entdate) VALUES
+ (36002, 'GP1', 40, 20, 30, 30, 30, 30, '2026-03-31 00:00:00', '2024-04-01 00:00:00');
+INSERT INTO purchase (sno, sdate, invno, invdate, pcode, gross, total, invamt, paid, invoicetype, purtype, noitem, cashdiscount, frieght, roundedoff, otheradj, salespersonno, printcopy, [type]) VALUES
+ ('36002', '2024-06-24 00:00:00', 'GH/36002', '2024-06-23 00:00:00', 103, 880, 985.60, 985.60, 0, 2, 1, 1, 0, 0, 0, 0, 0, 0, 'PUR');
+INSERT INTO purchasedetail (sno, pno1, batchno, qtybilled, qtyfree, qtyrepl, purchaserate, actualrate, mrp, orgmrp, salerate, traderate, netrate, total, tax, taxper, discountamount, godownname) VALUES
+ ('36002', 36002, 'GP1', 40, 0, 0, 22, 22, 40, 40, 30, 30, 30, 880, 105.60, 'GST 12%', 0, 'MAIN');
+INSERT INTO sale (invno, invdate, pcode, salespersonno, amount, gross, total, paid, invoicetype, [type], seriesname, csno, autoinc, noitem, prodwisediscount, prodwisetax, cashdiscount, frieght, roundedoff, otheradj, printcopy, duedate) VALUES
+ ('36002', '2024-06-27 00:00:00', 36002, 201, 336, 300, 336, 336, 1, 'SALE', '', 36002, 36002, 1, 0, 36, 0, 0, 0, 0, 0, '2024-06-27 00:00:00');
+INSERT INTO saledetail (invno, pno1, batchno, quantity, freequantity, repqty, rate, orgrate, amount, netamount, netrate, mrp, orgmrp, discount, discountper, disfornet, tax, taxper, godownname, salespersonno, [type]) VALUES
+ ('36002', 36002, 'GP1', 10, 0, 0, 30, 30, 300, 300, 30, 40, 40, 0, 0, 0, 36, 'GST 12%', 'MAIN', 201, 1);
