@@ -14,7 +14,7 @@ Partial Class frmMDIForME
         cn.Close()
         If SK_FrmCusparty.cbCheckReject.Checked OrElse SK_FrmCusparty.MSHFlexGrid1.Rows <= 1 Then Return Nothing
         Dim invwise As Integer = If(SK_FrmCusparty.MSHFlexGrid2.get_TextMatrix(1, 1) = "1", 1, 0)
-        Return New Object() {form, ADOStrcnn, Format(cdt1, "MM/dd/yyyy"), Format(cdt2, "MM/dd/yyyy"), cdt1, cdt2, R3Codes(SK_FrmCusparty.MSHFlexGrid1), invwise, LoginOperator}
+        Return New Object() {form, ADOStrcnn, Format(cdt1, "MM/dd/yyyy"), Format(cdt2, "MM/dd/yyyy"), cdt1, cdt2, Picked(SK_FrmCusparty.MSHFlexGrid1, 3, ""), invwise, LoginOperator}
     End Function
 
     Private Function Args_LoyaltyDetailSummary(ByVal form As Extra1New) As Object()
@@ -48,21 +48,11 @@ Partial Class frmMDIForME
         Sk_LoadCusparty("SELECT pname, pcode FROM party WHERE accounttype = 30 ORDER BY pname", 0, "SALESMAN NAME,CODE", "3600,3000", "1,1", 1, cn, 0, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, "Select The Range", "", "", False)
         cn.Close()
         If SK_FrmCusparty.cbCheckReject.Checked OrElse SK_FrmCusparty.MSHFlexGrid1.Rows <= 1 Then Return Nothing
-        Return New Object() {form, ADOStrcnn, R3Codes(SK_FrmCusparty.MSHFlexGrid1, 2, "'"), R3Codes(SK_FrmCusparty.MSHFlexGrid1), Format(cdt1, "MM/dd/yyyy"), Format(cdt2, "MM/dd/yyyy"), LoginOperator, Type.Missing, Type.Missing, Type.Missing}
+        Return New Object() {form, ADOStrcnn, Picked(SK_FrmCusparty.MSHFlexGrid1, 2, "'"), Picked(SK_FrmCusparty.MSHFlexGrid1, 3, ""), Format(cdt1, "MM/dd/yyyy"), Format(cdt2, "MM/dd/yyyy"), LoginOperator, Type.Missing, Type.Missing, Type.Missing}
     End Function
 
     ' Multi-year collection: the standard parameters, the files' password and the work area.
     Private Function Args_SK_MultipleYearCollectionHqr_090210_Main(ByVal form As Extra1New) As Object()
         Return MultiYearArgs(form)
-    End Function
-
-    ' Column values of a selection list (quoted when asked): the ticked rows, or all when none is ticked.
-    Private Function R3Codes(ByVal grid As Object, Optional ByVal column As Integer = 3, Optional ByVal quote As String = "") As String
-        Dim all As New List(Of String), ticked As New List(Of String)
-        For r As Integer = 1 To grid.Rows - 1
-            all.Add(quote & grid.get_TextMatrix(r, column) & quote)
-            If grid.get_TextMatrix(r, 1) = "1" Then ticked.Add(all.Last())
-        Next
-        Return String.Join(",", If(ticked.Count > 0, ticked, all))
     End Function
 End Class

@@ -18,16 +18,6 @@ Partial Class frmMDIForME
         Return MultiYearArgs(form)
     End Function
 
-    ' The codes (column 3) of a selection list: the ticked rows, or every row when none is ticked.
-    Private Function R4Codes(ByVal g As AxMSHierarchicalFlexGridLib.AxMSHFlexGrid, Optional ByVal column As Integer = 3) As String
-        Dim all As New List(Of String), ticked As New List(Of String)
-        For r As Integer = 1 To g.Rows - 1
-            all.Add(g.get_TextMatrix(r, column))
-            If g.get_TextMatrix(r, 1) = "1" Then ticked.Add(g.get_TextMatrix(r, column))
-        Next
-        Return String.Join(",", If(ticked.Count > 0, ticked, all))
-    End Function
-
     ' As SK_ProductStockReport_Main asks: the transaction types, transacted or all products, the rate.
     Private Function Args_SK_ProductStockReport_g221218(ByVal form As Extra1New) As Object()
         If Sk_CallDateDialog(ADOStrcnn, 0) = 5 Then Return Nothing
@@ -35,7 +25,7 @@ Partial Class frmMDIForME
                         " |SL|PRODUCT IN TRANSACTION,ALL PRODUCTS", 1, "", "3000", "1", 2, ADOStrcnn, "|SL|PURCHASE RATE,SALE RATE,TRADE RATE,INST RATE,NET RATE,MRP RATE", 1, "", "3000", "1", 2, ADOStrcnn,
                         "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, "Select Invoice Type / Rate Wise Products")
         If SK_FrmCusparty.cbCheckReject.Checked Then Return Nothing
-        Dim fld1(21) As String, types() As String = R4Codes(SK_FrmCusparty.MSHFlexGrid1, 2).Split(","c), rate As String = Nothing
+        Dim fld1(21) As String, types() As String = Picked(SK_FrmCusparty.MSHFlexGrid1, 2, "").Split(","c), rate As String = Nothing
         For r As Integer = 1 To SK_FrmCusparty.MSHFlexGrid1.Rows - 1
             If types.Contains(SK_FrmCusparty.MSHFlexGrid1.get_TextMatrix(r, 2)) Then fld1(r - 1) = SK_FrmCusparty.MSHFlexGrid1.get_TextMatrix(r, 2)
         Next
@@ -58,8 +48,8 @@ Partial Class frmMDIForME
                         "INCLUDEING SALE RETURN,INCLUDING TOUT RETURN", 1, "Select Type", "3000", "1", 1, ADOStrcnn, "", 0, 0, 0, 0, 0, 0, 0, False, "Select Invoice Type Party Company Report")
         Dim f = SK_FrmCusparty
         If f.cbCheckReject.Checked OrElse f.MSHFlexGrid2.Rows = 1 OrElse f.MSHFlexGrid3.Rows = 1 Then Return Nothing
-        Dim types As String = R4Codes(f.MSHFlexGrid1).Replace("1", "'E'").Replace("2", "'B'").Replace("3", "'P'").Replace("4", "'F'")
-        Return New Object() {form, ADOStrcnn, r, s, cdt1, cdt2, R4Codes(f.MSHFlexGrid2), R4Codes(f.MSHFlexGrid3), types, If(f.MSHFlexGrid4.get_TextMatrix(1, 1) = "1", 1, 0), If(f.MSHFlexGrid4.get_TextMatrix(2, 1) = "1", 1, 0), h_cdt1, LoginOperator, "", "", 0}
+        Dim types As String = Picked(f.MSHFlexGrid1, 3, "").Replace("1", "'E'").Replace("2", "'B'").Replace("3", "'P'").Replace("4", "'F'")
+        Return New Object() {form, ADOStrcnn, r, s, cdt1, cdt2, Picked(f.MSHFlexGrid2, 3, ""), Picked(f.MSHFlexGrid3, 3, ""), types, If(f.MSHFlexGrid4.get_TextMatrix(1, 1) = "1", 1, 0), If(f.MSHFlexGrid4.get_TextMatrix(2, 1) = "1", 1, 0), h_cdt1, LoginOperator, "", "", 0}
     End Function
 
     ' Bill salesman-wise sales: the sale or transfer-out bills, the salesmen and head quarters.
@@ -70,7 +60,7 @@ Partial Class frmMDIForME
         Dim f = SK_FrmCusparty
         If f.cbCheckReject.Checked Then Return Nothing
         Dim tblfrom As Long = If(f.MSHFlexGrid1.get_TextMatrix(1, 1) = "1", 1, 0) + If(f.MSHFlexGrid1.get_TextMatrix(2, 1) = "1", 2, 0)
-        Return New Object() {form, ADOStrcnn, cdt1, cdt2, Format(cdt1, "MM/dd/yyyy"), Format(cdt2, "MM/dd/yyyy"), R4Codes(f.MSHFlexGrid2), R4Codes(f.MSHFlexGrid3), tblfrom, False, LoginOperator}
+        Return New Object() {form, ADOStrcnn, cdt1, cdt2, Format(cdt1, "MM/dd/yyyy"), Format(cdt2, "MM/dd/yyyy"), Picked(f.MSHFlexGrid2, 3, ""), Picked(f.MSHFlexGrid3, 3, ""), tblfrom, False, LoginOperator}
     End Function
 
     ' Non-moving stock volume/value: sale, transfer-out or both, and the products.
@@ -80,6 +70,6 @@ Partial Class frmMDIForME
         Dim f = SK_FrmCusparty
         If f.cbCheckReject.Checked Then Return Nothing
         Dim rtype As Integer = If(f.MSHFlexGrid1.get_TextMatrix(1, 1) = "1", 1, 0) + If(f.MSHFlexGrid1.get_TextMatrix(2, 1) = "1", 2, 0)
-        Return New Object() {form, ADOStrcnn, Format(cdt1, "MM/dd/yyyy"), Format(cdt2, "MM/dd/yyyy"), cdt1, cdt2, If(rtype = 0, 3, rtype), R4Codes(f.MSHFlexGrid2), LoginOperator, "", ""}
+        Return New Object() {form, ADOStrcnn, Format(cdt1, "MM/dd/yyyy"), Format(cdt2, "MM/dd/yyyy"), cdt1, cdt2, If(rtype = 0, 3, rtype), Picked(f.MSHFlexGrid2, 3, ""), LoginOperator, "", ""}
     End Function
 End Class

@@ -3,23 +3,6 @@
 Public Class R4Tests
     Private ReadOnly Year As Action(Of Form) = Period(#4/1/2024#, #3/31/2025#)
 
-    ' Answers the selection dialog: in each list holding one of the names, ticks those rows and unticks the rest;
-    ' lists without a named row keep their ticks. Lists the dialog leaves unfilled are passed by.
-    Private Function Pick(ByVal ParamArray names() As String) As Action(Of Form)
-        Return Sub(f As Form)
-                   Dim dlg As SK_FrmCuspartyForm = DirectCast(f, SK_FrmCuspartyForm)
-                   For Each grid In {dlg.MSHFlexGrid1, dlg.MSHFlexGrid2, dlg.MSHFlexGrid3, dlg.MSHFlexGrid4}
-                       If grid.get_Cols() < 3 Then Continue For
-                       Dim rows = Enumerable.Range(1, grid.Rows - 1)
-                       If Not rows.Any(Function(r) names.Contains(grid.get_TextMatrix(r, 2).Trim())) Then Continue For
-                       For Each r In rows
-                           grid.set_TextMatrix(r, 1, If(names.Contains(grid.get_TextMatrix(r, 2).Trim()), "1", "0"))
-                       Next
-                   Next
-                   dlg.cmdOK.PerformClick()
-               End Sub
-    End Function
-
     ' The multi-year reports list the years from the company list (r4.sql: this year's file); none ticked = this year alone.
     <Test>
     Public Sub MultipleYearSaleReportComp()

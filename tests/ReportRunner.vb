@@ -125,6 +125,23 @@ Public Module ReportRunner
                End Sub
     End Function
 
+    ' Answers the selection dialog: in each list holding one of the names, ticks those rows and unticks the rest;
+    ' lists without a named row keep their ticks.
+    Public Function Pick(ByVal ParamArray names() As String) As Action(Of Form)
+        Return Sub(f As Form)
+                   Dim dlg As SK_FrmCuspartyForm = DirectCast(f, SK_FrmCuspartyForm)
+                   For Each grid In {dlg.MSHFlexGrid1, dlg.MSHFlexGrid2, dlg.MSHFlexGrid3, dlg.MSHFlexGrid4}
+                       If grid.get_Cols() < 3 Then Continue For
+                       Dim rows = Enumerable.Range(1, grid.Rows - 1)
+                       If Not rows.Any(Function(r) names.Contains(grid.get_TextMatrix(r, 2).Trim())) Then Continue For
+                       For Each r In rows
+                           grid.set_TextMatrix(r, 1, If(names.Contains(grid.get_TextMatrix(r, 2).Trim()), "1", "0"))
+                       Next
+                   Next
+                   dlg.cmdOK.PerformClick()
+               End Sub
+    End Function
+
     ' Presses the n-th button (from 1) of the program's own message box.
     Public Function Press(ByVal n As Integer) As Action(Of Form)
         Return Sub(f As Form) DirectCast(DirectCast(f, JK_FrmCustomeMsgBox).pnlButtons.Controls(n - 1), Button).PerformClick()

@@ -6,22 +6,6 @@ Public Class W3678Tests
     Private ReadOnly Year As Action(Of Form) = Period(#4/1/2024#, #3/31/2025#)
     Private Const T As String = vbTab
 
-    ' In each list holding one of the names, ticks those rows and unticks the rest; then OK.
-    Private Function Pick(ByVal ParamArray names() As String) As Action(Of Form)
-        Return Sub(f As Form)
-                   Dim dlg As SK_FrmCuspartyForm = DirectCast(f, SK_FrmCuspartyForm)
-                   For Each grid In {dlg.MSHFlexGrid1, dlg.MSHFlexGrid2, dlg.MSHFlexGrid3, dlg.MSHFlexGrid4}
-                       If grid.get_Cols() < 3 Then Continue For
-                       Dim rows = Enumerable.Range(1, grid.Rows - 1)
-                       If Not rows.Any(Function(r) names.Contains(grid.get_TextMatrix(r, 2).Trim())) Then Continue For
-                       For Each r In rows
-                           grid.set_TextMatrix(r, 1, If(names.Contains(grid.get_TextMatrix(r, 2).Trim()), "1", "0"))
-                       Next
-                   Next
-                   dlg.cmdOK.PerformClick()
-               End Sub
-    End Function
-
     Private Function Run(ByVal data As String, ByVal routine As String, ByVal ParamArray answers() As Action(Of Form)) As List(Of String)
         Dim rows = Cells(RunEntryOn(data, routine, answers))
         Console.Error.WriteLine(routine & ":" & vbLf & String.Join(vbLf, rows))
