@@ -44,6 +44,8 @@ Partial Public Class EvneVex
             myform.Label3.Text = "SD-RS Depot Mnth SKUwse Val Vol From : " & Format(cdt1, "dd/MM/yy") & " To " & Format(cdt2, "dd/MM/yy")
         End If
 
+        ' Two heading rows (month, then VOL/VAL); the launcher left the grid with none.
+        myform.MSHFlexGrid1.Rows = 2
         myform.MSHFlexGrid1.set_Cols(3)
         Dim ColCnt As Integer
 

@@ -33,6 +33,16 @@ Partial Class frmMDIForME
         Return New Object() {form, ADOStrcnn, cdt1, cdt2, Format(cdt1, "MM/dd/yyyy"), Format(cdt2, "MM/dd/yyyy"), R5TickedCodes(SK_FrmCusparty.MSHFlexGrid1), LoginOperator}
     End Function
 
+    ' The multi-company purchase registers: the standard parameters, the data files' password and
+    ' the folder of the open company file, where the other companies' files are.
+    Private Function Args_MR_PurchaseRegisterParty_main(ByVal form As Extra1New) As Object()
+        Return MultiYearArgs(form)
+    End Function
+
+    Private Function Args_MR_PurchaseRegisterR_MAIN(ByVal form As Extra1New) As Object()
+        Return MultiYearArgs(form)
+    End Function
+
     ' The codes (column 3) of the ticked rows, or of every row when none is ticked.
     Private Function R5TickedCodes(ByVal grid As Object) As String
         Dim all As New List(Of String), ticked As New List(Of String)

@@ -185,4 +185,107 @@ Public Class R5Tests
     Public Sub ReplacementBillCopyNoParties()
         Assert.That(Cells(RunEntry("NK_ReplaceInOutBillCopy_status_MAIN", Year, Pick())), Has.None.Contains("Grand Total"))
     End Sub
+
+    ' In list n (1-4) of the selection dialog, ticks only the given rows, then OK.
+    Private Function Choose(ByVal list As Integer, ByVal ParamArray rows() As Integer) As Action(Of Form)
+        Return Sub(f As Form)
+                   Dim d As SK_FrmCuspartyForm = DirectCast(f, SK_FrmCuspartyForm)
+                   Dim grid = {d.MSHFlexGrid1, d.MSHFlexGrid2, d.MSHFlexGrid3, d.MSHFlexGrid4}(list - 1)
+                   For r As Integer = 1 To grid.Rows - 1
+                       grid.set_TextMatrix(r, 1, If(rows.Contains(r), "1", "0"))
+                   Next
+                   d.cmdOK.PerformClick()
+               End Sub
+    End Function
+
+    ' The original day-wise stock: its stock query nests a dozen SELECT * FROM (... UNION ALL ...) tables.
+    <Test>
+    Public Sub ProductWiseDayWiseStockOriginal()
+        Dim rows = Cells(RunEntry("MR_ProductWiseStock_Main_Original", Year, Pick(), Pick()))
+        Assert.That(rows(0), Does.StartWith("PRODUCT" & T & "01 Apr 24"))
+        Assert.That(rows, Has.Some.StartsWith("PARACETAMOL 500 TAB" & T & "100").And.EndsWith(T & "155"))
+        Assert.That(rows, Has.Some.StartsWith("TOTAL:5" & T & "500.00").And.EndsWith(T & "740.00"))
+    End Sub
+
+    ' Purchase orders bill-wise (preselected): orders 5001 and 5002.
+    <Test>
+    Public Sub PurchaseOrderBillWise()
+        Dim rows = Cells(RunEntryOn("r5", "As_PurchaseOrderReport_200511_MAIN", Year, Pick()))
+        Assert.That(rows, Has.Some.EqualTo("5001" & T & "25/04/24" & T & "ALPHA LABS" & T & "2" & T & "6500.00" & T & "APRIL ORDER" & T & T))
+        Assert.That(rows, Has.Some.EqualTo(T & "G.TOTAL : 2" & T & T & "3" & T & "9300.00" & T & T & T))
+    End Sub
+
+    ' PRODUCT WISE instead: ordered quantities, free and amounts per product.
+    <Test>
+    Public Sub PurchaseOrderProductWise()
+        Dim rows = Cells(RunEntryOn("r5", "As_PurchaseOrderReport_200511_MAIN", Year, Choose(1, 2)))
+        Assert.That(rows, Has.Some.EqualTo("PARACETAMOL 500 TAB" & T & "300" & T & "10" & T & "4500.00"))
+        Assert.That(rows, Has.Some.EqualTo("G TOTAL : 3" & T & "450" & T & "10" & T & "9300.00"))
+    End Sub
+
+    ' Pending purchase orders: ordered less purchased from the same maker in the year.
+    <Test>
+    Public Sub PurchasePendingOrder()
+        Dim rows = Cells(RunEntryOn("r5", "As_PurchasePendingOrderReport_220511_main", Year, Pick()))
+        Assert.That(rows, Has.Some.EqualTo("ALPHA LABS" & T & "P001" & T & "1" & T & "PARACETAMOL 500 TAB" & T & "10 X 10" & T & "310" & T & "200" & T & "110" & T & "4500.00" & T & "3000.00" & T & "1500.00"))
+        Assert.That(rows, Has.Some.EqualTo("G TOTAL : 3" & New String(CChar(T), 5) & "460" & T & "450" & T & "10" & T & "9300.00" & T & "11200.00" & T & "-1900.00"))
+    End Sub
+
+    ' "Show SuMMary Only" ticked: one line a maker.
+    <Test>
+    Public Sub PurchasePendingOrderSummary()
+        Dim rows = Cells(RunEntryOn("r5", "As_PurchasePendingOrderReport_220511_main", Year,
+                                    Sub(f As Form)
+                                        DirectCast(f, SK_FrmCuspartyForm).Check1.Checked = True
+                                        DirectCast(f, SK_FrmCuspartyForm).cmdOK.PerformClick()
+                                    End Sub))
+        Assert.That(rows, Has.Some.EqualTo("ALPHA LABS" & T & "KOCHI" & T & "6500.00" & T & "7000.00" & T & "-500.00"))
+        Assert.That(rows, Has.Some.EqualTo("G TOTAL : 2" & T & T & "9300.00" & T & "13000.00" & T & "-3700.00"))
+    End Sub
+
+    ' Supplier-wise purchase register of the open year's file, with a column per GST tax account.
+    <Test>
+    Public Sub PurchaseRegisterParty()
+        Dim rows = Cells(RunEntryOn("r5", "MR_PurchaseRegisterParty_main", Year, Pick(), Pick()))
+        Assert.That(rows(0), Does.Contain("GST 12% INPUT" & T & "Net Pur +GST 12% INPUT"))
+        Assert.That(rows, Has.Some.StartsWith("GAMMA HEALTH, KOCHI" & T & "KAKKANAD" & T & T & "KOCHI" & T & T & T & T & "2240.00").And.EndsWith("2000.00" & T & "240.00" & T & "2240.00" & T & "1" & T))
+        Assert.That(rows, Has.Some.StartsWith("TOTAL").And.Contains("15000.00" & T & "2000.00" & T & "240.00" & T & "2240.00"))
+    End Sub
+
+    ' The same year's file ticked as another company: a second section with the same rows.
+    <Test>
+    Public Sub PurchaseRegisterPartyTwoCompanies()
+        Dim rows = Cells(RunEntryOn("r5", "MR_PurchaseRegisterParty_main", Year, Pick("EVNEVEX TEST DISTRIBUTORS"), Pick()))
+        Assert.That(rows.Where(Function(r) r.StartsWith("EVNEVEX TEST DISTRIBUTORS")).Count(), [Is].EqualTo(2))
+        Assert.That(rows.Where(Function(r) r.StartsWith("GAMMA HEALTH, KOCHI")).Count(), [Is].EqualTo(2))
+    End Sub
+
+    ' Multi-head purchase register: the purchases taxed under the (all) GST accounts.
+    <Test>
+    Public Sub PurchaseRegisterMultiHead()
+        Dim rows = Cells(RunEntryOn("r5", "MR_PurchaseRegisterR_MAIN", Year, Pick(), Pick(), Pick()))
+        Assert.That(rows, Has.Some.StartsWith("GH/5001" & T & "04/07/24" & T & "PUR-5001" & T & "05/07/24" & T & "GAMMA HEALTH" & T & "KAKKANAD" & T & "KOCHI" & T & "CREDIT"))
+        Assert.That(rows, Has.Some.StartsWith(T & "G TOTAL : 1").And.Contains("2240.00"))
+        Assert.That(rows, Has.None.Contains("AL/101"))
+    End Sub
+
+    ' With no company file listed, the multi-head register's first list is empty and it ends.
+    <Test>
+    Public Sub PurchaseRegisterMultiHeadNoCompanyFile()
+        Assert.That(Cells(RunEntry("MR_PurchaseRegisterR_MAIN", Year, Pick())), [Is].Empty)
+    End Sub
+
+    ' Bank receipts having a clearing date: the cheque receipt (its date compared as Format(mdate, 'dd/MM/yy')).
+    <Test>
+    Public Sub BankClearDate()
+        Dim rows = Cells(RunEntry("K_Report_All_Main", Year, Pick()))
+        Assert.That(rows, Has.Some.EqualTo("MONEY RECEIPT" & T & "2" & T & "20/06/24" & T & "123456" & T & "22/06/24" & T & "NEW HEALTH STORES" & T & "1400.00" & T & "SBI KOCHI" & T & "20/06/24"))
+    End Sub
+
+    ' A period before the cheque (April-May) leaves it out.
+    <Test>
+    Public Sub BankClearDateOtherPeriod()
+        Dim rows = Cells(RunEntry("K_Report_All_Main", Period(#4/1/2024#, #5/31/2024#), Pick()))
+        Assert.That(rows, Has.None.Contains("NEW HEALTH STORES"))
+    End Sub
 End Class

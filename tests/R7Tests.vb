@@ -241,4 +241,14 @@ Public Class R7Tests
         Dim rows = Run("SalesStockCompany_Main", Period(FY1, FY2), Cancel())
         Assert.That(rows.All(Function(r) r.Trim(ChrW(9)) = ""))
     End Sub
+
+    ' SD-RS month-wise SKU value/volume: two heading rows (month, then VOL/VAL) and each product's
+    ' months, quarters, halves and year.
+    <Test>
+    Public Sub SdrsDepotMonthSkuValVol()
+        Dim rows = Run("NK_SDRS_DepotMnthSKUwseValVol_Main", Period(FY1, FY2), Pick())
+        Assert.That(rows(0), Does.StartWith("SL" & T & "PRODUCT" & T & "SKU" & T & "Apr" & T & "Apr" & T & "May").And.EndsWith("SH" & T & "SH" & T & "FY" & T & "FY"))
+        Assert.That(rows(1), Does.StartWith(T & T & T & "VOL" & T & "VAL"))
+        Assert.That(rows, Has.Some.StartsWith("4" & T & "PARACETAMOL 500 TAB" & T & T & "0.00" & T & "0.00" & T & "90.00" & T & "1800.00" & T & "50.00" & T & "1000.00" & T & "140.00" & T & "2800.00").And.EndsWith(T & "140.00" & T & "2800.00"))
+    End Sub
 End Class

@@ -189,4 +189,14 @@ Public Class R8Tests
         Assert.That(rows, Has.None.Contains("HQtr : MADURAI"))
         Assert.That(rows, Has.None.Contains("GRAND TOTAL"))
     End Sub
+
+    ' With a GST tax account, its tax plan and a taxed purchase (r8): the product's closing stock traced
+    ' back to that purchase (40) and the rest to the opening, with the tax on each.
+    <Test>
+    Public Sub VatWiseProductInputCredit()
+        Dim rows = Cells(RunEntryOn("r8", "RG_VatWise_ProductInputCredit", Period(#4/1/2024#, #3/31/2025#), Tick()))
+        Assert.That(rows, Has.Some.StartsWith(vbTab & "GST12"))
+        Assert.That(rows, Has.Some.StartsWith("5" & vbTab & "ANTACID GEL 200ML" & vbTab & "SYRUPS").And.Contains("G5A" & vbTab & "127" & vbTab & "8001" & vbTab & "10/07/24" & vbTab & "GH/8001").And.EndsWith("40" & vbTab & "50.00" & vbTab & "2000.00" & vbTab & "0" & vbTab & "0.00" & vbTab & "240.00" & vbTab & "2240.00"))
+        Assert.That(rows, Has.Some.Contains("G TOTAL").And.EndsWith("127" & vbTab & vbTab & "6350.00" & vbTab & vbTab & "0.00" & vbTab & "762.00" & vbTab & "7112.00"))
+    End Sub
 End Class

@@ -153,8 +153,28 @@ Namespace ADODB
 
         ' ---- rewriting, one nesting level at a time -----------------------------------------------
         Private Function Process(seq As List(Of Tok)) As List(Of Tok)
-            ' (SELECT ...) UNION (SELECT ...): the members lose their parentheses (a table after FROM and a list after IN keep them).
+            ' SELECT * FROM (A UNION ALL B), alone or as a union member, is A UNION ALL B: flattened, the
+            ' deep nests of such tables the code builds stay within SQLite's parser stack.
             Dim i As Integer = 0
+            While i + 3 < seq.Count
+                Dim g As Tok = seq(i + 3), kinds As New List(Of Boolean) ' ALL or not, of the table's unions and the one before it: all alike keeps the meaning
+                If seq(i).Is_("select") AndAlso seq(i + 1).Text = "*" AndAlso seq(i + 2).Is_("from") AndAlso StartsSelect(g) AndAlso (i + 4 = seq.Count OrElse seq(i + 4).Is_("union")) AndAlso
+                   (i = 0 OrElse At(seq, i - 1).Is_("union") OrElse (At(seq, i - 1).Is_("all") AndAlso At(seq, i - 2).Is_("union"))) Then
+                    For k As Integer = 0 To g.Kids.Count - 1
+                        If g.Kids(k).Is_("union") Then kinds.Add(At(g.Kids, k + 1).Is_("all"))
+                    Next
+                    If kinds.Count > 0 AndAlso i > 0 Then kinds.Add(At(seq, i - 1).Is_("all"))
+                End If
+                If kinds.Count > 0 AndAlso kinds.Distinct().Count() = 1 Then
+                    g.Kids(0).Ws = seq(i).Ws
+                    seq.RemoveRange(i, 4)
+                    seq.InsertRange(i, g.Kids)
+                Else
+                    i += 1
+                End If
+            End While
+            ' (SELECT ...) UNION (SELECT ...): the members lose their parentheses (a table after FROM and a list after IN keep them).
+            i = 0
             While i < seq.Count
                 If StartsSelect(seq(i)) AndAlso Not At(seq, i - 1).Is_("from") AndAlso Not At(seq, i - 1).Is_("in") AndAlso (At(seq, i + 1).Is_("union") OrElse At(seq, i - 1).Is_("union") OrElse (At(seq, i - 1).Is_("all") AndAlso At(seq, i - 2).Is_("union"))) Then
                     Dim g As Tok = seq(i)
@@ -172,6 +192,12 @@ Namespace ADODB
                 Dim lw As String = t.Text.ToLowerInvariant()
                 If At(seq, i + 1).Kind = "g"c AndAlso Renamed.ContainsKey(lw) Then
                     t.Text = Renamed(lw)
+                    ' Format(x, 'dd/MM/yy') compared with a #date#: Access reads the text back as a date (in the user's locale).
+                    Dim op As Tok = At(seq, i + 2), lit As Tok = At(seq, i + 3)
+                    If lw = "format" AndAlso (op.Is_("between") OrElse (op.Kind = "o"c AndAlso {"=", "<", ">", "<=", ">=", "<>"}.Contains(op.Text))) AndAlso lit.Kind = "s"c AndAlso IsDateText(lit.Text.Trim("'"c)) Then
+                        t.Text = "cdate(acc_format"
+                        At(seq, i + 1).CloseWs &= ")"
+                    End If
                 ElseIf lw = "val" AndAlso At(seq, i + 1).Kind = "g"c Then
                     ' Val(x) = '3' compares as numbers in Access: a numeric cast gives val() that affinity.
                     t.Text = "cast(val" : t.Kind = "r"c

@@ -100,7 +100,8 @@ Namespace ADODB
                         ty = GetType(Object)
                     End If
                 Next
-                Dim name As String = r.GetName(i), k As Integer = 0
+                ' SQLite may suffix a column name with ":1" (seen after RIGHT JOINs); Access names it plainly.
+                Dim name As String = System.Text.RegularExpressions.Regex.Replace(r.GetName(i), ":\d+$", ""), k As Integer = 0
                 While t.Columns.Contains(If(k = 0, name, name & "_" & k))
                     k += 1
                 End While

@@ -26,3 +26,14 @@ INSERT INTO mjournal (mno, mdate, narration, printcopy, salespersonno, [type]) V
 INSERT INTO mjournaldetail (mno, mdate, pcode, acctype, cramount, dramount, paid, autoinc, [type]) VALUES
  ('J8001', '2024-06-25 00:00:00', 301, 'Cr', 150, 0, 0, 1, 'JOURNAL'),
  ('J8001', '2024-06-25 00:00:00', 401, 'Dr', 0, 150, 0, 2, 'JOURNAL');
+-- A GST tax account (8001, accounttype 20) with its tax plan GST12 (12 % on the rate, gsttype 1) and purchase 8001
+-- from GAMMA HEALTH (2024-07-10): 40 ANTACID GEL at 50 = 2000 taxed GST12; the scratch table temp holds the
+-- product's tax plan (dlong1 = pno1, dstring1 = tax name) as the report expects.
+INSERT INTO party (pcode, pname, accounttype, partydistrict, city, statecode, [state]) VALUES (8001, 'GST 12% INPUT', 20, 1, 'KOCHI', 1, 'KERALA');
+INSERT INTO taxplan (taxname, account, percent, afterbefore, taxonrate, taxonfree, calculateon, taxsur, orderby, lessperonamt) VALUES ('GST12', 8001, 12, 0, 1, 0, '1', 1, 1, 0);
+INSERT INTO taxplanstructure (accountno, gsttype) VALUES (8001, 1);
+INSERT INTO purchase (sno, sdate, invno, invdate, pcode, gross, total, invamt, paid, invoicetype, purtype, noitem, cashdiscount, cashdiscountamount, frieght, roundedoff, otheradj, exciseamt, kotamt, proddis, salespersonno, printcopy, [type]) VALUES
+ ('8001', '2024-07-10 00:00:00', 'GH/8001', '2024-07-08 00:00:00', 103, 2000, 2240, 2240, 0, 2, 1, 1, 0, 0, 0, 0, 0, 0, 0, 0, 0, 0, 'PUR');
+INSERT INTO purchasedetail (sno, pno1, batchno, qtybilled, qtyfree, qtyrepl, purchaserate, actualrate, mrp, orgmrp, salerate, traderate, netrate, total, tax, taxper, discountper, discountamount, excise, cstsuffered, excisecstamt, godownname) VALUES
+ ('8001', 5, 'G5A', 40, 0, 0, 50, 50, 80, 0, 64, 64, 64, 2000, 240, 'GST12', 0, 0, 0, '0', 0, 'MAIN');
+INSERT INTO [temp] (dlong1, dstring1) VALUES (5, 'GST12');
