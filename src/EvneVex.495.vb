@@ -253,9 +253,9 @@ Partial Public Class EvneVex
                     If INV_QTY.RecordCount = 0 Then
                         cdtRE = cdt1
                         If Val(GodownCount) > 0 Then
-                            IpDetQuery_String = "Select '' as sno2,'' as orddate2,'' as sno,'' as orddate,product.pno1,Product.saleableno,product.pname,0 as ordqty,0 as outqty,'' as  invno,'' as  csno,#" & cdtRE & "# as  invdate,'' as godownname from product where Product.pno1 in(" & P_TPROD1 & ")"
+                            IpDetQuery_String = "Select '' as sno2,'' as orddate2,'' as sno,'' as orddate,product.pno1,Product.saleableno,product.pname,0 as ordqty,0 as outqty,'' as  invno,'' as  csno,#" & Format(cdtRE, "MM/dd/yyyy") & "# as  invdate,'' as godownname from product where Product.pno1 in(" & P_TPROD1 & ")"
                         Else
-                            IpDetQuery_String = "Select '' as sno2,'' as orddate2,'' as sno,'' as orddate,product.pno1,Product.saleableno,product.pname,0 as ordqty,0 as outqty,'' as  invno,'' as  csno,#" & cdtRE & "# as  invdate from product where Product.pno1 in(" & P_TPROD1 & ")"
+                            IpDetQuery_String = "Select '' as sno2,'' as orddate2,'' as sno,'' as orddate,product.pno1,Product.saleableno,product.pname,0 as ordqty,0 as outqty,'' as  invno,'' as  csno,#" & Format(cdtRE, "MM/dd/yyyy") & "# as  invdate from product where Product.pno1 in(" & P_TPROD1 & ")"
                         End If
                         INV_QTY = Nothing
                         INV_QTY = New ADODB.Recordset

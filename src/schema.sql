@@ -923,8 +923,8 @@ CREATE TABLE IF NOT EXISTS replaceoutdetail (
 );
 CREATE TABLE IF NOT EXISTS rscollectiondetail (
   camount REAL,
-  detail REAL,
-  detailrefund REAL,
+  detail TEXT COLLATE NOCASE,
+  detailrefund TEXT COLLATE NOCASE,
   invno TEXT COLLATE NOCASE,
   invtype TEXT COLLATE NOCASE
 );

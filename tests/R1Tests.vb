@@ -214,4 +214,24 @@ Public Class R1Tests
         Assert.That(rows, Has.Some.StartsWith(Row("PHARMA", "0.00", "1400.00", "1860.00")))
         Assert.That(Messages, [Is].Empty)
     End Sub
+
+    ' ---- Gap fill: reports that needed r1 rows ----
+
+    ' Currency counts of the collections (tests/data/extra/r1.sql): notes received and refunded per bill.
+    <Test>
+    Public Sub CurrencyTransactionReport()
+        Dim rows = Cells(RunEntryOn("r1", "as_CurrencyTransactionReport_151011_Main", Year(), Tick(), Tick()))
+        Assert.That(rows, Has.Some.EqualTo(Row("SALE-1000", "10/07/24", "LIFE CARE PHARMACY", "", "KOCHI", "500.00", "500.00", "0", "1", "1", "0", "0", "0", "0", "0", "0", "600.00", "0", "0", "1", "0", "0", "0", "0", "0", "0", "100.00", "500.00")))
+        Assert.That(rows, Has.Some.StartsWith(Row("G Total : 2", "", "", "", "", "2500.00", "2500.00", "2", "1", "1")))
+        Assert.That(rows, Has.Some.EndsWith(Row("2600.00", "0", "0", "1", "0", "0", "0", "0", "0", "0", "100.00", "2500.00")))
+    End Sub
+
+    ' Purchase orders to the makers (r1.sql), product by product.
+    <Test>
+    Public Sub CompanyProductwise()
+        Dim rows = Cells(RunEntryOn("r1", "NK_CompanyProductwise220713_Main", Year(), Tick()))
+        Assert.That(rows, Has.Some.EqualTo(Row("PARACETAMOL 500 TAB", "300.0", "10.0", "4500.00")))
+        Assert.That(rows, Has.Some.EqualTo(Row("TOTAL : 2", "350.0", "10.0", "6500.00")))
+        Assert.That(rows, Has.Some.EqualTo(Row("G TOTAL : 3", "450.0", "10.0", "9300.00")))
+    End Sub
 End Class

@@ -145,4 +145,90 @@ Public Class R2Tests
         Assert.That(Blank(RunEntry("RG_DailySalesummary_g030119", Year(), Cancel())))
         Assert.That(Blank(RunEntry("MR_GstInputOutput_g23022019", Year(), Cancel())))
     End Sub
+
+    ' ---- Gap fill: reports that needed r2 rows (tests/data/extra/r2.sql) ----
+
+    ' Order 2000 reaches sale 2002 through quotation Q2000 (sale.lrno). The order's three lines each meet the
+    ' bill's two lines in the code's joins, so each product column holds the bill's 70 and QTY the ordered sum.
+    <Test>
+    Public Sub GPDetail()
+        Dim rows = Cells(RunEntryOn("r2", "MR_GPDetail_Main", Year(), Tick(), Tick()))
+        Assert.That(rows, Has.Some.EqualTo(Row("05/07/24", "2002", "LIFE CARE PHARMACY", "KOCHI", "Q2000", "07/02/24", "ORD-2000", "07/31/24", "120", "", "", "70", "MAIN")))
+        Assert.That(rows, Has.Some.StartsWith(Row("", "", "TOTAL", "", "", "", "", "", "", "70", "70", "70")))
+        rows = Cells(RunEntryOn("r2", "MR_GPDetail_g26042018", Year(), Tick(), Tick()))
+        Assert.That(rows, Has.Some.EqualTo(Row("05/07/24", "2002", "LIFE CARE PHARMACY", "KOCHI", "ORD-2000", "07/31/24", "120", "", "", "70.00")))
+        Assert.That(rows, Has.Some.EqualTo(Row("", "", "TOTAL", "", "", "", "", "70.00", "70.00", "70.00")))
+    End Sub
+
+    ' The original report follows the order to pack 2000 (products of group PHYSICAL).
+    <Test>
+    Public Sub GPDetailOriginal()
+        Dim rows = Cells(RunEntryOn("r2", "MR_GPDetail_Main_Original", Year(), Tick()))
+        Assert.That(rows, Has.Some.EqualTo(Row("06/07/24", "2000", "LIFE CARE PHARMACY", "KOCHI", "ORD-2000", "07/31/24", "120", "120.00")))
+    End Sub
+
+    ' EMI 2000: the instalments of Jul and Aug 24 are due (Jun's is adjusted); the listing shows the EMI itself.
+    ' (emi.* gives 7 columns here: the listing's month and percent touch-ups of columns 8 and 9 find none.)
+    <Test>
+    Public Sub EmiDueListAndList()
+        Dim rows = Cells(RunEntryOn("r2", "MR_EmiDueList", Year(), Tick(), Tick()))
+        Assert.That(rows, Has.Some.StartsWith(Row("2000", "CITY MEDICALS", "1001", "9400002000", "2000.00", "2000.00")))
+        Assert.That(rows, Has.Some.StartsWith(Row("", "G Total : ", "", "", "2000.00", "2000.00")))
+        rows = Cells(RunEntryOn("r2", "MR_EmiList", Year()))
+        Assert.That(rows, Has.Some.EqualTo(Row("06/05/2024", "2000", "1001", "3000", "9400002000", "CITY MEDICALS", "301")))
+    End Sub
+
+    <Test>
+    Public Sub CommitmentHQtrWise()
+        Dim rows = Cells(RunEntryOn("r2", "K_Disp_ReportCommTT30_Main", Year(), Tick("District Wise"), Tick()))
+        Assert.That(rows, Has.Some.StartsWith("KOCHI"))
+        Assert.That(rows, Has.Some.EqualTo(Row("2000", "25/06/24", "10/07/24", "1500.00", "1005", "18/06/24", "2500.00", "0.00", "2500.00", "RAVI KUMAR")))
+        Assert.That(rows, Has.Some.StartsWith(Row("GRAND TOTAL : ", "", "", "1500.00", "", "", "2500.00", "0.00", "2500.00")))
+    End Sub
+
+    <Test>
+    Public Sub ExpenseReportMonthly()
+        Dim rows = Cells(RunEntryOn("r2", "SK_ExpenseReport_NOV2009_Main", Year(), Tick("EXPENSES")))
+        Assert.That(rows, Has.Some.EqualTo(Row("TRAVEL EXPENSE", "0.00", "0.00", "300.00", "0.00", "0.00", "0.00", "0.00", "0.00", "0.00", "0.00", "0.00", "0.00", "300.00", "25.00")))
+        Assert.That(rows, Has.Some.EqualTo(Row("TOTAL : ", "0.00", "0.00", "300.00", "5000.00", "0.00", "0.00", "0.00", "0.00", "0.00", "0.00", "0.00", "0.00", "5300.00", "441.67")))
+    End Sub
+
+    ' Only the voucher paid through a salesman (RAVI KUMAR, sale type RETAIL, KERALA) counts.
+    <Test>
+    Public Sub ExpenseSaleTypeStateSalesman()
+        Dim rows = Cells(RunEntryOn("r2", "as_ExpenseReport_SaleType_State_SalesManWise_main", Year(), Tick(), Tick()))
+        Assert.That(rows, [Is].SupersetOf({Row("RETAIL", "", ""), Row("KERALA", "", ""), Row("RAVI KUMAR", "", ""), Row("Jun 24", "300.00", "300.00")}))
+        Assert.That(rows, Has.None.Contains("OFFICE RENT"))
+    End Sub
+
+    <Test>
+    Public Sub ImportantDateAndMeeting()
+        Dim rows = Cells(RunEntryOn("r2", "As_ImportantDateAndMeetingReport_240511_Main", Year(), Tick()))
+        Assert.That(rows, Has.Some.EqualTo(Row("12/06/24", "CITY MEDICALS", "MG ROAD", "KOCHI", "0484-200301,", "ORDER REVIEW", "Continue")))
+        Assert.That(rows, Has.Some.EqualTo(Row("01/07/24", "NEW HEALTH STORES", "TOWN HALL ROAD", "MADURAI", "0452-200303,", "PAYMENT FOLLOW UP", "Dis-Continue")))
+        Assert.That(rows, Has.Some.StartsWith(Row("", "GROUP TOTAL : 2")))
+    End Sub
+
+    ' IN QTY counts purchases from the last dispatch up to each dispatch date (earlier ones are in OP BAL):
+    ' purchase 2001 arrives on the day of sale 2002, and purchase 2000 on the first day for a product with no dispatch.
+    <Test>
+    Public Sub ExtractRegister()
+        Dim rows = Cells(RunEntryOn("r2", "MR_ExtractRegister_Main", Year(), Tick(), Tick(), Tick()))
+        Assert.That(rows, Has.Some.EqualTo(Row("05/07/24", "105", "100", "Q2000", "02/07/24", "ORD-2000", "31/07/24", "2002", "50", "155", "MAIN")))
+        Assert.That(rows, Has.Some.StartsWith(Row("01/04/24", "100", "40", "", "", "", "", "", "0", "140")))
+        Assert.That(rows, Has.Some.StartsWith(Row("Total", "", "100", "", "", "", "", "", "150")))
+    End Sub
+
+    ' Tax plan GST12 (CGST 6% + SGST 6%) on purchase 2002 and sale 2003: 12% of the 10 sold at purchase rate 50
+    ' is the input tax (60), 76.80 the output tax, 16.80 to pay; with Show Detail, the bill-wise lines come first.
+    <Test>
+    Public Sub GstInputOutputTaxed()
+        Dim rows = Cells(RunEntryOn("r2", "MR_GstInputOutput_g23022019", Year(), Tick()))
+        Assert.That(rows, Has.Some.EqualTo(Row("GST12", "500.00", "60.00", "560.00", "505.00")))
+        Assert.That(rows, Has.Some.EqualTo(Row("GST12", "640.00", "76.80", "716.80", "646.40")))
+        Assert.That(rows, Has.Some.StartsWith(Row("DIFF. AMT TO PAY", "", "16.80")))
+        rows = Cells(RunEntryOn("r2", "MR_GstInputOutput_g23022019", Year(), Tick("Show Detail")))
+        Assert.That(rows, Has.Some.StartsWith(Row("2003", "10/08/24", "ANTACID GEL 200ML", "10", "64", "12", "76.8", "2002", "01/08/24", "50", "12")))
+        Assert.That(rows, Has.Some.StartsWith(Row("DIFF. AMT TO PAY", "", "16.80")))
+    End Sub
 End Class

@@ -1,4 +1,4 @@
--- Extra rows for the R1 tests (load after seed.sql): a bank copy, a claim, a loyalty card and two bill collections.
+-- Extra rows for the R1 tests (load after seed.sql): a bank copy, a claim, a loyalty card, two bill collections, currency counts and purchase orders.
 -- Bank copy 1000 (STATE BANK) sends bills 1001 and 1005 of CITY MEDICALS.
 INSERT INTO bankcopy (sno, sdate, bankcode, partybank, add1, add2, bankcity, remarks) VALUES
  ('1000', '2024-06-20 00:00:00', 402, 'SBI MG ROAD', 'MG ROAD', 'ERNAKULAM', 'KOCHI', 'SENT BY COURIER');
@@ -26,3 +26,13 @@ INSERT INTO sale (invno, invdate, pcode, salespersonno, amount, gross, total, pa
  ('1000', '2024-07-10 00:00:00', 302, 201, 500, 500, 500, 0, 2, 'SALE', '', 1000, 1000, 1, 0, '2024-08-09 00:00:00');
 INSERT INTO saledetail (invno, pno1, batchno, quantity, freequantity, repqty, rate, amount, netamount, netrate, mrp, discount, discountper, tax, taxper, godownname, salespersonno, [type]) VALUES
  ('1000', 1000, 'O1A', 20, 0, 0, 25, 500, 500, 25, 30, 0, 0, 0, '0', 'MAIN', 201, 1);
+-- Currency counts of collections: sale 1001 (2000 as 2 x 1000), sale 1000 (500 as 1 x 500 + 1 x 100, 1 x 100 refunded).
+INSERT INTO rscollectiondetail (invno, invtype, camount, detail, detailrefund) VALUES
+ ('1001', 'SALE', 2000, '2 0 0 0 0 0 0 0 0', ''),
+ ('1000', 'SALE', 500, '0 1 1 0 0 0 0 0 0', '0 0 1 0 0 0 0 0 0');
+-- Purchase orders to makers: 1000 to ALPHA LABS (300 + 10 free PARACETAMOL = 4500, 50 AMOXYCILLIN = 2000), 1001 to BETA PHARMA (100 COUGH SYRUP = 2800).
+INSERT INTO companyorder (sno, [date], pcode, salespersonno, gross, noofitem, printcopy, narration) VALUES
+ ('1000', '2024-05-01 00:00:00', 101, 0, 6500, 2, 0, 'MAY ORDER'),
+ ('1001', '2024-06-01 00:00:00', 102, 0, 2800, 1, 0, 'JUNE ORDER');
+INSERT INTO companyorderdetail (sno, pno1, batchno, quantity, free, rate, amount, mrp) VALUES
+ ('1000', 1, '', 300, 10, 15, 4500, 25), ('1000', 2, '', 50, 0, 40, 2000, 60), ('1001', 3, '', 100, 0, 28, 2800, 45);
