@@ -22,16 +22,22 @@ Partial Class frmMDIForME
     ' As the multi-year state sale entry asks by area: the period, then the areas; the current
     ' company's year is the one year reported.
     Private Function Args_MR_AreaCollMonthlyMYear_060116(ByVal form As Extra1New) As Object()
+        Return OneYearArgs(form, "Select areaname From area Order By areaname", "Area Name ", "Select Area Wise Report")
+    End Function
+
+    ' The period, then the names of one list (quoted; none ticked = ""), for the multi-year
+    ' monthly entries run on the current company's year alone.
+    Private Function OneYearArgs(ByVal form As Extra1New, ByVal listSql As String, ByVal head As String, ByVal title As String) As Object()
         If Sk_CallDateDialog(ADOStrcnn, 0) = 5 Then Return Nothing
-        Sk_LoadCusparty("Select areaname From area Order By areaname", 0, "Area Name ", "3500", "1", 1, ADOStrcnn, 0, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, "Select Area Wise Report", "", "", False)
+        Sk_LoadCusparty(listSql, 0, head, "3500", "1", 1, ADOStrcnn, 0, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, title, "", "", False)
         If SK_FrmCusparty.cbCheckReject.Checked Then Return Nothing
-        Dim areas As String = Picked(SK_FrmCusparty.MSHFlexGrid1, 2, True, False)
+        Dim names As String = Picked(SK_FrmCusparty.MSHFlexGrid1, 2, True, False)
         SK_FrmCusparty.Close()
         Dim cn As New ADODB.Connection, rs As New ADODB.Recordset
         cn.Open(ADOStrcnn)
         rs.Open("SELECT yearfrom, yearto From company", cn, ADODB.CursorTypeEnum.adOpenStatic)
         Dim args() As Object = {form, ADOStrcnn, cdt1, cdt2, Format(cdt1, "MM/dd/yyyy"), Format(cdt2, "MM/dd/yyyy"), New ADODB.Connection() {cn},
-            New Date() {rs.Fields("yearfrom").Value}, New Date() {rs.Fields("yearto").Value}, areas, form.Text, "", LoginOperator}
+            New Date() {rs.Fields("yearfrom").Value}, New Date() {rs.Fields("yearto").Value}, names, form.Text, "", LoginOperator}
         rs.Close()
         Return args
     End Function

@@ -3,18 +3,7 @@ Partial Class frmMDIForME
     ' As the multi-year area collection asks: the period, then the states (none = all); the
     ' current company's year is the one year reported.
     Private Function Args_SK_StateCollMonthlyMYear_090210(ByVal form As Extra1New) As Object()
-        If Sk_CallDateDialog(ADOStrcnn, 0) = 5 Then Return Nothing
-        Sk_LoadCusparty("Select statename From state Order By statename", 0, "State Name ", "3500", "1", 1, ADOStrcnn, 0, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, "Select State Wise Report", "", "", False)
-        If SK_FrmCusparty.cbCheckReject.Checked Then Return Nothing
-        Dim states As String = Picked(SK_FrmCusparty.MSHFlexGrid1, 2, True, False)
-        SK_FrmCusparty.Close()
-        Dim cn As New ADODB.Connection, rs As New ADODB.Recordset
-        cn.Open(ADOStrcnn)
-        rs.Open("SELECT yearfrom, yearto From company", cn, ADODB.CursorTypeEnum.adOpenStatic)
-        Dim args() As Object = {form, ADOStrcnn, cdt1, cdt2, Format(cdt1, "MM/dd/yyyy"), Format(cdt2, "MM/dd/yyyy"), New ADODB.Connection() {cn},
-            New Date() {rs.Fields("yearfrom").Value}, New Date() {rs.Fields("yearto").Value}, states, form.Text, "", LoginOperator}
-        rs.Close()
-        Return args
+        Return OneYearArgs(form, "Select statename From state Order By statename", "State Name ", "Select State Wise Report")
     End Function
 
     ' The HQ trial balance reads its HQs from temp (dstring): the period, then the HQs (none = all).
