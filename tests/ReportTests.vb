@@ -49,4 +49,11 @@ Public Class ReportTests
         Assert.That(rs.Fields("title").Value, [Is].EqualTo(report.Text))
         Assert.That(rs.Fields("details").Value, [Is].EqualTo(report.Label3.Text))
     End Sub
+
+    ' A tax ledger (DUTIES & TAXES): the purchase's CGST, 6% of 2500, as taxcal_p reckons it.
+    <Test>
+    Public Sub TaxLedgerPurchaseTax()
+        Dim rows = Cells(RunEntryOn("taxledger", "ledgerpartywise_Main_p", Period(#4/1/2024#, #3/31/2025#), Tick("CGST 6%")))
+        Assert.That(rows, Has.Some.StartsWith("01/08/24" & vbTab & "By - GAMMA HEALTH ( 2800 )" & vbTab & "PUR-2002" & vbTab & "150" & vbTab))
+    End Sub
 End Class
