@@ -1,16 +1,4 @@
 Partial Class frmMDIForME
-    ' Ticked rows' column col of a selection list joined by commas (quoted when q), all rows when none is ticked.
-    Private Shared Function Picked(ByVal grid As Object, ByVal col As Integer, Optional ByVal q As Boolean = False) As String
-        Dim all As New List(Of String), ticked As New List(Of String)
-        For i As Integer = 1 To grid.Rows - 1
-            Dim v As String = grid.get_TextMatrix(i, col)
-            If q Then v = "'" & Replace(v, "'", "''") & "'"
-            all.Add(v)
-            If grid.get_TextMatrix(i, 1) = "1" Then ticked.Add(v)
-        Next
-        Return String.Join(",", If(ticked.Count > 0, ticked, all))
-    End Function
-
     ' As MR_GPDetail_Main asks: the period, the groups, then products, parties and Transacted/All.
     Private Function Args_MR_GPDetail_g26042018(ByVal form As Extra1New) As Object()
         If Sk_CallDateDialog(ADOStrcnn, 0) = 5 Then Return Nothing
@@ -18,7 +6,7 @@ Partial Class frmMDIForME
         cn.Open(ADOStrcnn)
         Sk_LoadCusparty("Select distinct [group].groupname,[group].gno from Product left join [group] on product.groupname=[group].groupname  order by [group].groupname", 0, "Group,No.", "3000,800", "1,1", 1, cn, 0, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, "Select The Range", "", "", False)
         If SK_FrmCusparty.cbCheckReject.Checked OrElse SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then Return Nothing
-        Dim igroup As String = Picked(SK_FrmCusparty.MSHFlexGrid1, 3), ss3 As String = Picked(SK_FrmCusparty.MSHFlexGrid1, 2, True)
+        Dim igroup As String = Picked(SK_FrmCusparty.MSHFlexGrid1, 3, False, True), ss3 As String = Picked(SK_FrmCusparty.MSHFlexGrid1, 2, True, True)
         SK_FrmCusparty.Close()
         Dim t1 As String = Format(cdt1, "MM/dd/yyyy"), t2 As String = Format(cdt2, "MM/dd/yyyy")
         Dim parties As String = " select distinct party.pname,party.pcode from (((((orderin left join orderindetail on orderin.sno=orderindetail.sno)left join quotation on cstr(orderin.sno)=QUOTATION.ORDERNO)  left join sale on quotation.invno=sale.lrno) left join saledetail on sale.invno=saledetail.invno)left join product on orderindetail.pno1=product.pno1)left join party on sale.pcode=party.pcode where SALE.invdate between # " & t1 & "# and # " & t2 & "# order by party.pname"
@@ -26,7 +14,7 @@ Partial Class frmMDIForME
         cn.Close()
         If SK_FrmCusparty.cbCheckReject.Checked OrElse SK_FrmCusparty.MSHFlexGrid1.Rows = 1 OrElse SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then Return Nothing
         Dim g As Object = SK_FrmCusparty.MSHFlexGrid1
-        Dim args() As Object = {form, ADOStrcnn, t1, t2, cdt1, cdt2, Picked(SK_FrmCusparty.MSHFlexGrid2, 3), If(SK_FrmCusparty.MSHFlexGrid3.get_TextMatrix(1, 1) = "1", 1, 0), igroup, ss3, Picked(g, 4), Picked(g, 2, True), Picked(g, 5), SK_FrmCusparty.Check1.Checked, LoginOperator, Type.Missing, Type.Missing, Type.Missing}
+        Dim args() As Object = {form, ADOStrcnn, t1, t2, cdt1, cdt2, Picked(SK_FrmCusparty.MSHFlexGrid2, 3, False, True), If(SK_FrmCusparty.MSHFlexGrid3.get_TextMatrix(1, 1) = "1", 1, 0), igroup, ss3, Picked(g, 4, False, True), Picked(g, 2, True, True), Picked(g, 5, False, True), SK_FrmCusparty.Check1.Checked, LoginOperator, Type.Missing, Type.Missing, Type.Missing}
         SK_FrmCusparty.Close()
         Return args
     End Function

@@ -14,7 +14,7 @@ Partial Class frmMDIForME
         cn.Close()
         If SK_FrmCusparty.cbCheckReject.Checked OrElse SK_FrmCusparty.MSHFlexGrid1.Rows <= 1 Then Return Nothing
         Dim invwise As Integer = If(SK_FrmCusparty.MSHFlexGrid2.get_TextMatrix(1, 1) = "1", 1, 0)
-        Return New Object() {form, ADOStrcnn, Format(cdt1, "MM/dd/yyyy"), Format(cdt2, "MM/dd/yyyy"), cdt1, cdt2, Picked(SK_FrmCusparty.MSHFlexGrid1, 3, ""), invwise, LoginOperator}
+        Return New Object() {form, ADOStrcnn, Format(cdt1, "MM/dd/yyyy"), Format(cdt2, "MM/dd/yyyy"), cdt1, cdt2, Picked(SK_FrmCusparty.MSHFlexGrid1, 3, False, True), invwise, LoginOperator}
     End Function
 
     Private Function Args_LoyaltyDetailSummary(ByVal form As Extra1New) As Object()
@@ -48,7 +48,7 @@ Partial Class frmMDIForME
         Sk_LoadCusparty("SELECT pname, pcode FROM party WHERE accounttype = 30 ORDER BY pname", 0, "SALESMAN NAME,CODE", "3600,3000", "1,1", 1, cn, 0, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, "Select The Range", "", "", False)
         cn.Close()
         If SK_FrmCusparty.cbCheckReject.Checked OrElse SK_FrmCusparty.MSHFlexGrid1.Rows <= 1 Then Return Nothing
-        Return New Object() {form, ADOStrcnn, Picked(SK_FrmCusparty.MSHFlexGrid1, 2, "'"), Picked(SK_FrmCusparty.MSHFlexGrid1, 3, ""), Format(cdt1, "MM/dd/yyyy"), Format(cdt2, "MM/dd/yyyy"), LoginOperator, Type.Missing, Type.Missing, Type.Missing}
+        Return New Object() {form, ADOStrcnn, Picked(SK_FrmCusparty.MSHFlexGrid1, 2, True, True), Picked(SK_FrmCusparty.MSHFlexGrid1, 3, False, True), Format(cdt1, "MM/dd/yyyy"), Format(cdt2, "MM/dd/yyyy"), LoginOperator, Type.Missing, Type.Missing, Type.Missing}
     End Function
 
     ' Multi-year collection: the standard parameters, the files' password and the work area.

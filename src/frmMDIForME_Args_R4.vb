@@ -25,7 +25,7 @@ Partial Class frmMDIForME
                         " |SL|PRODUCT IN TRANSACTION,ALL PRODUCTS", 1, "", "3000", "1", 2, ADOStrcnn, "|SL|PURCHASE RATE,SALE RATE,TRADE RATE,INST RATE,NET RATE,MRP RATE", 1, "", "3000", "1", 2, ADOStrcnn,
                         "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, "Select Invoice Type / Rate Wise Products")
         If SK_FrmCusparty.cbCheckReject.Checked Then Return Nothing
-        Dim fld1(21) As String, types() As String = Picked(SK_FrmCusparty.MSHFlexGrid1, 2, "").Split(","c), rate As String = Nothing
+        Dim fld1(21) As String, types() As String = Picked(SK_FrmCusparty.MSHFlexGrid1, 2, False, True).Split(","c), rate As String = Nothing
         For r As Integer = 1 To SK_FrmCusparty.MSHFlexGrid1.Rows - 1
             If types.Contains(SK_FrmCusparty.MSHFlexGrid1.get_TextMatrix(r, 2)) Then fld1(r - 1) = SK_FrmCusparty.MSHFlexGrid1.get_TextMatrix(r, 2)
         Next
@@ -48,8 +48,8 @@ Partial Class frmMDIForME
                         "INCLUDEING SALE RETURN,INCLUDING TOUT RETURN", 1, "Select Type", "3000", "1", 1, ADOStrcnn, "", 0, 0, 0, 0, 0, 0, 0, False, "Select Invoice Type Party Company Report")
         Dim f = SK_FrmCusparty
         If f.cbCheckReject.Checked OrElse f.MSHFlexGrid2.Rows = 1 OrElse f.MSHFlexGrid3.Rows = 1 Then Return Nothing
-        Dim types As String = Picked(f.MSHFlexGrid1, 3, "").Replace("1", "'E'").Replace("2", "'B'").Replace("3", "'P'").Replace("4", "'F'")
-        Return New Object() {form, ADOStrcnn, r, s, cdt1, cdt2, Picked(f.MSHFlexGrid2, 3, ""), Picked(f.MSHFlexGrid3, 3, ""), types, If(f.MSHFlexGrid4.get_TextMatrix(1, 1) = "1", 1, 0), If(f.MSHFlexGrid4.get_TextMatrix(2, 1) = "1", 1, 0), h_cdt1, LoginOperator, "", "", 0}
+        Dim types As String = Picked(f.MSHFlexGrid1, 3, False, True).Replace("1", "'E'").Replace("2", "'B'").Replace("3", "'P'").Replace("4", "'F'")
+        Return New Object() {form, ADOStrcnn, r, s, cdt1, cdt2, Picked(f.MSHFlexGrid2, 3, False, True), Picked(f.MSHFlexGrid3, 3, False, True), types, If(f.MSHFlexGrid4.get_TextMatrix(1, 1) = "1", 1, 0), If(f.MSHFlexGrid4.get_TextMatrix(2, 1) = "1", 1, 0), h_cdt1, LoginOperator, "", "", 0}
     End Function
 
     ' Bill salesman-wise sales: the sale or transfer-out bills, the salesmen and head quarters.
@@ -60,7 +60,7 @@ Partial Class frmMDIForME
         Dim f = SK_FrmCusparty
         If f.cbCheckReject.Checked Then Return Nothing
         Dim tblfrom As Long = If(f.MSHFlexGrid1.get_TextMatrix(1, 1) = "1", 1, 0) + If(f.MSHFlexGrid1.get_TextMatrix(2, 1) = "1", 2, 0)
-        Return New Object() {form, ADOStrcnn, cdt1, cdt2, Format(cdt1, "MM/dd/yyyy"), Format(cdt2, "MM/dd/yyyy"), Picked(f.MSHFlexGrid2, 3, ""), Picked(f.MSHFlexGrid3, 3, ""), tblfrom, False, LoginOperator}
+        Return New Object() {form, ADOStrcnn, cdt1, cdt2, Format(cdt1, "MM/dd/yyyy"), Format(cdt2, "MM/dd/yyyy"), Picked(f.MSHFlexGrid2, 3, False, True), Picked(f.MSHFlexGrid3, 3, False, True), tblfrom, False, LoginOperator}
     End Function
 
     ' Non-moving stock volume/value: sale, transfer-out or both, and the products.
@@ -70,6 +70,6 @@ Partial Class frmMDIForME
         Dim f = SK_FrmCusparty
         If f.cbCheckReject.Checked Then Return Nothing
         Dim rtype As Integer = If(f.MSHFlexGrid1.get_TextMatrix(1, 1) = "1", 1, 0) + If(f.MSHFlexGrid1.get_TextMatrix(2, 1) = "1", 2, 0)
-        Return New Object() {form, ADOStrcnn, Format(cdt1, "MM/dd/yyyy"), Format(cdt2, "MM/dd/yyyy"), cdt1, cdt2, If(rtype = 0, 3, rtype), Picked(f.MSHFlexGrid2, 3, ""), LoginOperator, "", ""}
+        Return New Object() {form, ADOStrcnn, Format(cdt1, "MM/dd/yyyy"), Format(cdt2, "MM/dd/yyyy"), cdt1, cdt2, If(rtype = 0, 3, rtype), Picked(f.MSHFlexGrid2, 3, False, True), LoginOperator, "", ""}
     End Function
 End Class

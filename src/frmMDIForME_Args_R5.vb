@@ -12,7 +12,7 @@ Partial Class frmMDIForME
         Sk_LoadCusparty("Select distinct pname,pcode from (SELECT  party.pname, party.pcode FROM replacein LEFT JOIN party ON replacein.pcode = party.pcode where replacein.creditdate between #" & d1 & "# and #" & d2 & "# Union All SELECT  party.pname, party.pcode FROM replaceout LEFT JOIN party ON replaceout.pcode = party.pcode  where replaceout.invdate between #" & d1 & "# and #" & d2 & "#) order by pname",
                         0, "PARTY NAME,CODE", "3600", "0", 1, cn, 0, "", "Group By Party", "EXPIRY, BREAKAGE,PRICEDIFF,SALES RETURN", 1, "SELECT STATUS TYPE", "3000,1000", "1,1", 1, cn, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, "Select The Range", "", "", False)
         cn.Close()
-        Dim parties As String = R5TickedCodes(SK_FrmCusparty.MSHFlexGrid1)
+        Dim parties As String = Picked(SK_FrmCusparty.MSHFlexGrid1, 3, False, True)
         If SK_FrmCusparty.cbCheckReject.Checked OrElse parties = "" Then Return Nothing
         Dim statuses As New List(Of String)
         For r As Integer = 1 To 4
@@ -30,7 +30,7 @@ Partial Class frmMDIForME
         Sk_LoadCusparty("select pname,pcode  from party where accounttype= 1 or accounttype= 2 order by pname", 0, "SELECT PNAME,PCODE", "3000,1000", "1", 1, cn, 0, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, "Select The Range", "", "", False)
         cn.Close()
         If SK_FrmCusparty.cbCheckReject.Checked OrElse SK_FrmCusparty.MSHFlexGrid1.Rows <= 1 Then Return Nothing
-        Return New Object() {form, ADOStrcnn, cdt1, cdt2, Format(cdt1, "MM/dd/yyyy"), Format(cdt2, "MM/dd/yyyy"), R5TickedCodes(SK_FrmCusparty.MSHFlexGrid1), LoginOperator}
+        Return New Object() {form, ADOStrcnn, cdt1, cdt2, Format(cdt1, "MM/dd/yyyy"), Format(cdt2, "MM/dd/yyyy"), Picked(SK_FrmCusparty.MSHFlexGrid1, 3, False, True), LoginOperator}
     End Function
 
     ' The multi-company purchase registers: the standard parameters, the data files' password and
@@ -41,15 +41,5 @@ Partial Class frmMDIForME
 
     Private Function Args_MR_PurchaseRegisterR_MAIN(ByVal form As Extra1New) As Object()
         Return MultiYearArgs(form)
-    End Function
-
-    ' The codes (column 3) of the ticked rows, or of every row when none is ticked.
-    Private Function R5TickedCodes(ByVal grid As Object) As String
-        Dim all As New List(Of String), ticked As New List(Of String)
-        For r As Integer = 1 To grid.Rows - 1
-            all.Add(grid.get_TextMatrix(r, 3))
-            If grid.get_TextMatrix(r, 1) = "1" Then ticked.Add(grid.get_TextMatrix(r, 3))
-        Next
-        Return String.Join(",", If(ticked.Count > 0, ticked, all))
     End Function
 End Class

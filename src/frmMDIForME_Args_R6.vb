@@ -3,18 +3,6 @@
 ''' nearest sibling entry asks them.
 ''' </summary>
 Partial Class frmMDIForME
-
-    ' The ticked rows' column col of a selection list (every row when none is ticked), joined by commas.
-    Private Shared Function Picked(ByVal grid As Object, ByVal col As Integer, ByVal quote As String) As String
-        Dim all As New List(Of String), ticked As New List(Of String)
-        For r As Integer = 1 To grid.Rows - 1
-            Dim v As String = quote & grid.get_TextMatrix(r, col) & quote
-            all.Add(v)
-            If grid.get_TextMatrix(r, 1) = "1" Then ticked.Add(v)
-        Next
-        Return String.Join(",", If(ticked.Count > 0, ticked, all))
-    End Function
-
     ' Sale, transfer-out or both, from the first list's two ticks (3 when both or neither).
     Private Shared Function SaleOrTout(ByVal grid As Object) As Integer
         Dim s As Boolean = grid.get_TextMatrix(1, 1) = "1", t As Boolean = grid.get_TextMatrix(2, 1) = "1"
@@ -42,7 +30,7 @@ Partial Class frmMDIForME
                         "3000,1000", "1,1", 1, cn, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, "Select Invoice Type SalesMan Party Wise", "", "", False)
         Dim f = SK_FrmCusparty
         If f.cbCheckReject.Checked OrElse f.MSHFlexGrid2.Rows = 1 OrElse f.MSHFlexGrid3.Rows = 1 Then Return Nothing
-        Dim args() As Object = {form, ADOStrcnn, d1, d2, cdt1, cdt2, SaleOrTout(f.MSHFlexGrid1), Picked(f.MSHFlexGrid2, 2, "'"), Nothing, show, Picked(f.MSHFlexGrid3, 3, ""), LoginOperator, Type.Missing, Type.Missing, Type.Missing}
+        Dim args() As Object = {form, ADOStrcnn, d1, d2, cdt1, cdt2, SaleOrTout(f.MSHFlexGrid1), Picked(f.MSHFlexGrid2, 2, True, True), Nothing, show, Picked(f.MSHFlexGrid3, 3, False, True), LoginOperator, Type.Missing, Type.Missing, Type.Missing}
         f.Close()
         Return args
     End Function
@@ -61,7 +49,7 @@ Partial Class frmMDIForME
         If f.cbCheckReject.Checked OrElse f.MSHFlexGrid3.Rows = 1 Then Return Nothing
         Dim choice As Integer = SaleOrTout(f.MSHFlexGrid1)
         Dim kind As String = If(f.MSHFlexGrid2.get_TextMatrix(1, 1) = "1", f.MSHFlexGrid2.get_TextMatrix(1, 2), If(f.MSHFlexGrid2.get_TextMatrix(2, 1) = "1", f.MSHFlexGrid2.get_TextMatrix(2, 2), ""))
-        Dim zone As String = Picked(f.MSHFlexGrid3, 3, "")
+        Dim zone As String = Picked(f.MSHFlexGrid3, 3, False, True)
         Dim show As Integer = SalespersonShow(cn)
         ' The names of the chosen kind: by bill salesman (per line when salespersonshow is 2) or by party.
         Dim join As String = If(kind = "SALESMAN COMMISSION", If(show = 2, "({0}DETAIL Inner join Party On {0}DETAIL.Salespersonno = Party.Pcode)INNER JOIN {0} ON {0}.INVNO={0}DETAIL.INVNO", "{0} Inner join Party On {0}.Salespersonno = Party.Pcode"), "{0} Inner join Party On {0}.Pcode = Party.Pcode")
@@ -75,7 +63,7 @@ Partial Class frmMDIForME
         Dim q2 As String = If(choice = 2, parties & " Where Val(Sale.Pcode) = '0' UNION " & toutParty, byParty & If(choice = 3, " UNION " & toutParty, "")) & " Order By Name"
         Sk_LoadCusparty(q1, 0, "SELECT TYPE", "3000", "1", 1, cn, 0, "TDS DEDUCTION %", "", q2, 0, Nothing, "3000", "1", 1, cn, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, "Select The Range", "", "", False)
         If f.cbCheckReject.Checked OrElse f.MSHFlexGrid1.Rows = 1 OrElse f.MSHFlexGrid2.Rows = 1 Then Return Nothing
-        Dim names As String = Picked(f.MSHFlexGrid1, 2, "'"), partyNames As String = Picked(f.MSHFlexGrid2, 2, "'")
+        Dim names As String = Picked(f.MSHFlexGrid1, 2, True, True), partyNames As String = Picked(f.MSHFlexGrid2, 2, True, True)
         Dim tds As Double = Val(f.Text1.Text)
         Dim level As Object = Rpt.NK_CHECK_LEVEL_DIALOG(ADOStrcnn)
         Return New Object() {form, ADOStrcnn, d1, d2, cdt1, cdt2, choice, kind, names, partyNames, tds, 0, level, show, zone, LoginOperator, Type.Missing, Type.Missing, Type.Missing}

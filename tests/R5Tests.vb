@@ -4,24 +4,10 @@ Public Class R5Tests
     Private ReadOnly Year As Action(Of Form) = Period(#4/1/2024#, #3/31/2025#)
     Private Const T As String = vbTab
 
-    ' Ticks the rows named (column 2) in lists 1-4 of the selection dialog and presses OK; no names
-    ' keeps the dialog's own ticks. (The harness's Tick also reads list 5, which has no column 2.)
-    Private Function Pick(ByVal ParamArray names() As String) As Action(Of Form)
-        Return Sub(f As Form)
-                   Dim d As SK_FrmCuspartyForm = DirectCast(f, SK_FrmCuspartyForm)
-                   For Each grid In {d.MSHFlexGrid1, d.MSHFlexGrid2, d.MSHFlexGrid3, d.MSHFlexGrid4}
-                       For r As Integer = 1 To If(grid.get_Cols() > 2, grid.Rows - 1, 0)
-                           If names.Contains(grid.get_TextMatrix(r, 2).Trim()) Then grid.set_TextMatrix(r, 1, "1")
-                       Next
-                   Next
-                   d.cmdOK.PerformClick()
-               End Sub
-    End Function
-
     ' Opening 100 of each product, then the seeded purchases and sales day by day over the year.
     <Test>
     Public Sub ProductWiseDayWiseStock()
-        Dim rows = Cells(RunEntry("MR_ProductWiseStock_Main", Year, Pick(), Pick()))
+        Dim rows = Cells(RunEntry("MR_ProductWiseStock_Main", Year, Tick(), Tick()))
         Assert.That(rows(0), Does.StartWith("PRODUCT" & T & "01 Apr 24"))
         Assert.That(rows, Has.Some.StartsWith("PARACETAMOL 500 TAB" & T & "100").And.EndsWith(T & "155"))
         Assert.That(rows, Has.Some.StartsWith("TOTAL:5" & T & "500").And.EndsWith(T & "740"))
@@ -30,7 +16,7 @@ Public Class R5Tests
     ' Replace-in products of the parties (none ticked = all).
     <Test>
     Public Sub ProductWiseReplaceIn()
-        Dim rows = Cells(RunEntryOn("r5", "ProdwiseRInRegister_MAIN", Year, Pick()))
+        Dim rows = Cells(RunEntryOn("r5", "ProdwiseRInRegister_MAIN", Year, Tick()))
         Assert.That(rows, Has.Some.EqualTo("3" & T & "COUGH SYRUP 100ML" & T & "10" & T & "0" & T & "360.00"))
         Assert.That(rows, Has.Some.EqualTo(T & "Total : 1" & T & T & T & "360.00"))
     End Sub
@@ -38,7 +24,7 @@ Public Class R5Tests
     ' Replace-in and replace-out products, each part with its total.
     <Test>
     Public Sub ProductWiseReplaceInOut()
-        Dim rows = Cells(RunEntryOn("r5", "ProdwiseRInROutegister_MAIN", Year, Pick("LIFE CARE PHARMACY")))
+        Dim rows = Cells(RunEntryOn("r5", "ProdwiseRInROutegister_MAIN", Year, Tick("LIFE CARE PHARMACY")))
         Assert.That(rows, Has.Some.EqualTo("3" & T & "COUGH SYRUP 100ML" & T & "10" & T & "0" & T & "360.00"))
         Assert.That(rows, Has.Some.EqualTo("4" & T & "VITAMIN C TAB" & T & "10" & T & "0" & T & "240.00"))
         Assert.That(rows, Has.Some.EqualTo(T & "Total : 1" & T & T & T & "240.00"))
@@ -47,7 +33,7 @@ Public Class R5Tests
     ' The same with a RIM column; the party list holds only parties with replacements.
     <Test>
     Public Sub ProductWiseReplaceInOutRim()
-        Dim rows = Cells(RunEntryOn("r5", "ProdwiseRInROutegisterPustakP_main", Year, Pick()))
+        Dim rows = Cells(RunEntryOn("r5", "ProdwiseRInROutegisterPustakP_main", Year, Tick()))
         Assert.That(rows, Has.Some.StartsWith("3" & T & "COUGH SYRUP 100ML" & T & "10" & T & "0" & T & "360.00"))
         Assert.That(rows, Has.Some.StartsWith("4" & T & "VITAMIN C TAB" & T & "10" & T & "0" & T & "240.00"))
     End Sub
@@ -55,7 +41,7 @@ Public Class R5Tests
     ' Purchase register (purchase, invoice date preselected): both seeded purchases, 13000 in all.
     <Test>
     Public Sub PurchaseRegisterAccount()
-        Dim rows = Cells(RunEntry("PurchaseRegisterAccount_MAIN", Year, Pick()))
+        Dim rows = Cells(RunEntry("PurchaseRegisterAccount_MAIN", Year, Tick()))
         Assert.That(rows, Has.Some.StartsWith("PUR-AL/101" & T & "01/05/24" & T & "1" & T & "02/05/24" & T & "ALPHA LABS" & T & "KOCHI"))
         Assert.That(rows, Has.Some.StartsWith("PUR-BP/55" & T & "01/06/24" & T & "2"))
         Assert.That(rows, Has.Some.StartsWith(T & "TOTAL : 2").And.EndsWith("13000.00"))
@@ -64,7 +50,7 @@ Public Class R5Tests
     ' Purchase register grouped by supplier.
     <Test>
     Public Sub PurchaseRegisterSingleCompany()
-        Dim rows = Cells(RunEntry("PurchaseRegisterSingleCompany_Main", Year, Pick()))
+        Dim rows = Cells(RunEntry("PurchaseRegisterSingleCompany_Main", Year, Tick()))
         Assert.That(rows, Has.Some.EqualTo(T & "BETA PHARMA" & New String(CChar(T), 14)))
         Assert.That(rows, Has.Some.StartsWith("PUR-AL/101" & T & "01/05/24" & T & "1" & T & "02/05/24" & T & "0.00" & T & "7000.00"))
         Assert.That(rows, Has.Some.StartsWith(T & "GRAND TOTAL : 2" & T & T & T & "0.00" & T & "13000.00"))
@@ -73,7 +59,7 @@ Public Class R5Tests
     ' Purchased quantities and values per product of the ticked supplier.
     <Test>
     Public Sub PurchaseProductBySupplier()
-        Dim rows = Cells(RunEntry("PurchaseReportProductBySupplier_MAIN", Year, Pick("ALPHA LABS")))
+        Dim rows = Cells(RunEntry("PurchaseReportProductBySupplier_MAIN", Year, Tick("ALPHA LABS")))
         Assert.That(rows, Has.Some.EqualTo("1" & T & "PARACETAMOL 500 TAB" & T & "200" & T & "0.00" & T & "0.00" & T & "3000.00" & T & "0.00" & T & "0.00" & T & "3000.00"))
         Assert.That(rows, Has.None.Contains("COUGH SYRUP 100ML"))
         Assert.That(rows, Has.Some.EqualTo(T & "GRAND TOTAL : " & T & T & T & T & "7000.00" & T & "0.00" & T & "0.00" & T & "7000.00"))
@@ -82,14 +68,14 @@ Public Class R5Tests
     ' No supplier ticked: the report says so in a message box and stops.
     <Test>
     Public Sub PurchaseProductNoSupplier()
-        Assert.That(Cells(RunEntry("PurchaseReportProductBySupplier_MAIN", Year, Pick())), Has.None.Contains("GRAND TOTAL"))
+        Assert.That(Cells(RunEntry("PurchaseReportProductBySupplier_MAIN", Year, Tick())), Has.None.Contains("GRAND TOTAL"))
         Assert.That(Messages, Has.Count.EqualTo(1))
     End Sub
 
     ' One line a purchased unit of the ticked bill (PUR-2: 150 syrups and 100 vitamin tablets).
     <Test>
     Public Sub PurchaseProductDetailSno()
-        Dim rows = Cells(RunEntry("Sk_PurProductDetailSno_100909_main", Year, Pick(), Pick("PUR-2")))
+        Dim rows = Cells(RunEntry("Sk_PurProductDetailSno_100909_main", Year, Tick(), Tick("PUR-2")))
         Assert.That(rows.Where(Function(r) r.StartsWith("P003" & T & "COUGH SYRUP 100ML" & T & "45.00")).Count(), [Is].EqualTo(150))
         Assert.That(rows.Where(Function(r) r.EndsWith(T & "PUR-2")).Count(), [Is].EqualTo(250))
         Assert.That(rows, Has.None.Contains("PUR-1"))
@@ -98,7 +84,7 @@ Public Class R5Tests
     ' Cash and bank receipts per party with the cheque details.
     <Test>
     Public Sub PartyWiseReconcile()
-        Dim rows = Cells(RunEntry("SK_Reconcile_main", Year, Pick()))
+        Dim rows = Cells(RunEntry("SK_Reconcile_main", Year, Tick()))
         Assert.That(rows, Has.Some.StartsWith("10/06/24" & T & "CITY MEDICALS" & T & "RECEIPT-1" & T & "1000.00"))
         Assert.That(rows, Has.Some.StartsWith("20/06/24" & T & "STATE BANK" & T & "RECEIPT-2" & T & T & "1400.00").And.EndsWith("123456-DT:20/06/24 -SBI KOCHI"))
         Assert.That(rows, Has.Some.StartsWith(T & "G TOTAL : " & T & T & "2400.00" & T & "2400.00"))
@@ -107,7 +93,7 @@ Public Class R5Tests
     ' Both remarks reports list the distribution bills (preselected) per party with a party total.
     <TestCase("Sk_RemarksReport_160510_MAIN"), TestCase("Sk_RemarksReport_160510_MAIN_g170318")>
     Public Sub RemarksReport(ByVal routine As String)
-        Dim rows = Cells(RunEntry(routine, Year, Pick()))
+        Dim rows = Cells(RunEntry(routine, Year, Tick()))
         Assert.That(rows, Has.Some.StartsWith("SALE-1001" & T & "06/05/24" & T & "2000.00"))
         Assert.That(rows, Has.Some.StartsWith("TOTAL : 2" & T & T & "4500.00"))
         Assert.That(rows, Has.None.Contains("PUR-1"))
@@ -117,7 +103,7 @@ Public Class R5Tests
     ' entry and from the report it wraps (whose arguments Args_ asks the same way).
     <TestCase("NK_ReplaceInOutBillCopy_status_MAIN"), TestCase("NK_ReplaceInOutBillCopy_status_g160318")>
     Public Sub ReplacementBillCopyStatus(ByVal routine As String)
-        Dim rows = Cells(RunEntryOn("r5", routine, Year, Pick()))
+        Dim rows = Cells(RunEntryOn("r5", routine, Year, Tick()))
         Assert.That(rows, Has.Some.StartsWith("5001" & T & "25/05/24" & T & "LIFE CARE PHARMACY" & T & "KOCHI" & T & "COUGH SYRUP 100ML").And.EndsWith("360.00" & T & "EXPIRY"))
         Assert.That(rows, Has.Some.Contains("Grand Total: 1" & New String(CChar(T), 6) & "10" & T & "0" & T & "10"))
     End Sub
@@ -125,14 +111,14 @@ Public Class R5Tests
     ' A status ticked that no replacement has leaves the expiry replacement out.
     <Test>
     Public Sub ReplacementBillCopyOtherStatus()
-        Dim rows = Cells(RunEntryOn("r5", "NK_ReplaceInOutBillCopy_status_g160318", Year, Pick("BREAKAGE")))
+        Dim rows = Cells(RunEntryOn("r5", "NK_ReplaceInOutBillCopy_status_g160318", Year, Tick("BREAKAGE")))
         Assert.That(rows, Has.None.Contains("COUGH SYRUP 100ML"))
     End Sub
 
     ' Bill copies of replacements in and out; both variants take the same path.
     <TestCase("AS_ReplaceInOutBillCopyRegister_150911_MAIN"), TestCase("AS_ReplaceInOutBillCopyRegister_150911_MAIN_g160318")>
     Public Sub ReplacementBillCopy(ByVal routine As String)
-        Dim rows = Cells(RunEntryOn("r5", routine, Year, Pick()))
+        Dim rows = Cells(RunEntryOn("r5", routine, Year, Tick()))
         Assert.That(rows, Has.Some.StartsWith("5001" & T & "08/06/24" & T & "LIFE CARE PHARMACY" & T & "KOCHI" & T & "VITAMIN C TAB").And.EndsWith("240.00"))
         Assert.That(rows, Has.Some.Contains("Grand Total: 2").And.EndsWith("750.00" & T & T & T & "0.00" & T & T & "0.00" & T & "600.00"))
     End Sub
@@ -140,7 +126,7 @@ Public Class R5Tests
     ' Replacement stock per product: in 10 syrups, out 10 tablets.
     <Test>
     Public Sub ReplacementStockLedger()
-        Dim rows = Cells(RunEntryOn("r5", "NK_ReplacementStockLedger_main_g160318", Year, Pick()))
+        Dim rows = Cells(RunEntryOn("r5", "NK_ReplacementStockLedger_main_g160318", Year, Tick()))
         Assert.That(rows, Has.Some.EqualTo("COUGH SYRUP 100ML" & T & "1x100" & T & "0" & T & "0.00" & T & "10" & T & "360.00" & T & "0" & T & "0.00" & T & "10" & T & "360.00"))
         Assert.That(rows, Has.Some.EqualTo("VITAMIN C TAB" & T & "10x15" & T & "0" & T & "0.00" & T & "0" & T & "0.00" & T & "10" & T & "240.00" & T & "-10" & T & "-240.00"))
         Assert.That(rows, Has.Some.EqualTo("TOTAL-2" & T & T & "0.00" & T & "0.00" & T & "10.00" & T & "360.00" & T & "10.00" & T & "240.00" & T & "0.00" & T & "120.00"))
@@ -148,14 +134,14 @@ Public Class R5Tests
 
     <Test>
     Public Sub ReplaceInRegister()
-        Dim rows = Cells(RunEntryOn("r5", "ReplInRegister_main", Year, Pick()))
+        Dim rows = Cells(RunEntryOn("r5", "ReplInRegister_main", Year, Tick()))
         Assert.That(rows, Has.Some.EqualTo("5001" & T & "25/05/24" & T & "LIFE CARE PHARMACY" & T & "MARINE DRIVE" & T & "KOCHI" & T & "360.00" & T & "0.00" & T & "0.00" & T & "0.00" & T & "360.00" & T & "RI-5001" & T & "EXPIRY"))
         Assert.That(rows, Has.Some.StartsWith(T & T & "Total : 1" & T & T & T & "360.00"))
     End Sub
 
     <Test>
     Public Sub ReplaceOutRegister()
-        Dim rows = Cells(RunEntryOn("r5", "ReplOutRegister_MAIN", Year, Pick()))
+        Dim rows = Cells(RunEntryOn("r5", "ReplOutRegister_MAIN", Year, Tick()))
         Assert.That(rows, Has.Some.StartsWith("5001" & T & "08/06/24" & T & "LIFE CARE PHARMACY").And.EndsWith("240.00" & T & "AGAINST RI-5001"))
         Assert.That(rows, Has.Some.StartsWith(T & T & "Total : 1" & T & T & T & "240.00"))
     End Sub
@@ -163,7 +149,7 @@ Public Class R5Tests
     ' Replace in and out bills; the entry without its own questions gets them from Args_.
     <TestCase("ReplInReplOutRegister_MAIN_g160318"), TestCase("ReplInReplOutRegister")>
     Public Sub ReplaceInOutRegister(ByVal routine As String)
-        Dim rows = Cells(RunEntryOn("r5", routine, Year, Pick("LIFE CARE PHARMACY")))
+        Dim rows = Cells(RunEntryOn("r5", routine, Year, Tick("LIFE CARE PHARMACY")))
         Assert.That(rows, Has.Some.StartsWith("5001" & T & "25/05/24" & T & "LIFE CARE PHARMACY" & T & "MARINE DRIVE" & T & "KOCHI" & T & "360.00"))
         Assert.That(rows, Has.Some.StartsWith("5001" & T & "08/06/24" & T & "LIFE CARE PHARMACY").And.Contains("240.00" & T & "AGAINST RI-5001"))
     End Sub
@@ -183,7 +169,7 @@ Public Class R5Tests
     ' With no replacement in the period, the status report's party list is empty and it stops.
     <Test>
     Public Sub ReplacementBillCopyNoParties()
-        Assert.That(Cells(RunEntry("NK_ReplaceInOutBillCopy_status_MAIN", Year, Pick())), Has.None.Contains("Grand Total"))
+        Assert.That(Cells(RunEntry("NK_ReplaceInOutBillCopy_status_MAIN", Year, Tick())), Has.None.Contains("Grand Total"))
     End Sub
 
     ' In list n (1-4) of the selection dialog, ticks only the given rows, then OK.
@@ -201,7 +187,7 @@ Public Class R5Tests
     ' The original day-wise stock: its stock query nests a dozen SELECT * FROM (... UNION ALL ...) tables.
     <Test>
     Public Sub ProductWiseDayWiseStockOriginal()
-        Dim rows = Cells(RunEntry("MR_ProductWiseStock_Main_Original", Year, Pick(), Pick()))
+        Dim rows = Cells(RunEntry("MR_ProductWiseStock_Main_Original", Year, Tick(), Tick()))
         Assert.That(rows(0), Does.StartWith("PRODUCT" & T & "01 Apr 24"))
         Assert.That(rows, Has.Some.StartsWith("PARACETAMOL 500 TAB" & T & "100").And.EndsWith(T & "155"))
         Assert.That(rows, Has.Some.StartsWith("TOTAL:5" & T & "500.00").And.EndsWith(T & "740.00"))
@@ -210,7 +196,7 @@ Public Class R5Tests
     ' Purchase orders bill-wise (preselected): orders 5001 and 5002.
     <Test>
     Public Sub PurchaseOrderBillWise()
-        Dim rows = Cells(RunEntryOn("r5", "As_PurchaseOrderReport_200511_MAIN", Year, Pick()))
+        Dim rows = Cells(RunEntryOn("r5", "As_PurchaseOrderReport_200511_MAIN", Year, Tick()))
         Assert.That(rows, Has.Some.EqualTo("5001" & T & "25/04/24" & T & "ALPHA LABS" & T & "2" & T & "6500.00" & T & "APRIL ORDER" & T & T))
         Assert.That(rows, Has.Some.EqualTo(T & "G.TOTAL : 2" & T & T & "3" & T & "9300.00" & T & T & T))
     End Sub
@@ -226,7 +212,7 @@ Public Class R5Tests
     ' Pending purchase orders: ordered less purchased from the same maker in the year.
     <Test>
     Public Sub PurchasePendingOrder()
-        Dim rows = Cells(RunEntryOn("r5", "As_PurchasePendingOrderReport_220511_main", Year, Pick()))
+        Dim rows = Cells(RunEntryOn("r5", "As_PurchasePendingOrderReport_220511_main", Year, Tick()))
         Assert.That(rows, Has.Some.EqualTo("ALPHA LABS" & T & "P001" & T & "1" & T & "PARACETAMOL 500 TAB" & T & "10 X 10" & T & "310" & T & "200" & T & "110" & T & "4500.00" & T & "3000.00" & T & "1500.00"))
         Assert.That(rows, Has.Some.EqualTo("G TOTAL : 3" & New String(CChar(T), 5) & "460" & T & "450" & T & "10" & T & "9300.00" & T & "11200.00" & T & "-1900.00"))
     End Sub
@@ -246,7 +232,7 @@ Public Class R5Tests
     ' Supplier-wise purchase register of the open year's file, with a column per GST tax account.
     <Test>
     Public Sub PurchaseRegisterParty()
-        Dim rows = Cells(RunEntryOn("r5", "MR_PurchaseRegisterParty_main", Year, Pick(), Pick()))
+        Dim rows = Cells(RunEntryOn("r5", "MR_PurchaseRegisterParty_main", Year, Tick(), Tick()))
         Assert.That(rows(0), Does.Contain("GST 12% INPUT" & T & "Net Pur +GST 12% INPUT"))
         Assert.That(rows, Has.Some.StartsWith("GAMMA HEALTH, KOCHI" & T & "KAKKANAD" & T & T & "KOCHI" & T & T & T & T & "2240.00").And.EndsWith("2000.00" & T & "240.00" & T & "2240.00" & T & "1" & T))
         Assert.That(rows, Has.Some.StartsWith("TOTAL").And.Contains("15000.00" & T & "2000.00" & T & "240.00" & T & "2240.00"))
@@ -255,7 +241,7 @@ Public Class R5Tests
     ' The same year's file ticked as another company: a second section with the same rows.
     <Test>
     Public Sub PurchaseRegisterPartyTwoCompanies()
-        Dim rows = Cells(RunEntryOn("r5", "MR_PurchaseRegisterParty_main", Year, Pick("EVNEVEX TEST DISTRIBUTORS"), Pick()))
+        Dim rows = Cells(RunEntryOn("r5", "MR_PurchaseRegisterParty_main", Year, Tick("EVNEVEX TEST DISTRIBUTORS"), Tick()))
         Assert.That(rows.Where(Function(r) r.StartsWith("EVNEVEX TEST DISTRIBUTORS")).Count(), [Is].EqualTo(2))
         Assert.That(rows.Where(Function(r) r.StartsWith("GAMMA HEALTH, KOCHI")).Count(), [Is].EqualTo(2))
     End Sub
@@ -263,7 +249,7 @@ Public Class R5Tests
     ' Multi-head purchase register: the purchases taxed under the (all) GST accounts.
     <Test>
     Public Sub PurchaseRegisterMultiHead()
-        Dim rows = Cells(RunEntryOn("r5", "MR_PurchaseRegisterR_MAIN", Year, Pick(), Pick(), Pick()))
+        Dim rows = Cells(RunEntryOn("r5", "MR_PurchaseRegisterR_MAIN", Year, Tick(), Tick(), Tick()))
         Assert.That(rows, Has.Some.StartsWith("GH/5001" & T & "04/07/24" & T & "PUR-5001" & T & "05/07/24" & T & "GAMMA HEALTH" & T & "KAKKANAD" & T & "KOCHI" & T & "CREDIT"))
         Assert.That(rows, Has.Some.StartsWith(T & "G TOTAL : 1").And.Contains("2240.00"))
         Assert.That(rows, Has.None.Contains("AL/101"))
@@ -272,20 +258,20 @@ Public Class R5Tests
     ' With no company file listed, the multi-head register's first list is empty and it ends.
     <Test>
     Public Sub PurchaseRegisterMultiHeadNoCompanyFile()
-        Assert.That(Cells(RunEntry("MR_PurchaseRegisterR_MAIN", Year, Pick())), [Is].Empty)
+        Assert.That(Cells(RunEntry("MR_PurchaseRegisterR_MAIN", Year, Tick())), [Is].Empty)
     End Sub
 
     ' Bank receipts having a clearing date: the cheque receipt (its date compared as Format(mdate, 'dd/MM/yy')).
     <Test>
     Public Sub BankClearDate()
-        Dim rows = Cells(RunEntry("K_Report_All_Main", Year, Pick()))
+        Dim rows = Cells(RunEntry("K_Report_All_Main", Year, Tick()))
         Assert.That(rows, Has.Some.EqualTo("MONEY RECEIPT" & T & "2" & T & "20/06/24" & T & "123456" & T & "22/06/24" & T & "NEW HEALTH STORES" & T & "1400.00" & T & "SBI KOCHI" & T & "20/06/24"))
     End Sub
 
     ' A period before the cheque (April-May) leaves it out.
     <Test>
     Public Sub BankClearDateOtherPeriod()
-        Dim rows = Cells(RunEntry("K_Report_All_Main", Period(#4/1/2024#, #5/31/2024#), Pick()))
+        Dim rows = Cells(RunEntry("K_Report_All_Main", Period(#4/1/2024#, #5/31/2024#), Tick()))
         Assert.That(rows, Has.None.Contains("NEW HEALTH STORES"))
     End Sub
 End Class

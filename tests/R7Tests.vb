@@ -5,18 +5,6 @@ Public Class R7Tests
     Private ReadOnly FY1 As Date = #4/1/2024#, FY2 As Date = #3/31/2025#
     Private Const T As String = vbTab
 
-    ' Ticks the named rows in the lists the selection dialog shows, then OK (Tick also reads the unused fifth list).
-    Private Function Pick(ByVal ParamArray names() As String) As Action(Of Form)
-        Return Sub(f As Form)
-                   For Each g In f.Controls.OfType(Of AxMSHierarchicalFlexGridLib.AxMSHFlexGrid)().Where(Function(x) x.Visible)
-                       For r As Integer = 1 To g.Rows - 1
-                           If names.Contains(g.get_TextMatrix(r, 2).Trim()) Then g.set_TextMatrix(r, 1, "1")
-                       Next
-                   Next
-                   DirectCast(f, SK_FrmCuspartyForm).cmdOK.PerformClick()
-               End Sub
-    End Function
-
     Private Function Run(ByVal routine As String, ByVal ParamArray answers() As Action(Of Form)) As List(Of String)
         Return Cells(RunEntry(routine, answers))
     End Function
@@ -28,7 +16,7 @@ Public Class R7Tests
     ' Outstanding bills by salesman and HQ: 1003 is paid, so four bills remain.
     <Test>
     Public Sub SalesmanOutstandingsAnalysis()
-        Dim rows = Run("SK_SalesmanOutstandingsAnalysis_Main", Period(FY1, FY2), Pick())
+        Dim rows = Run("SK_SalesmanOutstandingsAnalysis_Main", Period(FY1, FY2), Tick())
         Assert.That(rows, Has.Some.StartsWith("SALE-1001" & T & "06/05/24" & T & "CITY MEDICALS" & T & "05/06/24").And.Contains("2000.00" & T & "1000.00" & T & "1000.00" & T & T & "KOCHI"))
         Assert.That(rows, Has.None.Contains("SALE-1003"))
         Assert.That(rows, Has.Some.StartsWith("GRAND TOTAL :").And.Contains("8040.00" & T & "1000.00" & T & "7040.00"))
@@ -38,7 +26,7 @@ Public Class R7Tests
     ' Product rows with one quantity/amount pair per salesman.
     <Test>
     Public Sub SalesManProdCompReport()
-        Dim rows = Run("SalesManProdCompReport_MAIN", Period(FY1, FY2), Pick())
+        Dim rows = Run("SalesManProdCompReport_MAIN", Period(FY1, FY2), Tick())
         Assert.That(rows, Has.Some.Contains("PARACETAMOL 500 TAB" & T & "10 X 10" & T & "100+5" & T & "2000.00" & T & "40" & T & "800.00"))
         Assert.That(rows, Has.Some.Contains("TOTAL : 5" & T & T & "212.0" & T & "6180.00" & T & "105.0" & T & "3260.00"))
     End Sub
@@ -52,9 +40,9 @@ Public Class R7Tests
         Dim pickLoad As Action(Of Form) = Sub(f As Form)
                                               Dim g = DirectCast(f, SK_FrmCuspartyForm).MSHFlexGrid1
                                               For r As Integer = 1 To g.Rows - 1 : loads.Add(g.get_TextMatrix(r, 2)) : Next
-                                              Pick("7001")(f)
+                                              Tick("7001")(f)
                                           End Sub
-        Dim rows = RunR7(routine, Period(FY1, FY2), Pick(), pickLoad)
+        Dim rows = RunR7(routine, Period(FY1, FY2), Tick(), pickLoad)
         Assert.That(loads, [Is].EqualTo({"7001"}))
         Assert.That(rows.All(Function(r) r.Trim(ChrW(9)) = ""))
         Assert.That(Messages, [Is].Empty)
@@ -63,7 +51,7 @@ Public Class R7Tests
     ' Commission 7001 (r7 data): 2% on ALPHA LABS products; Sunil sold 800 of them on bill 1003.
     <Test>
     Public Sub SalesmanWiseComReportSummary()
-        Dim rows = RunR7("SK_SalesmanWiseComReportSuMMary_050408_MAIN", Period(FY1, FY2), Pick())
+        Dim rows = RunR7("SK_SalesmanWiseComReportSuMMary_050408_MAIN", Period(FY1, FY2), Tick())
         Assert.That(rows, Has.Some.StartsWith("RAVI KUMAR" & T))
         Assert.That(rows, Has.Some.EqualTo("SUNIL DAS" & T & "1400.00" & T & "800.00" & T & "16.00"))
     End Sub
@@ -71,7 +59,7 @@ Public Class R7Tests
     ' Sales per salesman and date with the HQ, with subtotals per salesman.
     <Test>
     Public Sub SalesmanWiseHqtrSummary()
-        Dim rows = Run("as_SalesmanWiseHqtrSummary_061211_Main", Period(FY1, FY2), Pick())
+        Dim rows = Run("as_SalesmanWiseHqtrSummary_061211_Main", Period(FY1, FY2), Tick())
         Assert.That(rows, Has.Some.StartsWith("15/05/24" & T & "KOCHI" & T & "1680.00"))
         Assert.That(rows, Has.Some.StartsWith("SM TOTAL : 3" & T & T & "6180.00"))
         Assert.That(rows, Has.Some.StartsWith("GRAND TOTAL : 2" & T & T & "9440.00"))
@@ -80,7 +68,7 @@ Public Class R7Tests
     ' Receipts per salesman with the bill they settle; cash and cheque in their own columns.
     <Test>
     Public Sub SalesManWiseMonthlyCollectionDetail()
-        Dim rows = Run("RG_SalesManWiseMonthlyCollection_Detail", Period(FY1, FY2), Pick())
+        Dim rows = Run("RG_SalesManWiseMonthlyCollection_Detail", Period(FY1, FY2), Tick())
         Assert.That(rows, Has.Some.StartsWith("10/06/24" & T & "CITY MEDICALS" & T & "MRT -1" & T & "1000.00" & T & "Cash"))
         Assert.That(rows, Has.Some.Contains("123456" & T & "20/06/24" & T & "SALE-1003"))
         Assert.That(rows, Has.Some.Contains("GRAND TOTAL : " & T & "2400.00"))
@@ -89,7 +77,7 @@ Public Class R7Tests
     ' Months as columns, salesmen and their parties as rows.
     <Test>
     Public Sub SalesManWiseMonthlyCollectionSummary()
-        Dim rows = Run("RG_SalesManWiseMonthlyCollection_Summary", Period(FY1, FY2), Pick())
+        Dim rows = Run("RG_SalesManWiseMonthlyCollection_Summary", Period(FY1, FY2), Tick())
         Assert.That(rows(0), [Is].EqualTo("PARTY / SALESMAN" & T & "ADDRESS" & T & "Jun 2024" & T & "NET TOTAL"))
         Assert.That(rows, Has.Some.EqualTo("NEW HEALTH STORES" & T & "TOWN HALL ROAD" & T & "1400.00" & T & "1400.00"))
         Assert.That(rows, Has.Some.EqualTo("GRAND TOTAL : 2" & T & T & "2400.00" & T & "2400.00"))
@@ -98,7 +86,7 @@ Public Class R7Tests
     ' Credit note 1 (Ravi) and the bill return on 1004 (Sunil), bill-wise.
     <Test>
     Public Sub SalesManWiseSalesReport()
-        Dim rows = Run("AS_SalesManWiseSalesReport_030411_Main", Period(FY1, FY2), Pick("CREDIT NOTE"), Pick())
+        Dim rows = Run("AS_SalesManWiseSalesReport_030411_Main", Period(FY1, FY2), Tick("CREDIT NOTE"), Tick())
         Assert.That(rows, Has.Some.StartsWith("CDT-1" & T & "12/06/24" & T & "LIFE CARE PHARMACY").And.EndsWith("180.00"))
         Assert.That(rows, Has.Some.StartsWith("SALE-1004" & T & "05/06/24" & T & "SUN AGENCIES").And.EndsWith("128.00"))
         Assert.That(rows, Has.Some.StartsWith("GRAND TOTAL : 2").And.EndsWith("308.00"))
@@ -108,7 +96,7 @@ Public Class R7Tests
     ' (the five discount-split headings show only with the three-discount option, as the rows do).
     <Test>
     Public Sub SalesRegister()
-        Dim rows = RunR7("SalesRegister", Period(FY1, FY2), Pick())
+        Dim rows = RunR7("SalesRegister", Period(FY1, FY2), Tick())
         Assert.That(rows(0), Does.EndWith("SALES" & T & "DISC" & T & "OUTPUT VAT" & T & "CASH DISC" & T & "FREIGHT/OTHER ADJ" & T & "ROUND OFF" & T & "GROSS" & T & "NARRATION"))
         Assert.That(rows, Has.Some.EqualTo("SALE-EVX1002" & T & "15/05/24" & T & "LIFE CARE PHARMACY" & T & "MARINE DRIVE" & T & "KOCHI" & T & T & T & "0.00" & T & "1680.00" & T & "0.00" & T & "0.00" & T & "0.00" & T & "0.00" & T & "0.00" & T & "1680.00" & T))
         Dim total() As String = rows.Single(Function(r) r.Contains("TOTAL : ")).Split(ChrW(9))
@@ -119,7 +107,7 @@ Public Class R7Tests
     ' none, so with the unknown-executive option they all come under that heading.
     <Test>
     Public Sub SalesReportSalesMan()
-        Dim rows = Run("SK_SalesReportSalesMan_MAIN", Period(FY1, FY2), Pick("RAVI KUMAR", "SALES THROUGH UNKNOWN EXE"))
+        Dim rows = Run("SK_SalesReportSalesMan_MAIN", Period(FY1, FY2), Tick("RAVI KUMAR", "SALES THROUGH UNKNOWN EXE"))
         Assert.That(rows, Has.Some.Contains("Sales Through Unknown Executive"))
         Assert.That(rows, Has.Some.StartsWith("1002" & T & "15/05/24" & T & "COUGH SYRUP 100ML" & T & "30" & T & "1080.00"))
         Assert.That(rows, Has.Some.EqualTo(T & T & "GRAND TOTAL : 10" & T & "310" & T & "9440.00" & T & T & "0.00" & T))
@@ -128,7 +116,7 @@ Public Class R7Tests
     ' One company's products: opening, purchase, sale and closing stock with their shares.
     <Test>
     Public Sub SalesStockCompany()
-        Dim rows = Run("SalesStockCompany_Main", Period(FY1, FY2), Pick("ALPHA LABS"), Pick())
+        Dim rows = Run("SalesStockCompany_Main", Period(FY1, FY2), Tick("ALPHA LABS"), Tick())
         Assert.That(rows, Has.Some.EqualTo("PARACETAMOL 500 TAB" & T & "100" & T & "1500.00" & T & "27.27" & T & "200.00" & T & "3000.00" & T & "42.86" & T & "145.00" & T & "2800.00" & T & "52.83" & T & "155" & T & "2325.00" & T & "28.20"))
         Assert.That(rows, Has.Some.StartsWith("TOTAL : " & T & T & "5500.00" & T & T & T & "7000.00" & T & T & T & "5300.00" & T & T & T & "8245.00"))
         Assert.That(rows, Has.None.Contains("COUGH SYRUP"))
@@ -137,7 +125,7 @@ Public Class R7Tests
     ' Products at MRP with quantity, free, amount, cases and weight (the program spells its total "GRNAD").
     <Test>
     Public Sub SaleSummarySalesManHqtrPartyMRPWise()
-        Dim rows = Run("AS_SaleSummary_SalesMan_Hqtr_Party_MRPWise_241111_Main", Period(FY1, FY2), Pick("HQtr", "PARTY"), Pick())
+        Dim rows = Run("AS_SaleSummary_SalesMan_Hqtr_Party_MRPWise_241111_Main", Period(FY1, FY2), Tick("HQtr", "PARTY"), Tick())
         Assert.That(rows, Has.Some.StartsWith("AMOXYCILLIN 250 CAP" & T & "60.00" & T & "50" & T & "2" & T & "2500.00"))
         Assert.That(rows, Has.Some.StartsWith("GRNAD TOTAL : 5" & T & T & "310" & T & "7" & T & "9440.00"))
     End Sub
@@ -145,7 +133,7 @@ Public Class R7Tests
     ' Overall, per company and per salesman shares of sales, outstanding and credit.
     <Test>
     Public Sub SalesVsCompanyVsSalesMan()
-        Dim rows = Run("as_SalesVsCompanyVsSalesMan_111211_Main", Period(FY1, FY2), Pick())
+        Dim rows = Run("as_SalesVsCompanyVsSalesMan_111211_Main", Period(FY1, FY2), Tick())
         Assert.That(rows, Has.Some.EqualTo("Total Outstanding : " & T & "7040.00" & T & T & T & T & T & T))
         Assert.That(rows, Has.Some.EqualTo("BETA PHARMA" & T & T & "3180.00" & T & "33.69" & T & "2580.00" & T & "37" & T & "180.00" & T & "58.44"))
         Assert.That(rows, Has.Some.StartsWith("SUNIL DAS" & T & T & "3260.00" & T & "34.53"))
@@ -155,7 +143,7 @@ Public Class R7Tests
     <TestCase("SK_SaleWithoutLrnoReport_Main")>
     <TestCase("SK_SaleWithoutLrnoReport_Main_g160318")>
     Public Sub SaleWithoutLrnoReport(ByVal routine As String)
-        Dim rows = Run(routine, Period(FY1, FY2), Pick())
+        Dim rows = Run(routine, Period(FY1, FY2), Tick())
         Assert.That(rows, Has.Some.StartsWith("SALE-1004" & T & "05/06/24" & T & "SUN AGENCIES" & T & "MADURAI" & T & "MADURAI"))
         Assert.That(rows, Has.Some.StartsWith("GRAND TOTAL").And.EndsWith("9440.00"))
     End Sub
@@ -163,7 +151,7 @@ Public Class R7Tests
     ' Company scheme 7001 (r7 data): target 100 PARACETAMOL; City Medicals bought 100, New Health 40.
     <Test>
     Public Sub SchemeCircularCompParty()
-        Dim rows = RunR7("MR_SchemeCircularCompParty_main", Period(FY1, FY2), Pick("ALPHA LABS"))
+        Dim rows = RunR7("MR_SchemeCircularCompParty_main", Period(FY1, FY2), Tick("ALPHA LABS"))
         Assert.That(rows, Has.Some.StartsWith("301" & T & "CITY MEDICALS" & T & "TABLETS" & T & "PARACETAMOL 500 TAB" & T & "100" & T & "100" & T & "0" & T & "PARACETAMOL 500 TAB" & T & "10"))
         Assert.That(rows, Has.Some.StartsWith("303" & T & "NEW HEALTH STORES" & T & "TABLETS" & T & "PARACETAMOL 500 TAB" & T & "40" & T & "100" & T & "60"))
     End Sub
@@ -171,7 +159,7 @@ Public Class R7Tests
     ' Bills of the scheme product with the scheme defined (10+1) against the free quantity given.
     <Test>
     Public Sub SchemeDiff()
-        Dim rows = Run("NK_SchemeDiff_Main", Period(FY1, FY2), Pick(), Pick())
+        Dim rows = Run("NK_SchemeDiff_Main", Period(FY1, FY2), Tick(), Tick())
         Assert.That(rows, Has.Some.StartsWith("1001" & T & "06/05/24" & T & "PARACETAMOL 500 TAB" & T & "10+1" & T & "50 + 5"))
         Assert.That(rows, Has.Some.StartsWith("1003" & T & "20/05/24" & T & "PARACETAMOL 500 TAB" & T & "10+1" & T & "40 + 0"))
     End Sub
@@ -188,14 +176,14 @@ Public Class R7Tests
     ' Per product: closing stock, then per month receipts, outward and physical closing.
     <Test>
     Public Sub SDMnthwseSKUwiseClsgVolVal()
-        Dim rows = Run("nk_SD_Mnthwse_SKUwise_Clsg_VolVal_Main", Period(FY1, FY2), Pick())
+        Dim rows = Run("nk_SD_Mnthwse_SKUwise_Clsg_VolVal_Main", Period(FY1, FY2), Tick())
         Assert.That(rows, Has.Some.StartsWith("4" & T & "PARACETAMOL 500 TAB" & T & T & "100" & T & "2500.00"))
     End Sub
 
     ' Parties by salesman with monthly sale values.
     <Test>
     Public Sub SDRSMonthSR()
-        Dim rows = Run("nk_SD_RS_MONTH_SR_Main", Period(FY1, FY2), Pick())
+        Dim rows = Run("nk_SD_RS_MONTH_SR_Main", Period(FY1, FY2), Tick())
         Assert.That(rows, Has.Some.StartsWith("1" & T & "NEW HEALTH STORES" & T & "MADURAI" & T & "0" & T & "1400.00"))
         Assert.That(rows, Has.Some.Contains("SR: RAVI KUMAR"))
     End Sub
@@ -230,7 +218,7 @@ Public Class R7Tests
     ' Ticking one salesman in the Args_ selection narrows the collection summary to him.
     <Test>
     Public Sub CollectionSummaryOneSalesman()
-        Dim rows = Run("RG_SalesManWiseMonthlyCollection_Summary", Period(FY1, FY2), Pick("SUNIL DAS"))
+        Dim rows = Run("RG_SalesManWiseMonthlyCollection_Summary", Period(FY1, FY2), Tick("SUNIL DAS"))
         Assert.That(rows, Has.None.Contains("CITY MEDICALS"))
         Assert.That(rows, Has.Some.EqualTo("GRAND TOTAL : 1" & T & T & "1400.00" & T & "1400.00"))
     End Sub
@@ -246,7 +234,7 @@ Public Class R7Tests
     ' months, quarters, halves and year.
     <Test>
     Public Sub SdrsDepotMonthSkuValVol()
-        Dim rows = Run("NK_SDRS_DepotMnthSKUwseValVol_Main", Period(FY1, FY2), Pick())
+        Dim rows = Run("NK_SDRS_DepotMnthSKUwseValVol_Main", Period(FY1, FY2), Tick())
         Assert.That(rows(0), Does.StartWith("SL" & T & "PRODUCT" & T & "SKU" & T & "Apr" & T & "Apr" & T & "May").And.EndsWith("SH" & T & "SH" & T & "FY" & T & "FY"))
         Assert.That(rows(1), Does.StartWith(T & T & T & "VOL" & T & "VAL"))
         Assert.That(rows, Has.Some.StartsWith("4" & T & "PARACETAMOL 500 TAB" & T & T & "0.00" & T & "0.00" & T & "90.00" & T & "1800.00" & T & "50.00" & T & "1000.00" & T & "140.00" & T & "2800.00").And.EndsWith(T & "140.00" & T & "2800.00"))

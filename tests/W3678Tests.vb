@@ -8,7 +8,6 @@ Public Class W3678Tests
 
     Private Function Run(ByVal data As String, ByVal routine As String, ByVal ParamArray answers() As Action(Of Form)) As List(Of String)
         Dim rows = Cells(RunEntryOn(data, routine, answers))
-        Console.Error.WriteLine(routine & ":" & vbLf & String.Join(vbLf, rows))
         Return rows
     End Function
 
