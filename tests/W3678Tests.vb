@@ -106,7 +106,8 @@ Public Class W3678Tests
     Public Sub StockTransferReport()
         Dim rows = Run("w3678", "StockTransferReport_MAIN", Year)
         Assert.That(rows, Has.Some.EqualTo(Row("22/06/2024", "36001", "MAIN", "BRANCH", "PARACETAMOL 500 TAB", "P1A", "20.00")))
-        Assert.That(rows, Has.Some.EqualTo(Row("Total", "", "", "", "", "", "20.00")))
+        Assert.That(rows, Has.Some.EqualTo(Row("06/07/2024", "36002", "BRANCH", "MAIN", "PARACETAMOL 500 TAB", "P1A", "5.00")))
+        Assert.That(rows, Has.Some.EqualTo(Row("Total", "", "", "", "", "", "25.00")))
     End Sub
 
     <Test>

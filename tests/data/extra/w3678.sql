@@ -1,11 +1,13 @@
 -- W3678 extra rows (after seed.sql; ids from 36000): godown 36001 BRANCH with transfer 36001 of
--- 20 PARACETAMOL from MAIN on 2024-06-22; product 36001 SURGICAL GLOVES (group PHYSICAL,
+-- 20 PARACETAMOL from MAIN on 2024-06-22 (and 36002 of 5 back on 2024-07-06); product 36001
+-- SURGICAL GLOVES (group PHYSICAL,
 -- GAMMA HEALTH, opening 50 in MAIN) sold on bill 36001 (LIFE CARE PHARMACY, 2024-06-25):
 -- 10 at 30 = 300 with 2 replaced; replace-out bill R36001 (CITY MEDICALS, 2024-06-26): 3
 -- PARACETAMOL = 60; master ledger 36001 over CITY MEDICALS and LIFE CARE PHARMACY.
 INSERT INTO godown (godownno, godownname) VALUES (36001, 'BRANCH');
 INSERT INTO stocktransfer (transferno, sdate, fromgno, togno, pno1, batchno, quantity) VALUES
- (36001, '2024-06-22 00:00:00', '1', '36001', 1, 'P1A', 20);
+ (36001, '2024-06-22 00:00:00', 'MAIN', 'BRANCH', 1, 'P1A', 20),
+ (36002, '2024-07-06 00:00:00', 'BRANCH', 'MAIN', 1, 'P1A', 5);
 INSERT INTO product (pno1, pno, pname, company, groupname, pack1, pack2, mrp, noofcase, unit, saleableno, weight) VALUES
  (36001, 'P36001', 'SURGICAL GLOVES', 103, 'PHYSICAL', 1, 100, 40, 20, 'BOX', 'S36001', 0.5);
 INSERT INTO stock (pno1, batchno, mrp, purchaserate, salerate, traderate, netrate, instrate, expdate, entdate) VALUES
