@@ -2,27 +2,19 @@ Partial Public Class EvneVex
 
     ' EXTRACT OF WAREHOUSE STOCK REGISTER (the version before the change): one row a product of
     ' prdstr (pno1 list; pcostr holds the same products' names quoted), its opening stock at
-    ' cdt1, receipts (purchase, transfer in, credit) and issues (sale, transfer out, debit)
-    ' from fromdate to todate (MM/dd/yyyy) and the closing stock, with bold totals.
+    ' cdt1, its receipts and issues (every stock movement, Rpt_StockMoves) from fromdate to
+    ' todate (MM/dd/yyyy) and the closing stock, with bold totals.
     Public Sub MR_ExtractRegister_Original(ByVal myform As Object, ByVal constring As String, ByVal fromdate As String, ByVal todate As String, ByVal cdt1 As Date, ByVal cdt2 As Date, ByVal prdstr As String, ByVal pcostr As String, ByVal LoginOperator As String, Optional ByVal RptMenuPath As String = "", Optional ByVal RptLegend As String = "", Optional ByVal letterformat As Integer = 0)
         On Error Resume Next
         If prdstr = "" Then Exit Sub
         Dim cn As New ADODB.Connection
         cn.Open(constring)
         Dim ps() As Object = Rpt_Items(prdstr)
-        Dim w As String = " between ? and ? and {0}.pno1 in (" & Rpt_Marks(ps) & ")"
-        Dim pv() As Object = New Object() {Rpt_MDY(fromdate), Rpt_MDY(todate)}.Concat(ps).ToArray()
-        Dim sql As String = "select t.pno1, sum(t.qi) as qin, sum(t.qo) as qout from (" &
-            "select purchasedetail.pno1, qtybilled+qtyfree+qtyrepl as qi, 0 as qo from purchasedetail inner join purchase on purchasedetail.sno=purchase.sno where purchase.sdate" & String.Format(w, "purchasedetail") &
-            " union all select transferindetail.pno1, qtybilled+qtyfree+qtyrepl, 0 from transferindetail inner join transferin on transferindetail.sno=transferin.sno where transferin.postinginreport=true and transferin.sdate" & String.Format(w, "transferindetail") &
-            " union all select creditdetail.pno1, quantity+quantityfree, 0 from creditdetail inner join credit on creditdetail.creditno=credit.creditno where creditdetail.status='F' and credit.creditdate" & String.Format(w, "creditdetail") &
-            " union all select saledetail.pno1, 0, quantity+freequantity+repqty from saledetail inner join sale on saledetail.invno=sale.invno where sale.invdate" & String.Format(w, "saledetail") &
-            " union all select transferoutdetail.pno1, 0, quantity+freequantity+repqty from transferoutdetail inner join transferout on transferoutdetail.invno=transferout.invno where transferout.postinginreport=true and transferout.invdate" & String.Format(w, "transferoutdetail") &
-            " union all select debitdetail.pno1, 0, quantity+quantityfree from debitdetail inner join debit on debitdetail.creditno=debit.creditno where debitdetail.status='F' and debit.creditdate" & String.Format(w, "debitdetail") &
-            ") as t group by t.pno1"
+        Dim vals As New List(Of Object)
+        Dim sql As String = "select val(t.pno1) as pno1, sum(t.qi) as qin, sum(t.qo) as qout from (" & Rpt_StockMoves(False, Rpt_MDY(fromdate), Rpt_MDY(todate), " and {p} in (" & Rpt_Marks(ps) & ")", ps, vals) & ") as t group by val(t.pno1)"
         Dim mv As New Dictionary(Of String, Double())
         Dim rs As New ADODB.Recordset
-        rs.Open(Rpt_CmdT(cn, sql, pv, pv, pv, pv, pv, pv), cn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
+        rs.Open(Rpt_CmdT(cn, sql, vals.ToArray()), cn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
         Do While rs.State = 1 AndAlso Not rs.EOF
             mv(CStr(rs.Fields("pno1").Value)) = New Double() {Val(rs.Fields("qin").Value & ""), Val(rs.Fields("qout").Value & "")}
             rs.MoveNext()

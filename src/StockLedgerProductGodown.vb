@@ -7,15 +7,7 @@ Partial Public Class EvneVex
         On Error Resume Next
         Dim cn As New ADODB.Connection
         cn.Open(constring)
-        Dim d As String = " between ? and ? and "
         Dim sql As String
-        sql = "select purchase.sdate as dt, 'PURCHASE' as typ, purchase.invno as docno, party.pname as pn, qtybilled+qtyfree+qtyrepl as qin, 0 as qout from (purchasedetail inner join purchase on purchasedetail.sno=purchase.sno) left join party on purchase.pcode=party.pcode where purchase.sdate" & d & "purchasedetail.pno1=? and purchasedetail.godownname=?" &
-            " union all select transferin.sdate, 'TRANSFER IN', transferin.invno, party.pname, qtybilled+qtyfree+qtyrepl, 0 from (transferindetail inner join transferin on transferindetail.sno=transferin.sno) left join party on transferin.pcode=party.pcode where transferin.postinginreport=true and transferin.sdate" & d & "transferindetail.pno1=? and transferindetail.godownname=?" &
-            " union all select credit.creditdate, 'CREDIT', credit.creditno, party.pname, quantity+quantityfree, 0 from (creditdetail inner join credit on creditdetail.creditno=credit.creditno) left join party on credit.pcode=party.pcode where creditdetail.status='F' and credit.creditdate" & d & "creditdetail.pno1=? and creditdetail.godownname=?" &
-            " union all select sale.invdate, 'SALE', sale.invno, party.pname, 0, quantity+freequantity+repqty from (saledetail inner join sale on saledetail.invno=sale.invno) left join party on sale.pcode=party.pcode where sale.invdate" & d & "saledetail.pno1=? and saledetail.godownname=?" &
-            " union all select transferout.invdate, 'TRANSFER OUT', transferout.invno, party.pname, 0, quantity+freequantity+repqty from (transferoutdetail inner join transferout on transferoutdetail.invno=transferout.invno) left join party on transferout.pcode=party.pcode where transferout.postinginreport=true and transferout.invdate" & d & "transferoutdetail.pno1=? and transferoutdetail.godownname=?" &
-            " union all select debit.creditdate, 'DEBIT', debit.creditno, party.pname, 0, quantity+quantityfree from (debitdetail inner join debit on debitdetail.creditno=debit.creditno) left join party on debit.pcode=party.pcode where debitdetail.status='F' and debit.creditdate" & d & "debitdetail.pno1=? and debitdetail.godownname=?" &
-            " order by 1, 2"
         myform.Text = "GODOWN WISE PRODUCT LEDGER"
         myform.Label3.Text = "GODOWN WISE PRODUCT LEDGER GODOWN: " & gcode & " FROM: " & Format(cdt1, "dd/MM/yyyy") & " TO: " & Format(cdt2, "dd/MM/yyyy")
         Dim heads() As String = Split("DATE,TYPE,DOC NO,PARTY,RECEIPT,ISSUE,BALANCE", ",")
@@ -49,7 +41,9 @@ Partial Public Class EvneVex
             myform.MSHFlexGrid1.Col = 0
             myform.MSHFlexGrid1.CellFontBold = True
             Dim rs As New ADODB.Recordset
-            rs.Open(Rpt_CmdT(cn, sql, d1, d2, p, gcode, d1, d2, p, gcode, d1, d2, p, gcode, d1, d2, p, gcode, d1, d2, p, gcode, d1, d2, p, gcode), cn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
+            Dim vals As New List(Of Object)
+            sql = "select t.dt, t.typ, t.docno, party.pname as pn, t.qi as qin, t.qo as qout from (" & Rpt_StockMoves(True, d1, d2, " and {p}=? and {g}=?", New Object() {p, gcode}, vals) & ") as t left join party on t.pc=party.pcode order by 1, 2"
+            rs.Open(Rpt_CmdT(cn, sql, vals.ToArray()), cn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
             Do While rs.State = 1 AndAlso Not rs.EOF
                 bal = bal + Val(rs.Fields("qin").Value & "") - Val(rs.Fields("qout").Value & "")
                 tin = tin + Val(rs.Fields("qin").Value & "")

@@ -85,14 +85,19 @@ Public Class W3678Tests
         Assert.That(rows, Has.Some.EqualTo(Row("Total", "", "", "", "740.00")))
     End Sub
 
-    ' Both ledger variants: opening, purchase, sales with the running balance, and the closing.
+    ' Both ledger variants: opening, every movement with the running balance, and the closing.
+    ' PARACETAMOL in MAIN: 100 + 200 bought - 145 sold - 20 to BRANCH + 5 back - 3 replaced + 5
+    ' processed = 142; SURGICAL GLOVES: 50 - 12 sold + 5 surplus - 4 short + 2 replaced in - 6
+    ' packed - 3 processed = 32.
     <TestCase("StockLedgerProductGodown_Main")>
     <TestCase("StockLedgerProductGodown_Main_g170318")>
     Public Sub StockLedgerProductGodown(ByVal routine As String)
         Dim rows = Run("w3678", routine, Year, Pick("PARACETAMOL 500 TAB", "SURGICAL GLOVES", "MAIN"))
         Assert.That(rows, Has.Some.EqualTo(Row("02/05/2024", "PURCHASE", "AL/101", "ALPHA LABS", "200.00", "0.00", "300.00")))
-        Assert.That(rows, Has.Some.EqualTo(Row("CLOSING", "", "", "", "200.00", "145.00", "155.00")))
+        Assert.That(rows, Has.Some.EqualTo(Row("22/06/2024", "STOCK TRANSFER", "36001", "", "0.00", "20.00", "135.00")))
+        Assert.That(rows, Has.Some.EqualTo(Row("CLOSING", "", "", "", "210.00", "168.00", "142.00")))
         Assert.That(rows, Has.Some.EqualTo(Row("25/06/2024", "SALE", "36001", "LIFE CARE PHARMACY", "0.00", "12.00", "38.00")))
+        Assert.That(rows, Has.Some.EqualTo(Row("CLOSING", "", "", "", "7.00", "25.00", "32.00")))
     End Sub
 
     ' No godown ticked: the ledger ends without a report.
@@ -150,12 +155,13 @@ Public Class W3678Tests
         Assert.That(Cells(report).All(Function(r) r.Trim(ChrW(9)) = ""))
     End Sub
 
-    ' Products of group PHYSICAL: SURGICAL GLOVES 50 opening, 12 issued (10 sold, 2 replaced).
+    ' Products of group PHYSICAL: SURGICAL GLOVES 50 opening, 7 received (5 surplus, 2 replaced
+    ' in), 25 issued (10 sold and 2 replaced, 4 short, 6 packed, 3 processed).
     <Test>
     Public Sub ExtractRegisterOriginal()
         Dim rows = Run("w3678", "MR_ExtractRegister_Main_Original", Year, Pick())
-        Assert.That(rows, Has.Some.EqualTo(Row("SURGICAL GLOVES", "50.00", "0.00", "12.00", "38.00")))
-        Assert.That(rows, Has.Some.EqualTo(Row("TOTAL", "50.00", "0.00", "12.00", "38.00")))
+        Assert.That(rows, Has.Some.EqualTo(Row("SURGICAL GLOVES", "50.00", "7.00", "25.00", "32.00")))
+        Assert.That(rows, Has.Some.EqualTo(Row("TOTAL", "50.00", "7.00", "25.00", "32.00")))
     End Sub
 
     ' Both GST entries reach the sale-based tax report; the seed has no GST tax plans.

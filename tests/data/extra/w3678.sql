@@ -22,6 +22,20 @@ INSERT INTO replaceout (invno, invdate, pcode, gross, total, noitem, printcopy, 
  ('R36001', '2024-06-26 00:00:00', 301, 60, 60, 1, 0, 0, 0, 0, 0, 0);
 INSERT INTO replaceoutdetail (invno, pno1, batchno, quantity, freequantity, rate, amount, godownname) VALUES
  ('R36001', 1, 'P1A', 3, 0, 20, 60, 'MAIN');
+-- SURGICAL GLOVES in MAIN from July: surplus U36001 +5 (07-01), shortage H36001 -4 (07-02), replace-in
+-- I36001 +2 (07-03, CITY MEDICALS), packing slip K36001 -6 (07-04, CITY MEDICALS), and processing
+-- GLOVE KIT (07-05) that takes 3 of them and gives 5 PARACETAMOL (MAIN).
+INSERT INTO surplus (invno, invdate, pcode) VALUES ('U36001', '2024-07-01 00:00:00', NULL);
+INSERT INTO surplusdetail (invno, pno1, batchno, quantity, freequantity, rate, godownname) VALUES ('U36001', 36001, 'SG1', 5, 0, 20, 'MAIN');
+INSERT INTO shortage (invno, invdate, pcode) VALUES ('H36001', '2024-07-02 00:00:00', NULL);
+INSERT INTO shortagedetail (invno, pno1, batchno, quantity, freequantity, rate, godownname) VALUES ('H36001', 36001, 'SG1', 4, 0, 20, 'MAIN');
+INSERT INTO replacein (creditno, creditdate, pcode) VALUES ('I36001', '2024-07-03 00:00:00', 301);
+INSERT INTO replaceindetail (creditno, pno1, batchno, quantity, quantityfree, rate1, amount, godownname, [status]) VALUES ('I36001', 36001, 'SG1', 2, 0, 30, 60, 'MAIN', 'F');
+INSERT INTO pack (invno, invdate, pcode, [convert]) VALUES ('K36001', '2024-07-04 00:00:00', 301, 0);
+INSERT INTO packdetail (invno, pno1, batchno, quantity, freequantity, repqty, convqty, rate, godownname) VALUES ('K36001', 36001, 'SG1', 6, 0, 0, 0, 30, 'MAIN');
+INSERT INTO processing (processingname, dateofprocessing) VALUES ('GLOVE KIT', '2024-07-05 00:00:00');
+INSERT INTO processingindetail (processingname, inpno1, inpno1qty, batchno, godownname) VALUES ('GLOVE KIT', 36001, 3, 'SG1', 'MAIN');
+INSERT INTO processingoutdetail (processingname, outpno1, outpno1qty, batchno, godownname) VALUES ('GLOVE KIT', 1, 5, 'P1A', 'MAIN');
 INSERT INTO mledger (pcode, sno) VALUES (301, '36001'), (302, '36001');
 -- This year's own file listed as a company file (companysub, sno = the file) and as a year (companylist).
 INSERT INTO companysub (cname, dbname, sno) VALUES ('EVNEVEX TEST DISTRIBUTORS', 'pms17', 'pms17');
