@@ -25,7 +25,8 @@ Partial Class frmMDIForME
         Return LoyaltyArgs(form)
     End Function
 
-    ' As Sk_MoneyReceiptRegister_NOV2009_Main: the period, then date/bill wise and daily/monthly.
+    ' As Sk_MoneyReceiptRegister_NOV2009_Main: the period, then date/bill wise and daily/monthly;
+    ' no hidden year start (the heading then names the period asked).
     Private Function Args_Sk_MoneyReceiptRegister_NOV2009_g311218(ByVal form As Extra1New) As Object()
         If Sk_CallDateDialog(ADOStrcnn, 0) = 5 Then Return Nothing
         Dim cn As New ADODB.Connection
@@ -36,7 +37,7 @@ Partial Class frmMDIForME
         Dim g1 = SK_FrmCusparty.MSHFlexGrid1, g2 = SK_FrmCusparty.MSHFlexGrid2
         Dim fmt As Integer = If(g1.get_TextMatrix(1, 1) = "1", 1, If(g1.get_TextMatrix(2, 1) = "1", 2, 0))
         Dim period As Integer = If(g2.get_TextMatrix(1, 1) = "1", 1, If(g2.get_TextMatrix(2, 1) = "1", 2, 0))
-        Return New Object() {form, ADOStrcnn, Format(cdt1, "MM/dd/yyyy"), Format(cdt2, "MM/dd/yyyy"), cdt1, cdt2, 1, fmt, period, cdt1, LoginOperator, Type.Missing, Type.Missing, Type.Missing}
+        Return New Object() {form, ADOStrcnn, Format(cdt1, "MM/dd/yyyy"), Format(cdt2, "MM/dd/yyyy"), cdt1, cdt2, 1, fmt, period, Nothing, LoginOperator, Type.Missing, Type.Missing, Type.Missing}
     End Function
 
     ' As as_MonthExecutiveProductGroupWiseSummary_Main: the period, then the salesmen (none ticked =

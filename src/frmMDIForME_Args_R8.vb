@@ -48,6 +48,11 @@ Partial Class frmMDIForME
         Return args
     End Function
 
+    ' The older ALL SOPC: the standard parameters, the files' password and the work area.
+    Private Function Args_MR_StockReportDetail_Main_Original(ByVal form As Extra1New) As Object()
+        Return MultiYearArgs(form)
+    End Function
+
     ' As RG_VatWise_ProductInputCredit_Main asks: the period, then the GST tax accounts (none = all).
     Private Function Args_RG_VatWise_ProductInputCredit(ByVal form As Extra1New) As Object()
         If Sk_CallDateDialog(ADOStrcnn, 0) = 5 Then Return Nothing

@@ -194,11 +194,12 @@ Public Class R3Tests
         Assert.That(rows(0), Does.StartWith(Row("HQtr / PARTY NAME", "Apr 24", "May 24")).And.EndWith(Row("Mar 25", "TOTAL")))
     End Sub
 
-    ' Money receipt register (2018 version, through Args_): receipts by month.
+    ' Money receipt register (2018 version, through Args_): receipts by month, headed by the period asked.
     <Test>
     Public Sub MoneyReceiptRegister()
-        Dim rows = Run("Sk_MoneyReceiptRegister_NOV2009_g311218", Tick())
-        Assert.That(rows, Has.Some.EqualTo(Row("JUN 24", "2400.00", "2400.00")))
+        Dim report = RunEntryOn(Nothing, "Sk_MoneyReceiptRegister_NOV2009_g311218", Year.Concat({Tick()}).ToArray())
+        Assert.That(report.Label3.Text, [Is].EqualTo("Money Receipt Register From 01/04/2024 To 31/03/2025"))
+        Assert.That(Cells(report), Has.Some.EqualTo(Row("JUN 24", "2400.00", "2400.00")))
     End Sub
 
     ' Executive expense summary (through Args_): each salesman's debit vouchers by month.

@@ -89,12 +89,14 @@ Public Class R8Tests
         Assert.That(rows, Has.Some.StartsWith("GAMMA HEALTH" & vbTab & "100.0" & vbTab & "5000.00" & vbTab & "33.11" & vbTab & "0.0" & vbTab & "0.00" & vbTab & "0.00" & vbTab & "15.0" & vbTab & "960.00"))
     End Sub
 
-    ' The older ALL SOPC lists the current company and each maker's opening stock.
+    ' The older ALL SOPC (through Args_, which gives the open file's folder) lists the current company's
+    ' sales and each maker's opening stock, purchases and sales.
     <Test>
     Public Sub StockReportDetailOriginal()
         Dim rows = Cells(RunEntryOn("r8", "MR_StockReportDetail_Main_Original", Period(#5/1/2024#, #6/30/2024#), Tick(), Tick()))
         Assert.That(rows, Has.Some.StartsWith("EVNEVEX TEST DISTRIBUTORS"))
-        Assert.That(rows, Has.Some.StartsWith("ALPHA LABS" & vbTab & "200.0" & vbTab & "5500.00"))
+        Assert.That(rows, Has.Some.StartsWith("TOTAL SALES" & vbTab & "10800.00"))
+        Assert.That(rows, Has.Some.StartsWith("ALPHA LABS" & vbTab & "200.0" & vbTab & "5500.00" & vbTab & "36.42" & vbTab & "300.0" & vbTab & "0.00" & vbTab & "0.00" & vbTab & "217.0" & vbTab & "5700.00"))
         Assert.That(rows, Has.Some.StartsWith("GAMMA HEALTH" & vbTab & "100.0" & vbTab & "5000.00"))
     End Sub
 
