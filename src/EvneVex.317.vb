@@ -110,7 +110,7 @@ Partial Public Class EvneVex
             W_Return = Sk_SaleRegister_NOV2009_Main(myform, constring, UseReportDateUniv, cddt1, cddt2, DispStack, DispRecord, LoginOperator, "", "", 0)
         ElseIf rptname = 2 Then
 
-            W_Return = PurchaseRegisterAccount_MAIN(myform, constring, UseReportDateUniv, cddt1, cddt2, DispStack, DispRecord, LoginOperator, "", "", 0)
+            W_Return = Sk_PurchaseRegister_NOV2009_Main(myform, constring, UseReportDateUniv, cddt1, cddt2, DispStack, DispRecord, LoginOperator, "", "", 0)
 
         ElseIf rptname = 3 Then
 

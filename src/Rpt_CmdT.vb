@@ -97,14 +97,17 @@ Partial Public Class EvneVex
 
     ' Bill rows of sale (mode 1), transferout (2) or both (3) dated d1..d2, as a union with the
     ' columns dt, bno, pc, pn, kind, saleamt, onamt, netamt, tax, disc, cdisc, adj, roff. filt is
-    ' added to each part's where ({t} = the table); its values fv go into vals once a part.
-    Private Function Rpt_BillSrc(ByVal mode As Integer, ByVal d1 As Date, ByVal d2 As Date, ByVal filt As String, ByVal fv() As Object, ByVal vals As List(Of Object)) As String
+    ' added to each part's where ({t} = the table); its values fv go into vals once a part. With
+    ' purchase, the bills of purchase (mode 1) and transferin (2), taxed as their lines' tax.
+    Private Function Rpt_BillSrc(ByVal mode As Integer, ByVal d1 As Date, ByVal d2 As Date, ByVal filt As String, ByVal fv() As Object, ByVal vals As List(Of Object), Optional ByVal purchase As Boolean = False) As String
         Dim u As String = ""
         Dim t As String
-        For Each t In New String() {"sale", "transferout"}
-            If (t = "sale" And mode = 2) Or (t = "transferout" And mode = 1) Then Continue For
+        Dim tbls() As String = If(purchase, New String() {"purchase", "transferin"}, New String() {"sale", "transferout"})
+        For Each t In tbls
+            If (t = tbls(0) And mode = 2) Or (t = tbls(1) And mode = 1) Then Continue For
             If u <> "" Then u = u & " union all "
-            u = u & Replace("select {t}.invdate as dt, {t}.invno as bno, {t}.pcode as pc, party.pname as pn, '" & UCase(t) & "' as kind, {t}.gross as saleamt, {t}.gross-{t}.prodwisediscount as onamt, {t}.total as netamt, {t}.prodwisetax as tax, {t}.prodwisediscount as disc, {t}.cashdiscount as cdisc, {t}.frieght+{t}.otheradj as adj, {t}.roundedoff as roff from {t} left join party on {t}.pcode=party.pcode where {t}.invdate between ? and ?" & filt, "{t}", t)
+            u = u & Replace(Replace(Replace("select {t}.invdate as dt, {t}.invno as bno, {t}.pcode as pc, party.pname as pn, '" & UCase(t) & "' as kind, {t}.gross as saleamt, {t}.gross-{dis} as onamt, {t}.total as netamt, {tax} as tax, {dis} as disc, {t}.cashdiscount as cdisc, {t}.frieght+{t}.otheradj as adj, {t}.roundedoff as roff from {t} left join party on {t}.pcode=party.pcode where {t}.invdate between ? and ?" & filt,
+                "{dis}", If(purchase, "{t}.proddis", "{t}.prodwisediscount")), "{tax}", If(purchase, "(select sum(tax) from {t}detail where {t}detail.sno={t}.sno)", "{t}.prodwisetax")), "{t}", t)
             vals.Add(d1) : vals.Add(d2) : vals.AddRange(fv)
         Next
         Return u
@@ -125,8 +128,9 @@ Partial Public Class EvneVex
     ' Bill lines of the parts named in parts ("sale", "transferout", and as minus lines "credit"
     ' the credit notes, "salesreturn"/"toutreturn" the returns against sale/transfer-out bills)
     ' dated d1..d2, as a union with the columns dt, bno, pn (party), sp (salesman code), comp
-    ' (maker), grp (product group), prod, qty, free, amt, netamt, saleamt (quantity at rate),
-    ' cost (quantity at the batch's purchase rate), wt (weight a unit), cases (units a case).
+    ' (maker), grp (product group), prod, qty (none on a price-difference credit line, status 'P'),
+    ' free, amt, netamt, saleamt (quantity at rate), cost (quantity at the batch's purchase rate),
+    ' wt (weight a unit), cases (units a case).
     ' filt is added to each part's where with {t} the bill table, {d} its lines, {sp} the
     ' salesman column; its values fv go into vals once a part.
     Private Function Rpt_LineSrc(ByVal parts As String, ByVal d1 As Date, ByVal d2 As Date, ByVal filt As String, ByVal fv() As Object, ByVal vals As List(Of Object)) As String
@@ -142,7 +146,7 @@ Partial Public Class EvneVex
                 "transferout,toutreturndetail,invdate,{d}.creditno,invno,{d}.salesmanno,quantityfree,amount,rate1,-") & "", ",")
             If x.Length < 10 Then Continue For
             If u <> "" Then u = u & " union all "
-            u = u & ("select {t}." & x(2) & " as dt, " & x(3) & " as bno, party.pname as pn, {sp} as sp, maker.pname as comp, product.groupname as grp, product.pname as prod, {s}{d}.quantity as qty, {s}{d}." & x(6) & " as free, {s}{d}.amount as amt, {s}{d}." & x(7) & " as netamt, {s}{d}.quantity*{d}." & x(8) & " as saleamt, {s}{d}.quantity*stock.purchaserate as cost, product.weight as wt, product.noofcase as cases" &
+            u = u & ("select {t}." & x(2) & " as dt, " & x(3) & " as bno, party.pname as pn, {sp} as sp, maker.pname as comp, product.groupname as grp, product.pname as prod, {s}" & If(p = "credit", "iif({d}.status='P',0,{d}.quantity)", "{d}.quantity") & " as qty, {s}{d}." & x(6) & " as free, {s}{d}.amount as amt, {s}{d}." & x(7) & " as netamt, {s}{d}.quantity*{d}." & x(8) & " as saleamt, {s}{d}.quantity*stock.purchaserate as cost, product.weight as wt, product.noofcase as cases" &
                 " from (((({d} inner join {t} on {d}." & If(x(4) = "invno" And x(1).EndsWith("returndetail"), "creditno", x(4)) & "={t}." & x(4) & ") left join party on {t}.pcode=party.pcode) left join product on {d}.pno1=product.pno1) left join party as maker on product.company=maker.pcode) left join stock on ({d}.pno1=stock.pno1 and {d}.batchno=stock.batchno)" &
                 " where {t}." & x(2) & " between ? and ?" & filt).Replace("{sp}", x(5)).Replace("{s}", x(9)).Replace("{d}", x(1)).Replace("{t}", x(0))
             vals.Add(d1) : vals.Add(d2) : vals.AddRange(fv)
@@ -167,6 +171,36 @@ Partial Public Class EvneVex
         Next
         If amt < 1 Or amt > 3 Then amt = 2
         Rpt_ShowBills(myform, cn, src, vals, If(grp = 2, 2, If(grp = 3, If(detail, 4, 3), 1)), monthly, If(amtHead = "", "AMOUNT", amtHead) & "=" & Choose(amt, "onamt", "netamt", "saleamt"), title, title & " FROM: " & Format(d1, "dd/MM/yyyy") & " TO: " & Format(d2, "dd/MM/yyyy"))
+    End Sub
+
+    ' SALE REGISTER of d1..d2 (with purchase, PURCHASE REGISTER): opt 1 sale (purchase) bills, 2
+    ' transfer-out (transfer-in) bills, 3 both; with the first, rets = 1 adds the returns against
+    ' their bills and notes = 1 the credit (debit) notes as minus rows. commo 1 date-wise
+    ' (month-wise when monthly), 2 bill-wise (series Billstr, in series order when bySeries), 3
+    ' party-wise for the party codes pcodes (detail or summary). The ON, NET and SALE (PURCHASE)
+    ' AMT columns show as onAmt, netAmt and fullAmt say; typ names the chosen basis in the title.
+    Private Sub Rpt_BillRegister(ByVal myform As Object, ByVal constring As String, ByVal purchase As Boolean, ByVal d1 As Date, ByVal d2 As Date, ByVal opt As Integer, ByVal rets As Integer, ByVal notes As Integer, ByVal onAmt As Integer, ByVal netAmt As Integer, ByVal fullAmt As Integer, ByVal commo As Integer, ByVal monthly As Boolean, ByVal typ As String, ByVal Billstr As String, ByVal bySeries As Boolean, ByVal detail As Boolean, ByVal pcodes As String, ByVal LoginOperator As String)
+        On Error Resume Next
+        Dim cn As New ADODB.Connection
+        cn.Open(constring)
+        Dim vals As New List(Of Object)
+        Dim ser() As Object = Rpt_Items(Billstr).Select(Function(x) CObj(x & "%")).ToArray()
+        Dim pcs() As Object = Rpt_Items(pcodes)
+        Dim sf As String = If(ser.Length > 0, " and " & Rpt_LikeAny("{t}.invno", ser.Length), "")
+        Dim pf As String = If(commo = 3, " and {t}.pcode in (" & Rpt_Marks(pcs) & ")", "")
+        Dim fv() As Object = If(commo = 3, New Object() {ser, pcs}, New Object() {ser})
+        Dim src As String = Rpt_BillSrc(If(opt < 1 Or opt > 3, 3, opt), d1, d2, sf & pf, fv, vals, purchase)
+        If opt <> 2 And rets = 1 Then src = src & " union all " & Rpt_NoteSrc(If(purchase, "purchase", "sale"), -1, d1, d2, sf & pf, fv, vals)
+        If opt <> 2 And notes = 1 Then src = src & " union all " & Rpt_NoteSrc(If(purchase, "debit", "credit"), -1, d1, d2, pf, If(commo = 3, New Object() {pcs}, New Object() {}), vals)
+        Dim title As String = If(purchase, "PURCHASE", "SALE")
+        Dim amts As String = ""
+        If onAmt = 1 Then amts = "ON AMT=onamt"
+        If netAmt = 1 Or (onAmt <> 1 And fullAmt <> 1) Then amts = amts & If(amts = "", "", "|") & "NET AMT=netamt"
+        If fullAmt = 1 Then amts = amts & If(amts = "", "", "|") & title & " AMT=saleamt"
+        Dim grp As Integer = If(commo = 2, 2, If(commo = 3, If(detail, 4, 3), 1))
+        Rpt_ShowBills(myform, cn, src, vals, grp, monthly, amts, title & " REGISTER", title & " REGISTER (" & typ & ") FROM: " & Format(d1, "dd/MM/yyyy") & " TO: " & Format(d2, "dd/MM/yyyy"), If(bySeries, "bno, dt", "dt, bno"))
+        cn.Close()
+        WriteUserlog(myform.Text, Mid(myform.Label3.Text, 1, 200), constring, LoginOperator)
     End Sub
 
     ' Shows the rows of src (a union of Rpt_BillSrc/Rpt_NoteSrc columns; its ? values in vals):

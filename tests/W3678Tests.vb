@@ -26,12 +26,13 @@ Public Class W3678Tests
         Assert.That(rows, Has.Some.EqualTo(Row("Total", "", "9440.00")))
     End Sub
 
-    ' PURCHASE MONTHLY joins the purchase register: both seeded purchases, 13000 in all.
+    ' PURCHASE MONTHLY (purchases ticked at the start): bills and net amount month by month.
     <Test>
     Public Sub Form11PurchaseRegister()
         Dim rows = Run(Nothing, "Form11Registers", Pick("PURCHASE MONTHLY"), Year, Pick())
-        Assert.That(rows, Has.Some.StartsWith(Row("PUR-AL/101", "01/05/24", "1", "02/05/24", "ALPHA LABS")))
-        Assert.That(rows, Has.Some.Contains("TOTAL : 2").And.EndsWith("13000.00"))
+        Assert.That(rows, Has.Some.EqualTo(Row("May 2024", "1", "7000.00")))
+        Assert.That(rows, Has.Some.EqualTo(Row("Jun 2024", "1", "6000.00")))
+        Assert.That(rows, Has.Some.EqualTo(Row("Total", "", "13000.00")))
     End Sub
 
     ' CREDIT NOTE BILL: the credit note of June (posted, any adjustment).
@@ -42,22 +43,25 @@ Public Class W3678Tests
         Assert.That(rows, Has.Some.EqualTo(Row("Total", "", "180.00")))
     End Sub
 
-    ' DAILY: the cash book; the cash receipt of 10 June with its day total and the balance.
+    ' DAILY: the cash book; the cash receipt of 10 June and the cash payment voucher of 15 June
+    ' (registers27.sql) with the running balance.
     <Test>
     Public Sub Form11CashDaybook()
-        Dim rows = Run(Nothing, "Form11Registers", Pick("DAILY"), Year)
+        Dim rows = Run("registers27", "Form11Registers", Pick("DAILY"), Year)
         Assert.That(rows, Has.Some.EqualTo(Row("", "", "OPENING BALANCE", "", "", "", "0.00")))
         Assert.That(rows, Has.Some.EqualTo(Row("10/06/2024", "MRT-1", "CITY MEDICALS", "CASH RECEIVED", "1000.00", "0.00", "1000.00")))
-        Assert.That(rows, Has.Some.EqualTo(Row("TOTAL", "", "", "", "1000.00", "0.00", "1000.00")))
+        Assert.That(rows, Has.Some.EqualTo(Row("15/06/2024", "VHR-2701", "ALPHA LABS", "FREIGHT PAID", "0.00", "400.00", "600.00")))
+        Assert.That(rows, Has.Some.EqualTo(Row("TOTAL", "", "", "", "1000.00", "400.00", "600.00")))
     End Sub
 
-    ' COMPANY WISE SALE: the bills grouped by maker, with company and grand totals.
+    ' COMPANY WISE SALE with the sales returns: the bills grouped by maker, with company and grand
+    ' totals; bill 1004's return of 2 ANTACID GEL (128) comes off GAMMA HEALTH.
     <Test>
     Public Sub Form11CompanyWiseSaleRegister()
-        Dim rows = Run(Nothing, "Form11Registers", Pick("COMPANY WISE SALE"), Year, Pick())
+        Dim rows = Run(Nothing, "Form11Registers", Pick("COMPANY WISE SALE"), Year, Pick("DISTRIBUTION", "INCLUDE SALES RETURN"))
         Assert.That(rows, Has.Some.EqualTo(Row("06/05/2024", "1001", "CITY MEDICALS", "70.00", "5.00", "2000.00")))
-        Assert.That(rows, Has.Some.EqualTo(Row("TOTAL : GAMMA HEALTH", "", "", "15.00", "0.00", "960.00")))
-        Assert.That(rows, Has.Some.EqualTo(Row("GRAND TOTAL", "", "", "310.00", "7.00", "9440.00")))
+        Assert.That(rows, Has.Some.EqualTo(Row("TOTAL : GAMMA HEALTH", "", "", "13.00", "0.00", "832.00")))
+        Assert.That(rows, Has.Some.EqualTo(Row("GRAND TOTAL", "", "", "308.00", "7.00", "9312.00")))
     End Sub
 
     ' DATE WISE STOCK SUMMARY: purchases and sales (free included) per day and product.
@@ -248,11 +252,13 @@ Public Class W3678Tests
         Assert.That(rows, Has.Some.EqualTo(Row("GRAND TOTAL", "310.00", "5.00", "305.00", "9260.00")))
     End Sub
 
+    ' With the sales returns: the credit notes and bill returns come off; the price-difference note
+    ' on PARACETAMOL (registers27.sql) takes 20 off its amount and nothing off its quantity.
     <Test>
     Public Sub SPProductwise()
-        Dim rows = Run(Nothing, "MR_SPProdcutwise_Main", Year, Pick())
-        Assert.That(rows, Has.Some.EqualTo(Row("PARACETAMOL 500 TAB", "100.00", "5.00", "10.50", "2000.00")))
-        Assert.That(rows, Has.Some.EqualTo(Row("GRAND TOTAL", "310.00", "7.00", "36.70", "9440.00")))
+        Dim rows = Run("registers27", "MR_SPProdcutwise_Main", Year, Pick("Incl. Free In Net Wt.", "Inc. Sales Return(F5)"))
+        Assert.That(rows, Has.Some.EqualTo(Row("PARACETAMOL 500 TAB", "100.00", "5.00", "10.50", "1980.00")))
+        Assert.That(rows, Has.Some.EqualTo(Row("GRAND TOTAL", "303.00", "7.00", "35.45", "9112.00")))
     End Sub
 
     <Test>
