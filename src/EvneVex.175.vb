@@ -214,13 +214,13 @@ Partial Public Class EvneVex
                 ocharges = ocharges & osqln & " As MNo ,"
                 ocharges = ocharges & "'' As DNo From " & stacc
 
-                ocharges = ocharges & " Where (iif((" & osql & ")<>null,(" & osql & "),0)) = (0)"
+                ocharges = ocharges & " Where (iif((" & osql & ")Is Not Null,(" & osql & "),0)) = (0)"
 
                 csql = "Select '" & otype & "' As Type,"
                 csql = csql & "'' As MNo ,"
                 csql = csql & isqln & " As DNo From " & strsqlj
 
-                csql = csql & " Where (iif((" & isql & ")<>null,(" & isql & "),0)) = (0)"
+                csql = csql & " Where (iif((" & isql & ")Is Not Null,(" & isql & "),0)) = (0)"
 
                 ' UNION, not UNION ALL, drops identical rows. A key that appears on several detail
                 ' rows is therefore listed once for its type. The column names for the whole
@@ -245,13 +245,13 @@ Partial Public Class EvneVex
                 ocharges = ocharges & osqln & " As MNo ,"
                 ocharges = ocharges & "'' As DNo From " & stacc
 
-                ocharges = ocharges & " Where (iif((" & osql & ")<>null,(" & osql & "),0)) = (0)"
+                ocharges = ocharges & " Where (iif((" & osql & ")Is Not Null,(" & osql & "),0)) = (0)"
 
                 csql = "Select '" & otype & "' As Type,"
                 csql = csql & "'' As MNo ,"
                 csql = csql & isqln & " As DNo From " & strsqlj
 
-                csql = csql & " Where (iif((" & isql & ")<>null,(" & isql & "),0)) = (0)"
+                csql = csql & " Where (iif((" & isql & ")Is Not Null,(" & isql & "),0)) = (0)"
 
                 transferout = ocharges & " UNION " & csql & ""
 
@@ -273,13 +273,13 @@ Partial Public Class EvneVex
                 ocharges = ocharges & osqln & " As MNo ,"
                 ocharges = ocharges & "'' As DNo From " & stacc
 
-                ocharges = ocharges & " Where (iif((" & osql & ")<>null,(" & osql & "),0)) = (0)"
+                ocharges = ocharges & " Where (iif((" & osql & ")Is Not Null,(" & osql & "),0)) = (0)"
 
                 csql = "Select '" & otype & "' As Type,"
                 csql = csql & "'' As MNo ,"
                 csql = csql & isqln & " As DNo From " & strsqlj
 
-                csql = csql & " Where (iif((" & isql & ")<>null,(" & isql & "),0)) = (0)"
+                csql = csql & " Where (iif((" & isql & ")Is Not Null,(" & isql & "),0)) = (0)"
 
                 purchase = ocharges & " UNION " & csql & ""
 
@@ -301,13 +301,13 @@ Partial Public Class EvneVex
                 ocharges = ocharges & osqln & " As MNo ,"
                 ocharges = ocharges & "'' As DNo From " & stacc
 
-                ocharges = ocharges & " Where (iif((" & osql & ")<>null,(" & osql & "),0)) = (0)"
+                ocharges = ocharges & " Where (iif((" & osql & ")Is Not Null,(" & osql & "),0)) = (0)"
 
                 csql = "Select '" & otype & "' As Type,"
                 csql = csql & "'' As MNo ,"
                 csql = csql & isqln & " As DNo From " & strsqlj
 
-                csql = csql & " Where (iif((" & isql & ")<>null,(" & isql & "),0)) = (0)"
+                csql = csql & " Where (iif((" & isql & ")Is Not Null,(" & isql & "),0)) = (0)"
 
                 transferin = ocharges & " UNION " & csql & ""
 
@@ -329,13 +329,13 @@ Partial Public Class EvneVex
                 ocharges = ocharges & osqln & " As MNo ,"
                 ocharges = ocharges & "'' As DNo From " & stacc
 
-                ocharges = ocharges & " Where (iif((" & osql & ")<>null,(" & osql & "),0)) = (0)"
+                ocharges = ocharges & " Where (iif((" & osql & ")Is Not Null,(" & osql & "),0)) = (0)"
 
                 csql = "Select '" & otype & "' As Type,"
                 csql = csql & "'' As MNo ,"
                 csql = csql & isqln & " As DNo From " & strsqlj
 
-                csql = csql & " Where (iif((" & isql & ")<>null,(" & isql & "),0)) = (0)"
+                csql = csql & " Where (iif((" & isql & ")Is Not Null,(" & isql & "),0)) = (0)"
                 credit = ocharges & " UNION " & csql & ""
 
                 otype = "DEBIT"
@@ -358,13 +358,13 @@ Partial Public Class EvneVex
                 ocharges = ocharges & osqln & " As MNo ,"
                 ocharges = ocharges & "'' As DNo From " & stacc
 
-                ocharges = ocharges & " Where (iif((" & osql & ")<>null,(" & osql & "),0)) = (0)"
+                ocharges = ocharges & " Where (iif((" & osql & ")Is Not Null,(" & osql & "),0)) = (0)"
 
                 csql = "Select '" & otype & "' As Type,"
                 csql = csql & "'' As MNo ,"
                 csql = csql & isqln & " As DNo From " & strsqlj
 
-                csql = csql & " Where (iif((" & isql & ")<>null,(" & isql & "),0)) = (0)"
+                csql = csql & " Where (iif((" & isql & ")Is Not Null,(" & isql & "),0)) = (0)"
 
                 debit = ocharges & " UNION " & csql & ""
 
@@ -388,13 +388,13 @@ Partial Public Class EvneVex
                 ocharges = ocharges & osqln & " As MNo ,"
                 ocharges = ocharges & "'' As DNo From " & stacc
 
-                ocharges = ocharges & " Where (iif((" & osql & ")<>null,(" & osql & "),0)) = (0)"
+                ocharges = ocharges & " Where (iif((" & osql & ")Is Not Null,(" & osql & "),0)) = (0)"
 
                 csql = "Select '" & otype & "' As Type,"
                 csql = csql & "'' As MNo ,"
                 csql = csql & isqln & " As DNo From " & strsqlj
 
-                csql = csql & " Where (iif((" & isql & ")<>null,(" & isql & "),0)) = (0)"
+                csql = csql & " Where (iif((" & isql & ")Is Not Null,(" & isql & "),0)) = (0)"
 
                 moneyr = ocharges & " UNION " & csql & ""
 
@@ -416,13 +416,13 @@ Partial Public Class EvneVex
                 ocharges = ocharges & osqln & " As MNo ,"
                 ocharges = ocharges & "'' As DNo From " & stacc
 
-                ocharges = ocharges & " Where (iif((" & osql & ")<>null,(" & osql & "),0)) = (0)"
+                ocharges = ocharges & " Where (iif((" & osql & ")Is Not Null,(" & osql & "),0)) = (0)"
 
                 csql = "Select '" & otype & "' As Type,"
                 csql = csql & "'' As MNo ,"
                 csql = csql & isqln & " As DNo From " & strsqlj
 
-                csql = csql & " Where (iif((" & isql & ")<>null,(" & isql & "),0)) = (0)"
+                csql = csql & " Where (iif((" & isql & ")Is Not Null,(" & isql & "),0)) = (0)"
 
                 voucher = ocharges & " UNION " & csql & ""
 
@@ -444,13 +444,13 @@ Partial Public Class EvneVex
                 ocharges = ocharges & osqln & " As MNo ,"
                 ocharges = ocharges & "'' As DNo From " & stacc
 
-                ocharges = ocharges & " Where (iif((" & osql & ")<>null,(" & osql & "),0)) = (0)"
+                ocharges = ocharges & " Where (iif((" & osql & ")Is Not Null,(" & osql & "),0)) = (0)"
 
                 csql = "Select '" & otype & "' As Type,"
                 csql = csql & "'' As MNo ,"
                 csql = csql & isqln & " As DNo From " & strsqlj
 
-                csql = csql & " Where (iif((" & isql & ")<>null,(" & isql & "),0)) = (0)"
+                csql = csql & " Where (iif((" & isql & ")Is Not Null,(" & isql & "),0)) = (0)"
 
                 journal = ocharges & " UNION " & csql & ""
 
@@ -472,13 +472,13 @@ Partial Public Class EvneVex
                 ocharges = ocharges & osqln & " As MNo ,"
                 ocharges = ocharges & "'' As DNo From " & stacc
 
-                ocharges = ocharges & " Where (iif((" & osql & ")<>null,(" & osql & "),0)) = (0)"
+                ocharges = ocharges & " Where (iif((" & osql & ")Is Not Null,(" & osql & "),0)) = (0)"
 
                 csql = "Select '" & otype & "' As Type,"
                 csql = csql & "'' As MNo ,"
                 csql = csql & isqln & " As DNo From " & strsqlj
 
-                csql = csql & " Where (iif((" & isql & ")<>null,(" & isql & "),0)) = (0)"
+                csql = csql & " Where (iif((" & isql & ")Is Not Null,(" & isql & "),0)) = (0)"
 
                 sample = ocharges & " UNION " & csql & ""
 
@@ -501,13 +501,13 @@ Partial Public Class EvneVex
                 ocharges = ocharges & osqln & " As MNo ,"
                 ocharges = ocharges & "'' As DNo From " & stacc
 
-                ocharges = ocharges & " Where (iif((" & osql & ")<>null,(" & osql & "),0)) = (0)"
+                ocharges = ocharges & " Where (iif((" & osql & ")Is Not Null,(" & osql & "),0)) = (0)"
 
                 csql = "Select '" & otype & "' As Type,"
                 csql = csql & "'' As MNo ,"
                 csql = csql & isqln & " As DNo From " & strsqlj
 
-                csql = csql & " Where (iif((" & isql & ")<>null,(" & isql & "),0)) = (0)"
+                csql = csql & " Where (iif((" & isql & ")Is Not Null,(" & isql & "),0)) = (0)"
 
                 pack = ocharges & " UNION " & csql & ""
 
@@ -529,13 +529,13 @@ Partial Public Class EvneVex
                 ocharges = ocharges & osqln & " As MNo ,"
                 ocharges = ocharges & "'' As DNo From " & stacc
 
-                ocharges = ocharges & " Where (iif((" & osql & ")<>null,(" & osql & "),0)) = (0)"
+                ocharges = ocharges & " Where (iif((" & osql & ")Is Not Null,(" & osql & "),0)) = (0)"
 
                 csql = "Select '" & otype & "' As Type,"
                 csql = csql & "'' As MNo ,"
                 csql = csql & isqln & " As DNo From " & strsqlj
 
-                csql = csql & " Where (iif((" & isql & ")<>null,(" & isql & "),0)) = (0)"
+                csql = csql & " Where (iif((" & isql & ")Is Not Null,(" & isql & "),0)) = (0)"
 
                 shortage = ocharges & " UNION " & csql & ""
 
@@ -557,13 +557,13 @@ Partial Public Class EvneVex
                 ocharges = ocharges & osqln & " As MNo ,"
                 ocharges = ocharges & "'' As DNo From " & stacc
 
-                ocharges = ocharges & " Where (iif((" & osql & ")<>null,(" & osql & "),0)) = (0)"
+                ocharges = ocharges & " Where (iif((" & osql & ")Is Not Null,(" & osql & "),0)) = (0)"
 
                 csql = "Select '" & otype & "' As Type,"
                 csql = csql & "'' As MNo ,"
                 csql = csql & isqln & " As DNo From " & strsqlj
 
-                csql = csql & " Where (iif((" & isql & ")<>null,(" & isql & "),0)) = (0)"
+                csql = csql & " Where (iif((" & isql & ")Is Not Null,(" & isql & "),0)) = (0)"
 
                 surplus = ocharges & " UNION " & csql & ""
 
@@ -585,13 +585,13 @@ Partial Public Class EvneVex
                 ocharges = ocharges & osqln & " As MNo ,"
                 ocharges = ocharges & "'' As DNo From " & stacc
 
-                ocharges = ocharges & " Where (iif((" & osql & ")<>null,(" & osql & "),0)) = (0)"
+                ocharges = ocharges & " Where (iif((" & osql & ")Is Not Null,(" & osql & "),0)) = (0)"
 
                 csql = "Select '" & otype & "' As Type,"
                 csql = csql & "'' As MNo ,"
                 csql = csql & isqln & " As DNo From " & strsqlj
 
-                csql = csql & " Where (iif((" & isql & ")<>null,(" & isql & "),0)) = (0)"
+                csql = csql & " Where (iif((" & isql & ")Is Not Null,(" & isql & "),0)) = (0)"
 
                 breakage = ocharges & " UNION " & csql & ""
 
@@ -613,13 +613,13 @@ Partial Public Class EvneVex
                 ocharges = ocharges & osqln & " As MNo ,"
                 ocharges = ocharges & "'' As DNo From " & stacc
 
-                ocharges = ocharges & " Where (iif((" & osql & ")<>null,(" & osql & "),0)) = (0)"
+                ocharges = ocharges & " Where (iif((" & osql & ")Is Not Null,(" & osql & "),0)) = (0)"
 
                 csql = "Select '" & otype & "' As Type,"
                 csql = csql & "'' As MNo ,"
                 csql = csql & isqln & " As DNo From " & strsqlj
 
-                csql = csql & " Where (iif((" & isql & ")<>null,(" & isql & "),0)) = (0)"
+                csql = csql & " Where (iif((" & isql & ")Is Not Null,(" & isql & "),0)) = (0)"
 
                 hold = ocharges & " UNION " & csql & ""
 
@@ -641,13 +641,13 @@ Partial Public Class EvneVex
                 ocharges = ocharges & osqln & " As MNo ,"
                 ocharges = ocharges & "'' As DNo From " & stacc
 
-                ocharges = ocharges & " Where (iif((" & osql & ")<>null,(" & osql & "),0)) = (0)"
+                ocharges = ocharges & " Where (iif((" & osql & ")Is Not Null,(" & osql & "),0)) = (0)"
 
                 csql = "Select '" & otype & "' As Type,"
                 csql = csql & "'' As MNo ,"
                 csql = csql & isqln & " As DNo From " & strsqlj
 
-                csql = csql & " Where (iif((" & isql & ")<>null,(" & isql & "),0)) = (0)"
+                csql = csql & " Where (iif((" & isql & ")Is Not Null,(" & isql & "),0)) = (0)"
 
                 Release = ocharges & " UNION " & csql & ""
 
@@ -670,13 +670,13 @@ Partial Public Class EvneVex
                 ocharges = ocharges & osqln & " As MNo ,"
                 ocharges = ocharges & "'' As DNo From " & stacc
 
-                ocharges = ocharges & " Where (iif((" & osql & ")<>null,(" & osql & "),0)) = (0)"
+                ocharges = ocharges & " Where (iif((" & osql & ")Is Not Null,(" & osql & "),0)) = (0)"
 
                 csql = "Select '" & otype & "' As Type,"
                 csql = csql & "'' As MNo ,"
                 csql = csql & isqln & " As DNo From " & strsqlj
 
-                csql = csql & " Where (iif((" & isql & ")<>null,(" & isql & "),0)) = (0)"
+                csql = csql & " Where (iif((" & isql & ")Is Not Null,(" & isql & "),0)) = (0)"
 
                 replaceOut = ocharges & " UNION " & csql & ""
 
@@ -698,13 +698,13 @@ Partial Public Class EvneVex
                 ocharges = ocharges & osqln & " As MNo ,"
                 ocharges = ocharges & "'' As DNo From " & stacc
 
-                ocharges = ocharges & " Where (iif((" & osql & ")<>null,(" & osql & "),0)) = (0)"
+                ocharges = ocharges & " Where (iif((" & osql & ")Is Not Null,(" & osql & "),0)) = (0)"
 
                 csql = "Select '" & otype & "' As Type,"
                 csql = csql & "'' As MNo ,"
                 csql = csql & isqln & " As DNo From " & strsqlj
 
-                csql = csql & " Where (iif((" & isql & ")<>null,(" & isql & "),0)) = (0)"
+                csql = csql & " Where (iif((" & isql & ")Is Not Null,(" & isql & "),0)) = (0)"
 
                 challan = ocharges & " UNION " & csql & ""
 
@@ -727,13 +727,13 @@ Partial Public Class EvneVex
                 ocharges = ocharges & osqln & " As MNo ,"
                 ocharges = ocharges & "'' As DNo From " & stacc
 
-                ocharges = ocharges & " Where (iif((" & osql & ")<>null,(" & osql & "),0)) = (0)"
+                ocharges = ocharges & " Where (iif((" & osql & ")Is Not Null,(" & osql & "),0)) = (0)"
 
                 csql = "Select '" & otype & "' As Type,"
                 csql = csql & "'' As MNo ,"
                 csql = csql & isqln & " As DNo From " & strsqlj
 
-                csql = csql & " Where (iif((" & isql & ")<>null,(" & isql & "),0)) = (0)"
+                csql = csql & " Where (iif((" & isql & ")Is Not Null,(" & isql & "),0)) = (0)"
 
                 replaceIn = ocharges & " UNION " & csql & ""
 
@@ -996,7 +996,7 @@ Partial Public Class EvneVex
                 ysts = "SELECT 'OPENING'  As Type,Product.Pname As Product,Prodstockopening.pno1 As Pno1,Prodstockopening.Batchno As Batchno" & _
                        " FROM prodstockopening INNER JOIN Product On Prodstockopening.Pno1 = Product.Pno1" & _
                        " Where iif((Select Count(Stock.Pno1) From Stock" & _
-                       " Where Stock.Pno1 =Prodstockopening.Pno1 And Stock.batchno = Prodstockopening.Batchno)<>null,(Select Count(Stock.Pno1) From Stock" & _
+                       " Where Stock.Pno1 =Prodstockopening.Pno1 And Stock.batchno = Prodstockopening.Batchno)Is Not Null,(Select Count(Stock.Pno1) From Stock" & _
                        " Where Stock.Pno1 =Prodstockopening.Pno1 And Stock.batchno = Prodstockopening.Batchno),0) = (0)" & _
                        " Group By Prodstockopening.pno1,Prodstockopening.Batchno,Product.Pname"
 
@@ -1006,60 +1006,60 @@ Partial Public Class EvneVex
                 prsts = "SELECT 'PUR-' + Purchase.Sno As Type,Product.Pname As Product,purchasedetail.pno1 As Pno1, purchasedetail.batchno As Batchno" & _
                         " FROM (purchase INNER JOIN purchasedetail ON purchase.sno = purchasedetail.sno) Left Join Product On Purchasedetail.Pno1 = Product.Pno1" & _
                         " Where iif((Select Count(Stock.Pno1) From Stock Where Stock.Pno1 = Purchasedetail.Pno1 And Stock.batchno" & _
-                        " = Purchasedetail.Batchno)<>null,(Select Count(Stock.Pno1) From Stock Where Stock.Pno1 = Purchasedetail.Pno1 And Stock.batchno = Purchasedetail.Batchno),0) = (0)" & _
+                        " = Purchasedetail.Batchno)Is Not Null,(Select Count(Stock.Pno1) From Stock Where Stock.Pno1 = Purchasedetail.Pno1 And Stock.batchno = Purchasedetail.Batchno),0) = (0)" & _
                         " GROUP BY purchasedetail.pno1,purchasedetail.batchno,Product.Pname,Purchase.Sno"
 
 
                 ssts = "SELECT 'TIN-' + Transferin.Sno As Type,Product.Pname As Product,Transferindetail.pno1 As Pno1, Transferindetail.batchno As Batchno" & _
                        " FROM (Transferin INNER JOIN Transferindetail ON Transferin.sno = Transferindetail.sno) Left Join Product On Transferindetail.Pno1 = Product.Pno1" & _
                        " Where iif((Select Count(Stock.Pno1) From Stock Where Stock.Pno1 = Transferindetail.Pno1 And Stock.batchno" & _
-                       " =Transferindetail.Batchno)<>null,(Select Count(Stock.Pno1) From Stock Where Stock.Pno1 = Transferindetail.Pno1 And Stock.batchno =Transferindetail.Batchno),0) = (0)" & _
+                       " =Transferindetail.Batchno)Is Not Null,(Select Count(Stock.Pno1) From Stock Where Stock.Pno1 = Transferindetail.Pno1 And Stock.batchno =Transferindetail.Batchno),0) = (0)" & _
                        " GROUP BY Transferindetail.pno1,Transferindetail.batchno,Product.Pname,Transferin.Sno"
 
                 csts = "SELECT 'CHLN-' + Challan.Sno As Type,Product.Pname As Product,challandetail.pno1 As Pno1, challandetail.batchno As Batchno" & _
                        " FROM (challan INNER JOIN challandetail ON challan.sno = challandetail.sno) Left Join Product On Challandetail.Pno1 = Product.Pno1" & _
                        " Where iif((Select Count(Stock.Pno1) From Stock Where Stock.Pno1 = Challandetail.Pno1 And Stock.batchno" & _
-                       " = Challandetail.Batchno)<>null,(Select Count(Stock.Pno1) From Stock Where Stock.Pno1 = Challandetail.Pno1 And Stock.batchno = Challandetail.Batchno),0) = (0)" & _
+                       " = Challandetail.Batchno)Is Not Null,(Select Count(Stock.Pno1) From Stock Where Stock.Pno1 = Challandetail.Pno1 And Stock.batchno = Challandetail.Batchno),0) = (0)" & _
                        " GROUP BY challandetail.pno1, challandetail.batchno,Product.Pname,Challan.Sno"
 
                 dsts = "SELECT 'SALE-' + Sale.Invno As Type,Product.Pname As Product,saledetail.pno1 As Pno1, saledetail.batchno As Batchno" & _
                        " FROM (sale INNER JOIN saledetail ON sale.invno = saledetail.invno) INNER JOIN product ON saledetail.pno1 = product.pno1" & _
                        " Where iif((Select Count(Stock.Pno1) From Stock Where Stock.Pno1 = Saledetail.Pno1 And Stock.batchno" & _
-                       " = Saledetail.Batchno)<>null,(Select Count(Stock.Pno1) From Stock Where Stock.Pno1 = Saledetail.Pno1 And Stock.batchno = Saledetail.Batchno),0) = (0)" & _
+                       " = Saledetail.Batchno)Is Not Null,(Select Count(Stock.Pno1) From Stock Where Stock.Pno1 = Saledetail.Pno1 And Stock.batchno = Saledetail.Batchno),0) = (0)" & _
                        " GROUP BY saledetail.pno1,saledetail.batchno,Product.Pname,Sale.Invno"
 
                 ests = "SELECT 'TOUT-' + Transferout.Invno As Type,Product.Pname As Product,Transferoutdetail.pno1 As Pno1," & _
                        "Transferoutdetail.batchno As Batchno FROM (Transferout INNER JOIN Transferoutdetail ON Transferout.invno = Transferoutdetail.invno) " & _
                        "INNER JOIN product ON Transferoutdetail.pno1 = product.pno1" & _
                        " Where iif((Select Count(Stock.Pno1) From Stock Where Stock.Pno1 =Transferoutdetail.Pno1 And Stock.batchno" & _
-                       " = Transferoutdetail.Batchno)<>null,(Select Count(Stock.Pno1) From Stock Where Stock.Pno1" & _
+                       " = Transferoutdetail.Batchno)Is Not Null,(Select Count(Stock.Pno1) From Stock Where Stock.Pno1" & _
                        " =Transferoutdetail.Pno1 And Stock.batchno = Transferoutdetail.Batchno),0) = (0)" & _
                        " GROUP BY Transferoutdetail.pno1,Transferoutdetail.batchno,Product.Pname,Transferout.Invno"
 
                 hsts = "SELECT 'PACK-' + PAck.Invno As Type,Product.Pname As Product,Packdetail.pno1 As Pno1, Packdetail.batchno As Batchno" & _
                        " FROM (Pack INNER JOIN Packdetail ON Pack.invno = Packdetail.invno) INNER JOIN product ON Packdetail.pno1 = product.pno1" & _
                        " Where iif((Select Count(Stock.Pno1) From Stock Where Stock.Pno1 = Packdetail.Pno1 And Stock.batchno" & _
-                       " = Packdetail.Batchno)<>null,(Select Count(Stock.Pno1) From Stock Where Stock.Pno1 = Packdetail.Pno1 And Stock.batchno = Packdetail.Batchno),0) = (0)" & _
+                       " = Packdetail.Batchno)Is Not Null,(Select Count(Stock.Pno1) From Stock Where Stock.Pno1 = Packdetail.Pno1 And Stock.batchno = Packdetail.Batchno),0) = (0)" & _
                        " GROUP BY Packdetail.pno1, Packdetail.batchno,Product.Pname,Pack.Invno"
 
                 ksts = "SELECT 'SAMP-' + Sample.Invno As Type,Product.Pname As Product,Sampledetail.pno1 As Pno1, Sampledetail.batchno As Batchno" & _
                        " FROM (Sample INNER JOIN Sampledetail ON Sample.invno = Sampledetail.invno) INNER JOIN product ON Sampledetail.pno1 = product.pno1" & _
                        " Where iif((Select Count(Stock.Pno1) From Stock Where Stock.Pno1 = Sampledetail.Pno1 And Stock.batchno" & _
-                       " = Sampledetail.Batchno)<>null,(Select Count(Stock.Pno1) From Stock Where Stock.Pno1 = Sampledetail.Pno1" & _
+                       " = Sampledetail.Batchno)Is Not Null,(Select Count(Stock.Pno1) From Stock Where Stock.Pno1 = Sampledetail.Pno1" & _
                        " And Stock.batchno = Sampledetail.Batchno),0) = (0)" & _
                        " GROUP BY Sampledetail.pno1, Sampledetail.batchno,Product.Pname,Sample.Invno"
 
                 lsts = "SELECT 'CDT-' + Credit.Creditno As Type,Product.Pname As Product,creditdetail.pno1 As Pno1, creditdetail.batchno As Batchno" & _
                        " FROM (credit INNER JOIN creditdetail ON credit.creditno = creditdetail.creditno) INNER JOIN product ON creditdetail.pno1 = product.pno1" & _
                        " Where iif((Select Count(Stock.Pno1) From Stock Where Stock.Pno1 = Creditdetail.Pno1 And Stock.batchno" & _
-                       " = Creditdetail.Batchno)<>null,(Select Count(Stock.Pno1) From Stock Where Stock.Pno1" & _
+                       " = Creditdetail.Batchno)Is Not Null,(Select Count(Stock.Pno1) From Stock Where Stock.Pno1" & _
                        " = Creditdetail.Pno1 And Stock.batchno = Creditdetail.Batchno),0) = (0)" & _
                        " GROUP BY creditdetail.pno1, creditdetail.batchno,Product.Pname,Credit.Creditno"
 
                 msts = "SELECT 'DBT-' + Debit.Creditno As Type,Product.Pname As Product,Debitdetail.pno1 As Pno1, Debitdetail.batchno As Batchno" & _
                        " FROM (Debit INNER JOIN Debitdetail ON Debit.Creditno = Debitdetail.creditno) INNER JOIN product ON Debitdetail.pno1 = product.pno1" & _
                        " Where iif((Select Count(Stock.Pno1) From Stock Where Stock.Pno1 = Debitdetail.Pno1 And Stock.batchno" & _
-                       " = Debitdetail.Batchno)<>null,(Select Count(Stock.Pno1) From Stock Where Stock.Pno1 = Debitdetail.Pno1 And Stock.batchno = Debitdetail.Batchno),0) = (0)" & _
+                       " = Debitdetail.Batchno)Is Not Null,(Select Count(Stock.Pno1) From Stock Where Stock.Pno1 = Debitdetail.Pno1 And Stock.batchno = Debitdetail.Batchno),0) = (0)" & _
                        " GROUP BY Debitdetail.pno1,Debitdetail.batchno,Product.Pname,Debit.Creditno"
 
                 ' Str puts a leading space before non-negative numbers, so Str(123) is " 123". The
@@ -1067,7 +1067,7 @@ Partial Public Class EvneVex
                 tsts = "SELECT 'RPLIN' + Ltrim(Rtrim(Str(replacein.Creditno))) As Type,Product.Pname As Product,replaceindetail.pno1 As Pno1,replaceindetail.batchno As Batchno FROM (replacein" & _
                        " INNER JOIN replaceindetail ON replacein.creditno = replaceindetail.creditno) INNER JOIN product ON replaceindetail.pno1 = product.pno1" & _
                        " Where iif((Select Count(Stock.Pno1) From Stock Where Stock.Pno1 =" & _
-                       " Replaceindetail.Pno1 And Stock.batchno = Replaceindetail.Batchno)<>null,(Select Count(Stock.Pno1) From Stock Where Stock.Pno1 = " & _
+                       " Replaceindetail.Pno1 And Stock.batchno = Replaceindetail.Batchno)Is Not Null,(Select Count(Stock.Pno1) From Stock Where Stock.Pno1 = " & _
                        "Replaceindetail.Pno1 And Stock.batchno = Replaceindetail.Batchno),0) = (0)" & _
                        " GROUP BY replaceindetail.pno1, replaceindetail.batchno,Product.Pname,Replacein.Creditno"
 
@@ -1075,38 +1075,38 @@ Partial Public Class EvneVex
                 usts = "SELECT 'RPLOUT' + Ltrim(Rtrim(Str(replaceOut.Invno))) As Type,Product.Pname As Product,replaceoutdetail.pno1 As Pno1, replaceoutdetail.batchno As Batchno FROM (replaceout" & _
                        " INNER JOIN replaceoutdetail ON replaceout.invno = replaceoutdetail.invno) INNER JOIN product ON replaceoutdetail.pno1 = product.pno1" & _
                        " Where iif((Select Count(Stock.Pno1) From Stock Where Stock.Pno1 =" & _
-                       " Replaceoutdetail.Pno1 And Stock.batchno = Replaceoutdetail.Batchno)<>null,(Select Count(Stock.Pno1) From Stock Where Stock.Pno1 =" & _
+                       " Replaceoutdetail.Pno1 And Stock.batchno = Replaceoutdetail.Batchno)Is Not Null,(Select Count(Stock.Pno1) From Stock Where Stock.Pno1 =" & _
                        " Replaceoutdetail.Pno1 And Stock.batchno = Replaceoutdetail.Batchno),0) = (0)" & _
                        " GROUP BY replaceoutdetail.pno1, replaceoutdetail.batchno,Product.Pname,Replaceout.Invno"
 
                 vsts = "SELECT 'SHRT-' + Ltrim(Rtrim(Str(Shortage.Invno)))  As Type,Product.Pname As Product,Shortagedetail.pno1 As Pno1, Shortagedetail.batchno As Batchno FROM (Shortage" & _
                        " INNER JOIN Shortagedetail ON Shortage.invno = Shortagedetail.invno) INNER JOIN product ON Shortagedetail.pno1 = product.pno1" & _
                        " Where iif((Select Count(Stock.Pno1) From Stock Where Stock.Pno1 = Shortagedetail.Pno1 And Stock.batchno" & _
-                       " =Shortagedetail.Batchno)<>null,(Select Count(Stock.Pno1) From Stock Where Stock.Pno1 = Shortagedetail.Pno1 And Stock.batchno =Shortagedetail.Batchno),0) = (0)" & _
+                       " =Shortagedetail.Batchno)Is Not Null,(Select Count(Stock.Pno1) From Stock Where Stock.Pno1 = Shortagedetail.Pno1 And Stock.batchno =Shortagedetail.Batchno),0) = (0)" & _
                        " GROUP BY Shortagedetail.pno1, Shortagedetail.batchno,Product.Pname,Shortage.Invno"
 
                 wsts = "SELECT 'SUR-' + Ltrim(Rtrim(Str(Surplus.Invno))) As Type,Product.Pname As Product,Surplusdetail.pno1 As Pno1, Surplusdetail.batchno As Batchno" & _
                        " FROM (Surplus INNER JOIN Surplusdetail ON Surplus.invno = Surplusdetail.invno) INNER JOIN product ON Surplusdetail.pno1 = product.pno1" & _
                        " Where iif((Select Count(Stock.Pno1) From Stock Where Stock.Pno1 = Surplusdetail.Pno1 And Stock.batchno" & _
-                       " =Surplusdetail.Batchno)<>null,(Select Count(Stock.Pno1) From Stock Where Stock.Pno1 = Surplusdetail.Pno1 And Stock.batchno =Surplusdetail.Batchno),0) = (0)" & _
+                       " =Surplusdetail.Batchno)Is Not Null,(Select Count(Stock.Pno1) From Stock Where Stock.Pno1 = Surplusdetail.Pno1 And Stock.batchno =Surplusdetail.Batchno),0) = (0)" & _
                        " GROUP BY Surplusdetail.pno1, Surplusdetail.batchno,Product.Pname,Surplus.Invno"
 
                 xsts = "SELECT 'BRK-' + Ltrim(Rtrim(Str(Breakage.Invno))) As Type,Product.Pname As Product,Breakagedetail.pno1 As Pno1, Breakagedetail.batchno As Batchno" & _
                        " FROM (Breakage INNER JOIN Breakagedetail ON Breakage.invno = Breakagedetail.invno) INNER JOIN product ON Breakagedetail.pno1 = product.pno1" & _
                        " Where iif((Select Count(Stock.Pno1) From Stock Where Stock.Pno1 = Breakagedetail.Pno1 And Stock.batchno" & _
-                       " =Breakagedetail.Batchno)<>null,(Select Count(Stock.Pno1) From Stock Where Stock.Pno1 = Breakagedetail.Pno1 And Stock.batchno =Breakagedetail.Batchno),0) = (0)" & _
+                       " =Breakagedetail.Batchno)Is Not Null,(Select Count(Stock.Pno1) From Stock Where Stock.Pno1 = Breakagedetail.Pno1 And Stock.batchno =Breakagedetail.Batchno),0) = (0)" & _
                        " GROUP BY Breakagedetail.pno1, Breakagedetail.batchno,Product.Pname,Breakage.Invno"
 
                 osts = "SELECT 'HOLD' + Ltrim(Rtrim(Str(Hold.Invno))) As Type,Product.Pname As Product,Holddetail.pno1 As Pno1, Holddetail.batchno As Batchno" & _
                        " FROM (Hold INNER JOIN Holddetail ON Hold.invno = Holddetail.invno) INNER JOIN product ON Holddetail.pno1 = product.pno1" & _
                        " Where iif((Select Count(Stock.Pno1) From Stock Where Stock.Pno1 = Holddetail.Pno1 And Stock.batchno" & _
-                       " = Holddetail.Batchno)<>null,(Select Count(Stock.Pno1) From Stock Where Stock.Pno1 = Holddetail.Pno1 And Stock.batchno = Holddetail.Batchno),0) = (0)" & _
+                       " = Holddetail.Batchno)Is Not Null,(Select Count(Stock.Pno1) From Stock Where Stock.Pno1 = Holddetail.Pno1 And Stock.batchno = Holddetail.Batchno),0) = (0)" & _
                        " GROUP BY Holddetail.pno1,Holddetail.batchno,Product.Pname,Hold.Invno"
 
                 fsts = "SELECT 'RLS' + Ltrim(Rtrim(Str(Release.Invno))) As Type,Product.Pname As Product,Releasedetail.pno1 As Pno1, Releasedetail.batchno As Batchno" & _
                        " FROM (Release INNER JOIN Releasedetail ON Release.invno = Releasedetail.invno) INNER JOIN product ON Releasedetail.pno1 = product.pno1" & _
                        " Where iif((Select Count(Stock.Pno1) From Stock Where Stock.Pno1 = Releasedetail.Pno1 And Stock.batchno" & _
-                       " = Releasedetail.Batchno)<>null,(Select Count(Stock.Pno1) From Stock Where Stock.Pno1 = Releasedetail.Pno1 And Stock.batchno =Releasedetail.Batchno),0) = (0)" & _
+                       " = Releasedetail.Batchno)Is Not Null,(Select Count(Stock.Pno1) From Stock Where Stock.Pno1 = Releasedetail.Pno1 And Stock.batchno =Releasedetail.Batchno),0) = (0)" & _
                        " GROUP BY Releasedetail.pno1, Releasedetail.batchno,Product.Pname,Release.Invno"
 
                 ' Return details link to their parent document through creditno, matched against
@@ -1115,35 +1115,35 @@ Partial Public Class EvneVex
                 qsts = "SELECT 'SRET-' + Sale.Invno As Type,Product.Pname As Product,salesreturndetail.pno1 As Pno1, salesreturndetail.batchno As Batchno" & _
                        " FROM (sale INNER JOIN salesreturndetail ON sale.invno = salesreturndetail.creditno) INNER JOIN product ON salesreturndetail.pno1 =product.pno1" & _
                        " Where iif((Select Count(Stock.Pno1) From Stock Where Stock.Pno1" & _
-                       " = Salesreturndetail.Pno1 And Stock.batchno =Salesreturndetail.Batchno)<>null,(Select Count(Stock.Pno1) From Stock Where Stock.Pno1" & _
+                       " = Salesreturndetail.Pno1 And Stock.batchno =Salesreturndetail.Batchno)Is Not Null,(Select Count(Stock.Pno1) From Stock Where Stock.Pno1" & _
                        " = Salesreturndetail.Pno1 And Stock.batchno =Salesreturndetail.Batchno),0) = (0)" & _
                        " GROUP BY salesreturndetail.pno1, salesreturndetail.batchno,Product.Pname,Sale.Invno"
 
                 gsts = "SELECT 'TOUTRET-' + Transferout.Invno As Type,Product.Pname As Product,toutreturndetail.pno1 As Pno1, toutreturndetail.batchno As Batchno" & _
                        " FROM (transferout INNER JOIN toutreturndetail ON transferout.invno = toutreturndetail.creditno)" & _
                        " INNER JOIN product ON toutreturndetail.pno1 = product.pno1 Where iif((Select Count(Stock.Pno1) From Stock Where Stock.Pno1" & _
-                       " = Toutreturndetail.Pno1 And Stock.batchno = Toutreturndetail.Batchno)<>null,(Select Count(Stock.Pno1) From Stock" & _
+                       " = Toutreturndetail.Pno1 And Stock.batchno = Toutreturndetail.Batchno)Is Not Null,(Select Count(Stock.Pno1) From Stock" & _
                        " Where Stock.Pno1 = Toutreturndetail.Pno1 And Stock.batchno = Toutreturndetail.Batchno),0) = (0)" & _
                        " GROUP BY toutreturndetail.pno1, toutreturndetail.batchno,Product.Pname,Transferout.Invno"
 
                 bsts = "SELECT 'TINRET-' + Transferin.Sno As Type,Product.Pname As Product,TinReturnDetail.pno1 As Pno1, TinReturnDetail.batchno As Batchno" & _
                        " FROM (transferin INNER JOIN TinReturnDetail ON transferin.sno = TinReturnDetail.creditno)" & _
                        " INNER JOIN product ON TinReturnDetail.pno1= product.pno1 Where iif((Select Count(Stock.Pno1) From Stock Where Stock.Pno1" & _
-                       " = Tinreturndetail.Pno1 And Stock.batchno =Tinreturndetail.Batchno)<>null,(Select Count(Stock.Pno1) From Stock Where Stock.Pno1" & _
+                       " = Tinreturndetail.Pno1 And Stock.batchno =Tinreturndetail.Batchno)Is Not Null,(Select Count(Stock.Pno1) From Stock Where Stock.Pno1" & _
                        " = Tinreturndetail.Pno1 And Stock.batchno =Tinreturndetail.Batchno),0) = (0)" & _
                        " GROUP BY TinReturnDetail.pno1, TinReturnDetail.batchno,Product.Pname,TransferIn.Sno"
 
                 ists = "SELECT 'PURRET-' + Purchase.Sno As Type,Product.Pname As Product,PurReturnDetail.pno1 As Pno1, PurReturnDetail.batchno As Batchno" & _
                        " FROM (purchase INNER JOIN PurReturnDetail ON purchase.sno = PurReturnDetail.creditno)" & _
                        " INNER JOIN product ON PurReturnDetail.pno1 =product.pno1 Where iif((Select Count(Stock.Pno1) From Stock Where Stock.Pno1" & _
-                       " = Purreturndetail.Pno1 And Stock.batchno =Purreturndetail.Batchno)<>null,(Select Count(Stock.Pno1) From Stock Where Stock.Pno1" & _
+                       " = Purreturndetail.Pno1 And Stock.batchno =Purreturndetail.Batchno)Is Not Null,(Select Count(Stock.Pno1) From Stock Where Stock.Pno1" & _
                        " = Purreturndetail.Pno1 And Stock.batchno =Purreturndetail.Batchno),0) = (0)" & _
                        " GROUP BY PurReturnDetail.pno1, PurReturnDetail.batchno,Product.Pname,Purchase.Sno"
 
                 bfor = "SELECT 'PACKRET-' + Pack.Invno As Type,Product.Pname As Product,PackReturnDetail.pno1 As Pno1, PackReturnDetail.batchno As Batchno" & _
                          " FROM (pack INNER JOIN PackReturnDetail ON pack.invno = PackReturnDetail.creditno)" & _
                          " INNER JOIN product ON PackReturnDetail.pno1 =product.pno1 Where iif((Select Count(Stock.Pno1) From Stock Where" & _
-                         " Stock.Pno1 = Packreturndetail.Pno1 And Stock.batchno =Packreturndetail.Batchno)<>null,(Select Count(Stock.Pno1) From Stock Where Stock.Pno1" & _
+                         " Stock.Pno1 = Packreturndetail.Pno1 And Stock.batchno =Packreturndetail.Batchno)Is Not Null,(Select Count(Stock.Pno1) From Stock Where Stock.Pno1" & _
                          " = Packreturndetail.Pno1 And Stock.batchno =Packreturndetail.Batchno),0) = (0)" & _
                          " GROUP BY PackReturnDetail.pno1, PackReturnDetail.batchno,Product.Pname,Pack.Invno"
 
@@ -1290,19 +1290,19 @@ Partial Public Class EvneVex
                 ' Taxplan name of "T1".
                 prsts = "SELECT 'PUR-' + Purchase.Sno As Type, " & _
                 "purchasedetail.Taxper As Taxper, First(purchase.sdate) AS sdate FROM purchase INNER JOIN purchasedetail ON purchase.sno = purchasedetail.sno" & _
-                       " Where iif((Select Count(Taxplan.Account) From Taxplan Where Ltrim(Rtrim(Taxplan.Taxname)) = Ltrim(Rtrim(Purchasedetail.Taxper)))<>null,(Select Count(Taxplan.Account) From Taxplan Where Ltrim(Rtrim(Taxplan.Taxname)) = Ltrim(Rtrim(Purchasedetail.Taxper))),0) = (0)" & _
+                       " Where iif((Select Count(Taxplan.Account) From Taxplan Where Ltrim(Rtrim(Taxplan.Taxname)) = Ltrim(Rtrim(Purchasedetail.Taxper)))Is Not Null,(Select Count(Taxplan.Account) From Taxplan Where Ltrim(Rtrim(Taxplan.Taxname)) = Ltrim(Rtrim(Purchasedetail.Taxper))),0) = (0)" & _
                        " GROUP BY purchasedetail.Taxper,Purchase.Sno"
 
                 ssts = "SELECT 'TIN-' + Transferin.Sno As Type, " & _
                 "Transferindetail.Taxper As Taxper, First(Transferin.sdate) AS sdate " & _
                 "FROM Transferin INNER JOIN Transferindetail ON Transferin.sno = Transferindetail.sno" & _
-                       " Where iif((Select Count(Taxplan.Account) From Taxplan Where Ltrim(Rtrim(Taxplan.Taxname)) = Ltrim(Rtrim(Transferindetail.Taxper)))<>null,(Select Count(Taxplan.Account) From Taxplan Where Ltrim(Rtrim(Taxplan.Taxname)) = Ltrim(Rtrim(Transferindetail.Taxper))),0) = (0)" & _
+                       " Where iif((Select Count(Taxplan.Account) From Taxplan Where Ltrim(Rtrim(Taxplan.Taxname)) = Ltrim(Rtrim(Transferindetail.Taxper)))Is Not Null,(Select Count(Taxplan.Account) From Taxplan Where Ltrim(Rtrim(Taxplan.Taxname)) = Ltrim(Rtrim(Transferindetail.Taxper))),0) = (0)" & _
                        " GROUP BY Transferindetail.Taxper,Transferin.Sno"
 
                 csts = "SELECT 'CHLN-' + Challan.Sno As Type, " & _
                 "challandetail.Taxper As Taxper, First(challan.sdate) AS sdate" & _
                 " FROM challan INNER JOIN challandetail ON challan.sno = challandetail.sno" & _
-                        " Where iif((Select Count(Taxplan.Account) From Taxplan Where Ltrim(Rtrim(Taxplan.Taxname)) =Ltrim(Rtrim(Challandetail.Taxper)))<>null,(Select Count(Taxplan.Account) From Taxplan Where Ltrim(Rtrim(Taxplan.Taxname)) =Ltrim(Rtrim(Challandetail.Taxper))),0) = (0)" & _
+                        " Where iif((Select Count(Taxplan.Account) From Taxplan Where Ltrim(Rtrim(Taxplan.Taxname)) =Ltrim(Rtrim(Challandetail.Taxper)))Is Not Null,(Select Count(Taxplan.Account) From Taxplan Where Ltrim(Rtrim(Taxplan.Taxname)) =Ltrim(Rtrim(Challandetail.Taxper))),0) = (0)" & _
                        " GROUP BY challandetail.Taxper,Challan.Sno"
 
                 ' From here on the blocks also join Product, so detail rows whose pno1 has no
@@ -1311,26 +1311,26 @@ Partial Public Class EvneVex
                 dsts = "SELECT 'SALE-' + Sale.Invno As Type, " & _
                 "saledetail.Taxper As Taxper, First(sale.invdate) AS sdate" & _
                 " FROM (sale INNER JOIN saledetail ON sale.invno = saledetail.invno) INNER JOIN product ON saledetail.pno1 = product.pno1" & _
-                       " Where iif((Select Count(Taxplan.Account)From Taxplan Where Ltrim(Rtrim(Taxplan.Taxname)) = Ltrim(Rtrim(Saledetail.Taxper)))<>null,(Select Count(Taxplan.Account) From Taxplan Where Ltrim(Rtrim(Taxplan.Taxname)) = Ltrim(Rtrim(Saledetail.Taxper))),0) = (0)" & _
+                       " Where iif((Select Count(Taxplan.Account)From Taxplan Where Ltrim(Rtrim(Taxplan.Taxname)) = Ltrim(Rtrim(Saledetail.Taxper)))Is Not Null,(Select Count(Taxplan.Account) From Taxplan Where Ltrim(Rtrim(Taxplan.Taxname)) = Ltrim(Rtrim(Saledetail.Taxper))),0) = (0)" & _
                        " GROUP BY saledetail.Taxper,Sale.Invno"
 
                 ests = "SELECT 'TOUT-' + Transferout.Invno As Type, " & _
                 "Transferoutdetail.Taxper As Taxper, First(Transferout.invdate) AS sdate" & _
                 " FROM (Transferout INNER JOIN Transferoutdetail ON Transferout.invno = Transferoutdetail.invno)" & _
                 " INNER JOIN product ON Transferoutdetail.pno1 =product.pno1" & _
-                       " Where iif((Select Count(Taxplan.Account) From Taxplan Where Ltrim(Rtrim(Taxplan.Taxname)) =Ltrim(Rtrim(Transferoutdetail.Taxper)))<>null,(Select Count(Taxplan.Account) From Taxplan Where Ltrim(Rtrim(Taxplan.Taxname)) =Ltrim(Rtrim(Transferoutdetail.Taxper))),0) = (0)" & _
+                       " Where iif((Select Count(Taxplan.Account) From Taxplan Where Ltrim(Rtrim(Taxplan.Taxname)) =Ltrim(Rtrim(Transferoutdetail.Taxper)))Is Not Null,(Select Count(Taxplan.Account) From Taxplan Where Ltrim(Rtrim(Taxplan.Taxname)) =Ltrim(Rtrim(Transferoutdetail.Taxper))),0) = (0)" & _
                        " GROUP BY Transferoutdetail.Taxper,Transferout.Invno"
 
                 hsts = "SELECT 'PACK-' + Pack.Invno As Type, " & _
                 "Packdetail.Taxper As Taxper, First(Pack.invdate) AS sdate" & _
                 " FROM (Pack INNER JOIN Packdetail ON Pack.invno = Packdetail.invno) INNER JOIN product ON Packdetail.pno1 = product.pno1" & _
-                       " Where iif((Select Count(Taxplan.Account)From Taxplan Where Ltrim(Rtrim(Taxplan.Taxname)) = Ltrim(Rtrim(Packdetail.Taxper)))<>null,(Select Count(Taxplan.Account) From Taxplan Where Ltrim(Rtrim(Taxplan.Taxname)) = Ltrim(Rtrim(Packdetail.Taxper))),0) = (0)" & _
+                       " Where iif((Select Count(Taxplan.Account)From Taxplan Where Ltrim(Rtrim(Taxplan.Taxname)) = Ltrim(Rtrim(Packdetail.Taxper)))Is Not Null,(Select Count(Taxplan.Account) From Taxplan Where Ltrim(Rtrim(Taxplan.Taxname)) = Ltrim(Rtrim(Packdetail.Taxper))),0) = (0)" & _
                        " GROUP BY Packdetail.Taxper,Pack.Invno"
 
                 ksts = "SELECT 'SAMP-' + Sample.Invno As Type, " & _
                 "Sampledetail.Taxper As Taxper, First(Sample.invdate) AS sdate" & _
                 " FROM (Sample INNER JOIN Sampledetail ON Sample.invno = Sampledetail.invno) INNER JOIN product ON Sampledetail.pno1 = product.pno1" & _
-                       " Where iif((Select Count(Taxplan.Account) From Taxplan Where Ltrim(Rtrim(Taxplan.Taxname)) = Ltrim(Rtrim(Sampledetail.Taxper)))<>null,(Select Count(Taxplan.Account) From Taxplan Where Ltrim(Rtrim(Taxplan.Taxname)) = Ltrim(Rtrim(Sampledetail.Taxper))),0) = (0)" & _
+                       " Where iif((Select Count(Taxplan.Account) From Taxplan Where Ltrim(Rtrim(Taxplan.Taxname)) = Ltrim(Rtrim(Sampledetail.Taxper)))Is Not Null,(Select Count(Taxplan.Account) From Taxplan Where Ltrim(Rtrim(Taxplan.Taxname)) = Ltrim(Rtrim(Sampledetail.Taxper))),0) = (0)" & _
                        " GROUP BY Sampledetail.Taxper,Sample.Invno"
 
                 ' Credit-type detail tables store the tax name in Taxtype. It is aliased to Taxper
@@ -1338,59 +1338,59 @@ Partial Public Class EvneVex
                 lsts = "SELECT 'CDT-' + Credit.Creditno As Type, " & _
                 "creditdetail.Taxtype As Taxper, First(credit.creditdate) AS sdate" & _
                 " FROM (credit INNER JOIN creditdetail ON credit.creditno = creditdetail.creditno) INNER JOIN product ON creditdetail.pno1 = product.pno1" & _
-                       " Where iif((Select Count(Taxplan.Account) From Taxplan Where Ltrim(Rtrim(Taxplan.Taxname)) = Ltrim(Rtrim(Creditdetail.Taxtype)))<>null,(Select Count(Taxplan.Account) From Taxplan Where Ltrim(Rtrim(Taxplan.Taxname)) = Ltrim(Rtrim(Creditdetail.Taxtype))),0) = (0)" & _
+                       " Where iif((Select Count(Taxplan.Account) From Taxplan Where Ltrim(Rtrim(Taxplan.Taxname)) = Ltrim(Rtrim(Creditdetail.Taxtype)))Is Not Null,(Select Count(Taxplan.Account) From Taxplan Where Ltrim(Rtrim(Taxplan.Taxname)) = Ltrim(Rtrim(Creditdetail.Taxtype))),0) = (0)" & _
                        " GROUP BY creditdetail.Taxtype,Credit.Creditno"
 
                 msts = "SELECT 'DBT-' + Debit.Creditno As Type, " & _
                 "Debitdetail.Taxtype As Taxper, First(Debit.creditdate) AS sdate" & _
                 " FROM (Debit INNER JOIN Debitdetail ON Debit.Creditno = Debitdetail.creditno) INNER JOIN product ON Debitdetail.pno1 = product.pno1" & _
-                       " Where iif((Select Count(Taxplan.Account) From Taxplan Where Ltrim(Rtrim(Taxplan.Taxname)) = Ltrim(Rtrim(Debitdetail.Taxtype)))<>null,(Select Count(Taxplan.Account) From Taxplan Where Ltrim(Rtrim(Taxplan.Taxname)) = Ltrim(Rtrim(Debitdetail.Taxtype))),0) = (0)" & _
+                       " Where iif((Select Count(Taxplan.Account) From Taxplan Where Ltrim(Rtrim(Taxplan.Taxname)) = Ltrim(Rtrim(Debitdetail.Taxtype)))Is Not Null,(Select Count(Taxplan.Account) From Taxplan Where Ltrim(Rtrim(Taxplan.Taxname)) = Ltrim(Rtrim(Debitdetail.Taxtype))),0) = (0)" & _
                        " GROUP BY Debitdetail.Taxtype,Debit.Creditno"
 
                 tsts = "SELECT 'RPLIN-' + Ltrim(Rtrim(Str(Replacein.Creditno))) As Type, " & _
                 "replaceindetail.Taxtype As Taxper, First(replacein.creditdate) AS sdate" & _
                 " FROM (replacein INNER JOIN replaceindetail ON replacein.creditno = replaceindetail.creditno) INNER JOIN product ON replaceindetail.pno1 = product.pno1" & _
-                       " Where iif((Select Count(Taxplan.Account) From Taxplan Where Ltrim(Rtrim(Taxplan.Taxname)) =Ltrim(Rtrim(replaceindetail.Taxtype)))<>null,(Select Count(Taxplan.Account) From Taxplan Where Ltrim(Rtrim(Taxplan.Taxname)) =Ltrim(Rtrim(replaceindetail.Taxtype))),0) = (0)" & _
+                       " Where iif((Select Count(Taxplan.Account) From Taxplan Where Ltrim(Rtrim(Taxplan.Taxname)) =Ltrim(Rtrim(replaceindetail.Taxtype)))Is Not Null,(Select Count(Taxplan.Account) From Taxplan Where Ltrim(Rtrim(Taxplan.Taxname)) =Ltrim(Rtrim(replaceindetail.Taxtype))),0) = (0)" & _
                        " GROUP BY replaceindetail.Taxtype,Replacein.Creditno"
 
                 usts = "SELECT 'RPLOUT-' + Ltrim(Rtrim(Str(ReplaceOut.Invno))) As Type, " & _
                 "replaceoutdetail.Taxper As Taxper, First(replaceout.invdate) AS sdate" & _
                 " FROM (replaceout INNER JOIN replaceoutdetail ON replaceout.invno = replaceoutdetail.invno) INNER JOIN product ON replaceoutdetail.pno1 = product.pno1" & _
-                       " Where iif((Select Count(Taxplan.Account) From Taxplan Where Ltrim(Rtrim(Taxplan.Taxname)) =Ltrim(Rtrim(replaceoutdetail.Taxper)))<>null,(Select Count(Taxplan.Account) From Taxplan Where Ltrim(Rtrim(Taxplan.Taxname)) =Ltrim(Rtrim(replaceoutdetail.Taxper))),0) = (0)" & _
+                       " Where iif((Select Count(Taxplan.Account) From Taxplan Where Ltrim(Rtrim(Taxplan.Taxname)) =Ltrim(Rtrim(replaceoutdetail.Taxper)))Is Not Null,(Select Count(Taxplan.Account) From Taxplan Where Ltrim(Rtrim(Taxplan.Taxname)) =Ltrim(Rtrim(replaceoutdetail.Taxper))),0) = (0)" & _
                        " GROUP BY replaceoutdetail.Taxper,Replaceout.Invno"
 
                 vsts = "SELECT 'SRET-' + Sale.Invno As Type, " & _
                 "salesreturndetail.Taxtype As Taxper, First(sale.invdate) AS sdate" & _
                 " FROM (sale INNER JOIN salesreturndetail ON sale.invno = salesreturndetail.creditno) INNER JOIN product ON salesreturndetail.pno1 = product.pno1" & _
-                       " Where iif((Select Count(Taxplan.Account) From Taxplan Where Ltrim(Rtrim(Taxplan.Taxname)) = Ltrim(Rtrim(Salesreturndetail.Taxtype)))<>null,(Select Count(Taxplan.Account) From Taxplan Where Ltrim(Rtrim(Taxplan.Taxname)) = Ltrim(Rtrim(Salesreturndetail.Taxtype))),0) = (0)" & _
+                       " Where iif((Select Count(Taxplan.Account) From Taxplan Where Ltrim(Rtrim(Taxplan.Taxname)) = Ltrim(Rtrim(Salesreturndetail.Taxtype)))Is Not Null,(Select Count(Taxplan.Account) From Taxplan Where Ltrim(Rtrim(Taxplan.Taxname)) = Ltrim(Rtrim(Salesreturndetail.Taxtype))),0) = (0)" & _
                        " GROUP BY salesreturndetail.Taxtype,Sale.Invno"
 
                 wsts = "SELECT 'TOUTRET-' + Transferout.Invno As Type, " & _
                 "toutreturndetail.Taxtype As Taxper, First(transferout.invdate) AS sdate" & _
                 " FROM (transferout INNER JOIN toutreturndetail ON transferout.invno = toutreturndetail.creditno)" & _
                 " INNER JOIN product ON toutreturndetail.pno1 =product.pno1" & _
-                       " Where iif((Select Count(Taxplan.Account) From Taxplan Where Ltrim(Rtrim(Taxplan.Taxname)) =Ltrim(Rtrim(Toutreturndetail.Taxtype)))<>null,(Select Count(Taxplan.Account) From Taxplan Where Ltrim(Rtrim(Taxplan.Taxname)) =Ltrim(Rtrim(Toutreturndetail.Taxtype))),0) = (0)" & _
+                       " Where iif((Select Count(Taxplan.Account) From Taxplan Where Ltrim(Rtrim(Taxplan.Taxname)) =Ltrim(Rtrim(Toutreturndetail.Taxtype)))Is Not Null,(Select Count(Taxplan.Account) From Taxplan Where Ltrim(Rtrim(Taxplan.Taxname)) =Ltrim(Rtrim(Toutreturndetail.Taxtype))),0) = (0)" & _
                        " GROUP BY toutreturndetail.Taxtype,Transferout.Invno"
 
                 xsts = "SELECT 'TINRET-' + Transferin.Sno As Type, " & _
                 "TinReturnDetail.Taxtype As Taxper, First(transferin.sdate) AS sdate" & _
                 " FROM (transferin INNER JOIN TinReturnDetail ON transferin.sno = TinReturnDetail.creditno)" & _
                 " INNER JOIN product ON TinReturnDetail.pno1 =product.pno1" & _
-                       " Where iif((Select Count(Taxplan.Account) From Taxplan Where Ltrim(Rtrim(Taxplan.Taxname)) =Ltrim(Rtrim(Tinreturndetail.Taxtype)))<>null,(Select Count(Taxplan.Account) From Taxplan Where Ltrim(Rtrim(Taxplan.Taxname)) =Ltrim(Rtrim(Tinreturndetail.Taxtype))),0) = (0)" & _
+                       " Where iif((Select Count(Taxplan.Account) From Taxplan Where Ltrim(Rtrim(Taxplan.Taxname)) =Ltrim(Rtrim(Tinreturndetail.Taxtype)))Is Not Null,(Select Count(Taxplan.Account) From Taxplan Where Ltrim(Rtrim(Taxplan.Taxname)) =Ltrim(Rtrim(Tinreturndetail.Taxtype))),0) = (0)" & _
                        " GROUP BY TinReturnDetail.Taxtype,Transferin.Sno"
 
                 ysts = "SELECT 'PURRET-' + Purchase.Sno As Type, " & _
                 "PurReturnDetail.Taxtype As Taxper, First(purchase.sdate) AS sdate" & _
                 " FROM (purchase INNER JOIN PurReturnDetail ON purchase.sno = PurReturnDetail.creditno)" & _
                 " INNER JOIN product ON PurReturnDetail.pno1 = product.pno1" & _
-                       " Where iif((Select Count(Taxplan.Account) From Taxplan Where Ltrim(Rtrim(Taxplan.Taxname)) = Ltrim(Rtrim(Purreturndetail.Taxtype)))<>null,(Select Count(Taxplan.Account) From Taxplan Where Ltrim(Rtrim(Taxplan.Taxname)) = Ltrim(Rtrim(Purreturndetail.Taxtype))),0) = (0)" & _
+                       " Where iif((Select Count(Taxplan.Account) From Taxplan Where Ltrim(Rtrim(Taxplan.Taxname)) = Ltrim(Rtrim(Purreturndetail.Taxtype)))Is Not Null,(Select Count(Taxplan.Account) From Taxplan Where Ltrim(Rtrim(Taxplan.Taxname)) = Ltrim(Rtrim(Purreturndetail.Taxtype))),0) = (0)" & _
                        " GROUP BY PurReturnDetail.Taxtype,Purchase.Sno"
 
                 fsts = "SELECT 'PACKRET-' + Pack.Invno As Type, " & _
                 "PackReturnDetail.Taxtype As Taxper, First(pack.invdate) AS sdate" & _
                 " FROM (pack INNER JOIN PackReturnDetail ON pack.invno = PackReturnDetail.creditno)" & _
                 " INNER JOIN product ON PackReturnDetail.pno1 = product.pno1" & _
-                       " Where iif((Select Count(Taxplan.Account) From Taxplan Where Ltrim(Rtrim(Taxplan.Taxname)) = Ltrim(Rtrim(Packreturndetail.Taxtype)))<>null,(Select Count(Taxplan.Account) From Taxplan Where Ltrim(Rtrim(Taxplan.Taxname)) = Ltrim(Rtrim(Packreturndetail.Taxtype))),0) = (0)" & _
+                       " Where iif((Select Count(Taxplan.Account) From Taxplan Where Ltrim(Rtrim(Taxplan.Taxname)) = Ltrim(Rtrim(Packreturndetail.Taxtype)))Is Not Null,(Select Count(Taxplan.Account) From Taxplan Where Ltrim(Rtrim(Taxplan.Taxname)) = Ltrim(Rtrim(Packreturndetail.Taxtype))),0) = (0)" & _
                        " GROUP BY PackReturnDetail.Taxtype,Pack.Invno"
 
                 ' The loop below starts a new grid line whenever Taxper changes from the previous

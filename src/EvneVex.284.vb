@@ -301,169 +301,169 @@ Partial Public Class EvneVex
                     If t_type(j) <> "" Then
                         If j = 0 Then
                             If cond = "" Then
-                                cond = "(iif((" & t1 & ")<>null,(" & t1 & "),0)) > (0)"
+                                cond = "(iif((" & t1 & ")Is Not Null,(" & t1 & "),0)) > (0)"
                             Else
-                                cond = cond & " Or iif((" & t1 & ")<>null,(" & t1 & "),0) > (0)"
+                                cond = cond & " Or iif((" & t1 & ")Is Not Null,(" & t1 & "),0) > (0)"
                             End If
                         End If
 
                         If j = 1 Then
                             If cond = "" Then
-                                cond = "(iif((" & t2 & ")<>null,(" & t2 & "),0)) > (0)"
+                                cond = "(iif((" & t2 & ")Is Not Null,(" & t2 & "),0)) > (0)"
                             Else
-                                cond = cond & " Or (iif((" & t2 & ")<>null,(" & t2 & "),0)) > (0)"
+                                cond = cond & " Or (iif((" & t2 & ")Is Not Null,(" & t2 & "),0)) > (0)"
                             End If
                         End If
 
                         If j = 2 Then
                             If cond = "" Then
-                                cond = "(iif((" & t3 & ")<>null,(" & t3 & "),0)) > (0)"
+                                cond = "(iif((" & t3 & ")Is Not Null,(" & t3 & "),0)) > (0)"
                             Else
-                                cond = cond & " Or (iif((" & t3 & ")<>null,(" & t3 & "),0)) > (0)"
+                                cond = cond & " Or (iif((" & t3 & ")Is Not Null,(" & t3 & "),0)) > (0)"
                             End If
                         End If
 
                         If j = 3 Then
                             If cond = "" Then
-                                cond = "(iif((" & t4 & ")<>null,(" & t4 & "),0)) > (0)"
+                                cond = "(iif((" & t4 & ")Is Not Null,(" & t4 & "),0)) > (0)"
                             Else
-                                cond = cond & " Or (iif((" & t4 & ")<>null,(" & t4 & "),0)) > (0)"
+                                cond = cond & " Or (iif((" & t4 & ")Is Not Null,(" & t4 & "),0)) > (0)"
                             End If
                         End If
 
                         If j = 4 Then
                             If cond = "" Then
-                                cond = "(iif((" & t5 & ")<>null,(" & t5 & "),0)) > (0)"
+                                cond = "(iif((" & t5 & ")Is Not Null,(" & t5 & "),0)) > (0)"
                             Else
-                                cond = cond & " Or (iif((" & t5 & ")<>null,(" & t5 & "),0)) > (0)"
+                                cond = cond & " Or (iif((" & t5 & ")Is Not Null,(" & t5 & "),0)) > (0)"
                             End If
                         End If
 
                         If j = 5 Then
                             If cond = "" Then
-                                cond = "(iif((" & t6 & ")<>null,(" & t6 & "),0)) > (0)"
+                                cond = "(iif((" & t6 & ")Is Not Null,(" & t6 & "),0)) > (0)"
                             Else
-                                cond = cond & " Or (iif((" & t6 & ")<>null,(" & t6 & "),0)) > (0)"
+                                cond = cond & " Or (iif((" & t6 & ")Is Not Null,(" & t6 & "),0)) > (0)"
                             End If
                         End If
 
                         If j = 6 Then
                             If cond = "" Then
-                                cond = "(iif((" & t7 & ")<>null,(" & t7 & "),0)) > (0)"
+                                cond = "(iif((" & t7 & ")Is Not Null,(" & t7 & "),0)) > (0)"
                             Else
-                                cond = cond & " Or (iif((" & t7 & ")<>null,(" & t7 & "),0)) > (0)"
+                                cond = cond & " Or (iif((" & t7 & ")Is Not Null,(" & t7 & "),0)) > (0)"
                             End If
                         End If
 
                         If j = 7 Then
                             If cond = "" Then
-                                cond = "(iif((" & t8 & ")<>null,(" & t8 & "),0)) > (0)"
+                                cond = "(iif((" & t8 & ")Is Not Null,(" & t8 & "),0)) > (0)"
                             Else
-                                cond = cond & " Or (iif((" & t8 & ")<>null,(" & t8 & "),0)) > (0)"
+                                cond = cond & " Or (iif((" & t8 & ")Is Not Null,(" & t8 & "),0)) > (0)"
                             End If
                         End If
 
                         If j = 8 Then
                             If cond = "" Then
-                                cond = "(iif((" & t9 & ")<>null,(" & t9 & "),0)) > (0)"
+                                cond = "(iif((" & t9 & ")Is Not Null,(" & t9 & "),0)) > (0)"
                             Else
-                                cond = cond & " Or (iif((" & t9 & ")<>null,(" & t9 & "),0)) > (0)"
+                                cond = cond & " Or (iif((" & t9 & ")Is Not Null,(" & t9 & "),0)) > (0)"
                             End If
                         End If
 
                         If j = 9 Then
                             If cond = "" Then
-                                cond = "(iif((" & t10 & ")<>null,(" & t10 & "),0)) > (0)"
+                                cond = "(iif((" & t10 & ")Is Not Null,(" & t10 & "),0)) > (0)"
                             Else
-                                cond = cond & " Or (iif((" & t10 & ")<>null,(" & t10 & "),0)) > (0)"
+                                cond = cond & " Or (iif((" & t10 & ")Is Not Null,(" & t10 & "),0)) > (0)"
                             End If
                         End If
 
                         If j = 10 Then
                             If cond = "" Then
-                                cond = "(iif((" & t11 & ")<>null,(" & t11 & "),0)) > (0)"
+                                cond = "(iif((" & t11 & ")Is Not Null,(" & t11 & "),0)) > (0)"
                             Else
-                                cond = cond & " Or (iif((" & t11 & ")<>null,(" & t11 & "),0)) > (0)"
+                                cond = cond & " Or (iif((" & t11 & ")Is Not Null,(" & t11 & "),0)) > (0)"
                             End If
                         End If
 
                         If j = 11 Then
                             If cond = "" Then
-                                cond = "(iif((" & t12 & ")<>null,(" & t12 & "),0)) > (0)"
+                                cond = "(iif((" & t12 & ")Is Not Null,(" & t12 & "),0)) > (0)"
                             Else
-                                cond = cond & " Or (iif((" & t12 & ")<>null,(" & t12 & "),0)) > (0)"
+                                cond = cond & " Or (iif((" & t12 & ")Is Not Null,(" & t12 & "),0)) > (0)"
                             End If
                         End If
 
                         If j = 12 Then
                             If cond = "" Then
-                                cond = "(iif((" & t13 & ")<>null,(" & t13 & "),0)) > (0)"
+                                cond = "(iif((" & t13 & ")Is Not Null,(" & t13 & "),0)) > (0)"
                             Else
-                                cond = cond & " Or (iif((" & t13 & ")<>null,(" & t13 & "),0)) > (0)"
+                                cond = cond & " Or (iif((" & t13 & ")Is Not Null,(" & t13 & "),0)) > (0)"
                             End If
                         End If
 
                         If j = 13 Then
                             If cond = "" Then
-                                cond = "(iif((" & t14 & ")<>null,(" & t14 & "),0)) > (0)"
+                                cond = "(iif((" & t14 & ")Is Not Null,(" & t14 & "),0)) > (0)"
                             Else
-                                cond = cond & " Or (iif((" & t14 & ")<>null,(" & t14 & "),0)) > (0)"
+                                cond = cond & " Or (iif((" & t14 & ")Is Not Null,(" & t14 & "),0)) > (0)"
                             End If
                         End If
 
                         If j = 14 Then
                             If cond = "" Then
-                                cond = "(iif((" & t15 & ")<>null,(" & t15 & "),0)) > (0)"
+                                cond = "(iif((" & t15 & ")Is Not Null,(" & t15 & "),0)) > (0)"
                             Else
-                                cond = cond & " Or (iif((" & t15 & ")<>null,(" & t15 & "),0)) > (0)"
+                                cond = cond & " Or (iif((" & t15 & ")Is Not Null,(" & t15 & "),0)) > (0)"
                             End If
                         End If
 
                         If j = 15 Then
                             If cond = "" Then
-                                cond = "(iif((" & t16 & ")<>null,(" & t16 & "),0)) > (0)"
+                                cond = "(iif((" & t16 & ")Is Not Null,(" & t16 & "),0)) > (0)"
                             Else
-                                cond = cond & " Or (iif((" & t16 & ")<>null,(" & t16 & "),0)) > (0)"
+                                cond = cond & " Or (iif((" & t16 & ")Is Not Null,(" & t16 & "),0)) > (0)"
                             End If
                         End If
 
                         If j = 16 Then
                             If cond = "" Then
-                                cond = "(iif((" & t17 & ")<>null,(" & t17 & "),0)) > (0)"
+                                cond = "(iif((" & t17 & ")Is Not Null,(" & t17 & "),0)) > (0)"
                             Else
-                                cond = cond & " Or (iif((" & t17 & ")<>null,(" & t17 & "),0)) > (0)"
+                                cond = cond & " Or (iif((" & t17 & ")Is Not Null,(" & t17 & "),0)) > (0)"
                             End If
                         End If
 
                         If j = 17 Then
                             If cond = "" Then
-                                cond = "(iif((" & t18 & ")<>null,(" & t18 & "),0)) > (0)"
+                                cond = "(iif((" & t18 & ")Is Not Null,(" & t18 & "),0)) > (0)"
                             Else
-                                cond = cond & " Or (iif((" & t18 & ")<>null,(" & t18 & "),0)) > (0)"
+                                cond = cond & " Or (iif((" & t18 & ")Is Not Null,(" & t18 & "),0)) > (0)"
                             End If
                         End If
 
                         If j = 18 Then
                             If cond = "" Then
-                                cond = "(iif((" & t19 & ")<>null,(" & t19 & "),0)) > (0)"
+                                cond = "(iif((" & t19 & ")Is Not Null,(" & t19 & "),0)) > (0)"
                             Else
-                                cond = cond & " Or (iif((" & t19 & ")<>null,(" & t19 & "),0)) > (0)"
+                                cond = cond & " Or (iif((" & t19 & ")Is Not Null,(" & t19 & "),0)) > (0)"
                             End If
                         End If
 
                         If j = 19 Then
                             If cond = "" Then
-                                cond = "(iif((" & t20 & ")<>null,(" & t20 & "),0)) > (0)"
+                                cond = "(iif((" & t20 & ")Is Not Null,(" & t20 & "),0)) > (0)"
                             Else
-                                cond = cond & " Or (iif((" & t20 & ")<>null,(" & t20 & "),0)) > (0)"
+                                cond = cond & " Or (iif((" & t20 & ")Is Not Null,(" & t20 & "),0)) > (0)"
                             End If
                         End If
 
                         If j = 20 Then
                             If cond = "" Then
-                                cond = "(iif((" & t21 & ")<>null,(" & t21 & "),0)) > (0)"
+                                cond = "(iif((" & t21 & ")Is Not Null,(" & t21 & "),0)) > (0)"
                             Else
-                                cond = cond & " Or (iif((" & t21 & ")<>null,(" & t21 & "),0)) > (0)"
+                                cond = cond & " Or (iif((" & t21 & ")Is Not Null,(" & t21 & "),0)) > (0)"
                             End If
                         End If
                     End If

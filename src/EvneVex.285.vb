@@ -220,169 +220,169 @@ Partial Public Class EvneVex
                     If t_type(a3) <> "" Then
                         If a3 = 0 Then
                             If Tprodx = "" Then
-                                Tprodx = "(iif((" & Sstr15 & ")<>null,(" & Sstr15 & "),0)) > (0)"
+                                Tprodx = "(iif((" & Sstr15 & ")Is Not Null,(" & Sstr15 & "),0)) > (0)"
                             Else
-                                Tprodx = Tprodx & " Or iif((" & Sstr15 & ")<>null,(" & Sstr15 & "),0) > (0)"
+                                Tprodx = Tprodx & " Or iif((" & Sstr15 & ")Is Not Null,(" & Sstr15 & "),0) > (0)"
                             End If
                         End If
 
                         If a3 = 1 Then
                             If Tprodx = "" Then
-                                Tprodx = "(iif((" & Sstr16 & ")<>null,(" & Sstr16 & "),0)) > (0)"
+                                Tprodx = "(iif((" & Sstr16 & ")Is Not Null,(" & Sstr16 & "),0)) > (0)"
                             Else
-                                Tprodx = Tprodx & " Or (iif((" & Sstr16 & ")<>null,(" & Sstr16 & "),0)) > (0)"
+                                Tprodx = Tprodx & " Or (iif((" & Sstr16 & ")Is Not Null,(" & Sstr16 & "),0)) > (0)"
                             End If
                         End If
 
                         If a3 = 2 Then
                             If Tprodx = "" Then
-                                Tprodx = "(iif((" & Sstr14 & ")<>null,(" & Sstr14 & "),0)) > (0)"
+                                Tprodx = "(iif((" & Sstr14 & ")Is Not Null,(" & Sstr14 & "),0)) > (0)"
                             Else
-                                Tprodx = Tprodx & " Or (iif((" & Sstr14 & ")<>null,(" & Sstr14 & "),0)) > (0)"
+                                Tprodx = Tprodx & " Or (iif((" & Sstr14 & ")Is Not Null,(" & Sstr14 & "),0)) > (0)"
                             End If
                         End If
 
                         If a3 = 3 Then
                             If Tprodx = "" Then
-                                Tprodx = "(iif((" & Sstr17 & ")<>null,(" & Sstr17 & "),0)) > (0)"
+                                Tprodx = "(iif((" & Sstr17 & ")Is Not Null,(" & Sstr17 & "),0)) > (0)"
                             Else
-                                Tprodx = Tprodx & " Or (iif((" & Sstr17 & ")<>null,(" & Sstr17 & "),0)) > (0)"
+                                Tprodx = Tprodx & " Or (iif((" & Sstr17 & ")Is Not Null,(" & Sstr17 & "),0)) > (0)"
                             End If
                         End If
 
                         If a3 = 4 Then
                             If Tprodx = "" Then
-                                Tprodx = "(iif((" & Sstr18 & ")<>null,(" & Sstr18 & "),0)) > (0)"
+                                Tprodx = "(iif((" & Sstr18 & ")Is Not Null,(" & Sstr18 & "),0)) > (0)"
                             Else
-                                Tprodx = Tprodx & " Or (iif((" & Sstr18 & ")<>null,(" & Sstr18 & "),0)) > (0)"
+                                Tprodx = Tprodx & " Or (iif((" & Sstr18 & ")Is Not Null,(" & Sstr18 & "),0)) > (0)"
                             End If
                         End If
 
                         If a3 = 5 Then
                             If Tprodx = "" Then
-                                Tprodx = "(iif((" & Sstr19 & ")<>null,(" & Sstr19 & "),0)) > (0)"
+                                Tprodx = "(iif((" & Sstr19 & ")Is Not Null,(" & Sstr19 & "),0)) > (0)"
                             Else
-                                Tprodx = Tprodx & " Or (iif((" & Sstr19 & ")<>null,(" & Sstr19 & "),0)) > (0)"
+                                Tprodx = Tprodx & " Or (iif((" & Sstr19 & ")Is Not Null,(" & Sstr19 & "),0)) > (0)"
                             End If
                         End If
 
                         If a3 = 6 Then
                             If Tprodx = "" Then
-                                Tprodx = "(iif((" & Sstr13 & ")<>null,(" & Sstr13 & "),0)) > (0)"
+                                Tprodx = "(iif((" & Sstr13 & ")Is Not Null,(" & Sstr13 & "),0)) > (0)"
                             Else
-                                Tprodx = Tprodx & " Or (iif((" & Sstr13 & ")<>null,(" & Sstr13 & "),0)) > (0)"
+                                Tprodx = Tprodx & " Or (iif((" & Sstr13 & ")Is Not Null,(" & Sstr13 & "),0)) > (0)"
                             End If
                         End If
 
                         If a3 = 7 Then
                             If Tprodx = "" Then
-                                Tprodx = "(iif((" & Sstr21 & ")<>null,(" & Sstr21 & "),0)) > (0)"
+                                Tprodx = "(iif((" & Sstr21 & ")Is Not Null,(" & Sstr21 & "),0)) > (0)"
                             Else
-                                Tprodx = Tprodx & " Or (iif((" & Sstr21 & ")<>null,(" & Sstr21 & "),0)) > (0)"
+                                Tprodx = Tprodx & " Or (iif((" & Sstr21 & ")Is Not Null,(" & Sstr21 & "),0)) > (0)"
                             End If
                         End If
 
                         If a3 = 8 Then
                             If Tprodx = "" Then
-                                Tprodx = "(iif((" & Sstr23 & ")<>null,(" & Sstr23 & "),0)) > (0)"
+                                Tprodx = "(iif((" & Sstr23 & ")Is Not Null,(" & Sstr23 & "),0)) > (0)"
                             Else
-                                Tprodx = Tprodx & " Or (iif((" & Sstr23 & ")<>null,(" & Sstr23 & "),0)) > (0)"
+                                Tprodx = Tprodx & " Or (iif((" & Sstr23 & ")Is Not Null,(" & Sstr23 & "),0)) > (0)"
                             End If
                         End If
 
                         If a3 = 9 Then
                             If Tprodx = "" Then
-                                Tprodx = "(iif((" & Sstr20 & ")<>null,(" & Sstr20 & "),0)) > (0)"
+                                Tprodx = "(iif((" & Sstr20 & ")Is Not Null,(" & Sstr20 & "),0)) > (0)"
                             Else
-                                Tprodx = Tprodx & " Or (iif((" & Sstr20 & ")<>null,(" & Sstr20 & "),0)) > (0)"
+                                Tprodx = Tprodx & " Or (iif((" & Sstr20 & ")Is Not Null,(" & Sstr20 & "),0)) > (0)"
                             End If
                         End If
 
                         If a3 = 10 Then
                             If Tprodx = "" Then
-                                Tprodx = "(iif((" & Sstr22 & ")<>null,(" & Sstr22 & "),0)) > (0)"
+                                Tprodx = "(iif((" & Sstr22 & ")Is Not Null,(" & Sstr22 & "),0)) > (0)"
                             Else
-                                Tprodx = Tprodx & " Or (iif((" & Sstr22 & ")<>null,(" & Sstr22 & "),0)) > (0)"
+                                Tprodx = Tprodx & " Or (iif((" & Sstr22 & ")Is Not Null,(" & Sstr22 & "),0)) > (0)"
                             End If
                         End If
 
                         If a3 = 11 Then
                             If Tprodx = "" Then
-                                Tprodx = "(iif((" & Sstr24 & ")<>null,(" & Sstr24 & "),0)) > (0)"
+                                Tprodx = "(iif((" & Sstr24 & ")Is Not Null,(" & Sstr24 & "),0)) > (0)"
                             Else
-                                Tprodx = Tprodx & " Or (iif((" & Sstr24 & ")<>null,(" & Sstr24 & "),0)) > (0)"
+                                Tprodx = Tprodx & " Or (iif((" & Sstr24 & ")Is Not Null,(" & Sstr24 & "),0)) > (0)"
                             End If
                         End If
 
                         If a3 = 12 Then
                             If Tprodx = "" Then
-                                Tprodx = "(iif((" & Sstr25 & ")<>null,(" & Sstr25 & "),0)) > (0)"
+                                Tprodx = "(iif((" & Sstr25 & ")Is Not Null,(" & Sstr25 & "),0)) > (0)"
                             Else
-                                Tprodx = Tprodx & " Or (iif((" & Sstr25 & ")<>null,(" & Sstr25 & "),0)) > (0)"
+                                Tprodx = Tprodx & " Or (iif((" & Sstr25 & ")Is Not Null,(" & Sstr25 & "),0)) > (0)"
                             End If
                         End If
 
                         If a3 = 13 Then
                             If Tprodx = "" Then
-                                Tprodx = "(iif((" & Sstr26 & ")<>null,(" & Sstr26 & "),0)) > (0)"
+                                Tprodx = "(iif((" & Sstr26 & ")Is Not Null,(" & Sstr26 & "),0)) > (0)"
                             Else
-                                Tprodx = Tprodx & " Or (iif((" & Sstr26 & ")<>null,(" & Sstr26 & "),0)) > (0)"
+                                Tprodx = Tprodx & " Or (iif((" & Sstr26 & ")Is Not Null,(" & Sstr26 & "),0)) > (0)"
                             End If
                         End If
 
                         If a3 = 14 Then
                             If Tprodx = "" Then
-                                Tprodx = "(iif((" & Sstr27 & ")<>null,(" & Sstr27 & "),0)) > (0)"
+                                Tprodx = "(iif((" & Sstr27 & ")Is Not Null,(" & Sstr27 & "),0)) > (0)"
                             Else
-                                Tprodx = Tprodx & " Or (iif((" & Sstr27 & ")<>null,(" & Sstr27 & "),0)) > (0)"
+                                Tprodx = Tprodx & " Or (iif((" & Sstr27 & ")Is Not Null,(" & Sstr27 & "),0)) > (0)"
                             End If
                         End If
 
                         If a3 = 15 Then
                             If Tprodx = "" Then
-                                Tprodx = "(iif((" & Sstr28 & ")<>null,(" & Sstr28 & "),0)) > (0)"
+                                Tprodx = "(iif((" & Sstr28 & ")Is Not Null,(" & Sstr28 & "),0)) > (0)"
                             Else
-                                Tprodx = Tprodx & " Or (iif((" & Sstr28 & ")<>null,(" & Sstr28 & "),0)) > (0)"
+                                Tprodx = Tprodx & " Or (iif((" & Sstr28 & ")Is Not Null,(" & Sstr28 & "),0)) > (0)"
                             End If
                         End If
 
                         If a3 = 16 Then
                             If Tprodx = "" Then
-                                Tprodx = "(iif((" & Sstr29 & ")<>null,(" & Sstr29 & "),0)) > (0)"
+                                Tprodx = "(iif((" & Sstr29 & ")Is Not Null,(" & Sstr29 & "),0)) > (0)"
                             Else
-                                Tprodx = Tprodx & " Or (iif((" & Sstr29 & ")<>null,(" & Sstr29 & "),0)) > (0)"
+                                Tprodx = Tprodx & " Or (iif((" & Sstr29 & ")Is Not Null,(" & Sstr29 & "),0)) > (0)"
                             End If
                         End If
 
                         If a3 = 17 Then
                             If Tprodx = "" Then
-                                Tprodx = "(iif((" & Sstr31 & ")<>null,(" & Sstr31 & "),0)) > (0)"
+                                Tprodx = "(iif((" & Sstr31 & ")Is Not Null,(" & Sstr31 & "),0)) > (0)"
                             Else
-                                Tprodx = Tprodx & " Or (iif((" & Sstr31 & ")<>null,(" & Sstr31 & "),0)) > (0)"
+                                Tprodx = Tprodx & " Or (iif((" & Sstr31 & ")Is Not Null,(" & Sstr31 & "),0)) > (0)"
                             End If
                         End If
 
                         If a3 = 18 Then
                             If Tprodx = "" Then
-                                Tprodx = "(iif((" & Sstr33 & ")<>null,(" & Sstr33 & "),0)) > (0)"
+                                Tprodx = "(iif((" & Sstr33 & ")Is Not Null,(" & Sstr33 & "),0)) > (0)"
                             Else
-                                Tprodx = Tprodx & " Or (iif((" & Sstr33 & ")<>null,(" & Sstr33 & "),0)) > (0)"
+                                Tprodx = Tprodx & " Or (iif((" & Sstr33 & ")Is Not Null,(" & Sstr33 & "),0)) > (0)"
                             End If
                         End If
 
                         If a3 = 19 Then
                             If Tprodx = "" Then
-                                Tprodx = "(iif((" & Sstr30 & ")<>null,(" & Sstr30 & "),0)) > (0)"
+                                Tprodx = "(iif((" & Sstr30 & ")Is Not Null,(" & Sstr30 & "),0)) > (0)"
                             Else
-                                Tprodx = Tprodx & " Or (iif((" & Sstr30 & ")<>null,(" & Sstr30 & "),0)) > (0)"
+                                Tprodx = Tprodx & " Or (iif((" & Sstr30 & ")Is Not Null,(" & Sstr30 & "),0)) > (0)"
                             End If
                         End If
 
                         If a3 = 20 Then
                             If Tprodx = "" Then
-                                Tprodx = "(iif((" & Sstr32 & ")<>null,(" & Sstr32 & "),0)) > (0)"
+                                Tprodx = "(iif((" & Sstr32 & ")Is Not Null,(" & Sstr32 & "),0)) > (0)"
                             Else
-                                Tprodx = Tprodx & " Or (iif((" & Sstr32 & ")<>null,(" & Sstr32 & "),0)) > (0)"
+                                Tprodx = Tprodx & " Or (iif((" & Sstr32 & ")Is Not Null,(" & Sstr32 & "),0)) > (0)"
                             End If
                         End If
                     End If

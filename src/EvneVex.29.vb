@@ -390,7 +390,7 @@ Partial Public Class EvneVex
                     ' Amount of '0'.
                     SaleBillPaymentAdvanceStr = "SELECT '1' As Type,party_1.pname As Salesman, '' As Mno, '' As mdate, " & SRWord & " + sale.invno As Invno, sale.invdate As Invdate, sale.Duedate As Duedate,Sale.Gross As Gross,'0' As Amount, '' As Mop, '' As mopno, '' As mopdate, " _
                         & "party.pname As party, party.city As City, district.districtname As HQR,'' As Narration,Len(Sale.Invno) As Linv  FROM ((sale INNER JOIN Party On Sale.Pcode = Party.Pcode) INNER JOIN party AS party_1 ON Sale.SalesPersonNo = party_1.pcode) LEFT JOIN district ON " _
-                        & "party.partydistrict = district.districtno  WHERE Sale.Invno In (" & SaleBillWiseInvNo & ") And iif((" & SaleBillPaymentCurrencyStr & ")<>null,(" & SaleBillPaymentCurrencyStr & "),0) = (0)"
+                        & "party.partydistrict = district.districtno  WHERE Sale.Invno In (" & SaleBillWiseInvNo & ") And iif((" & SaleBillPaymentCurrencyStr & ")Is Not Null,(" & SaleBillPaymentCurrencyStr & "),0) = (0)"
 
                     ' This branch gives one row per type-15 adjustment of a receipt against a
                     ' picked sale invoice. Only moneydetail rows with cramount > 0 count. In these
@@ -404,7 +404,7 @@ Partial Public Class EvneVex
                     ' must keep the same column count and order, ending with Linv.
                     BillPaymentToutSaleFinalStr = "SELECT '2' As Type,party_1.pname As Salesman, '' As Mno, '' As mdate, " & TRWord & " + Transferout.invno As Invno, Transferout.invdate As Invdate, Transferout.Duedate As Duedate,Transferout.Gross As Gross,'0' As Amount, '' As Mop, '' As mopno, '' As mopdate, " _
                         & "party.pname As party, party.city As City, district.districtname As HQR,'' As Narration,Len(Transferout.Invno) As Linv  FROM ((Transferout INNER JOIN Party On Transferout.Pcode = Party.Pcode) INNER JOIN party AS party_1 ON Transferout.SalesPersonNo = party_1.pcode) LEFT JOIN district ON " _
-                        & "party.partydistrict = district.districtno  WHERE Transferout.Invno In (" & TransBillWiseInvNo & ") And iif((" & ToutBillPaymentCurrencyStr & ")<>null,(" & ToutBillPaymentCurrencyStr & "),0) = (0)"
+                        & "party.partydistrict = district.districtno  WHERE Transferout.Invno In (" & TransBillWiseInvNo & ") And iif((" & ToutBillPaymentCurrencyStr & ")Is Not Null,(" & ToutBillPaymentCurrencyStr & "),0) = (0)"
 
                     BillPaymentSaleFinalStr = "SELECT '2' As Type,party_1.pname As Salesman, 'MRT-' + moneydetail.mno As Mno, moneydetail.mdate As mdate, " & TRWord & " + Transferout.invno As Invno, Transferout.invdate As Invdate, Transferout.Duedate As Duedate,Transferout.Gross As Gross, adjustvalue.amount As Amount, money.mop As Mop, money.mopno As mopno, money.mopdate As mopdate, " _
                         & "party.pname As party, party.city As City, district.districtname As HQR,[Money].Narration As Narration,Len(Transferout.Invno) As Linv  FROM ((((([money] INNER JOIN moneydetail ON money.mno = moneydetail.mno) INNER JOIN adjustvalue ON moneydetail.mno = adjustvalue.fromno) INNER JOIN party ON moneydetail.pcode = party.pcode) INNER JOIN " _

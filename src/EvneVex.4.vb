@@ -374,8 +374,8 @@ Partial Public Class EvneVex
                 cs = "Select Count(CompanyOrderbilldetails.Sno) From CompanyOrderbilldetails INNER JOIN Companyorder On Companyorder.sno = CompanyOrderbilldetails.Sno Where CompanyOrderbilldetails.Invno = Transferout.Invno And CompanyOrderbilldetails.Sno In (" & nd & ") And CompanyOrderbilldetails.Type = 'TOUT' And Companyorder.fromdate <= Transferout.Invdate And Companyorder.todate >= Transferout.Invdate Or CompanyOrderbilldetails.Invno = Transferout.Invno And CompanyOrderbilldetails.Sno In (" & nd & ") And CompanyOrderbilldetails.Type = 'TOUT' And Companyorder.date = Transferout.Invdate"
                 ' The iif turns a missing count into 0, so only invoices linked to at least one
                 ' chosen load order pass the "> 0" test.
-                Stype = "SELECT 'SALE' As Type, sale.invno As Invno, sale.invdate As Invdate FROM sale Where iif((" & cx & ")<>null,(" & cx & "),0) > (0)"
-                Strans = "SELECT 'TOUT' As Type, Transferout.invno As Invno, Transferout.invdate As Invdate FROM Transferout Where iif((" & cs & ")<>null,(" & cs & "),0) > (0)"
+                Stype = "SELECT 'SALE' As Type, sale.invno As Invno, sale.invdate As Invdate FROM sale Where iif((" & cx & ")Is Not Null,(" & cx & "),0) > (0)"
+                Strans = "SELECT 'TOUT' As Type, Transferout.invno As Invno, Transferout.invdate As Invdate FROM Transferout Where iif((" & cs & ")Is Not Null,(" & cs & "),0) > (0)"
                 rs4 = Nothing
                 rs4 = New ADODB.Recordset
                 ' The union is sorted by date and number. Each row goes into cz for SALE or cy for

@@ -100,7 +100,7 @@ Public Class R2Tests
     <Test>
     Public Sub HQRWiseSalesmanPayment()
         Dim rows = Cells(RunEntry("Sk_HQRWiseSalesmanPayment_250310_Main", Year(), Ok(), Ok()))
-        Assert.That(rows, Has.Some.StartsWith(Row("", "", "", "", "", "1400.00", "20/06/24", "CHEQUE", "MRT-2", "CHEQUE RECEIVED")))
+        Assert.That(rows, Has.Some.StartsWith(Row("SALE-1003", "20/05/24", "NEW HEALTH STORES", "1400.00", "19/06/24", "1400.00", "20/06/24", "CHEQUE", "MRT-2", "CHEQUE RECEIVED")))
         Assert.That(rows, Has.Some.StartsWith(Row("GRAND TOTAL : ", "", "", "9440.00", "", "2400.00")))
     End Sub
 

@@ -86,16 +86,16 @@ Public Class R4Tests
     <Test>
     Public Sub ProductStockReport()
         Dim rows = Cells(RunEntry("SK_ProductStockReport_Main", Year, Pick()))
-        Assert.That(rows, Has.Some.Matches("^COUGH SYRUP 100ML\t0\t0.00\t0\t150\t0\t5\t.*\t55\t.*\t200\t5600.00$"))
-        Assert.That(rows, Has.Some.Matches("^GRAND TOTAL : \t\t0.00\t+20895.00$"))
+        Assert.That(rows, Has.Some.Matches("^COUGH SYRUP 100ML\t100\t2800.00\t0\t150\t0\t5\t.*\t55\t.*\t200\t5600.00$"))
+        Assert.That(rows, Has.Some.Matches("^GRAND TOTAL : \t\t15100.00\t+20895.00$"))
     End Sub
 
     ' Asked by Args_SK_ProductStockReport_g221218 as the Transacted Products entry asks: the same report.
     <Test>
     Public Sub ProductStockReportComparative()
         Dim rows = Cells(RunEntry("SK_ProductStockReport_g221218", Year, Pick()))
-        Assert.That(rows, Has.Some.Matches("^PARACETAMOL 500 TAB\t0\t0.00\t0\t200\t.*\t145\t.*\t155\t2325.00$"))
-        Assert.That(rows, Has.Some.Matches("^GRAND TOTAL : \t\t0.00\t+20895.00$"))
+        Assert.That(rows, Has.Some.Matches("^PARACETAMOL 500 TAB\t100\t1500.00\t0\t200\t.*\t145\t.*\t155\t2325.00$"))
+        Assert.That(rows, Has.Some.Matches("^GRAND TOTAL : \t\t15100.00\t+20895.00$"))
     End Sub
 
     ' Credit register, the sale-return type ticked: the credit note's line with its rates.

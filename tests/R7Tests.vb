@@ -31,8 +31,7 @@ Public Class R7Tests
         Assert.That(rows, Has.Some.Contains("TOTAL : 5" & T & T & "212.0" & T & "6180.00" & T & "105.0" & T & "3260.00"))
     End Sub
 
-    ' Both combined variants ask period, type and load; their bill query tests "(count) <> null",
-    ' which is Null in Access as in SQLite, so the load's bills never qualify and no rows are written.
+    ' Both combined variants ask period, type and load; the load's bills (1001, 1002) are listed.
     <TestCase("Sk_SalesmanSaleReportCombined_250310")>
     <TestCase("Sk_SalesmanSaleReportCombined_250310_g170318")>
     Public Sub SalesmanSaleReportCombined(ByVal routine As String)
@@ -44,7 +43,8 @@ Public Class R7Tests
                                           End Sub
         Dim rows = RunR7(routine, Period(FY1, FY2), Tick(), pickLoad)
         Assert.That(loads, [Is].EqualTo({"7001"}))
-        Assert.That(rows.All(Function(r) r.Trim(ChrW(9)) = ""))
+        Assert.That(rows, Has.Some.StartsWith("SALE-1001" & T & "06/05/24" & T & "CITY MEDICALS" & T & "MG ROAD" & T & "KOCHI" & T & "2000.00" & T & "1000.00"))
+        Assert.That(rows, Has.Some.StartsWith("BILLS USED:1001 To 1002" & T & T & "SNO: 7001"))
         Assert.That(Messages, [Is].Empty)
     End Sub
 
