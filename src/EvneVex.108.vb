@@ -197,6 +197,7 @@ Partial Public Class EvneVex
         ' A static cursor holds a fixed snapshot whose rows can be counted and moved through in
         ' either direction.
         RS1.Open(reportSql, cn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
+        myform.MSHFlexGrid1.Recordset = RS1
         Dim i As Integer
         Dim j, RCNT As Integer
         ' Two rows are added. The first stays empty as a gap, and the second, at index RCNT,

@@ -58,13 +58,13 @@ Public Class R8Tests
         Assert.That(rows, Has.Some.StartsWith("" & vbTab & "GRAND-2" & vbTab & "" & vbTab & "0.0" & vbTab & "0.00" & vbTab & "4.0" & vbTab & "3.0" & vbTab & "216.00"))
     End Sub
 
-    ' Its SQL names status.CREDITDETAIL (table and column reversed), which Access cannot run either:
-    ' the window shows the heading with no rows, and the run is still logged.
+    ' One totals row for the godown: in come the purchases (550), credit note 1 (5, 180), the bill return
+    ' (2, 128) and packing return 2801 (4, 80); the run is logged.
     <Test>
     Public Sub StockReconciliationAllSummaryGS()
-        Dim report = RunEntry("StockReconciliationAllSummaryGS_Main", Period(#5/1/2024#, #6/30/2024#), Tick("MAIN"))
+        Dim report = RunEntryOn("slips28", "StockReconciliationAllSummaryGS_Main", Period(#5/1/2024#, #6/30/2024#), Tick("MAIN"))
         Assert.That(report.Label3.Text, Does.Contain("Godown : MAIN From : 01/05/24 To 30/06/24"))
-        Assert.That(Cells(report), Has.None.Contains("PARACETAMOL"))
+        Assert.That(Cells(report), Has.Some.StartsWith("500" & vbTab & "15100.00" & vbTab & "561" & vbTab & "388.00" & vbTab & "317" & vbTab & "9440.00" & vbTab & "744" & vbTab))
         Dim rs As New ADODB.Recordset
         rs.Open("select details from userlog", ADOStrcnn, 3, 1)
         Assert.That(CStr(rs.Fields("details").Value), Does.Contain("Godown : MAIN"))
