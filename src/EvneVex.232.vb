@@ -440,7 +440,7 @@ Partial Public Class EvneVex
                 CAddr = .MSHFlexGrid1.get_Cols - 2
                 Prvstr = .MSHFlexGrid1.get_TextMatrix(i, CAddr)
                 If rcnt1 > 0 Then
-                    For pcol = 1 To .MSHFlexGrid1.get_Cols - 3
+                    For pcol = StartCol To .MSHFlexGrid1.get_Cols - 3
                         .MSHFlexGrid1.set_TextMatrix(RowStart, pcol, Val(.MSHFlexGrid1.get_TextMatrix(RowStart, pcol)) + Val(.MSHFlexGrid1.get_TextMatrix(i, pcol)))
                         If .MSHFlexGrid1.get_TextMatrix(0, pcol) = "AMT" Then
                             .MSHFlexGrid1.set_TextMatrix(RowStart, pcol, Format(Val(.MSHFlexGrid1.get_TextMatrix(RowStart, pcol)), "########0.00"))

@@ -20,11 +20,12 @@ Public Class R4Tests
         Assert.That(rows, Has.Some.Matches("^TOTAL\t0\t0.00\t190\t5080.00\t120\t4360.00\t.*\t310\t9440.00$"))
     End Sub
 
+    ' This year's file ticked as a second year: each party's two rows merge into one that keeps its HQ and phone.
     <Test>
     Public Sub MultipleYearSaleReportHqrParty()
-        Dim rows = Cells(RunEntryOn("r4", "SK_MultipleYearSaleReportHqrParty_090210_main", Pick(), Year, Pick()))
-        Assert.That(rows, Has.Some.Matches("^CITY MEDICALS\tKOCHI\t0484-200301\t0\t0.00\t70\t2000\t80\t2500\t.*\t150\t4500\t"))
-        Assert.That(rows, Has.Some.Matches("^TOTAL : \t\t\t0\t0.00\t190\t5080.00\t120\t4360.00\t.*\t310\t9440\t"))
+        Dim rows = Cells(RunEntryOn("r4", "SK_MultipleYearSaleReportHqrParty_090210_main", Pick("EVNEVEX TEST DISTRIBUTORS"), Year, Pick()))
+        Assert.That(rows, Has.Some.Matches("^CITY MEDICALS\tKOCHI\t0484-200301\t0\t0.00\t0\t0.00\t140\t4000.00\t0\t0.00\t160\t5000.00\t.*\t300\t9000\t"))
+        Assert.That(rows, Has.Some.Matches("^TOTAL : \t\t\t0\t0.00\t0\t0.00\t380\t10160.00\t0\t0.00\t240\t8720.00\t.*\t620\t18880\t"))
     End Sub
 
     <Test>
