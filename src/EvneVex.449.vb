@@ -117,9 +117,8 @@ Partial Public Class EvneVex
         Dim i As Integer
         ccc = 0
         i = 1
-        ' Starts at row 1 to pass the header row, and stops before the last grid row, which is
-        ' never read.
-        While i < SK_FrmCusparty.MSHFlexGrid2.rows - 1
+        ' Starts at row 1 to pass the header row.
+        While i <= SK_FrmCusparty.MSHFlexGrid2.rows - 1
             If Val(SK_FrmCusparty.MSHFlexGrid2.TextMatrix(i, 1)) = 1 Then  'get 1 value represents in checks
                 rs2 = Nothing
                 rs2 = New ADODB.Recordset

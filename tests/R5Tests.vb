@@ -56,13 +56,14 @@ Public Class R5Tests
         Assert.That(rows, Has.Some.StartsWith(T & "GRAND TOTAL : 2" & T & T & T & "0.00" & T & "13000.00"))
     End Sub
 
-    ' Purchased quantities and values per product of the ticked supplier.
+    ' Purchased quantities and values per product of the ticked suppliers; GAMMA HEALTH (r5 data) is the list's last.
     <Test>
     Public Sub PurchaseProductBySupplier()
-        Dim rows = Cells(RunEntry("PurchaseReportProductBySupplier_MAIN", Year, Tick("ALPHA LABS")))
+        Dim rows = Cells(RunEntryOn("r5", "PurchaseReportProductBySupplier_MAIN", Year, Tick("ALPHA LABS", "GAMMA HEALTH")))
         Assert.That(rows, Has.Some.EqualTo("1" & T & "PARACETAMOL 500 TAB" & T & "200" & T & "0.00" & T & "0.00" & T & "3000.00" & T & "0.00" & T & "0.00" & T & "3000.00"))
+        Assert.That(rows, Has.Some.EqualTo("5" & T & "ANTACID GEL 200ML" & T & "40" & T & "0.00" & T & "0.00" & T & "2000.00" & T & "0.00" & T & "240.00" & T & "2240.00"))
         Assert.That(rows, Has.None.Contains("COUGH SYRUP 100ML"))
-        Assert.That(rows, Has.Some.EqualTo(T & "GRAND TOTAL : " & T & T & T & T & "7000.00" & T & "0.00" & T & "0.00" & T & "7000.00"))
+        Assert.That(rows, Has.Some.EqualTo(T & "GRAND TOTAL : " & T & T & T & T & "9000.00" & T & "0.00" & T & "240.00" & T & "9240.00"))
     End Sub
 
     ' No supplier ticked: the report says so in a message box and stops.
