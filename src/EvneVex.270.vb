@@ -238,7 +238,7 @@ Partial Public Class EvneVex
             DispRecord(DispStack, 7) = scount
             DispRecord(DispStack, 8) = cppcode
             DispRecord(DispStack, 9) = customerpcode
-            MR_SchemeCircularCompPartydetail(myform, constring, ToDate, FromDate, cdt1, cdt2, scount, cppcode, cpccode, customerpcode, LoginOperator, RptMenuPath, RptLegend, letterformat)
+            MR_SchemeCircularCompParty_g06072019(myform, constring, ToDate, FromDate, cdt1, cdt2, scount, cppcode, cpccode, customerpcode, LoginOperator, RptMenuPath, RptLegend, letterformat)
         Else
             DispStack = DispStack + 1
             DispRecord(DispStack, 0) = "Scheme Circular Company/Party wise Detail Report|PMS|" & 5

@@ -102,12 +102,16 @@ Public Class W12Tests
         Assert.That(rows.Any(Function(r) r.StartsWith("1001" & T) Or r.Contains(T & "1001" & T)), [Is].EqualTo(layout <> "Summary"))
     End Sub
 
-    ' Company/party summary (joined to the detail worker), for ALPHA's TABLETS within the scheme period.
-    <Test>
-    Public Sub SchemeCircularCompParty()
-        Dim rows = Run("MR_SchemeCircularCompParty_main_g06072019", Period(S1, S2), Pick("ALPHA LABS", "TABLETS", "Summary"))
-        Assert.That(rows, Has.Some.StartsWith("301" & T & "CITY MEDICALS" & T & "TABLETS" & T & "PARACETAMOL 500 TAB" & T & "100" & T & "100" & T & "0" & T & "AMOXYCILLIN 250 CAP" & T & "10"))
-        Assert.That(rows, Has.Some.StartsWith("303" & T & "NEW HEALTH STORES" & T & "TABLETS" & T & "PARACETAMOL 500 TAB" & T & "40" & T & "100" & T & "60"))
+    ' Company/party, for ALPHA's TABLETS within the scheme period: Summary one row a party and
+    ' scheme line under the company; Detail the code-first layout.
+    <TestCase("Summary")>
+    <TestCase("Detail")>
+    Public Sub SchemeCircularCompParty(ByVal layout As String)
+        Dim rows = Run("MR_SchemeCircularCompParty_main_g06072019", Period(S1, S2), Pick("ALPHA LABS", "TABLETS", layout))
+        Dim code = Function(c As String) If(layout = "Summary", "", c & T)
+        Assert.That(rows, Has.Some.StartsWith(code("301") & "CITY MEDICALS" & T & "TABLETS" & T & "PARACETAMOL 500 TAB" & T & "100" & T & "100" & T & "0" & T & "AMOXYCILLIN 250 CAP" & T & "10"))
+        Assert.That(rows, Has.Some.StartsWith(code("303") & "NEW HEALTH STORES" & T & "TABLETS" & T & "PARACETAMOL 500 TAB" & T & "40" & T & "100" & T & "60"))
+        Assert.That(rows.Contains("ALPHA LABS" & String.Concat(Enumerable.Repeat(T, 10))), [Is].EqualTo(layout = "Summary"))
     End Sub
 
     ' With no company scheme in the period the code says so ("No Scheme Defined") and ends.
