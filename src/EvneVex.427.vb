@@ -203,7 +203,7 @@ Partial Public Class EvneVex
         DispRecord(DispStack, 8) = Hqtr
         DispRecord(DispStack, 9) = CStr(visflag)
         DispRecord(DispStack, 10) = CStr(C_Year)
-        SK_SaleReportCompHqrPartySuMMary(myform, constring, DtFrom, vis, cdt1, cdt2, Comp, Hqtr, visflag, C_Year, LoginOperator, RptMenuPath, RptLegend, LetterFormat) '301520
+        SK_SaleReportCompHqrPartyDetail(myform, constring, DtFrom, vis, cdt1, cdt2, Comp, Hqtr, visflag, C_Year, LoginOperator, RptMenuPath, RptLegend, LetterFormat) '301520
 
         ''301520
         retval11.Clear()

@@ -234,11 +234,16 @@ Public Class W3678Tests
         Assert.That(rows, Has.Some.StartsWith(Row("TAMIL NADU", "2024-25", "COLLECTION", "0.00", "0.00", "1400.00")).And.EndsWith("1400.00"))
     End Sub
 
+    ' Sales and transfers (hqrparty.sql: transfer 29001): each party's bills, one column a company, and
+    ' its total as the summary's row.
     <Test>
     Public Sub SaleReportCompHqrPartyDetail()
-        Dim rows = Run(Nothing, "SK_SaleReportCompHqrPartyDetail_MAIN", Year, Pick())
-        Assert.That(rows, Has.Some.EqualTo(Row("CITY MEDICALS", "4500.00", "0.00", "0.00", "4500.00")))
-        Assert.That(rows, Has.Some.EqualTo(Row("G TOTAL : ", "5300.00", "3180.00", "960.00", "9440.00")))
+        Dim rows = Run("hqrparty", "SK_SaleReportCompHqrPartyDetail_MAIN", Year, Pick("SALE", "TRANSFEROUT"))
+        Dim i As Integer = rows.IndexOf(Row("CITY MEDICALS", "", "", "", "", "", ""))
+        Assert.That(rows.Skip(i).Take(4), [Is].EqualTo({Row("CITY MEDICALS", "", "", "", "", "", ""), Row("1001", "06/05/2024", "SALE", "2000.00", "0.00", "0.00", "2000.00"),
+            Row("1005", "18/06/2024", "SALE", "2500.00", "0.00", "0.00", "2500.00"), Row("PARTY TOTAL : ", "", "", "4500.00", "0.00", "0.00", "4500.00")}))
+        Assert.That(rows, Has.Some.EqualTo(Row("29001", "22/06/2024", "TRANSFEROUT", "0.00", "360.00", "0.00", "360.00")))
+        Assert.That(rows, Has.Some.EqualTo(Row("G TOTAL : ", "", "", "5300.00", "3540.00", "960.00", "9800.00")))
     End Sub
 
     <Test>
