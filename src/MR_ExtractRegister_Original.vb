@@ -11,7 +11,7 @@ Partial Public Class EvneVex
         cn.Open(constring)
         Dim ps() As Object = Rpt_Items(prdstr)
         Dim vals As New List(Of Object)
-        Dim sql As String = "select val(t.pno1) as pno1, sum(t.qi) as qin, sum(t.qo) as qout from (" & Rpt_StockMoves(False, Rpt_MDY(fromdate), Rpt_MDY(todate), " and {p} in (" & Rpt_Marks(ps) & ")", ps, vals) & ") as t group by val(t.pno1)"
+        Dim sql As String = "select t.pno1, sum(t.qi) as qin, sum(t.qo) as qout from (" & Rpt_StockMoves(False, Rpt_MDY(fromdate), Rpt_MDY(todate), " and {p} in (" & Rpt_Marks(ps) & ")", ps, vals) & ") as t group by t.pno1"
         Dim mv As New Dictionary(Of String, Double())
         Dim rs As New ADODB.Recordset
         rs.Open(Rpt_CmdT(cn, sql, vals.ToArray()), cn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)

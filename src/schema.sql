@@ -1073,7 +1073,7 @@ CREATE TABLE IF NOT EXISTS shortagedetail (
   freequantity REAL,
   godownname TEXT COLLATE NOCASE,
   invno TEXT COLLATE NOCASE,
-  pno1 TEXT COLLATE NOCASE,
+  pno1 INTEGER,
   quantity REAL,
   rate REAL,
   repqty REAL
