@@ -33,7 +33,7 @@ Partial Public Class EvneVex
             Dim SaRs As New ADODB.Recordset
             SaSql1 = "SELECT MReceiptissue.Issueno, MReceiptissue.Issuedate, MReceiptissue.Pcode, MReceiptissue.SeriesName, MReceiptissue.Fromno, MReceiptissue.Tono,party.pname From party left outer join MReceiptissue  on MReceiptissue.pcode=party.pcode WHERE (MReceiptissue.Pcode IN (" & Sno & ")) AND MReceiptissue.issuedate BETWEEN #" & Format(CDate(p_Dt1), "MM/dd/yyyy") & "# AND #" & Format(CDate(p_Dt2), "MM/dd/yyyy") & "# order by party.pname"
             If SaRs1.State = ADODB.ObjectStateEnum.adStateOpen Then SaRs1.Close()
-            SaRs1.Open(SaSql1, co, ADODB.CursorTypeEnum.adOpenStatic)
+            SaRs1.Open(SaSql1, saco, ADODB.CursorTypeEnum.adOpenStatic)
             'sa sman record
             Dim Sman As Double = 0
             Dim GSman As Double = 0
@@ -42,15 +42,15 @@ Partial Public Class EvneVex
 
             If SaRs1.RecordCount = 0 Then
                 SaRs1.Close()
+                Exit Sub
             End If
-            Exit Sub
 
             'delete temp
-            co.Execute("Delete * from [temp]")
+            saco.Execute("Delete * from [temp]")
             'bank temp entry
             While Not SaRs1.EOF
 
-                AS_GenrateTheListofNO_I_240511(SaRs1.Fields("fromno").Value, SaRs1.Fields("tono").Value, IIf(IsDBNull(SaRs1.Fields("SeriesName").Value), "", SaRs1.Fields("SeriesName").Value), SaRs1.Fields("pcode").Value, co)
+                AS_GenrateTheListofNO_I_240511(SaRs1.Fields("fromno").Value, SaRs1.Fields("tono").Value, IIf(IsDBNull(SaRs1.Fields("SeriesName").Value), "", SaRs1.Fields("SeriesName").Value), SaRs1.Fields("pcode").Value, saco)
                 SaRs1.MoveNext()
 
             End While
@@ -61,7 +61,7 @@ Partial Public Class EvneVex
             saSql = "SELECT money.mno, money.mdate, moneydetail.cramount, party_1.pname, money.narration,  party.pname AS SMan, temp.dstring, moneydetail.acctype, [money].mop,[money].mopdate,[money].mopno,[money].mopbank,[money].moppay,[money].cleardate FROM ((temp LEFT JOIN ([money] LEFT JOIN moneydetail ON money.mno = moneydetail.mno) ON temp.dstring = money.MRecno) LEFT JOIN party AS party_1 ON moneydetail.pcode = party_1.pcode) LEFT JOIN party ON temp.dlong = party.pcode ORDER BY party.pname, temp.dstring, money.mno"
 
             If SaRs.State = ADODB.ObjectStateEnum.adStateOpen Then SaRs.Close()
-            SaRs.Open(saSql, co, ADODB.CursorTypeEnum.adOpenStatic)
+            SaRs.Open(saSql, saco, ADODB.CursorTypeEnum.adOpenStatic)
 
             saSql2 = "Manual Receipt Issue Report (According To ALL Date)" & " From " & p_Sdt & " To  " & p_Edt
 
@@ -75,7 +75,6 @@ Partial Public Class EvneVex
                     .FixedRows = 1
 
                     While Not SaRs.EOF
-                        Exit Sub
                         '8 columns are used for the each type of impresssion's
                         Dim saacType As String = "Cr"
                         If IsDBNull(SaRs.Fields("acctype").Value) Then
@@ -162,7 +161,6 @@ Partial Public Class EvneVex
                             Scnt = Scnt + 1
                         End If ' End Of If For Filtering Data
 
-                        SaRs.Close()
                         SaRs.MoveNext()
 
                         Dim next_salesman As String = ""
