@@ -544,7 +544,7 @@ Partial Public Class EvneVex
             DispRecord(DispStack, 4) = cToDate
             DispRecord(DispStack, 5) = CStr(cdt1)
             DispRecord(DispStack, 6) = CStr(cdt2)
-            Call MasterMonthlyReportPartySub(myform, constring, cddt1, cddt2, SelectedReportTypeId, cMonthFrom, LoginOperator, "", "")
+            Call MasterMonthlyReportPartySub(myform, constring, cddt1, cddt2, SelectedReportTypeId, cAllColQuery, LoginOperator, "", "")
             ' retval11 is cleared first so it holds only this call's stack count and record array.
             retval11.Clear()
             retval11.Add("1", DispStack)

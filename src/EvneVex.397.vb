@@ -34,6 +34,8 @@ Partial Public Class EvneVex
         ' column 0.
         ReDim AryMonth(LCol)
         ReDim AryMonth1(LCol)
+        rsReport.Open(P_TName & " Order By Type1,Area,Hqr,Sdate,Type2", pmsconnection, ADODB.CursorTypeEnum.adOpenStatic)
+        LiAccount = rsReport.RecordCount
         '*--------------------------------------- FOR REPORT ON TOTAL AMOUNT    
         If LiAccount > 0 Then
             llRecCount = rsReport.RecordCount

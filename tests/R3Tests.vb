@@ -58,6 +58,8 @@ Public Class R3Tests
     <Test>
     Public Sub MasterMonthlyParty()
         Dim rows = Run("SK_MasterMonthlyReportParty", Tick())
+        Assert.That(rows, Has.Some.StartsWith(Row("CITY MEDICALS", "0.00", "2000.00", "2500.00")))
+        Assert.That(rows, Has.Some.StartsWith(Row("SUN AGENCIES", "0.00", "0.00", "1860.00")))
         Assert.That(rows, Has.Some.StartsWith(Row("PRIMARY TOTAL", "0.00", "5080.00", "4360.00")))
     End Sub
 
@@ -194,11 +196,13 @@ Public Class R3Tests
         Assert.That(rows, Has.Some.StartsWith("SMan TOTAL: 50").And.Some.StartsWith("GRAND TOTAL: 2"))
     End Sub
 
-    ' Master monthly party (2019 version): its worker opens no query, so the month headings only.
+    ' Master monthly party (2019 version): each customer's primary sale by month under its headquarters.
     <Test>
     Public Sub MasterMonthlyPartyG13022019()
         Dim rows = Run("SK_MasterMonthlyReportParty_g13022019", Tick())
         Assert.That(rows(0), Does.StartWith(Row("HQtr / PARTY NAME", "Apr 24", "May 24")).And.EndWith(Row("Mar 25", "TOTAL")))
+        Assert.That(rows, Has.Some.StartsWith(Row("CITY MEDICALS", "0.00", "2000.00", "2500.00")))
+        Assert.That(rows, Has.Some.StartsWith(Row("SUN AGENCIES", "0.00", "0.00", "1860.00")))
     End Sub
 
     ' Money receipt register (2018 version, through Args_): receipts by month.
