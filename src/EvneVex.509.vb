@@ -37,9 +37,8 @@ Partial Public Class EvneVex
         rscompany = Nothing
         rscompany = New Recordset
         rscompany.Open("select * from company", cn, CursorTypeEnum.adOpenStatic)
-        ' Every query ends at Module1.cdt2; the cdtt2 parameter is only compared with the year
-        ' start.
-        cdt2 = Module1.cdt2
+        ' Every query ends at the day after cdtt2, where ReturnBalance_p ends a party's opening.
+        cdt2 = DateAdd("d", 1, cdtt2)
 
         ' When the financial year starts after cdtt2, cdt1 stays at yearfrom; otherwise the period
         ' starts at cdtt. The return value set here is replaced at the end of the function.

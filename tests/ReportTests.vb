@@ -50,10 +50,12 @@ Public Class ReportTests
         Assert.That(rs.Fields("details").Value, [Is].EqualTo(report.Label3.Text))
     End Sub
 
-    ' A tax ledger (DUTIES & TAXES): the purchase's CGST, 6% of 2500, as taxcal_p reckons it.
+    ' A tax ledger (DUTIES & TAXES): the purchase's CGST, 6% of 2500, as taxcal_p reckons it, on an
+    ' opening of 0 in the year's first ledger.
     <Test>
     Public Sub TaxLedgerPurchaseTax()
         Dim rows = Cells(RunEntryOn("taxledger", "ledgerpartywise_Main_p", Period(#4/1/2024#, #3/31/2025#), Tick("CGST 6%")))
-        Assert.That(rows, Has.Some.StartsWith("01/08/24" & vbTab & "By - GAMMA HEALTH ( 2800 )" & vbTab & "PUR-2002" & vbTab & "150" & vbTab))
+        Assert.That(rows, Has.Some.StartsWith(vbTab & "OP BALANCE : " & vbTab & vbTab & vbTab & vbTab & "0.00 Dr."))
+        Assert.That(rows, Has.Some.StartsWith("01/08/24" & vbTab & "By - GAMMA HEALTH ( 2800 )" & vbTab & "PUR-2002" & vbTab & "150" & vbTab & vbTab & "150.00 Dr."))
     End Sub
 End Class
