@@ -187,11 +187,22 @@ Public Class R3Tests
         Assert.That(Cells(report)(0), Does.StartWith(Row("MANUAL R NO", "MNO", "DATE", "AMT")))
     End Sub
 
-    ' Master monthly party (2019 version): its worker opens no query, so the month headings only.
+    ' Manual receipt issue, ALL: every number of each salesman's book under his name. The worker
+    ' reads the period's month-first text with CDate, so the period ends on a day that fits both ways.
+    <Test>
+    Public Sub ManualReceiptIssueAll()
+        Dim rows = Cells(RunEntryOn("r3", "As_ManualReceiptIssueDetailReport_240511_Main", Period(#5/1/2024#, #5/12/2024#), Tick("ALL")))
+        Assert.That(rows, Has.Some.StartsWith("RAVI KUMAR").And.Some.StartsWith(Row("MR50", "", "", "0.00")))
+        Assert.That(rows, Has.Some.StartsWith("SMan TOTAL: 50").And.Some.StartsWith("GRAND TOTAL: 2"))
+    End Sub
+
+    ' Master monthly party (2019 version): each customer's primary sale by month under its headquarters.
     <Test>
     Public Sub MasterMonthlyPartyG13022019()
         Dim rows = Run("SK_MasterMonthlyReportParty_g13022019", Tick())
         Assert.That(rows(0), Does.StartWith(Row("HQtr / PARTY NAME", "Apr 24", "May 24")).And.EndWith(Row("Mar 25", "TOTAL")))
+        Assert.That(rows, Has.Some.StartsWith(Row("CITY MEDICALS", "0.00", "2000.00", "2500.00")))
+        Assert.That(rows, Has.Some.StartsWith(Row("SUN AGENCIES", "0.00", "0.00", "1860.00")))
     End Sub
 
     ' Money receipt register (2018 version, through Args_): receipts by month, headed by the period asked.
