@@ -662,7 +662,7 @@ CREATE TABLE IF NOT EXISTS processing (
   mfgcost TEXT COLLATE NOCASE,
   mfgdate DATETIME,
   naration TEXT COLLATE NOCASE,
-  planforprocessing REAL,
+  planforprocessing TEXT COLLATE NOCASE,
   processingname TEXT COLLATE NOCASE,
   prodloss TEXT COLLATE NOCASE,
   qcqty REAL,

@@ -169,7 +169,7 @@ Public Class R4Tests
     <TestCase("ProcessingReportDateWise_MAIN_g190318")>
     Public Sub ProcessingReportDateWise(ByVal routine As String)
         Dim rows = Cells(RunEntryOn("r4", routine, Period(#4/1/2025#, #4/30/2025#), Pick()))
-        Assert.That(rows, Has.Some.Matches("^PRC-4001\t08/04/25\t\tB4001\t04/2025\t.*\t0\t\t20\tTEST BATCH\t$"))
+        Assert.That(rows, Has.Some.Matches("^PRC-4001\t08/04/25\tPLAN-4001\tB4001\t04/2025\t.*\t0\t\t20\tTEST BATCH\t$"))
         Assert.That(rows, Has.Some.StartsWith("Total-1"))
     End Sub
 
