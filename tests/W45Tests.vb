@@ -160,11 +160,11 @@ Public Class W45Tests
         Assert.That(Cells(report), Has.None.Contains("TOTAL"))
     End Sub
 
-    ' Level wise salesman / party / product: the salesmen, then parties, HQtrs and bill series 1 (w45.sql)
-    ' untouched = all.
+    ' Level wise salesman / party / product, sale and transfer-out: the salesmen, then parties, HQtrs and bill
+    ' series 1 (w45.sql) untouched = all.
     <Test>
     Public Sub SalesmanLevelProdSaleParty()
-        Dim rows = Cells(RunEntryOn("w45", "Sk_SalesmanLevelProdSaleParty_280510_Main", Period(FY1, FY2), Tick("RAVI KUMAR", "SUNIL DAS"), Tick()))
+        Dim rows = Cells(RunEntryOn("w45", "Sk_SalesmanLevelProdSaleParty_280510_Main", Period(FY1, FY2), Tick("RAVI KUMAR", "SUNIL DAS", "TRANSFEROUT"), Tick()))
         Assert.That(rows, Has.Some.EqualTo("TOTAL : RAVI KUMAR / LIFE CARE PHARMACY" & T & T & "55.00" & T & "0.00" & T & "1680.00"))
         Assert.That(rows, Has.None.Contains("MOHAN LAL"))
         Assert.That(rows.Last(), [Is].EqualTo("GRAND TOTAL" & T & T & "310.00" & T & "7.00" & T & "9440.00"))

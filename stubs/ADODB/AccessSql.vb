@@ -173,10 +173,10 @@ Namespace ADODB
                     i += 1
                 End If
             End While
-            ' (SELECT ...) UNION (SELECT ...): the members lose their parentheses (a table after FROM and a list after IN keep them).
+            ' (SELECT ...) UNION (SELECT ...): the members lose their parentheses (a table after FROM, a list after IN and a query after EXISTS keep them).
             i = 0
             While i < seq.Count
-                If StartsSelect(seq(i)) AndAlso Not At(seq, i - 1).Is_("from") AndAlso Not At(seq, i - 1).Is_("in") AndAlso (At(seq, i + 1).Is_("union") OrElse At(seq, i - 1).Is_("union") OrElse (At(seq, i - 1).Is_("all") AndAlso At(seq, i - 2).Is_("union"))) Then
+                If StartsSelect(seq(i)) AndAlso Not At(seq, i - 1).Is_("from") AndAlso Not At(seq, i - 1).Is_("in") AndAlso Not At(seq, i - 1).Is_("exists") AndAlso (At(seq, i + 1).Is_("union") OrElse At(seq, i - 1).Is_("union") OrElse (At(seq, i - 1).Is_("all") AndAlso At(seq, i - 2).Is_("union"))) Then
                     Dim g As Tok = seq(i)
                     seq.RemoveAt(i)
                     g.Kids(0).Ws = g.Ws & " " & g.Kids(0).Ws
