@@ -119,13 +119,14 @@ Public Class R2Tests
         Assert.That(Messages, [Is].Empty)
     End Sub
 
-    ' R2 MEDICOS (tests/data/extra/r2.sql) is charged 18%: its bill 2001 of 1000 is 273 days past due on 31/03/25.
+    ' R2 MEDICOS (tests/data/extra/r2.sql) is charged 18%: its bill 2001 of 1000, due 01/07/24, is paid 400 on 01/10/24,
+    ' 92 days late (45.37 interest); the 600 left runs to 31/03/25, 273 days past due, for 98.93 in all.
     <Test>
     Public Sub InterestDueDate()
         For Each routine As String In {"NK_interest_DueDate_Main", "NK_interest_DueDate_Main_Original"}
             Dim rows = Cells(RunEntryOn("r2", routine, Year(), Ok()))
-            Assert.That(rows, Has.Some.EqualTo(Row("2001", "01/06/24", "01/07/24", "1000.00", "0.00", "1000.00", "", "", "273", "18%", "134.63")), routine)
-            Assert.That(rows, Has.Some.Contains("1" & vbTab & "1000.00" & vbTab & "0.00" & vbTab & "1000.00" & vbTab & vbTab & vbTab & vbTab & vbTab & "134.63"), routine)
+            Assert.That(rows, Has.Some.Matches("^\t\t\t\t400.00\t600.00\tMRT-2001\t01/10/(20)?24\t92\t18%\t45.37$"), routine)
+            Assert.That(rows, Has.Some.Contains(Row("1", "1000.00", "400.00", "600.00", "", "", "", "", "98.93")), routine)
         Next
     End Sub
 

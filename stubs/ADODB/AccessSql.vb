@@ -321,13 +321,19 @@ Namespace ADODB
         End Sub
 
         ' + (adds numbers, joins text), & (joins text) and / (real division) become registered
-        ' functions; operands and precedence follow Access.
+        ' functions; operands and precedence follow Access. Access compares text without regard to case:
+        ' a comparison's left operand (not a column that UPDATE ... SET assigns) takes COLLATE NOCASE.
         Private Function RewriteOperators(seq As List(Of Tok)) As List(Of Tok)
-            Dim res As New List(Of Tok), i As Integer = 0
+            Dim res As New List(Of Tok), i As Integer = 0, inSet As Boolean = False
             While i < seq.Count
                 If IsOperand(seq, i) Then
-                    res.Add(New Tok With {.Kind = "r"c, .Text = Level(seq, i, 3)})
+                    Dim assigned As Boolean = inSet AndAlso (At(seq, i - 1).Is_("set") OrElse At(seq, i - 1).Text = ",")
+                    Dim s As String = Level(seq, i, 3)
+                    Dim op As Tok = If(At(seq, i).Is_("not"), At(seq, i + 1), At(seq, i))
+                    If Not assigned AndAlso ((op.Kind = "o"c AndAlso {"=", "<>", "<", ">", "<=", ">="}.Contains(op.Text)) OrElse op.Is_("in") OrElse op.Is_("between")) Then s &= " collate nocase "
+                    res.Add(New Tok With {.Kind = "r"c, .Text = s})
                 Else
+                    If seq(i).Is_("set") OrElse seq(i).Is_("where") Then inSet = seq(i).Is_("set")
                     res.Add(seq(i))
                     i += 1
                 End If

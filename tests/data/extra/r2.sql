@@ -66,3 +66,6 @@ INSERT INTO sale (invno, invdate, pcode, salespersonno, amount, gross, total, pa
  ('2003', '2024-08-10 00:00:00', 303, 202, 716.8, 640, 716.8, 0, 2, 'SALE', '', 2003, 2003, 1, 0, 76.8, 0, 0, 0, 0, 0, '2024-09-09 00:00:00');
 INSERT INTO saledetail (invno, pno1, batchno, quantity, freequantity, repqty, rate, amount, netamount, netrate, mrp, orgmrp, orgrate, discount, discountper, disfornet, discountrs, tax, taxper, godownname, salespersonno, [type]) VALUES
  ('2003', 5, 'G5A', 10, 0, 0, 64, 640, 640, 64, 80, 80, 64, 0, 0, 0, 0, 76.8, 'GST12', 'MAIN', 202, 1);
+-- Receipt 2001: 400 from R2 MEDICOS on 01/10/24, adjusted against its bill 2001.
+INSERT INTO [money] (mno, mdate, mop, narration, salespersonno, collectedby, mrecno, noofitem, printcopy, [type]) VALUES ('2001', '2024-10-01 00:00:00', 'C', 'CASH RECEIVED', 201, 201, '2001', 1, 0, 'RECEIPT');
+INSERT INTO adjustvalue (fromno, tono, amount, totype, [type], orderby) VALUES ('2001', '2001', 400, 'Distribution', 15, 1);
