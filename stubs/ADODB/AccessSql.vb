@@ -173,10 +173,10 @@ Namespace ADODB
                     i += 1
                 End If
             End While
-            ' (SELECT ...) UNION (SELECT ...): the members lose their parentheses (a table after FROM and a list after IN keep them).
+            ' (SELECT ...) UNION (SELECT ...): the members lose their parentheses (a table after FROM, a list after IN and a query after EXISTS keep them).
             i = 0
             While i < seq.Count
-                If StartsSelect(seq(i)) AndAlso Not At(seq, i - 1).Is_("from") AndAlso Not At(seq, i - 1).Is_("in") AndAlso (At(seq, i + 1).Is_("union") OrElse At(seq, i - 1).Is_("union") OrElse (At(seq, i - 1).Is_("all") AndAlso At(seq, i - 2).Is_("union"))) Then
+                If StartsSelect(seq(i)) AndAlso Not At(seq, i - 1).Is_("from") AndAlso Not At(seq, i - 1).Is_("in") AndAlso Not At(seq, i - 1).Is_("exists") AndAlso (At(seq, i + 1).Is_("union") OrElse At(seq, i - 1).Is_("union") OrElse (At(seq, i - 1).Is_("all") AndAlso At(seq, i - 2).Is_("union"))) Then
                     Dim g As Tok = seq(i)
                     seq.RemoveAt(i)
                     g.Kids(0).Ws = g.Ws & " " & g.Kids(0).Ws
@@ -321,13 +321,19 @@ Namespace ADODB
         End Sub
 
         ' + (adds numbers, joins text), & (joins text) and / (real division) become registered
-        ' functions; operands and precedence follow Access.
+        ' functions; operands and precedence follow Access. Access compares text without regard to case:
+        ' a comparison's left operand (not a column that UPDATE ... SET assigns) takes COLLATE NOCASE.
         Private Function RewriteOperators(seq As List(Of Tok)) As List(Of Tok)
-            Dim res As New List(Of Tok), i As Integer = 0
+            Dim res As New List(Of Tok), i As Integer = 0, inSet As Boolean = False
             While i < seq.Count
                 If IsOperand(seq, i) Then
-                    res.Add(New Tok With {.Kind = "r"c, .Text = Level(seq, i, 3)})
+                    Dim assigned As Boolean = inSet AndAlso (At(seq, i - 1).Is_("set") OrElse At(seq, i - 1).Text = ",")
+                    Dim s As String = Level(seq, i, 3)
+                    Dim op As Tok = If(At(seq, i).Is_("not"), At(seq, i + 1), At(seq, i))
+                    If Not assigned AndAlso ((op.Kind = "o"c AndAlso {"=", "<>", "<", ">", "<=", ">="}.Contains(op.Text)) OrElse op.Is_("in") OrElse op.Is_("between")) Then s &= " collate nocase "
+                    res.Add(New Tok With {.Kind = "r"c, .Text = s})
                 Else
+                    If seq(i).Is_("set") OrElse seq(i).Is_("where") Then inSet = seq(i).Is_("set")
                     res.Add(seq(i))
                     i += 1
                 End If
