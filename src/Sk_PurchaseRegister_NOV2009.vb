@@ -4,7 +4,8 @@ Partial Public Class EvneVex
     ' Sk_SaleRegister_NOV2009_Main: asks the period, then the bills (purchase, transfer in or both),
     ' the purchase returns and debit notes, the amount columns, date/bill/party wise, daily or
     ' monthly and the amount basis; party-wise, then the suppliers (none ticked = all) and summary
-    ' or detail. Records the run and returns retval11; Nothing when a dialog is cancelled.
+    ' or detail; the register is shown by Rpt_BillRegister. Records the run and returns retval11;
+    ' Nothing when a dialog is cancelled.
     Public Function Sk_PurchaseRegister_NOV2009_Main(ByVal myform As Object, ByVal constring As String, ByVal UseReportDateUniv As Boolean, ByVal cddt1 As Date, ByVal cddt2 As Date, ByVal DispStack As Object, ByVal DispRecord(,) As Object, ByVal LoginOperator As String, Optional ByVal RptMenuPath As String = "", Optional ByVal RptLegend As String = "", Optional ByVal letterformat As Integer = 0) As Object
         On Error Resume Next
         Dim cn As New ADODB.Connection
@@ -59,21 +60,11 @@ Partial Public Class EvneVex
         For i = 0 To rec.Length - 1
             DispRecord(DispStack, i + 1) = rec(i)
         Next
-        Sk_PurchaseRegister_NOV2009(myform, constring, dt1, dt2, cdt1, cdt2, opt, ticks(3), ticks(4), ticks(5), ticks(6), ticks(7), commo, mlf, typ, pdetail, parties, LoginOperator, RptMenuPath, RptLegend, letterformat)
+        Rpt_BillRegister(myform, constring, True, cdt1, cdt2, opt, ticks(3), ticks(4), ticks(5), ticks(6), ticks(7), commo, mlf = 3, typ, "", False, pdetail = 2, parties, LoginOperator)
         retval11.Clear()
         retval11.Add("1", DispStack)
         retval11.Add("2", DispRecord)
         Return retval11
     End Function
-
-    ' PURCHASE REGISTER of cdt1..cdt2, as Sk_SaleRegister_NOV2009 shows the sales: StrOpt 1
-    ' purchase bills, 2 transfer-in bills, 3 both; with the purchases, Dctr = 1 adds the purchase
-    ' returns and Rctr = 1 the debit notes as minus rows. CommoType 1 date-wise (MLFAMT 3
-    ' month-wise), 2 bill-wise, 3 party-wise for the supplier codes Purbllno (PartyCommoType 2
-    ' detail, else summary). The ON/NET/PURCHASE AMT columns show as their flags say;
-    ' Typeselected names the chosen basis in the title.
-    Public Sub Sk_PurchaseRegister_NOV2009(ByVal myform As Object, ByVal constring As String, ByVal DateFromStr As String, ByVal DateToStr As String, ByVal cdt1 As Date, ByVal cdt2 As Date, ByVal StrOpt As Integer, ByVal Dctr As Integer, ByVal Rctr As Integer, ByVal OnAmtCtr As Integer, ByVal NetAmtCtr As Integer, ByVal PurAmt As Integer, ByVal CommoType As Integer, ByVal MLFAMT As Integer, ByVal Typeselected As String, ByVal PartyCommoType As Integer, ByVal Purbllno As String, ByVal LoginOperator As String, Optional ByVal RptMenuPath As String = "", Optional ByVal RptLegend As String = "", Optional ByVal letterformat As Integer = 0)
-        Rpt_BillRegister(myform, constring, True, cdt1, cdt2, StrOpt, Dctr, Rctr, OnAmtCtr, NetAmtCtr, PurAmt, CommoType, MLFAMT = 3, Typeselected, "", False, PartyCommoType = 2, Purbllno, LoginOperator)
-    End Sub
 
 End Class
