@@ -32,6 +32,7 @@ Partial Public Class EvneVex
         Dim rsReport1 As New ADODB.Recordset
         ' Grid column J maps to index J - 1, so each array needs an entry for every column after
         ' column 0.
+        LCol = varMsf.MSHFlexGrid1.get_Cols()
         ReDim AryMonth(LCol)
         ReDim AryMonth1(LCol)
         rsReport.Open(P_TName & " Order By Type1,Area,Hqr,Sdate,Type2", pmsconnection, ADODB.CursorTypeEnum.adOpenStatic)

@@ -203,6 +203,7 @@ Public Class R3Tests
         Assert.That(rows(0), Does.StartWith(Row("HQtr / PARTY NAME", "Apr 24", "May 24")).And.EndWith(Row("Mar 25", "TOTAL")))
         Assert.That(rows, Has.Some.StartsWith(Row("CITY MEDICALS", "0.00", "2000.00", "2500.00")))
         Assert.That(rows, Has.Some.StartsWith(Row("SUN AGENCIES", "0.00", "0.00", "1860.00")))
+        Assert.That(rows, Has.Some.StartsWith(Row("PRIMARY TOTAL", "0.00", "5080.00", "4360.00")))
     End Sub
 
     ' Money receipt register (2018 version, through Args_): receipts by month, headed by the period asked.
