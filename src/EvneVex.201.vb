@@ -120,7 +120,7 @@ Partial Public Class EvneVex
                 ' Column 1 holds the tick flag; only ticked rows are taken.
                 If SK_FrmCusparty.MSHFlexGrid1.TextMatrix(m, 1) = 1 Then
                     bcompname(Ccnt) = (SK_FrmCusparty.MSHFlexGrid1.TextMatrix(m, 2))
-                    dbname1(Ccnt) = SK_FrmCusparty.MSHFlexGrid1.TextMatrix(m, 3)
+                    dbname1(Ccnt) = SK_FrmCusparty.MSHFlexGrid1.TextMatrix(m, 4)
                     Ccnt = Ccnt + 1
 
                 End If

@@ -37,8 +37,8 @@ INSERT INTO processing (processingname, dateofprocessing) VALUES ('GLOVE KIT', '
 INSERT INTO processingindetail (processingname, inpno1, inpno1qty, batchno, godownname) VALUES ('GLOVE KIT', 36001, 3, 'SG1', 'MAIN');
 INSERT INTO processingoutdetail (processingname, outpno1, outpno1qty, batchno, godownname) VALUES ('GLOVE KIT', 1, 5, 'P1A', 'MAIN');
 INSERT INTO mledger (pcode, sno) VALUES (301, '36001'), (302, '36001');
--- This year's own file listed as a company file (companysub, sno = the file) and as a year (companylist).
-INSERT INTO companysub (cname, dbname, sno) VALUES ('EVNEVEX TEST DISTRIBUTORS', 'pms17', 'pms17');
+-- This year's own file listed as a company file (companysub, code 36001, file pms17) and as a year (companylist).
+INSERT INTO companysub (cname, dbname, sno) VALUES ('EVNEVEX TEST DISTRIBUTORS', 'pms17', '36001');
 INSERT INTO companylist (companyno, datafile) VALUES ('36001', 'pms17');
 -- Bill series 1 (sale bills numbered 1...).
 INSERT INTO billseries (billtype, serialno, seriesname, seriessize) VALUES ('SALE', 36001, '1', '4');
