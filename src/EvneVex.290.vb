@@ -257,8 +257,8 @@ Partial Public Class EvneVex
 
         qtyptr = 0
         Do While qtyptr <= mrecld - 1
-            tptr1 = qty(qtyptr, 0)
-            myform.MSHFlexGrid1.Set_TextMatrix(tptr1, totamount + 1, Format(Val(pamount(tptr1, 0)), "########0.00"))
+            mrec = qty(qtyptr, 0)
+            myform.MSHFlexGrid1.Set_TextMatrix(mrec, totamount + 1, Format(Val(pamount(mrec, 0)), "########0.00"))
             qtyptr = qtyptr + 1
         Loop
         If col > 1 Then

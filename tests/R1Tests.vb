@@ -124,12 +124,14 @@ Public Class R1Tests
         Assert.That(rows, Has.Some.EqualTo(Row("GRAND TOTAL : ", "", "50", "2500.00", "15", "960.00", "55", "1980.00", "140", "2800.00", "50", "1200.00", "310", "9440.00")))
     End Sub
 
+    ' The last company ticked (BETA PHARMA) has several parties: its last one keeps its row above the company total.
     <Test>
     Public Sub CompPartyWiseSaleReport()
-        Dim rows = Cells(RunEntry("MRV_CompPartyWiseSaleReport_G100821", Year(), Tick()))
+        Dim rows = Cells(RunEntry("MRV_CompPartyWiseSaleReport_G100821", Year(), Tick("ALPHA LABS", "BETA PHARMA")))
         Assert.That(rows, Has.Some.StartsWith(Row("CITY MEDICALS", "", "2000.00", "2500.00")))
+        Assert.That(rows, Has.Some.StartsWith(Row("SUN AGENCIES", "", "", "900.00")))
         Assert.That(rows, Has.Some.StartsWith(Row("COMAPNY TOTAL:3", "0.00", "2280.00", "900.00")))
-        Assert.That(rows, Has.Some.StartsWith(Row("GRAND TOTAL", "", "5080.00", "4360.00")))
+        Assert.That(rows, Has.Some.StartsWith(Row("GRAND TOTAL", "", "5080.00", "3400.00")))
     End Sub
 
     ' Both monthly comparisons (all companies): month columns of amount and bill amount, and the year total.
