@@ -125,18 +125,18 @@ Partial Public Class EvneVex
         rsPdt = Nothing
         rsPdt = New ADODB.Recordset
         rsPdt.Open("select * from product where product.company=" & LTrim(RTrim(Str(cCode))), cn, ADODB.CursorTypeEnum.adOpenStatic)
-        If QTYPE = 1 Then
+        If QTYPE = 1 Or QTYPE = 3 Then
             rsSalex = Nothing
             rsSalex = New ADODB.Recordset
             rsSalex.Open("select sum((quantity*rate)-discount) as sss201 from saledetail where (pno1 in " & "(select product.pno1 from product where company=" & LTrim(RTrim(Str(cCode))) & ") and ((invno in (select sale.invno from sale where invdate Between #" & p_Dt1 & "# And #" & p_Dt2 & "#))))", cn, ADODB.CursorTypeEnum.adOpenStatic)
         End If
-        If QTYPE = 2 Then
+        If QTYPE = 2 Or QTYPE = 3 Then
             rsTrFrOut.Open("select sum((quantity*rate)-discount) as sss201 from transferoutdetail where (pno1 in " & "(select product.pno1 from product where company=" & LTrim(RTrim(Str(cCode))) & ") and ((invno in (select transferout.invno from transferout where invdate between #" & p_Dt1 & "# And #" & p_Dt2 & "#))))", cn, ADODB.CursorTypeEnum.adOpenStatic)
         End If
-        If QTYPE = 1 Then
+        If QTYPE = 1 Or QTYPE = 3 Then
             rsPurx.Open("select sum((qtybilled*purchaserate)-discountamount) as sss201 from purchasedetail where (pno1 in" & "(select product.pno1 from product where company=" & LTrim(RTrim(Str(cCode))) & ") and (sno in (select purchase.sno from purchase where sdate Between #" & p_Dt1 & "# And #" & p_Dt2 & "#)))", cn, ADODB.CursorTypeEnum.adOpenStatic)
         End If
-        If QTYPE = 2 Then
+        If QTYPE = 2 Or QTYPE = 3 Then
             rsTrFrInw.Open("select sum((qtybilled*purchaserate)-discountamount) as sss201 from transferindetail where (pno1 in" & "(select product.pno1 from product where company=" & LTrim(RTrim(Str(cCode))) & ") and ((sno in (select transferin.sno from transferin where sdate Between #" & p_Dt1 & "# And #" & p_Dt2 & "#))))", cn, ADODB.CursorTypeEnum.adOpenStatic)
         End If
 
@@ -188,23 +188,23 @@ Partial Public Class EvneVex
             rsPdt.MoveNext()
         Loop
         o = 0
-        If QTYPE = 1 Then
+        If QTYPE = 1 Or QTYPE = 3 Then
             If Not IsDBNull(rsSalex.Fields("sss201").Value) Then
                 o = Format(rsSalex.Fields("sss201").Value, "########0.00")
             End If
         End If
-        If QTYPE = 2 Then
+        If QTYPE = 2 Or QTYPE = 3 Then
             If Not IsDBNull(rsTrFrOut.Fields("sss201").Value) Then
                 o = Val(o) + Format(rsTrFrOut.Fields("sss201").Value, "########0.00")
             End If
         End If
         s = 0
-        If QTYPE = 1 Then
+        If QTYPE = 1 Or QTYPE = 3 Then
             If Not IsDBNull(rsPurx.Fields("sss201").Value) Then
                 s = Format(rsPurx.Fields("sss201").Value, "########0.00")
             End If
         End If
-        If QTYPE = 2 Then
+        If QTYPE = 2 Or QTYPE = 3 Then
             If Not IsDBNull(rsTrFrInw.Fields("sss201").Value) Then
                 s = Val(s) + Format(rsTrFrInw.Fields("sss201").Value, "########0.00")
             End If
@@ -322,27 +322,27 @@ Partial Public Class EvneVex
             & "from transferin where sdate Between #" & p_Dt1 & "# And #" & p_Dt2 & "#))))", cn, ADODB.CursorTypeEnum.adOpenStatic)
 
             opCh = 0
-            If QTYPE = 1 Then
+            If QTYPE = 1 Or QTYPE = 3 Then
                 If Not IsDBNull(rsPurx.Fields("qsss211").Value) Then
                     opCh = rsPurx.Fields("qsss211").Value
                 End If
 
             End If
 
-            If QTYPE = 2 Then
+            If QTYPE = 2 Or QTYPE = 3 Then
                 If Not IsDBNull(rsTrFrInw.Fields("qsss211").Value) Then
                     opCh = Val(opCh) + rsTrFrInw.Fields("qsss211").Value
                 End If
 
             End If
             dc = 0
-            If QTYPE = 1 Then
+            If QTYPE = 1 Or QTYPE = 3 Then
                 If Not IsDBNull(rsPurx.Fields("sss211").Value) Then
                     dc = rsPurx.Fields("sss211").Value
                 End If
 
             End If
-            If QTYPE = 2 Then
+            If QTYPE = 2 Or QTYPE = 3 Then
                 If Not IsDBNull(rsTrFrInw.Fields("sss211").Value) Then
                     dc = Val(dc) + rsTrFrInw.Fields("sss211").Value
                 End If
@@ -381,13 +381,13 @@ Partial Public Class EvneVex
           & "Between #" & p_Dt1 & "# And #" & p_Dt2 & "#))))", cn, ADODB.CursorTypeEnum.adOpenStatic)
 
             clCh = 0
-            If QTYPE = 1 Then
+            If QTYPE = 1 Or QTYPE = 3 Then
                 If Not IsDBNull(RsStk.Fields("qsss211").Value) Then
                     clCh = RsStk.Fields("qsss211").Value
                 End If
 
             End If
-            If QTYPE = 2 Then
+            If QTYPE = 2 Or QTYPE = 3 Then
                 If Not IsDBNull(cnSal.Fields("qsss211").Value) Then
                     clCh = Val(clCh) + cnSal.Fields("qsss211").Value
                 End If
@@ -395,13 +395,13 @@ Partial Public Class EvneVex
             End If
 
             sl = 0
-            If QTYPE = 1 Then
+            If QTYPE = 1 Or QTYPE = 3 Then
                 If Not IsDBNull(RsStk.Fields("sss211").Value) Then
                     sl = RsStk.Fields("sss211").Value
                 End If
 
             End If
-            If QTYPE = 2 Then
+            If QTYPE = 2 Or QTYPE = 3 Then
                 If Not IsDBNull(cnSal.Fields("sss211").Value) Then
                     sl = Val(sl) + cnSal.Fields("sss211").Value
                 End If

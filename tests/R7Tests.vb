@@ -113,13 +113,18 @@ Public Class R7Tests
         Assert.That(rows, Has.Some.EqualTo(T & T & "GRAND TOTAL : 10" & T & "310" & T & "9440.00" & T & T & "0.00" & T))
     End Sub
 
-    ' One company's products: opening, purchase, sale and closing stock with their shares.
+    ' One company's products: opening, purchase, sale and closing stock with their shares; with both
+    ' types ticked the purchase takes the transfers in and the sale the transfers out (r7.sql).
     <Test>
     Public Sub SalesStockCompany()
         Dim rows = Run("SalesStockCompany_Main", Period(FY1, FY2), Tick("ALPHA LABS"), Tick())
         Assert.That(rows, Has.Some.EqualTo("PARACETAMOL 500 TAB" & T & "100" & T & "1500.00" & T & "27.27" & T & "200.00" & T & "3000.00" & T & "42.86" & T & "145.00" & T & "2800.00" & T & "52.83" & T & "155" & T & "2325.00" & T & "28.20"))
         Assert.That(rows, Has.Some.StartsWith("TOTAL : " & T & T & "5500.00" & T & T & T & "7000.00" & T & T & T & "5300.00" & T & T & T & "8245.00"))
         Assert.That(rows, Has.None.Contains("COUGH SYRUP"))
+        rows = RunR7("SalesStockCompany_Main", Period(FY1, FY2), Tick("ALPHA LABS"), Tick("Distribution", "Transferout"))
+        Assert.That(rows, Has.Some.StartsWith("AMOXYCILLIN 250 CAP").And.Contains(T & "110.00" & T & "4400.00" & T & "49.44" & T & "57.00" & T & "2750.00" & T))
+        Assert.That(rows, Has.Some.StartsWith("Total Purchase During Period : " & T & "8900.00"))
+        Assert.That(rows, Has.Some.StartsWith("Total Sales During Period : " & T & "5550.00"))
     End Sub
 
     ' Products at MRP with quantity, free, amount, cases and weight (the program spells its total "GRNAD").

@@ -23,3 +23,10 @@ INSERT INTO commissiondetail (sno, company, pno1, partycode, gno, prodlevel4, co
 -- Company scheme 7001 (ALPHA LABS, May-June 2024): 100 PARACETAMOL earn 10 PARACETAMOL free.
 INSERT INTO companyscheme (sno, frmdate, todate, pcode, header, footer, narration) VALUES ('7001', '2024-05-01 00:00:00', '2024-06-30 00:00:00', 101, 'MAY-JUNE OFFER', 'ALPHA LABS', 'TARGET 100');
 INSERT INTO companyschemedetail (sno, pno1, groupname, quantity, firstpno1, firstpno1qty, secondpno1, secondpno1qty) VALUES ('7001', 1, '', 100, 1, 10, 0, 0);
+-- Transfers of AMOXYCILLIN in June 2024: in TI7001 10 x 40 = 400, out TO7001 5 x 50 = 250.
+INSERT INTO transferin (sno, sdate, pcode, total) VALUES ('TI7001', '2024-06-10 00:00:00', 101, 400);
+INSERT INTO transferindetail (sno, pno1, batchno, qtybilled, qtyfree, qtyrepl, purchaserate, discountamount, godownname) VALUES
+ ('TI7001', 2, 'A2A', 10, 0, 0, 40, 0, 'MAIN');
+INSERT INTO transferout (invno, invdate, pcode, total) VALUES ('TO7001', '2024-06-12 00:00:00', 301, 250);
+INSERT INTO transferoutdetail (invno, pno1, batchno, quantity, freequantity, repqty, rate, discount, godownname) VALUES
+ ('TO7001', 2, 'A2A', 5, 0, 0, 50, 0, 'MAIN');
