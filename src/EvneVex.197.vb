@@ -51,7 +51,7 @@ Partial Public Class EvneVex
 		mstring = "SELECT MReceiptissue.Issueno, MReceiptissue.Issuedate, MReceiptissue.Pcode, " & "MReceiptissue.SeriesName, MReceiptissue.Fromno, MReceiptissue.Tono," & "party.pname From party left outer join MReceiptissue " & " on MReceiptissue.pcode=party.pcode " & "WHERE (MReceiptissue.Pcode IN (" & Sno & ")) AND MReceiptissue.issuedate BETWEEN #" & Format(cdt1, "MM/dd/yyyy") & "# AND #" & Format(cdt2, "MM/dd/yyyy") & "# order by party.pname"
 		
 		If RsIssue.State = 1 Then RsIssue.Close()
-		RsIssue.Open(mstring, AdoConX, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
+		RsIssue.Open(mstring, ADOCon, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
 		
 		Dim iTotalAmount As Double
 		Dim Total As Double
@@ -72,9 +72,9 @@ Partial Public Class EvneVex
 		JJ = 0
 		
 		
-		AdoConX.Execute("Delete * from [temp]")
+		ADOCon.Execute("Delete * from [temp]")
 		Do While Not RsIssue.EOF
-			AS_GenrateTheListofNO_I_240511(CLng(RsIssue.Fields("fromno").Value), CLng(RsIssue.Fields("tono").Value), IIf(IsDBNull(RsIssue.Fields("SeriesName").Value), "", RsIssue.Fields("SeriesName").Value), 0, AdoConX)
+			AS_GenrateTheListofNO_I_240511(CLng(RsIssue.Fields("fromno").Value), CLng(RsIssue.Fields("tono").Value), IIf(IsDBNull(RsIssue.Fields("SeriesName").Value), "", RsIssue.Fields("SeriesName").Value), 0, ADOCon)
 			RsIssue.MoveNext()
 			JJ = JJ + 1
 		Loop 
@@ -85,7 +85,7 @@ Partial Public Class EvneVex
 		
 		
 		If RSTEMP1.State = 1 Then RSTEMP1.Close()
-		RSTEMP1.Open(op, AdoConX, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
+		RSTEMP1.Open(op, ADOCon, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
 		
 		s1 = "Manual Receipt Issue Report (According To Issued Date)" & " From " & xpDt1 & " To  " & xpDt2
 		If n = 0 Then
@@ -101,7 +101,6 @@ Partial Public Class EvneVex
 				.FixedRows = 1
 				
 				Do While Not RSTEMP1.EOF
-					Exit Sub
 					
 					If sman = "" Or sman <> IIf(IsDBNull(RSTEMP1.Fields("sman").Value) = True, "BLANK", RSTEMP1.Fields("sman").Value) Then
 						.Rows = .Rows + 1
@@ -158,7 +157,6 @@ Partial Public Class EvneVex
 					End If
 					CNT = CNT + 1
 					
-					RSTEMP1.Close()
 					RSTEMP1.MoveNext()
 					smflg = ""
 					

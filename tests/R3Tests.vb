@@ -178,13 +178,13 @@ Public Class R3Tests
         Assert.That(rows, Has.Some.EqualTo(Row("DD/9", "10/05/24", "PARACETAMOL 500 TAB", "P1A", "16.00", "15.00")))
     End Sub
 
-    ' Manual receipt issue report: the issue-date worker leaves at its first row, so the code
-    ' shows its title and headings only.
+    ' Manual receipt issue report by issue date: the receipts written on each salesman's books
+    ' under his name, a total for a salesman with more than one, and the grand total.
     <Test>
     Public Sub ManualReceiptIssue()
-        Dim report = RunEntryOn("r3", "As_ManualReceiptIssueDetailReport_240511_Main", Period(#4/1/2024#, #3/31/2025#), Tick())
-        Assert.That(report.Label3.Text, Does.StartWith("Manual Receipt Issue Report (According to Issue Date)"))
-        Assert.That(Cells(report)(0), Does.StartWith(Row("MANUAL R NO", "MNO", "DATE", "AMT")))
+        Dim rows = Cells(RunEntryOn("r3", "As_ManualReceiptIssueDetailReport_240511_Main", Period(#4/1/2024#, #3/31/2025#), Tick()))
+        Assert.That(rows, Has.Some.StartsWith(Row("RAVI KUMAR", "")).And.Some.StartsWith(Row("MR2", "3001", "12/06/24", "500.00", "LIFE CARE PHARMACY")))
+        Assert.That(rows, Has.Some.StartsWith(Row("SMan TOTA.2", "", "", "1500.00")).And.Some.StartsWith(Row("GRAND TOTA.:2", "", "", "2900.00")))
     End Sub
 
     ' Manual receipt issue, ALL: every number of each salesman's book under his name. The worker
@@ -245,11 +245,11 @@ Public Class R3Tests
         Assert.That(rows, Has.Some.StartsWith(Row("TOTAL : 5", "", "", "", "9440.00", "0.00", "9440.00")))
     End Sub
 
-    ' Salesman manual receipt books: each book issued, none used yet.
+    ' Salesman manual receipt books: each book issued, with the receipts written on it.
     <Test>
     Public Sub ManualReceiptBills()
         Dim rows = RunOn("r3", "SK_MReceiptDetail_100710_Main", Tick())
-        Assert.That(rows, Has.Some.StartsWith(Row("RAVI KUMAR", "02/05/24", "MR1 - MR50", "50", "0", "50", "0.00")))
+        Assert.That(rows, Has.Some.StartsWith(Row("RAVI KUMAR", "02/05/24", "MR1 - MR50", "50", "2", "48", "1500.00")))
         Assert.That(rows, Has.Some.StartsWith("G TOTAL : 2"))
     End Sub
 
@@ -258,8 +258,8 @@ Public Class R3Tests
     Public Sub MultiYearCollectionHQtr()
         Dim rows = Cells(RunEntryOn("r3", "SK_MultipleYearCollectionHqr_090210_Main", Tick(), Year(0), Tick()))
         Assert.That(Messages, [Is].Empty)
-        Assert.That(rows, Has.Some.EqualTo(Row("KOCHI", "1000.00")).And.Some.EqualTo(Row("MADURAI", "1400.00")))
-        Assert.That(rows, Has.Some.EqualTo(Row("TOTAL : ", "2400.00")))
+        Assert.That(rows, Has.Some.EqualTo(Row("KOCHI", "1500.00")).And.Some.EqualTo(Row("MADURAI", "1400.00")))
+        Assert.That(rows, Has.Some.EqualTo(Row("TOTAL : ", "2900.00")))
     End Sub
 
     ' Branches: a labour ledger with no labour rows says so and shows nothing.

@@ -29,6 +29,13 @@ INSERT INTO saledetail (invno, pno1, batchno, quantity, freequantity, repqty, ra
 -- Manual receipt books issued to the salesmen.
 INSERT INTO mreceiptissue (issueno, issuedate, pcode, seriesname, fromno, tono) VALUES
  (3001, '2024-05-02 00:00:00', 201, 'MR', '1', '50'), (3002, '2024-05-03 00:00:00', 202, 'MR', '51', '100');
+-- Receipts written on them: seed receipts 1 (RAVI KUMAR) and 2 (SUNIL DAS) as MR1 and MR51, and
+-- 3001 = MR2, cash 500 from LIFE CARE PHARMACY collected by RAVI KUMAR.
+UPDATE [money] SET mrecno = 'MR1' WHERE mno = '1';
+UPDATE [money] SET mrecno = 'MR51' WHERE mno = '2';
+INSERT INTO [money] (mno, mdate, mop, narration, salespersonno, collectedby, mrecno, noofitem, printcopy, [type]) VALUES ('3001', '2024-06-12 00:00:00', 'C', 'CASH RECEIVED', 201, 201, 'MR2', 1, 0, 'RECEIPT');
+INSERT INTO moneydetail (mno, mdate, pcode, acctype, cramount, dramount, paid, padjustment, autoinc) VALUES
+ ('3001', '2024-06-12 00:00:00', 302, 'Cr', 500, 0, 500, 0, 1), ('3001', '2024-06-12 00:00:00', 401, 'Dr', 0, 500, 0, 0, 2);
 -- The open company file listed as another year (multi-year reports).
 INSERT INTO companylist (companyno, datafile) VALUES ('3001', 'pms17');
 -- Loyalty: every 500 of TABLETS bought (group 1) earns a point worth 2, all year.
