@@ -20,7 +20,7 @@ Partial Public Class EvneVex
         Dim Dbl_1st_Value As Double, Dbl_2nd_Value As Double
         Dim Pos
         Dim Len1 As Long
-        Len1 = Len(Trim(P_Expr))
+        Len1 = Len(P_Expr)
         ' The loop stops at the first "+", so "10+5" gives 10 and 5. Any later "+" stays part of
         ' the second percentage.
         For Pos = 1 To Len1
@@ -91,7 +91,6 @@ Partial Public Class EvneVex
         rs1.Open("select * from taxplan where (taxname ='" & Replace(LTrim(RTrim(TaxPlan1)), "'", "''") & "') order by orderby", cn, ADODB.CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
         If acname > 0 Then
             s = 0
-            MsgBox(rs1.RecordCount)
             If rs1.RecordCount > 0 Then
                 rs1.MoveFirst()
                 Do While rs1.EOF = False
@@ -105,6 +104,8 @@ Partial Public Class EvneVex
             ' If no plan row carries the account, the function exits before computing anything and
             ' returns Nothing, not zero.
             If s = 0 Then
+                If rs1.State = 1 Then rs1.Close()
+                If cn.State = 1 Then cn.Close()
                 Exit Function
             End If
         End If
@@ -170,8 +171,7 @@ Partial Public Class EvneVex
             If bh > 0 Then
                 b1Disc = Val(b1Disc) - Val(b1Disc * bh / 100) 'reduce discount first
             End If
-            'these 4 lines are to store values before tax calculation
-            avptaxablevalue = 0
+            'these 3 lines are to store values before tax calculation
             b1OrgTaxedAmt = 0
             z = b1Rate
             ax = z
@@ -180,6 +180,7 @@ Partial Public Class EvneVex
                 If rs1.Fields("taxsur").Value = 2 Then 'after tax
                     ax = Val(avptaxablevalue)
                 End If
+                avptaxablevalue = 0
                 ' When afterbefore is not 1, additive tax ignores the discount. Subtractive tax
                 ' deducts the discount in both branches.
                 If rs1.Fields("afterbefore").Value = 1 Then ' surcharge on normal
@@ -274,6 +275,8 @@ Partial Public Class EvneVex
 
             End If
             If s = 0 Then
+                If rs1.State = 1 Then rs1.Close()
+                If cn.State = 1 Then cn.Close()
                 Exit Function
             End If
         End If
@@ -334,8 +337,7 @@ Partial Public Class EvneVex
             If bh > 0 Then
                 b1Disc = Val(b1Disc) - Val(b1Disc * bh / 100) 'reduce discount first
             End If
-            'these 4 lines are to store values before tax calculation
-            avptaxablevalue = 0
+            'these 3 lines are to store values before tax calculation
             b1OrgTaxedAmt = 0
             z = b1Rate
             ax = z
@@ -343,6 +345,7 @@ Partial Public Class EvneVex
                 If rs1.Fields("taxsur").Value = 2 Then 'after tax
                     ax = avptaxablevalue
                 End If
+                avptaxablevalue = 0
                 If rs1.Fields("afterbefore").Value = 1 Then ' surcharge on normal
                     If rs1.Fields("taxsur").Value = 3 Then   'subtactive
                         b1OrgTaxedAmt = Val(avptaxablevalue - b1OrgTaxedAmt) + Val(((ax - b1Disc) * rs1.Fields("percent").Value) / 100)
