@@ -109,7 +109,7 @@ Partial Public Class EvneVex
 
 
         ' An unknown prefix returns an empty string, not "0-0".
-        If ws = "" Then Exit Function
+        If ws = "" Then clsConn.Close() : Exit Function
         rs = Nothing
         rs = New ADODB.recordset
         ' Cursor type 3 is a static cursor, which makes RecordCount give the real row count for
@@ -228,10 +228,10 @@ Partial Public Class EvneVex
             End If
             rscompany.Close()
             ' A dialog result of 5 ends the function without a report.
-            If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+            If Sk_CallDateDialog(constring, 0) = 5 Then clsConn.Close() : Exit Function
         Else
             If Not IsDate(cdt1) Or cdt1 = "12:00:00 AM" Or Not IsDate(cdt2) Or cdt2 = "12:00:00 AM" Then
-                If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+                If Sk_CallDateDialog(constring, 0) = 5 Then clsConn.Close() : Exit Function
             End If
         End If
         ' The MM/dd/yyyy text is what is passed on and stored for redisplay.
@@ -255,11 +255,12 @@ Partial Public Class EvneVex
         tempstring = "Select Company Batch Wise Report"
         Sk_LoadCusparty(RepTable, 0, pWCol, pWidth, pWval, 1, clsConn, 0, "", "CompanyWise", pACol, 1, pgTitle, pWord, pwshow, 1, clsConn, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, tempstring, "", "", False)
         If (SK_FrmCusparty.cbCheckReject.Checked) Then
+            clsConn.Close()
             Exit Function
         End If
         Frmqty = 0
         ' A grid with only its header row has no companies to report.
-        If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then Exit Function
+        If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then clsConn.Close() : Exit Function
         For i = 1 To SK_FrmCusparty.MSHFlexGrid1.Rows - 1
             ' Column 1 holds the tick flag and column 3 the code collected into cno.
             If SK_FrmCusparty.MSHFlexGrid1.TextMatrix(i, 1) = 1 Then
