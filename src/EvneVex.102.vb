@@ -66,12 +66,14 @@ Partial Public Class EvneVex
             crs5.Close()
             ' A result of 5 from the date dialog ends the call without producing the report.
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                cn.Close()
                 Exit Function
             End If
         Else
             If IsDate(cdt1) = False Or cdt1 = "12:00:00 AM" Or (IsDate(cdt2) = False Or cdt2 = "12:00:00 AM") Then
 
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    cn.Close()
                     Exit Function
                 End If
             End If
@@ -90,10 +92,12 @@ Partial Public Class EvneVex
 
 
         If Not IsDate(cdt1) Then
+            cn.Close()
             Exit Function
         End If
 
         If Not IsDate(cdt2) Then
+            cn.Close()
             Exit Function
         End If
 
@@ -126,14 +130,17 @@ Partial Public Class EvneVex
         Call Sk_LoadCusparty(cpartystr, 0, crdrnostr, cmainstr, cgstr2, 1, cn, 1, "", "", "", 0, "", "", "", 0, Nothing, cgstr, 0, cgstr1, cmstr, clwstr, 2, cn, "", 0, "", "", "", 0, Nothing, "PRODUCT / GODOWN SELECTION", 0, 0, 0, 0, 0, 0, 0, False, ctitle, "", "", False)
 
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            cn.Close()
             Exit Function
         End If
         If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+            cn.Close()
             Exit Function
         End If
 
 
         If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+            cn.Close()
             Exit Function
         End If
 
@@ -153,6 +160,7 @@ Partial Public Class EvneVex
         Next g
 
         If SK_FrmCusparty.MSHFlexGrid3.Rows = 1 Then
+            cn.Close()
             Exit Function
         End If
 
@@ -175,6 +183,7 @@ Partial Public Class EvneVex
 
 
         If r = 0 Then
+            cn.Close()
             Exit Function
         End If
 
