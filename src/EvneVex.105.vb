@@ -6,19 +6,21 @@ Partial Public Class EvneVex
         connection.Open(constring)
         Dim rs As New ADODB.Recordset
         rs.Open("SELECT * FROM parameter", connection, ADODB.CursorTypeEnum.adOpenStatic)
+        ' A failed read leaves decimalupto empty, so the value falls to two places below.
+        Dim decimalupto = rs.Fields("decimalupto").Value
         ' Only the first parameter row is read, and each branch closes the connection before
         ' formatting.
-        If rs.Fields("decimalupto").Value = 4 Then
+        If decimalupto = 4 Then
             If connection.State = 1 Then connection.Close()
             ' Val turns non-numeric text into 0; "3.14159" at 4 places gives "3.1416".
             DecimalUpto24Num22_g08022018 = Format(Val(target), "########0.0000")
-        ElseIf rs.Fields("decimalupto").Value = 3 Then
+        ElseIf decimalupto = 3 Then
             If connection.State = 1 Then connection.Close()
             DecimalUpto24Num22_g08022018 = Format(Val(target), "########0.000")
-        ElseIf rs.Fields("decimalupto").Value = 5 Then
+        ElseIf decimalupto = 5 Then
             If connection.State = 1 Then connection.Close()
             DecimalUpto24Num22_g08022018 = Format(Val(target), "########0.00000")
-        ElseIf rs.Fields("decimalupto").Value = 6 Then
+        ElseIf decimalupto = 6 Then
             If connection.State = 1 Then connection.Close()
             DecimalUpto24Num22_g08022018 = Format(Val(target), "########0.000000")
         Else
