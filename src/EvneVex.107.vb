@@ -77,10 +77,10 @@ Partial Public Class EvneVex
 
             rfd3.Close()
             ' A dialog result of 5 cancels the report and returns nothing.
-            If Sk_CallDateDialog(constring, 0) = 5 Then Return retval
+            If Sk_CallDateDialog(constring, 0) = 5 Then tcn.Close() : Return retval
         Else
             If Not IsDate(cdt1) Or cdt1 = "12:00:00 AM" Or Not IsDate(cdt2) Or cdt2 = "12:00:00 AM" Then
-                If Sk_CallDateDialog(constring, 0) = 5 Then Return retval
+                If Sk_CallDateDialog(constring, 0) = 5 Then tcn.Close() : Return retval
             End If
 
         End If
@@ -90,8 +90,8 @@ Partial Public Class EvneVex
 
         cddt1 = cdt1
         cddt2 = cdt2
-        If IsDate(cdt1) = False Then Return retval
-        If IsDate(cdt2) = False Then Return retval
+        If IsDate(cdt1) = False Then tcn.Close() : Return retval
+        If IsDate(cdt2) = False Then tcn.Close() : Return retval
 
 
         val3 = "select GodownName from Godown"
@@ -158,6 +158,7 @@ Partial Public Class EvneVex
             tcn.Close()
             Return retval11
         End If
+        tcn.Close()
         Return retval
     End Function
 
