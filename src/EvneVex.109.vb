@@ -60,6 +60,9 @@ Partial Public Class EvneVex
         ' equals yearfrom, both bounds are the same day and the queries still run for that one
         ' day.
         If pdays < vTDate Then
+            If pRs.State = 1 Then pRs.Close()
+            If pf.State = 1 Then pf.Close()
+            If pconn.State = 1 Then pconn.Close()
             Return vstk
         End If
 
@@ -386,6 +389,7 @@ Partial Public Class EvneVex
             If pf.State = 1 Then pf.Close()
             pf = Nothing
         End If
+        If pconn.State = 1 Then pconn.Close()
         Return vstk
     End Function
 
