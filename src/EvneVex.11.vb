@@ -53,11 +53,13 @@ Partial Public Class EvneVex
 
                 ' A dialog result of 5 stops before any selection screen is shown.
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    cn.Close()
                     Return Nothing
                 End If
             Case Else
                 If Not IsDate(cdt1) Or cdt1 = "12:00:00 AM" Or Not IsDate(cdt2) Or cdt2 = "12:00:00 AM" Then
                     If Sk_CallDateDialog(constring, 0) = 5 Then
+                        cn.Close()
                         Return Nothing
 
                     End If
@@ -96,6 +98,7 @@ Partial Public Class EvneVex
                         0L, 0L, 0L, 0L, False, UseFormatW, "", "", False)
 
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            cn.Close()
             Exit Function
         End If
 
@@ -170,11 +173,13 @@ Partial Public Class EvneVex
                             0L, 0L, 0L, 0L, False, UseFormatW, "", "", False)
 
             If SK_FrmCusparty.cbCheckReject.Checked = True Then
+                cn.Close()
                 Exit Function
             End If
 
             ' A grid holding only its header row has nothing to choose, so the report is not run.
             If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+                cn.Close()
                 Exit Function
             End If
             ' Ticked rows (column 1 = 1) build a comma list from column 3, for example "A,B". If
@@ -258,10 +263,12 @@ Partial Public Class EvneVex
                               0L, 0L, 0L, False, UseFormatW, "", "", False)
 
             If SK_FrmCusparty.cbCheckReject.Checked = True Then
+                cn.Close()
                 Exit Function
             End If
 
             If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+                cn.Close()
                 Exit Function
             End If
 
