@@ -47,10 +47,10 @@ Partial Public Class EvneVex
 			
 			rscn.Close()
 			' A dialog result of 5 cancels the whole report.
-			If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+			If Sk_CallDateDialog(constring, 0) = 5 Then connection.Close() : Exit Function
 		Else
 			If Not IsDate(cdt1) Or cdt1 = "12:00:00 AM" Or Not IsDate(cdt2) Or cdt2 = "12:00:00 AM" Then
-				If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+				If Sk_CallDateDialog(constring, 0) = 5 Then connection.Close() : Exit Function
 			End If
 		End If
 		
@@ -60,9 +60,11 @@ Partial Public Class EvneVex
 		cddt2 = cdt2
 		
 		If Not IsDate(cdt1) Then
+			connection.Close()
 			Exit Function
 		End If
 		If Not IsDate(cdt2) Then
+			connection.Close()
 			Exit Function
 		End If
 		Cusparty = "select GodownName from Godown"
@@ -73,9 +75,11 @@ Partial Public Class EvneVex
 		OpenStr = "Select Godown Wise Report"
 		Call Sk_LoadCusparty(Cusparty, 0, Rstr, hstr, Fstr, 2, connection, 0, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, OpenStr, "", "", False)
 		If SK_FrmCusparty.cbCheckReject.Checked = True Then
+			connection.Close()
 			Exit Function
 		End If
 		If SK_FrmCusparty.MSHFlexGrid1.Rows = -1 Then
+			connection.Close()
 			Exit Function
 		End If
 		With SK_FrmCusparty.MSHFlexGrid1
@@ -120,9 +124,11 @@ Partial Public Class EvneVex
 		Call Sk_LoadCusparty(Cusparty, 1, Rstr, hstr, Fstr, 2, connection, 0, "", "", utstr, 1, blankop, "2500", 1, 1, connection, sstr, 1, "Select Group", "1200", 1, 1, connection, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, OpenStr, "", "", False)
 		
 		If SK_FrmCusparty.cbCheckReject.Checked = True Then
+			connection.Close()
 			Exit Function
 		End If
 		If SK_FrmCusparty.MSHFlexGrid1.Rows = -1 Then
+			connection.Close()
 			Exit Function
 		End If
 		' Rows 1 to 6 follow the order of the rate list: Purchase, Sale, Trade, Inst, Net, MRP. A
@@ -181,6 +187,7 @@ Partial Public Class EvneVex
 		' By this point temp has already been cleared, so cancelling here leaves it empty.
 		If counter1 = 0 Then
 			MsgBox("Pls Select Group...!!")
+			connection.Close()
 			Exit Function
 		End If
 		sdt1 = cdt1
