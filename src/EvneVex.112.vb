@@ -159,9 +159,14 @@ Partial Public Class EvneVex
                 eu = pmsSetProcess("Please Wait !!! Preparing Report.....", sk1)
             Else
                 ' After the first product, each product polls the progress window. A cancel
-                ' returns at once, keeping the rows already filled. The recordset cleanup, totals
-                ' row, user log and progress close below are then not reached.
-                If pmsProcessStatus(eu, "") = True Then Exit Sub
+                ' closes the progress window and the connection, with its recordsets, and returns,
+                ' keeping the rows already filled. The totals row and user log below are then not
+                ' reached.
+                If pmsProcessStatus(eu, "") = True Then
+                    pmsCloseProcess(eu)
+                    cn11.Close()
+                    Exit Sub
+                End If
             End If
             sk1 = "Gathering Information....."
             s = di1.Fields("pno1").Value
