@@ -59,6 +59,9 @@ Partial Public Class EvneVex
         ' returned and no movements are counted.
         If (cdt < dtt) Then
             ReturnOpeningStockBilled = astockopvalue
+            rs.Close()
+            company.Close()
+            cn.Close()
             Exit Function
         End If
 
