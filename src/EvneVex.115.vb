@@ -53,6 +53,8 @@ Partial Public Class EvneVex
         ' opening quantity is returned.
         If tdate < fdate Then
             ReturnOpeningStockGodown_g08022018 = stockqty
+            If rs.State = 1 Then rs.Close()
+            If con.State = 1 Then con.Close()
             Exit Function
         End If
         ''''''''purchase
