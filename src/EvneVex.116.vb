@@ -60,6 +60,8 @@ Partial Public Class EvneVex
         ' When cdtt is before yearfrom, only the recorded opening quantity is returned and no
         ' movement is queried.
         If uptodt < fyear Then
+            rs3.Close()
+            If con3.State = 1 Then con3.Close()
             ReturnOpeningStockBilled_g08022018 = prodopbal
             Exit Function
         End If
