@@ -71,10 +71,12 @@ Partial Public Class EvneVex
         cddt1 = cdt1
         cddt2 = cdt2
         If Not IsDate(cdt1) Then
+            cn.Close()
             Exit Sub
         End If
 
         If Not IsDate(cdt2) Then
+            cn.Close()
             Exit Sub
         End If
 
@@ -86,10 +88,14 @@ Partial Public Class EvneVex
         Sk_LoadCusparty(query, 0, retryset, PgName, PgColList, 2, cn, 0, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, "Select The Range", "", "", False)
 
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            SK_FrmCusparty.Close()
+            cn.Close()
             Exit Sub
         End If
 
         If SK_FrmCusparty.MSHFlexGrid1.Rows = -1 Then
+            SK_FrmCusparty.Close()
+            cn.Close()
             Exit Sub
         End If
 
@@ -158,10 +164,14 @@ Partial Public Class EvneVex
         End If
         Sk_LoadCusparty(query, 1, retryset, PgName, PgColList, 2, cn, 0, "", "", DispOptionList, 1, retryset3, "2500", 1, 1, cn, DspGp, 1, "Select Group", "1200", 1, 1, cn, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, "Select The Range", "", "", False)
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            SK_FrmCusparty.Close()
+            cn.Close()
             Exit Sub
         End If
 
         If SK_FrmCusparty.MSHFlexGrid1.Rows = -1 Then
+            SK_FrmCusparty.Close()
+            cn.Close()
             Exit Sub
         End If
 
@@ -219,6 +229,8 @@ Partial Public Class EvneVex
         ' With no group ticked, temp is left empty and no report is built.
         If m = 0 Then
             MsgBox("No Selection Of Group.")
+            SK_FrmCusparty.Close()
+            cn.Close()
             Exit Sub
         End If
 
