@@ -63,12 +63,14 @@ Partial Public Class EvneVex
             SqlRecord.Close()
             ' A dialog result of 5 ends the function before anything is pushed on the stack.
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                xcon.Close()
                 Exit Function
             End If
         Else
             ' Here the dialog opens only when a date is missing.
             If IsDate(cdt1) = False Or cdt1 = "12:00:00 AM" Or IsDate(cdt2) = False Or cdt2 = "12:00:00 AM" Then 'to become 00:00 1st day of year
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    xcon.Close()
                     Exit Function
                 End If
             End If
@@ -91,6 +93,7 @@ Partial Public Class EvneVex
         Call Sk_LoadCusparty(SELECTSTR, 0, "PARTY NAME,PCODE", "3000,2000", "1,1", 1, xcon, 0, "", "", "", AccountsGroup.AllGroups, "", "", "", SelectStateCityArea.AllArea, Nothing, "", SelectSubAreaList.AllSubAreaType, "", "", "", SelectStateCityArea.AllArea, Nothing, "", SelectSubAreaList.AllSubAreaType, "", "", "", StaffList.AllOperator, Nothing, "", 0, 0, 0, 0, SelectReportNumber.ALL, sortbyField.PCODE, SortbycomAddCom.ACCODE, False, selection, "", "", False)
         'remove reject
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            xcon.Close()
             Exit Function
 
         Else 'don,t remove unselect from select
@@ -102,6 +105,7 @@ Partial Public Class EvneVex
 
             ' A single row is only the header, so no parties are listed.
             If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+                xcon.Close()
                 Exit Function 'nothing select
             End If
 
@@ -135,6 +139,7 @@ Partial Public Class EvneVex
             '---------------------------------------
 
             If remarks = "" Then
+                xcon.Close()
                 Exit Function
             End If
 
