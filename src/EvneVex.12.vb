@@ -58,7 +58,11 @@ Partial Public Class EvneVex
             If Val(ct) = 1 Then
                 ts = pmsSetProcess("Please Wait !!! Preparing Report.....", pcd)
             Else
-                If pmsProcessStatus(ts, "") = True Then Exit Sub
+                If pmsProcessStatus(ts, "") = True Then
+                    nrec.Close()
+                    brnp.Close()
+                    Exit Sub
+                End If
             End If
             pct = "Gathering Information....."
             myform.MSHFlexGrid1.TextMatrix(0, pcnt) = LTrim(RTrim(nrec.Fields("dt").Value))
@@ -78,6 +82,7 @@ Partial Public Class EvneVex
                 "WHERE (((moneydetail.mdate) Between #" & spStartDate & "# And #" & spEndDate & "#) AND ((money.SalesPersonNo) In (" & pcode & ")) AND ((moneydetail.acctype)='Cr')) " & _
                 "GROUP BY party.pname, party_1.address1, party_1.pname,format(moneydetail.mdate,'MMM yyyy'),year(moneydetail.mdate),month(moneydetail.mdate) " & _
                 "order by party.pname,party_1.pname,year(moneydetail.mdate),month(moneydetail.mdate)"
+        nrec.Close()
         nrec = Nothing
         nrec = New ADODB.Recordset
         nrec.Open(sqlstr, brnp, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
@@ -165,7 +170,7 @@ Partial Public Class EvneVex
             Next i
             nrec.MoveNext()
         Loop
-        If p > 1 And tcl = 0 Then
+        If p >= 1 And tcl = 0 Then
             myform.MSHFlexGrid1.TextMatrix(pcnt, (myform.MSHFlexGrid1.Cols - 1)) = Format(Val(t1), "########0.00")
         End If
         If tcup > 1 Then
@@ -209,6 +214,8 @@ Partial Public Class EvneVex
         myform.MSHFlexGrid1.fixedRows = 1
         WriteUserlog(myform.Text, Mid(myform.Label3.Text, 1, 200), constring, LoginOperator)
         pmsCloseProcess(ts)
+        nrec.Close()
+        brnp.Close()
         Exit Sub
     End Sub
 End Class
