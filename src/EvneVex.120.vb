@@ -103,6 +103,8 @@ Partial Public Class EvneVex
                     i = pmsSetProcess("Please Wait !!! Preparing Report.....", ProcessMsg)
                 Else
                     If pmsProcessStatus(i, "") = True Then
+                        rsmain.Close()
+                        cn.Close()
                         Exit Sub
                     End If
                 End If
