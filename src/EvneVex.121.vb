@@ -73,6 +73,7 @@ Partial Public Class EvneVex
             '--------check the order of call dates procedure
             If Sk_CallDateDialog(constring, 0) = 5 Then
                 ' A dialog result of 5 is taken as a cancel and nothing is run.
+                rs12.Close()
                 Exit Function
             End If
 
@@ -80,6 +81,7 @@ Partial Public Class EvneVex
 4:          If IsDate(cdt1) = False Or cdt1 = "12:00:00 AM" Or IsDate(cdt2) = False Or cdt2 = "12:00:00 AM" Then
 
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    rs12.Close()
                     Exit Function
                 End If
             End If
@@ -95,11 +97,13 @@ Partial Public Class EvneVex
 
 11:     If IsDate(Cdt1) = False Then
 
+            rs12.Close()
             Exit Function
         End If
 
 13:     If IsDate(Cdt2) = False Then
 
+            rs12.Close()
             Exit Function
         End If
 
@@ -118,10 +122,12 @@ Partial Public Class EvneVex
                                 1, rs12, 0, "", "", allprilistr1147, 0, allgencodestr1149, _
                        allsaletostr1151, allPriSalestr, 1, rs12, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, caption, "", "", False)
 67:     If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            rs12.Close()
 69:         Exit Function
         End If
 
 71:     If SK_FrmCusparty.MSHFlexGrid1.Rows = -1 Then
+            rs12.Close()
 73:         Exit Function
         End If
 
@@ -143,6 +149,7 @@ Partial Public Class EvneVex
 
 79:     cnt = 0
 81:     If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then
+            rs12.Close()
 83:         Exit Function
         End If
 
@@ -195,16 +202,19 @@ Partial Public Class EvneVex
                                     1, rs12, 0, "", "", allprilistr1147, 0, allgencodestr1149, _
                                     allsaletostr1151, allPriSalestr, 1, rs12, allsaletranstr1152, 0, allbilltostr1154, allbilltostr11541, allPriSalestr, 1, rs12, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, caption, "", "", False)
 226:    If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            rs12.Close()
 228:        Exit Function
         End If
 
 230:    If SK_FrmCusparty.MSHFlexGrid1.Rows = -1 Then
+            rs12.Close()
 232:        Exit Function
         End If
 
         ' cnt is reset before each grid so the take-all fallback is decided per grid.
         cnt = 0
 234:    If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+            rs12.Close()
 236:        Exit Function
         End If
 
@@ -234,6 +244,7 @@ Partial Public Class EvneVex
 
         cnt = 0
 240:    If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then
+            rs12.Close()
 242:        Exit Function
         End If
 
@@ -262,6 +273,7 @@ Partial Public Class EvneVex
 
         cnt = 0
 245:    If SK_FrmCusparty.MSHFlexGrid3.Rows = 1 Then
+            rs12.Close()
 246:        Exit Function
         End If
 
