@@ -261,7 +261,12 @@ Partial Public Class EvneVex
                     If Val(Flag) = 1 Then
                         Process = pmsSetProcess("Please Wait !!! Preparing Report.....", msgtxt)
                     Else
-                        If pmsProcessStatus(Process, "") Then Exit Sub
+                        If pmsProcessStatus(Process, "") Then
+                            pmsCloseProcess(Process)
+                            rsReport.Close()
+                            L_Cn.Close()
+                            Exit Sub
+                        End If
                     End If
                     msgtxt1 = "Gathering Information....."
                     If rsReport.Fields("Salesman").Value.ToString <> "" Then
@@ -408,7 +413,7 @@ Partial Public Class EvneVex
                         End If
                         FRomCnt = .MSHFlexGrid1.Rows
                         .MSHFlexGrid1.Rows = FRomCnt + 1
-                        .MSHFlexGrid1.set_TextMatrix(FRomCnt, 0, rsReport.Fields("Label").Value)
+                        .MSHFlexGrid1.set_TextMatrix(FRomCnt, 0, tmpLabel)
                         .MSHFlexGrid1.Row = FRomCnt
                         .MSHFlexGrid1.Col = 0
                         .MSHFlexGrid1.Cellfontbold = True
