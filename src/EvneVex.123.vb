@@ -39,8 +39,8 @@ Partial Public Class EvneVex
         Dt2 = Format(cdt2, "MM/dd/yyyy") : cddt1 = cdt1 : cddt2 = cdt2
 
         ' Stop when the dialog leaves either date invalid.
-        If Not IsDate(cdt1) Then Exit Sub
-        If Not IsDate(cdt2) Then Exit Sub
+        If Not IsDate(cdt1) Then DeclareCnF1.Close() : Exit Sub
+        If Not IsDate(cdt2) Then DeclareCnF1.Close() : Exit Sub
 
         Const1 = "|SL|SALE,TRANSFEROUT" : Header1 = "1" : Width1 = "3000" : Caption1 = "SELECT SALE TYPE"
         Const2 = "select sname, sno  from ProdLevel4 Order By Sname" : Caption2 = "SELECT LEVEL 4" : Width2 = "3000,1000"
@@ -50,8 +50,8 @@ Partial Public Class EvneVex
                         "", 0, "", "", "", 0, Nothing,
                         "", 0, 0, 0, 0, 0, 0, 0, False, "Select The Range", "", "", False)
 
-        If SK_FrmCusparty.cbCheckReject.Checked = True Then Exit Sub
-        If SK_FrmCusparty.MSHFlexGrid1.Rows = -1 Then Exit Sub
+        If SK_FrmCusparty.cbCheckReject.Checked = True Then DeclareCnF1.Close() : Exit Sub
+        If SK_FrmCusparty.MSHFlexGrid1.Rows = -1 Then DeclareCnF1.Close() : Exit Sub
         ' Rows 1 and 2 are SALE and TRANSFEROUT. Both ticked or neither ticked gives 3, only SALE
         ' gives 1, and only TRANSFEROUT gives 2.
         If (SK_FrmCusparty.MSHFlexGrid1.TextMatrix(1, 1) = 1 And SK_FrmCusparty.MSHFlexGrid1.TextMatrix(2, 1) = 1) Or (SK_FrmCusparty.MSHFlexGrid1.TextMatrix(1, 1) = 0 And SK_FrmCusparty.MSHFlexGrid1.TextMatrix(2, 1) = 0) Then
@@ -64,19 +64,19 @@ Partial Public Class EvneVex
 
         lkl = 0
         ' A single row is only the header, so there is nothing to choose from.
-        If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then Exit Sub
+        If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then DeclareCnF1.Close() : Exit Sub
         For h = 1 To SK_FrmCusparty.MSHFlexGrid2.Rows - 1
             If SK_FrmCusparty.MSHFlexGrid2.TextMatrix(h, 1) = 1 Then
                 ' Builds a quoted, comma-separated list from column 2 of the ticked rows, e.g.
                 ' 'A','B'.
-                If pname = "" Then pname = "'" & SK_FrmCusparty.MSHFlexGrid2.TextMatrix(h, 2) & "'" Else pname = pname & ",'" & SK_FrmCusparty.MSHFlexGrid2.TextMatrix(h, 2) & "'"
+                If pname = "" Then pname = "'" & Replace(SK_FrmCusparty.MSHFlexGrid2.TextMatrix(h, 2), "'", "''") & "'" Else pname = pname & ",'" & Replace(SK_FrmCusparty.MSHFlexGrid2.TextMatrix(h, 2), "'", "''") & "'"
                 ps = ps + 1 : lkl = lkl + 1
             End If
         Next
         ' If no row is ticked, every row is taken, so an empty pick means all.
         If lkl = 0 Then
             For h = 1 To SK_FrmCusparty.MSHFlexGrid2.Rows - 1
-                If pname = "" Then pname = "'" & SK_FrmCusparty.MSHFlexGrid2.TextMatrix(h, 2) & "'" Else pname = pname & ",'" & SK_FrmCusparty.MSHFlexGrid2.TextMatrix(h, 2) & "'"
+                If pname = "" Then pname = "'" & Replace(SK_FrmCusparty.MSHFlexGrid2.TextMatrix(h, 2), "'", "''") & "'" Else pname = pname & ",'" & Replace(SK_FrmCusparty.MSHFlexGrid2.TextMatrix(h, 2), "'", "''") & "'"
                 ps = ps + 1
             Next
         End If
@@ -92,10 +92,10 @@ Partial Public Class EvneVex
                         "", 0, "", "", "", 0, Nothing,
                         "", 0, 0, 0, 0, 0, 0, 0, False, "Select The Range", "", "", False)
 
-        If SK_FrmCusparty.cbCheckReject.Checked = True Then Exit Sub
-        If SK_FrmCusparty.MSHFlexGrid1.Rows = -1 Then Exit Sub
+        If SK_FrmCusparty.cbCheckReject.Checked = True Then DeclareCnF1.Close() : Exit Sub
+        If SK_FrmCusparty.MSHFlexGrid1.Rows = -1 Then DeclareCnF1.Close() : Exit Sub
         lkl = 0
-        If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then Exit Sub
+        If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then DeclareCnF1.Close() : Exit Sub
         For h = 1 To SK_FrmCusparty.MSHFlexGrid1.Rows - 1
             If SK_FrmCusparty.MSHFlexGrid1.TextMatrix(h, 1) = 1 Then
                 If pcode = "" Then pcode = "'" & SK_FrmCusparty.MSHFlexGrid1.TextMatrix(h, 2) & "'" Else pcode = pcode & ",'" & SK_FrmCusparty.MSHFlexGrid1.TextMatrix(h, 2) & "'"
@@ -110,7 +110,7 @@ Partial Public Class EvneVex
         End If
 
         lkl = 0
-        If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then Exit Sub
+        If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then DeclareCnF1.Close() : Exit Sub
         For h = 1 To SK_FrmCusparty.MSHFlexGrid2.Rows - 1
             If SK_FrmCusparty.MSHFlexGrid2.TextMatrix(h, 1) = 1 Then
                 If pdistrict = "" Then pdistrict = "'" & SK_FrmCusparty.MSHFlexGrid2.TextMatrix(h, 2) & "'" Else pdistrict = pdistrict & ",'" & SK_FrmCusparty.MSHFlexGrid2.TextMatrix(h, 2) & "'"
@@ -125,7 +125,7 @@ Partial Public Class EvneVex
         End If
 
         lkl = 0
-        If SK_FrmCusparty.MSHFlexGrid3.Rows = 1 Then Exit Sub
+        If SK_FrmCusparty.MSHFlexGrid3.Rows = 1 Then DeclareCnF1.Close() : Exit Sub
         For h = 1 To SK_FrmCusparty.MSHFlexGrid3.Rows - 1
             If SK_FrmCusparty.MSHFlexGrid3.TextMatrix(h, 1) = 1 Then
                 ' Series values are joined without quotes, unlike the other lists.
