@@ -129,11 +129,11 @@ Partial Public Class EvneVex
                  " FROM (((Transferout INNER JOIN (Transferoutdetail LEFT JOIN (product LEFT JOIN (LevelProducts LEFT JOIN ProdLevel4 ON LevelProducts.Levelno = ProdLevel4.Sno) ON product.pno1 = LevelProducts.Pno1) ON Transferoutdetail.pno1 = product.pno1) ON Transferout.invno = Transferoutdetail.invno) LEFT JOIN party ON Transferout.pcode = party.pcode) LEFT JOIN district ON party.partydistrict = district.districtno) INNER JOIN party AS party_1 ON Transferout.salespersonno = party_1.pcode Where " & Mark & ""
 
         If P_RTYPE = 1 Then
-            s_krr1 = "" & s_query & " UNION " & Strfirst & ""
+            s_krr1 = "" & s_query & " UNION ALL " & Strfirst & ""
         ElseIf P_RTYPE = 2 Then
-            s_krr1 = "" & s_query & " UNION " & s_grandkrr & ""
+            s_krr1 = "" & s_query & " UNION ALL " & s_grandkrr & ""
         ElseIf P_RTYPE = 3 Then
-            s_krr1 = "" & s_query & " UNION " & Strfirst & " UNION " & s_grandkrr & ""
+            s_krr1 = "" & s_query & " UNION ALL " & Strfirst & " UNION ALL " & s_grandkrr & ""
         End If
 
         Rs.Open("" & s_krr1 & " Order By Salesman,Label,Product,mrp", cnSaleOS, ADODB.CursorTypeEnum.adOpenStatic)
