@@ -46,10 +46,10 @@ Partial Public Class EvneVex
             End If
             rsyear.Close()
             ' A dialog result of 5 ends the function before any selection is shown.
-            If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+            If Sk_CallDateDialog(constring, 0) = 5 Then cn.Close() : Exit Function
         Else
             If IsDate(cdt1) = False Or cdt1 = "12:00:00 AM" Or IsDate(cdt2) = False Or cdt2 = "12:00:00 AM" Then
-                If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+                If Sk_CallDateDialog(constring, 0) = 5 Then cn.Close() : Exit Function
             End If
         End If
 
@@ -61,9 +61,11 @@ Partial Public Class EvneVex
         cddt2 = cdt2
         ' The dates are checked again here because the date dialog may have changed cdt1 and cdt2.
         If Not IsDate(cdt1) Then
+            cn.Close()
             Exit Function
         End If
         If Not IsDate(cdt2) Then
+            cn.Close()
             Exit Function
         End If
 
@@ -80,8 +82,8 @@ Partial Public Class EvneVex
         s9 = "Select Invoice Type / Party Name / Label Wise"
         Call Sk_LoadCusparty(s1, 1, s2, s8, s7, 1, cn, 0, "", "", s3, 0, s4, s5, s7, 1, cn, s6, 0, s10, s11, s7, 1, cn, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, s9, "", "", False)
         ' When the reject box is checked, nothing is run and no display record is pushed.
-        If SK_FrmCusparty.cbCheckReject.Checked = True Then Exit Function
-        If SK_FrmCusparty.MSHFlexGrid1.Rows = -1 Then Exit Function
+        If SK_FrmCusparty.cbCheckReject.Checked = True Then cn.Close() : Exit Function
+        If SK_FrmCusparty.MSHFlexGrid1.Rows = -1 Then cn.Close() : Exit Function
         Dim saletype As Integer
         Dim partycode1, partycode2 As String
         ' And binds tighter than Or, so this reads as both rows ticked or neither ticked, and
@@ -95,7 +97,7 @@ Partial Public Class EvneVex
         End If
         Cnt12 = 0
         'Salesman
-        If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then Exit Function
+        If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then cn.Close() : Exit Function
         For cnt = 1 To SK_FrmCusparty.MSHFlexGrid2.Rows - 1
             If SK_FrmCusparty.MSHFlexGrid2.get_TextMatrix(cnt, 1) = 1 Then
                 If pcode1 = "" Then
@@ -122,7 +124,7 @@ Partial Public Class EvneVex
         End If
         'Product
         Cnt12 = 0
-        If SK_FrmCusparty.MSHFlexGrid3.Rows = 1 Then Exit Function
+        If SK_FrmCusparty.MSHFlexGrid3.Rows = 1 Then cn.Close() : Exit Function
         'Product
         For cnt = 1 To SK_FrmCusparty.MSHFlexGrid3.Rows - 1
             If SK_FrmCusparty.MSHFlexGrid3.get_TextMatrix(cnt, 1) = 1 Then
@@ -163,10 +165,10 @@ Partial Public Class EvneVex
         s11 = "3000,1000"
         t = "Select Party / District Name / Bill Series"
         Call Sk_LoadCusparty(s3, 0, s2, s8, s7, 1, cn, 0, "", "", s9, 0, s4, s5, s7, 1, cn, s6, 0, s10, s11, s7, 1, cn, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, t, "", "", False)
-        If SK_FrmCusparty.cbCheckReject.Checked = True Then Exit Function
-        If SK_FrmCusparty.MSHFlexGrid1.Rows = -1 Then Exit Function
+        If SK_FrmCusparty.cbCheckReject.Checked = True Then cn.Close() : Exit Function
+        If SK_FrmCusparty.MSHFlexGrid1.Rows = -1 Then cn.Close() : Exit Function
         Cnt12 = 0
-        If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then Exit Function
+        If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then cn.Close() : Exit Function
 
         For cnt = 1 To SK_FrmCusparty.MSHFlexGrid1.Rows - 1
             If SK_FrmCusparty.MSHFlexGrid1.get_TextMatrix(cnt, 1) = 1 Then
@@ -193,7 +195,7 @@ Partial Public Class EvneVex
 
         'District
         Cnt12 = 0
-        If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then Exit Function
+        If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then cn.Close() : Exit Function
         'district
         For cnt = 1 To SK_FrmCusparty.MSHFlexGrid2.Rows - 1
             If SK_FrmCusparty.MSHFlexGrid2.get_TextMatrix(cnt, 1) = 1 Then
@@ -218,7 +220,7 @@ Partial Public Class EvneVex
         End If
         'seriesno
         Cnt12 = 0
-        If SK_FrmCusparty.MSHFlexGrid3.Rows = 1 Then Exit Function
+        If SK_FrmCusparty.MSHFlexGrid3.Rows = 1 Then cn.Close() : Exit Function
         'seriesno
         For cnt = 1 To SK_FrmCusparty.MSHFlexGrid3.Rows - 1
             If SK_FrmCusparty.MSHFlexGrid3.get_TextMatrix(cnt, 1) = 1 Then
