@@ -48,11 +48,13 @@ Partial Public Class EvneVex
             rs.Close()
             ' A return of 5 ends the function before any selection is shown or report is run.
             If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then
+                conn.Close()
                 Exit Function
             End If
         Else
             If Not IsDate(cdt1) = True Or cdt1 = "12:00:00 AM" Or Not IsDate(cdt2) = True Or cdt2 = "12:00:00 AM" Then
                 If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then
+                    conn.Close()
                     Exit Function
                 End If
             End If
@@ -97,6 +99,8 @@ Partial Public Class EvneVex
         takenCount = 0
         ' A grid holding only its header row offers no levels, so no report is run.
         If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then
+            SK_FrmCusparty.Close()
+            conn.Close()
             Exit Function
         Else
             For i = 1 To SK_FrmCusparty.MSHFlexGrid2.Rows - 1
@@ -129,6 +133,8 @@ Partial Public Class EvneVex
 
         takenCount = 0
         If SK_FrmCusparty.MSHFlexGrid3.Rows = 1 Then
+            SK_FrmCusparty.Close()
+            conn.Close()
             Exit Function
         Else
             For i = 1 To SK_FrmCusparty.MSHFlexGrid3.Rows - 1
