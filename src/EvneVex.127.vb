@@ -160,11 +160,11 @@ Partial Public Class EvneVex
             End If
 
             If P_RTYPE = 1 Then
-                selectText = StrSql & " UNION " & StrSql2
+                selectText = StrSql & " UNION ALL " & StrSql2
             ElseIf P_RTYPE = 2 Then
-                selectText = StrSql & " UNION " & StrSql3
+                selectText = StrSql & " UNION ALL " & StrSql3
             ElseIf P_RTYPE = 3 Then
-                selectText = StrSql & " UNION " & StrSql2 & " UNION " & StrSql3
+                selectText = StrSql & " UNION ALL " & StrSql2 & " UNION ALL " & StrSql3
             End If
 
             result1 = Nothing
@@ -184,6 +184,9 @@ Partial Public Class EvneVex
 
                     If LetterFormat = 0 Then
                         If pmsProcessStatus(retval, "") Then
+                            result1.Close()
+                            adoConnection.Close()
+                            pmsCloseProcess(retval)
                             Exit Sub
                         End If
                     End If
@@ -351,7 +354,7 @@ Partial Public Class EvneVex
                     End If
 
                     Proc1 = ProdLevel4Sname
-                    Proc = result1.Fields("Party").Value
+                    Proc = result1.Fields("Party").Value.ToString
 
                     If Proc <> Proc2 Then
                         rowstr = .MSHFlexGrid1.Rows
@@ -373,7 +376,7 @@ Partial Public Class EvneVex
                         pctr = pctr + 1
                     End If
 
-                    Proc2 = result1.Fields("Party").Value
+                    Proc2 = result1.Fields("Party").Value.ToString
 
                     If result1.Fields("Amount").Value.ToString <> "" Then
                         tmpSamt = result1.Fields("Amount").Value
