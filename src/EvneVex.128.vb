@@ -101,11 +101,13 @@ Partial Public Class EvneVex
             ' A dialog result of 5 ends the function before any selection is made, so nothing is
             ' recorded and no report is produced.
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                cn.Close()
                 Exit Function
             End If
         Else
             If IsDate(cdt1) = False Or cdt1 = "12:00:00 AM" Or IsDate(cdt2) = False Or cdt2 = "12:00:00 AM" Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    cn.Close()
                     Exit Function
                 End If
             End If
@@ -142,7 +144,7 @@ Partial Public Class EvneVex
         ' When the first dialog is rejected, control falls through to End Function, so nothing is
         ' recorded and no value is returned.
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
-
+            cn.Close()
         Else
             ' And binds tighter than Or, so Call_PartyType is 3 when both rows or neither row is
             ' ticked, 1 when only row 1 is ticked and 2 when only row 2 is ticked.
@@ -165,6 +167,7 @@ Partial Public Class EvneVex
             ' A grid with one row holds only its header, so there is nothing to choose from and
             ' the function stops.
             If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then
+                cn.Close()
                 Exit Function
 
             Else
@@ -226,6 +229,7 @@ Partial Public Class EvneVex
                                                       "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, rptheader, "", "", False)
 
             If SK_FrmCusparty.cbCheckReject.Checked = True Then
+                cn.Close()
                 Exit Function
             End If
 
@@ -234,6 +238,7 @@ Partial Public Class EvneVex
 
             ' Salesman list; an empty grid stops the function.
             If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+                cn.Close()
                 Exit Function
             Else
 
@@ -268,6 +273,7 @@ Partial Public Class EvneVex
             jj = 0
             ' Headquarters list; an empty grid stops the function.
             If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then
+                cn.Close()
                 Exit Function
 
             Else
@@ -306,6 +312,7 @@ Partial Public Class EvneVex
             jj = 0
             ' Bill series list; an empty grid stops the function.
             If SK_FrmCusparty.MSHFlexGrid3.Rows = 1 Then
+                cn.Close()
                 Exit Function
 
             Else
