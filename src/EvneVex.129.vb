@@ -176,7 +176,12 @@ Partial Public Class EvneVex
                 pcountCust = Rec1.RecordCount
                 Do While Not Rec1.EOF
                     If LetterFormat = 0 Then
-                        If pmsProcessStatus(psetProcess, "") Then Exit Sub
+                        If pmsProcessStatus(psetProcess, "") Then
+                            If Rec1.State = 1 Then Rec1.Close()
+                            MysqlConnection.Close()
+                            pmsCloseProcess(psetProcess)
+                            Exit Sub
+                        End If
                     End If
 
                     If Rec1.Fields("Salesman").Value.ToString <> "" Then
@@ -317,7 +322,7 @@ Partial Public Class EvneVex
                         End If
                         mRow = .MSHFlexGrid1.Rows
                         .MSHFlexGrid1.Rows = mRow + 1
-                        .MSHFlexGrid1.set_TextMatrix(mRow, 0, Rec1.Fields("Label").Value)
+                        .MSHFlexGrid1.set_TextMatrix(mRow, 0, p_label)
                         .MSHFlexGrid1.Row = mRow
                         .MSHFlexGrid1.Col = 0
                         .MSHFlexGrid1.CellFontBold = True
