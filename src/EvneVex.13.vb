@@ -134,6 +134,7 @@ Partial Public Class EvneVex
                         tProcess = pmsSetProcess("Please Wait !!! Preparing Report.....", tCaption)
                     Else
                         If pmsProcessStatus(tProcess, "") Then
+                            cn.Close()
                             Exit Sub
                         End If
                     End If
@@ -427,13 +428,13 @@ Partial Public Class EvneVex
             myform.MSHFlexGrid1.CellBackColor = System.Drawing.Color.Yellow
             myform.MSHFlexGrid1.set_TextMatrix(SrNo, 14, Format$(tTCFSAmt, "#########0.00"))
             myform.MSHFlexGrid1.Rows = myform.MSHFlexGrid1.Rows + 1
-            WriteUserlog(.Text, Mid$(CStr(.Label3.Text), 1, 200), "", "")
             If IsNothing(rs6) = False Then
                 If rs6.State = 1 Then rs6.Close()
                 rs6 = Nothing
             End If
             Call WriteUserlog(myform.Text, Mid$(CStr(myform.Label3.Text), 1, 200), constring, LoginOperator)
             Call pmsCloseProcess(tProcess)
+            cn.Close()
         End With
     End Sub
 End Class
