@@ -37,12 +37,14 @@ Partial Public Class EvneVex
             cncomp.Close()
             ' value of cdt1,cdt2 return call dialog when none popup
             If Sk_CallDateDialog(constring, 0) = 5 Then ' Statment for Cancel button  pressed
+                cnn.Close()
                 Exit Function
             End If
         Else
             ' With shared report dates, the dialog appears only if a date is still unset.
             If (IsDate(cdt1) = False) Or (cdt1 = "12:00:00 AM") Or (IsDate(cdt2) = False) Or (cdt2 = "12:00:00 AM") Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then ' Statment for Cancel button  pressed
+                    cnn.Close()
                     Exit Function
                 End If
             End If
@@ -76,6 +78,7 @@ Partial Public Class EvneVex
         ' This box is checked when the user rejects the selection screen, so nothing is run or
         ' recorded.
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            cnn.Close()
             Exit Function
         End If
         'single records of sale
@@ -89,6 +92,7 @@ Partial Public Class EvneVex
         ctr = 0 'u add kel ahe
         ' One row is only the header, so an empty list ends without a report.
         If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then
+            cnn.Close()
             Exit Function
         End If
         For i = 1 To SK_FrmCusparty.MSHFlexGrid2.Rows - 1
@@ -117,6 +121,7 @@ Partial Public Class EvneVex
         End If
         ctr = 0 'u add kel ahe
         If SK_FrmCusparty.MSHFlexGrid3.Rows = 1 Then
+            cnn.Close()
             Exit Function
         End If
         For i = 1 To SK_FrmCusparty.MSHFlexGrid3.Rows - 1
