@@ -116,6 +116,10 @@ Partial Public Class EvneVex
                 While rs8.EOF = False
                     If LetterFormat = 0 Then
                         If SK_ModGlobal.pmsProcessStatus(gcnt, "") = True Then
+                            rs8.Close()
+                            rs8 = Nothing
+                            PMSDB.Close()
+                            pmsCloseProcess(gcnt)
                             Exit Sub
                         End If
                     End If
