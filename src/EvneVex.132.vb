@@ -57,11 +57,13 @@ Partial Public Class EvneVex
             rsrmd5security.Close()
             'bug no 20100209
             If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then
+                mycon.Close()
                 Return Nothing
             End If
         Else
             If Not IsDate(cdt1) Or cdt1 = CDate("12:00:00 AM") Or Not IsDate(cdt2) Or cdt2 = CDate("12:00:00 AM") Then
                 If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then
+                    mycon.Close()
                     Return Nothing
                 End If
             End If
@@ -145,6 +147,7 @@ Partial Public Class EvneVex
             counter1 = 0
             ' A grid with just its header row leaves nothing to select, so no report is built.
             If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then
+                mycon.Close()
                 Return Nothing
             End If
             ' Column 3 of each ticked row is joined with commas, e.g. ticked rows holding 12 and
@@ -173,6 +176,7 @@ Partial Public Class EvneVex
             End If
             counter1 = 0
             If SK_FrmCusparty.MSHFlexGrid3.Rows = 1 Then
+                mycon.Close()
                 Return Nothing
             End If
             For k = 1 To SK_FrmCusparty.MSHFlexGrid3.Rows - 1
@@ -199,6 +203,7 @@ Partial Public Class EvneVex
             End If
             counter1 = 0
             If SK_FrmCusparty.MSHFlexGrid4.Rows = 1 Then
+                mycon.Close()
                 Return Nothing
             End If
             For k = 1 To SK_FrmCusparty.MSHFlexGrid4.Rows - 1
@@ -252,6 +257,7 @@ Partial Public Class EvneVex
             mycon.Close()
             Return retval11
         End If
+        mycon.Close()
         Return Nothing
     End Function
 #End Region
