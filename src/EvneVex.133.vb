@@ -48,12 +48,14 @@ Partial Public Class EvneVex
             mconyearrs.Close()
             ' A dialog result of 5 cancels the report before anything is pushed.
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                conn.Close()
                 Exit Function
 
             End If
         Else
             If Not IsDate(cdt1) Or cdt1 = "12:00:00 AM" Or Not IsDate(cdt2) Or cdt2 = "12:00:00 AM" Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    conn.Close()
                     Exit Function
 
                 End If
@@ -108,6 +110,7 @@ Partial Public Class EvneVex
 
         ' The reject checkbox cancels the report before any grid is read.
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            conn.Close()
             Exit Function
         End If
         ' Rows 1 and 2 of the invoice type grid are used. Both or neither checked gives 3, only
@@ -123,6 +126,7 @@ Partial Public Class EvneVex
         cptmp = 0
         ' A single row means only the header exists and there is nothing to choose.
         If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then
+            conn.Close()
             Exit Function
         End If
         ' Column 1 holds the check flag (1) and column 3 the code. Codes join with commas, as in
@@ -151,6 +155,7 @@ Partial Public Class EvneVex
         End If
         cptmp = 0
         If SK_FrmCusparty.MSHFlexGrid3.Rows = 1 Then
+            conn.Close()
             Exit Function
 
         End If
@@ -177,6 +182,7 @@ Partial Public Class EvneVex
         End If
         cptmp = 0
         If SK_FrmCusparty.MSHFlexGrid4.Rows = 1 Then
+            conn.Close()
             Exit Function
 
         End If
