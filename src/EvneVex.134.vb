@@ -38,11 +38,13 @@ Partial Public Class EvneVex
             rs.Close()
             ' A dialog result of 5 exits before anything is pushed or printed.
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                cn.Close()
                 Exit Function
             End If
         Else
             If Not IsDate(cdt1) Or cdt1 = CDate("12:00:00 AM") Or (Not IsDate(cdt2) Or cdt2 = CDate("12:00:00 AM")) Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    cn.Close()
                     Exit Function
                 End If
             End If
@@ -74,6 +76,8 @@ Partial Public Class EvneVex
         strdate3 = "Select Invoice Type Report"
         Sk_LoadCusparty(str1, 1, str2, str4, str3, 1, cn, 0, "", "", "", 0, "", "", "", 0, addparam1, "", 0, "", "", "", 0, addparam2, "", 0, "", "", "", 0, addparam3, "", 0, 0, 0, 0, 0, 0, 0, False, strdate3, "", "", False)
         If SK_FrmCusparty.cbCheckReject.Checked Then
+            SK_FrmCusparty.Close()
+            cn.Close()
             Exit Function
         End If
         ' If both rows or neither row is ticked, both types are used (3). Row 1 alone gives 1, and
@@ -89,7 +93,8 @@ Partial Public Class EvneVex
         strtype2 = NK_CHECK_LEVEL_DIALOG(constring)
         ' The form is closed only after its grid and checkbox have been read.
         SK_FrmCusparty.Close()
-        If IsDBNull(strtype2) Then
+        If strtype2 Is Nothing Then
+            cn.Close()
             Exit Function
         End If
 
