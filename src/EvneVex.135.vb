@@ -95,6 +95,7 @@ Partial Public Class EvneVex
 
         If PROD_LEVEL = "" Then
             MsgBox("No Record Found... ! Pls Select USE LEVEL...")
+            cn.Close()
             Exit Sub
         End If
         If qtype = 1 Then
@@ -145,7 +146,7 @@ Partial Public Class EvneVex
             & "WHERE TRANSFEROUT.INVDATE between # " & p_Dt1 & "# and # " & p_Dt2 & "# " _
             & "AND TRANSFEROUTDETAIL.PNO1 IN(" & PROD_LEVEL & ")"
 
-            stri = strm1 & " UNION " & sbar & " ORDER BY ProdLevel4.SNAME,INVDATE,INVNO"
+            stri = strm1 & " UNION ALL " & sbar & " ORDER BY ProdLevel4.SNAME,INVDATE,INVNO"
         End If
 
 
@@ -162,7 +163,12 @@ Partial Public Class EvneVex
             End If
             Do While s.EOF = False
                 If LetterFormat = 0 Then
-                    If pmsProcessStatus(prg, "") = True Then Exit Sub
+                    If pmsProcessStatus(prg, "") = True Then
+                        s.Close()
+                        pmsCloseProcess(prg)
+                        cn.Close()
+                        Exit Sub
+                    End If
                 End If
 
                 i = 0
