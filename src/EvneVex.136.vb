@@ -59,11 +59,13 @@ Partial Public Class EvneVex
 			Rs1.Close()
 			' A dialog result of 5 cancels the report before anything is recorded.
 			If Sk_CallDateDialog(constring, 0) = 5 Then
+				cn.Close()
 				Exit Function
 			End If
 		Else
 			If Not IsDate(cdt1) Or cdt1 = "12:00:00 AM" Or Not IsDate(cdt2) Or cdt2 = "12:00:00 AM" Then
 				If Sk_CallDateDialog(constring, 0) = 5 Then
+					cn.Close()
 					Exit Function
 				End If
 			End If
@@ -74,9 +76,11 @@ Partial Public Class EvneVex
 		cddt1 = cdt1
 		cddt2 = cdt2
 		If Not IsDate(cdt1) Then
+			cn.Close()
 			Exit Function
 		End If
 		If Not IsDate(cdt2) Then
+			cn.Close()
 			Exit Function
 		End If
 		msg = "|SL|District Wise, MSR Wise "
@@ -89,8 +93,10 @@ Partial Public Class EvneVex
 		Dim HqtrCounter As Integer
 		' Rejecting the type dialog skips everything below, so the function returns Nothing.
 		If SK_FrmCusparty.cbCheckReject.Checked = True Then
+			cn.Close()
 		Else
 			If SK_FrmCusparty.MSHFlexGrid1.Rows = -1 Then
+				cn.Close()
 				Exit Function
 			End If
 			' Row 1 is the District Wise choice and row 2 is MSR Wise, in the order given in msg.
@@ -108,14 +114,17 @@ Partial Public Class EvneVex
 			CusPartyTitle = "Select HQtr / MSR Wise Report"
 			Sk_LoadCusparty(CusPartyMsg, 0, Header, GridWidthStr, CusPartyHqtr, 1, cn, 0, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, CusPartyTitle, "", "", False)
 			If SK_FrmCusparty.cbCheckReject.Checked = True Then
+				cn.Close()
 				Exit Function
 			End If
 			If SK_FrmCusparty.MSHFlexGrid1.Rows = -1 Then
+				cn.Close()
 				Exit Function
 			End If
 			HqtrCounter = 0
 			' A single row is only the header, so there is nothing to choose.
 			If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+				cn.Close()
 				Exit Function
 			End If
 			
