@@ -266,7 +266,11 @@ Partial Public Class EvneVex
                      If Val(rt) = 1 Then
                         Lo = pmsSetProcess("Please Wait !!! Preparing Report.....", rst3)
                      Else
-                        If pmsProcessStatus(Lo, "") Then Exit Sub
+                        If pmsProcessStatus(Lo, "") Then
+                           pmsCloseProcess(Lo)
+                           conn1.Close()
+                           Exit Sub
+                        End If
                      End If
 
                      mtbl = "Gathering Information....."
@@ -313,6 +317,7 @@ Partial Public Class EvneVex
                      ' Single quotes in the invoice number are doubled so the string literal stays
                      ' intact.
                      sql0 = "select * from sale where invno='" & Replace(invno, "'", "''") & "'"
+                     If rstp_sale.State = 1 Then rstp_sale.Close()
                      rstp_sale = Nothing
                      rstp_sale = New ADODB.Recordset
                      rstp_sale.Open(sql0, conn1, ADODB.CursorTypeEnum.adOpenStatic)
