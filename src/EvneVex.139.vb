@@ -166,9 +166,10 @@ Partial Public Class EvneVex
                                 i3 = SK_ModGlobal.pmsSetProcess("Please Wait !!! Preparing Report.....", V)
                             Else
                                 ' When pmsProcessStatus returns True, Exit Sub leaves the grid
-                                ' partly filled. It also skips pmsCloseProcess, WriteUserlog and
-                                ' cn.Close further down.
+                                ' partly filled. It also skips WriteUserlog further down.
                                 If SK_ModGlobal.pmsProcessStatus(i3, "") = True Then
+                                    SK_ModGlobal.pmsCloseProcess(i3)
+                                    cn.Close()
                                     Exit Sub
                                 End If
                             End If
@@ -318,6 +319,8 @@ Partial Public Class EvneVex
                                 i3 = SK_ModGlobal.pmsSetProcess("Please Wait !!! Preparing Report.....", V)
                             Else
                                 If SK_ModGlobal.pmsProcessStatus(i3, "") = True Then
+                                    SK_ModGlobal.pmsCloseProcess(i3)
+                                    cn.Close()
                                     Exit Sub
                                 End If
                             End If
@@ -412,6 +415,10 @@ Partial Public Class EvneVex
                     k3 = 0
                     k4 = 0
                     s_tk = 0
+                    itm1 = 0
+                    itm2 = 0
+                    itm3 = 0
+                    s = 0
                     .MSHFlexGrid1.row = j
                     .MSHFlexGrid1.col = 2
                     .MSHFlexGrid1.cellfontbold = True
@@ -427,6 +434,8 @@ Partial Public Class EvneVex
                             i3 = SK_ModGlobal.pmsSetProcess("Please Wait !!! Preparing Report.....", V)
                         Else
                             If SK_ModGlobal.pmsProcessStatus(i3, "") = True Then
+                                SK_ModGlobal.pmsCloseProcess(i3)
+                                cn.Close()
                                 Exit Sub
                             End If
                         End If
