@@ -44,11 +44,13 @@ Partial Public Class EvneVex
             pcrs.Close()
             ' A dialog result of 5 ends the function with no report and nothing recorded.
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                pcds.Close()
                 Exit Function
             End If
         Else
             If IsDate(cdt1) = False Or cdt1 = "12:00:00 AM" Or IsDate(cdt2) = False Or cdt2 = "12:00:00 AM" Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    pcds.Close()
                     Exit Function
                 End If
             End If
@@ -97,11 +99,15 @@ Partial Public Class EvneVex
 
         ' A ticked reject box ends the run here, before the choices are read.
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            SK_FrmCusparty.Close()
+            pcds.Close()
             Exit Function
         End If
 
         ' Only the header row means there are no salesmen to choose from.
         If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then
+            SK_FrmCusparty.Close()
+            pcds.Close()
             Exit Function
         End If
 
@@ -283,6 +289,8 @@ Partial Public Class EvneVex
             Next
             ' A cancel in the party picker ends the run before anything is recorded or shown.
             If SK_FrmCusparty.cbCheckReject.Checked = True Then
+                SK_FrmCusparty.Close()
+                pcds.Close()
                 Exit Function
             End If
         End If
