@@ -43,11 +43,13 @@ Partial Public Class EvneVex
             rscheck.Close()
             ' A dialog return of 5 ends the report with no output.
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                cnn.Close()
                 Exit Function
             End If
         Else
             If IsDate(cdt1) = False Or cdt1 = "12:00:00 AM" Or IsDate(cdt2) = False Or cdt2 = "12:00:00 AM" Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    cnn.Close()
                     Exit Function
                 End If
             End If
@@ -68,11 +70,13 @@ Partial Public Class EvneVex
 
         ' A ticked reject box means the user backed out of the picker.
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            cnn.Close()
             Exit Function
         End If
         cntcusparty = 0
         ' A single row is only the header, so there is no salesman to choose.
         If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+            cnn.Close()
             Exit Function
         End If
         ' Column 1 holds the tick flag and column 3 the code; ticked codes are joined by commas.
