@@ -51,7 +51,7 @@ Partial Public Class EvneVex
         ' forward-only cursor would report -1.
         rs.Open(cmdTarget, , ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockPessimistic)
         subt = rs.RecordCount
-        While Not rs.EOF
+        While rs.State = ADODB.ObjectStateEnum.adStateOpen AndAlso Not rs.EOF
             sl = rs.AbsolutePosition
             REC = sl : STR2 = "SalesMan Wise Target Detail From : " & Format(cdt1, "dd/MM/yy") & " To " & Format(cdt2, "dd/MM/yy")
             ' The first record opens the progress window and later records poll it. A true status
@@ -59,7 +59,10 @@ Partial Public Class EvneVex
             If Val(REC) = 1 Then
                 PROCID = pmsSetProcess("Please Wait !!! Preparing Report.....", STR2)
             Else
-                If pmsProcessStatus(PROCID, "") Then Exit Sub
+                If pmsProcessStatus(PROCID, "") Then
+                    rs.Close() : conrptuni.Close() : Call pmsCloseProcess(PROCID)
+                    Exit Sub
+                End If
             End If
             STR1 = "Gathering Information....."
 
