@@ -46,10 +46,10 @@ Partial Public Class EvneVex
             End If
             br.Close()
             ' A dialog result of 5 ends without running the report.
-            If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+            If Sk_CallDateDialog(constring, 0) = 5 Then Data1.Close() : Exit Function
         Else
             If Not IsDate(cdt1) Or cdt1 = "12:00:00 AM" Or (Not IsDate(cdt2) Or cdt2 = "12:00:00 AM") Then
-                If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+                If Sk_CallDateDialog(constring, 0) = 5 Then Data1.Close() : Exit Function
             End If
         End If
 
@@ -69,6 +69,7 @@ Partial Public Class EvneVex
         str7 = "|SL|DATE WISE DETAIL, DATE WISE SUMMARY"
         Call Sk_LoadCusparty(str6, 1, str5, str4, str3, 1, Data1, 0, "", "", str2, 0, str1, str, tpstr1, 1, Data1, str7, 1, str5, str4, str3, 2, Data1, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, "Select The Range", "", "", False)
         If SK_FrmCusparty.cbCheckReject.Checked Then
+            Data1.Close()
             Exit Function
         End If
         ' Both sale types checked, or neither, gives ReportType 3; only SALE gives 1 and only
@@ -85,7 +86,7 @@ Partial Public Class EvneVex
         NoofCheck = 0
         ' A grid with only its header row has no companies, so no report runs and nothing is
         ' pushed.
-        If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then Exit Function
+        If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then Data1.Close() : Exit Function
         For c = 1 To SK_FrmCusparty.MSHFlexGrid2.Rows - 1
             ' partyStr joins the codes from column 3 with commas, so codes A1 and B2 give "A1,B2".
             If SK_FrmCusparty.MSHFlexGrid2.get_TextMatrix(c, 1) = 1 Then
