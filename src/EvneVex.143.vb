@@ -62,11 +62,13 @@ Partial Public Class EvneVex
             ' A return of 5 from the date dialog ends the report before anything is pushed on the
             ' display stack.
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                cn.Close()
                 Exit Function
             End If
         Else
             If (IsDate(cdt1) = False) Or (cdt1 = "12:00:00 AM") Or (IsDate(cdt2) = False) Or (cdt2 = "12:00:00 AM") Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    cn.Close()
                     Exit Function
                 End If
             End If
@@ -103,6 +105,7 @@ Partial Public Class EvneVex
         Dim K As Object
         ' A rejected picker ends the function without running the report or touching the stack.
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            cn.Close()
             Exit Function
         End If
 
