@@ -223,7 +223,7 @@ Partial Public Class EvneVex
                         If rs1.State = 1 Then rs1.Close()
                         rs1 = Nothing
                     End If
-                    .MSHFlexGrid1.set_TextMatrix(J1, 7, Val(guru).ToString, "#######0.00")
+                    .MSHFlexGrid1.set_TextMatrix(J1, 7, guru)
                     guru = ""
 
                     Qty2 = Qty2 + UsedCnt
@@ -263,7 +263,6 @@ Partial Public Class EvneVex
                     .MSHFlexGrid1.cellfontbold = True
                     .MSHFlexGrid1.set_TextMatrix(J1, 6, Format$(Val(snoc), "######0.00"))
 
-                    TotalRec = TotalRec + 1
                 End If
 
                 If totrec > 0 Then
