@@ -48,11 +48,11 @@ Partial Public Class EvneVex
 
             End If
             Rst.Close()
-            If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+            If Sk_CallDateDialog(constring, 0) = 5 Then CN.Close() : Exit Function
 
         Else
             If IsDate(cdt1) = False Or cdt1 = "12:00:00 AM" Or IsDate(cdt2) = False Or cdt2 = "12:00:00 AM" Then
-                If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+                If Sk_CallDateDialog(constring, 0) = 5 Then CN.Close() : Exit Function
             End If
         End If
 
@@ -113,7 +113,7 @@ Partial Public Class EvneVex
         Call SK_LoadCusparty(sqlSTR5, 1, sqlSTR10, sqlSTR6, sqlSTR7, 1, CN, 0, "COMM % ON TOTAL AMT", "", sqlSTR9, 1, f1, sqlSTR12, sqlSTR13, 2, CN, sqlSTR11, 1, expr14, valfld, valfld13, 2, CN, "|SL|ON SALE, ON COLLECTION", 1, "SELECT TYPE", valfld, valfld12, 2, CN, "", 0, 0, 0, 0, 0, 0, 0, False, mstr)
 
         ' Rejecting any dialog pass ends the method with no stack entry and no report.
-        If SK_FrmCusparty.cbCheckReject.Checked = True Then Exit Function
+        If SK_FrmCusparty.cbCheckReject.Checked = True Then CN.Close() : Exit Function
 
         Dim x As Object
         Dim cntval As Integer
@@ -274,11 +274,11 @@ Partial Public Class EvneVex
         ' groups that have commission rows in grid 3. Text1 now holds the TDS deduction
         ' percentage.
         Call SK_LoadCusparty(Str_1, 0, sqlSTR10, "3000,1000", "1,1", 1, CN, 0, "TDS DEDUCTION %", "", Str_2, 0, f1, "3000,1000", "1,1", 1, CN, sqlSTR13, 0, sqlSTR4, valfld12, sqlSTR7, 1, CN, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, mstr)
-        If SK_FrmCusparty.cbCheckReject.Checked = True Then Exit Function
+        If SK_FrmCusparty.cbCheckReject.Checked = True Then CN.Close() : Exit Function
         cntval = 0
         ' A grid with one row has only its header. With nothing to choose from, the method ends
         ' without a report.
-        If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then Exit Function
+        If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then CN.Close() : Exit Function
         ' Only ticked rows (column 1 = 1) are collected. If none is ticked, the loop that follows
         ' takes every row. Names are single-quoted with embedded quotes doubled, while codes from
         ' column 3 are joined bare. For example, ticked names O'Neil and Ray with codes 12 and 15
@@ -315,7 +315,7 @@ Partial Public Class EvneVex
             Next x
         End If
         cntval = 0
-        If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then Exit Function
+        If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then CN.Close() : Exit Function
 
         For x = 1 To SK_FrmCusparty.MSHFlexGrid2.Rows - 1
             If SK_FrmCusparty.MSHFlexGrid2.TextMatrix(x, 1) = 1 Then
@@ -340,7 +340,7 @@ Partial Public Class EvneVex
         End If
         cntval = 0
         ' Grid 3 contributes group numbers from column 3, unquoted, to appCode2.
-        If SK_FrmCusparty.MSHFlexGrid3.Rows = 1 Then Exit Function
+        If SK_FrmCusparty.MSHFlexGrid3.Rows = 1 Then CN.Close() : Exit Function
 
         For x = 1 To SK_FrmCusparty.MSHFlexGrid3.Rows - 1
             If SK_FrmCusparty.MSHFlexGrid3.TextMatrix(x, 1) = 1 Then
@@ -363,7 +363,7 @@ Partial Public Class EvneVex
                 cntall = cntall + 1
             Next x
         End If
-        If appCode = "" Then Exit Function
+        If appCode = "" Then CN.Close() : Exit Function
         ' This is stored as a string. Non-numeric text becomes "0".
         appCode3 = Val(SK_FrmCusparty.Text1.Text)
         SK_FrmCusparty.MSHFlexGrid1.Clear()
@@ -379,12 +379,12 @@ Partial Public Class EvneVex
                     ' The party names in appCode1 are turned into codes by the subquery. The
                     ' salesman codes in appCode8 are matched on the detail lines because
                     ' salespersonshow is 2.
-                    Sql_Str = "SELECT sale.invno As INVNO FROM (salE LEFT JOIN SALEDETAIL ON SALEDETAIL.INVNO=SALE.INVNO) WHERE sale.pcode IN(SELECT PARTY.PCODE FROM PARTY WHERE party.pNAME IN(" & appCode1 & ")) AND SALE.INVDATE between # " & cdt67 & "# and # " & cdt77 & "# AND saleDETAIL.salespersonNO IN (" & appCode8 & ") ORDER BY SALE.INVNO"
+                    Sql_Str = "SELECT DISTINCT sale.invno As INVNO FROM (salE LEFT JOIN SALEDETAIL ON SALEDETAIL.INVNO=SALE.INVNO) WHERE sale.pcode IN(SELECT PARTY.PCODE FROM PARTY WHERE party.pNAME IN(" & appCode1 & ")) AND SALE.INVDATE between # " & cdt67 & "# and # " & cdt77 & "# AND saleDETAIL.salespersonNO IN (" & appCode8 & ") ORDER BY SALE.INVNO"
 
                 Else
                     If abc1 = 2 Then
 
-                        Sql_Str = "SELECT transferout.invno AS INVNO FROM (TRANSFEROUT LEFT JOIN TRANSFEROUTDETAIL ON TRANSFEROUTDETAIL.INVNO=TRANSFEROUT.INVNO) WHERE TRANSFEROUT.pcode IN(SELECT PARTY.PCODE FROM PARTY WHERE party.pNAME IN(" & appCode1 & ")) AND TRANSFEROUT.INVDATE between # " & cdt67 & "# and # " & cdt77 & "# AND TRANSFEROUTDETAIL.salespersonNO IN (" & appCode8 & ") ORDER BY TRANSFEROUT.INVNO"
+                        Sql_Str = "SELECT DISTINCT transferout.invno AS INVNO FROM (TRANSFEROUT LEFT JOIN TRANSFEROUTDETAIL ON TRANSFEROUTDETAIL.INVNO=TRANSFEROUT.INVNO) WHERE TRANSFEROUT.pcode IN(SELECT PARTY.PCODE FROM PARTY WHERE party.pNAME IN(" & appCode1 & ")) AND TRANSFEROUT.INVDATE between # " & cdt67 & "# and # " & cdt77 & "# AND TRANSFEROUTDETAIL.salespersonNO IN (" & appCode8 & ") ORDER BY TRANSFEROUT.INVNO"
                     Else
                         Sql_Str = "SELECT sale.invno As INVNO FROM (salE LEFT JOIN SALEDETAIL ON SALEDETAIL.INVNO=SALE.INVNO) WHERE sale.pcode IN(SELECT PARTY.PCODE FROM PARTY WHERE party.pNAME IN(" & appCode1 & ")) AND SALE.INVDATE between # " & cdt67 & "# and # " & cdt77 & "# AND saleDETAIL.salespersonNO IN (" & appCode8 & ")  UNION SELECT transferout.invno AS INVNO FROM (TRANSFEROUT LEFT JOIN TRANSFEROUTDETAIL ON TRANSFEROUTDETAIL.INVNO=TRANSFEROUT.INVNO) WHERE TRANSFEROUT.pcode IN(SELECT PARTY.PCODE FROM PARTY WHERE party.pNAME IN(" & appCode1 & ")) AND TRANSFEROUT.INVDATE between # " & cdt67 & "# and # " & cdt77 & "# AND TRANSFEROUTDETAIL.salespersonNO IN (" & appCode8 & ") ORDER BY INVNO"
                     End If
@@ -425,9 +425,9 @@ Partial Public Class EvneVex
         ' The third pass picks bills from the invoice numbers found above. Column 2 holds each
         ' bill number.
         Call SK_LoadCusparty(Sql_Str, 0, "SELECT BILL NO", "3000", "1", 1, CN, 0, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, mstr)
-        If SK_FrmCusparty.cbCheckReject.Checked = True Then Exit Function
+        If SK_FrmCusparty.cbCheckReject.Checked = True Then CN.Close() : Exit Function
         cntval = 0
-        If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then Exit Function
+        If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then CN.Close() : Exit Function
         For x = 1 To SK_FrmCusparty.MSHFlexGrid1.Rows - 1
             If SK_FrmCusparty.MSHFlexGrid1.TextMatrix(x, 1) = 1 Then
                 If appCode10 = "" Then
