@@ -111,6 +111,7 @@ Partial Public Class EvneVex
 
             ' A dialog result of 5 ends the method before any picker is shown.
             If (SK_ModGlobal.Sk_CallDateDialog(constring, 0)) = 5 Then
+                bk.Close()
                 Exit Function
             End If
 
@@ -120,6 +121,7 @@ Partial Public Class EvneVex
             ' only when a bound is unset.
             If Not (IsDate(cdt1)) Or cdt1 = "12:00:00 AM" Or Not (IsDate(cdt2)) Or cdt2 = "12:00:00 AM" Then
                 If (SK_ModGlobal.Sk_CallDateDialog(constring, 0)) = 5 Then
+                    bk.Close()
                     Exit Function
                 End If
             End If
@@ -166,6 +168,7 @@ Partial Public Class EvneVex
         SK_ModCusparty.Sk_LoadCusparty(PartyStr, 1, PartyrefbyTmpStr, Agrp, Smancom, 1, bk, 0, "COMM % ON SALE TOTAL", "", SmancomStr, 1, PartyReferByStr, SmancomAGrp, SmancomASmancom, 2, bk, PartyCommStr, 1, CommTypeRefBy, CommTypeAGrp, GroupwiseStr, 2, bk, InvoiceModeStr, 1, SmancomStrRefByTmp, CommBaseAGrp, CommTypeASel, 2, bk, "", 0, 0, 0, 0, 0, 0, 0, False, CaptionStr, "", "", False)
 
         If (SK_ModCusparty.SK_FrmCusparty.cbCheckReject.Checked = True) Then
+            bk.Close()
             Exit Function
         End If
 
@@ -197,6 +200,11 @@ Partial Public Class EvneVex
             CStr21 = "SALESMAN COMMISSION"
         ElseIf SK_ModCusparty.SK_FrmCusparty.MSHFlexGrid3.get_TextMatrix(2, 1) = 1 Then
             CStr21 = "PARTY COMMISSION"
+        End If
+
+        If CStr21 = "" Then
+            bk.Close()
+            Exit Function
         End If
 
         'CheckLI = 0 means percentage applied on sale total
@@ -254,7 +262,7 @@ Partial Public Class EvneVex
 
                         ' Blank Ref By gets the first six characters of the account name, so
                         ' "ABCDEFGH" becomes "ABCDEF".
-                        SqlStr = "update party set prefby=mid(party.pname,1,6) where party.accounttype=2 and (prefby =null or prefby='')"
+                        SqlStr = "update party set prefby=mid(party.pname,1,6) where party.accounttype=2 and (prefby is null or prefby='')"
                         bk.Execute(SqlStr, ER1)
                         XllDel = ""
                         XllDel = "Ref By Field is updated successfuly with" + Chr(13) + "first six characters of company name" + Chr(13) + "If further changes needed in Ref By field," + Chr(13) + "plz change from account master."
@@ -287,7 +295,7 @@ Partial Public Class EvneVex
                     Da1 = Nothing
                     Da1 = New ADODB.Recordset
                     Da1.Open(SqlStr, bk, ADODB.CursorTypeEnum.adOpenStatic)
-                    SqlStr = "update party set prefby=mid(party.pname,1,6) where party.accounttype=2 and (prefby =null or prefby='')"
+                    SqlStr = "update party set prefby=mid(party.pname,1,6) where party.accounttype=2 and (prefby is null or prefby='')"
                     bk.Execute(SqlStr, ER1)
                     XllDel = ""
                     XllDel = "Ref By Field is updated successfuly." + Chr(13) + "If further changes needed in Ref By field," + Chr(13) + "plz change from account master."
@@ -399,6 +407,7 @@ Partial Public Class EvneVex
 
         SK_ModCusparty.Sk_LoadCusparty(SalesmanListStr, 0, PartyrefbyTmpStr, "3000,1000", "1,1", 1, bk, 0, "TDS DEDUCTION %", "", PartyListStr, 0, PartyReferByStr, "3000,1000", "1,1", 1, bk, InvoiceModeStr, 0, SmancomStrRefByTmp, CommBaseAGrp, CommTypeASel, 1, bk, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, CaptionStr, "", "", False)
         If (SK_ModCusparty.SK_FrmCusparty.cbCheckReject.Checked = True) Then
+            bk.Close()
             Exit Function
         End If
 
@@ -406,6 +415,7 @@ Partial Public Class EvneVex
 
         ' Rows = 1 means only the header row is present, so there is nothing to choose from.
         If SK_ModCusparty.SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+            bk.Close()
             Exit Function
         End If
 
@@ -458,6 +468,7 @@ Partial Public Class EvneVex
         cntr = 0
 
         If SK_ModCusparty.SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then
+            bk.Close()
             Exit Function
         End If
 
@@ -495,6 +506,7 @@ Partial Public Class EvneVex
         cntr = 0
 
         If SK_ModCusparty.SK_FrmCusparty.MSHFlexGrid3.Rows = 1 Then
+            bk.Close()
             Exit Function
         End If
 
@@ -527,6 +539,7 @@ Partial Public Class EvneVex
         End If
 
         If XStr1 = "" Then
+            bk.Close()
             Exit Function
         End If
 
@@ -547,7 +560,7 @@ Partial Public Class EvneVex
                 If InvSroNo = 1 Then
                     ' Bills with no series sort as series 'A', and then by CSNO and invoice
                     ' number.
-                    SqlStr = "SELECT sale.invno As INVNO,sale.CSNO,sale.seriesname " + "FROM (salE LEFT JOIN SALEDETAIL ON SALEDETAIL.INVNO=SALE.INVNO)" + "left join party on sale.pcode=party.pcode " + "WHERE party.pNAME IN(" + XStr + ") AND SALE.INVDATE between # " + strO + "# and # " + strO1 + "# AND saleDETAIL.salespersonNO IN (" + XStr11 + ") ORDER BY iif(seriesname<>null and seriesname<>'',seriesname,'A' ),sale.CSNO,SALE.INVNO"
+                    SqlStr = "SELECT sale.invno As INVNO,sale.CSNO,sale.seriesname " + "FROM (salE LEFT JOIN SALEDETAIL ON SALEDETAIL.INVNO=SALE.INVNO)" + "left join party on sale.pcode=party.pcode " + "WHERE party.pNAME IN(" + XStr + ") AND SALE.INVDATE between # " + strO + "# and # " + strO1 + "# AND saleDETAIL.salespersonNO IN (" + XStr11 + ") ORDER BY iif(seriesname is not null and seriesname<>'',seriesname,'A' ),sale.CSNO,SALE.INVNO"
 
                 ElseIf InvSroNo = 2 Then
                     ' Transfers out have no series column, so an empty SERIESNAME keeps the
@@ -562,7 +575,7 @@ Partial Public Class EvneVex
             Else
 
                 If InvSroNo = 1 Then
-                    SqlStr = "SELECT sale.invno As INVNO,sale.CSNO,sale.seriesname " + "FROM salE left join party on sale.pcode=party.pcode " + "WHERE party.pNAME IN(" + XStr + ") AND SALE.INVDATE between # " + strO + "# and # " + strO1 + "# AND sale.salespersonNO IN (" + XStr11 + ") ORDER BY iif(seriesname<>null and seriesname<>'',seriesname,'A' ),sale.CSNO,SALE.INVNO"
+                    SqlStr = "SELECT sale.invno As INVNO,sale.CSNO,sale.seriesname " + "FROM salE left join party on sale.pcode=party.pcode " + "WHERE party.pNAME IN(" + XStr + ") AND SALE.INVDATE between # " + strO + "# and # " + strO1 + "# AND sale.salespersonNO IN (" + XStr11 + ") ORDER BY iif(seriesname is not null and seriesname<>'',seriesname,'A' ),sale.CSNO,SALE.INVNO"
 
                 ElseIf InvSroNo = 2 Then
                     SqlStr = "SELECT transferout.invno AS INVNO,transferout.CSNO,'' as SERIESNAME " + "FROM TRANSFEROUT left join party on TRANSFEROUT.pcode=party.pcode " + "WHERE party.pNAME IN(" + XStr + ") AND TRANSFEROUT.INVDATE between # " + strO + "# and # " + strO1 + "# AND TRANSFEROUT.salespersonNO IN (" + XStr11 + ") ORDER BY TRANSFEROUT.CSNO,INVNO"
@@ -578,7 +591,7 @@ Partial Public Class EvneVex
         Else
 
             If InvSroNo = 1 Then
-                SqlStr = "SELECT sale.invno As INVNO,sale.CSNO,sale.seriesname " + "FROM salE left join party on sale.pcode=party.pcode " + "WHERE party.pNAME IN(" + XStr + ") AND SALE.INVDATE between # " + strO + "# and # " + strO1 + "# AND sale.PCODE IN (" + XStr11 + ") ORDER BY iif(seriesname<>null and seriesname<>'',seriesname,'A' ),sale.CSNO,INVNO"
+                SqlStr = "SELECT sale.invno As INVNO,sale.CSNO,sale.seriesname " + "FROM salE left join party on sale.pcode=party.pcode " + "WHERE party.pNAME IN(" + XStr + ") AND SALE.INVDATE between # " + strO + "# and # " + strO1 + "# AND sale.PCODE IN (" + XStr11 + ") ORDER BY iif(seriesname is not null and seriesname<>'',seriesname,'A' ),sale.CSNO,INVNO"
 
             ElseIf InvSroNo = 2 Then
                 SqlStr = "SELECT transferout.invno AS INVNO,transferout.CSNO,'' as SERIESNAME " + "FROM TRANSFEROUT left join party on TRANSFEROUT.pcode=party.pcode " + "WHERE party.pNAME IN(" + XStr + ") AND TRANSFEROUT.INVDATE between # " + strO + "# and # " + strO1 + "# AND TRANSFEROUT.PCODE IN (" + XStr11 + ") ORDER BY TRANSFEROUT.CSNO,INVNO"
@@ -597,11 +610,13 @@ Partial Public Class EvneVex
         SK_ModCusparty.Sk_LoadCusparty(SqlStr, 0, "SELECT BILL NO", "3000", "1", 1, bk, 0, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, CaptionStr, "", "", False)
 
         If (SK_ModCusparty.SK_FrmCusparty.cbCheckReject.Checked = True) Then
+            bk.Close()
             Exit Function
         End If
         cntr = 0
 
         If SK_ModCusparty.SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+            bk.Close()
             Exit Function
         End If
 
@@ -678,7 +693,7 @@ Partial Public Class EvneVex
         retval11.Clear()
         retval11.Add("1", DispStack)
         retval11.Add("2", DispRecord)
-        ' The connection is closed only on this successful path.
+        ' The connection is closed here on the successful path, and before each early exit.
         bk.Close()
 
         Return retval11
