@@ -285,7 +285,7 @@ Partial Public Class EvneVex
         q209 = "3000"
         q308 = "1"
         SK_PassLine = "Select Invoice Type Report "
-        Sk_LoadCusparty(Query1, 1, q106, q206, q306, 1, conn, 0, "COMM % ON SALE TOTAL", "", Query2, 1, q170, q207, q307, 2, conn, Query3, 1, q108, q208, q380, 2, conn, Query4, 1, q109, q209, q308, 2, conn, "", 0, 0, 0, 0, 0, 0, 0, False, SK_PassLine, "", "", False)
+        Sk_LoadCusparty(Query1, 1, q106, q206, q306, 1, conn, 0, "COMM % ON SALE TOTAL", "", Query2, 1, q107, q207, q307, 2, conn, Query3, 1, q108, q208, q308, 2, conn, Query4, 1, q109, q209, q308, 2, conn, "", 0, 0, 0, 0, 0, 0, 0, False, SK_PassLine, "", "", False)
 
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
         Else
@@ -370,7 +370,7 @@ Partial Public Class EvneVex
                                 rsTemp.Open(SQL, conn, ADODB.CursorTypeEnum.adOpenStatic)
                                 ' Fills empty Ref By with the first six characters of the account
                                 ' name, so "ABCDEFGH" becomes "ABCDEF".
-                                SQL = "update party set prefby=mid(party.pname,1,6) where party.accounttype=2 and (prefby =null or prefby='')"
+                                SQL = "update party set prefby=mid(party.pname,1,6) where party.accounttype=2 and (prefby is null or prefby='')"
                                 conn.Execute(SQL, RecUpdate)
                                 msgText = ""
                                 msgText = "Ref By Field is updated successfuly with" & vbCr & "first six characters of company name" & vbCr & "If further changes needed in Ref By field," & vbCr & "plz change from account master."
@@ -391,7 +391,7 @@ Partial Public Class EvneVex
                             rsTemp = Nothing
                             rsTemp = New ADODB.Recordset
                             rsTemp.Open(SQL, conn, ADODB.CursorTypeEnum.adOpenStatic)
-                            SQL = "update party set prefby=mid(party.pname,1,6) where party.accounttype=2 and (prefby =null or prefby='')"
+                            SQL = "update party set prefby=mid(party.pname,1,6) where party.accounttype=2 and (prefby is null or prefby='')"
                             conn.Execute(SQL, RecUpdate)
                             msgText = ""
                             msgText = "Ref By Field is updated successfuly." & vbCr & "If further changes needed in Ref By field," & vbCr & "plz change from account master."
@@ -441,7 +441,7 @@ Partial Public Class EvneVex
                                     rsTemp = Nothing
                                     rsTemp = New ADODB.Recordset
                                     rsTemp.Open(SQL, ConStrMul(i), ADODB.CursorTypeEnum.adOpenStatic)
-                                    SQL = "update party set prefby=mid(party.pname,1,6) where party.accounttype=2 and (prefby =null or prefby='')"
+                                    SQL = "update party set prefby=mid(party.pname,1,6) where party.accounttype=2 and (prefby is null or prefby='')"
                                     ConStrMul(i).Execute(SQL, RecUpdate)
                                     If msgShownOnce = False Then
                                         msgText = ""
@@ -465,7 +465,7 @@ Partial Public Class EvneVex
                                 rsTemp = Nothing
                                 rsTemp = New ADODB.Recordset
                                 rsTemp.Open(SQL, ConStrMul(i), ADODB.CursorTypeEnum.adOpenStatic)
-                                SQL = "update party set prefby=mid(party.pname,1,6) where party.accounttype=2 and (prefby =null or prefby='')"
+                                SQL = "update party set prefby=mid(party.pname,1,6) where party.accounttype=2 and (prefby is null or prefby='')"
                                 ConStrMul(i).Execute(SQL, RecUpdate)
                                 msgText = ""
                                 msgText = "Ref By Field is updated successfuly." & vbCr & "If further changes needed in Ref By field," & vbCr & "plz change from account master."
@@ -560,13 +560,21 @@ Partial Public Class EvneVex
             SK_PassLine = "Select SalesMan Party Wise Report"
             ' The first grid lists salesmen (or parties for party commission), the second lists
             ' parties, and the third lists commission groups. Text1 now holds the TDS percentage.
-            Sk_LoadCusparty(SalesQuery, 0, q106, "3000,1000", "1,1", 1, conn, 0, "TDS DEDUCTION %", "", PartyQuery, 0, q170, "3000,1000", "1,1", 1, conn, Query4, 0, q109, q209, q308, 1, conn, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, SK_PassLine, "", "", False)
+            Sk_LoadCusparty(SalesQuery, 0, q106, "3000,1000", "1,1", 1, conn, 0, "TDS DEDUCTION %", "", PartyQuery, 0, q107, "3000,1000", "1,1", 1, conn, Query4, 0, q109, q209, q308, 1, conn, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, SK_PassLine, "", "", False)
             If SK_FrmCusparty.cbCheckReject.Checked = True Then
+                conn.Close()
+                For i = LBound(ConStrMul) To UBound(ConStrMul)
+                    ConStrMul(i).Close()
+                Next
                 Exit Function
             End If
 
             RowSelCount = 0
             If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+                conn.Close()
+                For i = LBound(ConStrMul) To UBound(ConStrMul)
+                    ConStrMul(i).Close()
+                Next
                 Exit Function
             End If
             ' Ticked rows are collected. If none is ticked, every row is taken, so an empty choice
@@ -704,32 +712,32 @@ Partial Public Class EvneVex
                 If mygroup = "SALESMAN COMMISSION" Then
                     If SalesPersonShow = 2 Then
                         If SaleType = 1 Then
-                            SQL = "SELECT sale.invno As INVNO,sale.CSNO,sale.seriesname FROM (salE LEFT JOIN SALEDETAIL ON SALEDETAIL.INVNO=SALE.INVNO)left join party on sale.pcode=party.pcode WHERE party.pNAME IN(" & PartyNames & ") AND SALE.INVDATE between # " & strfrom & "# and # " & strto & "# AND saleDETAIL.salespersonNO IN (" & SalesmanCodes & ") ORDER BY iif(seriesname<>null and seriesname<>'',seriesname,'A' ),sale.CSNO,SALE.INVNO"
+                            SQL = "SELECT sale.invno As INVNO,sale.CSNO,sale.seriesname FROM (salE LEFT JOIN SALEDETAIL ON SALEDETAIL.INVNO=SALE.INVNO)left join party on sale.pcode=party.pcode WHERE party.pNAME IN(" & PartyNames & ") AND SALE.INVDATE between # " & strfrom & "# and # " & strto & "# AND saleDETAIL.salespersonNO IN (" & SalesmanCodes & ") ORDER BY iif(seriesname is not null and seriesname<>'',seriesname,'A' ),sale.CSNO,SALE.INVNO"
                         ElseIf SaleType = 2 Then
                             SQL = "SELECT transferout.invno AS INVNO,transferout.CSNO,'' as SERIESNAME FROM (TRANSFEROUT LEFT JOIN TRANSFEROUTDETAIL ON TRANSFEROUTDETAIL.INVNO=TRANSFEROUT.INVNO)left join party on TRANSFEROUT.pcode=party.pcode WHERE party.pNAME IN(" & PartyNames & ") AND TRANSFEROUT.INVDATE between # " & strfrom & "# and # " & strto & "# AND TRANSFEROUTDETAIL.salespersonNO IN (" & SalesmanCodes & ") ORDER BY TRANSFEROUT.CSNO,TRANSFEROUT.INVNO"
                         Else
                             ' With SaleType 3, sale rows are tagged 'A' and transfer-out rows 'B'.
                             ' Ordering on type lists all sales before transfers.
-                            SQL = "Select INVNO,CSNO,SERIESNAME,TYPE from(SELECT 'A' as type,sale.invno As INVNO,sale.CSNO,sale.seriesname FROM (salE LEFT JOIN SALEDETAIL ON SALEDETAIL.INVNO=SALE.INVNO)left join party on sale.pcode=party.pcode WHERE party.pNAME IN(" & PartyNames & ") AND SALE.INVDATE between # " & strfrom & "# and # " & strto & "# AND saleDETAIL.salespersonNO IN (" & SalesmanCodes & ")  ORDER BY iif(seriesname<>null and seriesname<>'',seriesname,'A' ),sale.CSNO,SALE.INVNO UNION SELECT 'B' as type,transferout.invno AS INVNO,transferout.CSNO,'' as SERIESNAME FROM (TRANSFEROUT LEFT JOIN TRANSFEROUTDETAIL ON TRANSFEROUTDETAIL.INVNO=TRANSFEROUT.INVNO)left join party on TRANSFEROUT.pcode=party.pcode WHERE party.pNAME IN(" & PartyNames & ") AND TRANSFEROUT.INVDATE between # " & strfrom & "# and # " & strto & "# AND TRANSFEROUTDETAIL.salespersonNO IN (" & SalesmanCodes & ")) ORDER BY type,seriesname,CSNO,INVNO"
+                            SQL = "Select INVNO,CSNO,SERIESNAME,TYPE from(SELECT 'A' as type,sale.invno As INVNO,sale.CSNO,sale.seriesname FROM (salE LEFT JOIN SALEDETAIL ON SALEDETAIL.INVNO=SALE.INVNO)left join party on sale.pcode=party.pcode WHERE party.pNAME IN(" & PartyNames & ") AND SALE.INVDATE between # " & strfrom & "# and # " & strto & "# AND saleDETAIL.salespersonNO IN (" & SalesmanCodes & ")  ORDER BY iif(seriesname is not null and seriesname<>'',seriesname,'A' ),sale.CSNO,SALE.INVNO UNION SELECT 'B' as type,transferout.invno AS INVNO,transferout.CSNO,'' as SERIESNAME FROM (TRANSFEROUT LEFT JOIN TRANSFEROUTDETAIL ON TRANSFEROUTDETAIL.INVNO=TRANSFEROUT.INVNO)left join party on TRANSFEROUT.pcode=party.pcode WHERE party.pNAME IN(" & PartyNames & ") AND TRANSFEROUT.INVDATE between # " & strfrom & "# and # " & strto & "# AND TRANSFEROUTDETAIL.salespersonNO IN (" & SalesmanCodes & ")) ORDER BY type,seriesname,CSNO,INVNO"
                         End If
                     Else
                         If SaleType = 1 Then
-                            SQL = "SELECT sale.invno As INVNO,sale.CSNO,sale.seriesname FROM salE left join party on sale.pcode=party.pcode WHERE party.pNAME IN(" & PartyNames & ") AND SALE.INVDATE between # " & strfrom & "# and # " & strto & "# AND sale.salespersonNO IN (" & SalesmanCodes & ") ORDER BY iif(seriesname<>null and seriesname<>'',seriesname,'A' ),sale.CSNO,SALE.INVNO"
+                            SQL = "SELECT sale.invno As INVNO,sale.CSNO,sale.seriesname FROM salE left join party on sale.pcode=party.pcode WHERE party.pNAME IN(" & PartyNames & ") AND SALE.INVDATE between # " & strfrom & "# and # " & strto & "# AND sale.salespersonNO IN (" & SalesmanCodes & ") ORDER BY iif(seriesname is not null and seriesname<>'',seriesname,'A' ),sale.CSNO,SALE.INVNO"
                         ElseIf SaleType = 2 Then
                             SQL = "SELECT transferout.invno AS INVNO,transferout.CSNO,'' as SERIESNAME FROM TRANSFEROUT left join party on TRANSFEROUT.pcode=party.pcode WHERE party.pNAME IN(" & PartyNames & ") AND TRANSFEROUT.INVDATE between # " & strfrom & "# and # " & strto & "# AND TRANSFEROUT.salespersonNO IN (" & SalesmanCodes & ") ORDER BY TRANSFEROUT.CSNO,INVNO"
                         Else
-                            SQL = "Select INVNO,CSNO,SERIESNAME,TYPE from(SELECT 'A' as type,sale.invno As INVNO,sale.CSNO,sale.seriesname FROM salE left join party on sale.pcode=party.pcode WHERE party.pNAME IN(" & PartyNames & ") AND SALE.INVDATE between # " & strfrom & "# and # " & strto & "# AND sale.salespersonNO IN (" & SalesmanCodes & ") ORDER BY iif(seriesname<>null and seriesname<>'',seriesname,'A' ),sale.CSNO,SALE.INVNO UNION SELECT 'B' as type,transferout.invno AS INVNO,transferout.CSNO,'' as SERIESNAME FROM TRANSFEROUT left join party on TRANSFEROUT.pcode=party.pcode WHERE party.pNAME IN(" & PartyNames & ") AND TRANSFEROUT.INVDATE between # " & strfrom & "# and # " & strto & "# AND TRANSFEROUT.salespersonNO IN (" & SalesmanCodes & ")) ORDER BY type,seriesname,CSNO,INVNO"
+                            SQL = "Select INVNO,CSNO,SERIESNAME,TYPE from(SELECT 'A' as type,sale.invno As INVNO,sale.CSNO,sale.seriesname FROM salE left join party on sale.pcode=party.pcode WHERE party.pNAME IN(" & PartyNames & ") AND SALE.INVDATE between # " & strfrom & "# and # " & strto & "# AND sale.salespersonNO IN (" & SalesmanCodes & ") ORDER BY iif(seriesname is not null and seriesname<>'',seriesname,'A' ),sale.CSNO,SALE.INVNO UNION SELECT 'B' as type,transferout.invno AS INVNO,transferout.CSNO,'' as SERIESNAME FROM TRANSFEROUT left join party on TRANSFEROUT.pcode=party.pcode WHERE party.pNAME IN(" & PartyNames & ") AND TRANSFEROUT.INVDATE between # " & strfrom & "# and # " & strto & "# AND TRANSFEROUT.salespersonNO IN (" & SalesmanCodes & ")) ORDER BY type,seriesname,CSNO,INVNO"
                         End If
                     End If
                 Else
                     ' For party commission the first grid listed parties by Pcode, so
                     ' SalesmanCodes holds party codes here and filters on PCODE.
                     If SaleType = 1 Then
-                        SQL = "SELECT sale.invno As INVNO,sale.CSNO,sale.seriesname FROM salE left join party on sale.pcode=party.pcode WHERE party.pNAME IN(" & PartyNames & ") AND SALE.INVDATE between # " & strfrom & "# and # " & strto & "# AND sale.PCODE IN (" & SalesmanCodes & ") ORDER BY iif(seriesname<>null and seriesname<>'',seriesname,'A' ),sale.CSNO,INVNO"
+                        SQL = "SELECT sale.invno As INVNO,sale.CSNO,sale.seriesname FROM salE left join party on sale.pcode=party.pcode WHERE party.pNAME IN(" & PartyNames & ") AND SALE.INVDATE between # " & strfrom & "# and # " & strto & "# AND sale.PCODE IN (" & SalesmanCodes & ") ORDER BY iif(seriesname is not null and seriesname<>'',seriesname,'A' ),sale.CSNO,INVNO"
                     ElseIf SaleType = 2 Then
                         SQL = "SELECT transferout.invno AS INVNO,transferout.CSNO,'' as SERIESNAME FROM TRANSFEROUT left join party on TRANSFEROUT.pcode=party.pcode WHERE party.pNAME IN(" & PartyNames & ") AND TRANSFEROUT.INVDATE between # " & strfrom & "# and # " & strto & "# AND TRANSFEROUT.PCODE IN (" & SalesmanCodes & ") ORDER BY TRANSFEROUT.CSNO,INVNO"
                     Else
-                        SQL = "Select INVNO,CSNO,SERIESNAME,TYPE from(SELECT 'A' as type,sale.invno As INVNO,sale.CSNO,sale.seriesname FROM salE left join party on sale.pcode=party.pcode WHERE party.pNAME IN(" & PartyNames & ") AND SALE.INVDATE between # " & strfrom & "# and # " & strto & "# AND sale.PCODE IN (" & SalesmanCodes & ")  ORDER BY iif(seriesname<>null and seriesname<>'',seriesname,'A' ),sale.CSNO,SALE.INVNO UNION SELECT 'B' as type,transferout.invno AS INVNO,TRANSFEROUT.CSNO,'' as SERIESNAME FROM TRANSFEROUT left join party on TRANSFEROUT.pcode=party.pcode WHERE party.pNAME IN(" & PartyNames & ") AND TRANSFEROUT.INVDATE between # " & strfrom & "# and # " & strto & "# AND TRANSFEROUT.PCODE IN (" & SalesmanCodes & ")) ORDER BY type,seriesname,CSNO,INVNO"
+                        SQL = "Select INVNO,CSNO,SERIESNAME,TYPE from(SELECT 'A' as type,sale.invno As INVNO,sale.CSNO,sale.seriesname FROM salE left join party on sale.pcode=party.pcode WHERE party.pNAME IN(" & PartyNames & ") AND SALE.INVDATE between # " & strfrom & "# and # " & strto & "# AND sale.PCODE IN (" & SalesmanCodes & ")  ORDER BY iif(seriesname is not null and seriesname<>'',seriesname,'A' ),sale.CSNO,SALE.INVNO UNION SELECT 'B' as type,transferout.invno AS INVNO,TRANSFEROUT.CSNO,'' as SERIESNAME FROM TRANSFEROUT left join party on TRANSFEROUT.pcode=party.pcode WHERE party.pNAME IN(" & PartyNames & ") AND TRANSFEROUT.INVDATE between # " & strfrom & "# and # " & strto & "# AND TRANSFEROUT.PCODE IN (" & SalesmanCodes & ")) ORDER BY type,seriesname,CSNO,INVNO"
                     End If
                 End If
             Else
@@ -756,7 +764,7 @@ Partial Public Class EvneVex
                                 ADate22 = DateSerial(yy2, mm2, dd2)
                                 strto = Format(ADate22, "MM/dd/yyyy")
                                 Sk_YEARTITLE = Format(DteFrom(i), "MMM yy") & "-" & Format(DteTo(i), "MMM yy")
-                                Query1 = "SELECT sale.invno As INVNO,sale.CSNO,sale.seriesname FROM (salE LEFT JOIN SALEDETAIL ON SALEDETAIL.INVNO=SALE.INVNO)left join party on sale.pcode=party.pcode WHERE party.pNAME IN(" & PartyNames & ") AND SALE.INVDATE between # " & strfrom & "# and # " & strto & "# AND saleDETAIL.salespersonNO IN (" & SalesmanCodes & ") ORDER BY iif(seriesname<>null and seriesname<>'',seriesname,'A' ),sale.CSNO,SALE.INVNO"
+                                Query1 = "SELECT sale.invno As INVNO,sale.CSNO,sale.seriesname FROM (salE LEFT JOIN SALEDETAIL ON SALEDETAIL.INVNO=SALE.INVNO)left join party on sale.pcode=party.pcode WHERE party.pNAME IN(" & PartyNames & ") AND SALE.INVDATE between # " & strfrom & "# and # " & strto & "# AND saleDETAIL.salespersonNO IN (" & SalesmanCodes & ") ORDER BY iif(seriesname is not null and seriesname<>'',seriesname,'A' ),sale.CSNO,SALE.INVNO"
                                 rsTemp = Nothing
                                 rsTemp = New ADODB.Recordset
                                 ' Each year's query runs on that year's own connection, but the
@@ -777,7 +785,7 @@ Partial Public Class EvneVex
                             ' DISTINCT merges bill rows that repeat. They repeat when the detail
                             ' join returns one row per detail line, or when the same bill number
                             ' comes from more than one year.
-                            SQL = "select distinct  INVNO, CSNO,seriesname from(Select ProductName as INVNO,pno1 as CSNO,GroupName as seriesname from tempptr ORDER BY iif(GroupName<>null and GroupName<>'',GroupName,'A' ),pno1,ProductName) ORDER BY seriesname,csno,invno"
+                            SQL = "select distinct  INVNO, CSNO,seriesname from(Select ProductName as INVNO,pno1 as CSNO,GroupName as seriesname from tempptr ORDER BY iif(GroupName is not null and GroupName<>'',GroupName,'A' ),pno1,ProductName) ORDER BY seriesname,csno,invno"
                         ElseIf SaleType = 2 Then
                             SQL = ""
                             Query1 = ""
@@ -807,7 +815,7 @@ Partial Public Class EvneVex
                                     End If
                                 End If
                             Next
-                            SQL = "select distinct  INVNO, CSNO,seriesname from(Select ProductName as INVNO,pno1 as CSNO,GroupName as seriesname from tempptr ORDER BY iif(GroupName<>null and GroupName<>'',GroupName,'A' ),pno1,ProductName) ORDER BY seriesname,csno,invno"
+                            SQL = "select distinct  INVNO, CSNO,seriesname from(Select ProductName as INVNO,pno1 as CSNO,GroupName as seriesname from tempptr ORDER BY iif(GroupName is not null and GroupName<>'',GroupName,'A' ),pno1,ProductName) ORDER BY seriesname,csno,invno"
                         Else
                             SQL = ""
                             Query1 = ""
@@ -823,7 +831,7 @@ Partial Public Class EvneVex
                                 ADate22 = DateSerial(yy2, mm2, dd2)
                                 strto = Format(ADate22, "MM/dd/yyyy")
                                 Sk_YEARTITLE = Format(DteFrom(i), "MMM yy") & "-" & Format(DteTo(i), "MMM yy")
-                                Query1 = "Select INVNO,CSNO,SERIESNAME,TYPE from(SELECT 'A' as type,sale.invno As INVNO,sale.CSNO,sale.seriesname FROM (salE LEFT JOIN SALEDETAIL ON SALEDETAIL.INVNO=SALE.INVNO)left join party on sale.pcode=party.pcode WHERE party.pNAME IN(" & PartyNames & ") AND SALE.INVDATE between # " & strfrom & "# and # " & strto & "# AND saleDETAIL.salespersonNO IN (" & SalesmanCodes & ")  ORDER BY iif(seriesname<>null and seriesname<>'',seriesname,'A' ),sale.CSNO,SALE.INVNO UNION SELECT 'B' as type,transferout.invno AS INVNO,transferout.CSNO,'' as SERIESNAME FROM (TRANSFEROUT LEFT JOIN TRANSFEROUTDETAIL ON TRANSFEROUTDETAIL.INVNO=TRANSFEROUT.INVNO)left join party on TRANSFEROUT.pcode=party.pcode WHERE party.pNAME IN(" & PartyNames & ") AND TRANSFEROUT.INVDATE between # " & strfrom & "# and # " & strto & "# AND TRANSFEROUTDETAIL.salespersonNO IN (" & SalesmanCodes & ")) ORDER BY type,seriesname,CSNO,INVNO"
+                                Query1 = "Select INVNO,CSNO,SERIESNAME,TYPE from(SELECT 'A' as type,sale.invno As INVNO,sale.CSNO,sale.seriesname FROM (salE LEFT JOIN SALEDETAIL ON SALEDETAIL.INVNO=SALE.INVNO)left join party on sale.pcode=party.pcode WHERE party.pNAME IN(" & PartyNames & ") AND SALE.INVDATE between # " & strfrom & "# and # " & strto & "# AND saleDETAIL.salespersonNO IN (" & SalesmanCodes & ")  ORDER BY iif(seriesname is not null and seriesname<>'',seriesname,'A' ),sale.CSNO,SALE.INVNO UNION SELECT 'B' as type,transferout.invno AS INVNO,transferout.CSNO,'' as SERIESNAME FROM (TRANSFEROUT LEFT JOIN TRANSFEROUTDETAIL ON TRANSFEROUTDETAIL.INVNO=TRANSFEROUT.INVNO)left join party on TRANSFEROUT.pcode=party.pcode WHERE party.pNAME IN(" & PartyNames & ") AND TRANSFEROUT.INVDATE between # " & strfrom & "# and # " & strto & "# AND TRANSFEROUTDETAIL.salespersonNO IN (" & SalesmanCodes & ")) ORDER BY type,seriesname,CSNO,INVNO"
                                 rsTemp = Nothing
                                 rsTemp = New ADODB.Recordset
                                 rsTemp.Open(Query1, ConStrMul(i), ADODB.CursorTypeEnum.adOpenStatic)
@@ -839,7 +847,7 @@ Partial Public Class EvneVex
                                     End If
                                 End If
                             Next
-                            SQL = "select distinct INVNO, CSNO,seriesname,Type from(Select Companyname as Type,ProductName as INVNO,pno1 as CSNO,GroupName as seriesname from tempptr ORDER BY Companyname,iif(GroupName<>null and GroupName<>'',GroupName,'A' ),pno1,ProductName) ORDER BY type,seriesname,csno,invno"
+                            SQL = "select distinct INVNO, CSNO,seriesname,Type from(Select Companyname as Type,ProductName as INVNO,pno1 as CSNO,GroupName as seriesname from tempptr ORDER BY Companyname,iif(GroupName is not null and GroupName<>'',GroupName,'A' ),pno1,ProductName) ORDER BY type,seriesname,csno,invno"
                         End If
                     Else
                         If SaleType = 1 Then
@@ -857,7 +865,7 @@ Partial Public Class EvneVex
                                 ADate22 = DateSerial(yy2, mm2, dd2)
                                 strto = Format(ADate22, "MM/dd/yyyy")
                                 Sk_YEARTITLE = Format(DteFrom(i), "MMM yy") & "-" & Format(DteTo(i), "MMM yy")
-                                Query1 = "SELECT sale.invno As INVNO,sale.CSNO,sale.seriesname FROM salE left join party on sale.pcode=party.pcode WHERE party.pNAME IN(" & PartyNames & ") AND SALE.INVDATE between # " & strfrom & "# and # " & strto & "# AND sale.salespersonNO IN (" & SalesmanCodes & ") ORDER BY iif(seriesname<>null and seriesname<>'',seriesname,'A' ),sale.CSNO,SALE.INVNO"
+                                Query1 = "SELECT sale.invno As INVNO,sale.CSNO,sale.seriesname FROM salE left join party on sale.pcode=party.pcode WHERE party.pNAME IN(" & PartyNames & ") AND SALE.INVDATE between # " & strfrom & "# and # " & strto & "# AND sale.salespersonNO IN (" & SalesmanCodes & ") ORDER BY iif(seriesname is not null and seriesname<>'',seriesname,'A' ),sale.CSNO,SALE.INVNO"
                                 rsTemp = Nothing
                                 rsTemp = New ADODB.Recordset
                                 rsTemp.Open(Query1, ConStrMul(i), ADODB.CursorTypeEnum.adOpenStatic)
@@ -871,7 +879,7 @@ Partial Public Class EvneVex
                                     End If
                                 End If
                             Next
-                            SQL = "select distinct  INVNO, CSNO,seriesname from(Select ProductName as INVNO,pno1 as CSNO,GroupName as seriesname from tempptr ORDER BY iif(GroupName<>null and GroupName<>'',GroupName,'A' ),pno1,ProductName) ORDER BY seriesname,csno,invno"
+                            SQL = "select distinct  INVNO, CSNO,seriesname from(Select ProductName as INVNO,pno1 as CSNO,GroupName as seriesname from tempptr ORDER BY iif(GroupName is not null and GroupName<>'',GroupName,'A' ),pno1,ProductName) ORDER BY seriesname,csno,invno"
                         ElseIf SaleType = 2 Then
                             SQL = ""
                             Query1 = ""
@@ -901,7 +909,7 @@ Partial Public Class EvneVex
                                     End If
                                 End If
                             Next
-                            SQL = "select distinct  INVNO, CSNO,seriesname from(Select ProductName as INVNO,pno1 as CSNO,GroupName as seriesname from tempptr ORDER BY iif(GroupName<>null and GroupName<>'',GroupName,'A' ),pno1,ProductName) ORDER BY seriesname,csno,invno"
+                            SQL = "select distinct  INVNO, CSNO,seriesname from(Select ProductName as INVNO,pno1 as CSNO,GroupName as seriesname from tempptr ORDER BY iif(GroupName is not null and GroupName<>'',GroupName,'A' ),pno1,ProductName) ORDER BY seriesname,csno,invno"
                         Else
                             SQL = ""
                             Query1 = ""
@@ -917,7 +925,7 @@ Partial Public Class EvneVex
                                 ADate22 = DateSerial(yy2, mm2, dd2)
                                 strto = Format(ADate22, "MM/dd/yyyy")
                                 Sk_YEARTITLE = Format(DteFrom(i), "MMM yy") & "-" & Format(DteTo(i), "MMM yy")
-                                Query1 = "Select INVNO,CSNO,SERIESNAME,TYPE from(SELECT 'A' as type,sale.invno As INVNO,sale.CSNO,sale.seriesname FROM salE left join party on sale.pcode=party.pcode WHERE party.pNAME IN(" & PartyNames & ") AND SALE.INVDATE between # " & strfrom & "# and # " & strto & "# AND sale.salespersonNO IN (" & SalesmanCodes & ") ORDER BY iif(seriesname<>null and seriesname<>'',seriesname,'A' ),sale.CSNO,SALE.INVNO UNION SELECT 'B' as type,transferout.invno AS INVNO,transferout.CSNO,'' as SERIESNAME FROM TRANSFEROUT left join party on TRANSFEROUT.pcode=party.pcode WHERE party.pNAME IN(" & PartyNames & ") AND TRANSFEROUT.INVDATE between # " & strfrom & "# and # " & strto & "# AND TRANSFEROUT.salespersonNO IN (" & SalesmanCodes & ")) ORDER BY type,seriesname,CSNO,INVNO"
+                                Query1 = "Select INVNO,CSNO,SERIESNAME,TYPE from(SELECT 'A' as type,sale.invno As INVNO,sale.CSNO,sale.seriesname FROM salE left join party on sale.pcode=party.pcode WHERE party.pNAME IN(" & PartyNames & ") AND SALE.INVDATE between # " & strfrom & "# and # " & strto & "# AND sale.salespersonNO IN (" & SalesmanCodes & ") ORDER BY iif(seriesname is not null and seriesname<>'',seriesname,'A' ),sale.CSNO,SALE.INVNO UNION SELECT 'B' as type,transferout.invno AS INVNO,transferout.CSNO,'' as SERIESNAME FROM TRANSFEROUT left join party on TRANSFEROUT.pcode=party.pcode WHERE party.pNAME IN(" & PartyNames & ") AND TRANSFEROUT.INVDATE between # " & strfrom & "# and # " & strto & "# AND TRANSFEROUT.salespersonNO IN (" & SalesmanCodes & ")) ORDER BY type,seriesname,CSNO,INVNO"
                                 rsTemp = Nothing
                                 rsTemp = New ADODB.Recordset
                                 rsTemp.Open(Query1, ConStrMul(i), ADODB.CursorTypeEnum.adOpenStatic)
@@ -931,7 +939,7 @@ Partial Public Class EvneVex
                                     End If
                                 End If
                             Next
-                            SQL = "select distinct INVNO, CSNO,seriesname,Type from(Select Companyname as Type,ProductName as INVNO,pno1 as CSNO,GroupName as seriesname from tempptr ORDER BY Companyname,iif(GroupName<>null and GroupName<>'',GroupName,'A' ),pno1,ProductName) ORDER BY type,seriesname,csno,invno"
+                            SQL = "select distinct INVNO, CSNO,seriesname,Type from(Select Companyname as Type,ProductName as INVNO,pno1 as CSNO,GroupName as seriesname from tempptr ORDER BY Companyname,iif(GroupName is not null and GroupName<>'',GroupName,'A' ),pno1,ProductName) ORDER BY type,seriesname,csno,invno"
                         End If
                     End If
                 Else
@@ -950,7 +958,7 @@ Partial Public Class EvneVex
                             ADate22 = DateSerial(yy2, mm2, dd2)
                             strto = Format(ADate22, "MM/dd/yyyy")
                             Sk_YEARTITLE = Format(DteFrom(i), "MMM yy") & "-" & Format(DteTo(i), "MMM yy")
-                            Query1 = "SELECT sale.invno As INVNO,sale.CSNO,sale.seriesname FROM salE left join party on sale.pcode=party.pcode WHERE party.pNAME IN(" & PartyNames & ") AND SALE.INVDATE between # " & strfrom & "# and # " & strto & "# AND sale.PCODE IN (" & SalesmanCodes & ") ORDER BY iif(seriesname<>null and seriesname<>'',seriesname,'A' ),sale.CSNO,INVNO"
+                            Query1 = "SELECT sale.invno As INVNO,sale.CSNO,sale.seriesname FROM salE left join party on sale.pcode=party.pcode WHERE party.pNAME IN(" & PartyNames & ") AND SALE.INVDATE between # " & strfrom & "# and # " & strto & "# AND sale.PCODE IN (" & SalesmanCodes & ") ORDER BY iif(seriesname is not null and seriesname<>'',seriesname,'A' ),sale.CSNO,INVNO"
                             rsTemp = Nothing
                             rsTemp = New ADODB.Recordset
                             rsTemp.Open(Query1, ConStrMul(i), ADODB.CursorTypeEnum.adOpenStatic)
@@ -964,7 +972,7 @@ Partial Public Class EvneVex
                                 End If
                             End If
                         Next
-                        SQL = "select distinct  INVNO, CSNO,seriesname from(Select ProductName as INVNO,pno1 as CSNO,GroupName as seriesname from tempptr ORDER BY iif(GroupName<>null and GroupName<>'',GroupName,'A' ),pno1,ProductName) ORDER BY seriesname,csno,invno"
+                        SQL = "select distinct  INVNO, CSNO,seriesname from(Select ProductName as INVNO,pno1 as CSNO,GroupName as seriesname from tempptr ORDER BY iif(GroupName is not null and GroupName<>'',GroupName,'A' ),pno1,ProductName) ORDER BY seriesname,csno,invno"
                     ElseIf SaleType = 2 Then
                         SQL = ""
                         Query1 = ""
@@ -994,7 +1002,7 @@ Partial Public Class EvneVex
                                 End If
                             End If
                         Next
-                        SQL = "select distinct  INVNO, CSNO,seriesname from(Select ProductName as INVNO,pno1 as CSNO,GroupName as seriesname from tempptr ORDER BY iif(GroupName<>null and GroupName<>'',GroupName,'A' ),pno1,ProductName) ORDER BY seriesname,csno,invno"
+                        SQL = "select distinct  INVNO, CSNO,seriesname from(Select ProductName as INVNO,pno1 as CSNO,GroupName as seriesname from tempptr ORDER BY iif(GroupName is not null and GroupName<>'',GroupName,'A' ),pno1,ProductName) ORDER BY seriesname,csno,invno"
                     Else
                         SQL = ""
                         Query1 = ""
@@ -1010,7 +1018,7 @@ Partial Public Class EvneVex
                             ADate22 = DateSerial(yy2, mm2, dd2)
                             strto = Format(ADate22, "MM/dd/yyyy")
                             Sk_YEARTITLE = Format(DteFrom(i), "MMM yy") & "-" & Format(DteTo(i), "MMM yy")
-                            Query1 = "Select INVNO,CSNO,SERIESNAME,TYPE from(SELECT 'A' as type,sale.invno As INVNO,sale.CSNO,sale.seriesname FROM salE left join party on sale.pcode=party.pcode WHERE party.pNAME IN(" & PartyNames & ") AND SALE.INVDATE between # " & strfrom & "# and # " & strto & "# AND sale.PCODE IN (" & SalesmanCodes & ")  ORDER BY iif(seriesname<>null and seriesname<>'',seriesname,'A' ),sale.CSNO,SALE.INVNO UNION SELECT 'B' as type,transferout.invno AS INVNO,TRANSFEROUT.CSNO,'' as SERIESNAME FROM TRANSFEROUT left join party on TRANSFEROUT.pcode=party.pcode WHERE party.pNAME IN(" & PartyNames & ") AND TRANSFEROUT.INVDATE between # " & strfrom & "# and # " & strto & "# AND TRANSFEROUT.PCODE IN (" & SalesmanCodes & ")) ORDER BY type,seriesname,CSNO,INVNO"
+                            Query1 = "Select INVNO,CSNO,SERIESNAME,TYPE from(SELECT 'A' as type,sale.invno As INVNO,sale.CSNO,sale.seriesname FROM salE left join party on sale.pcode=party.pcode WHERE party.pNAME IN(" & PartyNames & ") AND SALE.INVDATE between # " & strfrom & "# and # " & strto & "# AND sale.PCODE IN (" & SalesmanCodes & ")  ORDER BY iif(seriesname is not null and seriesname<>'',seriesname,'A' ),sale.CSNO,SALE.INVNO UNION SELECT 'B' as type,transferout.invno AS INVNO,TRANSFEROUT.CSNO,'' as SERIESNAME FROM TRANSFEROUT left join party on TRANSFEROUT.pcode=party.pcode WHERE party.pNAME IN(" & PartyNames & ") AND TRANSFEROUT.INVDATE between # " & strfrom & "# and # " & strto & "# AND TRANSFEROUT.PCODE IN (" & SalesmanCodes & ")) ORDER BY type,seriesname,CSNO,INVNO"
                             rsTemp = Nothing
                             rsTemp = New ADODB.Recordset
                             rsTemp.Open(Query1, ConStrMul(i), ADODB.CursorTypeEnum.adOpenStatic)
@@ -1024,7 +1032,7 @@ Partial Public Class EvneVex
                                 End If
                             End If
                         Next
-                        SQL = "select distinct INVNO, CSNO,seriesname,Type from(Select Companyname as Type,ProductName as INVNO,pno1 as CSNO,GroupName as seriesname from tempptr ORDER BY Companyname,iif(GroupName<>null and GroupName<>'',GroupName,'A' ),pno1,ProductName) ORDER BY type,seriesname,csno,invno"
+                        SQL = "select distinct INVNO, CSNO,seriesname,Type from(Select Companyname as Type,ProductName as INVNO,pno1 as CSNO,GroupName as seriesname from tempptr ORDER BY Companyname,iif(GroupName is not null and GroupName<>'',GroupName,'A' ),pno1,ProductName) ORDER BY type,seriesname,csno,invno"
                     End If
                 End If
             End If
@@ -1096,7 +1104,7 @@ Partial Public Class EvneVex
             DispRecord(DispStack, 16) = CStr(selvar12)
             DispRecord(DispStack, 17) = CStr(SalesPersonShow)
             DispRecord(DispStack, 18) = GroupNoList
-            DispRecord(DispStack, 18) = UseRefBy
+            DispRecord(DispStack, 19) = UseRefBy
 
             ' The single-year path goes to the SK_ routine and the multi-year path to the MR_
             ' routine. Both receive the year connections and ranges.
