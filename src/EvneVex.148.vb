@@ -285,7 +285,7 @@ Partial Public Class EvneVex
 
         ' A ticked cbCheckReject ends the function with no report, and the same check follows
         ' every dialog.
-        If SK_FrmCusparty.cbCheckReject.Checked Then Exit Function
+        If SK_FrmCusparty.cbCheckReject.Checked Then cn.Close() : Exit Function
 
         ' If both or neither of sale and transfer-out are ticked, the value is 3, meaning both
         ' kinds of bill. Sale alone gives 1 and transfer-out alone gives 2.
@@ -724,7 +724,7 @@ Partial Public Class EvneVex
         ' Party commission shows parties and groups; otherwise the dialog shows salesmen, parties
         ' and groups. In each grid, column 1 is the tick, column 2 the name and column 3 the code.
         If MISS = "PARTY COMMISSION" Then
-            Call Sk_LoadCusparty(strcomm1, 0, Head3, "3000,1000", "1,1", 1, cn, 0, "TDS DEDUCTION %", "", StrC, 0, C1, C2, C3, 1, cn, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, RptTitle, "", "", False)
+            Call Sk_LoadCusparty(strcomm1, 0, Head2, "3000,1000", "1,1", 1, cn, 0, "TDS DEDUCTION %", "", StrC, 0, C1, C2, C3, 1, cn, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, RptTitle, "", "", False)
             Msh = 0
             ' A header-only grid leaves nothing to choose, so the run ends.
             If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then Exit Function
@@ -922,7 +922,7 @@ Partial Public Class EvneVex
             If MISS = "SALESMAN COMMISSION" Then
                 If SalePersonno = 2 Then
                     If DefaultMsh = 1 Then
-                        SQL = "SELECT sale.invno As INVNO,sale.CSNO,sale.seriesname FROM (salE LEFT JOIN SALEDETAIL ON SALEDETAIL.INVNO=SALE.INVNO)left join party on sale.pcode=party.pcode WHERE party.pNAME IN(" + DumStr + ") AND SALE.INVDATE between # " + PdtDtFrom + "# and # " + PdtDtTo + "# AND saleDETAIL.salespersonNO IN (" & SPP & ") ORDER BY iif(seriesname<>null and seriesname<>'',seriesname,'A' ),sale.CSNO,SALE.INVNO"
+                        SQL = "SELECT sale.invno As INVNO,sale.CSNO,sale.seriesname FROM (salE LEFT JOIN SALEDETAIL ON SALEDETAIL.INVNO=SALE.INVNO)left join party on sale.pcode=party.pcode WHERE party.pNAME IN(" + DumStr + ") AND SALE.INVDATE between # " + PdtDtFrom + "# and # " + PdtDtTo + "# AND saleDETAIL.salespersonNO IN (" & SPP & ") ORDER BY iif(not isnull(seriesname) and seriesname<>'',seriesname,'A' ),sale.CSNO,SALE.INVNO"
                     ElseIf DefaultMsh = 2 Then
                         SQL = "SELECT transferout.invno AS INVNO,transferout.CSNO,'' as SERIESNAME FROM (TRANSFEROUT LEFT JOIN TRANSFEROUTDETAIL ON TRANSFEROUTDETAIL.INVNO=TRANSFEROUT.INVNO)left join party on TRANSFEROUT.pcode=party.pcode WHERE party.pNAME IN(" + DumStr + ") AND TRANSFEROUT.INVDATE between # " + PdtDtFrom + "# and # " + PdtDtTo + "# AND TRANSFEROUTDETAIL.salespersonNO IN (" & SPP & ") ORDER BY TRANSFEROUT.CSNO,TRANSFEROUT.INVNO"
                     Else
@@ -934,7 +934,7 @@ Partial Public Class EvneVex
                     End If
                 Else
                     If DefaultMsh = 1 Then
-                        SQL = "SELECT sale.invno As INVNO,sale.CSNO,sale.seriesname FROM salE left join party on sale.pcode=party.pcode WHERE party.pNAME IN(" + DumStr + ") AND SALE.INVDATE between # " + PdtDtFrom + "# and # " + PdtDtTo + "# AND sale.salespersonNO IN (" & SPP & ") ORDER BY iif(seriesname<>null and seriesname<>'',seriesname,'A' ),sale.CSNO,SALE.INVNO"
+                        SQL = "SELECT sale.invno As INVNO,sale.CSNO,sale.seriesname FROM salE left join party on sale.pcode=party.pcode WHERE party.pNAME IN(" + DumStr + ") AND SALE.INVDATE between # " + PdtDtFrom + "# and # " + PdtDtTo + "# AND sale.salespersonNO IN (" & SPP & ") ORDER BY iif(not isnull(seriesname) and seriesname<>'',seriesname,'A' ),sale.CSNO,SALE.INVNO"
                     ElseIf DefaultMsh = 2 Then
                         SQL = "SELECT transferout.invno AS INVNO,transferout.CSNO,'' as SERIESNAME FROM TRANSFEROUT left join party on TRANSFEROUT.pcode=party.pcode WHERE party.pNAME IN(" + DumStr + ") AND TRANSFEROUT.INVDATE between # " + PdtDtFrom + "# and # " + PdtDtTo + "# AND TRANSFEROUT.salespersonNO IN (" & SPP & ") ORDER BY TRANSFEROUT.CSNO,INVNO"
                     Else
@@ -944,7 +944,7 @@ Partial Public Class EvneVex
                 End If
             Else
                 If DefaultMsh = 1 Then
-                    SQL = "SELECT sale.invno As INVNO,sale.CSNO,sale.seriesname FROM salE left join party on sale.pcode=party.pcode WHERE party.pNAME IN(" + DumStr + ") AND SALE.INVDATE between # " + PdtDtFrom + "# and # " + PdtDtTo + "# AND sale.PCODE IN (" & PPcode & ") ORDER BY iif(seriesname<>null and seriesname<>'',seriesname,'A' ),sale.CSNO,INVNO"
+                    SQL = "SELECT sale.invno As INVNO,sale.CSNO,sale.seriesname FROM salE left join party on sale.pcode=party.pcode WHERE party.pNAME IN(" + DumStr + ") AND SALE.INVDATE between # " + PdtDtFrom + "# and # " + PdtDtTo + "# AND sale.PCODE IN (" & PPcode & ") ORDER BY iif(not isnull(seriesname) and seriesname<>'',seriesname,'A' ),sale.CSNO,INVNO"
                 ElseIf DefaultMsh = 2 Then
                     SQL = "SELECT transferout.invno AS INVNO,transferout.CSNO,'' as SERIESNAME FROM TRANSFEROUT left join party on TRANSFEROUT.pcode=party.pcode WHERE party.pNAME IN(" + DumStr + ") AND TRANSFEROUT.INVDATE between # " + PdtDtFrom + "# and # " + PdtDtTo + "# AND TRANSFEROUT.PCODE IN (" & PPcode & ") ORDER BY TRANSFEROUT.CSNO,INVNO"
                 Else
