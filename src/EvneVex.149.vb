@@ -96,11 +96,13 @@ Partial Public Class EvneVex
             Sk_LoadCusparty(STR211, 0, STR7, STR8, strgrpr, 1, conn, 0, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, STR, "", "", False)
 
             If SK_FrmCusparty.cbCheckReject.Checked = True Then
+                CloseCommissionReportConnections(conn, conn_arr)
                 Exit Function
             End If
 
             ' Rows = 1 means the grid holds only its header row, so there is nothing to choose.
             If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+                CloseCommissionReportConnections(conn, conn_arr)
                 Exit Function
             End If
 
@@ -203,10 +205,10 @@ Partial Public Class EvneVex
             rsta.Close()
             ' A return of 5 from the date dialog ends the run before any temp table is cleared or
             ' filled.
-            If Sk_CallDateDialog(constring, 1) = 5 Then Exit Function
+            If Sk_CallDateDialog(constring, 1) = 5 Then CloseCommissionReportConnections(conn, conn_arr) : Exit Function
         Else
             If IsDate(cdt1) = False Or cdt1 = #12:00:00 AM# Or IsDate(cdt2) = False Or cdt2 = #12:00:00 AM# Then
-                If Sk_CallDateDialog(constring, 1) = 5 Then Exit Function
+                If Sk_CallDateDialog(constring, 1) = 5 Then CloseCommissionReportConnections(conn, conn_arr) : Exit Function
             End If
         End If
         ' The period is written as MM/dd/yyyy because these strings go inside #...# date literals
@@ -247,7 +249,7 @@ Partial Public Class EvneVex
         ' give fixed option lists instead of queries.
         Sk_LoadCusparty(STR122, 1, STR121, STR4, cmbx, 1, conn, 0, "COMM % ON SALE TOTAL", "", STR123, 1, STR5, STR10, cmbx1, 2, conn, STR124, 1, STR13, STR12, STR6, 2, conn, STR23, 1, STR25, STR26, cmbx2, 2, conn, "", 0, 0, 0, 0, 0, 0, 0, False, STR, "", "", False)
         ' Cancelling this picker ends the run before the Ref By set-up can change any data.
-        If SK_FrmCusparty.cbCheckReject.Checked = True Then Exit Function
+        If SK_FrmCusparty.cbCheckReject.Checked = True Then CloseCommissionReportConnections(conn, conn_arr) : Exit Function
 
         ' Ticking both invoice types, or neither, gives 3 (sale plus transfer). Ticking only row 1
         ' gives 1 (sale) and ticking only row 2 gives 2 (transfer). Every later query branches on
@@ -349,7 +351,7 @@ Partial Public Class EvneVex
                             Print2 = Nothing
                             Print2 = New ADODB.Recordset
                             Print2.Open(STR, conn, ADODB.CursorTypeEnum.adOpenStatic)
-                            STR = "update party set prefby=mid(party.pname,1,6) where party.accounttype=2 and (prefby =null or prefby='')"
+                            STR = "update party set prefby=mid(party.pname,1,6) where party.accounttype=2 and (prefby is null or prefby='')"
                             conn.Execute(STR, Y)
                             MsgText = ""
                             MsgText = "Ref By Field is updated successfuly with" & Chr(13) & "first six characters of company name" & Chr(13) & "If further changes needed in Ref By field," & Chr(13) & "plz change from account master."
@@ -371,7 +373,7 @@ Partial Public Class EvneVex
                         Print2 = Nothing
                         Print2 = New ADODB.Recordset
                         Print2.Open(STR, conn, ADODB.CursorTypeEnum.adOpenStatic)
-                        STR = "update party set prefby=mid(party.pname,1,6) where party.accounttype=2 and (prefby =null or prefby='')"
+                        STR = "update party set prefby=mid(party.pname,1,6) where party.accounttype=2 and (prefby is null or prefby='')"
                         conn.Execute(STR, Y)
                         MsgText = ""
                         MsgText = "Ref By Field is updated successfuly." & Chr(13) & "If further changes needed in Ref By field," & Chr(13) & "plz change from account master."
@@ -436,7 +438,7 @@ Partial Public Class EvneVex
                                 Print2 = Nothing
                                 Print2 = New ADODB.Recordset
                                 Print2.Open(STR, conn_arr(T), ADODB.CursorTypeEnum.adOpenStatic)
-                                STR = "update party set prefby=mid(party.pname,1,6) where party.accounttype=2 and (prefby =null or prefby='')"
+                                STR = "update party set prefby=mid(party.pname,1,6) where party.accounttype=2 and (prefby is null or prefby='')"
                                 conn_arr(T).Execute(STR, Y)
                                 ' chkprt makes this notice appear once across all databases, even
                                 ' though each database's Ref By is filled separately.
@@ -466,7 +468,7 @@ Partial Public Class EvneVex
                             Print2 = Nothing
                             Print2 = New ADODB.Recordset
                             Print2.Open(STR, conn_arr(T), ADODB.CursorTypeEnum.adOpenStatic)
-                            STR = "update party set prefby=mid(party.pname,1,6) where party.accounttype=2 and (prefby =null or prefby='')"
+                            STR = "update party set prefby=mid(party.pname,1,6) where party.accounttype=2 and (prefby is null or prefby='')"
                             conn_arr(T).Execute(STR, Y)
                             MsgText = ""
                             MsgText = "Ref By Field is updated successfuly." & Chr(13) & "If further changes needed in Ref By field," & Chr(13) & "plz change from account master."
@@ -668,6 +670,7 @@ Partial Public Class EvneVex
 
             RecCount1 = 0
             If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+                CloseCommissionReportConnections(conn, conn_arr)
                 Exit Function
             End If
 
@@ -709,6 +712,7 @@ Partial Public Class EvneVex
 
             RecCount1 = 0
             If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then
+                CloseCommissionReportConnections(conn, conn_arr)
                 Exit Function
             End If
             For T = 1 To (SK_FrmCusparty.MSHFlexGrid2.Rows - 1)
@@ -737,6 +741,7 @@ Partial Public Class EvneVex
 
             RecCount1 = 0
             If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+                CloseCommissionReportConnections(conn, conn_arr)
                 Exit Function
             End If
             For T = 1 To (SK_FrmCusparty.MSHFlexGrid1.Rows - 1)
@@ -774,6 +779,7 @@ Partial Public Class EvneVex
 
             RecCount1 = 0
             If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then
+                CloseCommissionReportConnections(conn, conn_arr)
                 Exit Function
             End If
             For T = 1 To (SK_FrmCusparty.MSHFlexGrid2.Rows - 1)
@@ -810,6 +816,7 @@ Partial Public Class EvneVex
 
             RecCount1 = 0
             If SK_FrmCusparty.MSHFlexGrid3.Rows = 1 Then
+                CloseCommissionReportConnections(conn, conn_arr)
                 Exit Function
             End If
             For T = 1 To (SK_FrmCusparty.MSHFlexGrid3.Rows - 1)
@@ -836,6 +843,7 @@ Partial Public Class EvneVex
         End If
 
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            CloseCommissionReportConnections(conn, conn_arr)
             Exit Function
         End If
 
@@ -843,10 +851,12 @@ Partial Public Class EvneVex
         ' needed for the chosen mode is empty.
         If StrColstrp = "PARTY COMMISSION" Then
             If STR1 = "" Then
+                CloseCommissionReportConnections(conn, conn_arr)
                 Exit Function
             End If
         Else
             If STR2 = "" Then
+                CloseCommissionReportConnections(conn, conn_arr)
                 Exit Function
             End If
         End If
@@ -869,7 +879,7 @@ Partial Public Class EvneVex
                     If Mfg_Cc = 1 Then 'sale
                         ' A blank or missing series name sorts as 'A'. Bills are then ordered by
                         ' CSNO and invoice number.
-                        STR = "SELECT sale.invno As INVNO,sale.CSNO,sale.seriesname FROM (salE LEFT JOIN SALEDETAIL ON SALEDETAIL.INVNO=SALE.INVNO)left join party on sale.pcode=party.pcode WHERE party.pNAME IN(" & STR1 & ") AND SALE.INVDATE between # " & STR121_output & "# and # " & STR121_input & "# AND saleDETAIL.salespersonNO IN (" & STR11 & ") ORDER BY iif(seriesname<>null and seriesname<>'',seriesname,'A' ),sale.CSNO,SALE.INVNO"
+                        STR = "SELECT sale.invno As INVNO,sale.CSNO,sale.seriesname FROM (salE LEFT JOIN SALEDETAIL ON SALEDETAIL.INVNO=SALE.INVNO)left join party on sale.pcode=party.pcode WHERE party.pNAME IN(" & STR1 & ") AND SALE.INVDATE between # " & STR121_output & "# and # " & STR121_input & "# AND saleDETAIL.salespersonNO IN (" & STR11 & ") ORDER BY iif(seriesname is not null and seriesname<>'',seriesname,'A' ),sale.CSNO,SALE.INVNO"
                     ElseIf Mfg_Cc = 2 Then 'transferout
                         STR = "SELECT transferout.invno AS INVNO,transferout.CSNO,'' as SERIESNAME FROM (TRANSFEROUT LEFT JOIN TRANSFEROUTDETAIL ON TRANSFEROUTDETAIL.INVNO=TRANSFEROUT.INVNO)left join party on TRANSFEROUT.pcode=party.pcode WHERE party.pNAME IN(" & STR1 & ") AND TRANSFEROUT.INVDATE between # " & STR121_output & "# and # " & STR121_input & "# AND TRANSFEROUTDETAIL.salespersonNO IN (" & STR11 & ") ORDER BY TRANSFEROUT.CSNO,TRANSFEROUT.INVNO"
                     Else
@@ -879,7 +889,7 @@ Partial Public Class EvneVex
                     End If
                 Else
                     If Mfg_Cc = 1 Then 'sale
-                        STR = "SELECT sale.invno As INVNO,sale.CSNO,sale.seriesname FROM salE left join party on sale.pcode=party.pcode WHERE party.pNAME IN(" & STR1 & ") AND SALE.INVDATE between # " & STR121_output & "# and # " & STR121_input & "# AND sale.salespersonNO IN (" & STR11 & ") ORDER BY iif(seriesname<>null and seriesname<>'',seriesname,'A' ),sale.CSNO,SALE.INVNO"
+                        STR = "SELECT sale.invno As INVNO,sale.CSNO,sale.seriesname FROM salE left join party on sale.pcode=party.pcode WHERE party.pNAME IN(" & STR1 & ") AND SALE.INVDATE between # " & STR121_output & "# and # " & STR121_input & "# AND sale.salespersonNO IN (" & STR11 & ") ORDER BY iif(seriesname is not null and seriesname<>'',seriesname,'A' ),sale.CSNO,SALE.INVNO"
                     ElseIf Mfg_Cc = 2 Then 'transferout
                         STR = "SELECT transferout.invno AS INVNO,transferout.CSNO,'' as SERIESNAME FROM TRANSFEROUT left join party on TRANSFEROUT.pcode=party.pcode WHERE party.pNAME IN(" & STR1 & ") AND TRANSFEROUT.INVDATE between # " & STR121_output & "# and # " & STR121_input & "# AND TRANSFEROUT.salespersonNO IN (" & STR11 & ") ORDER BY TRANSFEROUT.CSNO,INVNO"
                     Else
@@ -888,7 +898,7 @@ Partial Public Class EvneVex
                 End If
             Else
                 If Mfg_Cc = 1 Then 'sale
-                    STR = "SELECT sale.invno As INVNO,sale.CSNO,sale.seriesname FROM salE left join party on sale.pcode=party.pcode WHERE party.pNAME IN(" & STR1 & ") AND SALE.INVDATE between # " & STR121_output & "# and # " & STR121_input & "# AND sale.PCODE IN (" & STR9 & ") ORDER BY iif(seriesname<>null and seriesname<>'',seriesname,'A' ),sale.CSNO,INVNO"
+                    STR = "SELECT sale.invno As INVNO,sale.CSNO,sale.seriesname FROM salE left join party on sale.pcode=party.pcode WHERE party.pNAME IN(" & STR1 & ") AND SALE.INVDATE between # " & STR121_output & "# and # " & STR121_input & "# AND sale.PCODE IN (" & STR9 & ") ORDER BY iif(seriesname is not null and seriesname<>'',seriesname,'A' ),sale.CSNO,INVNO"
                 ElseIf Mfg_Cc = 2 Then 'transferout
                     STR = "SELECT transferout.invno AS INVNO,transferout.CSNO,'' as SERIESNAME FROM TRANSFEROUT left join party on TRANSFEROUT.pcode=party.pcode WHERE party.pNAME IN(" & STR1 & ") AND TRANSFEROUT.INVDATE between # " & STR121_output & "# and # " & STR121_input & "# AND TRANSFEROUT.PCODE IN (" & STR9 & ") ORDER BY TRANSFEROUT.CSNO,INVNO"
                 Else
@@ -916,7 +926,7 @@ Partial Public Class EvneVex
                             ToDt = DateSerial(ToYear, ToMonth, ToDay)
                             STR121_input = Format(ToDt, "MM/dd/yyyy")
                             YearLabel = Format(dt1_arr(T), "MMM yy") & "-" & Format(dt2_arr(T), "MMM yy")
-                            STR122 = "SELECT sale.invno As INVNO,sale.CSNO,sale.seriesname FROM (salE LEFT JOIN SALEDETAIL ON SALEDETAIL.INVNO=SALE.INVNO)left join party on sale.pcode=party.pcode WHERE party.pNAME IN(" & STR1 & ") AND SALE.INVDATE between # " & STR121_output & "# and # " & STR121_input & "# AND saleDETAIL.salespersonNO IN (" & STR11 & ") ORDER BY iif(seriesname<>null and seriesname<>'',seriesname,'A' ),sale.CSNO,SALE.INVNO"
+                            STR122 = "SELECT sale.invno As INVNO,sale.CSNO,sale.seriesname FROM (salE LEFT JOIN SALEDETAIL ON SALEDETAIL.INVNO=SALE.INVNO)left join party on sale.pcode=party.pcode WHERE party.pNAME IN(" & STR1 & ") AND SALE.INVDATE between # " & STR121_output & "# and # " & STR121_input & "# AND saleDETAIL.salespersonNO IN (" & STR11 & ") ORDER BY iif(seriesname is not null and seriesname<>'',seriesname,'A' ),sale.CSNO,SALE.INVNO"
                             Rpt = Nothing
                             Rpt = New ADODB.Recordset
                             Rpt.Open(STR122, conn_arr(T), ADODB.CursorTypeEnum.adOpenStatic)
@@ -1013,7 +1023,7 @@ Partial Public Class EvneVex
                             ToDt = DateSerial(ToYear, ToMonth, ToDay)
                             STR121_input = Format(ToDt, "MM/dd/yyyy")
                             YearLabel = Format(dt1_arr(T), "MMM yy") & "-" & Format(dt2_arr(T), "MMM yy")
-                            STR122 = "SELECT sale.invno As INVNO,sale.CSNO,sale.seriesname FROM salE left join party on sale.pcode=party.pcode WHERE party.pNAME IN(" & STR1 & ") AND SALE.INVDATE between # " & STR121_output & "# and # " & STR121_input & "# AND sale.salespersonNO IN (" & STR11 & ") ORDER BY iif(seriesname<>null and seriesname<>'',seriesname,'A' ),sale.CSNO,SALE.INVNO"
+                            STR122 = "SELECT sale.invno As INVNO,sale.CSNO,sale.seriesname FROM salE left join party on sale.pcode=party.pcode WHERE party.pNAME IN(" & STR1 & ") AND SALE.INVDATE between # " & STR121_output & "# and # " & STR121_input & "# AND sale.salespersonNO IN (" & STR11 & ") ORDER BY iif(seriesname is not null and seriesname<>'',seriesname,'A' ),sale.CSNO,SALE.INVNO"
                             Rpt = Nothing
                             Rpt = New ADODB.Recordset
                             Rpt.Open(STR122, conn_arr(T), ADODB.CursorTypeEnum.adOpenStatic)
@@ -1106,7 +1116,7 @@ Partial Public Class EvneVex
                         ToDt = DateSerial(ToYear, ToMonth, ToDay)
                         STR121_input = Format(ToDt, "MM/dd/yyyy")
                         YearLabel = Format(dt1_arr(T), "MMM yy") & "-" & Format(dt2_arr(T), "MMM yy")
-                        STR122 = "SELECT sale.invno As INVNO,sale.CSNO,sale.seriesname FROM salE left join party on sale.pcode=party.pcode WHERE party.pNAME IN(" & STR1 & ") AND SALE.INVDATE between # " & STR121_output & "# and # " & STR121_input & "# AND sale.PCODE IN (" & STR9 & ") ORDER BY iif(seriesname<>null and seriesname<>'',seriesname,'A' ),sale.CSNO,INVNO"
+                        STR122 = "SELECT sale.invno As INVNO,sale.CSNO,sale.seriesname FROM salE left join party on sale.pcode=party.pcode WHERE party.pNAME IN(" & STR1 & ") AND SALE.INVDATE between # " & STR121_output & "# and # " & STR121_input & "# AND sale.PCODE IN (" & STR9 & ") ORDER BY iif(seriesname is not null and seriesname<>'',seriesname,'A' ),sale.CSNO,INVNO"
                         Rpt = Nothing
                         Rpt = New ADODB.Recordset
                         Rpt.Open(STR122, conn_arr(T), ADODB.CursorTypeEnum.adOpenStatic)
@@ -1189,11 +1199,12 @@ Partial Public Class EvneVex
         ' STR holds the bill query built above. In the multi-database path it reads tempptr
         ' through conn.
         Sk_LoadCusparty(STR, 0, "SELECT BILL NO", "3000", "1", 1, conn, 0, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, STR0, "", "", False)
-        If SK_FrmCusparty.cbCheckReject.Checked = True Then Exit Function
+        If SK_FrmCusparty.cbCheckReject.Checked = True Then CloseCommissionReportConnections(conn, conn_arr) : Exit Function
 
         RecCount1 = 0
         ' Only a header row means no bills matched, and the run ends without output.
         If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+            CloseCommissionReportConnections(conn, conn_arr)
             Exit Function
         End If
         For T = 1 To (SK_FrmCusparty.MSHFlexGrid1.Rows - 1)
@@ -1257,7 +1268,7 @@ Partial Public Class EvneVex
         DispRecord(DispStack, 16) = CStr(RecCount_1)
         DispRecord(DispStack, 17) = CStr(Mfg_Loc)
         DispRecord(DispStack, 18) = STR3
-        DispRecord(DispStack, 18) = chkprt1
+        DispRecord(DispStack, 19) = chkprt1
 
         ' The current-database path uses SK_SalesCoMMissionCompGroupWise. The multi-database path
         ' uses MR_SalesCoMMissionCompGroupWise, which gets the same settings along with conn_arr
@@ -1285,5 +1296,14 @@ Partial Public Class EvneVex
         Return retval11
 
     End Function
+
+    Private Sub CloseCommissionReportConnections(ByVal conn As ADODB.Connection, ByVal conn_arr() As ADODB.Connection)
+        If conn IsNot Nothing AndAlso conn.State = 1 Then conn.Close()
+        If conn_arr IsNot Nothing Then
+            For Each c As ADODB.Connection In conn_arr
+                If c IsNot Nothing AndAlso c.State = 1 Then c.Close()
+            Next
+        End If
+    End Sub
 
 End Class
