@@ -51,11 +51,13 @@ Partial Public Class EvneVex
             rs.Close()
             '- Call Date Dialog
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                conn.Close()
                 Exit Function
             End If
         Else
             If IsDate(cdt1) = False Or cdt1 = "12:00:00 AM" Or IsDate(cdt2) = False Or cdt2 = "12:00:00 AM" Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    conn.Close()
                     Exit Function
                 End If
             End If
@@ -93,13 +95,16 @@ Partial Public Class EvneVex
 
         ' A checked reject box means the selection dialog was cancelled.
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            conn.Close()
             Exit Function
         End If
         ' One row is only the header, so there is nothing to report.
         If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+            conn.Close()
             Exit Function
         End If
         If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then
+            conn.Close()
             Exit Function
         End If
 
@@ -136,9 +141,9 @@ Partial Public Class EvneVex
 
                 ' Builds a quoted list such as 'A','B' for use in an SQL IN clause.
                 If acccod = "" Then
-                    acccod = "'" & SK_FrmCusparty.MSHFlexGrid2.TextMatrix(i, 2) & "'"
+                    acccod = "'" & Replace(SK_FrmCusparty.MSHFlexGrid2.TextMatrix(i, 2), "'", "''") & "'"
                 Else
-                    acccod = acccod & "," & "'" & SK_FrmCusparty.MSHFlexGrid2.TextMatrix(i, 2) & "'"
+                    acccod = acccod & "," & "'" & Replace(SK_FrmCusparty.MSHFlexGrid2.TextMatrix(i, 2), "'", "''") & "'"
                 End If
 
             End If
@@ -148,9 +153,9 @@ Partial Public Class EvneVex
 
             If SK_FrmCusparty.MSHFlexGrid3.TextMatrix(i, 1) = 1 Then
                 If SrNo = "" Then
-                    SrNo = "'" & SK_FrmCusparty.MSHFlexGrid3.TextMatrix(i, 2) & "'"
+                    SrNo = "'" & Replace(SK_FrmCusparty.MSHFlexGrid3.TextMatrix(i, 2), "'", "''") & "'"
                 Else
-                    SrNo = SrNo & "," & "'" & SK_FrmCusparty.MSHFlexGrid3.TextMatrix(i, 2) & "'"
+                    SrNo = SrNo & "," & "'" & Replace(SK_FrmCusparty.MSHFlexGrid3.TextMatrix(i, 2), "'", "''") & "'"
                 End If
             End If
         Next i
@@ -159,9 +164,9 @@ Partial Public Class EvneVex
 
             If SK_FrmCusparty.MSHFlexGrid4.TextMatrix(i, 1) = 1 Then
                 If SalesmanCode = "" Then
-                    SalesmanCode = "'" & SK_FrmCusparty.MSHFlexGrid4.TextMatrix(i, 2) & "'"
+                    SalesmanCode = "'" & Replace(SK_FrmCusparty.MSHFlexGrid4.TextMatrix(i, 2), "'", "''") & "'"
                 Else
-                    SalesmanCode = SalesmanCode & "," & "'" & SK_FrmCusparty.MSHFlexGrid4.TextMatrix(i, 2) & "'"
+                    SalesmanCode = SalesmanCode & "," & "'" & Replace(SK_FrmCusparty.MSHFlexGrid4.TextMatrix(i, 2), "'", "''") & "'"
                 End If
             End If
         Next i
