@@ -2,9 +2,9 @@ Partial Public Class EvneVex
     Public Function MR_findval(ByVal ustr As Int32, ByVal arr() As Int32) As Boolean
         Dim hlp As New h
         hlp.be = ustr
-        ' Array.Find returns the first matching element, or 0 when none matches.
-        Dim outidx As Int32 = Array.Find(arr, AddressOf hlp.bf)
-        If outidx = hlp.be Then
+        ' Array.FindIndex returns the index of the first matching element, or -1 when none matches.
+        Dim outidx As Int32 = Array.FindIndex(arr, AddressOf hlp.bf)
+        If outidx >= 0 Then
             Return True
         Else
             Return False
