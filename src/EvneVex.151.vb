@@ -42,11 +42,13 @@ Partial Public Class EvneVex
             rscompany.Close()
             ' A return of 5 from the date dialog abandons the report before any selection is made.
             If SK_CallDateDialog(constring, 0) = 5 Then
+                k.Close()
                 Exit Function
             End If
         Else
             If IsDate(cdt1) = False Or cdt1 = "12:00:00 AM" Or IsDate(cdt2) = False Or cdt2 = "12:00:00 AM" Then
                 If SK_CallDateDialog(constring, 0) = 5 Then
+                    k.Close()
                     Exit Function
                 End If
             End If
@@ -107,10 +109,11 @@ Partial Public Class EvneVex
         value14 = "1,1"
         rptlegend1 = "Select Invoie Type SalesMan Group Wise Report"
         SK_LoadCusparty(value1, 1, value2, value3, value4, 1, k, 0, "", "", value6, _
-                        1, value5, value8, value9, 2, k, value11, 0, value12, _
+                        1, value7, value8, value9, 2, k, value11, 0, value12, _
                         value13, value14, 1, k, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, rptlegend1, "", "", False)
         ' When the dialog's reject box is ticked, nothing is recorded and nothing is returned.
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            k.Close()
             Exit Function
         End If
 
@@ -144,6 +147,7 @@ Partial Public Class EvneVex
         Dim i5 As Integer
         ' A grid with only its header row has no groups to choose from.
         If SK_FrmCusparty.MSHFlexGrid3.Rows = 1 Then
+            k.Close()
             Exit Function
         End If
         rows_count = SK_FrmCusparty.MSHFlexGrid3.Rows - 1
@@ -183,6 +187,7 @@ Partial Public Class EvneVex
         ' salesman from the detail lines (SaleDETAIL/TransferoutDETAIL) instead of the invoice
         ' header.
         ParamSalesPerson = rstemp1.Fields("salespersonshow").Value
+        rstemp1.Close()
         If ParamSalesPerson = 2 Then
 
             If sel = "SALESMAN COMMISSION" Then
@@ -275,11 +280,13 @@ Partial Public Class EvneVex
                   "", 0, 0, 0, 0, 0, 0, 0, False, rptlegend1, "", "", False)
 
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            k.Close()
             Exit Function
         End If
 
         S = 0
         If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+            k.Close()
             Exit Function
         End If
         ' Ticked names from grid 1, column 2, are quoted for an IN list, giving "'A','B'". If none
@@ -288,9 +295,9 @@ Partial Public Class EvneVex
         For i5 = 1 To rows_count
             If SK_FrmCusparty.MSHFlexGrid1.TextMatrix(i5, 1) = 1 Then
                 If DAccno = "" Then
-                    DAccno = "'" & SK_FrmCusparty.MSHFlexGrid1.TextMatrix(i5, 2) & "'"
+                    DAccno = "'" & Replace(SK_FrmCusparty.MSHFlexGrid1.TextMatrix(i5, 2), "'", "''") & "'"
                 Else
-                    DAccno = DAccno & ",'" & SK_FrmCusparty.MSHFlexGrid1.TextMatrix(i5, 2) & "'"
+                    DAccno = DAccno & ",'" & Replace(SK_FrmCusparty.MSHFlexGrid1.TextMatrix(i5, 2), "'", "''") & "'"
                 End If
                 cnt = cnt + 1
                 S = S + 1
@@ -300,15 +307,16 @@ Partial Public Class EvneVex
             rows_count = SK_FrmCusparty.MSHFlexGrid1.Rows - 1
             For i5 = 1 To rows_count
                 If DAccno = "" Then
-                    DAccno = "'" & SK_FrmCusparty.MSHFlexGrid1.TextMatrix(i5, 2) & "'"
+                    DAccno = "'" & Replace(SK_FrmCusparty.MSHFlexGrid1.TextMatrix(i5, 2), "'", "''") & "'"
                 Else
-                    DAccno = DAccno & ",'" & SK_FrmCusparty.MSHFlexGrid1.TextMatrix(i5, 2) & "'"
+                    DAccno = DAccno & ",'" & Replace(SK_FrmCusparty.MSHFlexGrid1.TextMatrix(i5, 2), "'", "''") & "'"
                 End If
                 cnt = cnt + 1
             Next
         End If
         S = 0
         If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then
+            k.Close()
             Exit Function
         End If
         ' Grid 2 fills DSalesMan with the same quoting and the same all-rows fallback.
@@ -316,9 +324,9 @@ Partial Public Class EvneVex
         For i5 = 1 To rows_count
             If SK_FrmCusparty.MSHFlexGrid2.TextMatrix(i5, 1) = 1 Then
                 If DSalesMan = "" Then
-                    DSalesMan = "'" & SK_FrmCusparty.MSHFlexGrid2.TextMatrix(i5, 2) & "'"
+                    DSalesMan = "'" & Replace(SK_FrmCusparty.MSHFlexGrid2.TextMatrix(i5, 2), "'", "''") & "'"
                 Else
-                    DSalesMan = DSalesMan & ",'" & SK_FrmCusparty.MSHFlexGrid2.TextMatrix(i5, 2) & "'"
+                    DSalesMan = DSalesMan & ",'" & Replace(SK_FrmCusparty.MSHFlexGrid2.TextMatrix(i5, 2), "'", "''") & "'"
                 End If
                 cnt = cnt + 1
                 S = S + 1
@@ -328,15 +336,16 @@ Partial Public Class EvneVex
             rows_count = SK_FrmCusparty.MSHFlexGrid2.Rows - 1
             For i5 = 1 To rows_count
                 If DSalesMan = "" Then
-                    DSalesMan = "'" & SK_FrmCusparty.MSHFlexGrid2.TextMatrix(i5, 2) & "'"
+                    DSalesMan = "'" & Replace(SK_FrmCusparty.MSHFlexGrid2.TextMatrix(i5, 2), "'", "''") & "'"
                 Else
-                    DSalesMan = DSalesMan & ",'" & SK_FrmCusparty.MSHFlexGrid2.TextMatrix(i5, 2) & "'"
+                    DSalesMan = DSalesMan & ",'" & Replace(SK_FrmCusparty.MSHFlexGrid2.TextMatrix(i5, 2), "'", "''") & "'"
                 End If
                 cnt = cnt + 1
             Next
         End If
         ' An empty party list stops the report without recording anything.
         If DAccno = "" Then
+            k.Close()
             Exit Function
         End If
         ' Val returns 0 for non-numeric text, and storing it in an Integer rounds any fraction to
