@@ -62,11 +62,13 @@ Partial Public Class EvneVex
             ' The date dialog runs even when dates were passed in. A return of 5 ends the function
             ' with no report.
             If (SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5) Then
+                cn.Close()
                 Exit Function
             End If
         Else
             If Not IsDate(cdt1) Or cdt1 = CDate("12:00:00 AM") Or Not IsDate(cdt2) Or cdt2 = CDate("12:00:00 AM") Then
                 If (SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5) Then
+                    cn.Close()
                     Exit Function
                 End If
             End If
@@ -152,6 +154,7 @@ Partial Public Class EvneVex
             ' Rows = 1 means the grid holds only its header row, so there are no groups to choose
             ' from.
             If SK_ModCusparty.SK_FrmCusparty.MSHFlexGrid3.Rows = 1 Then
+                cn.Close()
                 Exit Function
             End If
             ' Column 3 values of ticked groups are joined unquoted, e.g. ticked 12 and 15 give
@@ -261,10 +264,12 @@ Partial Public Class EvneVex
             ' SpItFiQy. Text1 is read below as MaxTmp.
             SK_ModCusparty.Sk_LoadCusparty(BuSpSlsIn, 0, query1, input2, input3, 1, cn, 0, "TDS DEDUCTION %", "", SpItFiQy, 0, SlsInQy, PartyValue, PartyCode1, 1, cn, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, xformat, "", "", False)
             If SK_ModCusparty.SK_FrmCusparty.cbCheckReject.Checked Then
+                cn.Close()
                 Exit Function
             Else
                 LiCtr = 0
                 If SK_ModCusparty.SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+                    cn.Close()
                     Exit Function
                 End If
                 ' Column 2 values are single-quoted for an SQL IN list, e.g. two ticked names A
@@ -293,6 +298,7 @@ Partial Public Class EvneVex
                 End If
                 LiCtr = 0
                 If SK_ModCusparty.SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then
+                    cn.Close()
                     Exit Function
                 End If
                 For mm = 1 To SK_ModCusparty.SK_FrmCusparty.MSHFlexGrid2.Rows - 1
@@ -317,6 +323,7 @@ Partial Public Class EvneVex
                     Next
                 End If
                 If SlsInCode = "" Then
+                    cn.Close()
                     Exit Function
                 End If
                 ' Val gives 0 for blank or non-numeric text.
@@ -388,6 +395,7 @@ Partial Public Class EvneVex
             End If
         End If
         ' Reached only after the reject box of the first dialog is ticked. Returns Nothing.
+        cn.Close()
         Exit Function
 
     End Function
