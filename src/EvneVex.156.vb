@@ -101,6 +101,7 @@ Partial Public Class EvneVex
         PtAcc2 = "1,1"
         Sk_ModCusparty.Sk_LoadCusparty(SmStr, 1, SmStr1, SmAcc, SmAcc2, 1, Cnnstr, 0, "", "", ReffByStr, 1, RsCompany, ReffbyAcc, ReffByAcc2, 2, Cnnstr, AcGroupStr, 0, PtStr1, PtAcc, PtAcc2, 1, Cnnstr, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, "Select The Range", "", "", False)
         If Sk_ModCusparty.SK_FrmCusparty.cbCheckReject.Checked = True Then
+            Cnnstr.Close()
             Exit Function
         Else
             ' And binds tighter than Or. Both sources checked, or neither, gives 3 (both). Only
@@ -122,6 +123,7 @@ Partial Public Class EvneVex
             ch = 0
             ' A single row is only the header, so there is nothing to pick.
             If Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid3.Rows = 1 Then
+                Cnnstr.Close()
                 Exit Function
             Else
                 ' Column 3 of the checked rows is joined unquoted, for example 4,7. If nothing is
@@ -214,10 +216,12 @@ Partial Public Class EvneVex
             ' second, and the TDS percentage in Text1.
             Sk_ModCusparty.Sk_LoadCusparty(QUERY1, 0, SmStr1, SmAcc, SmAcc2, 1, Cnnstr, 0, "TDS DEDUCTION %", "", UnionStr, 0, RsCompany, ReffbyAcc, ReffByAcc2, 1, Cnnstr, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, "Select The Range", "", "", False)
             If Sk_ModCusparty.SK_FrmCusparty.cbCheckReject.Checked = True Then
+                Cnnstr.Close()
                 Exit Function
             Else
                 ch = 0
                 If Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+                    Cnnstr.Close()
                     Exit Function
                 Else
                     For i = 1 To Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid1.Rows - 1
@@ -247,6 +251,7 @@ Partial Public Class EvneVex
                 End If
                 ch = 0
                 If Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then
+                    Cnnstr.Close()
                     Exit Function
                 Else
                     ' Builds the party list the same way, from the second grid.
@@ -277,6 +282,7 @@ Partial Public Class EvneVex
                     End If
                 End If
                 If TdsStr = "" Then
+                    Cnnstr.Close()
                     Exit Function
                 End If
 
