@@ -158,6 +158,9 @@ Partial Public Class EvneVex
                         nor = pmsSetProcess("Please Wait !!! Preparing Report.....", tdesc)
                     Else
                         If pmsProcessStatus(nor, "") Then
+                            RsExec.Close()
+                            oconn.Close()
+                            Call pmsCloseProcess(nor)
                             Exit Sub
                         End If
                     End If
