@@ -282,6 +282,7 @@ Partial Public Class EvneVex
             rsundate.Close()
             ' A dialog result of 5 ends the step before any report or stack entry.
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                objconn.Close()
                 Exit Function
             End If
         Else
@@ -289,6 +290,7 @@ Partial Public Class EvneVex
             ' missing.
             If IsDate(cdt1) = False Or cdt1 = "12:00:00 AM" Or IsDate(cdt2) = False Or cdt2 = "12:00:00 AM" Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    objconn.Close()
                     Exit Function
                 End If
             End If
@@ -316,6 +318,7 @@ Partial Public Class EvneVex
         End If
         Dim spshow As Integer
         spshow = rsp.Fields("salespersonshow").Value
+        rsp.Close()
 
 
         xtype = "|SL|SALE, TRANSFEROUT"
@@ -357,6 +360,7 @@ Partial Public Class EvneVex
 
         ' A reject leaves every choice unread, and the function returns Nothing.
         If SK_FrmCusparty.cbCheckReject.Checked Then
+            objconn.Close()
         Else
             'check option selected or not
             'these is check for all / with return / without return two options
@@ -374,6 +378,7 @@ Partial Public Class EvneVex
             ' A grid with only its header row has nothing to choose from, so the step ends with no
             ' report and no stack entry.
             If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then
+                objconn.Close()
                 Exit Function
             End If
 
@@ -415,6 +420,7 @@ Partial Public Class EvneVex
 
             ' Same rule as MSHFlexGrid2: with only a header row, the step ends here.
             If SK_FrmCusparty.MSHFlexGrid3.Rows = 1 Then
+                objconn.Close()
                 Exit Function
             End If
 
