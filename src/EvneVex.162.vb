@@ -90,14 +90,14 @@ Partial Public Class EvneVex
                 'CR1
                 Query9 = "SELECT " & Partyname3 & " P_NAME.PNAME,party.pname AS comp1, party_1.pname AS partyname, product.pname AS productname, transferoutdetail.quantity, " & _
                             "transferoutdetail.rate, transferoutdetail.discount, " & _
-                            "Commissiondetail.Commissionper FROM (((party AS party_1 INNER JOIN ((transferout " & _
+                            "Commissiondetail.Commissionper FROM ((((party AS party_1 INNER JOIN ((transferout " & _
                             "INNER JOIN transferoutdetail ON transferout.invno = transferoutdetail.invno) " & _
                             "INNER JOIN product ON transferoutdetail.pno1 = product.pno1) " & _
                             "ON party_1.pcode = transferoutdetail.SalesPersonNo) " & _
                             "INNER JOIN Commissiondetail ON transferout.pcode = Commissiondetail.Partycode) " & _
                             "INNER JOIN Commission ON (party_1.accounttype = Commission.acGroup) AND " & _
                             "(Commissiondetail.Sno = Commission.Sno)) " & _
-                            "INNER JOIN party ON product.company = party.pcode " & _
+                            "INNER JOIN party ON product.company = party.pcode)" & PartyName1 & " " & _
                     "Where Commission.acGroup In (" & P_group & ") " & _
                     "AND transferout.INVDATE between # " & p_Dt1 & "# and # " & p_Dt2 & "#  And Commission.Fromdate <= #" & p_Dt2 & "# And Commission.Todate >= #" & p_Dt1 & "#  " & _
                     "AND PRODUCT.COMPANY NOT IN(" & Query1 & ") AND PRODUCT.PNO1 NOT IN(" & Query3 & ")  AND PRODUCT.GROUPNAME NOT IN('" & Query2 & "') AND PRODUCT.PNO1 NOT IN(" & Query5 & ") " & ProdLevel4 & ""
@@ -246,7 +246,7 @@ Partial Public Class EvneVex
                           "AND transferout.INVDATE between # " & p_Dt1 & "# and # " & p_Dt2 & "#  And Commission.Fromdate <= #" & p_Dt2 & "# And Commission.Todate >= #" & p_Dt1 & "#  " & _
                           "AND PRODUCT.COMPANY NOT IN(" & Query1 & ") AND PRODUCT.PNO1 NOT IN(" & Query3 & ") " & _
                           "AND PRODUCT.GROUPNAME NOT IN('" & Query2 & "') AND PRODUCT.PNO1 NOT IN(" & Query5 & ") " & _
-                          "AND transferout.pcode NOT IN(" & Query4 & ") and Commissiondetail.Commissionper in( " & ComPer & ")"
+                          "AND transferout.pcode NOT IN(" & Query4 & ") and Commissiondetail.Commissionper in( " & ComPer & ")" & ProdLevel4
 
                 SaleGroupQuery = Query8 & " UNION " & Query10 & " UNION " & Query12 & " UNION " & Query14 & " UNION " & _
                 Query16 & " UNION " & Query18
@@ -275,7 +275,7 @@ Partial Public Class EvneVex
                          "ON party_1.pcode = transferoutdetail.SalesPersonNo) INNER JOIN Commissiondetail ON " & _
                          "transferout.pcode = Commissiondetail.Partycode) INNER JOIN Commission ON " & _
                          "(Commission.Salesman = party_1.pcode) AND (Commissiondetail.Sno = Commission.Sno)) " & _
-                         "INNER JOIN party ON product.company = party.pcode) " & PartyName & " Where party_1.pname In (" & Party & ") " & _
+                         "INNER JOIN party ON product.company = party.pcode) " & PartyName1 & " Where party_1.pname In (" & Party & ") " & _
                     "AND transferout.INVDATE between # " & p_Dt1 & "# and # " & p_Dt2 & "#  " & _
                     "And Commission.Fromdate <= #" & p_Dt2 & "# And Commission.Todate >= #" & p_Dt1 & "#  " & _
                     "AND PRODUCT.COMPANY NOT IN(" & Query1 & ") AND PRODUCT.PNO1 NOT IN(" & Query3 & ") " & _
@@ -297,13 +297,13 @@ Partial Public Class EvneVex
             'CR14
             Query11 = "SELECT " & Partyname3 & " P_NAME.PNAME,party.pname AS comp1, party_1.pname AS partyname, product.pname AS productname, transferoutdetail.quantity, " & _
                         "transferoutdetail.rate, transferoutdetail.discount, " & _
-                        "Commissiondetail.Commissionper FROM (Commissiondetail INNER JOIN Commission " & _
+                        "Commissiondetail.Commissionper FROM ((Commissiondetail INNER JOIN Commission " & _
                         "ON Commissiondetail.Sno = Commission.Sno) INNER JOIN ((party AS party_1 INNER JOIN " & _
                         "((transferout INNER JOIN transferoutdetail ON transferout.invno = " & _
                         "transferoutdetail.invno) INNER JOIN product ON transferoutdetail.pno1 = " & _
                         "product.pno1) ON party_1.pcode = transferoutdetail.SalesPersonNo) INNER JOIN " & _
                         "party ON product.company = party.pcode) ON (Commission.Salesman = party_1.pcode) AND " & _
-                        "(Commissiondetail.Pno1 = transferoutdetail.pno1) Where party_1.pname In (" & Party & ") " & _
+                        "(Commissiondetail.Pno1 = transferoutdetail.pno1))" & PartyName1 & " Where party_1.pname In (" & Party & ") " & _
                     "AND transferout.INVDATE between # " & p_Dt1 & "# and # " & p_Dt2 & "#  " & _
                     "And Commission.Fromdate <= #" & p_Dt2 & "# And Commission.Todate >= #" & p_Dt1 & "#  " & _
                     "AND PRODUCT.COMPANY NOT IN(" & Query1 & ") AND transferout.pcode NOT IN(" & Query4 & ") " & _
@@ -325,13 +325,13 @@ Partial Public Class EvneVex
             'CR16
             Query13 = "SELECT " & Partyname3 & " P_NAME.PNAME,party.pname AS comp1, party_1.pname AS partyname, product.pname AS productname, transferoutdetail.quantity, " & _
                         "transferoutdetail.rate, transferoutdetail.discount, " & _
-                        "Commissiondetail.Commissionper FROM ((party AS party_1 INNER JOIN ((transferout " & _
+                        "Commissiondetail.Commissionper FROM (((party AS party_1 INNER JOIN ((transferout " & _
                         "INNER JOIN transferoutdetail ON transferout.invno = transferoutdetail.invno) " & _
                         "INNER JOIN product ON transferoutdetail.pno1 = product.pno1) ON " & _
                         "party_1.pcode = transferoutdetail.SalesPersonNo) INNER JOIN party ON " & _
                         "product.company = party.pcode) INNER JOIN (Commissiondetail INNER JOIN Commission ON " & _
                         "Commissiondetail.Sno = Commission.Sno) ON (transferoutdetail.SalesPersonNo = Commission.Salesman) AND (product.company = " & _
-                        "Commissiondetail.Company) Where party_1.pname In (" & Party & ") " & _
+                        "Commissiondetail.Company))" & PartyName1 & " Where party_1.pname In (" & Party & ") " & _
                     "AND transferout.INVDATE between # " & p_Dt1 & "# and # " & p_Dt2 & "#  " & _
                     "And Commission.Fromdate <= #" & p_Dt2 & "# And Commission.Todate >= #" & p_Dt1 & "#  " & _
                     "AND transferout.pcode NOT IN(" & Query4 & ") AND PRODUCT.PNO1 NOT IN(" & Query3 & ") AND PRODUCT.GROUPNAME NOT IN('" & Query2 & "') " & _
@@ -352,13 +352,13 @@ Partial Public Class EvneVex
                     "AND sale.pcode NOT IN(" & Query4 & ") AND PRODUCT.PNO1 NOT IN(" & Query5 & ")" & ProdLevel4 & ""
             Query15 = "SELECT " & Partyname3 & " P_NAME.PNAME,party.pname AS comp1, party_1.pname AS partyname, product.pname AS productname, transferoutdetail.quantity, " & _
                         "transferoutdetail.rate, transferoutdetail.discount, " & _
-                        "Commissiondetail.Commissionper FROM ((party AS party_1 INNER JOIN ((transferout " & _
+                        "Commissiondetail.Commissionper FROM (((party AS party_1 INNER JOIN ((transferout " & _
                         "INNER JOIN transferoutdetail ON transferout.invno = transferoutdetail.invno) " & _
                         "INNER JOIN product ON transferoutdetail.pno1 = product.pno1) ON " & _
                         "party_1.pcode = transferoutdetail.SalesPersonNo) INNER JOIN party ON " & _
                         "product.company = party.pcode) INNER JOIN (Commissiondetail INNER JOIN Commission ON " & _
                         "Commissiondetail.Sno = Commission.Sno) ON (Commissiondetail.Gno = product.groupname) AND (transferoutdetail.SalesPersonNo = " & _
-                        "Commission.Salesman) Where party_1.pname In (" & Party & ") " & _
+                        "Commission.Salesman))" & PartyName1 & " Where party_1.pname In (" & Party & ") " & _
                     "AND transferout.INVDATE between # " & p_Dt1 & "# and # " & p_Dt2 & "#  " & _
                     "And Commission.Fromdate <= #" & p_Dt2 & "# And Commission.Todate >= #" & p_Dt1 & "#  " & _
                     "AND PRODUCT.COMPANY NOT IN(" & Query1 & ") AND PRODUCT.PNO1 NOT IN(" & Query3 & ") " & _
@@ -379,13 +379,13 @@ Partial Public Class EvneVex
                     "AND PRODUCT.GROUPNAME NOT IN('" & Query2 & "') AND sale.pcode NOT IN(" & Query4 & ")" & ProdLevel4 & ""
             Query17 = "SELECT " & Partyname3 & "P_NAME.PNAME,party.pname AS comp1, party_1.pname AS partyname, product.pname AS productname, transferoutdetail.quantity, " & _
                         "transferoutdetail.rate, transferoutdetail.discount, " & _
-                        "Commissiondetail.Commissionper FROM (((party AS party_1 INNER JOIN ((transferout " & _
+                        "Commissiondetail.Commissionper FROM ((((party AS party_1 INNER JOIN ((transferout " & _
                         "INNER JOIN transferoutdetail ON transferout.invno = transferoutdetail.invno) " & _
                         "INNER JOIN product ON transferoutdetail.pno1 = product.pno1) " & _
                         "ON party_1.pcode = transferoutdetail.SalesPersonNo) INNER JOIN party ON product.company = " & _
                         "party.pcode) INNER JOIN (Commissiondetail INNER JOIN Commission ON Commissiondetail.Sno = Commission.Sno) ON " & _
                         "transferoutdetail.SalesPersonNo = Commission.Salesman) INNER JOIN LevelProducts ON (LevelProducts.Levelno = " & _
-                        "Commissiondetail.ProdLevel4) AND (product.pno1 = LevelProducts.Pno1)Where party_1.pname In (" & Party & ") " & _
+                        "Commissiondetail.ProdLevel4) AND (product.pno1 = LevelProducts.Pno1))" & PartyName1 & " Where party_1.pname In (" & Party & ") " & _
                     "AND transferout.INVDATE between # " & p_Dt1 & "# and # " & p_Dt2 & "#  " & _
                     "And Commission.Fromdate <= #" & p_Dt2 & "# And Commission.Todate >= #" & p_Dt1 & "#  " & _
                     "AND PRODUCT.COMPANY NOT IN(" & Query1 & ") AND PRODUCT.PNO1 NOT IN(" & Query3 & ") " & _
@@ -407,12 +407,12 @@ Partial Public Class EvneVex
             'CR111
             Query19 = "SELECT " & Partyname3 & " P_NAME.PNAME,party.pname AS comp1, party_1.pname AS partyname, product.pname AS productname, transferoutdetail.quantity, " & _
                         "transferoutdetail.rate, transferoutdetail.discount, " & _
-                        "Commissiondetail.Commissionper FROM ((party AS party_1 INNER JOIN ((transferout " & _
+                        "Commissiondetail.Commissionper FROM (((party AS party_1 INNER JOIN ((transferout " & _
                         "INNER JOIN transferoutdetail ON transferout.invno = transferoutdetail.invno) " & _
                         "INNER JOIN product ON transferoutdetail.pno1 = product.pno1) ON " & _
                         "party_1.pcode = transferoutdetail.SalesPersonNo) INNER JOIN party ON " & _
                         "product.company = party.pcode) INNER JOIN (Commissiondetail INNER JOIN Commission ON " & _
-                        "Commissiondetail.Sno = Commission.Sno) ON transferoutdetail.SalesPersonNo = Commission.Salesman Where party_1.pname In (" & Party & ") " & _
+                        "Commissiondetail.Sno = Commission.Sno) ON transferoutdetail.SalesPersonNo = Commission.Salesman)" & PartyName1 & " Where party_1.pname In (" & Party & ") " & _
                     "AND transferout.INVDATE between # " & p_Dt1 & "# and # " & p_Dt2 & "#  " & _
                     "And Commission.Fromdate <= #" & p_Dt2 & "# And Commission.Todate >= #" & p_Dt1 & "#  " & _
                     "AND PRODUCT.COMPANY NOT IN(" & Query1 & ") AND PRODUCT.PNO1 NOT IN(" & Query3 & ") " & _
@@ -784,37 +784,40 @@ Partial Public Class EvneVex
             PQR4 = objRs2.Fields("salesman").Value
             TOTAMT1 = TOTAMT1 + objRs2.Fields("GROSS").Value
             If W_CHECK = 1 Then ' FOR CREDIT NOTE ADJUSTMENT
-                If Not IsDBNull(objRs2.Fields("INVNO").Value) Then
-                    CR_NO = objRs2.Fields("INVNO").Value
+                If Not IsDBNull(objRs2.Fields("INV").Value) Then
+                    CR_NO = objRs2.Fields("INV").Value
                 End If
                 If M_PARA = 2 Then
-                    Query7 = "SELECT (creditdetail.amount) AS amt1 FROM ((creditdetail LEFT JOIN credit ON credit.creditno=creditdetail.creditno) LEFT JOIN party ON party.pcode=creditdetail.salespersonno)LEFT JOIN adjustvalue ON adjustvalue.fromno=credit.creditno where credit.creditdate between # " & p_Dt1 & "# and # " & p_Dt2 & "# and party.pname='" & Party & "' and ('SALE-'+adjustvalue.tono='" & CR_NO & "' OR 'TOUT-'+adjustvalue.tono='" & CR_NO & "')and adjustvalue.type=3 and (ucase(totype)='DISTRIBUTION' OR ucase(totype)='TRANSFEROUT') "
+                    Query7 = "SELECT (creditdetail.amount) AS amt1 FROM ((creditdetail LEFT JOIN credit ON credit.creditno=creditdetail.creditno) LEFT JOIN party ON party.pcode=creditdetail.salespersonno)LEFT JOIN adjustvalue ON adjustvalue.fromno=credit.creditno where credit.creditdate between # " & p_Dt1 & "# and # " & p_Dt2 & "# and party.pname IN (" & Party & ") and ('SALE-'+adjustvalue.tono='" & CR_NO & "' OR 'TOUT-'+adjustvalue.tono='" & CR_NO & "')and adjustvalue.type=3 and (ucase(totype)='DISTRIBUTION' OR ucase(totype)='TRANSFEROUT') "
                 Else
-                    Query7 = "SELECT (creditdetail.amount) AS amt1 FROM ((creditdetail LEFT JOIN credit ON credit.creditno=creditdetail.creditno) LEFT JOIN party ON party.pcode=credit.salespersonno) LEFT JOIN adjustvalue ON adjustvalue.fromno=credit.creditno where credit.creditdate between # " & p_Dt1 & "# and # " & p_Dt2 & "# and party.pname='" & Party & "' " & _
+                    Query7 = "SELECT (creditdetail.amount) AS amt1 FROM ((creditdetail LEFT JOIN credit ON credit.creditno=creditdetail.creditno) LEFT JOIN party ON party.pcode=credit.salespersonno) LEFT JOIN adjustvalue ON adjustvalue.fromno=credit.creditno where credit.creditdate between # " & p_Dt1 & "# and # " & p_Dt2 & "# and party.pname IN (" & Party & ") " & _
                     "and ('SALE-'+adjustvalue.tono='" & CR_NO & "' OR 'TOUT-'+adjustvalue.tono='" & CR_NO & "') and adjustvalue.type=3 and (ucase(totype)='DISTRIBUTION' OR ucase(totype)='TRANSFEROUT')"
                 End If
 
                 If P_RTYPE = 1 Then
                     Query7 = Query7 & " UNION SELECT ((salesreturndetail.quantity+salesreturndetail.quantityfree)*salesreturndetail.rate1) as amt1 FROM (salesreturndetail LEFT JOIN sale ON sale.invno=salesreturndetail.creditno) LEFT JOIN " & _
-                            "party ON party.pcode=salesreturndetail.salesmanno where sale.invdate between # " & p_Dt1 & "# and # " & p_Dt2 & "# and party.pname='" & Party & "' and 'SALE-'+ SALESRETURNDETAIL.CREDITNO='" & CR_NO & "'"
+                            "party ON party.pcode=salesreturndetail.salesmanno where sale.invdate between # " & p_Dt1 & "# and # " & p_Dt2 & "# and party.pname IN (" & Party & ") and 'SALE-'+ SALESRETURNDETAIL.CREDITNO='" & CR_NO & "'"
                 ElseIf P_RTYPE = 2 Then
-                    Query7 = Query7 & " UNION SELECT ((toutreturndetail.quantity+toutreturndetail.quantityfree)*toutreturndetail.rate1) as amt1 FROM (toutreturndetail LEFT JOIN sale ON sale.invno=toutreturndetail.creditno) LEFT JOIN party ON party.pcode=toutreturndetail.salesmanno where sale.invdate between # " & p_Dt1 & "# and # " & p_Dt2 & "# and party.pname='" & Party & "' and 'TOUT-'+toutreturndetail.CREDITNO='" & CR_NO & "'"
+                    Query7 = Query7 & " UNION SELECT ((toutreturndetail.quantity+toutreturndetail.quantityfree)*toutreturndetail.rate1) as amt1 FROM (toutreturndetail LEFT JOIN sale ON sale.invno=toutreturndetail.creditno) LEFT JOIN party ON party.pcode=toutreturndetail.salesmanno where sale.invdate between # " & p_Dt1 & "# and # " & p_Dt2 & "# and party.pname IN (" & Party & ") and 'TOUT-'+toutreturndetail.CREDITNO='" & CR_NO & "'"
                 ElseIf P_RTYPE = 3 Then
                     Query7 = Query7 & " UNION SELECT ((salesreturndetail.quantity+salesreturndetail.quantityfree)*salesreturndetail.rate1) as amt1 FROM (salesreturndetail LEFT JOIN sale ON sale.invno=salesreturndetail.creditno) LEFT JOIN " & _
-                            "party ON party.pcode=salesreturndetail.salesmanno where sale.invdate between # " & p_Dt1 & "# and # " & p_Dt2 & "# and party.pname='" & Party & "' and 'SALE-'+ SALESRETURNDETAIL.CREDITNO ='" & CR_NO & "'"
-                    Query7 = Query7 & " UNION SELECT ((toutreturndetail.quantity+toutreturndetail.quantityfree)*toutreturndetail.rate1) as amt1 FROM (toutreturndetail LEFT JOIN sale ON sale.invno=toutreturndetail.creditno) LEFT JOIN party ON party.pcode=toutreturndetail.salesmanno where sale.invdate between # " & p_Dt1 & "# and # " & p_Dt2 & "# and party.pname='" & Party & "'and 'TOUT-'+toutreturndetail.CREDITNO='" & CR_NO & "' "
+                            "party ON party.pcode=salesreturndetail.salesmanno where sale.invdate between # " & p_Dt1 & "# and # " & p_Dt2 & "# and party.pname IN (" & Party & ") and 'SALE-'+ SALESRETURNDETAIL.CREDITNO ='" & CR_NO & "'"
+                    Query7 = Query7 & " UNION SELECT ((toutreturndetail.quantity+toutreturndetail.quantityfree)*toutreturndetail.rate1) as amt1 FROM (toutreturndetail LEFT JOIN sale ON sale.invno=toutreturndetail.creditno) LEFT JOIN party ON party.pcode=toutreturndetail.salesmanno where sale.invdate between # " & p_Dt1 & "# and # " & p_Dt2 & "# and party.pname IN (" & Party & ") and 'TOUT-'+toutreturndetail.CREDITNO='" & CR_NO & "' "
                 End If
 
                 objRs1 = Nothing
                 objRs1 = New ADODB.Recordset()
 
                 objRs1.Open(Query7, objCon1, ADODB.CursorTypeEnum.adOpenStatic)
+                Cr_Amt = 0
+                NEWTAMT3 = 0
                 If (objRs1.RecordCount > 0) Then
                     Cr_Amt = 0
                     If IsDBNull(objRs1.Fields("AMT1").Value) = False Then
                         Cr_Amt = CDbl(objRs1.Fields("AMT1").Value)
                     End If
                     NEWTAMT3 = 0
+                    C_RATE = objRs2.Fields("comper").Value
                     If Val(C_RATE) > 0 Then
                         NEWTAMT3 = (Val(Cr_Amt) * Val(C_RATE)) / 100
                     End If
