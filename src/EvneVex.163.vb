@@ -175,6 +175,8 @@ Partial Public Class EvneVex
         ' A grid with only its header row lists no salesperson, so the function leaves without
         ' recording history or running a report.
         If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then
+            rs.Close()
+            cnt.Close()
             Exit Function
         End If
         ' Quotes in names are doubled so the list can sit inside an SQL IN clause. For example,
@@ -205,6 +207,8 @@ Partial Public Class EvneVex
 
         cnt1 = 0
         If SK_FrmCusparty.MSHFlexGrid3.Rows = 1 Then
+            rs.Close()
+            cnt.Close()
             Exit Function
         End If
         ' Group numbers from column 3 are joined with commas and no quotes, for example 3,7.
