@@ -8,7 +8,7 @@ Partial Public Class EvneVex
 	
     Public Sub NK_SalesmanWiseComReportSummary_210115_g140318(ByVal myform As Object, ByVal constring As String, ByVal p_Dt1 As String, ByVal p_Dt2 As String, ByVal cdt1 As Date, ByVal cdt2 As Date, ByVal P_RTYPE As Object, ByVal P_TParty As Object, ByVal C_TYPE As Object, ByVal M_PARA As Object, ByVal PROD_LEVEL As Object, ByVal W_CHECK As Object, ByVal P_group As Object, ByVal SIN_TYPE As Object, ByVal LoginOperator As String, Optional ByVal RptMenuPath As String = "", Optional ByVal RptLegend As String = "")
 		
-        On Error Resume Next
+        On Error GoTo ERR1
         Dim SqlStr2 As Object
         Dim Sqlstrn As Object
         Dim SqlStr As String
@@ -53,7 +53,7 @@ Partial Public Class EvneVex
                         "JOURNAL.MNO=JOURNALDETAIL.MNO) INNER JOIN PARTY ON PARTY.PCODE=JOURNAL.SALESPERSONNO) INNER JOIN COMMISSION ON COMMISSION.ACGROUP=PARTY.ACCOUNTTYPE) INNER JOIN COMMISSIONDETAIL ON COMMISSIONDETAIL.SNO=COMMISSION.SNO WHERE JOURNAL.MDATE between # " _
                         & p_Dt1 & "# and # " & p_Dt2 & "#" _
                         & " AND JOURNAL.MDATE BETWEEN COMMISSION.FROMDATE AND COMMISSION.TODATE and party.pname in(" & P_TParty & ") GROUP BY PARTY.PNAME" _
-                        & " union SELECT PARTY.PNAME AS SALESMAN, SUM(CRAMOUNT) AS GROSS, FIRST(COMMISSIONDETAIL.COMMISSIONPER) AS COMMPER, " & _
+                        & " union all SELECT PARTY.PNAME AS SALESMAN, SUM(CRAMOUNT) AS GROSS, FIRST(COMMISSIONDETAIL.COMMISSIONPER) AS COMMPER, " & _
                         "(SUM(CRAMOUNT)* FIRST(COMMISSIONDETAIL.COMMISSIONPER)/100) AS COMMAMT FROM (((MJOURNALDETAIL INNER JOIN MJOURNAL ON " & _
                         "MJOURNAL.MNO=MJOURNALDETAIL.MNO) INNER JOIN PARTY ON PARTY.PCODE=MJOURNAL.SALESPERSONNO) INNER JOIN COMMISSION ON COMMISSION.ACGROUP=PARTY.ACCOUNTTYPE) INNER JOIN COMMISSIONDETAIL ON COMMISSIONDETAIL.SNO=COMMISSION.SNO WHERE MJOURNAL.MDATE between # " _
                         & p_Dt1 & "# and # " & p_Dt2 & "#" _
@@ -69,7 +69,7 @@ Partial Public Class EvneVex
                        "[JOURNAL].MNO=JOURNALDETAIL.MNO) INNER JOIN PARTY ON PARTY.PCODE=JOURNAL.SALESPERSONNO) INNER JOIN COMMISSION ON COMMISSION.SALESMAN=JOURNAL.SALESPERSONNO) INNER JOIN COMMISSIONDETAIL ON COMMISSIONDETAIL.SNO=COMMISSION.SNO WHERE JOURNAL.MDATE between # " _
                        & p_Dt1 & "# and # " & p_Dt2 & "#" _
                        & " AND JOURNAL.MDATE BETWEEN COMMISSION.FROMDATE AND COMMISSION.TODATE and party.pname in(" & P_TParty & ") GROUP BY PARTY.PNAME" _
-                       & " union SELECT PARTY.PNAME AS SALESMAN, SUM(CRAMOUNT) AS GROSS, FIRST(COMMISSIONDETAIL.COMMISSIONPER) AS COMMPER, " & _
+                       & " union all SELECT PARTY.PNAME AS SALESMAN, SUM(CRAMOUNT) AS GROSS, FIRST(COMMISSIONDETAIL.COMMISSIONPER) AS COMMPER, " & _
                        "(SUM(CRAMOUNT)* FIRST(COMMISSIONDETAIL.COMMISSIONPER)/100) AS COMMAMT FROM (((MJOURNALDETAIL INNER JOIN [MJOURNAL] ON " & _
                        "[MJOURNAL].MNO=MJOURNALDETAIL.MNO) INNER JOIN PARTY ON PARTY.PCODE=MJOURNAL.SALESPERSONNO) INNER JOIN COMMISSION ON COMMISSION.SALESMAN=MJOURNAL.SALESPERSONNO) INNER JOIN COMMISSIONDETAIL ON COMMISSIONDETAIL.SNO=COMMISSION.SNO WHERE MJOURNAL.MDATE between # " _
                        & p_Dt1 & "# and # " & p_Dt2 & "#" _
@@ -80,7 +80,7 @@ Partial Public Class EvneVex
             SqlStr2 = "SELECT SALESMAN AS [SALES MAN], FORMAT(SUM(GROSS),'########0.00') AS [GROSS AMT]," & _
             "FORMAT(FIRST(COMMPER),'########0.00') AS [COMM PER]," & _
             "FORMAT(SUM(COMMAMT),'########0.00') AS [COMM AMT] " & _
-            "FROM (" & sSql2 & " UNION " & Sqlstrn & _
+            "FROM (" & sSql2 & " UNION ALL " & Sqlstrn & _
             ")  GROUP BY SALESMAN ORDER BY SALESMAN"
         Else
             SqlStr2 = "SELECT SALESMAN AS [SALES MAN], FORMAT(SUM(GROSS),'########0.00') AS [GROSS AMT]," & _
@@ -118,11 +118,12 @@ Partial Public Class EvneVex
         End If
         RS_REPORT.Close()
         If SIN_TYPE = 1 Then
-            sSql2 = "SELECT  FORMAT(SUM(GROSS),'########0.00') AS GROSSAMT,FORMAT(SUM(COMMAMT),'########0.00') AS COMMAMT1 FROM (" & sSql2 & " UNION " & Sqlstrn & ") "
+            sSql2 = "SELECT  FORMAT(SUM(GROSS),'########0.00') AS GROSSAMT,FORMAT(SUM(COMMAMT),'########0.00') AS COMMAMT1 FROM (" & sSql2 & " UNION ALL " & Sqlstrn & ") "
         Else
             sSql2 = "SELECT  FORMAT(SUM(GROSS),'########0.00') AS GROSSAMT,FORMAT(SUM(COMMAMT),'########0.00') AS COMMAMT1 FROM (" & sSql2 & ") "
         End If
         RS_REPORT.Open(sSql2, cn_Systen, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
+        On Error Resume Next
         If RS_REPORT.RecordCount > 0 Then
             myform1.MSHFlexGrid1.Rows = myform1.MSHFlexGrid1.Rows + 3
             myform1.MSHFlexGrid1.set_TextMatrix(rc, 0, "TOTAL ")
