@@ -52,12 +52,12 @@ Partial Public Class EvneVex
             rs.Close()
             ' A return of 5 ends the function before anything is pushed onto the stack.
             If Sk_CallDateDialog(constring, 0) = 5 Then
-                Exit Function
+                GoTo Debugging
             End If
         Else
             If IsDate(cdt1) = False Or cdt1 = "12:00:00 AM" Or IsDate(cdt2) = False Or cdt2 = "12:00:00 AM" Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then
-                    Exit Function
+                    GoTo Debugging
                 End If
             End If
         End If
@@ -133,7 +133,7 @@ Partial Public Class EvneVex
 
             ' A grid holding only its header row has no parties, so no report is produced.
             If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then
-                Exit Function
+                GoTo Debugging
             Else
                 For i = 1 To SK_FrmCusparty.MSHFlexGrid2.Rows - 1
                     If SK_FrmCusparty.MSHFlexGrid2.get_TextMatrix(i, 1) = 1 Then
@@ -162,7 +162,7 @@ Partial Public Class EvneVex
             End If
             cflag = 0
             If SK_FrmCusparty.MSHFlexGrid3.Rows = 1 Then
-                Exit Function
+                GoTo Debugging
             Else
                 For i = 1 To SK_FrmCusparty.MSHFlexGrid3.Rows - 1
                     If SK_FrmCusparty.MSHFlexGrid3.get_TextMatrix(i, 1) = 1 Then
@@ -215,6 +215,7 @@ Partial Public Class EvneVex
         cn.Close()
         Return retval11
 Debugging:
+        If cn.State = ADODB.ObjectStateEnum.adStateOpen Then cn.Close()
 
     End Function
 
