@@ -126,11 +126,11 @@ Partial Public Class EvneVex
                 " AND PRODUCT.COMPANY NOT IN(" & commandStringcom & ") AND PRODUCT.PNO1 NOT IN(" & commandStringpro & ") AND PRODUCT.GROUPNAME NOT IN('" & commandStringgro & "')AND PRODUCT.PNO1 NOT IN(" & commandStringpr05 & ")"
 
                 Commsiondetailstring1 = "SELECT " & selectstring1 & " P_NAME.PNAME,party.pname AS comp1, party_1.pname AS partyname, product.pname AS productname, transferoutdetail.quantity, transferoutdetail.rate, transferoutdetail.discount, CoMMissiondetail.CoMMissionper " & _
-                "FROM (((party AS party_1 INNER JOIN ((transferout INNER JOIN transferoutdetail ON transferout.invno = transferoutdetail.invno) " & _
+                "FROM ((((party AS party_1 INNER JOIN ((transferout INNER JOIN transferoutdetail ON transferout.invno = transferoutdetail.invno) " & _
                 "INNER JOIN product ON transferoutdetail.pno1 = product.pno1) ON party_1.pcode = transferoutdetail.SalesPersonNo) " & _
                 "INNER JOIN CoMMissiondetail ON transferout.pcode = CoMMissiondetail.Partycode) " & _
                 "INNER JOIN CoMMission ON (party_1.accounttype = CoMMission.acGroup) AND (CoMMissiondetail.Sno = CoMMission.Sno)) INNER JOIN " & _
-                "party ON product.company = party.pcode Where CoMMission.acGroup In (" & P_group & ") AND transferout.INVDATE between # " & p_Dt1 & "# and # " & p_Dt2 & "# " & _
+                "party ON product.company = party.pcode) " & commandString1 & " Where CoMMission.acGroup In (" & P_group & ") AND transferout.INVDATE between # " & p_Dt1 & "# and # " & p_Dt2 & "# " & _
                 " And CoMMission.Fromdate <= #" & p_Dt2 & "# And CoMMission.Todate >= #" & p_Dt1 & "# " & _
                 " AND PRODUCT.COMPANY NOT IN(" & commandStringcom & ") AND PRODUCT.PNO1 NOT IN(" & commandStringpro & ")  AND PRODUCT.GROUPNAME NOT IN('" & commandStringgro & "') AND PRODUCT.PNO1 NOT IN(" & commandStringpr05 & ") "
 
@@ -242,7 +242,7 @@ Partial Public Class EvneVex
                " INNER JOIN product ON transferoutdetail.pno1 = product.pno1) ON party_1.pcode = transferoutdetail.SalesPersonNo)" & _
                " INNER JOIN CoMMissiondetail ON transferout.pcode = CoMMissiondetail.Partycode)" & _
                " INNER JOIN CoMMission ON (CoMMission.Salesman = party_1.pcode) AND (CoMMissiondetail.Sno = CoMMission.Sno))" & _
-               " INNER JOIN party ON product.company = party.pcode) " & commandString & " Where party_1.pname In (" & P_Party & ") AND transferout.INVDATE between # " & p_Dt1 & "# and # " & p_Dt2 & "# " & _
+               " INNER JOIN party ON product.company = party.pcode) " & commandString1 & " Where party_1.pname In (" & P_Party & ") AND transferout.INVDATE between # " & p_Dt1 & "# and # " & p_Dt2 & "# " & _
                " And CoMMission.Fromdate <= #" & p_Dt2 & "# And CoMMission.Todate >= #" & p_Dt1 & "# " & _
                " AND PRODUCT.COMPANY NOT IN(" & commandStringcom & ") AND PRODUCT.PNO1 NOT IN(" & commandStringpro & ") AND PRODUCT.GROUPNAME NOT IN('" & commandStringgro & "') AND PRODUCT.PNO1 NOT IN(" & commandStringpr05 & ") "
 
@@ -254,9 +254,9 @@ Partial Public Class EvneVex
              " AND PRODUCT.COMPANY NOT IN(" & commandStringcom & ") AND sale.pcode NOT IN(" & commandStringparty & ") AND PRODUCT.GROUPNAME NOT IN('" & commandStringgro & "') AND PRODUCT.PNO1 NOT IN(" & commandStringpr05 & ") "
 
             Commsiondetailstring3 = "SELECT " & selectstring1 & " P_NAME.PNAME,party.pname AS comp1, party_1.pname AS partyname, product.pname AS productname, transferoutdetail.quantity, transferoutdetail.rate, transferoutdetail.discount, CoMMissiondetail.CoMMissionper" & _
-             " FROM (CoMMissiondetail INNER JOIN CoMMission ON CoMMissiondetail.Sno = CoMMission.Sno) INNER JOIN ((party AS party_1 INNER JOIN ((transferout INNER JOIN transferoutdetail ON transferout.invno = transferoutdetail.invno)" & _
+             " FROM ((CoMMissiondetail INNER JOIN CoMMission ON CoMMissiondetail.Sno = CoMMission.Sno) INNER JOIN ((party AS party_1 INNER JOIN ((transferout INNER JOIN transferoutdetail ON transferout.invno = transferoutdetail.invno)" & _
              " INNER JOIN product ON transferoutdetail.pno1 = product.pno1) ON party_1.pcode = transferoutdetail.SalesPersonNo)" & _
-             " INNER JOIN party ON product.company = party.pcode) ON (CoMMission.Salesman = party_1.pcode) AND (CoMMissiondetail.Pno1 = transferoutdetail.pno1) Where party_1.pname In (" & P_Party & ") AND transferout.INVDATE between # " & p_Dt1 & "# and # " & p_Dt2 & "# " & _
+             " INNER JOIN party ON product.company = party.pcode) ON (CoMMission.Salesman = party_1.pcode) AND (CoMMissiondetail.Pno1 = transferoutdetail.pno1))" & commandString1 & " Where party_1.pname In (" & P_Party & ") AND transferout.INVDATE between # " & p_Dt1 & "# and # " & p_Dt2 & "# " & _
              " And CoMMission.Fromdate <= #" & p_Dt2 & "# And CoMMission.Todate >= #" & p_Dt1 & "# " & _
              " AND PRODUCT.COMPANY NOT IN(" & commandStringcom & ") AND transferout.pcode NOT IN(" & commandStringparty & ") AND PRODUCT.GROUPNAME NOT IN('" & commandStringgro & "') AND PRODUCT.PNO1 NOT IN(" & commandStringpr05 & ") "
 
@@ -269,10 +269,10 @@ Partial Public Class EvneVex
                " AND sale.pcode NOT IN(" & commandStringparty & ") AND PRODUCT.PNO1 NOT IN(" & commandStringpro & ") AND PRODUCT.GROUPNAME NOT IN('" & commandStringgro & "') AND PRODUCT.PNO1 NOT IN(" & commandStringpr05 & ")"
 
             Commsiondetailstring5 = "SELECT " & selectstring1 & " P_NAME.PNAME,party.pname AS comp1, party_1.pname AS partyname, product.pname AS productname, transferoutdetail.quantity, transferoutdetail.rate, transferoutdetail.discount, CoMMissiondetail.CoMMissionper" & _
-               " FROM ((party AS party_1 INNER JOIN ((transferout INNER JOIN transferoutdetail ON transferout.invno = transferoutdetail.invno)" & _
+               " FROM (((party AS party_1 INNER JOIN ((transferout INNER JOIN transferoutdetail ON transferout.invno = transferoutdetail.invno)" & _
                " INNER JOIN product ON transferoutdetail.pno1 = product.pno1) ON party_1.pcode = transferoutdetail.SalesPersonNo)" & _
                " INNER JOIN party ON product.company = party.pcode) INNER JOIN (CoMMissiondetail INNER JOIN CoMMission ON CoMMissiondetail.Sno = CoMMission.Sno)" & _
-               " ON (transferoutdetail.SalesPersonNo = CoMMission.Salesman) AND (product.company = CoMMissiondetail.Company) Where party_1.pname In (" & P_Party & ") AND transferout.INVDATE between # " & p_Dt1 & "# and # " & p_Dt2 & "# " & _
+               " ON (transferoutdetail.SalesPersonNo = CoMMission.Salesman) AND (product.company = CoMMissiondetail.Company))" & commandString1 & " Where party_1.pname In (" & P_Party & ") AND transferout.INVDATE between # " & p_Dt1 & "# and # " & p_Dt2 & "# " & _
                " And CoMMission.Fromdate <= #" & p_Dt2 & "# And CoMMission.Todate >= #" & p_Dt1 & "# " & _
                " AND transferout.pcode NOT IN(" & commandStringparty & ") AND PRODUCT.PNO1 NOT IN(" & commandStringpro & ") AND PRODUCT.GROUPNAME NOT IN('" & commandStringgro & "') AND PRODUCT.PNO1 NOT IN(" & commandStringpr05 & ")"
 
@@ -285,10 +285,10 @@ Partial Public Class EvneVex
                " AND PRODUCT.COMPANY NOT IN(" & commandStringcom & ") AND PRODUCT.PNO1 NOT IN(" & commandStringpro & ") AND sale.pcode NOT IN(" & commandStringparty & ") AND PRODUCT.PNO1 NOT IN(" & commandStringpr05 & ")"
 
             commandStringpro2 = "SELECT " & selectstring1 & " P_NAME.PNAME,party.pname AS comp1, party_1.pname AS partyname, product.pname AS productname, transferoutdetail.quantity, transferoutdetail.rate, transferoutdetail.discount, CoMMissiondetail.CoMMissionper" & _
-                " FROM ((party AS party_1 INNER JOIN ((transferout INNER JOIN transferoutdetail ON transferout.invno = transferoutdetail.invno)" & _
+                " FROM (((party AS party_1 INNER JOIN ((transferout INNER JOIN transferoutdetail ON transferout.invno = transferoutdetail.invno)" & _
                 " INNER JOIN product ON transferoutdetail.pno1 = product.pno1) ON party_1.pcode = transferoutdetail.SalesPersonNo)" & _
                 " INNER JOIN party ON product.company = party.pcode) INNER JOIN (CoMMissiondetail INNER JOIN CoMMission ON CoMMissiondetail.Sno = CoMMission.Sno)" & _
-                " ON (CoMMissiondetail.Gno = product.groupname) AND (transferoutdetail.SalesPersonNo = CoMMission.Salesman) Where party_1.pname In (" & P_Party & ") AND transferout.INVDATE between # " & p_Dt1 & "# and # " & p_Dt2 & "# " & _
+                " ON (CoMMissiondetail.Gno = product.groupname) AND (transferoutdetail.SalesPersonNo = CoMMission.Salesman))" & commandString1 & " Where party_1.pname In (" & P_Party & ") AND transferout.INVDATE between # " & p_Dt1 & "# and # " & p_Dt2 & "# " & _
                 " And CoMMission.Fromdate <= #" & p_Dt2 & "# And CoMMission.Todate >= #" & p_Dt1 & "# " & _
                 " AND PRODUCT.COMPANY NOT IN(" & commandStringcom & ") AND PRODUCT.PNO1 NOT IN(" & commandStringpro & ")" & _
                 "  AND transferout.pcode NOT IN(" & commandStringparty & ") AND PRODUCT.PNO1 NOT IN(" & commandStringpr05 & ")"
@@ -302,11 +302,11 @@ Partial Public Class EvneVex
                 " AND PRODUCT.COMPANY NOT IN(" & commandStringcom & ") AND PRODUCT.PNO1 NOT IN(" & commandStringpro & ") AND PRODUCT.GROUPNAME NOT IN('" & commandStringgro & "') AND sale.pcode NOT IN(" & commandStringparty & ")"
 
             commandStringpro4 = "SELECT " & selectstring1 & "P_NAME.PNAME,party.pname AS comp1, party_1.pname AS partyname, product.pname AS productname, transferoutdetail.quantity, transferoutdetail.rate, transferoutdetail.discount, CoMMissiondetail.CoMMissionper" & _
-                " FROM (((party AS party_1 INNER JOIN ((transferout INNER JOIN transferoutdetail ON transferout.invno = transferoutdetail.invno)" & _
+                " FROM ((((party AS party_1 INNER JOIN ((transferout INNER JOIN transferoutdetail ON transferout.invno = transferoutdetail.invno)" & _
                 " INNER JOIN product ON transferoutdetail.pno1 = product.pno1) ON party_1.pcode = transferoutdetail.SalesPersonNo)" & _
                 " INNER JOIN party ON product.company = party.pcode) INNER JOIN (CoMMissiondetail INNER JOIN CoMMission ON CoMMissiondetail.Sno = CoMMission.Sno)" & _
                 " ON transferoutdetail.SalesPersonNo = CoMMission.Salesman) INNER JOIN LevelProducts ON (LevelProducts.Levelno = CoMMissiondetail.ProdLevel4)" & _
-                " AND (product.pno1 = LevelProducts.Pno1)Where party_1.pname In (" & P_Party & ") AND transferout.INVDATE between # " & p_Dt1 & "# and # " & p_Dt2 & "# " & _
+                " AND (product.pno1 = LevelProducts.Pno1))" & commandString1 & " Where party_1.pname In (" & P_Party & ") AND transferout.INVDATE between # " & p_Dt1 & "# and # " & p_Dt2 & "# " & _
                 " And CoMMission.Fromdate <= #" & p_Dt2 & "# And CoMMission.Todate >= #" & p_Dt1 & "# " & _
                 " AND PRODUCT.COMPANY NOT IN(" & commandStringcom & ") AND PRODUCT.PNO1 NOT IN(" & commandStringpro & ") AND PRODUCT.GROUPNAME NOT IN('" & commandStringgro & "') AND transferout.pcode NOT IN(" & commandStringparty & ")"
 
@@ -319,10 +319,10 @@ Partial Public Class EvneVex
                 " AND PRODUCT.COMPANY NOT IN(" & commandStringcom & ") AND PRODUCT.PNO1 NOT IN(" & commandStringpro & ") AND PRODUCT.GROUPNAME NOT IN('" & commandStringgro & "') AND PRODUCT.PNO1 NOT IN(" & commandStringpr05 & ") AND sale.pcode NOT IN(" & commandStringparty & ")"
 
             commandStringpro6 = "SELECT " & selectstring1 & " P_NAME.PNAME,party.pname AS comp1, party_1.pname AS partyname, product.pname AS productname, transferoutdetail.quantity, transferoutdetail.rate, transferoutdetail.discount, CoMMissiondetail.CoMMissionper" & _
-                " FROM ((party AS party_1 INNER JOIN ((transferout INNER JOIN transferoutdetail ON transferout.invno = transferoutdetail.invno)" & _
+                " FROM (((party AS party_1 INNER JOIN ((transferout INNER JOIN transferoutdetail ON transferout.invno = transferoutdetail.invno)" & _
                 " INNER JOIN product ON transferoutdetail.pno1 = product.pno1) ON party_1.pcode = transferoutdetail.SalesPersonNo)" & _
                 " INNER JOIN party ON product.company = party.pcode) INNER JOIN (CoMMissiondetail INNER JOIN CoMMission ON CoMMissiondetail.Sno = CoMMission.Sno)" & _
-                " ON transferoutdetail.SalesPersonNo = CoMMission.Salesman Where party_1.pname In (" & P_Party & ") AND transferout.INVDATE between # " & p_Dt1 & "# and # " & p_Dt2 & "# " & _
+                " ON transferoutdetail.SalesPersonNo = CoMMission.Salesman)" & commandString1 & " Where party_1.pname In (" & P_Party & ") AND transferout.INVDATE between # " & p_Dt1 & "# and # " & p_Dt2 & "# " & _
                 " And CoMMission.Fromdate <= #" & p_Dt2 & "# And CoMMission.Todate >= #" & p_Dt1 & "# " & _
                 " AND PRODUCT.COMPANY NOT IN(" & commandStringcom & ") AND PRODUCT.PNO1 NOT IN(" & commandStringpro & ") AND PRODUCT.GROUPNAME NOT IN('" & commandStringgro & "') AND PRODUCT.PNO1 NOT IN(" & commandStringpr05 & ") AND transferout.pcode NOT IN(" & commandStringparty & ")"
 
@@ -552,10 +552,10 @@ Partial Public Class EvneVex
         ElseIf P_RTYPE = 2 Then
 
             If GroupToutString = "" Then
-                queryString = "select INV,INVDATE,partyname as salesman,GROSSAMT AS GROSS,sum(quantity) as qty, sum((quantity*rate)-discount) as amt,commissionper as comper " & _
+                queryString = "select INV,INVDATE,PNAME,partyname as salesman,GROSSAMT AS GROSS,sum(quantity) as qty, sum((quantity*rate)-discount) as amt,commissionper as comper " & _
                 " from ( " & SalesmanToutString & ") group by INV,INVDATE,PNAME,partyname,commissionper,GROSSAMT order by partyname,PNAME,INV,INVDATE"
             Else
-                queryString = "select INV,INVDATE,partyname as salesman,GROSSAMT AS GROSS,sum(quantity) as qty, sum((quantity*rate)-discount) as amt,commissionper as comper " & _
+                queryString = "select INV,INVDATE,PNAME,partyname as salesman,GROSSAMT AS GROSS,sum(quantity) as qty, sum((quantity*rate)-discount) as amt,commissionper as comper " & _
                 " from ( " & SalesmanToutString & " union " & GroupToutString & ") group by INV,INVDATE,PNAME,partyname,commissionper,GROSSAMT order by partyname,PNAME,INV,INVDATE"
             End If
 
@@ -566,7 +566,7 @@ Partial Public Class EvneVex
                 " from ( " & SalesmanSaleString & "  union " & SalesmanToutString & ") group by INV,INVDATE,PNAME,partyname,commissionper,GROSSAMT order by partyname,PNAME,INV,INVDATE"
             Else
                 queryString = "select INV,INVDATE,PNAME,partyname as salesman,GROSSAMT AS GROSS,sum(quantity) as qty, sum((quantity*rate)-discount) as amt,commissionper as comper " & _
-                " from ( " & SalesmanSaleString & " union " & GroupSaleString & " union " & SalesmanToutString & " union " & GroupToutString & ") group by INV,INVDATE,PNAME,partyname,productname,commissionper,GROSSAMT order by partyname,PNAME,INV,INVDATE"
+                " from ( " & SalesmanSaleString & " union " & GroupSaleString & " union " & SalesmanToutString & " union " & GroupToutString & ") group by INV,INVDATE,PNAME,partyname,commissionper,GROSSAMT order by partyname,PNAME,INV,INVDATE"
             End If
         End If
 
