@@ -121,7 +121,7 @@ Partial Public Class EvneVex
 
         Dim CHK As String
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
-
+            cn1.Close()
         Else
 
             Dim ValSlsTfOutOPT As Object
@@ -148,16 +148,16 @@ Partial Public Class EvneVex
 
             ' If the grid has only its header row, there are no salespersons to choose, so no
             ' report is produced.
-            If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then Exit Sub '21/02/2014
+            If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then cn1.Close() : Exit Sub '21/02/2014
 
             ' Builds a quoted, comma-separated list of the ticked salesperson names from column 2,
             ' for example 'A','B'.
             For J1 = 1 To SK_FrmCusparty.MSHFlexGrid2.Rows - 1
                 If CDbl(SK_FrmCusparty.MSHFlexGrid2.TextMatrix(J1, 1)) = 1 Then
                     If (AC1 = "") Then
-                        AC1 = "'" & SK_FrmCusparty.MSHFlexGrid2.TextMatrix(J1, 2) & "'"
+                        AC1 = "'" & Replace(SK_FrmCusparty.MSHFlexGrid2.TextMatrix(J1, 2), "'", "''") & "'"
                     Else
-                        AC1 = AC1 & ",'" & SK_FrmCusparty.MSHFlexGrid2.TextMatrix(J1, 2) & "'"
+                        AC1 = AC1 & ",'" & Replace(SK_FrmCusparty.MSHFlexGrid2.TextMatrix(J1, 2), "'", "''") & "'"
                     End If
                     STra = STra + 1
                     RECCHK = RECCHK + 1
@@ -169,9 +169,9 @@ Partial Public Class EvneVex
                 For J1 = 1 To SK_FrmCusparty.MSHFlexGrid2.Rows - 1
 
                     If (AC1 = "") Then
-                        AC1 = "'" & SK_FrmCusparty.MSHFlexGrid2.TextMatrix(J1, 2) & "'"
+                        AC1 = "'" & Replace(SK_FrmCusparty.MSHFlexGrid2.TextMatrix(J1, 2), "'", "''") & "'"
                     Else
-                        AC1 = AC1 & ",'" & SK_FrmCusparty.MSHFlexGrid2.TextMatrix(J1, 2) & "'"
+                        AC1 = AC1 & ",'" & Replace(SK_FrmCusparty.MSHFlexGrid2.TextMatrix(J1, 2), "'", "''") & "'"
                     End If
                     STra = STra + 1
                 Next
@@ -180,7 +180,7 @@ Partial Public Class EvneVex
             RECCHK = 0
 
             'FOR PAARTY==================
-            If SK_FrmCusparty.MSHFlexGrid3.Rows = 1 Then Exit Sub  '21/02/2014
+            If SK_FrmCusparty.MSHFlexGrid3.Rows = 1 Then cn1.Close() : Exit Sub  '21/02/2014
 
             ' Party codes from column 3 are joined without quotes, unlike the salesperson names.
             For J1 = 1 To SK_FrmCusparty.MSHFlexGrid3.Rows - 1
