@@ -54,6 +54,7 @@ Partial Public Class EvneVex
             ' A dialog result of 5 ends the function before the product list is shown, so no
             ' report runs and no history entry is added.
             If CallDateDlgResult = 5 Then
+                Read_rs_com.Close()
                 Exit Function
             End If
         Else
@@ -61,6 +62,7 @@ Partial Public Class EvneVex
                 Dim CallDateDlgResult As Integer
                 CallDateDlgResult = Sk_CallDateDialog(constring, 0)
                 If CallDateDlgResult = 5 Then
+                    Read_rs_com.Close()
                     Exit Function
                 End If
             End If
@@ -110,6 +112,7 @@ Partial Public Class EvneVex
                              0, 0, 0, 0, 0, 0, 0, False, WindowCaption, "", "", False)
         ' If the user rejects the dialog, nothing is reported or recorded.
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            Read_rs_com.Close()
         Else
             Dim i As Integer
             Dim y As Integer
@@ -118,6 +121,7 @@ Partial Public Class EvneVex
             Dim compname As String
             ' A single row is only the header, so there are no products to choose from.
             If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+                Read_rs_com.Close()
                 Exit Function
             End If
             ' Column 1 holds the tick flag, and column 3 holds the value collected. Ticking three
