@@ -79,11 +79,13 @@ Partial Public Class EvneVex
         Sk_LoadCusparty(sstrings, 0, cols1, cols2, cols3, 1, cnn, 0, "", "INCLUDE ALL TRANSACTION", fld2, 1, fld3, strprice1, strprice, 1, cnn, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, 0, False, "Select The Range", "", "", False)
         ' A ticked reject box means the selection form was cancelled.
         If SK_FrmCusparty.cbCheckReject.Checked Then
+            cnn.Close()
             Exit Sub
         End If
         j = 0
         ' A single row is only the header, so no products were listed.
         If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+            cnn.Close()
             Exit Sub
         End If
 
