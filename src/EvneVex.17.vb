@@ -159,7 +159,7 @@ Partial Public Class EvneVex
             ElseIf P_RTYPE = 2 Then
                 SQL = CSTR1 & " UNION " & STRSTR & " Order By Salesman,Company,Product"
             ElseIf P_RTYPE = 3 Then
-                SQL = [CSTR] & " UNION " & CSTR1 & " UNION " & STRSTR & " Order By Salesman,Company,Product"
+                SQL = [CSTR] & " UNION ALL " & CSTR1 & " UNION ALL " & STRSTR & " Order By Salesman,Company,Product"
             End If
             rsAi = Nothing
             rsAi = New ADODB.Recordset
@@ -176,6 +176,9 @@ Partial Public Class EvneVex
                     If Val(Ti) = 1 Then
                         processid = pmsSetProcess("Please Wait !!! Preparing Report.....", RecStr4)
                     ElseIf pmsProcessStatus(processid, "") Then
+                        rsAi.Close()
+                        Xconn.Close()
+                        pmsCloseProcess(processid)
                         Exit Sub
                     End If
                     ' End Progress Bar Process
