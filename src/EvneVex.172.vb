@@ -142,7 +142,13 @@ Partial Public Class EvneVex
 
             While Not rs1.EOF
                 If LetterFormat = 0 Then
-                    If pmsProcessStatus(ProcessId, "") Then Exit Sub
+                    If pmsProcessStatus(ProcessId, "") Then
+                        rs1.Close()
+                        If rs2.State = 1 Then rs2.Close()
+                        pmsCloseProcess(ProcessId)
+                        conn.Close()
+                        Exit Sub
+                    End If
                 End If
                 myform.MSHFlexGrid1.set_TextMatrix(q, 0, rs1.Fields("PNAME").Value)
 
@@ -167,6 +173,7 @@ Partial Public Class EvneVex
                 'INSERTING party name UNDER THE (Group Title).
                 If rs2.RecordCount > 0 Then
                     rs2.MoveFirst()
+                    Dis1 = Nothing
 
                     myform.MSHFlexGrid1.Rows = myform.MSHFlexGrid1.Rows + Val(rs2.RecordCount)
                     While Not rs2.EOF
