@@ -126,7 +126,7 @@ Partial Public Class EvneVex
             End If
             Do Until rscomp.EOF
                 If LetterFormat = 0 Then
-                    If pmsProcessStatus(ProcessId, "") = True Then Exit Sub
+                    If pmsProcessStatus(ProcessId, "") = True Then Exit Do
                 End If
                 myform.MSHFlexGrid1.TextMatrix(crowno, 0) = rscomp.Fields("PNAME").Value
                 myform.MSHFlexGrid1.Row = crowno
@@ -145,7 +145,7 @@ Partial Public Class EvneVex
                 ElseIf qtype = 2 Then
                     InvoiceStr = "select party.pcode from party WHERE PARTY.ACCOUNTTYPE=1 AND PARTY.PCODE NOT IN ( select DISTINCT TRANSFEROUT.pcode from ((TRANSFEROUT LEFT JOIN TRANSFEROUTdetail ON TRANSFEROUTdetail.invno=TRANSFEROUT.inVNO) LEFT JOIN product ON product.pno1=TRANSFEROUTdetail.pno1) WHERE product.company IN(" & pcodeStr & ") AND TRANSFEROUT.invdate between # " & p_Dt1 & "# and # " & p_Dt2 & "#) "
                 Else
-                    sql = "select party.pcode from party WHERE PARTY.ACCOUNTTYPE=1 AND PARTY.PCODE NOT IN ( select DISTINCT sale.pcode from ((sale LEFT JOIN saledetail ON saledetail.invno=sale.inVNO) LEFT JOIN product ON product.pno1=saledetail.pno1) WHERE product.company IN(" & pcodeStr & ") AND sale.invdate between # " & p_Dt1 & "# and # " & p_Dt2 & "#) UNION select party.pcode from party WHERE PARTY.ACCOUNTTYPE=1 AND PARTY.PCODE NOT IN ( select DISTINCT TRANSFEROUT.pcode from ((TRANSFEROUT LEFT JOIN TRANSFEROUTdetail ON TRANSFEROUTdetail.invno=TRANSFEROUT.inVNO) LEFT JOIN product ON product.pno1=TRANSFEROUTdetail.pno1) WHERE product.company IN(" & pcodeStr & ") AND TRANSFEROUT.invdate between # " & p_Dt1 & "# and # " & p_Dt2 & "#) "
+                    sql = "select party.pcode from party WHERE PARTY.ACCOUNTTYPE=1 AND PARTY.PCODE NOT IN ( select DISTINCT sale.pcode from ((sale LEFT JOIN saledetail ON saledetail.invno=sale.inVNO) LEFT JOIN product ON product.pno1=saledetail.pno1) WHERE product.company IN(" & pcodeStr & ") AND sale.invdate between # " & p_Dt1 & "# and # " & p_Dt2 & "#) AND PARTY.PCODE NOT IN ( select DISTINCT TRANSFEROUT.pcode from ((TRANSFEROUT LEFT JOIN TRANSFEROUTdetail ON TRANSFEROUTdetail.invno=TRANSFEROUT.inVNO) LEFT JOIN product ON product.pno1=TRANSFEROUTdetail.pno1) WHERE product.company IN(" & pcodeStr & ") AND TRANSFEROUT.invdate between # " & p_Dt1 & "# and # " & p_Dt2 & "#) "
                     rssalegrp.Open(sql, JCONN, CursorTypeEnum.adOpenStatic)
                     If rssalegrp.RecordCount > 0 Then
                         rssalegrp.MoveFirst()
@@ -158,6 +158,8 @@ Partial Public Class EvneVex
                             End If
                             rssalegrp.MoveNext()
                         Loop
+                    Else
+                        InvoiceStr = sql
                     End If
                     rssalegrp.Close()
                 End If
