@@ -57,11 +57,11 @@ Partial Public Class EvneVex
             End If
             rs1.Close()
 
-            Sk_CallDateDialog(constring, 0)
+            If Sk_CallDateDialog(constring, 0) = 5 Then cnn.Close() : Exit Sub
 
         Else
             If Not IsDate(cdt1) Or cdt1 = "12:00:00 AM" Or Not IsDate(cdt2) Or cdt2 = "12:00:00 AM" Then
-                Sk_CallDateDialog(constring, 0)
+                If Sk_CallDateDialog(constring, 0) = 5 Then cnn.Close() : Exit Sub
             End If
 
         End If
@@ -80,11 +80,12 @@ Partial Public Class EvneVex
 
         ' When cbCheckReject is ticked, no report is launched.
         If (SK_FrmCusparty.cbCheckReject.Checked = True) Then
+            cnn.Close()
         Else
 
             c = 0
             ' A single row is only the header, so there are no warehouses to offer.
-            If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then Exit Sub
+            If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then cnn.Close() : Exit Sub
 
             For i = 1 To SK_FrmCusparty.MSHFlexGrid1.Rows - 1
                 ' Column 1 holds the tick (1 means chosen), and column 3 holds the value collected
@@ -128,10 +129,10 @@ Partial Public Class EvneVex
                 DispRecord(DispStack, 1) = myform
                 DispRecord(DispStack, 2) = constring
                 DispRecord(DispStack, 3) = ssdate1
-                DispRecord(DispStack, 3) = ssdate2
-                DispRecord(DispStack, 3) = CStr(cdt1)
-                DispRecord(DispStack, 3) = CStr(cdt2)
-                DispRecord(DispStack, 3) = list
+                DispRecord(DispStack, 4) = ssdate2
+                DispRecord(DispStack, 5) = CStr(cdt1)
+                DispRecord(DispStack, 6) = CStr(cdt2)
+                DispRecord(DispStack, 7) = list
 
                 Sk_GodownTransactionProductWise(myform, constring, ssdate1, ssdate2, cdt1, cdt2, list, LoginOperator, RptMenuPath, RptLegend, LetterFormat)
             End If
@@ -183,11 +184,11 @@ Partial Public Class EvneVex
             rs1.Close()
 
             ' A dialog result of 5 ends here with no report and no history entry.
-            If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+            If Sk_CallDateDialog(constring, 0) = 5 Then cnn.Close() : Exit Function
 
         Else
             If Not IsDate(cdt1) Or cdt1 = "12:00:00 AM" Or Not IsDate(cdt2) Or cdt2 = "12:00:00 AM" Then
-                If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+                If Sk_CallDateDialog(constring, 0) = 5 Then cnn.Close() : Exit Function
             End If
 
         End If
