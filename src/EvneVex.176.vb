@@ -50,6 +50,7 @@ Partial Public Class EvneVex
             ' The dialog still opens after the defaults are loaded. A result of 5 ends the report
             ' before anything is recorded.
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                adoconx.Close()
                 Exit Sub
             End If
         Else
@@ -57,6 +58,7 @@ Partial Public Class EvneVex
                IsDate(cdt2) = False Or cdt2 = "12:00:00 AM" Then
 
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    adoconx.Close()
                     Exit Sub
                 End If
             End If
@@ -78,6 +80,7 @@ Partial Public Class EvneVex
         Sk_LoadCusparty(hy1, 1, hy2, hy3, hy4, 2, adoconx, 0, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, "Select The Range", "", "", False)
 
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            adoconx.Close()
             Exit Sub
         End If
 
