@@ -58,11 +58,13 @@ Partial Public Class EvneVex
             dummyrset.Close()
             ' A dialog result of 5 means cancel, so Nothing is returned.
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                ADOcon.Close()
                 Exit Function
             End If
         Else
             If Not IsDate(cdt1) Or cdt1 = "12:00:00 AM" Or Not IsDate(cdt2) Or cdt2 = "12:00:00 AM" Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    ADOcon.Close()
                     Exit Function
                 End If
             End If
@@ -84,6 +86,7 @@ Partial Public Class EvneVex
 
         Sk_LoadCusparty(strSelect, 0, strfield, strwidth, strheight, 1, ADOcon, 0, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, "Select The Range", "", "", False)
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            ADOcon.Close()
             Exit Function
         End If
 
@@ -91,6 +94,7 @@ Partial Public Class EvneVex
 
         ' A single row is only the header, so there are no suppliers to choose from.
         If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+            ADOcon.Close()
             Exit Function
         End If
 
