@@ -262,6 +262,19 @@ Partial Public Class EvneVex
             OpAmt = 0
             OpQty = 0
             pno1 = rstt5.Fields("pno1").Value
+            RstCrB.Filter = "pno1 = " & LTrim(Str(pno1))
+            RstRepB.Filter = "pno1 = " & LTrim(Str(pno1))
+            RstSrB.Filter = "pno1 = " & LTrim(Str(pno1))
+            RstPackB.Filter = "pno1 = " & LTrim(Str(pno1))
+            RstToutB.Filter = "pno1 = " & LTrim(Str(pno1))
+            RstCrE.Filter = "pno1 = " & LTrim(Str(pno1))
+            RstRepE.Filter = "pno1 = " & LTrim(Str(pno1))
+            RstSrE.Filter = "pno1 = " & LTrim(Str(pno1))
+            RstPackE.Filter = "pno1 = " & LTrim(Str(pno1))
+            RstToutE.Filter = "pno1 = " & LTrim(Str(pno1))
+            RstBrk.Filter = "pno1 = " & LTrim(Str(pno1))
+            RstDebit.Filter = "pno1 = " & LTrim(Str(pno1))
+            RstDebit1.Filter = "pno1 = " & LTrim(Str(pno1))
             myform.MSHFlexGrid1.set_TextMatrix(i, 0, Str(rstt5.Fields("pno1").Value))
             myform.MSHFlexGrid1.set_TextMatrix(i, 1, rstt5.Fields("pname").Value)
             myform.MSHFlexGrid1.set_TextMatrix(i, 2, LTrim(RTrim(Str(rstt5.Fields("pack1").Value))) & " X " & LTrim(RTrim(Str(rstt5.Fields("pack2").Value))))
@@ -290,7 +303,7 @@ Partial Public Class EvneVex
             sSQL = "select sum(quantity+quantityfree) as m13ss1,sum(amount) as m13ss2 from debitdetail where creditno in (select debit.creditno from debit where creditdate < #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "#) and (status = 'B' or status = 'E') and pno1 = " & LTrim(Str(pno1)) & ""
             rst6.Open(sSQL, db, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
             'breakage
-            sSQL = "select sum(quantity) as m15ss1,sum(quantity*rate) as m15ss3 from breakagedetail where invno in (select breakage.invno from breakage where invdate < #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "#) and pno1 = " & LTrim(Str(pno1)) & ""
+            sSQL = "select sum(quantity+freequantity) as m15ss1,sum(quantity*rate) as m15ss3 from breakagedetail where invno in (select breakage.invno from breakage where invdate < #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "#) and pno1 = " & LTrim(Str(pno1)) & ""
             rst7.Open(sSQL, db, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
 
             If Not IsDBNull(rst1.Fields("m4ss1").Value) Then OpQty = OpQty + rst1.Fields("m4ss1").Value
@@ -446,8 +459,8 @@ Partial Public Class EvneVex
 
                     ValB1 = RstBrk.Fields("m15ss1").Value
                     If RstBrk.Fields("m15ss3").Value > 0 Then
-                        If Int(RstBrk.Fields("m15ss1").Value) <> RstBrk.Fields("m15ss1").Value Then
-                            myform.MSHFlexGrid1.set_TextMatrix(i, 9, Format(RstBrk.Fields("m15ss3").Value, "########0.0"))
+                        If Int(RstBrk.Fields("m15ss3").Value) <> RstBrk.Fields("m15ss3").Value Then
+                            myform.MSHFlexGrid1.set_TextMatrix(i, 9, Format(RstBrk.Fields("m15ss3").Value, "########0.00"))
                         Else
                             myform.MSHFlexGrid1.set_TextMatrix(i, 9, RstBrk.Fields("m15ss3").Value)
                         End If
