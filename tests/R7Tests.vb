@@ -111,6 +111,12 @@ Public Class R7Tests
         Assert.That(rows, Has.Some.Contains("Sales Through Unknown Executive"))
         Assert.That(rows, Has.Some.StartsWith("1002" & T & "15/05/24" & T & "COUGH SYRUP 100ML" & T & "30" & T & "1080.00"))
         Assert.That(rows, Has.Some.EqualTo(T & T & "GRAND TOTAL : 10" & T & "310" & T & "9440.00" & T & T & "0.00" & T))
+        ' With bill 1005 under RAVI KUMAR (extra/salesmanbatch.sql), the unknown section counts only
+        ' the other eight lines, not his figures too.
+        rows = Cells(RunEntryOn("salesmanbatch", "SK_SalesReportSalesMan_MAIN", Period(FY1, FY2), Tick("RAVI KUMAR", "SALES THROUGH UNKNOWN EXE")))
+        Assert.That(rows, Has.Some.StartsWith(T & T & "TOTAL : 2" & T & "80" & T & "2500.00" & T))
+        Assert.That(rows, Has.Some.StartsWith(T & T & "TOTAL : 8" & T & "230" & T & "6940.00" & T))
+        Assert.That(rows, Has.None.StartsWith(T & T & "TOTAL : 10" & T))
     End Sub
 
     ' One company's products: opening, purchase, sale and closing stock with their shares; with both
