@@ -199,7 +199,7 @@ Partial Public Class EvneVex
                         ' This fills only blank Ref By values, using the first six characters of
                         ' the name. For example, "SUNRISE TRADERS" becomes "SUNRIS". Ref By values
                         ' that already exist are kept.
-                        Sq2 = "update party set prefby=mid(party.pname,1,6) where party.accounttype=2 and (prefby =null or prefby='')"
+                        Sq2 = "update party set prefby=mid(party.pname,1,6) where party.accounttype=2 and (prefby is null or prefby='')"
                         RsCallDate2 = Nothing
                         RsCallDate2 = New ADODB.Recordset
                         RsCallDate2.Open(Sq2, CRs, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
@@ -221,7 +221,7 @@ Partial Public Class EvneVex
                     RsCallDate1 = New ADODB.Recordset
                     RsCallDate1.Open(Sq2, CRs, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
 
-                    Sq2 = "update party set prefby=mid(party.pname,1,6) where party.accounttype=2 and (prefby =null or prefby='')"
+                    Sq2 = "update party set prefby=mid(party.pname,1,6) where party.accounttype=2 and (prefby is null or prefby='')"
                     RsCallDate2 = Nothing
                     RsCallDate2 = New ADODB.Recordset
                     RsCallDate2.Open(Sq2, CRs, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
@@ -424,28 +424,28 @@ Partial Public Class EvneVex
         If CommHead = "SALESMAN COMMISSION" Then
             If SalePerson = 2 Then
                 If ReportTypeInt = 1 Then
-                    Sq2 = "SELECT sale.invno As INVNO,sale.CSNO,sale.seriesname FROM (salE LEFT JOIN SALEDETAIL ON SALEDETAIL.INVNO=SALE.INVNO)left join party on sale.pcode=party.pcode WHERE party.pNAME IN(" & Dup2 & ") AND SALE.INVDATE between # " & cdrtxt & "# and # " & Dt2 & "# AND saleDETAIL.salespersonNO IN (" & SalespersonS & ") ORDER BY iif(seriesname<>null and seriesname<>'',seriesname,'A' ),sale.CSNO,SALE.INVNO"
+                    Sq2 = "SELECT sale.invno As INVNO,sale.CSNO,sale.seriesname FROM (salE LEFT JOIN SALEDETAIL ON SALEDETAIL.INVNO=SALE.INVNO)left join party on sale.pcode=party.pcode WHERE party.pNAME IN(" & Dup2 & ") AND SALE.INVDATE between # " & cdrtxt & "# and # " & Dt2 & "# AND saleDETAIL.salespersonNO IN (" & SalespersonS & ") ORDER BY iif(seriesname is not null and seriesname<>'',seriesname,'A' ),sale.CSNO,SALE.INVNO"
                 ElseIf (ReportTypeInt = 2) Then
                     Sq2 = "SELECT transferout.invno AS INVNO,transferout.CSNO,'' as SERIESNAME FROM (TRANSFEROUT LEFT JOIN TRANSFEROUTDETAIL ON TRANSFEROUTDETAIL.INVNO=TRANSFEROUT.INVNO)left join party on TRANSFEROUT.pcode=party.pcode WHERE party.pNAME IN(" & Dup2 & ") AND TRANSFEROUT.INVDATE between # " & cdrtxt & "# and # " & Dt2 & "# AND TRANSFEROUTDETAIL.salespersonNO IN (" & SalespersonS & ") ORDER BY TRANSFEROUT.CSNO,TRANSFEROUT.INVNO"
                 Else
-                    Sq2 = "Select INVNO,CSNO,SERIESNAME,TYPE from(SELECT 'A' as type,sale.invno As INVNO,sale.CSNO,sale.seriesname FROM (salE LEFT JOIN SALEDETAIL ON SALEDETAIL.INVNO=SALE.INVNO)left join party on sale.pcode=party.pcode WHERE party.pNAME IN(" & Dup2 & ") AND SALE.INVDATE between # " & cdrtxt & "# and # " & Dt2 & "# AND saleDETAIL.salespersonNO IN (" & SalespersonS & ")  ORDER BY iif(seriesname<>null and seriesname<>'',seriesname,'A' ),sale.CSNO,SALE.INVNO UNION SELECT 'B' as type,transferout.invno AS INVNO,transferout.CSNO,'' as SERIESNAME FROM (TRANSFEROUT LEFT JOIN TRANSFEROUTDETAIL ON TRANSFEROUTDETAIL.INVNO=TRANSFEROUT.INVNO)left join party on TRANSFEROUT.pcode=party.pcode WHERE party.pNAME IN(" & Dup2 & ") AND TRANSFEROUT.INVDATE between # " & cdrtxt & "# and # " & Dt2 & "# AND TRANSFEROUTDETAIL.salespersonNO IN (" & SalespersonS & ")) ORDER BY type,seriesname,CSNO,INVNO"
+                    Sq2 = "Select INVNO,CSNO,SERIESNAME,TYPE from(SELECT 'A' as type,sale.invno As INVNO,sale.CSNO,sale.seriesname FROM (salE LEFT JOIN SALEDETAIL ON SALEDETAIL.INVNO=SALE.INVNO)left join party on sale.pcode=party.pcode WHERE party.pNAME IN(" & Dup2 & ") AND SALE.INVDATE between # " & cdrtxt & "# and # " & Dt2 & "# AND saleDETAIL.salespersonNO IN (" & SalespersonS & ")  ORDER BY iif(seriesname is not null and seriesname<>'',seriesname,'A' ),sale.CSNO,SALE.INVNO UNION SELECT 'B' as type,transferout.invno AS INVNO,transferout.CSNO,'' as SERIESNAME FROM (TRANSFEROUT LEFT JOIN TRANSFEROUTDETAIL ON TRANSFEROUTDETAIL.INVNO=TRANSFEROUT.INVNO)left join party on TRANSFEROUT.pcode=party.pcode WHERE party.pNAME IN(" & Dup2 & ") AND TRANSFEROUT.INVDATE between # " & cdrtxt & "# and # " & Dt2 & "# AND TRANSFEROUTDETAIL.salespersonNO IN (" & SalespersonS & ")) ORDER BY type,seriesname,CSNO,INVNO"
                 End If
             Else
                 If (ReportTypeInt = 1) Then
-                    Sq2 = "SELECT sale.invno As INVNO,sale.CSNO,sale.seriesname FROM salE left join party on sale.pcode=party.pcode WHERE party.pNAME IN(" & Dup2 & ") AND SALE.INVDATE between # " & cdrtxt & "# and # " & Dt2 & "# AND sale.salespersonNO IN (" & SalespersonS & ") ORDER BY iif(seriesname<>null and seriesname<>'',seriesname,'A' ),sale.CSNO,SALE.INVNO"
+                    Sq2 = "SELECT sale.invno As INVNO,sale.CSNO,sale.seriesname FROM salE left join party on sale.pcode=party.pcode WHERE party.pNAME IN(" & Dup2 & ") AND SALE.INVDATE between # " & cdrtxt & "# and # " & Dt2 & "# AND sale.salespersonNO IN (" & SalespersonS & ") ORDER BY iif(seriesname is not null and seriesname<>'',seriesname,'A' ),sale.CSNO,SALE.INVNO"
                 ElseIf (ReportTypeInt = 2) Then
                     Sq2 = "SELECT transferout.invno AS INVNO,transferout.CSNO,'' as SERIESNAME FROM TRANSFEROUT left join party on TRANSFEROUT.pcode=party.pcode WHERE party.pNAME IN(" & Dup2 & ") AND TRANSFEROUT.INVDATE between # " & cdrtxt & "# and # " & Dt2 & "# AND TRANSFEROUT.salespersonNO IN (" & SalespersonS & ") ORDER BY TRANSFEROUT.CSNO,INVNO"
                 Else
-                    Sq2 = "Select INVNO,CSNO,SERIESNAME,TYPE from(SELECT 'A' as type,sale.invno As INVNO,sale.CSNO,sale.seriesname FROM salE left join party on sale.pcode=party.pcode WHERE party.pNAME IN(" & Dup2 & ") AND SALE.INVDATE between # " & cdrtxt & "# and # " & Dt2 & "# AND sale.salespersonNO IN (" & SalespersonS & ") ORDER BY iif(seriesname<>null and seriesname<>'',seriesname,'A' ),sale.CSNO,SALE.INVNO UNION SELECT 'B' as type,transferout.invno AS INVNO,transferout.CSNO,'' as SERIESNAME FROM TRANSFEROUT left join party on TRANSFEROUT.pcode=party.pcode WHERE party.pNAME IN(" & Dup2 & ") AND TRANSFEROUT.INVDATE between # " & cdrtxt & "# and # " & Dt2 & "# AND TRANSFEROUT.salespersonNO IN (" & SalespersonS & ")) ORDER BY type,seriesname,CSNO,INVNO"
+                    Sq2 = "Select INVNO,CSNO,SERIESNAME,TYPE from(SELECT 'A' as type,sale.invno As INVNO,sale.CSNO,sale.seriesname FROM salE left join party on sale.pcode=party.pcode WHERE party.pNAME IN(" & Dup2 & ") AND SALE.INVDATE between # " & cdrtxt & "# and # " & Dt2 & "# AND sale.salespersonNO IN (" & SalespersonS & ") ORDER BY iif(seriesname is not null and seriesname<>'',seriesname,'A' ),sale.CSNO,SALE.INVNO UNION SELECT 'B' as type,transferout.invno AS INVNO,transferout.CSNO,'' as SERIESNAME FROM TRANSFEROUT left join party on TRANSFEROUT.pcode=party.pcode WHERE party.pNAME IN(" & Dup2 & ") AND TRANSFEROUT.INVDATE between # " & cdrtxt & "# and # " & Dt2 & "# AND TRANSFEROUT.salespersonNO IN (" & SalespersonS & ")) ORDER BY type,seriesname,CSNO,INVNO"
                 End If
             End If
         Else
             If (ReportTypeInt = 1) Then
-                Sq2 = "SELECT sale.invno As INVNO,sale.CSNO,sale.seriesname FROM salE left join party on sale.pcode=party.pcode WHERE party.pNAME IN(" & Dup2 & ") AND SALE.INVDATE between # " & cdrtxt & "# and # " & Dt2 & "# AND sale.PCODE IN (" & SalespersonS & ") ORDER BY iif(seriesname<>null and seriesname<>'',seriesname,'A' ),sale.CSNO,INVNO"
+                Sq2 = "SELECT sale.invno As INVNO,sale.CSNO,sale.seriesname FROM salE left join party on sale.pcode=party.pcode WHERE party.pNAME IN(" & Dup2 & ") AND SALE.INVDATE between # " & cdrtxt & "# and # " & Dt2 & "# AND sale.PCODE IN (" & SalespersonS & ") ORDER BY iif(seriesname is not null and seriesname<>'',seriesname,'A' ),sale.CSNO,INVNO"
             ElseIf (ReportTypeInt = 2) Then
                 Sq2 = "SELECT transferout.invno AS INVNO,transferout.CSNO,'' as SERIESNAME FROM TRANSFEROUT left join party on TRANSFEROUT.pcode=party.pcode WHERE party.pNAME IN(" & Dup2 & ") AND TRANSFEROUT.INVDATE between # " & cdrtxt & "# and # " & Dt2 & "# AND TRANSFEROUT.PCODE IN (" & SalespersonS & ") ORDER BY TRANSFEROUT.CSNO,INVNO"
             Else
-                Sq2 = "Select INVNO,CSNO,SERIESNAME,TYPE from(SELECT 'A' as type,sale.invno As INVNO,sale.CSNO,sale.seriesname FROM salE left join party on sale.pcode=party.pcode WHERE party.pNAME IN(" & Dup2 & ") AND SALE.INVDATE between # " & cdrtxt & "# and # " & Dt2 & "# AND sale.PCODE IN (" & SalespersonS & ")  ORDER BY iif(seriesname<>null and seriesname<>'',seriesname,'A' ),sale.CSNO,SALE.INVNO UNION SELECT 'B' as type,transferout.invno AS INVNO,TRANSFEROUT.CSNO,'' as SERIESNAME FROM TRANSFEROUT left join party on TRANSFEROUT.pcode=party.pcode WHERE party.pNAME IN(" & Dup2 & ") AND TRANSFEROUT.INVDATE between # " & cdrtxt & "# and # " & Dt2 & "# AND TRANSFEROUT.PCODE IN (" & SalespersonS & ")) ORDER BY type,seriesname,CSNO,INVNO"
+                Sq2 = "Select INVNO,CSNO,SERIESNAME,TYPE from(SELECT 'A' as type,sale.invno As INVNO,sale.CSNO,sale.seriesname FROM salE left join party on sale.pcode=party.pcode WHERE party.pNAME IN(" & Dup2 & ") AND SALE.INVDATE between # " & cdrtxt & "# and # " & Dt2 & "# AND sale.PCODE IN (" & SalespersonS & ")  ORDER BY iif(seriesname is not null and seriesname<>'',seriesname,'A' ),sale.CSNO,SALE.INVNO UNION SELECT 'B' as type,transferout.invno AS INVNO,TRANSFEROUT.CSNO,'' as SERIESNAME FROM TRANSFEROUT left join party on TRANSFEROUT.pcode=party.pcode WHERE party.pNAME IN(" & Dup2 & ") AND TRANSFEROUT.INVDATE between # " & cdrtxt & "# and # " & Dt2 & "# AND TRANSFEROUT.PCODE IN (" & SalespersonS & ")) ORDER BY type,seriesname,CSNO,INVNO"
             End If
         End If
 
