@@ -159,11 +159,11 @@ Partial Public Class EvneVex
             & " LEFT JOIN district ON party.partydistrict = district.districtno) INNER JOIN party AS party_1 ON Transferout.salespersonno = party_1.pcode Where " & rBquery & ""
 
             If P_RTYPE = 1 Then
-                BQuery = squery & " UNION " & Fquery & ""
+                BQuery = squery & " UNION ALL " & Fquery & ""
             ElseIf P_RTYPE = 2 Then
-                BQuery = squery & " UNION " & tQuery & ""
+                BQuery = squery & " UNION ALL " & tQuery & ""
             ElseIf P_RTYPE = 3 Then
-                BQuery = squery & " UNION " & Fquery & " UNION " & tQuery & ""
+                BQuery = squery & " UNION ALL " & Fquery & " UNION ALL " & tQuery & ""
             End If
 
             Rec1 = Nothing
