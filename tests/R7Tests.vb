@@ -226,11 +226,13 @@ Public Class R7Tests
         Assert.That(Messages, [Is].Empty)
     End Sub
 
-    ' Ticking one salesman in the Args_ selection narrows the collection summary to him.
+    ' Ticking one salesman in the Args_ selection narrows the collection summary to him; his one
+    ' party still gets its net total.
     <Test>
     Public Sub CollectionSummaryOneSalesman()
         Dim rows = Run("RG_SalesManWiseMonthlyCollection_Summary", Period(FY1, FY2), Tick("SUNIL DAS"))
         Assert.That(rows, Has.None.Contains("CITY MEDICALS"))
+        Assert.That(rows, Has.Some.EqualTo("NEW HEALTH STORES" & T & "TOWN HALL ROAD" & T & "1400.00" & T & "1400.00"))
         Assert.That(rows, Has.Some.EqualTo("GRAND TOTAL : 1" & T & T & "1400.00" & T & "1400.00"))
     End Sub
 
