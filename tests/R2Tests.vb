@@ -81,6 +81,13 @@ Public Class R2Tests
         Assert.That(rows, Has.Some.StartsWith(Row("GRAND TOTAL : ", "9440.00")))
     End Sub
 
+    ' Two identical lines of one bill (dupline.sql: 2 x 200 on bill 35001) both count.
+    <Test>
+    Public Sub HQRLevelPartySaleIdenticalLines()
+        Dim rows = Cells(RunEntryOn("dupline", "Sk_HQRLevelPartySale_280510_main", Year(), Tick("SALE")))
+        Assert.That(rows, Has.Some.StartsWith(Row("GRAND TOTAL : ", "9840.00")))
+    End Sub
+
     <Test>
     Public Sub HQRLevelProdSale()
         Dim rows = Cells(RunEntry("Sk_HQRLevelProdSale_280510_main", Year(), Tick("SALE")))
