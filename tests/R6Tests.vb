@@ -132,6 +132,13 @@ Public Class R6Tests
         Assert.That(rows, Has.Some.StartsWith(String.Join(T, "GRAND TOTAL : ", "9440.00")))
     End Sub
 
+    ' Two identical lines of one bill (dupline.sql: 2 x 200 on bill 35001) both count.
+    <Test>
+    Public Sub SalesmanLevelPartySaleIdenticalLines()
+        Dim rows = Run("dupline", "Sk_SalesmanLevelPartySale_280510_main", Period(FY1, FY2), Tick(), Tick())
+        Assert.That(rows, Has.Some.StartsWith(String.Join(T, "GRAND TOTAL : ", "9840.00")))
+    End Sub
+
     <TestCase("Sk_SalesmanLevelProdSale_280510_Main")>
     <TestCase("Sk_SalesmanLevelProdSale_280510_Main_g210318")>
     Public Sub SalesmanLevelProdSale(ByVal routine As String)
