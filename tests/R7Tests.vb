@@ -56,6 +56,18 @@ Public Class R7Tests
         Assert.That(rows, Has.Some.EqualTo("SUNIL DAS" & T & "1400.00" & T & "800.00" & T & "16.00"))
     End Sub
 
+    ' With sales returns included, Sunil's return of 100 on bill 1003 (r7 data) comes off his 800 and
+    ' its 2% off his commission.
+    <Test>
+    Public Sub SalesmanWiseComReportSummaryWithReturns()
+        Dim withReturns As Action(Of Form) = Sub(f As Form)
+                                                 DirectCast(f, SK_FrmCuspartyForm).Check1.Checked = True
+                                                 Tick()(f)
+                                             End Sub
+        Dim rows = RunR7("SK_SalesmanWiseComReportSuMMary_050408_MAIN", Period(FY1, FY2), withReturns)
+        Assert.That(rows, Has.Some.EqualTo("SUNIL DAS" & T & "1400.00" & T & "700.00" & T & "14.00"))
+    End Sub
+
     ' Sales per salesman and date with the HQ, with subtotals per salesman.
     <Test>
     Public Sub SalesmanWiseHqtrSummary()

@@ -30,3 +30,6 @@ INSERT INTO transferindetail (sno, pno1, batchno, qtybilled, qtyfree, qtyrepl, p
 INSERT INTO transferout (invno, invdate, pcode, total) VALUES ('TO7001', '2024-06-12 00:00:00', 301, 250);
 INSERT INTO transferoutdetail (invno, pno1, batchno, quantity, freequantity, repqty, rate, discount, godownname) VALUES
  ('TO7001', 2, 'A2A', 5, 0, 0, 50, 0, 'MAIN');
+-- Bill return on sale 1003 (NEW HEALTH STORES, SUNIL DAS): 5 x PARACETAMOL at 20 = 100.
+INSERT INTO salesreturndetail (creditno, pno1, batchno, quantity, quantityfree, rate1, rate2, amount, mrp, discount, discountper, taxamount, taxtype, godownname, salesmanno, [status], expdate) VALUES
+ ('1003', 1, 'P1A', 5, 0, 20, 20, 100, 25, 0, 0, 0, '', 'MAIN', 202, 'F', '2026-03-31 00:00:00');
