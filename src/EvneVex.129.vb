@@ -342,7 +342,7 @@ Partial Public Class EvneVex
                     End If
                     mLabel = p_label
                     ' ================================ GET PARTY HERE ====================================== '
-                    mPName1 = Rec1.Fields("Party").Value
+                    mPName1 = Rec1.Fields("Party").Value.ToString
                     If mPName1 <> mPName Then
                         mRow = .MSHFlexGrid1.Rows
                         .MSHFlexGrid1.Rows = mRow + 1
@@ -361,7 +361,7 @@ Partial Public Class EvneVex
                         SsgrossA = 0
                         CntI = CntI + 1
                     End If
-                    mPName = Rec1.Fields("Party").Value
+                    mPName = Rec1.Fields("Party").Value.ToString
                     If Rec1.Fields("Amount").Value.ToString <> "" Then
                         CNetAmount = Rec1.Fields("Amount").Value
                     Else
