@@ -99,7 +99,6 @@ Partial Public Class EvneVex
             If tottax > 0 Then
                 tn3 = Val(tn3) - Val(tn3 * tottax / 100)
             End If
-            tn4 = 0
             Tot5 = 0
             Dim tdp5 As Double = tn1
             tt2 = tdp5
@@ -108,6 +107,7 @@ Partial Public Class EvneVex
                 If Pertmp.Fields("taxsur").Value = 2 Then
                     tt2 = Val(tn4)
                 End If
+                tn4 = 0
 
                 ' With afterbefore = 1 the discount tn3 is taken off before the percent is
                 ' applied. Otherwise the percent applies to the full base.
@@ -244,7 +244,6 @@ Partial Public Class EvneVex
             If tottax > 0 Then
                 tn3 = Val(tn3) - Val(tn3 * tottax / 100)
             End If
-            tn4 = 0
             Tot5 = 0
             Dim tdp5 As Double = tn1
             tt2 = tdp5
@@ -255,6 +254,7 @@ Partial Public Class EvneVex
                     If Pertmp.Fields("taxsur").Value = 2 Then
                         tt2 = tn4
                     End If
+                    tn4 = 0
                     If Pertmp.Fields("afterbefore").Value = 1 Then
                         If Pertmp.Fields("taxsur").Value = 3 Then
                             Tot5 = (tn4 - Tot5) + (tt2 - tn3) * Pertmp.Fields("percent").Value / 100
