@@ -507,7 +507,7 @@ Partial Public Class EvneVex
         DispRecord(DispStack, 16) = CStr(LegendWiseReportYes)
         DispRecord(DispStack, 17) = CStr(SalePerson)
         DispRecord(DispStack, 18) = Dup3
-        DispRecord(DispStack, 18) = Flag
+        DispRecord(DispStack, 19) = Flag
 
         Call SK_SalesCoMMissionCompGroupWise_U16_12092020(myform, constring, cdrtxt, Dt2, cdt1, cdt2, ReportTypeInt, AmountTypeInt, SalesmanHead, CommHead, CommPer, PartyNoStr, Dup2, SalesmanNo, cDelByORnull, LegendWiseReportYes, SalePerson, Dup3, Flag, LoginOperator, RptMenuPath, RptLegend, LetterFormat)
 
