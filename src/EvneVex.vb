@@ -43,16 +43,18 @@ Partial Public Class EvneVex
         ' A setting of 3 to 6 gives that many decimal places, and any other value gives two. With
         ' 4, a target of "12.5" becomes "12.5000"; Val turns non-numeric text into 0, which gives
         ' "0.0000".
-        If rstbatchname.Fields("decimalupto").Value = 4 Then
+        ' A failed read leaves decimalupto empty, so the value falls to two places.
+        Dim decimalupto = rstbatchname.Fields("decimalupto").Value
+        If decimalupto = 4 Then
             If strcon.State = 1 Then strcon.Close()
             DecimalUpto24Num22 = Format(Val(target), "########0.0000")
-        ElseIf rstbatchname.Fields("decimalupto").Value = 3 Then
+        ElseIf decimalupto = 3 Then
             If strcon.State = 1 Then strcon.Close()
             DecimalUpto24Num22 = Format(Val(target), "########0.000")
-        ElseIf rstbatchname.Fields("decimalupto").Value = 5 Then
+        ElseIf decimalupto = 5 Then
             If strcon.State = 1 Then strcon.Close()
             DecimalUpto24Num22 = Format(Val(target), "########0.00000")
-        ElseIf rstbatchname.Fields("decimalupto").Value = 6 Then
+        ElseIf decimalupto = 6 Then
             If strcon.State = 1 Then strcon.Close()
             DecimalUpto24Num22 = Format(Val(target), "########0.000000")
         Else
