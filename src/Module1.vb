@@ -54,13 +54,15 @@ Public Module Module1
         On Error Resume Next
         Dim rs1 As New ADODB.Recordset
         rs1.Open("SELECT * FROM parameter", G_con, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
-        If rs1.Fields("decimalupto").Value = 4 Then
+        ' A failed read leaves decimalupto empty, so the value falls to two places.
+        Dim decimalupto = rs1.Fields("decimalupto").Value
+        If decimalupto = 4 Then
             DecimalUpto24Num = Format(Val(target), "########0.0000")
-        ElseIf rs1.Fields("decimalupto").Value = 3 Then
+        ElseIf decimalupto = 3 Then
             DecimalUpto24Num = Format(Val(target), "########0.000")
-        ElseIf rs1.Fields("decimalupto").Value = 5 Then
+        ElseIf decimalupto = 5 Then
             DecimalUpto24Num = Format(Val(target), "########0.00000")
-        ElseIf rs1.Fields("decimalupto").Value = 6 Then
+        ElseIf decimalupto = 6 Then
             DecimalUpto24Num = Format(Val(target), "########0.000000")
         Else
             DecimalUpto24Num = Format(Val(target), "########0.00")
