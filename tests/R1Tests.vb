@@ -109,6 +109,13 @@ Public Class R1Tests
         Assert.That(rows, Has.Some.StartsWith(Row("COMPANY GRAND TOTAL : ", "", "", "", "9440.00", "0.00", "9440.00", "", "180.00", "", "9260.00")))
     End Sub
 
+    ' A salesman named with an apostrophe (quote.sql) is in the list when none is ticked; the report stays whole.
+    <Test>
+    Public Sub CompanySalesSalesmanWiseApostrophe()
+        Dim rows = Cells(RunEntryOn("quote", "Sk_CompanySalesSalesmanWise_Main", Year(), Tick()))
+        Assert.That(rows, Has.Some.StartsWith(Row("COMPANY GRAND TOTAL : ", "", "", "", "9440.00", "0.00", "9440.00", "", "180.00", "", "9260.00")))
+    End Sub
+
     ' Nothing ticked: the first month of the year (April), stock and dues per company in lakh.
     <Test>
     Public Sub CompanyWiseInvestment()
