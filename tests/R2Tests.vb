@@ -154,6 +154,12 @@ Public Class R2Tests
         Assert.That(Blank(RunEntry("MR_GstInputOutput_g23022019", Year(), Cancel())))
     End Sub
 
+    ' A cancelled period ends the godown entry before its warehouse list: no report even if a warehouse were ticked.
+    <Test>
+    Public Sub GodownPeriodCancelled()
+        Assert.That(Blank(RunEntry("Sk_GodownTransactionProductWise_MAIN_g300418", Cancel(), Tick("MAIN"))))
+    End Sub
+
     ' ---- Gap fill: reports that needed r2 rows (tests/data/extra/r2.sql) ----
 
     ' Order 2000 reaches sale 2002 through quotation Q2000 (sale.lrno). The order's three lines each meet the
