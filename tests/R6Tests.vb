@@ -147,6 +147,13 @@ Public Class R6Tests
         Assert.That(rows, Has.Some.EndsWith(String.Join(T, "", "", "9440.00", "0.00", "0.00", "9440.00", "0.00")))
     End Sub
 
+    ' Bill 35001 (dupline.sql) holds the same line twice: both lines count, 9440 + 2 x 200.
+    <Test>
+    Public Sub SalesmanLevelProdSaleSameLineTwice()
+        Dim rows = Run("dupline", "Sk_SalesmanLevelProdSale_280510_Main_g210318", Period(FY1, FY2), Tick(), Tick())
+        Assert.That(rows, Has.Some.EndsWith(String.Join(T, "", "", "9840.00", "0.00", "0.00", "9840.00", "0.00")))
+    End Sub
+
     ' The salesman commission (5% on ALPHA LABS, tests/data/extra/r6.sql) by product, for the whole level.
     <TestCase("SK_SalesCoMMissionPartyWise_Main_g160318")>
     <TestCase("SK_SalesCoMMissionPartyWise_Main_Original12102020")>
