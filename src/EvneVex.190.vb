@@ -62,10 +62,10 @@ Partial Public Class EvneVex
 			End If
 			RSTCHK.Close()
 			RSTCHK = Nothing
-			Call Sk_CallDateDialog(constring, 0)
+			If Sk_CallDateDialog(constring, 0) = 5 Then VarConnectionObj.Close() : Exit Sub
 		Else
 			If (Not IsDate(cdt1) = True) Or cdt1 = "12:00:00 AM" Or ((Not IsDate(cdt2) = True) Or cdt2 = "12:00:00 AM") Then
-				Call Sk_CallDateDialog(constring, 0)
+				If Sk_CallDateDialog(constring, 0) = 5 Then VarConnectionObj.Close() : Exit Sub
 			End If
 		End If
 		' The dates are formatted month first because they go into #...# date literals in the
