@@ -55,11 +55,11 @@ Partial Public Class EvneVex
 
             Rs1.Close()
 
-            Sk_CallDateDialog(constring, 0)
+            If Sk_CallDateDialog(constring, 0) = 5 Then cn.Close() : Exit Sub
         Else
 
             If IsDate(cdt1) = False Or cdt1 = "12:00:00 AM" Or IsDate(cdt2) = False Or cdt2 = "12:00:00 AM" Then
-                Sk_CallDateDialog(constring, 0)
+                If Sk_CallDateDialog(constring, 0) = 5 Then cn.Close() : Exit Sub
             End If
 
 
