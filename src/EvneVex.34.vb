@@ -233,10 +233,10 @@ Partial Public Class EvneVex
             accset.Close()
             ' In this branch the date dialog is always shown. In the other branch it is shown only
             ' when a date is unset.
-            Sk_CallDateDialog(constring, 0)
+            If Sk_CallDateDialog(constring, 0) = 5 Then as_cn.Close() : Exit Sub
         Else
             If Not IsDate(cdt1) Or cdt1 = CDate("12:00:00 AM") Or Not IsDate(cdt2) Or cdt2 = CDate("12:00:00 AM") Then
-                Sk_CallDateDialog(constring, 0)
+                If Sk_CallDateDialog(constring, 0) = 5 Then as_cn.Close() : Exit Sub
             End If
         End If
         ' Jet reads #...# date literals month first, so the MM/dd/yyyy format is kept whatever the
