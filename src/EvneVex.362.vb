@@ -42,12 +42,12 @@ Partial Public Class EvneVex
                 cdt2 = cddt2
             End If
             temprecordset.Close()
-            Call Sk_CallDateDialog(constring, 0)
+            If Sk_CallDateDialog(constring, 0) = 5 Then cn.Close() : Exit Sub
 
         Else
             If (IsDate(cdt1) = False) Or (cdt1 = CDate("12:00:00 AM")) Or (IsDate(cdt2) = False) Or (cdt2 = CDate("12:00:00 AM")) Then
 
-                Call Sk_CallDateDialog(constring, 0)
+                If Sk_CallDateDialog(constring, 0) = 5 Then cn.Close() : Exit Sub
             End If
         End If
         ' Month-first text is needed because these values go inside #...# date literals in the
