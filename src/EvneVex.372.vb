@@ -46,10 +46,10 @@ Partial Public Class EvneVex
             End If
             rsh.Close()
             ' In this branch the date dialog always runs, even when the caller's dates were kept.
-            Sk_CallDateDialog(constring, 0)
+            If Sk_CallDateDialog(constring, 0) = 5 Then bcFrmCusparty.Close() : Exit Sub
         Else
             If IsDate(cdt1) = False Or cdt1 = "12:00:00 AM" Or IsDate(cdt2) = False Or cdt2 = "12:00:00 AM" Then
-                Sk_CallDateDialog(constring, 0)
+                If Sk_CallDateDialog(constring, 0) = 5 Then bcFrmCusparty.Close() : Exit Sub
             End If
         End If
 
