@@ -252,6 +252,8 @@ Public Class R3Tests
         Dim rows = RunOn("r3", "SK_MReceiptDetail_100710_Main", Tick())
         Assert.That(rows, Has.Some.StartsWith(Row("RAVI KUMAR", "02/05/24", "MR1 - MR50", "50", "2", "48", "1500.00")))
         Assert.That(rows, Has.Some.StartsWith("G TOTAL : 2"))
+        ' The receipt-number column lists the receipts written on the book.
+        Assert.That(rows, Has.Some.EqualTo(Row("RAVI KUMAR", "02/05/24", "MR1 - MR50", "50", "2", "48", "1500.00", "MR1,MR2,")))
     End Sub
 
     ' Multi-year collection by headquarters (through Args_): the open file listed as a year.
