@@ -158,9 +158,9 @@ Partial Public Class EvneVex
             ' Ticked rows A and C give "'A','C'", ready for an SQL IN list.
             If CDbl(SK_FrmCusparty.MSHFlexGrid2.TextMatrix(i, 1)) = 1 Then
                 If salmanlist = "" Then
-                    salmanlist = "'" & SK_FrmCusparty.MSHFlexGrid2.TextMatrix(i, 2) & "'"
+                    salmanlist = "'" & Replace(SK_FrmCusparty.MSHFlexGrid2.TextMatrix(i, 2), "'", "''") & "'"
                 Else
-                    salmanlist = salmanlist & ",'" & SK_FrmCusparty.MSHFlexGrid2.TextMatrix(i, 2) & "'"
+                    salmanlist = salmanlist & ",'" & Replace(SK_FrmCusparty.MSHFlexGrid2.TextMatrix(i, 2), "'", "''") & "'"
                 End If
                 jcheck = jcheck + 1
                 cnt = cnt + 1
@@ -171,9 +171,9 @@ Partial Public Class EvneVex
         If cnt = 0 Then
             For i = 1 To SK_FrmCusparty.MSHFlexGrid2.Rows - 1
                 If salmanlist = "" Then
-                    salmanlist = "'" & SK_FrmCusparty.MSHFlexGrid2.TextMatrix(i, 2) & "'"
+                    salmanlist = "'" & Replace(SK_FrmCusparty.MSHFlexGrid2.TextMatrix(i, 2), "'", "''") & "'"
                 Else
-                    salmanlist = salmanlist & ",'" & SK_FrmCusparty.MSHFlexGrid2.TextMatrix(i, 2) & "'"
+                    salmanlist = salmanlist & ",'" & Replace(SK_FrmCusparty.MSHFlexGrid2.TextMatrix(i, 2), "'", "''") & "'"
                 End If
                 jcheck = jcheck + 1
             Next i
