@@ -107,9 +107,9 @@ Partial Public Class EvneVex
                 If SK_FrmCusparty.MSHFlexGrid2.TextMatrix(i, 1) = 1 Then
                     If levelList = "" Then
                         ' This builds a quoted list from column 2, for example '3','7'.
-                        levelList = "'" + SK_FrmCusparty.MSHFlexGrid2.TextMatrix(i, 2) + "'"
+                        levelList = "'" + Replace(SK_FrmCusparty.MSHFlexGrid2.TextMatrix(i, 2), "'", "''") + "'"
                     Else
-                        levelList = levelList & "," & "'" & SK_FrmCusparty.MSHFlexGrid2.TextMatrix(i, 2) & "'"
+                        levelList = levelList & "," & "'" & Replace(SK_FrmCusparty.MSHFlexGrid2.TextMatrix(i, 2), "'", "''") & "'"
                     End If
                     selCount = selCount + 1 : takenCount = takenCount + 1
                 End If
@@ -120,9 +120,9 @@ Partial Public Class EvneVex
             ' When no level is ticked, every level is taken.
             For i = 1 To SK_FrmCusparty.MSHFlexGrid2.Rows - 1
                 If levelList = "" Then
-                    levelList = "'" + SK_FrmCusparty.MSHFlexGrid2.TextMatrix(i, 2) + "'"
+                    levelList = "'" + Replace(SK_FrmCusparty.MSHFlexGrid2.TextMatrix(i, 2), "'", "''") + "'"
                 Else
-                    levelList = levelList & "," & "'" & SK_FrmCusparty.MSHFlexGrid2.TextMatrix(i, 2) & "'"
+                    levelList = levelList & "," & "'" & Replace(SK_FrmCusparty.MSHFlexGrid2.TextMatrix(i, 2), "'", "''") & "'"
                 End If
                 selCount = selCount + 1
             Next i
