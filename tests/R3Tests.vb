@@ -119,6 +119,14 @@ Public Class R3Tests
         Assert.That(rows, Has.Some.StartsWith(Row("", "", "GRAND TOTAL : ", "", "", "", "", "", "9440.00")))
     End Sub
 
+    ' Label wise sale of both invoice types: a bill that holds the same line twice lists both lines.
+    <Test>
+    Public Sub LabelWiseSaleBothTypes()
+        Dim rows = RunOn("labelunion", "NK_LableWiseSale_Main", Tick("SALE", "TRANSFEROUT"), UseLevel())
+        Assert.That(rows.FindAll(Function(r) r = Row("1-8301", "26/06/24", "PARACETAMOL 500 TAB", "P1A", "25.00", "20.00", "10.00", "0.00", "200.00", "CITY MEDICALS")).Count, [Is].EqualTo(2))
+        Assert.That(rows, Has.Some.StartsWith(Row("", "", "GRAND TOTAL : ", "", "", "", "", "", "9840.00")))
+    End Sub
+
     ' Labour ledger: the unloading charges of each labourer on the purchases.
     <Test>
     Public Sub LabourLedger()
