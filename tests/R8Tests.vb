@@ -58,6 +58,15 @@ Public Class R8Tests
         Assert.That(rows, Has.Some.StartsWith("" & vbTab & "GRAND-2" & vbTab & "" & vbTab & "0.0" & vbTab & "0.00" & vbTab & "4.0" & vbTab & "3.0" & vbTab & "216.00"))
     End Sub
 
+    ' Breakage comparison of BETA PHARMA when the period also holds another maker's lower product: the period
+    ' figures still reach COUGH SYRUP, and the opening counts the free quantity of the earlier breakage.
+    <Test>
+    Public Sub StockReconciliationAllBreakageCompOtherMaker()
+        Dim rows = Cells(RunEntryOn("brkcomp", "StockReconciliationAllBreakageComp_main", Period(#5/1/2024#, #6/30/2024#), Tick("BETA PHARMA")))
+        Assert.That(rows, Has.Some.StartsWith(" 3" & vbTab & "COUGH SYRUP 100ML" & vbTab & "1 X 100" & vbTab & "0" & vbTab & "0.00" & vbTab & "6" & vbTab & "0" & vbTab & "216.00"))
+        Assert.That(rows, Has.Some.StartsWith(" 4" & vbTab & "VITAMIN C TAB" & vbTab & "10 X 15" & vbTab & "3" & vbTab & "48.00"))
+    End Sub
+
     ' One totals row for the godown: in come the purchases (550), credit note 1 (5, 180), the bill return
     ' (2, 128) and packing return 2801 (4, 80); the run is logged.
     <Test>
