@@ -147,6 +147,14 @@ Public Class R8Tests
         Next
     End Sub
 
+    ' Untransacted parties of two makers in one HQ: each maker's list opens with the HQ heading.
+    <Test>
+    Public Sub UnTransactedPartyTwoMakersOneHq()
+        Dim rows = Cells(RunEntry("NK_UN_TRANSACTED_PARTY_MAIN", Period(#5/1/2024#, #5/31/2024#), Tick("ALPHA LABS", "BETA PHARMA", "MADURAI")))
+        Assert.That(rows.FindAll(Function(r) r.StartsWith("MADURAI" & vbTab)).Count, [Is].EqualTo(2))
+        Assert.That(rows.FindAll(Function(r) r.StartsWith("SUN AGENCIES" & vbTab)).Count, [Is].EqualTo(2))
+    End Sub
+
     ' Without a GST tax account the tax list is empty and no report is made.
     <Test>
     Public Sub VatWiseProductInputCreditNoTaxAccount()
