@@ -27,10 +27,10 @@ Partial Public Class EvneVex
             End If
             ' When UseReportDateUniv is False, the date dialog always opens, even when both dates
             ' were passed in.
-            rtn.Close() : Sk_CallDateDialog(constring, 0)
+            rtn.Close() : If Sk_CallDateDialog(constring, 0) = 5 Then DeclareCnF1.Close() : Exit Sub
         Else
             If Not IsDate(cdt1) Or cdt1 = "12:00:00 AM" Or Not IsDate(cdt2) Or cdt2 = "12:00:00 AM" Then
-                Sk_CallDateDialog(constring, 0)
+                If Sk_CallDateDialog(constring, 0) = 5 Then DeclareCnF1.Close() : Exit Sub
             End If
         End If
 
