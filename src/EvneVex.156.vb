@@ -66,11 +66,11 @@ Partial Public Class EvneVex
                 cdt2 = cddt2
             End If
             Rstemp.Close()
-            SK_ModGlobal.Sk_CallDateDialog(constring, 0)
+            If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then Cnnstr.Close() : Exit Function
         Else
             ' With the report-wide date, the dialog opens only when a date is unset.
             If Not IsDate(cdt1) Or cdt1 = "12:00:00 AM" Or Not IsDate(cdt2) Or cdt2 = "12:00:00 AM" Then
-                SK_ModGlobal.Sk_CallDateDialog(constring, 0)
+                If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then Cnnstr.Close() : Exit Function
             End If
         End If
         ' US month-first order is needed because these strings go between # delimiters in the SQL
