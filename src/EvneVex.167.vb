@@ -50,10 +50,10 @@ Partial Public Class EvneVex
             rsdatefm.Close()
             ' Whenever the report date is not shared, the date dialog is always shown, starting
             ' from either the given dates or the financial year.
-            Sk_CallDateDialog(constring, 0)
+            If Sk_CallDateDialog(constring, 0) = 5 Then cn1.Close() : Exit Sub
         Else
             If Not IsDate(cdt1) Or cdt1 = CDate("12:00:00 AM") Or Not IsDate(cdt2) Or cdt2 = CDate("12:00:00 AM") Then
-                Sk_CallDateDialog(constring, 0)
+                If Sk_CallDateDialog(constring, 0) = 5 Then cn1.Close() : Exit Sub
             End If
         End If
 
