@@ -45,10 +45,10 @@ Partial Public Class EvneVex
 
             ' Without the universal report date, the date dialog always opens, even when both
             ' dates were supplied.
-            Call Sk_CallDateDialog(constring, 0)
+            If Sk_CallDateDialog(constring, 0) = 5 Then cnn.Close() : Exit Sub
         Else
             If IsDate(cdt1) = False Or cdt1 = "12:00:00 AM" Or IsDate(cdt2) = False Or cdt2 = "12:00:00 AM" Then
-                Call Sk_CallDateDialog(constring, 0)
+                If Sk_CallDateDialog(constring, 0) = 5 Then cnn.Close() : Exit Sub
 
             End If
         End If
