@@ -58,11 +58,11 @@ Partial Public Class EvneVex
 
 			myloadbankrec.Close()
 
-			Sk_CallDateDialog(mycn, 0)
+			If Sk_CallDateDialog(mycn, 0) = 5 Then myadodb.Close() : Exit Sub
 
 		Else
 			If Not IsDate(cdt1) Or cdt1 = "12:00:00 AM" Or (Not IsDate(cdt2) Or cdt2 = "12:00:00 AM") Then
-				Sk_CallDateDialog(mycn, 0)
+				If Sk_CallDateDialog(mycn, 0) = 5 Then myadodb.Close() : Exit Sub
 			End If
 		End If
 
