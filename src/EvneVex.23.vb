@@ -116,7 +116,7 @@ Partial Public Class EvneVex
         End If
         If Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid4.get_TextMatrix(3, 1) = 1 Then
             ' Due-date mode asks for the range again and rebuilds the query dates from it.
-            SK_ModGlobal.Sk_CallDateDialog(constring, 0)
+            If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then globalcn.Close() : Exit Function
             dt1 = Format(cdt1, "MM/dd/yyyy")
             dt2 = Format(cdt2, "MM/dd/yyyy")
             selectby = 3
