@@ -91,10 +91,10 @@ Partial Public Class EvneVex
             End If
             rs.Close()
             ' In this branch the date dialog is shown even when both dates were supplied.
-            Call Sk_CallDateDialog(constring, 0)
+            If Sk_CallDateDialog(constring, 0) = 5 Then cnn.Close() : Exit Sub
         Else
             If Not IsDate(cdt1) Or cdt1 = "12:00:00 AM" Or Not IsDate(cdt2) Or cdt2 = "12:00:00 AM" Then
-                Call Sk_CallDateDialog(constring, 0)
+                If Sk_CallDateDialog(constring, 0) = 5 Then cnn.Close() : Exit Sub
             End If
         End If
         ' These month-first strings are passed to the register. For 5 March 2016 the string is
