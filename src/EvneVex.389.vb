@@ -36,10 +36,10 @@ ByVal DispStack As Object, ByVal DispRecord(,) As Object, ByVal LoginOperator As
                 cdt2 = cddt2
             End If
             tbcom.Close()
-            Call SK_ModGlobal.Sk_CallDateDialog(constring, 0)
+            If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then db.Close() : Exit Sub
         Else
             If Not IsDate(cdt1) Or cdt1 = "12:00:00 AM" Or Not IsDate(cdt2) Or cdt2 = "12:00:00 AM" Then
-                Call SK_ModGlobal.Sk_CallDateDialog(constring, 0)
+                If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then db.Close() : Exit Sub
             End If
         End If
 
