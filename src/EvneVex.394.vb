@@ -63,12 +63,12 @@ Partial Public Class EvneVex
 
             Rs_Cmp.Close()
 
-            Sk_CallDateDialog(constring, 0)
+            If Sk_CallDateDialog(constring, 0) = 5 Then Sk_connection1.Close() : Exit Sub
         Else
 
             If Not IsDate(cdt1) Or cdt1 = "12:00:00 AM" Or Not IsDate(cdt2) Or cdt2 = "12:00:00 AM" Then
 
-                Sk_CallDateDialog(constring, 0)
+                If Sk_CallDateDialog(constring, 0) = 5 Then Sk_connection1.Close() : Exit Sub
 
             End If
 
