@@ -47,10 +47,10 @@ Partial Public Class EvneVex
             End If
             rsComp.Close()
             ' In this branch the date dialog is always shown, even when dates were passed in.
-            Sk_CallDateDialog(constring, 0)
+            If Sk_CallDateDialog(constring, 0) = 5 Then cn.Close() : Exit Sub
         Else
             If Not IsDate(cdt1) Or cdt1 = "12:00:00 AM" Or (Not IsDate(cdt2) Or cdt2 = "12:00:00 AM") Then
-                Sk_CallDateDialog(constring, 0)
+                If Sk_CallDateDialog(constring, 0) = 5 Then cn.Close() : Exit Sub
             End If
         End If
         'server date
