@@ -54,10 +54,10 @@ Partial Public Class EvneVex
                 cdt2 = cddt2
             End If
             RsCompany.Close()
-            Call Sk_CallDateDialog(constring, 0)
+            If Sk_CallDateDialog(constring, 0) = 5 Then con.Close() : Exit Sub
         Else
             If IsDate(cdt1) = False Or cdt1 = "12:00:00 AM" Or IsDate(cdt2) = False Or cdt2 = "12:00:00 AM" Then
-                Call Sk_CallDateDialog(constring, 0)
+                If Sk_CallDateDialog(constring, 0) = 5 Then con.Close() : Exit Sub
             End If
         End If
 
