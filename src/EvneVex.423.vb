@@ -41,10 +41,10 @@ Partial Public Class EvneVex
                 rs1.Close()
                 ' The date dialog always opens on this path so the user can adjust the default
                 ' period.
-                Sk_CallDateDialog(constring, 0)
+                If Sk_CallDateDialog(constring, 0) = 5 Then cn2.Close() : Exit Sub
             Else
                 If IsDate(cdt1) = False Or cdt1 = "12:00:00 AM" Or IsDate(cdt2) = False Or cdt2 = "12:00:00 AM" Then
-                    Sk_CallDateDialog(constring, 0)
+                    If Sk_CallDateDialog(constring, 0) = 5 Then cn2.Close() : Exit Sub
                 End If
             End If
 
