@@ -82,14 +82,14 @@ Partial Public Class EvneVex
 
 
             'store date in variable 
-            Call Sk_CallDateDialog(constring, 0)
+            If Sk_CallDateDialog(constring, 0) = 5 Then cn_Rptdb.Close() : Exit Sub
 
 
         Else '-Use universal report date date taken from main form UseReportDateUniv = true
 
             ' With the universal report date, the date dialog opens only when a date is unset.
             If Not IsDate(cdt1) Or cdt1 = "12:00:00 AM" Or (Not IsDate(cdt2) Or cdt2 = "12:00:00 AM") Then
-                Call Sk_CallDateDialog(constring, 0)
+                If Sk_CallDateDialog(constring, 0) = 5 Then cn_Rptdb.Close() : Exit Sub
             End If
 
 
