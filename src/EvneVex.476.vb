@@ -195,10 +195,10 @@ Partial Public Class EvneVex
                 cdt2 = cddt2
             End If
             YearFromto.Close()
-            Sk_CallDateDialog(constring, 0)
+            If Sk_CallDateDialog(constring, 0) = 5 Then dbconn.Close() : Exit Function
         Else
             If IsDate(cdt1) = False Or cdt1 = CDate("12:00:00 AM") Or IsDate(cdt2) = False Or cdt2 = CDate("12:00:00 AM") Then
-                Sk_CallDateDialog(constring, 0)
+                If Sk_CallDateDialog(constring, 0) = 5 Then dbconn.Close() : Exit Function
             End If
         End If
 
