@@ -178,9 +178,9 @@ Partial Public Class EvneVex
 
                     If SK_FrmCusparty.MSHFlexGrid2.get_TextMatrix(i, 1) = 1 Then
                         If saa = "" Then
-                            saa = "'" & SK_FrmCusparty.MSHFlexGrid2.get_TextMatrix(i, 2) & "'"
+                            saa = "'" & Replace(SK_FrmCusparty.MSHFlexGrid2.get_TextMatrix(i, 2), "'", "''") & "'"
                         Else
-                            saa = saa & "," & "'" & SK_FrmCusparty.MSHFlexGrid2.get_TextMatrix(i, 2) & "'"
+                            saa = saa & "," & "'" & Replace(SK_FrmCusparty.MSHFlexGrid2.get_TextMatrix(i, 2), "'", "''") & "'"
                         End If
                         NoofPar = NoofPar + 1
                         jj = jj + 1
@@ -193,9 +193,9 @@ Partial Public Class EvneVex
                     For i = 1 To SK_FrmCusparty.MSHFlexGrid2.Rows - 1
 
                         If saa = "" Then
-                            saa = "'" & SK_FrmCusparty.MSHFlexGrid2.get_TextMatrix(i, 2) & "'"
+                            saa = "'" & Replace(SK_FrmCusparty.MSHFlexGrid2.get_TextMatrix(i, 2), "'", "''") & "'"
                         Else
-                            saa = saa & "," & "'" & SK_FrmCusparty.MSHFlexGrid2.get_TextMatrix(i, 2) & "'"
+                            saa = saa & "," & "'" & Replace(SK_FrmCusparty.MSHFlexGrid2.get_TextMatrix(i, 2), "'", "''") & "'"
                         End If
                         NoofPar = NoofPar + 1
 
