@@ -100,9 +100,9 @@ Partial Public Class EvneVex
                 If str5 = "" Then
                     ' Values from column 2 are quoted and comma-joined, so two ticked rows give
                     ' 'v1','v2', ready for an SQL IN list.
-                    str5 = "'" & SK_FrmCusparty.MSHFlexGrid2.TextMatrix(i, 2) & "'"
+                    str5 = "'" & Replace(SK_FrmCusparty.MSHFlexGrid2.TextMatrix(i, 2), "'", "''") & "'"
                 Else
-                    str5 = str5 & "," & "'" & SK_FrmCusparty.MSHFlexGrid2.TextMatrix(i, 2) & "'"
+                    str5 = str5 & "," & "'" & Replace(SK_FrmCusparty.MSHFlexGrid2.TextMatrix(i, 2), "'", "''") & "'"
                 End If
                 nod += 1
                 ctr += 1
@@ -112,9 +112,9 @@ Partial Public Class EvneVex
         If ctr = 0 Then ' u add kel ahe
             For i = 1 To SK_FrmCusparty.MSHFlexGrid2.Rows - 1
                 If str5 = "" Then
-                    str5 = "'" & SK_FrmCusparty.MSHFlexGrid2.TextMatrix(i, 2) & "'"
+                    str5 = "'" & Replace(SK_FrmCusparty.MSHFlexGrid2.TextMatrix(i, 2), "'", "''") & "'"
                 Else
-                    str5 = str5 & "," & "'" & SK_FrmCusparty.MSHFlexGrid2.TextMatrix(i, 2) & "'"
+                    str5 = str5 & "," & "'" & Replace(SK_FrmCusparty.MSHFlexGrid2.TextMatrix(i, 2), "'", "''") & "'"
                 End If
                 nod += 1
             Next
