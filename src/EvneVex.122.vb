@@ -238,13 +238,13 @@ Partial Public Class EvneVex
             SUBQUERY4 = "SELECT party_1.pname As Salesman,district.districtname As HQR, " & innerJoin3 & " + Transferout.invno As invno, Transferout.invdate As invdate, party.pname As party, Transferout.total As total, Transferout.prodwisetax As Prodtax, Transferout.frieght As frieght, Transferout.roundedoff As Rnd, Transferout.gross As gross, product.pname As Product, Transferoutdetail.discount As discount,Transferoutdetail.Amount As Amount, Transferoutdetail.batchtoprint As BtoP, ProdLevel4.Sname As Label,Len(Transferout.invno) As Linv, Transferoutdetail.quantity As Qty, Transferoutdetail.freequantity As Free, Transferoutdetail.repqty As Rpl, Transferoutdetail.mrp As mrp, Transferoutdetail.tax As tax, Transferoutdetail.rate As rate,(Transferoutdetail.Quantity*Transferoutdetail.rate-Transferoutdetail.discount) As NetAmt  FROM (((Transferout INNER JOIN (Transferoutdetail LEFT JOIN (product LEFT JOIN (LevelProducts LEFT JOIN ProdLevel4 ON LevelProducts.Levelno = ProdLevel4.Sno) ON product.pno1 = LevelProducts.Pno1) ON Transferoutdetail.pno1 = product.pno1) ON Transferout.invno = Transferoutdetail.invno) LEFT JOIN party ON Transferout.pcode = party.pcode) LEFT JOIN district ON party.partydistrict = district.districtno) INNER JOIN party AS party_1 ON Transferout.salespersonno = party_1.pcode Where " & M_WHERESTRING & ""
 
             If P_RTYPE = 1 Then
-                Rptstring = SUBQUERY1 & " UNION " & SUBQUERY6 & ""
+                Rptstring = SUBQUERY1 & " UNION ALL " & SUBQUERY6 & ""
 
             ElseIf P_RTYPE = 2 Then
-                Rptstring = SUBQUERY1 & " UNION " & SUBQUERY4 & ""
+                Rptstring = SUBQUERY1 & " UNION ALL " & SUBQUERY4 & ""
 
             ElseIf P_RTYPE = 3 Then
-                Rptstring = SUBQUERY1 & " UNION " & SUBQUERY6 & " UNION " & SUBQUERY4 & ""
+                Rptstring = SUBQUERY1 & " UNION ALL " & SUBQUERY6 & " UNION ALL " & SUBQUERY4 & ""
 
             End If
             rsReport = Nothing
