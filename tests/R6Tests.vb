@@ -148,9 +148,10 @@ Public Class R6Tests
     End Sub
 
     ' Bill 35001 (dupline.sql) holds the same line twice: both lines count, 9440 + 2 x 200.
-    <Test>
-    Public Sub SalesmanLevelProdSaleSameLineTwice()
-        Dim rows = Run("dupline", "Sk_SalesmanLevelProdSale_280510_Main_g210318", Period(FY1, FY2), Tick(), Tick())
+    <TestCase("Sk_SalesmanLevelProdSale_280510_Main")>
+    <TestCase("Sk_SalesmanLevelProdSale_280510_Main_g210318")>
+    Public Sub SalesmanLevelProdSaleSameLineTwice(ByVal routine As String)
+        Dim rows = Run("dupline", routine, Period(FY1, FY2), Tick(), Tick())
         Assert.That(rows, Has.Some.EndsWith(String.Join(T, "", "", "9840.00", "0.00", "0.00", "9840.00", "0.00")))
     End Sub
 
