@@ -93,11 +93,11 @@ Partial Public Class EvneVex
             End If
 
             If P_RTYPE = 1 Then
-                m_lquery = If(m_MainQuery & " UNION " & m_MainQuery1, "")
+                m_lquery = If(m_MainQuery & " UNION ALL " & m_MainQuery1, "")
             ElseIf P_RTYPE = 2 Then
-                m_lquery = If(m_MainQuery & " UNION " & m_MainQuery2, "")
+                m_lquery = If(m_MainQuery & " UNION ALL " & m_MainQuery2, "")
             ElseIf P_RTYPE = 3 Then
-                m_lquery = If(m_MainQuery & " UNION " & m_MainQuery1 & " UNION " & m_MainQuery2, "")
+                m_lquery = If(m_MainQuery & " UNION ALL " & m_MainQuery1 & " UNION ALL " & m_MainQuery2, "")
             End If
 
             rs8 = Nothing
