@@ -95,6 +95,13 @@ Public Class R2Tests
         Assert.That(rows, Has.Some.StartsWith(Row("G TOTAL : ", "", "", "9440.00")))
     End Sub
 
+    ' Bill 35001 (dupline.sql) holds the same line twice: both lines count, 9440 + 2 x 200.
+    <Test>
+    Public Sub HQRLevelProdSaleIdenticalLines()
+        Dim rows = Cells(RunEntryOn("dupline", "Sk_HQRLevelProdSale_280510_main", Year(), Tick("SALE")))
+        Assert.That(rows, Has.Some.StartsWith(Row("G TOTAL : ", "", "", "9840.00")))
+    End Sub
+
     ' Parties counted per HQ (Val(partydistrict) = '1') and the HQ's share of the quantity sold.
     <Test>
     Public Sub HQRMBODetailReport()
