@@ -187,6 +187,16 @@ Public Class R6Tests
         Assert.That(rows, Has.Some.EqualTo(String.Join(T, "GRAND TOTAL : ", "", "", "5900.00", "2400.00", "", "5300.00", "265.00")))
     End Sub
 
+    ' Sale and transfer: the transfer bill shows with its party, and each bill's gross counts once however many
+    ' products it holds (1001 has two ALPHA LABS lines).
+    <Test>
+    Public Sub SalesmanCommissionPartyWiseSaleAndTransfer()
+        Dim rows = Run("toutcomm", "SK_SalesmanBillWiseComReport_050408PARTY_Original10102020", Period(FY1, FY2), Tick("TRANSFEROUT"))
+        Assert.That(rows, Has.Some.EqualTo(String.Join(T, "TOUT-6101", "12/05/24", "CITY MEDICALS", "1000.00", "", "5.00", "1000.00", "50.00")))
+        Assert.That(rows, Has.Some.EqualTo(String.Join(T, "SALE-1001", "06/05/24", "CITY MEDICALS", "2000.00", "1000.00", "5.00", "2000.00", "100.00")))
+        Assert.That(rows, Has.Some.EqualTo(String.Join(T, "GRAND TOTAL : ", "", "", "6900.00", "2400.00", "", "6300.00", "315.00")))
+    End Sub
+
     ' A cancelled selection in an Args_ function leaves the report unrun.
     <Test>
     Public Sub SalesmanCommissionPartyWiseCancelled()
