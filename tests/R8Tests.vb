@@ -155,6 +155,17 @@ Public Class R8Tests
         Assert.That(rows.FindAll(Function(r) r.StartsWith("SUN AGENCIES" & vbTab)).Count, [Is].EqualTo(2))
     End Sub
 
+    ' Sale and transfer together: a party is untransacted only with neither a BETA PHARMA sale (SUN AGENCIES has
+    ' one in June) nor a BETA PHARMA transfer (LIFE CARE PHARMACY has one, hqrparty).
+    <Test>
+    Public Sub UnTransactedPartySaleAndTransfer()
+        Dim rows = Cells(RunEntryOn("hqrparty", "NK_UN_TRANSACTED_PARTY_g10052019", Period(#6/1/2024#, #6/30/2024#), Tick("TRANSFEROUT", "BETA PHARMA")))
+        Assert.That(rows, Has.Some.StartsWith("CITY MEDICALS" & vbTab & "MG ROAD" & vbTab & "KOCHI" & vbTab & "0484-200301"))
+        Assert.That(rows, Has.Some.StartsWith("NEW HEALTH STORES" & vbTab & "TOWN HALL ROAD" & vbTab & "MADURAI" & vbTab & "0452-200303"))
+        Assert.That(rows, Has.None.StartsWith("LIFE CARE PHARMACY"))
+        Assert.That(rows, Has.None.StartsWith("SUN AGENCIES"))
+    End Sub
+
     ' Without a GST tax account the tax list is empty and no report is made.
     <Test>
     Public Sub VatWiseProductInputCreditNoTaxAccount()
