@@ -56,6 +56,16 @@ Public Class R7Tests
         Assert.That(rows, Has.Some.EqualTo("SUNIL DAS" & T & "1400.00" & T & "800.00" & T & "16.00"))
     End Sub
 
+    ' On collection with journals (both entries): Ravi's journal of 1000 (commjournal) counts beside his equal cash
+    ' receipt of 1000.
+    <TestCase("SK_SalesmanWiseComReportSuMMary_050408_MAIN")>
+    <TestCase("SK_SalesmanWiseComReportSuMMary_050408_MAIN_g140318")>
+    Public Sub SalesmanWiseComReportSummaryOnCollectionWithJournal(ByVal routine As String)
+        Dim rows = Cells(RunEntryOn("commjournal", routine, Period(FY1, FY2), Tick("ON COLLECTION", "INCLUDE JOURNAL")))
+        Assert.That(rows, Has.Some.EqualTo("RAVI KUMAR" & T & "2000.00" & T & "2.00" & T & "40.00"))
+        Assert.That(rows, Has.Some.EqualTo("TOTAL " & T & "3400.00" & T & T & "68.00"))
+    End Sub
+
     ' With sales returns included, Sunil's return of 100 on bill 1003 (r7 data) comes off his 800 and
     ' its 2% off his commission.
     <Test>
