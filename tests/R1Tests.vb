@@ -109,6 +109,15 @@ Public Class R1Tests
         Assert.That(rows, Has.Some.StartsWith(Row("COMPANY GRAND TOTAL : ", "", "", "", "9440.00", "0.00", "9440.00", "", "180.00", "", "9260.00")))
     End Sub
 
+    ' Sale and transfer: Ravi's transfer of 30 COUGH SYRUP for 1080 (saletout) counts beside his equal sale line on 1002.
+    <Test>
+    Public Sub CompanySalesSalesmanWiseSaleAndTransfer()
+        Dim rows = Cells(RunEntryOn("saletout", "Sk_CompanySalesSalesmanWise_G27052022", Year(), Tick("TRANSFEROUT")))
+        Assert.That(rows.FindAll(Function(r) r = Row("COUGH SYRUP 100ML", "30", "0", "0", "1080.00", "0", "1080.00", "0", "0", "30", "1080.00")).Count, [Is].EqualTo(2))
+        Assert.That(rows, Has.Some.StartsWith(Row("COMPANY TOTAL : ", "", "", "", "7260.00", "0.00", "7260.00", "", "180.00", "", "7080.00")))
+        Assert.That(rows, Has.Some.StartsWith(Row("COMPANY GRAND TOTAL : ", "", "", "", "10520.00", "0.00", "10520.00", "", "180.00", "", "10340.00")))
+    End Sub
+
     ' A salesman named with an apostrophe (quote.sql) is in the list when none is ticked; the report stays whole.
     <Test>
     Public Sub CompanySalesSalesmanWiseApostrophe()
