@@ -159,11 +159,11 @@ Partial Public Class EvneVex
             & " LEFT JOIN district ON party.partydistrict = district.districtno) INNER JOIN party AS party_1 ON Transferout.salespersonno = party_1.pcode Where " & rBquery & ""
 
             If P_RTYPE = 1 Then
-                BQuery = squery & " UNION " & Fquery & ""
+                BQuery = squery & " UNION ALL " & Fquery & ""
             ElseIf P_RTYPE = 2 Then
-                BQuery = squery & " UNION " & tQuery & ""
+                BQuery = squery & " UNION ALL " & tQuery & ""
             ElseIf P_RTYPE = 3 Then
-                BQuery = squery & " UNION " & Fquery & " UNION " & tQuery & ""
+                BQuery = squery & " UNION ALL " & Fquery & " UNION ALL " & tQuery & ""
             End If
 
             Rec1 = Nothing
@@ -176,7 +176,12 @@ Partial Public Class EvneVex
                 pcountCust = Rec1.RecordCount
                 Do While Not Rec1.EOF
                     If LetterFormat = 0 Then
-                        If pmsProcessStatus(psetProcess, "") Then Exit Sub
+                        If pmsProcessStatus(psetProcess, "") Then
+                            If Rec1.State = 1 Then Rec1.Close()
+                            MysqlConnection.Close()
+                            pmsCloseProcess(psetProcess)
+                            Exit Sub
+                        End If
                     End If
 
                     If Rec1.Fields("Salesman").Value.ToString <> "" Then
@@ -317,7 +322,7 @@ Partial Public Class EvneVex
                         End If
                         mRow = .MSHFlexGrid1.Rows
                         .MSHFlexGrid1.Rows = mRow + 1
-                        .MSHFlexGrid1.set_TextMatrix(mRow, 0, Rec1.Fields("Label").Value)
+                        .MSHFlexGrid1.set_TextMatrix(mRow, 0, p_label)
                         .MSHFlexGrid1.Row = mRow
                         .MSHFlexGrid1.Col = 0
                         .MSHFlexGrid1.CellFontBold = True
@@ -337,7 +342,7 @@ Partial Public Class EvneVex
                     End If
                     mLabel = p_label
                     ' ================================ GET PARTY HERE ====================================== '
-                    mPName1 = Rec1.Fields("Party").Value
+                    mPName1 = Rec1.Fields("Party").Value.ToString
                     If mPName1 <> mPName Then
                         mRow = .MSHFlexGrid1.Rows
                         .MSHFlexGrid1.Rows = mRow + 1
@@ -356,7 +361,7 @@ Partial Public Class EvneVex
                         SsgrossA = 0
                         CntI = CntI + 1
                     End If
-                    mPName = Rec1.Fields("Party").Value
+                    mPName = Rec1.Fields("Party").Value.ToString
                     If Rec1.Fields("Amount").Value.ToString <> "" Then
                         CNetAmount = Rec1.Fields("Amount").Value
                     Else

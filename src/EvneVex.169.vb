@@ -45,10 +45,10 @@ Partial Public Class EvneVex
 
             ' Without the universal report date, the date dialog always opens, even when both
             ' dates were supplied.
-            Call Sk_CallDateDialog(constring, 0)
+            If Sk_CallDateDialog(constring, 0) = 5 Then cnn.Close() : Exit Sub
         Else
             If IsDate(cdt1) = False Or cdt1 = "12:00:00 AM" Or IsDate(cdt2) = False Or cdt2 = "12:00:00 AM" Then
-                Call Sk_CallDateDialog(constring, 0)
+                If Sk_CallDateDialog(constring, 0) = 5 Then cnn.Close() : Exit Sub
 
             End If
         End If
@@ -79,11 +79,13 @@ Partial Public Class EvneVex
         Sk_LoadCusparty(sstrings, 0, cols1, cols2, cols3, 1, cnn, 0, "", "INCLUDE ALL TRANSACTION", fld2, 1, fld3, strprice1, strprice, 1, cnn, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, 0, False, "Select The Range", "", "", False)
         ' A ticked reject box means the selection form was cancelled.
         If SK_FrmCusparty.cbCheckReject.Checked Then
+            cnn.Close()
             Exit Sub
         End If
         j = 0
         ' A single row is only the header, so no products were listed.
         If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+            cnn.Close()
             Exit Sub
         End If
 

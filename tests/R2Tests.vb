@@ -81,11 +81,25 @@ Public Class R2Tests
         Assert.That(rows, Has.Some.StartsWith(Row("GRAND TOTAL : ", "9440.00")))
     End Sub
 
+    ' Two identical lines of one bill (dupline.sql: 2 x 200 on bill 35001) both count.
+    <Test>
+    Public Sub HQRLevelPartySaleIdenticalLines()
+        Dim rows = Cells(RunEntryOn("dupline", "Sk_HQRLevelPartySale_280510_main", Year(), Tick("SALE")))
+        Assert.That(rows, Has.Some.StartsWith(Row("GRAND TOTAL : ", "9840.00")))
+    End Sub
+
     <Test>
     Public Sub HQRLevelProdSale()
         Dim rows = Cells(RunEntry("Sk_HQRLevelProdSale_280510_main", Year(), Tick("SALE")))
         Assert.That(rows, Has.Some.StartsWith(Row("AMOXYCILLIN 250 CAP", "60.00", "50+2", "2500.00")))
         Assert.That(rows, Has.Some.StartsWith(Row("G TOTAL : ", "", "", "9440.00")))
+    End Sub
+
+    ' Bill 35001 (dupline.sql) holds the same line twice: both lines count, 9440 + 2 x 200.
+    <Test>
+    Public Sub HQRLevelProdSaleIdenticalLines()
+        Dim rows = Cells(RunEntryOn("dupline", "Sk_HQRLevelProdSale_280510_main", Year(), Tick("SALE")))
+        Assert.That(rows, Has.Some.StartsWith(Row("G TOTAL : ", "", "", "9840.00")))
     End Sub
 
     ' Parties counted per HQ (Val(partydistrict) = '1') and the HQ's share of the quantity sold.
@@ -145,6 +159,12 @@ Public Class R2Tests
     Public Sub SelectionCancelled()
         Assert.That(Blank(RunEntry("RG_DailySalesummary_g030119", Year(), Cancel())))
         Assert.That(Blank(RunEntry("MR_GstInputOutput_g23022019", Year(), Cancel())))
+    End Sub
+
+    ' A cancelled period ends the godown entry before its warehouse list: no report even if a warehouse were ticked.
+    <Test>
+    Public Sub GodownPeriodCancelled()
+        Assert.That(Blank(RunEntry("Sk_GodownTransactionProductWise_MAIN_g300418", Cancel(), Tick("MAIN"))))
     End Sub
 
     ' ---- Gap fill: reports that needed r2 rows (tests/data/extra/r2.sql) ----

@@ -119,6 +119,14 @@ Public Class R3Tests
         Assert.That(rows, Has.Some.StartsWith(Row("", "", "GRAND TOTAL : ", "", "", "", "", "", "9440.00")))
     End Sub
 
+    ' Label wise sale of both invoice types: a bill that holds the same line twice lists both lines.
+    <Test>
+    Public Sub LabelWiseSaleBothTypes()
+        Dim rows = RunOn("labelunion", "NK_LableWiseSale_Main", Tick("SALE", "TRANSFEROUT"), UseLevel())
+        Assert.That(rows.FindAll(Function(r) r = Row("1-8301", "26/06/24", "PARACETAMOL 500 TAB", "P1A", "25.00", "20.00", "10.00", "0.00", "200.00", "CITY MEDICALS")).Count, [Is].EqualTo(2))
+        Assert.That(rows, Has.Some.StartsWith(Row("", "", "GRAND TOTAL : ", "", "", "", "", "", "9840.00")))
+    End Sub
+
     ' Labour ledger: the unloading charges of each labourer on the purchases.
     <Test>
     Public Sub LabourLedger()
@@ -252,6 +260,8 @@ Public Class R3Tests
         Dim rows = RunOn("r3", "SK_MReceiptDetail_100710_Main", Tick())
         Assert.That(rows, Has.Some.StartsWith(Row("RAVI KUMAR", "02/05/24", "MR1 - MR50", "50", "2", "48", "1500.00")))
         Assert.That(rows, Has.Some.StartsWith("G TOTAL : 2"))
+        ' The receipt-number column lists the receipts written on the book.
+        Assert.That(rows, Has.Some.EqualTo(Row("RAVI KUMAR", "02/05/24", "MR1 - MR50", "50", "2", "48", "1500.00", "MR1,MR2,")))
     End Sub
 
     ' Multi-year collection by headquarters (through Args_): the open file listed as a year.

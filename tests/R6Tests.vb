@@ -132,12 +132,27 @@ Public Class R6Tests
         Assert.That(rows, Has.Some.StartsWith(String.Join(T, "GRAND TOTAL : ", "9440.00")))
     End Sub
 
+    ' Two identical lines of one bill (dupline.sql: 2 x 200 on bill 35001) both count.
+    <Test>
+    Public Sub SalesmanLevelPartySaleIdenticalLines()
+        Dim rows = Run("dupline", "Sk_SalesmanLevelPartySale_280510_main", Period(FY1, FY2), Tick(), Tick())
+        Assert.That(rows, Has.Some.StartsWith(String.Join(T, "GRAND TOTAL : ", "9840.00")))
+    End Sub
+
     <TestCase("Sk_SalesmanLevelProdSale_280510_Main")>
     <TestCase("Sk_SalesmanLevelProdSale_280510_Main_g210318")>
     Public Sub SalesmanLevelProdSale(ByVal routine As String)
         Dim rows = Run("r6", routine, Period(FY1, FY2), Tick(), Tick())
         Assert.That(rows, Has.Some.EqualTo(String.Join(T, "PARACETAMOL 500 TAB", "25.00", "100+5", "2000.00", "0.00", "0.00", "2000.00", "0.00")))
         Assert.That(rows, Has.Some.EndsWith(String.Join(T, "", "", "9440.00", "0.00", "0.00", "9440.00", "0.00")))
+    End Sub
+
+    ' Bill 35001 (dupline.sql) holds the same line twice: both lines count, 9440 + 2 x 200.
+    <TestCase("Sk_SalesmanLevelProdSale_280510_Main")>
+    <TestCase("Sk_SalesmanLevelProdSale_280510_Main_g210318")>
+    Public Sub SalesmanLevelProdSaleSameLineTwice(ByVal routine As String)
+        Dim rows = Run("dupline", routine, Period(FY1, FY2), Tick(), Tick())
+        Assert.That(rows, Has.Some.EndsWith(String.Join(T, "", "", "9840.00", "0.00", "0.00", "9840.00", "0.00")))
     End Sub
 
     ' The salesman commission (5% on ALPHA LABS, tests/data/extra/r6.sql) by product, for the whole level.
@@ -170,6 +185,16 @@ Public Class R6Tests
         Dim rows = Run("r6", "SK_SalesmanBillWiseComReport_050408PARTY_Original10102020", Period(FY1, FY2), Tick())
         Assert.That(rows, Has.Some.EqualTo(String.Join(T, "SALE-1003", "20/05/24", "NEW HEALTH STORES", "1400.00", "1400.00", "5.00", "800.00", "40.00")))
         Assert.That(rows, Has.Some.EqualTo(String.Join(T, "GRAND TOTAL : ", "", "", "5900.00", "2400.00", "", "5300.00", "265.00")))
+    End Sub
+
+    ' Sale and transfer: the transfer bill shows with its party, and each bill's gross counts once however many
+    ' products it holds (1001 has two ALPHA LABS lines).
+    <Test>
+    Public Sub SalesmanCommissionPartyWiseSaleAndTransfer()
+        Dim rows = Run("toutcomm", "SK_SalesmanBillWiseComReport_050408PARTY_Original10102020", Period(FY1, FY2), Tick("TRANSFEROUT"))
+        Assert.That(rows, Has.Some.EqualTo(String.Join(T, "TOUT-6101", "12/05/24", "CITY MEDICALS", "1000.00", "", "5.00", "1000.00", "50.00")))
+        Assert.That(rows, Has.Some.EqualTo(String.Join(T, "SALE-1001", "06/05/24", "CITY MEDICALS", "2000.00", "1000.00", "5.00", "2000.00", "100.00")))
+        Assert.That(rows, Has.Some.EqualTo(String.Join(T, "GRAND TOTAL : ", "", "", "6900.00", "2400.00", "", "6300.00", "315.00")))
     End Sub
 
     ' A cancelled selection in an Args_ function leaves the report unrun.

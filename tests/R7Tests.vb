@@ -56,6 +56,28 @@ Public Class R7Tests
         Assert.That(rows, Has.Some.EqualTo("SUNIL DAS" & T & "1400.00" & T & "800.00" & T & "16.00"))
     End Sub
 
+    ' On collection with journals (both entries): Ravi's journal of 1000 (commjournal) counts beside his equal cash
+    ' receipt of 1000.
+    <TestCase("SK_SalesmanWiseComReportSuMMary_050408_MAIN")>
+    <TestCase("SK_SalesmanWiseComReportSuMMary_050408_MAIN_g140318")>
+    Public Sub SalesmanWiseComReportSummaryOnCollectionWithJournal(ByVal routine As String)
+        Dim rows = Cells(RunEntryOn("commjournal", routine, Period(FY1, FY2), Tick("ON COLLECTION", "INCLUDE JOURNAL")))
+        Assert.That(rows, Has.Some.EqualTo("RAVI KUMAR" & T & "2000.00" & T & "2.00" & T & "40.00"))
+        Assert.That(rows, Has.Some.EqualTo("TOTAL " & T & "3400.00" & T & T & "68.00"))
+    End Sub
+
+    ' With sales returns included, Sunil's return of 100 on bill 1003 (r7 data) comes off his 800 and
+    ' its 2% off his commission.
+    <Test>
+    Public Sub SalesmanWiseComReportSummaryWithReturns()
+        Dim withReturns As Action(Of Form) = Sub(f As Form)
+                                                 DirectCast(f, SK_FrmCuspartyForm).Check1.Checked = True
+                                                 Tick()(f)
+                                             End Sub
+        Dim rows = RunR7("SK_SalesmanWiseComReportSuMMary_050408_MAIN", Period(FY1, FY2), withReturns)
+        Assert.That(rows, Has.Some.EqualTo("SUNIL DAS" & T & "1400.00" & T & "700.00" & T & "14.00"))
+    End Sub
+
     ' Sales per salesman and date with the HQ, with subtotals per salesman.
     <Test>
     Public Sub SalesmanWiseHqtrSummary()
@@ -111,6 +133,12 @@ Public Class R7Tests
         Assert.That(rows, Has.Some.Contains("Sales Through Unknown Executive"))
         Assert.That(rows, Has.Some.StartsWith("1002" & T & "15/05/24" & T & "COUGH SYRUP 100ML" & T & "30" & T & "1080.00"))
         Assert.That(rows, Has.Some.EqualTo(T & T & "GRAND TOTAL : 10" & T & "310" & T & "9440.00" & T & T & "0.00" & T))
+        ' With bill 1005 under RAVI KUMAR (extra/salesmanbatch.sql), the unknown section counts only
+        ' the other eight lines, not his figures too.
+        rows = Cells(RunEntryOn("salesmanbatch", "SK_SalesReportSalesMan_MAIN", Period(FY1, FY2), Tick("RAVI KUMAR", "SALES THROUGH UNKNOWN EXE")))
+        Assert.That(rows, Has.Some.StartsWith(T & T & "TOTAL : 2" & T & "80" & T & "2500.00" & T))
+        Assert.That(rows, Has.Some.StartsWith(T & T & "TOTAL : 8" & T & "230" & T & "6940.00" & T))
+        Assert.That(rows, Has.None.StartsWith(T & T & "TOTAL : 10" & T))
     End Sub
 
     ' One company's products: opening, purchase, sale and closing stock with their shares; with both
@@ -220,11 +248,13 @@ Public Class R7Tests
         Assert.That(Messages, [Is].Empty)
     End Sub
 
-    ' Ticking one salesman in the Args_ selection narrows the collection summary to him.
+    ' Ticking one salesman in the Args_ selection narrows the collection summary to him; his one
+    ' party still gets its net total.
     <Test>
     Public Sub CollectionSummaryOneSalesman()
         Dim rows = Run("RG_SalesManWiseMonthlyCollection_Summary", Period(FY1, FY2), Tick("SUNIL DAS"))
         Assert.That(rows, Has.None.Contains("CITY MEDICALS"))
+        Assert.That(rows, Has.Some.EqualTo("NEW HEALTH STORES" & T & "TOWN HALL ROAD" & T & "1400.00" & T & "1400.00"))
         Assert.That(rows, Has.Some.EqualTo("GRAND TOTAL : 1" & T & T & "1400.00" & T & "1400.00"))
     End Sub
 

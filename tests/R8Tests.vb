@@ -58,6 +58,15 @@ Public Class R8Tests
         Assert.That(rows, Has.Some.StartsWith("" & vbTab & "GRAND-2" & vbTab & "" & vbTab & "0.0" & vbTab & "0.00" & vbTab & "4.0" & vbTab & "3.0" & vbTab & "216.00"))
     End Sub
 
+    ' Breakage comparison of BETA PHARMA when the period also holds another maker's lower product: the period
+    ' figures still reach COUGH SYRUP, and the opening counts the free quantity of the earlier breakage.
+    <Test>
+    Public Sub StockReconciliationAllBreakageCompOtherMaker()
+        Dim rows = Cells(RunEntryOn("brkcomp", "StockReconciliationAllBreakageComp_main", Period(#5/1/2024#, #6/30/2024#), Tick("BETA PHARMA")))
+        Assert.That(rows, Has.Some.StartsWith(" 3" & vbTab & "COUGH SYRUP 100ML" & vbTab & "1 X 100" & vbTab & "0" & vbTab & "0.00" & vbTab & "6" & vbTab & "0" & vbTab & "216.00"))
+        Assert.That(rows, Has.Some.StartsWith(" 4" & vbTab & "VITAMIN C TAB" & vbTab & "10 X 15" & vbTab & "3" & vbTab & "48.00"))
+    End Sub
+
     ' One totals row for the godown: in come the purchases (550), credit note 1 (5, 180), the bill return
     ' (2, 128) and packing return 2801 (4, 80); the run is logged.
     <Test>
@@ -136,6 +145,25 @@ Public Class R8Tests
             Assert.That(rows, Has.Some.StartsWith("SUN AGENCIES" & vbTab & "WEST MASI STREET" & vbTab & "MADURAI" & vbTab & "0452-200304"), routine)
             Assert.That(rows, Has.None.StartsWith("CITY MEDICALS"), routine)
         Next
+    End Sub
+
+    ' Untransacted parties of two makers in one HQ: each maker's list opens with the HQ heading.
+    <Test>
+    Public Sub UnTransactedPartyTwoMakersOneHq()
+        Dim rows = Cells(RunEntry("NK_UN_TRANSACTED_PARTY_MAIN", Period(#5/1/2024#, #5/31/2024#), Tick("ALPHA LABS", "BETA PHARMA", "MADURAI")))
+        Assert.That(rows.FindAll(Function(r) r.StartsWith("MADURAI" & vbTab)).Count, [Is].EqualTo(2))
+        Assert.That(rows.FindAll(Function(r) r.StartsWith("SUN AGENCIES" & vbTab)).Count, [Is].EqualTo(2))
+    End Sub
+
+    ' Sale and transfer together: a party is untransacted only with neither a BETA PHARMA sale (SUN AGENCIES has
+    ' one in June) nor a BETA PHARMA transfer (LIFE CARE PHARMACY has one, hqrparty).
+    <Test>
+    Public Sub UnTransactedPartySaleAndTransfer()
+        Dim rows = Cells(RunEntryOn("hqrparty", "NK_UN_TRANSACTED_PARTY_g10052019", Period(#6/1/2024#, #6/30/2024#), Tick("TRANSFEROUT", "BETA PHARMA")))
+        Assert.That(rows, Has.Some.StartsWith("CITY MEDICALS" & vbTab & "MG ROAD" & vbTab & "KOCHI" & vbTab & "0484-200301"))
+        Assert.That(rows, Has.Some.StartsWith("NEW HEALTH STORES" & vbTab & "TOWN HALL ROAD" & vbTab & "MADURAI" & vbTab & "0452-200303"))
+        Assert.That(rows, Has.None.StartsWith("LIFE CARE PHARMACY"))
+        Assert.That(rows, Has.None.StartsWith("SUN AGENCIES"))
     End Sub
 
     ' Without a GST tax account the tax list is empty and no report is made.
