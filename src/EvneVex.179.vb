@@ -55,10 +55,10 @@ Partial Public Class EvneVex
 
             rst11.Close()
             ' A return of 5 from the date dialog ends the function without a report.
-            If Sk_CallDateDialog(ADOStrcnn, 0) = 5 Then Exit Function
+            If Sk_CallDateDialog(ADOStrcnn, 0) = 5 Then AdoCnnUniv.Close() : Exit Function
         Else
             If IsDate(cdt1) = 0 Or cdt1 = "12:00:00 AM" Or IsDate(cdt2) = 0 Or cdt2 = "12:00:00 AM" Then
-                If Sk_CallDateDialog(ADOStrcnn, 0) = 5 Then Exit Function
+                If Sk_CallDateDialog(ADOStrcnn, 0) = 5 Then AdoCnnUniv.Close() : Exit Function
             End If
         End If
 
@@ -74,11 +74,13 @@ Partial Public Class EvneVex
         Dim ssSqlbtColVisible As String = "1,1"
         Sk_LoadCusparty(sSqlbt, 0, ssSqlbtColumns, ssSqlbtColumnWidth, ssSqlbtColVisible, 1, AdoCnnUniv, 0, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, "Select The Range", "", "", False)
         If Sk_FrmCusparty.cbCheckReject.Checked Then
+            AdoCnnUniv.Close()
             Exit Function
         End If
         mytotsel = 0
         ' Only the header row means there are no batch tables to offer.
         If Sk_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+            AdoCnnUniv.Close()
             Exit Function
         End If
         For mylist = 1 To Sk_FrmCusparty.MSHFlexGrid1.Rows - 1
