@@ -50,7 +50,6 @@ Partial Public Class EvneVex
 
         myform.Label3.Font = New System.Drawing.Font(myform.Label3.Font.name.ToString, myform.Label3.Font.size, FontStyle.Bold)
         myform.Text = "|| SalesMan Wise Challan Format ||"
-        myform.Label3.Text = "SalesMan Wise Challan " & COMPANY_NAME & " As On  " & Format(cdt2, "dd/MM/yy")
 
         m = 0
 
@@ -62,6 +61,7 @@ Partial Public Class EvneVex
             COMPANY_NAME = RsProduct("PNAME").Value
             COMPANY_STR = RsProduct("PCODE").Value
         End If
+        myform.Label3.Text = "SalesMan Wise Challan " & COMPANY_NAME & " As On  " & Format(cdt2, "dd/MM/yy")
         If Not IsNothing(RsProduct) Then
             If RsProduct.State = ADODB.ObjectStateEnum.adStateOpen Then
                 RsProduct.Close()
@@ -121,6 +121,9 @@ Partial Public Class EvneVex
                 If Val(recpos) = 1 Then
                     processid = pmsSetProcess("Please Wait !!! Preparing Report.....", R_Val)
                 ElseIf pmsProcessStatus(processid, "") Then
+                    Call pmsCloseProcess(processid)
+                    RsProduct.Close()
+                    invconn.Close()
                     Exit Sub
                 End If
                 msgstr = "Gathering Information....."
@@ -157,7 +160,9 @@ Partial Public Class EvneVex
                     End If
                     RsProduct1 = Nothing
                 End If
-                .MSHFlexGrid1.set_TextMatrix(i, 1, cr)
+                .MSHFlexGrid1.set_TextMatrix(i, 2, n)
+                .MSHFlexGrid1.set_TextMatrix(i, 3, x)
+                .MSHFlexGrid1.set_TextMatrix(i, 4, cr)
 
                 .MSHFlexGrid1.Rows = .MSHFlexGrid1.Rows + 1
                 i = i + 1
