@@ -23,7 +23,13 @@ Partial Public Class EvneVex
 		myform.Text = ("Production Report Date Wise")
 		myform.Label3.Text = ("Production Report Date Wise  From " & VB.Format(cdt1, "dd/MM/yyyy") & " To " & VB.Format(cdt2, "dd/MM/yyyy"))
 		If rstreport.State = 1 Then rstreport.Close()
+		Err.Clear()
 		rstreport.Open("select processing.* from processing where processing.DATEOFPROCESSING between # " & p_Dt1 & "# and # " & p_Dt2 & "#  and planforprocessing in (" & P_TCOM & ") order by dateofprocessing", p_con, CursorTypeEnum.adOpenStatic)
+		If Err.Number <> 0 Then
+			MsgBox(Err.Description)
+			If p_con.State = 1 Then p_con.Close()
+			Exit Sub
+		End If
 		myform.MSHFlexGrid1.Rows = 2
 		myform.MSHFlexGrid1.set_Cols(14)
 		myform.MSHFlexGrid1.FixedCols = 0
