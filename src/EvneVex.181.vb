@@ -48,6 +48,7 @@ Partial Public Class EvneVex
 
             ' A dialog result of 5 ends here without running the report.
             If Sk_CallDateDialog(StrCnn, 0) = 5 Then
+                PMSStrcnn1.Close()
                 Exit Sub
             End If
         Else
@@ -55,6 +56,7 @@ Partial Public Class EvneVex
             ' unset.
             If Not IsDate(Module1.cdt1) Or Module1.cdt1 = "12:00:00 AM" Or Not IsDate(Module1.cdt2) Or Module1.cdt2 = "12:00:00 AM" Then
                 If Sk_CallDateDialog(StrCnn, 0) = 5 Then
+                    PMSStrcnn1.Close()
                     Exit Sub
                 End If
             Else
@@ -75,10 +77,12 @@ Partial Public Class EvneVex
         Sk_LoadCusparty(SelTblName, 0, SelFldName, StrLength_g, SelFldWidth, 1, PMSStrcnn1, 0, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, "Select The Range", "", "", False)
 
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            PMSStrcnn1.Close()
         Else
             i = 0
             ' Row 0 is the grid header, so a single row means no batches to choose from.
             If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+                PMSStrcnn1.Close()
                 Exit Sub
             Else
                 For j = 1 To SK_FrmCusparty.MSHFlexGrid1.Rows - 1
