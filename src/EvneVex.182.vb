@@ -13,6 +13,11 @@ Partial Public Class EvneVex
         myform.mshflexgrid1.set_cols(0)
 
         aRs.Open("select processing.* from processing where processing.DATEOFPROCESSING between # " & p_Dt1 & "# and # " & p_Dt2 & "#  and planforprocessing in (" & P_TCOM & ") order by dateofprocessing", acon, CursorTypeEnum.adOpenStatic)
+        If Err.Number <> 0 Then
+            MsgBox(Err.Description)
+            If acon.State = 1 Then acon.Close()
+            Exit Sub
+        End If
 
         myform.MSHFlexGrid1.Rows = 2
         myform.MSHFlexGrid1.set_Cols(14)
