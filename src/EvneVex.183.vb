@@ -49,12 +49,12 @@ Partial Public Class EvneVex
             Rs2.Close()
             ' A dialog result of 5 abandons the report before anything is recorded.
             If Sk_CallDateDialog(tempcnstring, 0) = 5 Then
-                Exit Function
+                GoTo CANSELLED_REJECTED_NO_DATA_FOUND
             End If
         Else
             If Not IsDate(cdt1) Or cdt1 = "12:00:00 AM" Or (Not IsDate(cdt2) Or cdt2 = "12:00:00 AM") Then
                 If Sk_CallDateDialog(tempcnstring, 0) = 5 Then
-                    Exit Function
+                    GoTo CANSELLED_REJECTED_NO_DATA_FOUND
                 End If
             End If
         End If
@@ -74,7 +74,7 @@ Partial Public Class EvneVex
         checkreject = 0
         ' Row 0 is the header, so one row means there are no batches.
         If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
-            Exit Function
+            GoTo CANSELLED_REJECTED_NO_DATA_FOUND
         End If
         For j = 1 To SK_FrmCusparty.MSHFlexGrid1.Rows - 1
             ' Column 1 equal to 1 marks a ticked batch. The name in column 2 is quoted and joined,
@@ -117,6 +117,7 @@ Partial Public Class EvneVex
         retval11.Add("2", DispRecord)
         Return retval11
 CANSELLED_REJECTED_NO_DATA_FOUND:
+        cnAccount.Close()
         Exit Function
     End Function
 End Class
