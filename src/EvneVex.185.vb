@@ -81,6 +81,7 @@ Partial Public Class EvneVex
 
 		' A ticked reject box means the user cancelled the selection, so no report is started.
 		If SK_FrmCusparty.cbCheckReject.Checked = True Then
+			myadodb.Close()
 			Exit Sub
 		End If
 
@@ -92,7 +93,7 @@ Partial Public Class EvneVex
 		mcntbk = 0
 
 		' One row is only the header, so there are no batches to report on.
-		If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then Exit Sub
+		If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then myadodb.Close() : Exit Sub
 
 		For Forcnt = 1 To SK_FrmCusparty.MSHFlexGrid1.Rows - 1
 			' Column 1 marks a ticked batch and column 2 holds its name, joined as a quoted list
