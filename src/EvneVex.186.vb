@@ -43,7 +43,13 @@ Partial Public Class EvneVex
 
         Dim rs8, rs5 As New Recordset
         Dim rs4 As Recordset
+        Err.Clear()
         rs8.Open("select inpno1, sum(inpno1qty) as pqw from processingindetail where processingname in (select processing.processingname from processing where (dateofprocessing between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "# and planforprocessing in (" & P_TCOM & "))) group by inpno1", cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+        If Err.Number <> 0 Then
+            MsgBox(Err.Description)
+            If cn.State = 1 Then cn.Close()
+            Exit Sub
+        End If
 
         Dim s As Integer
 
