@@ -17,7 +17,11 @@ Partial Public Class EvneVex
 
         Dim SK_con As New ADODB.Connection
         ADOStrcnn = constring
+        Err.Clear()
         SK_con.Open(constring)
+        If Err.Number <> 0 Then
+            Exit Function
+        End If
         myform.Label3.Text = ""
         myform.text = ""
         Dim str1 As String
@@ -53,6 +57,7 @@ Partial Public Class EvneVex
         ' report.
         If UseReportDateUniv = False Then
             sdt2 = "SELECT yearfrom, yearto,prefix From company"
+            Err.Clear()
             SK_rs1.Open(sdt2, SK_con, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
 
             If Not IsDate(cdt1) Or cdt1 = CDate("12:00:00 AM") Or (Not IsDate(cdt2) Or cdt2 = CDate("12:00:00 AM")) Then
@@ -69,14 +74,20 @@ Partial Public Class EvneVex
                 cdt1 = cddt1
                 cdt2 = cddt2
             End If
+            If Err.Number <> 0 Then
+                SK_con.Close()
+                Exit Function
+            End If
             SK_rs1.Close()
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                SK_con.Close()
                 Exit Function
             End If
 
         Else
             If Not IsDate(cdt1) Or cdt1 = CDate("12:00:00 AM") Or (Not IsDate(cdt2) Or cdt2 = CDate("12:00:00 AM")) Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    SK_con.Close()
                     Exit Function
                 End If
             End If
@@ -90,6 +101,10 @@ Partial Public Class EvneVex
 ' Re-entered when the user answers OK to a "nothing selected" prompt, so the selection form is
 ' built again.
 para:
+        lwMsrIds = ""
+        lwGroups = ""
+        Lw_MsrCount = 0
+        Lw_GrpCount = 0
         lwHeader = "|SL| SALE,TRANSFEROUT,|SL|INCLUDE CREDIT"
         lwGrpIds = "3000"
         lwtmpGrpIds = "1"
@@ -115,6 +130,7 @@ para:
 
         Call Sk_LoadCusparty(lwHeader, 1, "SELECT SALE TYPE", lwGrpIds, lwtmpGrpIds, 1, SK_con, 0, "", "VALUE ON NET AMT", str1, 0, lwCrossTab, lwMsrGrpIds, lwMsrTmpGrpIds, 1, SK_con, lwGroups1, 0, lwMsrIds1, lwGrpIds, lwtmpGrpIds, 1, SK_con, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, "Select Invoice Type/MSR/Group", "", "", False)
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            SK_con.Close()
             Exit Function
         End If
         ' Both or neither of the first two sale-type rows ticked gives 3. Only row 1 gives 1, and
@@ -138,6 +154,7 @@ MSR2:
 
         ' A grid holding only its header row ends the call with no report.
         If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then
+            SK_con.Close()
             Exit Function
         End If
         ' Ticked MSR ids from column 3 are joined with commas, e.g. "12,15".
@@ -172,6 +189,7 @@ MSR2:
         End If
 
         If SK_FrmCusparty.MSHFlexGrid3.Rows = 1 Then
+            SK_con.Close()
             Exit Function
         End If
 
@@ -219,6 +237,7 @@ MSR2:
                 SK_FrmCusparty.Close()
                 GoTo para
             End If
+            SK_con.Close()
             Exit Function
         ElseIf lwGroups = Nothing Then
             RcdMsg = MsgBox("No Group Name Selected!!, " & vbCrLf & " Select Cancel to Exit...", MsgBoxStyle.OkCancel Or MsgBoxStyle.Question, "Information")
@@ -226,6 +245,7 @@ MSR2:
                 SK_FrmCusparty.Close()
                 GoTo para
             Else
+                SK_con.Close()
                 Exit Function
             End If
         End If
