@@ -57,7 +57,7 @@ Partial Public Class EvneVex
         Dim vm1 As Integer = 0
         myform.MSHFlexGrid1.set_Cols(3)
         myform.MSHFlexGrid1.Rows = 0
-        myform.MSHFlexGrid1.Rows = myform.MSHFlexGrid1.Rows + 1
+        myform.MSHFlexGrid1.Rows = myform.MSHFlexGrid1.Rows + 2
         myform.MSHFlexGrid1.FixedCols = 0
         myform.MSHFlexGrid1.FixedRows = 0
         myform.MSHFlexGrid1.set_TextMatrix(0, vm1, "SL") : myform.MSHFlexGrid1.set_ColWidth(vm1, 800) : myform.MSHFlexGrid1.CelllAlignment(vm1, 1) : myform.MSHFlexGrid1.set_ColAlignmentFixed(vm1, 1) : myform.MSHFlexGrid1.set_ColAlignment(vm1, 1) : vm1 = vm1 + 1
@@ -111,7 +111,7 @@ Partial Public Class EvneVex
         Dim pname As String
         If rs.RecordCount > 0 Then
             rs.MoveFirst()
-            j = 0
+            j = 1
             While Not rs.EOF
                 cnt1 = rs.AbsolutePosition
                 tt = cnt1
@@ -120,6 +120,14 @@ Partial Public Class EvneVex
                     progress = pmsSetProcess("Please Wait !!! Preparing Report.....", rs31)
                 Else
                     If pmsProcessStatus(progress, "") Then
+                        pmsCloseProcess(progress)
+                        If Not IsNothing(chk1) Then
+                            If chk1.State = 1 Then chk1.Close() : chk1 = Nothing
+                        End If
+                        If Not IsNothing(rs) Then
+                            If rs.State = 1 Then rs.Close() : rs = Nothing
+                        End If
+                        If ck.State = 1 Then ck.Close()
                         Exit Sub
                     End If
                 End If
@@ -155,7 +163,7 @@ Partial Public Class EvneVex
                         Else
                             rs4 = "SELECT SUM(saledetail.quantity) AS QTY1," & cols & " AS AMT1 FROM (saledetail LEFT JOIN SALE ON SALE.INVNO=SALEDETAIL.INVNO) LEFT JOIN PRODUCT ON PRODUCT.PNO1=SALEDETAIL.PNO1 WHERE PRODUCT.PNAME IN('" & pname & "') AND SALE.INVDATE between # " & p_Dt1 & "# and # " & p_Dt2 & "# " & "AND SALE.PCODE =" & pcode & ""
                             rs3 = "SELECT SUM(TRANSFEROUTdetail.quantity) AS QTY1," & cols1 & " AS AMT1 FROM (TRANSFEROUTdetail LEFT JOIN TRANSFEROUT ON TRANSFEROUT.INVNO=TRANSFEROUTDETAIL.INVNO) LEFT JOIN PRODUCT ON PRODUCT.PNO1=TRANSFEROUTDETAIL.PNO1 WHERE PRODUCT.PNAME IN('" & pname & "') AND TRANSFEROUT.INVDATE between # " & p_Dt1 & "# and # " & p_Dt2 & "# " & "AND TRANSFEROUT.PCODE =" & pcode & ""
-                            rs2 = "SELECT SUM(QTY1) AS QTY,SUM(AMT1) AS AMT FROM " & "(" & rs4 & " UNION " & rs3 & ")"
+                            rs2 = "SELECT SUM(QTY1) AS QTY,SUM(AMT1) AS AMT FROM " & "(" & rs4 & " UNION ALL " & rs3 & ")"
                         End If
 
                         chk = Nothing
@@ -235,6 +243,7 @@ Partial Public Class EvneVex
         If Not IsNothing(rs) Then
             If rs.State = 1 Then rs.Close() : rs = Nothing
         End If
+        If ck.State = 1 Then ck.Close()
 
     End Sub
 
