@@ -62,12 +62,12 @@ Partial Public Class EvneVex
             End If
             adorst12.Close()
             ' A dialog result of 5 ends the function with no return value.
-            If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+            If Sk_CallDateDialog(constring, 0) = 5 Then Oconn.Close() : Exit Function
         Else
             If IsDate(Module1.cdt1) = False Or Module1.cdt1 = "12:00:00 AM" _
             Or IsDate(Module1.cdt2) = False Or Module1.cdt2 = "12:00:00 AM" _
             Then
-                If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+                If Sk_CallDateDialog(constring, 0) = 5 Then Oconn.Close() : Exit Function
             End If
         End If
 
@@ -110,9 +110,11 @@ Partial Public Class EvneVex
         ' A rejected dialog skips everything below, so no report runs and nothing is returned.
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
             prdsale = 0
+            Oconn.Close()
         Else
             ' One row means only the header, so no invoice type is available.
             If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+                Oconn.Close()
                 Exit Function
             End If
             ' Row 1 is DISTRIBUTION and row 2 is TRANSFEROUT. Ticking both, or neither, gives 3,
@@ -233,10 +235,12 @@ Partial Public Class EvneVex
                     ' Rejecting the bill dialog, or a list with only its header, ends without a
                     ' report.
                     If SK_FrmCusparty.cbCheckReject.Checked = True Then
+                        Oconn.Close()
                         Exit Function
                     Else
 
                         If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+                            Oconn.Close()
                             Exit Function
                         End If
                         ' If no bill is ticked, every listed bill goes into order1 as a comma
