@@ -8,7 +8,7 @@ Partial Public Class EvneVex
 	
 
     Public Function Sk_AccountInFooterdetail(ByVal constring As String, ByVal P_Type As Object, ByVal P_Dt1 As String, ByVal P_Dt2 As String) As Long
-        On Error Resume Next
+        On Error GoTo Sk_Err
         Dim k As New clsPmsErrorLog
         Dim cn As ADODB.Connection
         Dim rs As ADODB.Recordset
@@ -34,6 +34,11 @@ Partial Public Class EvneVex
         End If
         If cn.State = 1 Then cn.Close()
         Sk_AccountInFooterdetail = P_Counter
+        Exit Function
+Sk_Err:
+        Dim P_Ex As Exception = Err.GetException()
+        If Not IsNothing(cn) AndAlso cn.State = 1 Then cn.Close()
+        Throw P_Ex
     End Function
     Public Function Sk_AcNameInFooterdetail(ByVal constring As String, ByVal P_Type As Object, ByVal P_Dt1 As String, ByVal P_Dt2 As String, ByRef P_Marray As Object, ByRef P_Marray_SMan As Object, ByRef P_Marray_GTot As Object, ByRef P_Marray_Day As Object, ByRef P_Marray_Tot As Object) As Object
         On Error Resume Next
@@ -93,11 +98,13 @@ Partial Public Class EvneVex
         rs = New ADODB.Recordset
         For i = LBound(P_Marray) To UBound(P_Marray)
             P_Counter = 0
+            Dramount = 0
+            Cramount = 0
             P_SAmount = Val(P_Marray(i, 0))
             P_SAmount = Val(P_Marray_SMan(i, 0))
             P_SAmount = Val(P_Marray_GTot(i, 0))
             P_SAmount = Val(P_Marray_Day(i, 0))
-            P_SAmount = Val(P_Marray_Tot(i, 0))
+            P_SAmount = P_Marray_Tot(i, 0) & ""
             rs = Nothing
             rs = New ADODB.Recordset
             rs.Open("Select Footerdetail.Cramount As Cramount, Footerdetail.Dramount As dramount From Footerdetail INNER JOIN Party On Footerdetail.Pcode = Party.Pcode Where Footerdetail.mno = '" & Replace(P_Mno & "", "'", "''") & "' And Footerdetail.Type = '" & Replace(P_Type & "", "'", "''") & "' And Party.Pname = '" & P_SAmount & "'", cn, 3, 2)
@@ -172,10 +179,10 @@ Partial Public Class EvneVex
                 cdt2 = cddt2
             End If
             RS_P.Close()
-            If Sk_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+            If Sk_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then cn.Close() : Exit Function
         Else
             If Not IsDate(cdt1) Or cdt1 = "12:00:00 AM" Or Not IsDate(cdt2) Or cdt2 = "12:00:00 AM" Then
-                If Sk_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+                If Sk_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then cn.Close() : Exit Function
             End If
         End If
 
@@ -197,9 +204,11 @@ Partial Public Class EvneVex
         CusparLabel = "Select SalesMan Wise Report "
         Sk_ModCusparty.Sk_LoadCusparty(CusparQry, 0, "Select SalesMan", CusparColWidth, "1", 2, cn, 0, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, CusparLabel, "", "", False)
         If Sk_ModCusparty.SK_FrmCusparty.cbCheckReject.Checked = True Then
+            cn.Close()
             Exit Function
         Else
             If Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+                cn.Close()
                 Exit Function
             End If
             For B = 1 To Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid1.Rows - 1
@@ -210,6 +219,8 @@ Partial Public Class EvneVex
             Next
             If AGN_SManName.Trim = "" And AGN_broker_SMAN.Trim = "" Then
                 MsgBox("Pls Select SalesMan...!!!")
+                cn.Close()
+                Exit Function
             End If
             Sk_ModCusparty.SK_FrmCusparty.Close()
             CusparQry = "|SL|Distribution,Transferout"
@@ -217,9 +228,11 @@ Partial Public Class EvneVex
             CusparLabel = "Select Invoice Type Report"
             Sk_ModCusparty.Sk_LoadCusparty(CusparQry, 1, "Select", CusparColWidth, "1", 1, cn, 0, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, CusparLabel, "", "", False)
             If Sk_ModCusparty.SK_FrmCusparty.cbCheckReject.Checked = True Then
+                cn.Close()
                 Exit Function
             Else
                 If Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+                    cn.Close()
                     Exit Function
                 End If
                 DispStack = DispStack + 1
