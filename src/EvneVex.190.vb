@@ -104,10 +104,12 @@ Partial Public Class EvneVex
 		Call Sk_LoadCusparty(VarStr1, 1, VarStr3, VarStr5, VarStr2a, 1, VarConnectionObj, 0, "", "INCLUDE PRODUCT WISE SALE DETAIL", VarStr8, 0, VarStr9, VarStr11, VarStr13, 1, VarConnectionObj, VarStr2, 1, VarStr10, VarStr12, varstr41, 1, VarConnectionObj, "", 0, "", "", "", 0, Nothing, "Saleman Wise Analysis", 1, 1, 0, 1, 0, 0, 1, False, "Select The Range", "", "", False)
 		' If the user rejects the dialog, nothing is reported.
 		If SK_FrmCusparty.cbCheckReject.Checked = True Then
+			If VarConnectionObj.State = 1 Then VarConnectionObj.Close()
 			Exit Sub
 		End If
 		' A grid with one row holds only its header, so there is nothing to choose.
 		If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+			If VarConnectionObj.State = 1 Then VarConnectionObj.Close()
 			Exit Sub
 		End If
 		' Row 1 ticks sale and row 2 ticks transfer out. Only row 1 gives 1, only row 2 gives 2,
@@ -205,9 +207,11 @@ Partial Public Class EvneVex
 				VarStr13 = "1"
 				Call Sk_LoadCusparty(VarStr1, 0, VarStr3, VarStr5, VarStr2a, 1, VarConnectionObj, 0, "", "", VarStr8, 0, VarStr9, VarStr11, VarStr13, 1, VarConnectionObj, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, "Select The Range", "", "", False)
 				If SK_FrmCusparty.cbCheckReject.Checked = True Then
+					If VarConnectionObj.State = 1 Then VarConnectionObj.Close()
 					Exit Sub
 				End If
 				If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+					If VarConnectionObj.State = 1 Then VarConnectionObj.Close()
 					Exit Sub
 				End If
 				Counter1 = 0
@@ -246,6 +250,8 @@ Partial Public Class EvneVex
 			VarRecordsetObj.Close()
 			If VarConnectionObj.State = 1 Then VarConnectionObj.Close()
 			Call Sk_SalesmanSaleReport_250310_g170318(myform, constring, cdt1, cdt2, VarStr6, VarStr7, VDimension6, VDimension4, VDimension5, VDimension2, VDimension3, VDimension1, varInteger, VarStr4, VarStr4a, LoginOperator, varSTOCK)
+		Else
+			If VarConnectionObj.State = 1 Then VarConnectionObj.Close()
 		End If
 	End Sub
 End Class
