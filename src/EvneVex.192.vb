@@ -54,10 +54,10 @@ Partial Public Class EvneVex
             End If
             myset.Close()
             ' A dialog result of 5 ends without a report.
-            If Sk_CallDateDialog(constring) = 5 Then Exit Function
+            If Sk_CallDateDialog(constring) = 5 Then mycn.Close() : Exit Function
         Else
             If Not IsDate(cdt1) Or cdt1 = "12:00:00 AM" Or (Not IsDate(cdt2) Or cdt2 = "12:00:00 AM") Then
-                If Sk_CallDateDialog(constring) = 5 Then Exit Function
+                If Sk_CallDateDialog(constring) = 5 Then mycn.Close() : Exit Function
             End If
         End If
         ' The report receives the dates as month-first text.
@@ -75,9 +75,9 @@ Partial Public Class EvneVex
         'mshflexgrid1 For Salesman HQTR and party mshflexgrid2 For invoices
         mysql5 = "select Salesman/HQtr/Party/Invoice Type "
         Call Sk_LoadCusparty(mysql, 1, fieldstrs, fieldcolhstrq, fieldcolsstr, 2, mycn, 0, , , mysql1, 1, SMC, party, selparty, 1, mycn, , 0, , , , 0, Nothing, , 0, , , , 0, Nothing, , 0, 0, 0, 0, 0, 0, 0, False, mysql5)
-        If SK_FrmCusparty.cbCheckReject.Checked Then Exit Function
+        If SK_FrmCusparty.cbCheckReject.Checked Then mycn.Close() : Exit Function
         ' A grid with only its header row gives nothing to choose, so no report is made.
-        If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then Exit Function
+        If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then mycn.Close() : Exit Function
         Dim sqlqr As Integer
         sqlqr = 1
         reportype = 3
@@ -121,8 +121,8 @@ Partial Public Class EvneVex
         End If
 
         Call Sk_LoadCusparty(mysql, 0, fieldstrs, fieldcolhstrq, fieldcolsstr, 1, mycn, IIf(sqlqr = 3, 0, 1), , , , 0, , , , 0, Nothing, , 0, , , , 0, Nothing, , 0, , , , 0, Nothing, , 0, 0, 0, 0, 0, 0, 0, False, mysql5)
-        If SK_FrmCusparty.cbCheckReject.Checked Then Exit Function
-        If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then Exit Function
+        If SK_FrmCusparty.cbCheckReject.Checked Then mycn.Close() : Exit Function
+        If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then mycn.Close() : Exit Function
         Dim tr As Integer = 0
         ' Column 3 holds the code, so ticked rows with codes 12 and 40 give "12,40".
         For RR = 1 To SK_FrmCusparty.MSHFlexGrid1.Rows - 1
