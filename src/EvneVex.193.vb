@@ -235,6 +235,7 @@ Partial Public Class EvneVex
             monthname = "(Sale/Tout)"
         End If
         cb = "select " & szCondition1 & " sum(CreditQty) as CreditQty,sum(CreditAmt) as CreditAmt,sum(CreditAmt1) as CreditAmt1,mrp,pname from (" & cd & " union all " & ce & " union all " & cf & ") " & xOrderBy
+        myform.Label3.Text = rntitle & " " & monthname & " From " & Format(cdt1, "dd/MM/yy") & " To " & Format(cdt2, "dd/MM/yy")
 
         rst = Nothing
         rst = New ADODB.Recordset
@@ -301,7 +302,13 @@ Partial Public Class EvneVex
                 If Val(x2) = 1 Then
                     s = pmsSetProcess("Please Wait !!! Preparing Report.....", txt2)
                 Else
-                    If pmsProcessStatus(s, "") = True Then Exit Sub
+                    If pmsProcessStatus(s, "") = True Then
+                        rs.Close()
+                        rsp.Close()
+                        rst.Close()
+                        cn.Close()
+                        Exit Sub
+                    End If
                 End If
                 txt3 = "Gathering Information....."
                 With myform.MSHFlexGrid1
@@ -315,8 +322,8 @@ Partial Public Class EvneVex
                                     .set_TextMatrix(.Rows - 1, 2, CStr(oq))
                                     .set_TextMatrix(.Rows - 1, 4, Format(xval, "#0.00"))
                                     .set_TextMatrix(.Rows - 1, 5, Format(v8, "#0.00"))
-                                    .set_TextMatrix(.Rows - 1, 6, Format(v8 * 100 / xval, "#0.00"))
-                                    .set_TextMatrix(.Rows - 1, 8, Format(v2 * 100 / xval, "#0.00"))
+                                    .set_TextMatrix(.Rows - 1, 6, IIf(xval <> 0, Format(v8 * 100 / xval, "#0.00"), ""))
+                                    .set_TextMatrix(.Rows - 1, 8, IIf(xval <> 0, Format(v2 * 100 / xval, "#0.00"), ""))
                                     .set_TextMatrix(.Rows - 1, 7, Format(v2, "#0.00"))
                                     .set_TextMatrix(.Rows - 1, 9, Format(v3, "#0.00"))
                                     .set_TextMatrix(.Rows - 1, 10, Format(v4, "#0.00"))
@@ -453,11 +460,11 @@ Partial Public Class EvneVex
                             Else
                                 .set_TextMatrix(.Rows - 1, 15, "0")
                             End If
-                            xOrgSaleAmount = xOrgSaleAmount + rsp.Fields("orgSaleAmount").Value
-                            xSrOrg = xSrOrg + rsp.Fields("orgSaleAmount").Value
                         Else
                             .set_TextMatrix(.Rows - 1, 15, "0")
                         End If
+                        xOrgSaleAmount = xOrgSaleAmount + rsp.Fields("orgSaleAmount").Value
+                        xSrOrg = xSrOrg + rsp.Fields("orgSaleAmount").Value
                     End If
 
                     rst.Filter = xstr2
@@ -470,7 +477,7 @@ Partial Public Class EvneVex
                         .set_TextMatrix(.Rows - 1, 17, Format(rs_i1.Fields("CreditAmt1").Value, "#0.00"))
                         xfs = xfs + rs_i1.Fields("CreditAmt1").Value
                         xSrAmt22 = xSrAmt22 + rs_i1.Fields("CreditAmt1").Value
-                        If rsp.Fields("TotQty").Value = 0 Then
+                        If Val(.get_TextMatrix(.Rows - 1, 10)) = 0 Then
                             .set_TextMatrix(.Rows - 1, 18, 0)
                         Else
                             .set_TextMatrix(.Rows - 1, 18, Format(rs_i1.Fields("CreditAmt1").Value * 100 / Val(.get_TextMatrix(.Rows - 1, 10)), "#0.00"))
@@ -503,8 +510,8 @@ Partial Public Class EvneVex
                     myform.MSHFlexGrid1.set_TextMatrix(myform.MSHFlexGrid1.Rows - 1, 2, CStr(oq))
                     myform.MSHFlexGrid1.set_TextMatrix(myform.MSHFlexGrid1.Rows - 1, 4, Format(xval, "#0.00"))
                     myform.MSHFlexGrid1.set_TextMatrix(myform.MSHFlexGrid1.Rows - 1, 5, Format(v8, "#0.00"))
-                    myform.MSHFlexGrid1.set_TextMatrix(myform.MSHFlexGrid1.Rows - 1, 6, Format(v8 * 100 / xval, "#0.00"))
-                    myform.MSHFlexGrid1.set_TextMatrix(myform.MSHFlexGrid1.Rows - 1, 8, Format(v2 * 100 / xval, "#0.00"))
+                    myform.MSHFlexGrid1.set_TextMatrix(myform.MSHFlexGrid1.Rows - 1, 6, IIf(xval <> 0, Format(v8 * 100 / xval, "#0.00"), ""))
+                    myform.MSHFlexGrid1.set_TextMatrix(myform.MSHFlexGrid1.Rows - 1, 8, IIf(xval <> 0, Format(v2 * 100 / xval, "#0.00"), ""))
                     myform.MSHFlexGrid1.set_TextMatrix(myform.MSHFlexGrid1.Rows - 1, 7, Format(v2, "#0.00"))
                     myform.MSHFlexGrid1.set_TextMatrix(myform.MSHFlexGrid1.Rows - 1, 9, Format(v3, "#0.00"))
                     myform.MSHFlexGrid1.set_TextMatrix(myform.MSHFlexGrid1.Rows - 1, 10, Format(v4, "#0.00"))
@@ -528,9 +535,9 @@ Partial Public Class EvneVex
                     myform.MSHFlexGrid1.set_TextMatrix(myform.MSHFlexGrid1.Rows - 2, 2, CStr(xpirate))
                     myform.MSHFlexGrid1.set_TextMatrix(myform.MSHFlexGrid1.Rows - 2, 4, Format(xvalsale, "#0.00"))
                     myform.MSHFlexGrid1.set_TextMatrix(myform.MSHFlexGrid1.Rows - 2, 5, Format(xvaldis1, "#0.00"))
-                    myform.MSHFlexGrid1.set_TextMatrix(myform.MSHFlexGrid1.Rows - 2, 6, Format(xvaldis1 * 100 / xvalsale, "#0.00"))
+                    myform.MSHFlexGrid1.set_TextMatrix(myform.MSHFlexGrid1.Rows - 2, 6, IIf(xvalsale <> 0, Format(xvaldis1 * 100 / xvalsale, "#0.00"), ""))
 
-                    myform.MSHFlexGrid1.set_TextMatrix(myform.MSHFlexGrid1.Rows - 2, 8, Format(xvaldis2 * 100 / xvalsale, "#0.00"))
+                    myform.MSHFlexGrid1.set_TextMatrix(myform.MSHFlexGrid1.Rows - 2, 8, IIf(xvalsale <> 0, Format(xvaldis2 * 100 / xvalsale, "#0.00"), ""))
                     myform.MSHFlexGrid1.set_TextMatrix(myform.MSHFlexGrid1.Rows - 2, 7, Format(xvaldis2, "#0.00"))
 
                     myform.MSHFlexGrid1.set_TextMatrix(myform.MSHFlexGrid1.Rows - 2, 9, Format(xvalodiscount, "#0.00"))
@@ -557,8 +564,8 @@ Partial Public Class EvneVex
                     myform.MSHFlexGrid1.set_TextMatrix(myform.MSHFlexGrid1.Rows - 2, 2, CStr(xpirate))
                     myform.MSHFlexGrid1.set_TextMatrix(myform.MSHFlexGrid1.Rows - 2, 4, Format(xvalsale, "#0.00"))
                     myform.MSHFlexGrid1.set_TextMatrix(myform.MSHFlexGrid1.Rows - 2, 5, Format(xvaldis1, "#0.00"))
-                    myform.MSHFlexGrid1.set_TextMatrix(myform.MSHFlexGrid1.Rows - 2, 6, Format(xvaldis1 * 100 / xvalsale, "#0.00"))
-                    myform.MSHFlexGrid1.set_TextMatrix(myform.MSHFlexGrid1.Rows - 2, 8, Format(xvaldis2 * 100 / xvalsale, "#0.00"))
+                    myform.MSHFlexGrid1.set_TextMatrix(myform.MSHFlexGrid1.Rows - 2, 6, IIf(xvalsale <> 0, Format(xvaldis1 * 100 / xvalsale, "#0.00"), ""))
+                    myform.MSHFlexGrid1.set_TextMatrix(myform.MSHFlexGrid1.Rows - 2, 8, IIf(xvalsale <> 0, Format(xvaldis2 * 100 / xvalsale, "#0.00"), ""))
                     myform.MSHFlexGrid1.set_TextMatrix(myform.MSHFlexGrid1.Rows - 2, 7, Format(xvaldis2, "#0.00"))
                     myform.MSHFlexGrid1.set_TextMatrix(myform.MSHFlexGrid1.Rows - 2, 9, Format(xvalodiscount, "#0.00"))
                     myform.MSHFlexGrid1.set_TextMatrix(myform.MSHFlexGrid1.Rows - 2, 10, Format(xvalnet, "#0.00"))
@@ -598,6 +605,9 @@ Partial Public Class EvneVex
                 rst = Nothing
             End If
         End If
+        rs.Close()
+        rsp.Close()
+        cn.Close()
     End Sub
 
 End Class
