@@ -28,7 +28,7 @@ Partial Public Class EvneVex
 
         Sql_AdoCn_cur.Open(constring)
 
-        ' This holds nine files: slot 0 is the current file and slots 1 to 8 take the ticked
+        ' This starts with nine files: slot 0 is the current file and later slots take the ticked
         ' companies in grid order.
         Dim ALTXNO(8) As String
         Dim xALTXNO() As String
@@ -58,7 +58,7 @@ Partial Public Class EvneVex
 
             Dim adoC = New ADODB.Recordset
             iStr = "SELECT yearfrom, yearto,prefix From company"
-            adoC.Open(iStr, Sql_AdoCn, ADODB.CursorTypeEnum.adOpenStatic)
+            adoC.Open(iStr, Sql_AdoCn_cur, ADODB.CursorTypeEnum.adOpenStatic)
             ' An unset Date equals "12:00:00 AM", so a date left at its default counts as not
             ' chosen. It is replaced by the current file's financial year.
             If (IsDate(cdt1) = False Or cdt1 = "12:00:00 AM") Or (IsDate(cdt2) = False Or cdt2 = "12:00:00 AM") Then
@@ -76,11 +76,13 @@ Partial Public Class EvneVex
 
             ' A return value of 5 ends the report with no output.
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                If Sql_AdoCn_cur.State = 1 Then Sql_AdoCn_cur.Close()
                 Exit Function
             End If
         Else
             If (IsDate(cdt1) = False Or cdt1 = "12:00:00 AM") Or (IsDate(cdt2) = False Or cdt2 = "12:00:00 AM") Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    If Sql_AdoCn_cur.State = 1 Then Sql_AdoCn_cur.Close()
                     Exit Function
                 End If
             End If
@@ -106,6 +108,7 @@ Partial Public Class EvneVex
 
         ' A rejected dialog ends the report before any file is read.
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            If Sql_AdoCn_cur.State = 1 Then Sql_AdoCn_cur.Close()
             Exit Function
         End If
         RowNo = 0
@@ -135,6 +138,7 @@ Partial Public Class EvneVex
                 End If
                 ' Column 2 feeds the section title and column 4 the file name. C2ND and ALTXNO
                 ' grow together, so xALTXNO(n) labels the section for file ALTXNO(n).
+                If RowNo > UBound(ALTXNO) Then ReDim Preserve ALTXNO(RowNo)
                 ALTXNO(RowNo) = SK_FrmCusparty.MSHFlexGrid1.get_TextMatrix(I, 4)
                 RowNo = RowNo + 1
             End If
@@ -144,6 +148,7 @@ Partial Public Class EvneVex
 
         If RowNo = 0 Then
             MsgBox("No Selection!!")
+            If Sql_AdoCn_cur.State = 1 Then Sql_AdoCn_cur.Close()
             Exit Function
         End If
 
@@ -174,6 +179,7 @@ Partial Public Class EvneVex
         SK_FrmCusparty.Text1.Text = "0.00"
         Sk_LoadCusparty(lblhead, 1, lbldesc, hdrtitle3Rg8, colwidth, 1, Sql_AdoCn_cur, 0, "Sales Value Exceeds From :", "", toponlyTitle, 1, lbldesc1, hdrtitle3Rg81, colwidth1, 2, Sql_AdoCn_cur, toponlyquery1, 0, toponlyHead1, colwidth10, hdrtitle3Rg10, 1, Sql_AdoCn_cur, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, "Select The Range", "", "", False)
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            If Sql_AdoCn_cur.State = 1 Then Sql_AdoCn_cur.Close()
             Exit Function
         End If
         Dim selflag, selName, selBill, flag_bill As Object, cnt As Object
@@ -202,6 +208,7 @@ Partial Public Class EvneVex
         selBill = 0
         ' A single row is only the header, so no party had sales in the period.
         If (SK_FrmCusparty.MSHFlexGrid3.Rows = 1) Then
+            If Sql_AdoCn_cur.State = 1 Then Sql_AdoCn_cur.Close()
             Exit Function
         End If
         For I = 1 To SK_FrmCusparty.MSHFlexGrid3.Rows - 1
@@ -231,6 +238,7 @@ Partial Public Class EvneVex
         Pft = Val(SK_FrmCusparty.Text1.Text)
         SK_FrmCusparty.Close()
         If selName = "" Then
+            If Sql_AdoCn_cur.State = 1 Then Sql_AdoCn_cur.Close()
             Exit Function
         End If
 
@@ -465,6 +473,11 @@ Partial Public Class EvneVex
             cmpno = cmpno + 1
         Next j
         If Sql_AdoCn.State = 1 Then Sql_AdoCn.Close()
+        If ADORS1.State = 1 Then ADORS1.Close()
+        If ADORS4.State = 1 Then ADORS4.Close()
+        If ADind.State = 1 Then ADind.Close()
+        If ADORS5.State = 1 Then ADORS5.Close()
+        If Sql_AdoCn_cur.State = 1 Then Sql_AdoCn_cur.Close()
         retval11.Clear()
 
         ' Key "1" holds the stack depth and key "2" holds the records for every company.
