@@ -77,11 +77,13 @@ Partial Public Class EvneVex
             End If
             Sqlrs.Close()
             If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then
+                ADOcon.Close()
                 Exit Function
             End If
         Else
             If Not IsDate(cdt1) Or cdt1 = "12:00:00 AM" Or (Not IsDate(cdt2) Or cdt2 = "12:00:00 AM") Then
                 If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then
+                    ADOcon.Close()
                     Exit Function
                 End If
             End If
@@ -107,6 +109,7 @@ Partial Public Class EvneVex
         Sk_ModCusparty.Sk_LoadCusparty(Sqlstr1, 0, atitle, colwidth, coltotal, 1, ADOcon, 0, "ENTER MANUAL BOOK NO", "", selectstr, 1, subtitle, RecIssWidth, totcol, 2, ADOcon, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, "Select The Range", "", "", False)
 
         If Sk_ModCusparty.SK_FrmCusparty.cbCheckReject.Checked Then
+            ADOcon.Close()
         Else
             Partycaption = ""
             ReportType = "I"
@@ -114,6 +117,7 @@ Partial Public Class EvneVex
 
             ' A single row is only the header, so there is nothing to choose.
             If Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+                ADOcon.Close()
                 Exit Function
             Else
                 For j = 1 To Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid1.Rows - 1
