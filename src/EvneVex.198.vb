@@ -50,7 +50,7 @@ Partial Public Class EvneVex
         ChkCount = 0
         GrandChkCount = 0
 
-        If rsLr.RecordCount = 0 Then rsLr.Close() : Exit Sub
+        If rsLr.RecordCount = 0 Then rsLr.Close() : con.Close() : Exit Sub
 
         con.Execute("Delete * from [temp]")
 
@@ -149,7 +149,7 @@ Partial Public Class EvneVex
                     Dim mopbank_str As String = "Bank: "
                     Dim moppay_str As String = "MOP Pay: "
                     Dim mclrdt_str As String = "Clear Date: "
-                    If Not IsDBNull(rsMlr.Fields("mopno").Value) And rsMlr.Fields("mopno").Value <> "" Then
+                    If Not IsDBNull(rsMlr.Fields("mopno").Value) AndAlso rsMlr.Fields("mopno").Value <> "" Then
                         mopno_str = "No: " & rsMlr.Fields("mopno").Value
                     End If
 
