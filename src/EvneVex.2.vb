@@ -68,6 +68,8 @@ Partial Public Class EvneVex
         ' An unknown pcode leaves the function before anything is assigned, so the caller gets
         ' Nothing rather than zero.
         If rsaccopen.RecordCount = 0 Then
+            rsaccopen.Close()
+            virtualconn.Close()
             Exit Function
         End If
         strType = rsaccopen.Fields("accounttype").Value
@@ -106,6 +108,8 @@ Partial Public Class EvneVex
         If yearfrom >= cdtt Then     '' IF FIRST BALANCE SHEET.
             total = bdebit
             ReturnBalance = total
+            rsaccopen.Close()
+            virtualconn.Close()
         Else
             ' Bill-level postings apply only to account types 1 and 2. Sales, transfers out and
             ' debit notes go to the debit side, and purchases, transfers in and credit notes go to
