@@ -90,10 +90,10 @@ Partial Public Class EvneVex
         ProfitMarginWTax2 = pmp1
         Exit Function
 PMErr:
+        Dim pmEx As Exception = Err.GetException()
         PmsErrorLog.pmsRuntimeExceptionTracker(Err, "EvneVex", True)
-        ' Resume Next carries on at the statement after the one that failed, so the returned value
-        ' can rest on a partial calculation.
-        Resume Next
+        ' After logging, the error is passed on to the caller so no partial margin is returned.
+        Throw pmEx
     End Function
 
     ''' <summary>
@@ -142,12 +142,14 @@ PMErr:
             Rstcompany.Close()
             ' A return of 5 ends the routine with no report and no pushed record.
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                cnt101.Close()
                 Exit Function
             End If
 
         Else
             If Not IsDate(cdt1) Or cdt1 = "12:00:00 AM" Or Not IsDate(cdt2) Or cdt2 = "12:00:00 AM" Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    cnt101.Close()
                     Exit Function
                 End If
             End If
@@ -203,6 +205,7 @@ PMErr:
         Sk_LoadCusparty(c1, 1, SalesManParty, c2, c3, 1, cnt101, 0, "", "GROUP BY SALESMAN", cnt, 0, t1, criteriy1, criteriy2, 1, cnt101, cnt10, 0, headstring, criteriy3, criteriy4, 1, cnt101, cnt19, 1, criteriy5, criteriy6, criteriy7, 2, cnt101, "", 0, 0, 0, 0, 0, 0, 0, False, criteria, "", "", False)
         ' A ticked cbCheckReject ends the routine, which then returns Nothing.
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            cnt101.Close()
             Exit Function
         End If
         Dim retchkby As Integer
@@ -277,6 +280,7 @@ PMErr:
 
             Sk_LoadCusparty(cnt, False, c1, c2, c3, 1, cnt101, 1, "", "PRODUCT SELECTION", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, criteria, "", "", False)
             If SK_FrmCusparty.cbCheckReject.Checked = True Then
+                cnt101.Close()
                 Exit Function
             End If
             Dim tickflagpro As Integer
@@ -316,6 +320,7 @@ PMErr:
             ' Levels 2 and 3 both pick products first.
             Sk_LoadCusparty(cnt, False, c1, c2, c3, 1, cnt101, 1, "", "PARTY SELECTION", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, criteria, "", "", False)
             If SK_FrmCusparty.cbCheckReject.Checked = True Then
+                cnt101.Close()
                 Exit Function
             End If
             Dim tickflagpro As Integer
@@ -353,6 +358,7 @@ PMErr:
             criteria = "Select Party Wise Report"
             Sk_LoadCusparty(cnt, False, c1, c2, c3, 1, cnt101, 1, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, criteria, "", "", False)
             If SK_FrmCusparty.cbCheckReject.Checked = True Then
+                cnt101.Close()
                 Exit Function
             End If
             Dim tickflagpro As Integer
@@ -389,6 +395,7 @@ PMErr:
             criteria = "Select Product Wise Report"
             Sk_LoadCusparty(cnt, False, c1, c2, c3, 1, cnt101, 1, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, criteria, "", "", False)
             If SK_FrmCusparty.cbCheckReject.Checked = True Then
+                cnt101.Close()
                 Exit Function
             End If
             Dim tickflagpro As Integer
