@@ -3,8 +3,8 @@ Option Explicit On
 Imports ADODB
 Partial Public Class EvneVex
         Public Sub AS_MReceiptReport_Non_240511(ByVal Sno As Object, ByVal myform As Object, ByVal constring As String, ByVal p_Dt1 As String, ByVal p_Dt2 As String)
-            ' Any runtime error jumps to the end label, so the sub exits with no message and the
-            ' grid stays as it was at that point.
+            ' Any runtime error jumps to the end label, which shows the error message and closes
+            ' the connections.
             On Error GoTo abc_Renamed
             Dim con2, con1 As New ADODB.Connection
             Dim errlog As New clsPmsErrorLog
@@ -49,10 +49,12 @@ Partial Public Class EvneVex
                 ' the temp table or the grid.
                 If rs_all.RecordCount = 0 Then
                     rs_all.Close()
+                    con1.Close()
                     Return
                 End If
 
                 ' The temp table is cleared so it holds only the receipt numbers from this run.
+                con2.Open(constring)
                 con2.Execute("Delete * from [temp]")
                 While Not rs_all.EOF
 
@@ -162,9 +164,13 @@ EndPart:
 
             End If
         End With
+        If con2.State = 1 Then con2.Close()
         If con1.State = 1 Then con1.Close()
         Exit Sub
 abc_Renamed:
+        MsgBox(Err.Description)
+        If con2.State = 1 Then con2.Close()
+        If con1.State = 1 Then con1.Close()
     End Sub
 
 ''' <summary>
