@@ -27,7 +27,6 @@ Partial Public Class EvneVex
 
         If acname > 0 Then
             Dim cnttt As Integer = 0
-            MsgBox(Pertmp.RecordCount)
             If Pertmp.RecordCount > 0 Then
                 Pertmp.MoveFirst()
                 While Pertmp.EOF = False
@@ -39,7 +38,11 @@ Partial Public Class EvneVex
             End If
             ' No row of the plan carries this account, so the function returns without a value
             ' (Nothing).
-            If cnttt = 0 Then Exit Function
+            If cnttt = 0 Then
+                Pertmp.Close()
+                Per_con.Close()
+                Exit Function
+            End If
         End If
 
         ' The account scan above leaves the cursor at EOF, so it must be rewound.
@@ -191,7 +194,11 @@ Partial Public Class EvneVex
                     Pertmp.MoveNext()
                 End While
             End If
-            If cnttt = 0 Then Exit Function
+            If cnttt = 0 Then
+                Pertmp.Close()
+                Per_con.Close()
+                Exit Function
+            End If
         End If
 
         If Pertmp.RecordCount > 0 Then Pertmp.MoveFirst()
@@ -248,9 +255,8 @@ Partial Public Class EvneVex
             Dim tdp5 As Double = tn1
             tt2 = tdp5
             If Val(Pertmp.Fields("percent").Value) <> 0 Then
-                ' Rows are taxed here only when tn3 is non-zero. MRP-based rows set tn3 to 0, so
-                ' they add only their base.
-                If tn3 <> 0 Then
+                ' Every row with a non-zero percent is taxed here, whether or not a discount tn3
+                ' applies.
                     If Pertmp.Fields("taxsur").Value = 2 Then
                         tt2 = tn4
                     End If
@@ -281,7 +287,6 @@ Partial Public Class EvneVex
                     ElseIf Pertmp.Fields("taxsur").Value = 3 Then
                         tt2 = tdp5
                     End If
-                End If
                 ' Adds tdp5, which is this row's base plus its tax, not the tax alone. With a base
                 ' of 200 at 5% and afterbefore not 1, the row adds 210.
                 tt3 += tdp5
@@ -296,7 +301,7 @@ Partial Public Class EvneVex
         On Error Resume Next
         Dim errlog As New clsPmsErrorLog
         Dim Qrystring As String
-        Dim Fcr, cnt1, cnt2 As Integer
+        Dim Fcr As Integer, cnt1, cnt2 As Double
         Dim Fcv As Double
         Dim con As New ADODB.Connection
         Dim rs As New ADODB.Recordset
@@ -306,6 +311,8 @@ Partial Public Class EvneVex
         ' the amount.
         For ix = LBound(P_Marray) To UBound(P_Marray)
             Fcv = 0
+            cnt1 = 0
+            cnt2 = 0
             Qrystring = P_Marray(ix, 0)
             If rs.State = 1 Then rs.Close()
             ' Only the first matching footer row is read for each name.
