@@ -51,6 +51,14 @@ Partial Public Class EvneVex
         cmd.Parameters.Append(cmd.CreateParameter("invno", ADODB.DataTypeEnum.adVarWChar, ADODB.ParameterDirectionEnum.adParamInput, Math.Max(1, Len(invno)), If(invno, "")))
         ' A static cursor gives a real RecordCount, which sizes sp below.
         rs.Open(cmd, , ADODB.CursorTypeEnum.adOpenStatic)
+        If Err.Number <> 0 Then
+            Dim dbError As Exception = Err.GetException()
+            If cn.State = 1 Then
+                cn.Close()
+            End If
+            On Error GoTo 0
+            Throw dbError
+        End If
         cnts = 0
         cnts = rs.RecordCount
         ' sp gets cnts+1 slots; the loop below stops at cnts-1, so only filled entries are summed.
