@@ -124,11 +124,13 @@ generr:
             ' In this branch the dialog is always shown; a result of 5 ends before the report runs
             ' or a stack entry is added.
             If SK_ModGlobal.Sk_CallDateDialog(constring) = 5 Then
+                CnObj_Main.Close()
                 Exit Function
             End If
         Else
             If IsDate(cdt1) = False Or cdt1 = CDate("12:00:00 AM") Or IsDate(cdt2) = False Or cdt2 = CDate("12:00:00 AM") Then
                 If SK_ModGlobal.Sk_CallDateDialog(constring) = 5 Then
+                    CnObj_Main.Close()
                     Exit Function
                 End If
             End If
