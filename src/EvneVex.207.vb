@@ -103,7 +103,12 @@ Partial Public Class EvneVex
             rsReport = New ADODB.Recordset
             ' A static cursor is needed so that RecordCount and AbsolutePosition below return real
             ' values; with a forward-only cursor ADO reports -1 for both.
-            rsReport.Open("SELECT LoyaltyParty.sno AS SNo, LoyaltyParty.sdate AS IssueDate, LoyaltyParty.cname AS CardName, LoyaltyParty.cvaliddate AS CValidDate, LoyaltyParty.cardno, LoyaltyParty.cardfee, loyaltyCardtype.series, loyaltyCardtype.Startno, loyaltyCardtype.totalcards FROM loyaltyparty INNER JOIN Loyaltycardtype ON loyaltyparty.sno=loyaltycardtype.cardtypeno ORDER BY loyaltyparty.sdate", mCn, CursorTypeEnum.adOpenStatic)
+            Dim cmdReport As New ADODB.Command
+            cmdReport.ActiveConnection = mCn
+            cmdReport.CommandText = "SELECT LoyaltyParty.sno AS SNo, LoyaltyParty.sdate AS IssueDate, LoyaltyParty.cname AS CardName, LoyaltyParty.cvaliddate AS CValidDate, LoyaltyParty.cardno, LoyaltyParty.cardfee, loyaltyCardtype.series, loyaltyCardtype.Startno, loyaltyCardtype.totalcards FROM loyaltyparty INNER JOIN Loyaltycardtype ON loyaltyparty.sno=loyaltycardtype.cardtypeno WHERE loyaltyparty.sdate BETWEEN ? AND ? ORDER BY loyaltyparty.sdate"
+            cmdReport.Parameters.Append(cmdReport.CreateParameter("dt1", DataTypeEnum.adDate, ParameterDirectionEnum.adParamInput, , cdt1))
+            cmdReport.Parameters.Append(cmdReport.CreateParameter("dt2", DataTypeEnum.adDate, ParameterDirectionEnum.adParamInput, , cdt2))
+            rsReport.Open(cmdReport, , CursorTypeEnum.adOpenStatic)
             RecCount = rsReport.RecordCount
             If RecCount > 0 Then
                 'TOTVOUCHER 2
@@ -121,9 +126,9 @@ Partial Public Class EvneVex
                     If Val(mOption) = 1 Then
                         mProcessId = SK_ModGlobal.pmsSetProcess("Please Wait !!! Preparing Report.....", mProcess)
                     Else
-                        ' When pmsProcessStatus returns true, the sub returns and only the rows
+                        ' When pmsProcessStatus returns true, filling stops and only the rows
                         ' filled so far are shown.
-                        If (SK_ModGlobal.pmsProcessStatus(mProcessId)) Then Exit Sub
+                        If (SK_ModGlobal.pmsProcessStatus(mProcessId)) Then GoTo FinishReport
                     End If
                     mStatus = "Gathering Information....."
 
@@ -174,6 +179,7 @@ Partial Public Class EvneVex
                 End If
             End If
         End With
+FinishReport:
         ' With no records, mProcessId is still 0 when it is passed here.
         SK_ModGlobal.pmsCloseProcess(mProcessId)
         ' Only the first 200 characters of the caption are logged.
