@@ -38,11 +38,13 @@ rsCurFinanceYear.Close()
 
 ' A dialog result of 5 leaves early, returning Nothing with no history entry pushed.
 If Sk_CallDateDialog(constring, 0) = 5 Then
+conn.Close()
 Exit Function
 End If
 Else
 If Not IsDate(cdt1) Or cdt1 = "12:00:00 AM" Or Not IsDate(cdt2) Or cdt2 = "12:00:00 AM" Then
 If Sk_CallDateDialog(constring, 0) = 5 Then
+conn.Close()
 Exit Function
 End If
 End If
