@@ -14,7 +14,7 @@ Partial Public Class EvneVex
         Dim Precaqty As Integer, Preccamt As Double, Precdamt As Double
         Dim Preccmst As Double, cpara As String, rptname As String
         Dim i As Integer, k As Integer, Preccords As Integer, prectcpt As Double
-        Dim xSNO As Integer, tamt As Integer, prec As Integer
+        Dim xSNO As Integer, tamt As Double, prec As Integer
         Dim prep As ADODB.Recordset
         prep = New ADODB.Recordset
         Dim flg As Long, pi As Integer
@@ -28,8 +28,8 @@ Partial Public Class EvneVex
 
         myform.Label3.Font = New System.Drawing.Font(myform.Label3.Font.Name.ToString(), myform.Label3.Font.Size, Drawing.FontStyle.Bold)
         myform.text = "|| LoyaltyProgram, Loyalty CardType Wise ||"
-        ' The date range appears only in captions and the log, because the query below has no
-        ' date filter.
+        ' The date range appears in the captions and the log, and the query below filters on
+        ' it.
         myform.label3.text = "Loyalty CardType Wise From : " & Format(cdt1, "dd/MM/yy") & " To " & Format(cdt2, "dd/MM/yy")
         With myform
             .mshflexgrid1.fixedrows = 1
@@ -130,7 +130,12 @@ Partial Public Class EvneVex
             prep = New ADODB.Recordset
             ' A static cursor is needed so RecordCount gives the real row count; a
             ' forward-only cursor would report -1 and skip the whole grid.
-            prep.Open("Select sno,sdate,cname,dob,fmhname,caste,designation,mobileno,cardtype,cvaliddate,cardno,cardfee,email,choice,totalpoint,curradds,locadds From loyaltyparty", cnn3, ADODB.CursorTypeEnum.adOpenStatic)
+            Dim cmdLoy As New ADODB.Command
+            cmdLoy.ActiveConnection = cnn3
+            cmdLoy.CommandText = "Select sno,sdate,cname,dob,fmhname,caste,designation,mobileno,cardtype,cvaliddate,cardno,cardfee,email,choice,totalpoint,curradds,locadds From loyaltyparty Where sdate Between ? And ?"
+            cmdLoy.Parameters.Append(cmdLoy.CreateParameter("dt1", ADODB.DataTypeEnum.adDate, ADODB.ParameterDirectionEnum.adParamInput, , cdt1))
+            cmdLoy.Parameters.Append(cmdLoy.CreateParameter("dt2", ADODB.DataTypeEnum.adDate, ADODB.ParameterDirectionEnum.adParamInput, , cdt2))
+            prep.Open(cmdLoy, , ADODB.CursorTypeEnum.adOpenStatic)
             xSNO = prep.RecordCount
             If xSNO > 0 Then
                 ' This brings the grid to three rows, and k becomes 1, the first data row.
@@ -148,10 +153,10 @@ Partial Public Class EvneVex
                     If Val(flg) = 1 Then
                         Preccords = pmsSetProcess("Please Wait !!! Preparing Report.....", cpara)
                     Else
-                        ' A cancel leaves at once, skipping the totals row, pmscloseProcess,
-                        ' the user log and the connection close.
+                        ' A cancel stops reading rows; the rows read so far are totalled and
+                        ' the process, user log and connection are closed out as usual.
                         If pmsProcessStatus(Preccords, "") Then
-                            Exit Sub
+                            Exit Do
                         End If
                     End If
                     vSno = "Gathering Information....."
@@ -169,7 +174,7 @@ Partial Public Class EvneVex
                     .mshFlexgrid1.set_TextMatrix(k, 9, Format(prep.Fields("cvaliddate").Value, "dd/MM/yy"))
                     .mshFlexgrid1.set_TextMatrix(k, 10, prep.Fields("cardno").Value)
                     .mshFlexgrid1.set_TextMatrix(k, 11, prep.Fields("cardfee").Value)
-                    ' The fee total is an Integer, so fractional fees are rounded when added;
+                    ' The fee total is a Double, so fractional fees are kept;
                     ' a blank or non-numeric cell leaves the total unchanged.
                     tamt = tamt + .mshFlexgrid1.get_TextMatrix(k, 11)
                     .mshFlexgrid1.set_TextMatrix(k, 12, prep.Fields("email").Value)
