@@ -88,9 +88,9 @@ Partial Public Class EvneVex
 
 
                 Str1 = "Select Party.Pname As Party," & "Transferout.Invno As Invno," & "len(Transferout.Invno) As Linv ," & " Transferout.Invdate As Invdate," & "Transferout.Gross As Gross ," & " Product.Pname As Product ," & "Product.Pno1 As Pno1," & "Sum(Transferoutdetail.Quantity) As Qty," & "Sum(Transferoutdetail.freequantity) As Free," & "Sum(Transferoutdetail.repqty) As Rpl" & " From ((Transferout" & " INNER JOIN Transferoutdetail On Transferout.Invno = Transferoutdetail.Invno)" & " INNER JOIN Product On Transferoutdetail.Pno1 = Product.Pno1)" & " INNER JOIN Party On TransferoutDETAIL.Salespersonno = Party.Pcode" & " Where Party.PCODE In (" & P_TName & ")" & " And Transferout.Invdate Between #" & p_Dt1 & "# And #" & p_Dt2 & "#" & " Group By Party.Pname," & "Transferout.Invno," & "Transferout.Invdate," & "Transferout.Gross," & "Product.Pname," & "Product.Pno1"
-                T_Ary1 = "Select Distinct Product.Pname As Product ," & "Product.Pno1 As Pno1" & " From ((Sale" & " INNER JOIN Saledetail On Sale.Invno = Saledetail.Invno)" & " INNER JOIN Product On Saledetail.Pno1 = Product.Pno1)" & " INNER JOIN Party On Sale.Salespersonno = Party.Pcode" & " Where Party.PCODE In (" & P_TName & ")" & " And Sale.Invdate Between #" & p_Dt1 & "# And #" & p_Dt2 & "#" & " And Val(Product.Pno1) = '0'"
+                T_Ary1 = "Select Distinct Product.Pname As Product ," & "Product.Pno1 As Pno1" & " From ((Sale" & " INNER JOIN Saledetail On Sale.Invno = Saledetail.Invno)" & " INNER JOIN Product On Saledetail.Pno1 = Product.Pno1)" & " INNER JOIN Party On SaleDETAIL.Salespersonno = Party.Pcode" & " Where Party.PCODE In (" & P_TName & ")" & " And Sale.Invdate Between #" & p_Dt1 & "# And #" & p_Dt2 & "#" & " And Val(Product.Pno1) = '0'"
                 T_Ary12 = "Select Distinct Product.Pname As Product ," & "Product.Pno1 As Pno1" & " From ((Sale" & " INNER JOIN Saledetail On Sale.Invno = Saledetail.Invno)" & " INNER JOIN Product On Saledetail.Pno1 = Product.Pno1)" & " INNER JOIN Party On SaleDETAIL.Salespersonno = Party.Pcode" & " Where Party.PCODE In (" & P_TName & ")" & " And Sale.Invdate Between #" & p_Dt1 & "# And #" & p_Dt2 & "#"
-                T_Ary2 = "Select Distinct Product.Pname As Product ," & "Product.Pno1 As Pno1" & " From ((Transferout" & " INNER JOIN Transferoutdetail On Transferout.Invno = Transferoutdetail.Invno)" & " INNER JOIN Product On Transferoutdetail.Pno1 = Product.Pno1)" & " INNER JOIN Party On Transferout.Salespersonno = Party.Pcode" & " Where Party.PCODE In (" & P_TName & ")" & " And Transferout.Invdate Between #" & p_Dt1 & "# And #" & p_Dt2 & "#"
+                T_Ary2 = "Select Distinct Product.Pname As Product ," & "Product.Pno1 As Pno1" & " From ((Transferout" & " INNER JOIN Transferoutdetail On Transferout.Invno = Transferoutdetail.Invno)" & " INNER JOIN Product On Transferoutdetail.Pno1 = Product.Pno1)" & " INNER JOIN Party On TransferoutDETAIL.Salespersonno = Party.Pcode" & " Where Party.PCODE In (" & P_TName & ")" & " And Transferout.Invdate Between #" & p_Dt1 & "# And #" & p_Dt2 & "#"
 
             End If
 
@@ -117,9 +117,9 @@ Partial Public Class EvneVex
 
 
                 Str1 = "Select Party.Pname As Party," & "Transferout.Invno As Invno," & "len(Transferout.Invno) As Linv ," & " Transferout.Invdate As Invdate," & "Transferout.Gross As Gross ," & " Product.Pname As Product ," & "Product.Pno1 As Pno1," & "Sum(Transferoutdetail.Quantity) As Qty," & "Sum(Transferoutdetail.freequantity) As Free," & "Sum(Transferoutdetail.repqty) As Rpl" & " From ((Transferout" & " INNER JOIN Transferoutdetail On Transferout.Invno = Transferoutdetail.Invno)" & " INNER JOIN Product On Transferoutdetail.Pno1 = Product.Pno1)" & " INNER JOIN Party On TransferoutDETAIL.Salespersonno = Party.Pcode" & " Where Party.PCODE In (" & P_TName & ")" & " And Transferout.Invdate Between #" & p_Dt1 & "# And #" & p_Dt2 & "#" & " And VAl(Transferoutdetail.repqty) <> '0'" & " Group By Party.Pname," & "Transferout.Invno," & "Transferout.Invdate," & "Transferout.Gross," & "Product.Pname," & "Product.Pno1"
-                T_Ary1 = "Select Distinct Product.Pname As Product ," & "Product.Pno1 As Pno1" & " From ((Sale" & " INNER JOIN Saledetail On Sale.Invno = Saledetail.Invno)" & " INNER JOIN Product On Saledetail.Pno1 = Product.Pno1)" & " INNER JOIN Party On Sale.Salespersonno = Party.Pcode" & " Where Party.PCODE In (" & P_TName & ")" & " And Sale.Invdate Between #" & p_Dt1 & "# And #" & p_Dt2 & "#" & " And Val(Product.Pno1) = '0' And VAl(Saledetail.repqty) <> '0'"
-                T_Ary12 = "Select Distinct Product.Pname As Product ," & "Product.Pno1 As Pno1" & " From ((Sale" & " INNER JOIN Saledetail On Sale.Invno = Saledetail.Invno)" & " INNER JOIN Product On Saledetail.Pno1 = Product.Pno1)" & " INNER JOIN Party On Sale.Salespersonno = Party.Pcode" & " Where Party.PCODE In (" & P_TName & ")" & " And Sale.Invdate Between #" & p_Dt1 & "# And #" & p_Dt2 & "#" & " And VAl(Saledetail.repqty) <> '0'"
-                T_Ary2 = "Select Distinct Product.Pname As Product ," & "Product.Pno1 As Pno1" & " From ((Transferout" & " INNER JOIN Transferoutdetail On Transferout.Invno = Transferoutdetail.Invno)" & " INNER JOIN Product On Transferoutdetail.Pno1 = Product.Pno1)" & " INNER JOIN Party On Transferout.Salespersonno = Party.Pcode" & " Where Party.PCODE In (" & P_TName & ")" & " And Transferout.Invdate Between #" & p_Dt1 & "# And #" & p_Dt2 & "#" & " And VAl(Transferoutdetail.repqty) <> '0'"
+                T_Ary1 = "Select Distinct Product.Pname As Product ," & "Product.Pno1 As Pno1" & " From ((Sale" & " INNER JOIN Saledetail On Sale.Invno = Saledetail.Invno)" & " INNER JOIN Product On Saledetail.Pno1 = Product.Pno1)" & " INNER JOIN Party On SaleDETAIL.Salespersonno = Party.Pcode" & " Where Party.PCODE In (" & P_TName & ")" & " And Sale.Invdate Between #" & p_Dt1 & "# And #" & p_Dt2 & "#" & " And Val(Product.Pno1) = '0' And VAl(Saledetail.repqty) <> '0'"
+                T_Ary12 = "Select Distinct Product.Pname As Product ," & "Product.Pno1 As Pno1" & " From ((Sale" & " INNER JOIN Saledetail On Sale.Invno = Saledetail.Invno)" & " INNER JOIN Product On Saledetail.Pno1 = Product.Pno1)" & " INNER JOIN Party On SaleDETAIL.Salespersonno = Party.Pcode" & " Where Party.PCODE In (" & P_TName & ")" & " And Sale.Invdate Between #" & p_Dt1 & "# And #" & p_Dt2 & "#" & " And VAl(Saledetail.repqty) <> '0'"
+                T_Ary2 = "Select Distinct Product.Pname As Product ," & "Product.Pno1 As Pno1" & " From ((Transferout" & " INNER JOIN Transferoutdetail On Transferout.Invno = Transferoutdetail.Invno)" & " INNER JOIN Product On Transferoutdetail.Pno1 = Product.Pno1)" & " INNER JOIN Party On TransferoutDETAIL.Salespersonno = Party.Pcode" & " Where Party.PCODE In (" & P_TName & ")" & " And Transferout.Invdate Between #" & p_Dt1 & "# And #" & p_Dt2 & "#" & " And VAl(Transferoutdetail.repqty) <> '0'"
 
             End If
 
@@ -270,6 +270,10 @@ Partial Public Class EvneVex
                     i = pmsSetProcess("Please Wait !!! Preparing Report.....", fn1)
                 Else
                     If pmsProcessStatus(i, "") Then
+                        If RsSM.State = 1 Then RsSM.Close()
+                        RsSM = Nothing
+                        Gcn.Close()
+                        Call pmsCloseProcess(i)
                         Exit Sub
                     End If
                 End If
@@ -504,9 +508,9 @@ Partial Public Class EvneVex
                                 End If
                                 W_Tot2 = RsSM.Fields("Invno").Value
                                 unames = unames + 1
-                                W_Sinvno = ""
-                                W_PrevInvno = ""
-                                lastinvn2 = ""
+                                W_Sinvno = RsSM.Fields("Invno").Value
+                                W_PrevInvno = Lastinv2
+                                lastinvn2 = lastinvn
                             End If
                         Else
                             If unames = 1 Then
@@ -516,9 +520,9 @@ Partial Public Class EvneVex
                             End If
                             W_Tot2 = RsSM.Fields("Invno").Value
                             unames = unames + 1
-                            W_Sinvno = ""
-                            W_PrevInvno = ""
-                            lastinvn2 = ""
+                            W_Sinvno = RsSM.Fields("Invno").Value
+                            W_PrevInvno = Lastinv2
+                            lastinvn2 = lastinvn
                         End If
                     End If
                     p_NoBill = Val(p_NoBill) + 1
