@@ -68,11 +68,13 @@ Partial Public Class EvneVex
 
             ' A dialog result of 5 ends here without running the report.
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                cnhis.Close()
                 Exit Function
             End If
         Else
             If Not IsDate((cdt1)) Or cdt1 = "12:00:00 AM" Or Not IsDate((cdt2)) Or cdt2 = "12:00:00 AM" Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    cnhis.Close()
                     Exit Function
                 End If
             End If
@@ -102,11 +104,15 @@ Partial Public Class EvneVex
                       0, 0, 0, 0, 0, False, "Select The Range", "", "", False)
 
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            Call SK_FrmCusparty.Close()
+            cnhis.Close()
             Exit Function
         End If
 
         ' A single row means the picker offered no types to choose from.
         If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+            Call SK_FrmCusparty.Close()
+            cnhis.Close()
             Exit Function
         End If
 
