@@ -41,11 +41,13 @@ Partial Public Class EvneVex
             mrfs.Close()
             ' A result of 5 ends the function before the stack is touched, returning nothing.
             If (Sk_CallDateDialog(constring, 0) = 5) Then
+                mcn.Close()
                 Exit Function
             End If
         Else
             If IsDate(cdt1) = False Or cdt1 = "12:00:00 AM" Or IsDate(cdt2) = False Or cdt2 = "12:00:00 AM" Then
                 If (Sk_CallDateDialog(constring, 0) = 5) Then
+                    mcn.Close()
                     Exit Function
                 End If
             End If
@@ -76,11 +78,13 @@ Partial Public Class EvneVex
         Sk_LoadCusparty(sql, 1, source, grpinc, existsql, 1, mcn, 0, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, "Select The Range", "", "", False)
 
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            mcn.Close()
             Exit Function
         End If
 
         ' With only the first row the selection has no rows to read, so the report is not run.
         If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+            mcn.Close()
             Exit Function
         End If
 
