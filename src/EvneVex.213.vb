@@ -63,6 +63,7 @@ Partial Public Class EvneVex
             myretval = Sk_CallDateDialog(constring, 0)
             ' A dialog result of 5 ends preparation with no report and no history entry.
             If myretval = 5 Then
+                cn.Close()
                 Exit Function
             End If
         Else
@@ -70,6 +71,7 @@ Partial Public Class EvneVex
                 Dim myretval1 As Object
                 myretval1 = Sk_CallDateDialog(constring, 0)
                 If myretval1 = 5 Then
+                    cn.Close()
                     Exit Function
                 End If
             End If
@@ -110,11 +112,13 @@ Partial Public Class EvneVex
         Dim y4 As Object
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
             MsgBox("User has aborted report preparation!", MsgBoxStyle.Information, "Report Cancel")
+            cn.Close()
             Exit Function
         End If
 
         If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
             SK_FrmCusparty.Close()
+            cn.Close()
             Exit Function
 
         Else
@@ -149,6 +153,7 @@ Partial Public Class EvneVex
             End If
             '
             If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then
+                cn.Close()
                 Exit Function
             End If
             ' Head1 is a comma list of column 3 from the ticked party rows.
@@ -185,6 +190,7 @@ Partial Public Class EvneVex
             abcd = 0
             Dim Headinv As String = ""
             If SK_FrmCusparty.MSHFlexGrid4.Rows = 1 Then
+                cn.Close()
                 Exit Function
             End If
             For gh = 1 To SK_FrmCusparty.MSHFlexGrid4.Rows - 1
@@ -212,6 +218,7 @@ Partial Public Class EvneVex
             End If
 
             If Head1 = "" Then
+                cn.Close()
                 Exit Function
             End If
 
@@ -226,10 +233,12 @@ Partial Public Class EvneVex
             Call Sk_LoadCusparty(ac03, 0, "SELECT TAX,CODE", "3000,1000", "1,1", 1, cn, 1, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, Head11s, "", "", False)
             'Party Detail Flex No.3
             If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+                cn.Close()
                 Exit Function
             End If
             abcd = 0
             If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+                cn.Close()
                 Exit Function
             End If
             ' Head11 is a comma list of column 3 from the ticked tax plans. With none ticked,
