@@ -132,7 +132,10 @@ Partial Public Class EvneVex
 			
 			i = 0
 			' Both lists are empty only when the grids have no data rows.
-			If SelPlist = "" And SelInvGrp = "" Then Exit Sub
+			If SelPlist = "" And SelInvGrp = "" Then
+				cn.Close()
+				Exit Sub
+			End If
 			
 			Dim cb1, cb2, cb3, CB4 As String
 			' Rows 1 to 3 of the third grid map to the status codes F, B and E.
@@ -293,9 +296,9 @@ Partial Public Class EvneVex
 					
 					Dim PurRetStr2, PurRetStr3 As String
 					If PurRet = True Then
-						' UNION, unlike UNION ALL, merges rows identical in every selected column
-						' before they are summed.
-						PurRetStr2 = "Union SELECT batchno, product.pname as ProductName, product.pno as ProdNo, product.pno1 as ProdNo1, " & _
+						' UNION ALL keeps rows identical in every selected column, so each one is
+						' summed.
+						PurRetStr2 = "Union ALL SELECT batchno, product.pname as ProductName, product.pno as ProdNo, product.pno1 as ProdNo1, " & _
 								" PurReturnDetail.quantity AS TotalQty, PurReturnDetail.amount AS TotalAmount, " & _
 								" PurReturnDetail.quantityfree AS TotalFree, PurReturnDetail.status, party.pname AS SuppName FROM " & _
 								" ((party RIGHT OUTER JOIN Purchase ON party.pcode = Purchase.pcode) LEFT OUTER JOIN (product RIGHT OUTER JOIN PurReturnDetail ON product.pno1 = PurReturnDetail.pno1) " & _
@@ -304,7 +307,7 @@ Partial Public Class EvneVex
 						PurRetStr2 = ""
 					End If
 					If tinret = True Then
-						PurRetStr3 = "Union SELECT batchno, product.pname as ProductName, product.pno as ProdNo, product.pno1 as ProdNo1, " & _
+						PurRetStr3 = "Union ALL SELECT batchno, product.pname as ProductName, product.pno as ProdNo, product.pno1 as ProdNo1, " & _
 								" TinReturnDetail.quantity AS TotalQty, TinReturnDetail.amount AS TotalAmount, " & _
 								" TinReturnDetail.quantityfree AS TotalFree, TinReturnDetail.status, party.pname AS SuppName FROM " & _
 								" ((party RIGHT OUTER JOIN Transferin ON party.pcode = Transferin.pcode) LEFT OUTER JOIN (product RIGHT OUTER JOIN TinReturnDetail ON product.pno1 = TinReturnDetail.pno1) " & _
@@ -327,7 +330,7 @@ Partial Public Class EvneVex
 					Dim RowSuppname As String
 					Dim TotBillCnt As Long
 					Dim RowStatus As String = ""
-					If rs1.RecordCount > 0 Then
+					If rs1.State = 1 AndAlso rs1.RecordCount > 0 Then
 						' k counts only suppliers that returned rows and feeds the grand total
 						' label.
 						k = k + 1
@@ -346,7 +349,7 @@ Partial Public Class EvneVex
 						ProdTotBatch = 0
 						ProdTotAmt = 0
 						
-						Do While Not rs1.EOF
+						Do While rs1.State = 1 AndAlso Not rs1.EOF
 							' A change of status closes the previous block and opens a new one
 							' headed by its label.
 							If RowStatus = "" Or RowStatus <> rs1.Fields("status").Value Then
@@ -438,6 +441,7 @@ Partial Public Class EvneVex
 						' status block.
 						RowStatus = ""
 					End If
+					If rs1.State = 1 Then rs1.Close()
 				Next 
 				' Three rows are added and the total goes in the middle one, leaving a blank row
 				' on each side.
@@ -470,7 +474,7 @@ Partial Public Class EvneVex
 			
 			
 			
-			.Label3.Text = "Supplier Wise Debit Note Register From " & Format(Module1.cdt1, "dd/MM/yy") & " To " & Format(Module1.cdt2, "MM/dd/yyyy")
+			.Label3.Text = "Supplier Wise Debit Note Register From " & Format(Module1.cdt1, "dd/MM/yy") & " To " & Format(Module1.cdt2, "dd/MM/yy")
 			
 			
 			If cn.State = 1 Then cn.Close()
