@@ -132,6 +132,7 @@ Partial Public Class EvneVex
             ' Stops only when both grids yield nothing, which happens only when neither grid has
             ' data rows, since the fallback loops take every row.
             If (PCodestr = "" And PCodestr1 = "") Then
+                If rs.State = 1 Then rs.Close()
                 Exit Sub
             End If
 
@@ -338,10 +339,10 @@ Partial Public Class EvneVex
                     Dim str111 As String = ""
                     Dim str1111 As String = ""
 
-                    ' Purchase returns are added only when PurRet is set. UNION drops rows that
+                    ' Purchase returns are added only when PurRet is set. UNION ALL keeps rows that
                     ' are identical in every selected column.
                     If PurRet = True Then
-                        str111 = " Union SELECT batchno, party.pname AS SuppName, product.pname as ProductName, product.pno, " _
+                        str111 = " Union ALL SELECT batchno, party.pname AS SuppName, product.pname as ProductName, product.pno, " _
                         & " 'PURRET-' + PurReturnDetail.creditno AS InvNo, Purchase.sdate AS InvDate, " _
                         & " PurReturnDetail.quantity, " _
                         & " PurReturnDetail.status, PurReturnDetail.mrp, PurReturnDetail.rate1, PurReturnDetail.rate2, PurReturnDetail.taxamount, " _
@@ -352,7 +353,7 @@ Partial Public Class EvneVex
                     End If
                     ' Transfer returns are added only when tinret is set.
                     If tinret = True Then
-                        str1111 = "Union SELECT batchno, party.pname AS SuppName, product.pname as ProductName, product.pno, " _
+                        str1111 = "Union ALL SELECT batchno, party.pname AS SuppName, product.pname as ProductName, product.pno, " _
                         & " 'TINRET-' + TinReturnDetail.creditno AS InvNo, TransferIn.sdate AS InvDate, " _
                         & " TinReturnDetail.quantity, " _
                         & " TinReturnDetail.status, TinReturnDetail.mrp, TinReturnDetail.rate1, TinReturnDetail.rate2, TinReturnDetail.taxamount, " _
@@ -384,7 +385,7 @@ Partial Public Class EvneVex
 
                     ' A supplier with no matching rows adds nothing to the grid. i counts only
                     ' suppliers that printed, and it appears in the grand-total label.
-                    If rs1.RecordCount > 0 Then
+                    If rs1.State = 1 AndAlso rs1.RecordCount > 0 Then
                         i = i + 1
                         .Rows = .Rows + 1
                         ' The supplier heading takes its name from the first row, since every row
@@ -507,6 +508,7 @@ Partial Public Class EvneVex
                             .set_TextMatrix(.Rows - 1, 5, k1)
                             .set_TextMatrix(.Rows - 1, 6, IIf(k2 > 0, k2, ""))
                             .set_TextMatrix(.Rows - 1, 7, IIf(Descrs > 0, VB.Format(Descrs, "#0.00"), ""))
+                            .set_TextMatrix(.Rows - 1, 11, IIf(descrs1 > 0, VB.Format(descrs1, "#0.00"), ""))
                             .set_TextMatrix(.Rows - 1, 12, IIf(descrs2 > 0, VB.Format(descrs2, "#0.00"), ""))
                             .Row = .Rows - 1
                             .col = 0
@@ -543,6 +545,7 @@ Partial Public Class EvneVex
                         nb = ""
 
                     End If
+                    If rs1.State = 1 Then rs1.Close()
 
                 Next
 
