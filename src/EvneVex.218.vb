@@ -45,11 +45,13 @@ Partial Public Class EvneVex
             rs.Close()
             ' A dialog result of 5 ends the report with nothing shown.
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                cn.Close()
                 Exit Function
             End If
         Else
             If IsDate(cdt1) = False Or cdt1 = "12:00:00 AM" Or (IsDate(cdt2) = False Or cdt2 = "12:00:00 AM") Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    cn.Close()
                     Exit Function
                 End If
             End If
@@ -116,10 +118,12 @@ Partial Public Class EvneVex
         Regardingheading = "Select Invoice Type Wise Report"
         Sk_LoadCusparty(sql1, 1, ColHead, ColWidth, ColAlignment, 2, cn, 0, "", "", sql2, 1, CheckOption2, ColWidth2, ColAlignment2, 1, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, Regardingheading, "", "", False)
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            cn.Close()
             Exit Function
         End If
         ' A grid with a single row holds only the header, so nothing was selected.
         If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+            cn.Close()
             Exit Function
         End If
         With SK_FrmCusparty
@@ -246,9 +250,11 @@ Partial Public Class EvneVex
             Sk_LoadCusparty(sql1, 0, ColHead, ColWidth, ColAlignment, 1, cn, 0, "", "Only Price Difference", sql2, 0, CheckOption2, ColWidth2, ColAlignment2, 1, cn, CheckOption4, 1, CheckOption5, ColWidth3, _
             CheckOption, 1, cn, CheckOption6, 1, FixedColHead, ColWidth4, ColHead3, 1, cn, "", 0, 0, 0, 0, 0, 0, 0, False, Regardingheading, "", "", False)
             If SK_FrmCusparty.cbCheckReject.Checked = True Then
+                cn.Close()
                 Exit Function
             End If
             If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+                cn.Close()
                 Exit Function
             End If
             ' Row 1 of the fourth grid is the GROUP BY INVOICE checkbox. It selects the report
