@@ -33,10 +33,10 @@ Partial Public Class EvneVex
             End If
             rsmax.Close()
             ' A dialog result of 5 ends the function without showing a report.
-            If Sk_CallDateDialog(constring) = 5 Then Exit Function
+            If Sk_CallDateDialog(constring) = 5 Then pcn.Close() : Exit Function
         Else
             If (IsDate(cdt1) = False) Or (cdt1 = "12:00:00 AM") Or ((IsDate(cdt2) = False) Or (cdt2 = "12:00:00 AM")) Then
-                If Sk_CallDateDialog(constring) = 5 Then Exit Function
+                If Sk_CallDateDialog(constring) = 5 Then pcn.Close() : Exit Function
             End If
         End If
 
