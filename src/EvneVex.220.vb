@@ -152,7 +152,10 @@ Partial Public Class EvneVex
             PNoCol = 0
             ' The method leaves when both grids give no values, which happens only when they have
             ' no data rows.
-            If PartyString = "" And ProductString = "" Then Exit Sub
+            If PartyString = "" And ProductString = "" Then
+                con.Close()
+                Exit Sub
+            End If
             ' Rows 1 to 3 of grid3 map to status codes F, B and E. Check1 maps to P.
             If sk_modcusparty.SK_FrmCusparty.MSHFlexGrid3.TextMatrix(1, 1) = 1 Then
                 SelectedDate = "F"
@@ -352,7 +355,7 @@ Partial Public Class EvneVex
                     ' Purchase returns join on Purchase.sno = PurReturnDetail.creditno and are
                     ' filtered by FromClause2.
                     If PurRet = True Then
-                        PurRetQuery = "Union SELECT batchno, product.pname as ProductName, product.pno as ProdNo, product.pno1 as ProdNo1, " & _
+                        PurRetQuery = "Union All SELECT batchno, product.pname as ProductName, product.pno as ProdNo, product.pno1 as ProdNo1, " & _
                                           " PurReturnDetail.quantity AS TotalQty, PurReturnDetail.amount AS TotalAmount, " & _
                                           " PurReturnDetail.quantityfree AS TotalFree, PurReturnDetail.status, party.pname AS SuppName FROM " & _
                                           " ((party RIGHT OUTER JOIN Purchase ON party.pcode = Purchase.pcode) LEFT OUTER JOIN " & _
@@ -364,7 +367,7 @@ Partial Public Class EvneVex
                     ' Transfer-in returns join on Transferin.sno = TinReturnDetail.creditno and
                     ' are filtered by FromClause3.
                     If tinret = True Then
-                        cdisplayPerson = "Union SELECT batchno, product.pname as ProductName, product.pno as ProdNo, product.pno1 as ProdNo1, " & _
+                        cdisplayPerson = "Union All SELECT batchno, product.pname as ProductName, product.pno as ProdNo, product.pno1 as ProdNo1, " & _
                                         " TinReturnDetail.quantity AS TotalQty, TinReturnDetail.amount AS TotalAmount, " & _
                                         " TinReturnDetail.quantityfree AS TotalFree, TinReturnDetail.status, party.pname AS SuppName FROM " & _
                                         " ((party RIGHT OUTER JOIN Transferin ON party.pcode = Transferin.pcode) LEFT OUTER JOIN " & _
@@ -375,14 +378,15 @@ Partial Public Class EvneVex
                     End If
                     ' The outer query sums quantity, free and amount per batch, product, supplier
                     ' and status. ORDER BY SuppName, Status must stay, because the loop below
-                    ' starts a new status group whenever the status changes. UNION, not UNION ALL,
-                    ' drops identical rows across the debit and return branches before summing.
+                    ' starts a new status group whenever the status changes. UNION ALL keeps
+                    ' identical rows from the debit and return branches before summing.
                     selectquery = "SELECT batchno, ProductName, ProdNo, ProdNo1, sum(TotalQty) as totalQty, " & _
                                     "sum(TotalAmount) as TotalAmount, " & _
                                     " sum(TotalFree) as TotalFree, SuppName, Status FROM ( " & WhereClause & " " & PurRetQuery & " " & cdisplayPerson & ") " & _
                                     "Group  By batchno, ProductName, ProdNo, ProdNo1, SuppName, Status " & _
                                     "ORDER BY SuppName, Status"
 
+                    If rst.State = 1 Then rst.Close()
                     rst = New ADODB.Recordset
                     ' A static cursor is used because ADO reports a real RecordCount only for
                     ' static or keyset cursors; a forward-only cursor gives -1. That would skip
@@ -394,7 +398,7 @@ Partial Public Class EvneVex
                     TotalPrdctAmount = 0
                     ' A section with no rows adds nothing to the grid. g_slino counts only
                     ' sections that had rows, and that count is shown in G TOTAL.
-                    If rst.RecordCount > 0 Then
+                    If rst.State = 1 AndAlso rst.RecordCount > 0 Then
                         g_slino = g_slino + 1
                         .Rows = .Rows + 1
                         ' The section header uses the supplier name of the first record, in yellow
