@@ -134,6 +134,7 @@ Partial Public Class EvneVex
             End If
 
             If str_status3 = "" And str_pno1 = "" Then
+                ConMain.Close()
                 Exit Sub
             End If
 
@@ -342,7 +343,7 @@ Partial Public Class EvneVex
 
                     str_status2 = "" : str_status3 = ""
                     If PurRet = True Then
-                        str_status2 = "Union  " & "SELECT batchno,product.pname,product.pno,party_1.pname as PartyName, " & _
+                        str_status2 = "Union ALL " & "SELECT batchno,product.pname,product.pno,party_1.pname as PartyName, " & _
                         "'PURRET-' + PurReturnDetail.creditno as InvNo, Purchase.Sdate as InvDate," & _
                         " PurReturnDetail.quantity,  party.pname AS CompanyName, " & _
                         " PurReturnDetail.status, PurReturnDetail.mrp, PurReturnDetail.rate1, PurReturnDetail.rate2, " & _
@@ -354,7 +355,7 @@ Partial Public Class EvneVex
                     End If
 
                     If tinret = True Then
-                        str_status3 = "Union " & "SELECT batchno, product.pname,product.pno,party_1.pname as PartyName, " & _
+                        str_status3 = "Union ALL " & "SELECT batchno, product.pname,product.pno,party_1.pname as PartyName, " & _
                         "'TINRET-' + TinReturnDetail.creditno as InvNo, transferin.sdate as InvDate," & _
                         " TinReturnDetail.quantity, party.pname AS CompanyName, " & _
                         " TinReturnDetail.status, TinReturnDetail.mrp, TinReturnDetail.rate1, TinReturnDetail.rate2, " & _
@@ -370,6 +371,7 @@ Partial Public Class EvneVex
                     "InvNo,InvDate,quantity,companyname,status,mrp,rate1,rate2, taxamount,amount," + _
                     "discount,discountper,quantityfree, INo, Idate from (" & str_status1 & " " & str_status2 & " " & str_status3 & ") order by status, InvNo, InvDate"
 
+                    If rs.State = 1 Then rs.Close()
                     rs = Nothing
                     rs = New ADODB.Recordset
                     rs.Open(strSql, ConMain, ADODB.CursorTypeEnum.adOpenStatic)
@@ -380,7 +382,7 @@ Partial Public Class EvneVex
                     amtd = 0
                     tax = 0
 
-                    If rs.RecordCount > 0 Then
+                    If rs.State = 1 AndAlso rs.RecordCount > 0 Then
                         j = j + 1
                         .Rows = .Rows + 1
                         .set_TextMatrix(.Rows - 1, 0, rs.Fields.Item("CompanyName").Value)
@@ -405,7 +407,7 @@ Partial Public Class EvneVex
                                     .set_TextMatrix(.Rows - 1, 6, qty)
                                     .set_TextMatrix(.Rows - 1, 7, IIf(qtyfr > 0, CStr(qtyfr), ""))
                                     .set_TextMatrix(.Rows - 1, 8, IIf(amt > 0, Format(amt, "#0.00"), ""))
-                                    .set_TextMatrix(.Rows - 1, 12, IIf(amt > 0, Format(tax, "#0.00"), ""))
+                                    .set_TextMatrix(.Rows - 1, 12, IIf(tax > 0, Format(tax, "#0.00"), ""))
                                     .set_TextMatrix(.Rows - 1, 13, IIf(amtd > 0, Format(amtd, "#0.00"), ""))
                                     .Row = .Rows - 1
                                     .Col = 0
