@@ -145,7 +145,7 @@ Partial Public Class EvneVex
             End If
             ' This stops only when both lists are empty, which happens only when the grids have no
             ' data rows at all.
-            If pall1 = "" And pc = "" Then Exit Sub
+            If pall1 = "" And pc = "" Then cldb.Close() : Exit Sub
             ' <---------------------------------------Pay Status -------------------------------->
             If SK_FrmCusparty.MSHFlexGrid3.TextMatrix(1, 1) = 1 Then
 
@@ -352,7 +352,7 @@ Partial Public Class EvneVex
             " debit.creditno = debitdetail.creditno) " & p3
                     pa = "" : p2 = ""
                     If PurRet = True Then
-                        pa = " Union SELECT batchno, party.pname AS SuppName, product.pname as ProductName, product.pno, " & _
+                        pa = " Union ALL SELECT batchno, party.pname AS SuppName, product.pname as ProductName, product.pno, " & _
                     " 'PURRET-' + PurReturnDetail.creditno AS InvNo, Purchase.sdate AS InvDate, " & _
                     " PurReturnDetail.quantity, " & _
                     " PurReturnDetail.status, PurReturnDetail.mrp, PurReturnDetail.rate1, PurReturnDetail.rate2," & _
@@ -363,7 +363,7 @@ Partial Public Class EvneVex
                    " Purchase.sno = PurReturnDetail.creditno) " & cr
                     End If
                     If tinret = True Then
-                        p2 = "Union SELECT batchno, party.pname AS SuppName, product.pname as ProductName, product.pno, " & _
+                        p2 = "Union ALL SELECT batchno, party.pname AS SuppName, product.pname as ProductName, product.pno, " & _
                         " 'TINRET-' + TinReturnDetail.creditno AS InvNo, TransferIn.sdate AS InvDate, " & _
                         " TinReturnDetail.quantity, " & _
                         " TinReturnDetail.status, TinReturnDetail.mrp, TinReturnDetail.rate1, TinReturnDetail.rate2," & _
@@ -378,6 +378,7 @@ Partial Public Class EvneVex
                     ' type headings and subtotals below depend on that order.
                     p4 = "Select batchno, SuppName, pno, ProductName,InvNo,InvDate,quantity,status,mrp,rate1,rate2, taxamount,amount,discount,discountper,quantityfree, " & _
                        "INo, Idate from (" & p1 & " " & pa & " " & p2 & ") order by status, InvNo, InvDate"
+                    If rsinvg.State = 1 Then rsinvg.Close()
                     rsinvg = Nothing
                     rsinvg = New ADODB.Recordset
                     ' A static cursor is used so RecordCount holds the real row count. The count
@@ -385,7 +386,7 @@ Partial Public Class EvneVex
                     rsinvg.Open(p4, cldb, ADODB.CursorTypeEnum.adOpenStatic)
                     typpq = 0 : typqf = 0 : typamt = 0 : typdiff = 0 : typtot = 0
                     ' A supplier with no matching lines adds no rows and is not counted in k.
-                    If rsinvg.RecordCount > 0 Then
+                    If rsinvg.State = 1 AndAlso rsinvg.RecordCount > 0 Then
                         k = k + 1
                         .Rows = .Rows + 1
                         ' The supplier heading takes its name from the first record. Every row in
@@ -507,6 +508,7 @@ Partial Public Class EvneVex
                             .set_TextMatrix(.Rows - 1, 5, typpq)
                             .set_TextMatrix(.Rows - 1, 6, IIf(typqf > 0, CStr(typqf), ""))
                             .set_TextMatrix(.Rows - 1, 7, IIf(typamt > 0, Format(typamt, "#0.00"), ""))
+                            .set_TextMatrix(.Rows - 1, 11, Format(typtot, "#0.00"))
                             .set_TextMatrix(.Rows - 1, 12, IIf(typdiff > 0, Format(typdiff, "#0.00"), ""))
                             .Row = .Rows - 1
                             .Col = 0
