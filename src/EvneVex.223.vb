@@ -93,6 +93,8 @@ Partial Public Class EvneVex
             ' report stack.
             If Sk_CallDateDialog(constring, 0) = 5 Then
 
+                cn5.Close()
+
                 Exit Function
 
             End If
@@ -103,6 +105,8 @@ Partial Public Class EvneVex
             If IsDate(cdt1) = False Or cdt1 = "12:00:00 AM" Or (IsDate(cdt2) = False Or cdt2 = "12:00:00 AM") Then
 
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+
+                    cn5.Close()
 
                     Exit Function
 
@@ -167,7 +171,10 @@ Partial Public Class EvneVex
 
 
         ' Rejecting the form ends the routine with nothing pushed.
-        If SK_FrmCusparty.cbCheckReject.Checked = True Then Exit Function
+        If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            cn5.Close()
+            Exit Function
+        End If
 
         mg = 0
 
@@ -198,6 +205,10 @@ Partial Public Class EvneVex
         If s = "" Then
 
             MsgBox("NO Selection !!!!!")
+
+            SK_FrmCusparty.Close()
+
+            cn5.Close()
 
         Else
 
@@ -244,7 +255,7 @@ Partial Public Class EvneVex
             mg = 0
 
 
-            uptodt1 = DateAdd("d", -cdt1.AddDays(+1).ToOADate(), cdt1)
+            uptodt1 = DateAdd("d", -1, cdt1)
 
             onlygrid = False
 
@@ -276,7 +287,7 @@ Partial Public Class EvneVex
             stdt2 = Format(DateTime.DaysInMonth(cdt2.Year, cdt2.Month), "00") & "/" & Format(cdt2, "MM/yyyy")
 
 
-            exedt = cdt1
+            exedt = cdt1.AddDays(1 - cdt1.Day)
 
             Do Until exedt > cdt2
 
@@ -296,7 +307,7 @@ Partial Public Class EvneVex
 
                 End If
 
-                ' This steps one month at a time from cdt1's day, giving headings such as "Apr
+                ' This steps one month at a time from the first of cdt1's month, giving headings such as "Apr
                 ' yy,May yy,Jun yy" with a two-digit year.
                 exedt = DateAdd("m", 1, exedt)
 
@@ -340,7 +351,11 @@ Partial Public Class EvneVex
             Sk_LoadCusparty(fld, 1, SMPre, aw, Prf, 1, cn5, 0, "Increase/Decrease Expense By %", "&Headquarter wise summary.", gr, 0, fldd, jf, wj, 1, cn5, aa, 0, fldr2q, mj, mjj, 1, cn5, aa1, 1, "", jq, wjq, 2, Nothing, "Executive Wise Sale Summary", 2, 0, 0, 0, 0, 1, 0, False, "Select The Range", "", "", False)
 
 
-            If SK_FrmCusparty.cbCheckReject.Checked = True Then Exit Function
+            If SK_FrmCusparty.cbCheckReject.Checked = True Then
+                SK_FrmCusparty.Close()
+                cn5.Close()
+                Exit Function
+            End If
 
 
             exe_incdec_per = 0
