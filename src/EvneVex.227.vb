@@ -96,7 +96,7 @@ Partial Public Class EvneVex
 
 		If UCase(forWhat) = "ASTRS" Then
 
-			ass_SqlQuery = "SELECT distinct 'SALE' as tp1,IIf([SM].[pname] Is Null,'BLANK',[SM].[pname]) AS FirstGroup, " _
+			ass_SqlQuery = "SELECT 'SALE' as tp1,IIf([SM].[pname] Is Null,'BLANK',[SM].[pname]) AS FirstGroup, " _
 				& " IIF([district].[districtname] is null,'BLANK',[district].[districtname]) AS " & asTag & ", " _
 				& " iif([party].[pname] is null,'BLANK',[party].[pname]) as " & asTag1 & ", " _
 				& " Format([sale].[invdate],'MMM yy') AS MName, val(format(sale.invdate,'MM')) as MonthNo, " _
@@ -111,7 +111,7 @@ Partial Public Class EvneVex
 		End If
 		If UCase(forWhat) = "ASTRT" Then
 
-            ass_SqlQuery = "SELECT distinct 'TOUT' as tp1,IIf([SM].[pname] Is Null,'BLANK',[SM].[pname]) AS FirstGroup, " _
+            ass_SqlQuery = "SELECT 'TOUT' as tp1,IIf([SM].[pname] Is Null,'BLANK',[SM].[pname]) AS FirstGroup, " _
                 & " IIF([district].[districtname] is null,'BLANK',[district].[districtname]) AS " & asTag & ", " _
                 & " iif([party].[pname] is null,'BLANK',[party].[pname]) as " & asTag1 & ", " _
                 & " Format([transferout].[invdate],'MMM yy') AS MName, val(format(transferout.invdate,'MM')) as MonthNo, " _
