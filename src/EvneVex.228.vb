@@ -1,5 +1,6 @@
 Imports ADODB
 Imports PmsProduction
+Imports System.Globalization
 
 Partial Public Class EvneVex
 
@@ -44,14 +45,14 @@ Partial Public Class EvneVex
 
         tyear = CInt(Val(Microsoft.VisualBasic.Right(mName, 2)))
 
-        Dim Dt As Date
-        Dim fDt As Date
-        Dt = tMonth & "/01/" & tyear
-        fDt = tMonth & "/01/" & tyear
+        Dim Dt As String
+        Dim fDt As String
+        Dt = DateSerial(tyear, tMonth, 1).ToString("MM/dd/yyyy", CultureInfo.InvariantCulture)
+        fDt = Dt
 
         If backCallDatePeriod = True Then
-            Dt = backCallDate
-            fDt = backCallDate
+            Dt = backCallDate.ToString("MM/dd/yyyy", CultureInfo.InvariantCulture)
+            fDt = Dt
         End If
 
         as_SMDetails290912 = ""
@@ -64,7 +65,7 @@ Partial Public Class EvneVex
         Dim rsTrm As New ADODB.Recordset
 
         Dim billCount As Long = 0
-        Dim SaleAmount As Long = 0
+        Dim SaleAmount As Double = 0
         Dim collEc As Long = 0
         Dim SoReportSaleAmountReversal As Double = 0
         Dim SoReportTaxSaleAmountReversal As Double = 0
@@ -323,7 +324,7 @@ selectSaleToOtherParty = _
 " = moneydetail.mno) ON transferout.invno = adjustvalue.tono) ON transferoutdetail.invno = transferout.invno) INNER JOIN product ON transferoutdetail.pno1 = product.pno1)" & _
 " LEFT OUTER JOIN party ON transferout.pcode = party.pcode) WHERE [money].[mdate] between #" & p_Dt1 & "# and #" & p_Dt2 & "#" & _
  " and moneydetail.acctype='CR' AND" & _
-" adjustvalue.type=15 AND adjustvalue.totype='DISTRIBUTION' AND Format([money].[mdate],'MMM yy')='" & mName & "' AND money.salespersonno=" & FirstValue &
+" adjustvalue.type=15 AND adjustvalue.totype='TRANSFEROUT' AND Format([money].[mdate],'MMM yy')='" & mName & "' AND money.salespersonno=" & FirstValue &
         " AND [transferout].[invdate]<#" & Dt & "# and transferout.salespersonno=" & FirstValue & " and product.groupname in (" & collEcFromWs & "))"
 
 
@@ -335,7 +336,7 @@ selectSaleToOtherParty = _
 " = moneydetail.mno) ON transferout.invno = adjustvalue.tono) ON transferoutdetail.invno = transferout.invno) INNER JOIN product ON transferoutdetail.pno1 = product.pno1)" & _
 " LEFT OUTER JOIN party ON transferout.pcode = party.pcode) WHERE [money].[mdate] between #" & p_Dt1 & "# and #" & p_Dt2 & "#" & _
  " and moneydetail.acctype='CR' AND" & _
-        " adjustvalue.type=15 AND adjustvalue.totype='DISTRIBUTION' AND Format([money].[mdate],'MMM yy')='" & mName & "' AND money.salespersonno=" & FirstValue &
+        " adjustvalue.type=15 AND adjustvalue.totype='TRANSFEROUT' AND Format([money].[mdate],'MMM yy')='" & mName & "' AND money.salespersonno=" & FirstValue &
         " AND [transferout].[invdate]<#" & Dt & "# and transferout.salespersonno=" & FirstValue & " and product.groupname in (" & collEcFromWs & ")"
 
                 Else
@@ -346,7 +347,7 @@ selectSaleToOtherParty = _
 " = moneydetail.mno) ON transferout.invno = adjustvalue.tono) ON transferoutdetail.invno = transferout.invno) INNER JOIN product ON transferoutdetail.pno1 = product.pno1)" & _
 " LEFT OUTER JOIN party ON transferout.pcode = party.pcode) WHERE [money].[mdate] between #" & p_Dt1 & "# and #" & p_Dt2 & "#" & _
  " and moneydetail.acctype='CR' AND" & _
-  " adjustvalue.type=15 AND adjustvalue.totype='DISTRIBUTION' AND Format([money].[mdate],'MMM yy')='" & mName & "' AND money.salespersonno=" & FirstValue &
+  " adjustvalue.type=15 AND adjustvalue.totype='TRANSFEROUT' AND Format([money].[mdate],'MMM yy')='" & mName & "' AND money.salespersonno=" & FirstValue &
         " AND [transferout].[invdate]<#" & Dt & "# and transferout.salespersonno=" & FirstValue & " and product.groupname in (" & collEcFromWs & ")"
 
                 End If
@@ -397,7 +398,7 @@ selectSaleToOtherParty = _
 
             findMn = findMn & " union all " & _
             "select (m.mno) AS fromno FROM  (([money] m INNER JOIN moneydetail md ON m.mno = md.mno) INNER JOIN party ON md.pcode = party.pcode) WHERE (md.acctype = 'CR') AND (Format(m.mdate,'MMM yy') = '" & mName & "') AND m.SalesPersonNo = " & FirstValue & " " & _
-            " AND md.padjustment > 0 and (md.cramount - md.padjustment) > 0 AND m.mno <>(SELECT  fromno From adjustvalue WHERE fromno = m.mno)"
+            " AND md.padjustment > 0 and (md.cramount - md.padjustment) > 0 AND m.mno in (SELECT  fromno From adjustvalue WHERE fromno = m.mno)"
 
         ElseIf forWhat = "SECOND" Then
             If WhatSecond = "HQTR" Then
@@ -438,7 +439,7 @@ selectSaleToOtherParty = _
 " = moneydetail.mno) ON transferout.invno = adjustvalue.tono) ON transferoutdetail.invno = transferout.invno) INNER JOIN product ON transferoutdetail.pno1 = product.pno1) " & _
 " LEFT OUTER JOIN party ON transferout.pcode = party.pcode) WHERE [money].[mdate] between #" & p_Dt1 & "# and #" & p_Dt2 & "#" & _
 " and moneydetail.acctype='CR' AND" & _
-" adjustvalue.type=15 AND adjustvalue.totype='DISTRIBUTION' AND Format([money].[mdate],'MMM yy')='" & mName & "' AND money.salespersonno=" & FirstValue & _
+" adjustvalue.type=15 AND adjustvalue.totype='TRANSFEROUT' AND Format([money].[mdate],'MMM yy')='" & mName & "' AND money.salespersonno=" & FirstValue & _
         " AND [transferout].[invdate]<#" & Dt & "# And PARTY.partydistrict = " & SecondValue & " and transferout.salespersonno=" & FirstValue & " and product.groupname in (" & collEcFromWs & "))"
 
                 If Tbl = "TRANSFEROUT" Or Tbl = "DISTRIBUTION,TRANSFEROUT" Then
@@ -451,7 +452,7 @@ selectSaleToOtherParty = _
  " = moneydetail.mno) ON transferout.invno = adjustvalue.tono) ON transferoutdetail.invno = transferout.invno) INNER JOIN product ON transferoutdetail.pno1 = product.pno1) " & _
  " LEFT OUTER JOIN party ON transferout.pcode = party.pcode) WHERE [money].[mdate] between #" & p_Dt1 & "# and #" & p_Dt2 & "#" & _
  " and moneydetail.acctype='CR' AND" & _
-        " adjustvalue.type=15 AND adjustvalue.totype='DISTRIBUTION' AND Format([money].[mdate],'MMM yy')='" & mName & "' AND money.salespersonno=" & FirstValue & _
+        " adjustvalue.type=15 AND adjustvalue.totype='TRANSFEROUT' AND Format([money].[mdate],'MMM yy')='" & mName & "' AND money.salespersonno=" & FirstValue & _
         " AND [transferout].[invdate]<#" & Dt & "# And PARTY.partydistrict = " & SecondValue & " and transferout.salespersonno=" & FirstValue & " and product.groupname in (" & collEcFromWs & ")"
 
                     Else
@@ -463,7 +464,7 @@ selectSaleToOtherParty = _
  " = moneydetail.mno) ON transferout.invno = adjustvalue.tono) ON transferoutdetail.invno = transferout.invno) INNER JOIN product ON transferoutdetail.pno1 = product.pno1) " & _
  " LEFT OUTER JOIN party ON transferout.pcode = party.pcode) WHERE [money].[mdate] between #" & p_Dt1 & "# and #" & p_Dt2 & "#" & _
  " and moneydetail.acctype='CR' AND" & _
-        " adjustvalue.type=15 AND adjustvalue.totype='DISTRIBUTION' AND Format([money].[mdate],'MMM yy')='" & mName & "' AND money.salespersonno=" & FirstValue & _
+        " adjustvalue.type=15 AND adjustvalue.totype='TRANSFEROUT' AND Format([money].[mdate],'MMM yy')='" & mName & "' AND money.salespersonno=" & FirstValue & _
         " AND [transferout].[invdate]<#" & Dt & "# And PARTY.partydistrict = " & SecondValue & " and transferout.salespersonno=" & FirstValue & " and product.groupname in (" & collEcFromWs & ")"
 
                     End If
@@ -521,7 +522,7 @@ selectSaleToOtherParty = _
 " FROM   (([money] m INNER JOIN moneydetail md ON m.mno = md.mno) INNER JOIN party ON md.pcode = party.pcode) " & _
 " WHERE m.[mdate] between #" & p_Dt1 & "# and #" & p_Dt2 & "#" & _
 " and (md.acctype = 'CR') AND (Format(m.mdate,'MMM yy') = '" & mName & "') AND " & _
-" (m.SalesPersonNo = " & FirstValue & ") and party.partydistrict =" & SecondValue & " AND m.mno <>(SELECT  fromno From adjustvalue WHERE fromno = m.mno) " & _
+" (m.SalesPersonNo = " & FirstValue & ") and party.partydistrict =" & SecondValue & " AND m.mno in (SELECT  fromno From adjustvalue WHERE fromno = m.mno) " & _
 " AND md.padjustment > 0 AND  (md.cramount - md.padjustment) > 0 "
 
             ElseIf WhatSecond = "PARTY" Then
@@ -622,7 +623,7 @@ selectSaleToOtherParty = _
                 " SELECT   m.mno AS FROMNO" &
 " FROM  (([money] m INNER JOIN moneydetail md ON m.mno = md.mno) INNER JOIN party ON md.pcode = party.pcode)" &
 " WHERE m.[mdate] between #" & p_Dt1 & "# and #" & p_Dt2 & "#" &
-" and (md.acctype = 'CR') AND (Format(m.mdate,'MMM yy') = '" & mName & "') AND (m.SalesPersonNo = " & FirstValue & ") and party.pcode=" & SecondValue & " AND m.mno <>(SELECT  fromno From adjustvalue WHERE fromno = m.mno) AND md.padjustment > 0 and (md.cramount - md.padjustment) > 0 "
+" and (md.acctype = 'CR') AND (Format(m.mdate,'MMM yy') = '" & mName & "') AND (m.SalesPersonNo = " & FirstValue & ") and party.pcode=" & SecondValue & " AND m.mno in (SELECT  fromno From adjustvalue WHERE fromno = m.mno) AND md.padjustment > 0 and (md.cramount - md.padjustment) > 0 "
 
             End If
         End If
@@ -865,7 +866,7 @@ selectSaleToOtherParty = _
   " LEFT OUTER JOIN party ON transferout.pcode = party.pcode) WHERE [money].[mdate] between #" & p_Dt1 & "# and #" & p_Dt2 & "#" & _
   " and moneydetail.acctype='CR' AND" & _
   " adjustvalue.type=15 AND adjustvalue.totype='TRANSFEROUT' AND Format([money].[mdate],'MMM yy')='" & mName & "' AND money.salespersonno=" & FirstValue & _
-          " and format([transferout].[invdate],'MMM yy')='" & Format(Dt, "MMM yy") & "' " & _
+          " and format([transferout].[invdate],'MMM yy')='" & Format(Date.ParseExact(Dt, "MM/dd/yyyy", CultureInfo.InvariantCulture), "MMM yy") & "' " & _
          " And PARTY.partydistrict = " & SecondValue & " and transferout.salespersonno<>" & FirstValue & " and product.groupname in (" & collEcFromWs & "))"
 
                 findMn = findMn & " union all " & _
@@ -874,7 +875,7 @@ selectSaleToOtherParty = _
   " LEFT OUTER JOIN party ON transferout.pcode = party.pcode) WHERE [money].[mdate] between #" & p_Dt1 & "# and #" & p_Dt2 & "#" & _
   " and moneydetail.acctype='CR' AND" & _
  " adjustvalue.type=15 AND adjustvalue.totype='TRANSFEROUT' AND Format([money].[mdate],'MMM yy')='" & mName & "' AND money.salespersonno=" & FirstValue &
-          " and format([transferout].[invdate],'MMM yy')='" & Format(Dt, "MMM yy") & "' " & _
+          " and format([transferout].[invdate],'MMM yy')='" & Format(Date.ParseExact(Dt, "MM/dd/yyyy", CultureInfo.InvariantCulture), "MMM yy") & "' " & _
          " And PARTY.partydistrict = " & SecondValue & " and transferout.salespersonno<>" & FirstValue & " and product.groupname in (" & collEcFromWs & ")"
 
                 selectSale2 = "select COUNT(invno) as cnttt,sum(RealCollectedAmount) as Amttt,sum(TaxAmtOnCollAmount) as TaxAmttt" & _
