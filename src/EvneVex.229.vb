@@ -11,7 +11,7 @@ Partial Public Class EvneVex
         Dim l_ErrorLog As New clsPmsErrorLog
         Dim p_newCon As New ADODB.Connection
         p_newCon.Open(constring)
-        as_SalesmanCollectionChequeDetails = ""
+        as_SalesmanCollectionChequeDetails = "0::0::0::0::0::0"
         Dim drSql As String = ""
         Dim crSql As String = ""
         Dim cbrSql As String = ""
