@@ -84,11 +84,13 @@ Partial Public Class EvneVex
 		rptfrom = "Select Invoice Type Report"
 		SK_LoadCusparty((sql), 0, varOrg, varprtl, VarVisible, 1, cn, 0, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, (rptfrom), "", "", False)
 		If SK_FrmCusparty.cbCheckReject.Checked = True Then
+			SK_CloseMultiYearConns(cn, cs)
 			Exit Function
 		End If
 		' A grid with one row has only its header, so there is nothing to choose and no report is
 		' recorded.
 		If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+			SK_CloseMultiYearConns(cn, cs)
 			Exit Function
 		End If
 
@@ -163,11 +165,13 @@ Partial Public Class EvneVex
 			' The date dialog is always shown on this path; a result of 5 ends the function
 			' without recording anything.
 			If SK_CallDateDialog(constring, 0) = 5 Then
+				SK_CloseMultiYearConns(cn, cs)
 				Exit Function
 			End If
 		Else
 			If Not IsDate(cdt1) Or cdt1 = CDate("12:00:00 AM") Or Not IsDate(cdt2) Or cdt2 = CDate("12:00:00 AM") Then
 				If SK_CallDateDialog(constring, 0) = 5 Then
+					SK_CloseMultiYearConns(cn, cs)
 					Exit Function
 				End If
 			End If
@@ -199,9 +203,11 @@ Partial Public Class EvneVex
 		rptfrom = "Select Invoice Type HQtr / Group Wise"
 		SK_LoadCusparty((varOrg), 1, varprtl, VarWidth, VarVisible, 1, cn, 0, "", "", VARCON, 0, (VARHWC), varCF, (varFY), 1, (cn), varGroupBy, 1, (varpname), headingg, (varPrSare), 2, Nothing, varFilepath, 1, (cmdr), DF1, (DT1), 2, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, (rptfrom), "", "", False)
 		If SK_FrmCusparty.cbCheckReject.Checked = True Then
+			SK_CloseMultiYearConns(cn, cs)
 			Exit Function
 		End If
 		If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+			SK_CloseMultiYearConns(cn, cs)
 			Exit Function
 		End If
 
@@ -287,9 +293,11 @@ Partial Public Class EvneVex
 			rptfrom = "Select Group Wise Report"
 			SK_LoadCusparty((sql), 0, VARHWC, varCF, varFY, 1, cn, 0, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, (rptfrom), "", "", False)
 			If SK_FrmCusparty.cbCheckReject.Checked = True Then
+				SK_CloseMultiYearConns(cn, cs)
 				Exit Function
 			End If
 			If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+				SK_CloseMultiYearConns(cn, cs)
 				Exit Function
 			End If
 
@@ -313,9 +321,11 @@ Partial Public Class EvneVex
 			rptfrom = "Select SalesPerson Wise Report"
 			SK_LoadCusparty((sql), 0, VARHWC, varCF, varFY, 1, cn, 0, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, (rptfrom), "", "", False)
 			If SK_FrmCusparty.cbCheckReject.Checked = True Then
+				SK_CloseMultiYearConns(cn, cs)
 				Exit Function
 			End If
 			If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+				SK_CloseMultiYearConns(cn, cs)
 				Exit Function
 			End If
 
@@ -374,4 +384,13 @@ Partial Public Class EvneVex
 		retval11.Add("2", DispRecord)
 		SK_MultipleYearSaleReportHqrParty_090210_main = retval11
 	End Function
+
+	Private Sub SK_CloseMultiYearConns(ByVal cn As ADODB.Connection, ByVal cs() As ADODB.Connection)
+		If Not cn Is Nothing AndAlso cn.State = 1 Then cn.Close()
+		If Not cs Is Nothing Then
+			For Each c As ADODB.Connection In cs
+				If Not c Is Nothing AndAlso c.State = 1 Then c.Close()
+			Next
+		End If
+	End Sub
 End Class
