@@ -40,8 +40,8 @@ Partial Public Class EvneVex
         Sk_LoadCusparty(dtSource, 0, OrgFrom, cHwidth, cHline, , mcnn)
 
         Dim m1, j As Object
-        If SK_FrmCusparty.cbCheckReject.Checked = True Then Exit Function
-        If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then Exit Function
+        If SK_FrmCusparty.cbCheckReject.Checked = True Then SK_CloseMultiYearConns(mcnn, n) : Exit Function
+        If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then SK_CloseMultiYearConns(mcnn, n) : Exit Function
         If SK_FrmCusparty.MSHFlexGrid1.Rows > 1 Then
             If (Not IsDBNull(n)) And (Not IsNothing(n)) Then
                 For j = LBound(n) To UBound(n)
@@ -113,12 +113,12 @@ Partial Public Class EvneVex
             crs.Close()
             ' A dialog result of 5 ends the function without storing a display record or running
             ' the report.
-            If Sk_CallDateDialog(constring) = 5 Then Exit Function
+            If Sk_CallDateDialog(constring) = 5 Then SK_CloseMultiYearConns(mcnn, n) : Exit Function
         Else
             ' When the shared report dates are used, the dialog appears only if either date is
             ' missing or is the bare midnight value.
             If Not IsDate(cdt1) Or cdt1 = "12:00:00 AM" Or (Not IsDate(cdt2) Or cdt2 = "12:00:00 AM") Then
-                If Sk_CallDateDialog(constring) = 5 Then Exit Function
+                If Sk_CallDateDialog(constring) = 5 Then SK_CloseMultiYearConns(mcnn, n) : Exit Function
             End If
         End If
         ' From here on, cdt1 and cdt2 hold whichever dates the dialog or the caller settled on.
@@ -158,8 +158,8 @@ Partial Public Class EvneVex
         Dim chkflag1, chkflag2, interval7, interval8, interval9, ifyear As Object
         Dim intervalText4, intervalText5, interval3 As Object
 
-        If SK_FrmCusparty.cbCheckReject.Checked = True Then Exit Function
-        If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then Exit Function
+        If SK_FrmCusparty.cbCheckReject.Checked = True Then SK_CloseMultiYearConns(mcnn, n) : Exit Function
+        If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then SK_CloseMultiYearConns(mcnn, n) : Exit Function
         ' Each grid row reads 1 when ticked. The flags keep the row order of the datatype and
         ' datatype3 lists passed to the picker.
         If CDbl(SK_FrmCusparty.MSHFlexGrid3.TextMatrix(1, 1)) = 1 Then
@@ -247,10 +247,10 @@ Partial Public Class EvneVex
             cHdrLine = "1"
 
             Sk_LoadCusparty(Headername, 0, HeaderName1, cWidth, cHdrLine, , mcnn)
-            ' Cancelling or getting an empty list here leaves n holding open year connections with
+            ' Cancelling or getting an empty list here closes the open connections and ends with
             ' no display record stored.
-            If SK_FrmCusparty.cbCheckReject.Checked = True Then Exit Function
-            If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then Exit Function
+            If SK_FrmCusparty.cbCheckReject.Checked = True Then SK_CloseMultiYearConns(mcnn, n) : Exit Function
+            If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then SK_CloseMultiYearConns(mcnn, n) : Exit Function
             For i = 1 To SK_FrmCusparty.MSHFlexGrid1.Rows - 1
                 If CDbl(SK_FrmCusparty.MSHFlexGrid1.TextMatrix(i, 1)) = 1 Then
                     If ckey1 = "" Then
@@ -269,8 +269,8 @@ Partial Public Class EvneVex
             cHdrLine = "1"
 
             Sk_LoadCusparty(Headername, 0, HeaderName1, cWidth, cHdrLine, , mcnn)
-            If SK_FrmCusparty.cbCheckReject.Checked = True Then Exit Function
-            If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then Exit Function
+            If SK_FrmCusparty.cbCheckReject.Checked = True Then SK_CloseMultiYearConns(mcnn, n) : Exit Function
+            If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then SK_CloseMultiYearConns(mcnn, n) : Exit Function
             For i = 1 To SK_FrmCusparty.MSHFlexGrid1.Rows - 1
                 If CDbl(SK_FrmCusparty.MSHFlexGrid1.TextMatrix(i, 1)) = 1 Then
                     If ckey2 = "" Then
