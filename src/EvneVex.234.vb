@@ -52,8 +52,8 @@ Partial Public Class EvneVex
 
                 Do Until tmpdate > tmpdate1
                     IMth = Format(tmpdate, "MM")
-                    AcctmonthYearStr = ""
                     For j = LBound(M_Con) To UBound(M_Con)
+                        AcctmonthYearStr = ""
                         AcctmonthYear = M_ConCdt1(j)
                         AcctmonthYearStrSec = M_ConCdt2(j)
                         Do While AcctmonthYear < AcctmonthYearStrSec
@@ -165,7 +165,7 @@ Partial Public Class EvneVex
                     .MSHFlexGrid1.set_TextMatrix(0, MCols + 1, "AMT")
                     .MSHFlexGrid1.set_ColWidth(MCols + 1, 1800)
                     .MSHFlexGrid1.set_ColAlignment(MCols + 1, 7)
-                    .MSHFlexGrid1.set_ColAlignmentFixed(MCols + 1) = 1
+                    .MSHFlexGrid1.set_ColAlignmentFixed(MCols + 1, 1)
                     .MSHFlexGrid1.ColData(MCols + 1, j + 1)
                 Next j
 
@@ -207,6 +207,7 @@ Partial Public Class EvneVex
                 IDaySec = Format(cdt2, "dd")
                 CYrSec = Format(M_ConCdt2(j), "yyyy")
                 tmpdate = DateSerial(CYr, IMth, IDay)
+                If tmpdate < M_ConCdt1(j) Then tmpdate = DateAdd("yyyy", 1, tmpdate)
                 p_Dt1 = Format(tmpdate, "MM/dd/yyyy")
                 tmpdatesec = DateSerial(CYrSec, IMthSec, IDaySec)
                 p_Dt2 = Format(tmpdatesec, "MM/dd/yyyy")
@@ -221,7 +222,7 @@ Partial Public Class EvneVex
                 StrOne = StrOne & "Group By product.groupname,SM.pname,Party.Pname,Product.Pname,Sale.Invdate"
 
                 If Val(P_Rt44) = 1 Then
-                    If LTrim(RTrim(groupnme)) <> "" And LTrim(RTrim(MGrp)) <> "" Then
+                    If LTrim(RTrim(groupnme)) <> "" And LTrim(RTrim(P_TCOMP)) <> "" Then
                         If Val(P_Rt2) > 0 Then
                             StrTwo = "Select '2' As Type,product.groupname as grpname,SM.pname as partyname,Party.Pname As Hqr,Product.Pname As Product," & _
                             "Sale.Invdate As Sdate,Format(Sale.Invdate,'MMM YY') As Smonth, " & _
@@ -289,7 +290,7 @@ Partial Public Class EvneVex
                     End If
                 Else
                     If Val(P_Rt55) = 1 Then
-                        If LTrim(RTrim(spnme)) <> "" And LTrim(RTrim(MGrp)) <> "" Then
+                        If LTrim(RTrim(spnme)) <> "" And LTrim(RTrim(P_TCOMP)) <> "" Then
                             If Val(P_Rt2) > 0 Then
                                 StrTwo = "Select '2' As Type,product.groupname as grpname,SM.pname as partyname,Party.Pname As Hqr,Product.Pname As Product," & _
                            "Sale.Invdate As Sdate,Format(Sale.Invdate,'MMM YY') As Smonth, " & _
