@@ -70,10 +70,12 @@ Partial Public Class EvneVex
             "", "", "", CLng(0), Nothing, "", CLng(0), "", "", "", CLng(0), Nothing, "", _
             CLng(0), CLng(0), CLng(0), CLng(0), CLng(0), CLng(0), CLng(0), False, RptTitle, "", "", False)
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            Call SK_CloseMultiYearConns(mcon, MyConA)
             Exit Function
         Else
             ' One row means only the header row is present, so there is nothing to choose.
             If SK_FrmCusparty.MSHFlexGrid1.rows = 1 Then
+                Call SK_CloseMultiYearConns(mcon, MyConA)
                 Exit Function
             ElseIf SK_FrmCusparty.MSHFlexGrid1.rows > 1 Then
                 If Not (IsDBNull(MyConA)) And Not (IsNothing(MyConA)) Then
@@ -144,6 +146,7 @@ Partial Public Class EvneVex
                 MyRs.Close()
                 ' A result of 5 ends the function without running a report.
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    Call SK_CloseMultiYearConns(mcon, MyConA)
                     Exit Function
                 End If
 
@@ -151,6 +154,7 @@ Partial Public Class EvneVex
                 If IsDate(cdt1) = False Or cdt1 = "12:00:00 AM" Or _
                     IsDate(cdt2) = False Or cdt2 = "12:00:00 AM" Then
                     If Sk_CallDateDialog(constring, 0) = 5 Then
+                        Call SK_CloseMultiYearConns(mcon, MyConA)
                         Exit Function
                     End If
                 End If
@@ -191,9 +195,11 @@ Partial Public Class EvneVex
                 "", CLng(0), CLng(0), CLng(0), CLng(0), CLng(0), CLng(0), CLng(0), False, RptTitle, "", "", False)
 
             If SK_FrmCusparty.cbCheckReject.Checked = True Then
+                Call SK_CloseMultiYearConns(mcon, MyConA)
                 Exit Function
             Else
                 If SK_FrmCusparty.MSHFlexGrid1.rows = 1 Then
+                    Call SK_CloseMultiYearConns(mcon, MyConA)
                     Exit Function
                 End If
                 If SK_FrmCusparty.MSHFlexGrid2.TextMatrix(1, 1) = 1 Then
@@ -257,9 +263,11 @@ Partial Public Class EvneVex
                         "", CLng(0), "", "", "", CLng(0), Nothing, _
                         "", CLng(0), CLng(0), CLng(0), CLng(0), CLng(0), CLng(0), CLng(0), False, RptTitle, "", "", False)
                     If SK_FrmCusparty.cbCheckReject.Checked = True Then
+                        Call SK_CloseMultiYearConns(mcon, MyConA)
                         Exit Function
                     Else
                         If SK_FrmCusparty.MSHFlexGrid1.rows = 1 Then
+                            Call SK_CloseMultiYearConns(mcon, MyConA)
                             Exit Function
                         End If
                         For Row = 1 To SK_FrmCusparty.MSHFlexGrid1.rows - 1
@@ -290,9 +298,11 @@ Partial Public Class EvneVex
                         "", CLng(0), "", "", "", CLng(0), Nothing, _
                         "", CLng(0), CLng(0), CLng(0), CLng(0), CLng(0), CLng(0), CLng(0), False, RptTitle, "", "", False)
                     If SK_FrmCusparty.cbCheckReject.Checked = True Then
+                        Call SK_CloseMultiYearConns(mcon, MyConA)
                         Exit Function
                     Else
                         If SK_FrmCusparty.MSHFlexGrid1.rows = 1 Then
+                            Call SK_CloseMultiYearConns(mcon, MyConA)
                             Exit Function
                         End If
                         For Row = 1 To SK_FrmCusparty.MSHFlexGrid1.rows - 1
