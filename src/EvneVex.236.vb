@@ -59,7 +59,7 @@ Partial Public Class EvneVex
 		If Val(P_Rt2) > 0 Then
 
 			'Period condition ----------------
-			cdate1 = Format(cdt1, "dd/MM/yyyy")
+			cdate1 = DateSerial(Year(cdt1), Month(cdt1), 1)
 			cdate2 = Format(cdt2, "dd/MM/yyyy")
 
 			Do While cdate1 <= cdate2
@@ -210,6 +210,7 @@ Partial Public Class EvneVex
 			mn4 = Format(cdt2, "dd")
 			yr2 = Format(M_ConCdt2(p), "yyyy")
 			PassDt1 = DateSerial(yr1, mn1, mn2)
+			If PassDt1 < M_ConCdt1(p) Then PassDt1 = DateAdd("yyyy", 1, PassDt1)
 			p_Dt1 = Format(PassDt1, "MM/dd/yyyy")
 			PassDt2 = DateSerial(yr2, mn3, mn4)
 			p_Dt2 = Format(PassDt2, "MM/dd/yyyy")
@@ -667,7 +668,7 @@ Partial Public Class EvneVex
 
 		Next p
 
-		If cnt8 > 1 And Val(P_Rt1) > 0 And Val(cnt10) > 1 Then
+		If cnt8 > 1 And (Val(P_Rt1) > 0 Or Val(P_Rt44) > 0 Or Val(P_Rt55) > 0) And Val(cnt10) > 1 Then
 
 			rday = myform.MSHFlexGrid1.Rows - 2
 
