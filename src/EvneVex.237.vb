@@ -50,11 +50,12 @@ Partial Public Class EvneVex
 
         ' Rejecting the dialog leaves without saving the view or running the report.
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            myconn.Close()
             Exit Function
         End If
 
         ' A single row is only the header, so no year was listed.
-        If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then Exit Function
+        If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then myconn.Close() : Exit Function
 
         If SK_FrmCusparty.MSHFlexGrid1.Rows > 1 Then
             If IsDBNull(yearconn) = False And IsNothing(yearconn) = False Then
@@ -131,10 +132,10 @@ Partial Public Class EvneVex
             End If
             rs1.Close()
             ' A return of 5 ends the routine before anything is saved or run.
-            If (Sk_CallDateDialog(constring, 0) = 5) Then Exit Function
+            If (Sk_CallDateDialog(constring, 0) = 5) Then SK_CloseMultiYearConns(myconn, yearconn) : Exit Function
         Else
             If IsDate(cdt1) = False Or cdt1 = "12:00:00 AM" Or IsDate(cdt2) = False Or cdt2 = "12:00:00 AM" Then
-                If (Sk_CallDateDialog(constring, 0) = 5) Then Exit Function
+                If (Sk_CallDateDialog(constring, 0) = 5) Then SK_CloseMultiYearConns(myconn, yearconn) : Exit Function
             End If
         End If
 
@@ -168,9 +169,10 @@ Partial Public Class EvneVex
 
         Call Sk_ModCusparty.Sk_LoadCusparty(fldlist, 1, zstring1, fldwidth, fldalign, 1, myconn, 0, "", "", varc_list, 0, fld_list1, fld_width1, fld_align1, 1, myconn, subtotal_option, 1, fld_list, fld_width, fld_align, 2, Nothing, fld_list3, 1, fld_width3, fld_align3, fld_align2, 2, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, "Select The Range", "", "", False)
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            SK_CloseMultiYearConns(myconn, yearconn)
             Exit Function
         End If
-        If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then Exit Function
+        If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then SK_CloseMultiYearConns(myconn, yearconn) : Exit Function
         ' Rows 1 to 3 are read in the order of the options in subtotal_option: head-qtr, group and
         ' salesperson.
         If SK_FrmCusparty.MSHFlexGrid3.get_TextMatrix(1, 1) = 1 Then
@@ -254,9 +256,9 @@ Partial Public Class EvneVex
         For i = 1 To SK_FrmCusparty.MSHFlexGrid2.Rows - 1
             If SK_FrmCusparty.MSHFlexGrid2.get_TextMatrix(i, 1) = 1 Then
                 If group_end = "" Then
-                    group_end = "'" & SK_FrmCusparty.MSHFlexGrid2.get_TextMatrix(i, 2) & "'"
+                    group_end = "'" & SK_FrmCusparty.MSHFlexGrid2.get_TextMatrix(i, 2).Replace("'", "''") & "'"
                 Else
-                    group_end = group_end & ",'" & SK_FrmCusparty.MSHFlexGrid2.get_TextMatrix(i, 2) & "'"
+                    group_end = group_end & ",'" & SK_FrmCusparty.MSHFlexGrid2.get_TextMatrix(i, 2).Replace("'", "''") & "'"
                 End If
             End If
         Next i
@@ -274,18 +276,19 @@ Partial Public Class EvneVex
 
             Call Sk_ModCusparty.Sk_LoadCusparty(varc_list, 0, fld_list1, fld_width1, fld_align1, 1, myconn, 0, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, "Select The Range", "", "", False)
             If SK_FrmCusparty.cbCheckReject.Checked = True Then
+                SK_CloseMultiYearConns(myconn, yearconn)
                 Exit Function
             End If
 
-            If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then Exit Function
+            If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then SK_CloseMultiYearConns(myconn, yearconn) : Exit Function
 
 
             For i = 1 To SK_FrmCusparty.MSHFlexGrid1.Rows - 1
                 If SK_FrmCusparty.MSHFlexGrid1.get_TextMatrix(i, 1) = 1 Then
                     If group_by = "" Then
-                        group_by = "'" & SK_FrmCusparty.MSHFlexGrid1.get_TextMatrix(i, 2) & "'"
+                        group_by = "'" & SK_FrmCusparty.MSHFlexGrid1.get_TextMatrix(i, 2).Replace("'", "''") & "'"
                     Else
-                        group_by = group_by & ",'" & SK_FrmCusparty.MSHFlexGrid1.get_TextMatrix(i, 2) & "'"
+                        group_by = group_by & ",'" & SK_FrmCusparty.MSHFlexGrid1.get_TextMatrix(i, 2).Replace("'", "''") & "'"
                     End If
                 End If
             Next i
@@ -301,16 +304,17 @@ Partial Public Class EvneVex
             Call Sk_ModCusparty.Sk_LoadCusparty(varc_list, 0, fld_list1, fld_width1, fld_align1, 1, myconn, 0, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, "Select The Range", "", "", False)
 
             If SK_FrmCusparty.cbCheckReject.Checked = True Then
+                SK_CloseMultiYearConns(myconn, yearconn)
                 Exit Function
             End If
 
-            If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then Exit Function
+            If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then SK_CloseMultiYearConns(myconn, yearconn) : Exit Function
             For i = 1 To SK_FrmCusparty.MSHFlexGrid1.Rows - 1
                 If SK_FrmCusparty.MSHFlexGrid1.get_TextMatrix(i, 1) = 1 Then
                     If group_tot = "" Then
-                        group_tot = "'" & SK_FrmCusparty.MSHFlexGrid1.get_TextMatrix(i, 2) & "'"
+                        group_tot = "'" & SK_FrmCusparty.MSHFlexGrid1.get_TextMatrix(i, 2).Replace("'", "''") & "'"
                     Else
-                        group_tot = group_tot & ",'" & SK_FrmCusparty.MSHFlexGrid1.get_TextMatrix(i, 2) & "'"
+                        group_tot = group_tot & ",'" & SK_FrmCusparty.MSHFlexGrid1.get_TextMatrix(i, 2).Replace("'", "''") & "'"
                     End If
                 End If
             Next i
