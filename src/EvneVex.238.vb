@@ -48,6 +48,7 @@ Partial Public Class EvneVex
 				M_Mnth = ""
 
 				For j = LBound(M_Con) To UBound(M_Con) - 1
+					M_Mnth = ""
 					Dim dt1 As Date
 					dt1 = M_ConCdt1(j)
 					Dim dt2 As Date
@@ -208,6 +209,7 @@ Partial Public Class EvneVex
 			M_y = Format(M_ConCdt2(j), "yyyy")
 			Dim Bdt1 As Date
 			Bdt1 = DateSerial(M_Yr, M_Mn, M_Dt)
+			If Bdt1 < M_ConCdt1(j) Then Bdt1 = DateAdd("yyyy", 1, Bdt1)
 			p_Dt1 = Format(Bdt1, "MM/dd/yyyy")
 			Dim Bdt2 As Date
 			Bdt2 = DateSerial(M_y, M_Mn2, M_d)
@@ -574,7 +576,7 @@ Partial Public Class EvneVex
 					myform.MSHFlexGrid1.set_TextMatrix(M_Row1, M_Col, Val(TotRate(M_Col)))
 				End If
 			Next 
-			myform.MSHFlexGrid1.set_RowPosition(M_Row1) = RowPosition
+			myform.MSHFlexGrid1.set_RowPosition(M_Row1, RowPosition)
 			RowPosition = RowPosition + 1
 		ElseIf grpno > 1 And Val(P_Rt55) > 0 And Val(MTot) > 1 Then
 			RowPosition = myform.MSHFlexGrid1.Rows - 2
@@ -588,7 +590,7 @@ Partial Public Class EvneVex
 					myform.MSHFlexGrid1.set_TextMatrix(M_Row1, M_Col, Val(TotRate(M_Col)))
 				End If
 			Next 
-			myform.MSHFlexGrid1.set_RowPosition(M_Row1) = RowPosition
+			myform.MSHFlexGrid1.set_RowPosition(M_Row1, RowPosition)
 			RowPosition = RowPosition + 1
 		End If
 		For M_Col = 1 To myform.MSHFlexGrid1.get_Cols() - 3
