@@ -40,12 +40,12 @@ Partial Public Class EvneVex
             ' routine with no report and no history entry.
             mysno = Sk_CallDateDialog(constring, 0)
             'mysno=object 5 selected}
-            If mysno = 5 Then Exit Function
+            If mysno = 5 Then cn.Close() : Exit Function
         Else
             If IsDate(cdt1) = False Or cdt1 = #12:00:00 AM# Or IsDate(cdt2) = False Or cdt2 = #12:00:00 AM# Then
                 mysno = Sk_CallDateDialog(constring, 0)
                 'mysno=object 5 selected}
-                If mysno = 5 Then Exit Function
+                If mysno = 5 Then cn.Close() : Exit Function
             End If
         End If
         cname = Format(cdt1, "MM/dd/yyyy")
@@ -66,10 +66,11 @@ Partial Public Class EvneVex
         'MSHFlexGrid3 (Interest)
         Call Sk_LoadCusparty(criteria, 1, Cusvend, PartyCode, PartyName, 1, cn, 0, "", "Include Journal", cparty, 0, ccat, cproperty, pindexval, 1, cn, cinterest, 1, Selection, ptypeval, ptextval, 2, cn, "|SL|DETAIL,SUMMARY", 1, "", "3000", "1", 2, cn, "", 0, 0, 0, 0, 0, 0, 0, False, "Select The Range", "", "", False)
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            cn.Close()
             Exit Function
         End If
         'MSHFlexGrid1 (Sales)
-        If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then Exit Function
+        If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then cn.Close() : Exit Function
         ' Ticking both transaction types, or neither, gives SelectionType 3. Ticking only row 1
         ' gives 1 and only row 2 gives 2. The rows follow the order in the criteria list.
         If (SK_FrmCusparty.MSHFlexGrid1.TextMatrix(1, 1) = 1 And SK_FrmCusparty.MSHFlexGrid1.TextMatrix(2, 1) = 1) Or (SK_FrmCusparty.MSHFlexGrid1.TextMatrix(1, 1) = 0 And SK_FrmCusparty.MSHFlexGrid1.TextMatrix(2, 1) = 0) Then
@@ -81,7 +82,7 @@ Partial Public Class EvneVex
         End If
         RandType = 0
         'party selection
-        If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then Exit Function
+        If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then cn.Close() : Exit Function
         For intindex = 1 To SK_FrmCusparty.MSHFlexGrid2.Rows - 1
             If SK_FrmCusparty.MSHFlexGrid2.TextMatrix(intindex, 1) = 1 Then
                 If SortOrder = "" Then
