@@ -200,7 +200,7 @@ Partial Public Class EvneVex
 
 
                     totprodgrosspty = totprodgrosspty + rRESULST.Fields.Item("GROSS").Value
-                    totprodpaidpty = totprodpaidpty + (rRESULST.Fields.Item("gross").Value - rRESULST.Fields.Item("paid").Value)
+                    totprodpaidpty = totprodpaidpty + rRESULST.Fields.Item("paid").Value
                     totprodinstamtpty = totprodinstamtpty + invnetamt
                     totprodintamtpty = totprodintamtpty + invintamt
                     totproddue_duedate = totproddue_duedate + prod_qty_price
