@@ -53,6 +53,7 @@ Partial Public Class EvneVex
 			sql = ""
 
 			Do Until rst.EOF
+				Sql2 = ""
 				a = rst.Fields("fromno").Value
 				mon_int = rst.Fields("amount").Value
 
@@ -74,7 +75,8 @@ Partial Public Class EvneVex
 
 				End If
 
-				If sql = "" Then
+				If Sql2 = "" Then
+				ElseIf sql = "" Then
 					sql = Sql2
 
 				Else
@@ -157,7 +159,11 @@ Partial Public Class EvneVex
             rst2.Close()
 
             mon_int = total_yy_int
-            R_amt = mon_int + P_Amt
+            If INTEREST_TYPE = 1 Then
+                R_amt = mon_int + P_Amt
+            Else
+                R_amt = P_Amt
+            End If
         Else
 
             tmp_dd = DateDiff("d", duedate, cdt2)
