@@ -112,7 +112,7 @@ Partial Public Class EvneVex
                     End If
                     myform.MSHFlexGrid1.set_TextMatrix(K_grd, I_gird, in_rate & "%")
                     I_gird = I_gird + 1
-                    If IsDBNull(duedate) Then
+                    If duedate = CDate("12:00:00 AM") Then
                         I_P = 0
                     Else
                         I_P = DateDiff("d", duedate, r2.Fields("mdate").Value)
@@ -139,7 +139,7 @@ Partial Public Class EvneVex
                     total_amt = total_amt + r2.Fields("amount").Value
 
                     If ST_Date <> CDate("12:00:00 AM") And Not IsDBNull(duedate) Then
-                        x_days = x_days + DateDiff("d", ST_Date, r2.Fields("mdate").Value)
+                        x_days = x_days + DateDiff("d", duedate, r2.Fields("mdate").Value)
                     Else
                         x_days = x_days + 0
                     End If
@@ -178,7 +178,7 @@ Partial Public Class EvneVex
             r2.Close()
             intamt = GT_intamt
         Else
-            If Not IsDBNull(duedate) Then
+            If duedate <> CDate("12:00:00 AM") Then
                 I_P = DateDiff("d", duedate, cdt2)
             Else
                 I_P = 0
