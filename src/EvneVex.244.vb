@@ -87,6 +87,7 @@ Partial Public Class EvneVex
                 p_Vmonth = ""
                 For I = LBound(M_Con) To UBound(M_Con)
                     p_FromDate1 = M_ConCdt1(I)
+                    p_Vmonth = ""
                     p_ToDate1 = M_ConCdt2(I)
                     While p_FromDate1 < p_ToDate1
                         p_MonthNo1 = Format(p_FromDate1, "MM")
@@ -181,7 +182,7 @@ Partial Public Class EvneVex
                         If IsDBNull(MyRs.Fields("State").Value) = False Then
                             p_StateName = MyRs.Fields("State").Value
                         Else
-                            p_StateName = "BLANK HQR"
+                            p_StateName = "BLANK STATE"
                         End If
 
                         If IsDBNull(MyRs.Fields("Party").Value) = False Then
