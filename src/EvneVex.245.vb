@@ -29,7 +29,7 @@ Partial Public Class EvneVex
         While tdate <= tdate1
             myMonth = Format(tdate, "MM") : myFilterMonth = ""
             For idx = LBound(M_Con) To UBound(M_Con)
-                conDt1 = M_ConCdt1(idx) : ConDt2 = M_ConCdt2(idx)
+                conDt1 = M_ConCdt1(idx) : ConDt2 = M_ConCdt2(idx) : myFilterMonth = ""
 
                 While conDt1 < ConDt2
                     Mc1 = Format(conDt1, "MM")
