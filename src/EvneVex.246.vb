@@ -48,10 +48,14 @@ Partial Public Class EvneVex
         Sk_LoadCusparty(cquery, 0, cfield, cwidth, cformat, 1, mycon, 0, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, creportname, "", "", False)
         Dim cname As Object
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            SK_MultiYearSaleStateMonthly_CloseCons(mycon, myconnectorary)
             Exit Function
         End If
         ' A single row is only the header, so no organisation year was offered.
-        If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then Exit Function
+        If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+            SK_MultiYearSaleStateMonthly_CloseCons(mycon, myconnectorary)
+            Exit Function
+        End If
         If SK_FrmCusparty.MSHFlexGrid1.Rows > 1 Then
             If VB.IsDBNull(myconnectorary) = False And VB.IsNothing(myconnectorary) = False Then
                 For counter = LBound(myconnectorary) To UBound(myconnectorary)
@@ -132,11 +136,13 @@ Partial Public Class EvneVex
 
             ' A dialog result of 5 ends the routine.
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                SK_MultiYearSaleStateMonthly_CloseCons(mycon, myconnectorary)
                 Exit Function
             End If
         Else
             If IsDate(cdt1) = False Or cdt1 = "12:00:00 AM" Or IsDate(cdt2) = False Or cdt2 = "12:00:00 AM" Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    SK_MultiYearSaleStateMonthly_CloseCons(mycon, myconnectorary)
                     Exit Function
                 End If
             End If
@@ -171,9 +177,13 @@ Partial Public Class EvneVex
         Dim cstate As String
         Dim myitemcount2 As Integer
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            SK_MultiYearSaleStateMonthly_CloseCons(mycon, myconnectorary)
             Exit Function
         End If
-        If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then Exit Function
+        If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+            SK_MultiYearSaleStateMonthly_CloseCons(mycon, myconnectorary)
+            Exit Function
+        End If
         Dim cbyarea As Integer
         ' Check1 must be read before the dialog is closed at 192 and reopened for areas.
         If SK_FrmCusparty.Check1.Checked = True Then
@@ -208,9 +218,13 @@ Partial Public Class EvneVex
 
             Sk_LoadCusparty(cqn, 0, cfield1, cwidth1, cformat1, 1, mycon, 0, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, creportname, "", "", False)
             If SK_FrmCusparty.cbCheckReject.Checked = True Then
+                SK_MultiYearSaleStateMonthly_CloseCons(mycon, myconnectorary)
                 Exit Function
             End If
-            If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then Exit Function
+            If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+                SK_MultiYearSaleStateMonthly_CloseCons(mycon, myconnectorary)
+                Exit Function
+            End If
 
             ' This builds a comma-separated list of quoted names, e.g. ticking two rows gives
             ' 'X','Y'. It stays empty if nothing is ticked.
@@ -297,5 +311,14 @@ Partial Public Class EvneVex
 
 
     End Function
+
+    Private Sub SK_MultiYearSaleStateMonthly_CloseCons(ByVal mycon As Connection, ByVal myconnectorary() As Connection)
+        If Not myconnectorary Is Nothing Then
+            For Each c As Connection In myconnectorary
+                If Not c Is Nothing AndAlso c.State = 1 Then c.Close()
+            Next
+        End If
+        If Not mycon Is Nothing AndAlso mycon.State = 1 Then mycon.Close()
+    End Sub
 
 End Class
