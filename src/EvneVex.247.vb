@@ -76,10 +76,10 @@ Partial Public Class EvneVex
             objRsCmp.Close()
 
             'CALL DATE DIALOG
-            If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+            If Sk_CallDateDialog(constring, 0) = 5 Then TcnSk1.Close() : Exit Function
         Else
             If IsDate(cdt1) = False Or cdt1 = "12:00:00 AM" Or IsDate(cdt2) = False Or cdt2 = "12:00:00 AM" Then
-                If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+                If Sk_CallDateDialog(constring, 0) = 5 Then TcnSk1.Close() : Exit Function
             End If
         End If
         ' The queries put these strings between # delimiters, so they must stay month first.
@@ -108,7 +108,7 @@ Partial Public Class EvneVex
 
         sk_sqli4 = "SELECT PRODUCT NAME," & " PNO1"
         sk_sqli5 = "3500" & "," & "1500"
-        sk_sqli2 = "1" & "," & "1"
+        Sk_temp1 = "1" & "," & "1"
 
 
         'SELECT PURCHASE OR TRANSFERIN
@@ -133,14 +133,14 @@ Partial Public Class EvneVex
         Call Sk_ModCusparty.Sk_LoadCusparty(strSql, 0, sk_sqli, sk_sqli1, sk_sqli2, 1, TcnSk1, 0, "", "", sk_sqli3, 0, sk_sqli4, sk_sqli5, Sk_temp1, 1, TcnSk1, sk_sqli7, 1, sk_sqli8, sk_sqli9, sk_sqli10, 1, TcnSk1, sk_sqli14, 0, sk_sqli15, sk_sqli16, sk_sqli17, 1, TcnSk1, "", 0, 0, 0, 0, 0, 0, 0, False, sk_temp11, "", "", False)
 
         ' A ticked reject box means the user cancelled the selection.
-        If SK_FrmCusparty.cbCheckReject.Checked = True Then Exit Function
+        If SK_FrmCusparty.cbCheckReject.Checked = True Then TcnSk1.Close() : Exit Function
 
 
         Dim test_vr As Object
         Dim abc2 As Object = 0
         ' A single row is the header only, so there is nothing to pick.
         If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
-            Exit Function
+            TcnSk1.Close() : Exit Function
         End If
         For test_vr = 1 To SK_FrmCusparty.MSHFlexGrid1.Rows - 1
             ' Column 1 holds the tick flag and column 3 holds the code that goes into the comma
@@ -168,11 +168,11 @@ Partial Public Class EvneVex
                 sk_sqli28 = sk_sqli28 + 1
             Next
         End If
-        If sk_sqli20 = "" Then Exit Function
+        If sk_sqli20 = "" Then TcnSk1.Close() : Exit Function
 
         Dim abc3 As Object = 0
         If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then
-            Exit Function
+            TcnSk1.Close() : Exit Function
         End If
         For test_vr = 1 To SK_FrmCusparty.MSHFlexGrid2.Rows - 1
             If SK_FrmCusparty.MSHFlexGrid2.TextMatrix(test_vr, 1) = 1 Then
@@ -196,11 +196,11 @@ Partial Public Class EvneVex
                 sk_sqli28 = sk_sqli28 + 1
             Next
         End If
-        If sk_sqli22 = "" Then Exit Function
+        If sk_sqli22 = "" Then TcnSk1.Close() : Exit Function
 
         Dim abc4 As Object = 0
         If SK_FrmCusparty.MSHFlexGrid4.Rows = 1 Then
-            Exit Function
+            TcnSk1.Close() : Exit Function
         End If
         For test_vr = 1 To SK_FrmCusparty.MSHFlexGrid4.Rows - 1
             If SK_FrmCusparty.MSHFlexGrid4.TextMatrix(test_vr, 1) = 1 Then
@@ -243,7 +243,7 @@ Partial Public Class EvneVex
         ' The grids are read before this close and cannot be read after it.
         SK_FrmCusparty.Close()
 
-        If sk_sqli18 = "" Then Exit Function
+        If sk_sqli18 = "" Then TcnSk1.Close() : Exit Function
 
         TcnSk1.Close()
 
