@@ -51,7 +51,10 @@ Partial Public Class EvneVex
 			cdt1.AddDays(-1)
 			cdt2 = rsDate.Fields("yearto").Value
 			cdt2.AddDays(1)
+			rsDate.Close()
+			rsDate = Nothing
 			If SK_ModGlobal.Sk_CallDateDialog((constring), 0) = 5 Then
+				tccn.Close()
 				Exit Function
 			End If
 		Else
@@ -59,6 +62,7 @@ Partial Public Class EvneVex
 			' shown again.
 			If Not IsDate(cdt1) Or cdt1 = "12:00:00 AM" Or Not IsDate(cdt2) Or cdt2 = "12:00:00 AM" Then
 				If SK_ModGlobal.Sk_CallDateDialog((constring), 0) = 5 Then
+					tccn.Close()
 					Exit Function
 				End If
 			End If
@@ -69,9 +73,11 @@ Partial Public Class EvneVex
 		cddt1 = cdt1
 		cddt2 = cdt2
 		If Not IsDate(cdt1) Then
+			tccn.Close()
 			Exit Function
 		End If
 		If Not IsDate(cdt2) Then
+			tccn.Close()
 			Exit Function
 		End If
 		
@@ -129,11 +135,13 @@ Partial Public Class EvneVex
 		End If
 		
 		If Sk_ModCusparty.SK_FrmCusparty.cbCheckReject.Checked = True Then
+			tccn.Close()
 			Exit Function
 		End If
 		
 		' Rows = 1 leaves only the header row, so there is no salesman to report on.
 		If Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then
+			tccn.Close()
 			Exit Function
 		End If
 		
@@ -208,6 +216,13 @@ Partial Public Class EvneVex
 			rc1 = 0
 		End If
 		
+		' Check1 is read before the picker can be reloaded with the party list.
+		If Sk_ModCusparty.SK_FrmCusparty.Check1.Checked = True Then
+			rno = 1
+		Else
+			rno = 0
+		End If
+		
 		If nn > 0 Then
 			If Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid4.get_TextMatrix(4, 1) = 1 Then
 				rcview = 1
@@ -238,6 +253,7 @@ Partial Public Class EvneVex
 				Sk_ModCusparty.Sk_LoadCusparty(tcn, 0, tcn2, Top1, t1, 1, tccn, 0, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, "Select Party Wise Report", "", "", False)
 				
 				If Sk_ModCusparty.SK_FrmCusparty.cbCheckReject.Checked = True Then
+					tccn.Close()
 					Exit Function
 				End If
 				
@@ -282,6 +298,7 @@ Partial Public Class EvneVex
 				Sk_ModCusparty.Sk_LoadCusparty(tcn, 0, tcn2, Top1, t1, 1, tccn, 0, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, "Select Party Wise Report", "", "", False)
 				
 				If Sk_ModCusparty.SK_FrmCusparty.cbCheckReject.Checked = True Then
+					tccn.Close()
 					Exit Function
 				End If
 				
@@ -306,13 +323,6 @@ Partial Public Class EvneVex
 					Next 
 				End If
 			End If
-		End If
-		
-		' Check1 is read before the final Close.
-		If Sk_ModCusparty.SK_FrmCusparty.Check1.Checked = True Then
-			rno = 1
-		Else
-			rno = 0
 		End If
 		
 		Sk_ModCusparty.SK_FrmCusparty.Close()
