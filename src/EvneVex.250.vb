@@ -20,9 +20,12 @@ Partial Public Class EvneVex
             Found = False
             ' The scan moves rs forward and leaves it on the first matching record, or at EOF.
             While rs.EOF = False
+                Err.Clear()
                 If rs.Fields("schemewisetaxplan").Value > 0 Then
-                    Found = True
-                    Exit While
+                    If Err.Number = 0 Then
+                        Found = True
+                        Exit While
+                    End If
                 End If
                 rs.MoveNext()
             End While
@@ -45,6 +48,7 @@ Partial Public Class EvneVex
         Dim Mer As New clsPmsErrorLog
         Dim mCon As New ADODB.Connection
         mCon.Open(constring)
+        If mCon.State <> ADODB.ObjectStateEnum.adStateOpen Then Exit Function
 
         myform.mshflexgrid1.rows = 0
         myform.mshflexgrid1.cols = 0
@@ -79,6 +83,8 @@ Partial Public Class EvneVex
             strMpstringKey = "Select Privious Year Organisation Info"
 
             Call Sk_LoadCusparty(strMpstring, 0, mainCaptn, mainCol, mainMwd, 1, mCon, 0, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, strMpstringKey, "", "", False)
+
+            mCon.Close()
 
             ' If the picker's reject box is checked, the function returns before any year
             ' connection is opened.
@@ -136,6 +142,9 @@ Partial Public Class EvneVex
                 dtf(0) = yFrom
                 dtt(0) = yTo
             End If
+            For i = LBound(strConns) To UBound(strConns)
+                strConns(i).Close()
+            Next
         End With
     End Function
 
