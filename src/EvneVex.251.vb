@@ -92,19 +92,21 @@ Partial Public Class EvneVex
         Sk_LoadCusparty([cstr], 0, "COMPANY NAME,CODE,FILE", "3700,1000,2000", wh, 1, con1, 0, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, "Company Selection Report", "", "", False)
 
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            con1.Close()
             Exit Function
         End If
 
         ' A grid with a single row holds only its header, so there is nothing to report.
         If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+            con1.Close()
             Exit Function
         End If
 
         xx1 = 0 : Dim ptr1(), cmpname1(), prepath1() As String
 
-        ' Indices 0 to 15: slot 0 holds the current company, so at most 15 checked rows fit after
+        ' Slot 0 holds the current company, and every grid row after the header has a slot after
         ' it.
-        ReDim ptr1(15) : ReDim cmpname1(15)
+        ReDim ptr1(SK_FrmCusparty.MSHFlexGrid1.Rows - 1) : ReDim cmpname1(SK_FrmCusparty.MSHFlexGrid1.Rows - 1)
 
 
         Dim curcmp As String
@@ -117,6 +119,8 @@ Partial Public Class EvneVex
         ' Slot 0 is always the current company, named after the last path part of this property
         ' without its extension; for example, "D:\Data\shop.accdb" gives "shop".
         kq = con1.Properties(7).Value
+        ' Called from the menu without a work area, the company files are looked for beside this one.
+        If WArea1 = "" Then WArea1 = Left(kq, InStrRev(kq, "\") - 1)
 
         prepath1 = Split(kq, "\")
         s = prepath1(prepath1.Length - 1)
@@ -184,7 +188,7 @@ Partial Public Class EvneVex
                 con2.Close()
             End If
 
-            con2.Open(constring)
+            con2.Open(cstr2)
 
 
             ' Union drops duplicates across the four sources, so each manufacturer appears once
@@ -212,6 +216,10 @@ Partial Public Class EvneVex
             rs2.Close()
 
         Next
+        If con2.State = ADODB.ObjectStateEnum.adStateOpen Then
+            con2.Close()
+        End If
+        rs1.Close()
 
 
         Dim cmp_cmstr, cmp_rstr, cmp_cmstp, cmpq, allowfields, fldsize, allowcheck, vPath1 As String, attime As Object, cp_tottime, traffic1, startt, ctime, [cdate], vusern, vuserp As String, vuserf As String, msbid As Object
@@ -269,8 +277,8 @@ Partial Public Class EvneVex
             If SK_FrmCusparty.MSHFlexGrid2.get_TextMatrix(j, 1) = 1 Then
                 ' Builds a quoted, comma-separated list, for example 'ABC','XYZ'.
                 If cmptagg = "" Then
-                    cmptagg = "'" & SK_FrmCusparty.MSHFlexGrid2.get_TextMatrix(j, 2) & "'"
-                Else : cmptagg = cmptagg & "," & "'" & SK_FrmCusparty.MSHFlexGrid2.get_TextMatrix(j, 2) & "'"
+                    cmptagg = "'" & Replace(SK_FrmCusparty.MSHFlexGrid2.get_TextMatrix(j, 2), "'", "''") & "'"
+                Else : cmptagg = cmptagg & "," & "'" & Replace(SK_FrmCusparty.MSHFlexGrid2.get_TextMatrix(j, 2), "'", "''") & "'"
                 End If
                 vPrepackchk = 1
             End If
@@ -280,8 +288,8 @@ Partial Public Class EvneVex
         If vPrepackchk = 0 Then
             For j = 1 To SK_FrmCusparty.MSHFlexGrid2.Rows - 1
                 If cmptagg = "" Then
-                    cmptagg = "'" & SK_FrmCusparty.MSHFlexGrid2.get_TextMatrix(j, 2) & "'"
-                Else : cmptagg = cmptagg & "," & "'" & SK_FrmCusparty.MSHFlexGrid2.get_TextMatrix(j, 2) & "'"
+                    cmptagg = "'" & Replace(SK_FrmCusparty.MSHFlexGrid2.get_TextMatrix(j, 2), "'", "''") & "'"
+                Else : cmptagg = cmptagg & "," & "'" & Replace(SK_FrmCusparty.MSHFlexGrid2.get_TextMatrix(j, 2), "'", "''") & "'"
                 End If
             Next
         End If
