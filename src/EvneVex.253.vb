@@ -265,7 +265,7 @@ Partial Public Class EvneVex
                         .MSHFlexGrid1.FillStyle = MSFlexGridLib.FillStyleSettings.flexFillSingle
 
                         mrc = 0 : mcclval = 0 : mcclqty = 0 : mgotot = 0 : mtpbrk = 0 : mgpot = 0 : mptot = 0 : mtpsamp = 0 : mtpd = 0 : mdsur = 0 : mcsalval = 0 : mcsalamt = 0 : mcsalqty = 0 : mcoutqty = 0 : mcoutval = 0 : mcrtnqty = 0 : mcrtnval = 0 : mcstkqty = 0 : mcstkamt = 0 : mcpurqty = 0 : mcpuramt = 0 : mcpurval = 0 : mtpd = 0 : mdsur = 0 : mtpo1 = 0
-                        MCSEL3.Filter = "Company = '" & LTrim(RTrim(mtpe)) & "'"
+                        MCSEL3.Filter = "Company = '" & Replace(LTrim(RTrim(mtpe)), "'", "''") & "'"
                         mrc = MCSEL3.RecordCount
                         If mrc > 0 Then
                             MCSEL3.MoveFirst()
