@@ -74,8 +74,8 @@ Partial Public Class EvneVex
         Dim UseDateUnv As Object
 
         Dim pacording As Object
-        ' Slot 0 holds the current database's name and slots 1 to 8 hold the ticked companies, in
-        ' the same order as comp.
+        ' Slot 0 holds the current database's name and the slots from 1 on hold the ticked
+        ' companies, in the same order as comp. The array grows when more are ticked.
         Dim MD1(8) As String
 
         cdt1 = cddt1
@@ -84,7 +84,7 @@ Partial Public Class EvneVex
         If UseReportDateUniv = False Then
             Dim rsCompany As New ADODB.Recordset
             SQuery = "SELECT yearfrom, yearto,prefix From company"
-            rsCompany.Open(SQuery, cnp, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+            rsCompany.Open(SQuery, cnp1, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
             ' A Date left at its default value reads as "12:00:00 AM", so this catches dates that
             ' were never set as well as non-dates.
             If IsDate(cdt1) = False Or cdt1 = "12:00:00 AM" Or IsDate(cdt2) = False Or cdt2 = "12:00:00 AM" Then
@@ -100,12 +100,12 @@ Partial Public Class EvneVex
             End If
             rsCompany.Close()
             ' A return of 5 from the date dialog ends the report before anything is shown.
-            If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+            If Sk_CallDateDialog(constring, 0) = 5 Then cnp1.Close() : Exit Function
 
         Else
 
             If IsDate(cdt1) = False Or cdt1 = "12:00:00 AM" Or IsDate(cdt2) = False Or cdt2 = "12:00:00 AM" Then
-                If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+                If Sk_CallDateDialog(constring, 0) = 5 Then cnp1.Close() : Exit Function
 
             End If
 
@@ -129,6 +129,7 @@ Partial Public Class EvneVex
         Call Sk_LoadCusparty(s1, 0, LF12, WF12, TempStr1, 1, cnp1, 0, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, "Select The Range", "", "", False)
         With Sk_FrmCusparty
             If .cbCheckReject.Checked = True Then
+                cnp1.Close()
                 Exit Function
             End If
         End With
@@ -160,13 +161,14 @@ Partial Public Class EvneVex
                     Else
                         TempStr1 = TempStr1 & ",'" & .MSHFlexGrid1.get_TextMatrix(j, 2) & "'"
                     End If
+                    If noofcompany > UBound(MD1) Then ReDim Preserve MD1(noofcompany)
                     MD1(noofcompany) = .MSHFlexGrid1.get_TextMatrix(j, 4)
                     noofcompany = noofcompany + 1
                 End If
             Next j
         End With
 
-        If TempStr1 = "" Then Exit Function
+        If TempStr1 = "" Then cnp1.Close() : Exit Function
         ' temp333 is emptied first so suppliers from a previous run are not mixed in.
         cnp1.Execute("delete * from temp333")
 
@@ -194,7 +196,7 @@ Partial Public Class EvneVex
             cnp.Open(ConstrMaster, , , )
 
             If rs.State = ADODB.ObjectStateEnum.adStateOpen Then rs.Close()
-            rs.Open("SELECT party.pname,party.pcode FROM party  WHERE party.accounttype=20 ORDER BY party.pname", cnp1, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+            rs.Open("SELECT party.pname,party.pcode FROM party  WHERE party.accounttype=20 ORDER BY party.pname", cnp, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
 
             If rs.RecordCount > 0 Then
                 Do While Not rs.EOF
@@ -225,6 +227,8 @@ Partial Public Class EvneVex
         Call Sk_LoadCusparty(QS1, 1, "Select:", 2500, "1", 2, cnp1, 0, "Having Gross Greater && Equal To", "", QS2, 1, "Select:", 2500, "1", 2, cnp1, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, "Select The Range", "", "", False)
         With Sk_FrmCusparty
             If .cbCheckReject.Checked = True Then
+                rs7.Close()
+                cnp1.Close()
                 Exit Function
             End If
             ' The gross threshold is forced to 0 before it is read, so MulchkStr is always 0.
@@ -232,6 +236,8 @@ Partial Public Class EvneVex
             MulchkStr = Val(.Text1.Text)
             If .MSHFlexGrid1.get_TextMatrix(1, 1) = 0 And .MSHFlexGrid1.get_TextMatrix(2, 1) = 0 Then
                 MsgBox("No Selection")
+                rs7.Close()
+                cnp1.Close()
                 Exit Function
             End If
 
@@ -494,6 +500,9 @@ Partial Public Class EvneVex
             ss2 = ss2 + 1
         Next j
         If cnp.State = 1 Then cnp.Close()
+        If rs7.State = 1 Then rs7.Close()
+        If rs8.State = 1 Then rs8.Close()
+        If cnp1.State = 1 Then cnp1.Close()
 
         ' The caller reads key "1" as the new stack depth and key "2" as the record array.
         retval11.Clear()
