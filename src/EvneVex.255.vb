@@ -193,6 +193,7 @@ Partial Public Class EvneVex
 						basetax = 0
 						amtcst = 0
 						twork5 = 0
+						t1 = 0
 
 						Do While Not myrs.EOF
 							ED = myrs.Fields.Item("taxonrate").Value
