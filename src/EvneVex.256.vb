@@ -37,11 +37,13 @@ Partial Public Class EvneVex
             storedate.Close()
             ' A result of 5 from the date dialog ends here without a report.
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                Acpcon.Close()
                 Exit Function
             End If
         Else
             If Not IsDate(cdt1) = True Or CDate(cdt1) = CDate("12:00:00 AM") Or (Not IsDate(cdt2) = True Or CDate(cdt2) = CDate("12:00:00 AM")) Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    Acpcon.Close()
                     Exit Function
                 End If
             End If
@@ -68,12 +70,18 @@ Partial Public Class EvneVex
 
         ' Ticking reject leaves without a report and returns Nothing.
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            SK_FrmCusparty.Close()
+            Acpcon.Close()
         Else
             If SK_FrmCusparty.MSHFlexGrid1.rows = 1 Then
                 MsgBox("No Record Found!")
+                SK_FrmCusparty.Close()
+                Acpcon.Close()
             Else
                 ' A row count of -1 ends here without a report.
                 If SK_FrmCusparty.MSHFlexGrid1.rows = -1 Then
+                    SK_FrmCusparty.Close()
+                    Acpcon.Close()
                     Exit Function
                 Else
                     ' Rows follow the order in filter2: row 1 is "Without LC No" and row 2 is
