@@ -125,7 +125,7 @@ Partial Public Class EvneVex
             strsql = "select pack.invno,pack.invdate,party.pname,party.address1,pack.transport,pack.gross" & _
                     " from pack" & _
                     " left join party on pack.pcode=party.pcode" & _
-                    " where (pack.lrno='' or pack.lrno = null) and pack.invdate between # " & p_Dt1 & "# and # " & p_Dt2 & " # " & _
+                    " where (pack.lrno='' or pack.lrno is null) and pack.invdate between # " & p_Dt1 & "# and # " & p_Dt2 & " # " & _
                     " order by invdate,val(mid(invno," & VB.LTrim(Str(BSseries)) & "))"
 
         ElseIf qtype = 2 Then
@@ -133,7 +133,7 @@ Partial Public Class EvneVex
             strsql = "select pack.invno,pack.invdate,party.pname,party.address1,pack.transport,pack.gross,pack.lrno,pack.lrdate" & _
                     " from pack" & _
                     " left join party on pack.pcode=party.pcode" & _
-                    " where (pack.lrno <>'' and pack.lrno <> null) and pack.invdate between # " & p_Dt1 & "# and # " & p_Dt2 & " # " & _
+                    " where (pack.lrno <>'' and pack.lrno is not null) and pack.invdate between # " & p_Dt1 & "# and # " & p_Dt2 & " # " & _
                     " order by invdate,val(mid(invno," & VB.LTrim(Str(BSseries)) & "))"
         End If
 
