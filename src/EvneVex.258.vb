@@ -37,11 +37,11 @@ Partial Public Class EvneVex
             rs1.Close()
 
             ' A dialog result of 5 ends here without running the report.
-            If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+            If Sk_CallDateDialog(constring, 0) = 5 Then cn.Close() : Exit Function
         Else
             ' With the universal report date, the dialog appears only when a date is missing.
             If Not IsDate(cdt1) Or cdt1 = "12:00:00 AM" Or Not IsDate(cdt2) Or cdt2 = "12:00:00 AM" Then
-                If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+                If Sk_CallDateDialog(constring, 0) = 5 Then cn.Close() : Exit Function
             End If
         End If
 
@@ -57,11 +57,13 @@ Partial Public Class EvneVex
         If SK_FrmCusparty.cbCheckReject.Checked Then 'If cancel_Renamed or close clicked
 
         ElseIf SK_FrmCusparty.cbCheckReject.Checked Then 'clicking cross button
+            cn.Close()
             Exit Function
         ElseIf SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
             MsgBox("No Record Found!")
         Else
             If SK_FrmCusparty.MSHFlexGrid1.Rows = -1 Then
+                cn.Close()
                 Exit Function
             End If
 
@@ -84,6 +86,7 @@ Partial Public Class EvneVex
 
             Call MR_LCNum_G140318(myform, constring, startdate, enddate, cdt1, cdt2, Radio1, LoginOperator, RptMenuPath, RptLegend, letterformat)
         End If
+        If cn.State = ObjectStateEnum.adStateOpen Then cn.Close()
     End Function
 
 End Class
