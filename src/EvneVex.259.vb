@@ -197,7 +197,7 @@ Partial Public Class EvneVex
         Dim rcount As Object
         inc = 0
         rcount = 0
-        Do While rs.EOF = False
+        Do While rs.State = ADODB.ObjectStateEnum.adStateOpen AndAlso rs.EOF = False
             sr = 0
 
             myform.MSHFlexGrid1.set_TextMatrix(j, sr, rs.Fields.Item("invno").Value)
