@@ -17,10 +17,10 @@ Partial Public Class EvneVex
 		Dim Str2 As String = ""
 		Dim Str3 As String = ""
 		Dim Str4 As String = ""
-		Dim cdtt1 As Date
+		Dim cdtt1 As String
 		Dim CName As String
 		Dim x As Integer
-		Dim cdtt2 As Date
+		Dim cdtt2 As String
 		Dim CN As ADODB.Connection
 		CN = New ADODB.Connection
 		CN.Open(constring)
@@ -51,6 +51,7 @@ Partial Public Class EvneVex
 			End If
 			ADRs.Close()
 			If Sk_CallDateDialog(constring, 0) = 5 Then
+				CN.Close()
 				Exit Function
 			End If
 		Else
@@ -58,6 +59,7 @@ Partial Public Class EvneVex
 				' here isdate function is is used to Check whether cdt1 & cddt2 contains date values if it
 				' contains Valid Date Value it Returns True Otherwise it Returns False
 				If Sk_CallDateDialog(constring, 0) = 5 Then
+					CN.Close()
 					Exit Function
 				End If
 			End If
@@ -75,13 +77,16 @@ Partial Public Class EvneVex
 		Str4 = "1"
 		Sk_LoadCusparty(Str1, 0, Str2, Str3, Str4, 1, CN, 0, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, "Select The Range", "", "", False)
 		If SK_FrmCusparty.cbCheckReject.Checked = True Then
+			CN.Close()
 			Exit Function
 		End If
 		' A single row is only the header, so no numbers exist.
 		If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
 			MsgBox("No Record Found!")
+			CN.Close()
 			Exit Function
 		ElseIf SK_FrmCusparty.MSHFlexGrid1.Rows = -1 Then
+			CN.Close()
 			Exit Function
 		Else
 			x = 0
