@@ -42,10 +42,16 @@ Partial Public Class EvneVex
 			End If
 			rs.Close()
 			' A dialog result of 5 ends here with no report and no stack entry.
-			If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+			If Sk_CallDateDialog(constring, 0) = 5 Then
+				jetdb.Close()
+				Exit Function
+			End If
 		Else
 			If Not IsDate(cdt1) Or cdt1 = "12:00:00 AM" Or (Not IsDate(cdt2) Or cdt2 = "12:00:00 AM") Then
-				If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+				If Sk_CallDateDialog(constring, 0) = 5 Then
+					jetdb.Close()
+					Exit Function
+				End If
 			End If
 		End If
 		
