@@ -84,7 +84,15 @@ Partial Public Class EvneVex
             If (Val(Ind3) = 1) Then
                 pBar = pmsSetProcess("Please Wait !!! Preparing Report.....", stTemp)
             Else
-                If pmsProcessStatus(pBar, "") Then Exit Sub
+                If pmsProcessStatus(pBar, "") Then
+                    pmsCloseProcess(pBar)
+                    rs1.Close()
+                    rs2.Close()
+                    cn.Close()
+                    rs1 = Nothing
+                    rs2 = Nothing
+                    Exit Sub
+                End If
             End If
 
             stMsg = "Gathering Information....."
