@@ -163,6 +163,14 @@ Partial Public Class EvneVex
                 ProcessId = pmsSetProcess("Please Wait !!! Preparing Report.....", Msg)
             Else
                 If pmsProcessStatus(ProcessId, "") Then
+                    Rs.Close()
+                    If Rs2.State = 1 Then
+                        Rs2.Close()
+                    End If
+                    If cn.State = 1 Then
+                        cn.Close()
+                    End If
+                    pmsCloseProcess(ProcessId)
                     Exit Sub
                 End If
             End If
