@@ -97,12 +97,14 @@ Partial Public Class EvneVex
             rssetting.Close()
             ' A dialog result of 5 ends the report without running it.
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                cn.Close()
                 Exit Function
             End If
         Else
             ' Report-wide dates are used as given; the dialog opens only when one is unset.
             If Not IsDate(cdt1) Or cdt1 = "12:00:00 AM" Or Not IsDate(cdt2) Or cdt2 = "12:00:00 AM" Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    cn.Close()
                     Exit Function
                 End If
             End If
@@ -131,14 +133,17 @@ Partial Public Class EvneVex
         Dim cuscnt As Integer
         Dim frmcolcnt, pcusindicate, mastercount As Object
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            cn.Close()
             Exit Function
         End If
         ' A single row is only the header, meaning no labour names exist.
         If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
             MsgBox("No Record Found!")
+            cn.Close()
             Exit Function
         End If
         If SK_FrmCusparty.MSHFlexGrid1.Rows = -1 Then
+            cn.Close()
             Exit Function
         End If
         cntLabourCode = 0
