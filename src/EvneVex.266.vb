@@ -4,7 +4,7 @@ Partial Public Class EvneVex
         Dim errlog As New clsPmsErrorLog
         Dim pub_Conn As New ADODB.Connection
         Dim col As Integer
-        Dim curstk As Double
+        Dim curstk As String
         Dim pnameBal As Double, totCurrRate As Double, totpurin As Double
 
         pub_Conn.Open(constring)
@@ -13,7 +13,7 @@ Partial Public Class EvneVex
         Dim totalrw As Double
         Dim totalqty As Double
         Dim totalsales As Double
-        Dim tempt As Double
+        Dim tempt As String
 
         myform.MSHFlexGrid1.Clear()
         If cbox = 0 Then
@@ -154,24 +154,26 @@ Partial Public Class EvneVex
         totalrw = 0.0
 
         Dim Count As Long
+        Dim nId As Integer
 
-        While (rs.EOF = False)
+        While rs.State = 1 AndAlso rs.EOF = False
 
             col = 0
 
             Count = rs.AbsolutePosition
-            Dim msg, Capt As String, nId As Integer
+            Dim msg, Capt As String
 
             msg = "Debit Note Register " & cdt1 & " To " & cdt2
             If Val(Count) = 1 Then
                 nId = pmsSetProcess("Please Wait !!! Preparing Report.....", msg)
             Else
                 If pmsProcessStatus(nId, "") Then
+                    If rs.State = 1 Then rs.Close()
+                    If pub_Conn.State = 1 Then pub_Conn.Close()
                     Exit Sub
                 End If
             End If
             Capt = "Gathering Information....."
-            pmsCloseProcess(nId)
             If cbox = 1 Then
 
 
@@ -219,7 +221,7 @@ Partial Public Class EvneVex
 
                 tempt = rs.Fields("labourName").Value
             End If
-            myform.MSHFlexGrid1.set_TextMatrix(Flexi, col, rs.Fields("sno").Value)
+            myform.MSHFlexGrid1.set_TextMatrix(Flexi, col, rs.Fields(2).Value)
             col = col + 1
             myform.MSHFlexGrid1.set_TextMatrix(Flexi, col, rs.Fields("sdate").Value)
             col = col + 1
@@ -251,6 +253,7 @@ Partial Public Class EvneVex
 
             rs.MoveNext()
         End While
+        If Count > 0 Then pmsCloseProcess(nId)
         If cbox = 0 Then
             If pnameBal > 1 Then
                 myform.MSHFlexGrid1.Row = Flexi
