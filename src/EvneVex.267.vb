@@ -55,11 +55,13 @@ Partial Public Class EvneVex
             rsyear.Close()
             ' A return of 5 ends the launch before any supplier is asked for.
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                TCon.Close()
                 Exit Function
             End If 'UseReportDateUniv=False
         Else
             If Not IsDate(cdt1) Or CDate(cdt1) = "12:00:00 AM" Or (Not IsDate(cdt2) Or CDate(cdt2) = "12:00:00 AM") Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    TCon.Close()
                     Exit Function
                 End If
             End If
@@ -85,6 +87,8 @@ Partial Public Class EvneVex
         Sk_LoadCusparty(str1, 0, LoadHead5, LoadWidth5, Hcenter5, 1, TCon, 0, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, "Select The Range", "", "", False)
         ' The picker was rejected, so nothing is recorded on the stack.
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            TCon.Close()
+            SK_FrmCusparty.Close()
             Exit Function
         End If
         Dim slqty1, slqty2 As Double
@@ -93,7 +97,11 @@ Partial Public Class EvneVex
         Dim reqlevel = 0
         Dim returnlevel = 2
         ' Row 0 is the header, so a single row means there are no suppliers to choose from.
-        If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then Return Nothing
+        If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+            TCon.Close()
+            SK_FrmCusparty.Close()
+            Return Nothing
+        End If
         Dim tslqty1, tslqty2 As Integer
         tslqty1 = 0
         tslqty2 = 0
@@ -195,11 +203,13 @@ Partial Public Class EvneVex
             End If
             rsyear.Close()
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                TCon.Close()
                 Exit Function
             End If 'UseReportDateUniv=False
         Else
             If Not IsDate(cdt1) Or CDate(cdt1) = "12:00:00 AM" Or (Not IsDate(cdt2) Or CDate(cdt2) = "12:00:00 AM") Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    TCon.Close()
                     Exit Function
                 End If
             End If
@@ -224,6 +234,8 @@ Partial Public Class EvneVex
         ' choices.
         Sk_LoadCusparty(str1, 0, LoadHead5, LoadWidth5, Hcenter5, 1, TCon, 0, "", "", LoadValue5, 1, LoadString, HSize1, "1", 2, TCon, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, "Select The Range", "", "", False)
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            TCon.Close()
+            SK_FrmCusparty.Close()
             Exit Function
         End If
         Dim slqty1, slqty2 As Double
@@ -231,7 +243,11 @@ Partial Public Class EvneVex
         Dim SelSlQty As Double
         Dim reqlevel = 0
         Dim returnlevel = 0
-        If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then Return Nothing
+        If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+            TCon.Close()
+            SK_FrmCusparty.Close()
+            Return Nothing
+        End If
         ' A tick in row 1 of the choice grid picks Summary (1). Anything else gives Detail (2).
         If SK_FrmCusparty.MSHFlexGrid2.get_TextMatrix(1, 1) = 1 Then
             returnlevel = 1
