@@ -56,11 +56,13 @@ Partial Public Class EvneVex
 
             ' A result of 5 from the date dialog ends the report with Nothing returned.
             If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then
+                cn.Close()
                 Exit Function
             End If
         Else
             If IsDate(cdt1) = False Or cdt1 = "12:00:00 AM" Or IsDate(cdt2) = False Or cdt2 = "12:00:00 AM" Then
                 If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then
+                    cn.Close()
                     Exit Function
                 End If
             End If
@@ -78,18 +80,21 @@ Partial Public Class EvneVex
 
         ' Ticking the reject box in the picker abandons the report.
         If SK_FrmCusparty.cbCheckReject.Checked Then
+            cn.Close()
             Exit Function
         Else
             pri = 0
 
             If SK_FrmCusparty.MSHFlexGrid1.rows = 1 Then
                 MsgBox("No Scheme Defined!!, Exiting.")
+                cn.Close()
                 Exit Function
             End If
 
             scheme = 0
             track111 = 0
             If SK_FrmCusparty.MSHFlexGrid1.rows = 1 Then
+                cn.Close()
                 Exit Function
             End If
             ' A row counts as ticked when column 1 holds 1. Its code from column 3 is appended
@@ -120,6 +125,7 @@ Partial Public Class EvneVex
             track111 = 0
             ' A grid with only its header row ends the function with Nothing returned.
             If SK_FrmCusparty.MSHFlexGrid3.rows = 1 Then
+                cn.Close()
                 Exit Function
             End If
             For i = 1 To SK_FrmCusparty.MSHFlexGrid3.rows - 1
