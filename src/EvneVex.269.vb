@@ -208,7 +208,7 @@ skcont:
         colspc(ccno) = "Product"
 
         ccno = ccno + 1
-        cccno = ccno
+        cccno = ccno - 1
         colspc(ccno) = "Sale Qty"
 
         ccno = ccno + 1
@@ -389,6 +389,9 @@ skcont:
                     rsm = pmsSetProcess("Please Wait !!! Preparing Report.....", mchk92)
                 Else
                     If pmsProcessStatus(rsm, "") = True Then
+                        mchk5555.Close()
+                        Call pmsCloseProcess(rsm)
+                        sCn.Close()
                         Exit Sub
                     End If
                 End If
@@ -441,6 +444,7 @@ skcont:
                 End If
 
                 prvcompname = mchk5555.Fields("compname").Value
+                cno = cno + 1
                 lnccno = ccno
                 rccno = 0
                 myform.MSHFlexGrid1.set_TextMatrix(ccno, rccno, mchk5555.Fields("pcode").Value)
