@@ -53,11 +53,13 @@ Partial Public Class EvneVex
 
             ' A return of 5 from the date dialog ends the function before any report runs.
             If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then
+                cp.Close()
                 Exit Function
             End If
         Else
             If Not IsDate(cdt1) Or cdt1 = "12:00:00 AM" Or Not IsDate(cdt2) Or cdt2 = "12:00:00 AM" Then
                 If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then
+                    cp.Close()
                     Exit Function
                 End If
             End If
@@ -107,6 +109,7 @@ Partial Public Class EvneVex
          mainkey, 1, XCaption, XKWidth, ii, 2, cp, "", 0, 0, 0, 0, 0, 0, 0, False, "Select The Range", "", "", False)
 
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            cp.Close()
             Exit Function
         End If
 
@@ -114,6 +117,7 @@ Partial Public Class EvneVex
         ' A grid holding only its header row means no scheme covers the period.
         If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
             MsgBox("No Scheme Defined!!, Exiting.")
+            cp.Close()
             Exit Function
         End If
         If SK_FrmCusparty.MSHFlexGrid4.get_TextMatrix(1, 1) = 1 Then
@@ -127,6 +131,7 @@ Partial Public Class EvneVex
         '*START COMPANY SELECTION
 
         If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+            cp.Close()
             Exit Function
         End If
         ' Column 1 holds the selection mark and column 3 the code. When no row is marked, every
@@ -158,6 +163,7 @@ Partial Public Class EvneVex
         cnt2 = 0
         ' A party grid with only its header row ends the function without a message.
         If SK_FrmCusparty.MSHFlexGrid3.Rows = 1 Then
+            cp.Close()
             Exit Function
         End If
         For cnt = 1 To SK_FrmCusparty.MSHFlexGrid3.Rows - 1
