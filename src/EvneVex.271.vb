@@ -70,12 +70,14 @@ Partial Public Class EvneVex
             ' A dialog result of 5 ends the function before anything is recorded, and Nothing is
             ' returned.
             If ChkDateYN = 5 Then
+                cn.Close()
                 Exit Function
             End If
         Else
             If Not IsDate(cdt1) Or cdt1 = "12:00:00 AM" Or (Not IsDate(cdt2) Or cdt2 = "12:00:00 AM") Then
                 ChkDateYN = SK_ModGlobal.Sk_CallDateDialog(constring, 0)
                 If ChkDateYN = 5 Then
+                    cn.Close()
                     Exit Function
                 End If
             End If
@@ -129,13 +131,15 @@ Partial Public Class EvneVex
 
         ' The reject box means the user cancelled, so nothing is recorded.
         If Sk_Modcusparty.SK_FrmCusparty.cbCheckReject.Checked = True Then
+            cn.Close()
+            Sk_Modcusparty.SK_FrmCusparty.Close()
             Exit Function
         End If
 
         Dim mode As Integer = 0
 
         ' One row is only the header, so there is nothing to choose from.
-        If Sk_Modcusparty.SK_FrmCusparty.MSHFlexGrid1.rows = 1 Then Exit Function
+        If Sk_Modcusparty.SK_FrmCusparty.MSHFlexGrid1.rows = 1 Then cn.Close() : Sk_Modcusparty.SK_FrmCusparty.Close() : Exit Function
         If Sk_Modcusparty.SK_FrmCusparty.MSHFlexGrid4.TextMatrix(1, 1) = 1 Then
             ' 2nd row is checked
             reporttype = True
@@ -146,7 +150,7 @@ Partial Public Class EvneVex
         End If
 
         j = 0
-        If Sk_Modcusparty.SK_FrmCusparty.MSHFlexGrid3.rows = 1 Then Exit Function
+        If Sk_Modcusparty.SK_FrmCusparty.MSHFlexGrid3.rows = 1 Then cn.Close() : Sk_Modcusparty.SK_FrmCusparty.Close() : Exit Function
         ' Checked rows give a comma-joined list of column 3. If no row is checked, the loop after
         ' this one takes every row instead.
         For i = 1 To Sk_Modcusparty.SK_FrmCusparty.MSHFlexGrid3.rows - 1
@@ -173,7 +177,7 @@ Partial Public Class EvneVex
         End If
 
         j = 0
-        If Sk_Modcusparty.SK_FrmCusparty.MSHFlexGrid1.rows = 1 Then Exit Function
+        If Sk_Modcusparty.SK_FrmCusparty.MSHFlexGrid1.rows = 1 Then cn.Close() : Sk_Modcusparty.SK_FrmCusparty.Close() : Exit Function
         For i = 1 To Sk_Modcusparty.SK_FrmCusparty.MSHFlexGrid1.rows - 1
             If Sk_Modcusparty.SK_FrmCusparty.MSHFlexGrid1.TextMatrix(i, 1) = 1 Then
                 If partynamestr = "" Then
@@ -387,6 +391,7 @@ Partial Public Class EvneVex
         Dim groupcodestr As String
 
         If Sk_Modcusparty.SK_FrmCusparty.cbCheckReject.Checked = True Then
+            cn.Close()
             Exit Function
         End If
 
@@ -395,7 +400,7 @@ Partial Public Class EvneVex
         Dim cusparty20 As String
         Dim cusparty21 As Integer
 
-        If Sk_Modcusparty.SK_FrmCusparty.MSHFlexGrid1.Row = -1 Then Exit Function
+        If Sk_Modcusparty.SK_FrmCusparty.MSHFlexGrid1.Row = -1 Then cn.Close() : Exit Function
 
         ' Row 1 (Detail) gives 1 and row 2 (Summary) gives 2. If neither is flagged, cusparty18
         ' stays 0, the entry is still recorded, and no report opens.
@@ -405,7 +410,7 @@ Partial Public Class EvneVex
             cusparty18 = 2
         End If
 
-        If Sk_Modcusparty.SK_FrmCusparty.MSHFlexGrid2.rows = 1 Then Exit Function
+        If Sk_Modcusparty.SK_FrmCusparty.MSHFlexGrid2.rows = 1 Then cn.Close() : Exit Function
 
         ' Names from column 3 go to cusparty20, which is passed on. Column 2 values go to
         ' cusparty19, which is only collected.
@@ -464,6 +469,7 @@ Partial Public Class EvneVex
 
         If cusparty20 = "" Then
             MsgBox("No Data In Selected Period")
+            cn.Close()
             Exit Function
         Else
             cn.Close()
