@@ -133,9 +133,11 @@ Public Class R4Tests
     ' The salesman in service (r4.sql) in April 2025: his load less his sale, product by product.
     <Test>
     Public Sub ProductChallan()
-        Dim rows = Cells(RunEntryOn("r4", "ProductChallan_MAIN", Period(#4/1/2025#, #4/30/2025#), Pick("ANIL MENON")))
-        Assert.That(rows, Has.Some.EqualTo("PARACETAMOL 500 TAB" & vbTab & "18" & vbTab & vbTab & vbTab))
-        Assert.That(rows, Has.Some.EqualTo("COUGH SYRUP 100ML" & vbTab & "10" & vbTab & vbTab & vbTab))
+        Dim report = RunEntryOn("r4", "ProductChallan_MAIN", Period(#4/1/2025#, #4/30/2025#), Pick("ANIL MENON"))
+        Dim rows = Cells(report)
+        Assert.That(report.Label3.Text, Does.StartWith("SalesMan Wise Challan ANIL MENON As On  30/04/25"))
+        Assert.That(rows, Has.Some.EqualTo("PARACETAMOL 500 TAB" & vbTab & vbTab & "60" & vbTab & "42" & vbTab & "18"))
+        Assert.That(rows, Has.Some.EqualTo("COUGH SYRUP 100ML" & vbTab & vbTab & "10" & vbTab & "0" & vbTab & "10"))
     End Sub
 
     ' Road challan of the same salesman: issued 60, sold 42 (boxes-units), sale amount 840.
