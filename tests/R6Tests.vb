@@ -71,6 +71,14 @@ Public Class R6Tests
         Assert.That(rows, Has.Some.EqualTo(String.Join(T, "", "TOTAL:-", "", "50.00", "2500.00", "15.00", "960.00", "50.00", "1800.00", "140.00", "2800.00", "50.00", "1200.00")))
     End Sub
 
+    ' Sale and transfer together: Ravi's transfer 6201 (saletout) equals his sale line on 1002 and both count,
+    ' less the credit note of 5 (180).
+    <Test>
+    Public Sub RsWiseMonthwiseVolValSaleAndTransfer()
+        Dim rows = Run("saletout", "nk_RsWiseMnthwisePBbillVolVal_Main", Period(FY1, FY2), Tick("TRANSFEROUT"))
+        Assert.That(rows, Has.Some.Matches("^\d+\tLIFE CARE PHARMACY\tKOCHI\t([^\t]*\t){4}55.00\t1980.00\t"))
+    End Sub
+
     ' Each month's dues are summed over the bill's lines of the company (the given SQL joins the lines).
     <Test>
     Public Sub SaleOutstandingCompanyMonth()
