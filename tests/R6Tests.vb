@@ -79,6 +79,14 @@ Public Class R6Tests
         Assert.That(rows, Has.Some.Matches("^\d+\tLIFE CARE PHARMACY\tKOCHI\t([^\t]*\t){4}55.00\t1980.00\t"))
     End Sub
 
+    ' The second heading row names each product's VOL and VAL column; the first party comes below it.
+    <Test>
+    Public Sub RsWiseMonthwiseVolValLabels()
+        Dim rows = Run(Nothing, "nk_RsWiseMnthwisePBbillVolVal_Main", Period(FY1, FY2), Tick())
+        Assert.That(rows(1), [Is].EqualTo(String.Join(T, "", "", "", "VOL", "VAL", "VOL", "VAL", "VOL", "VAL", "VOL", "VAL", "VOL", "VAL")))
+        Assert.That(rows(2), Does.StartWith("1" & T & "CITY MEDICALS" & T))
+    End Sub
+
     ' Each month's dues are summed over the bill's lines of the company (the given SQL joins the lines).
     <Test>
     Public Sub SaleOutstandingCompanyMonth()
