@@ -118,6 +118,7 @@ Partial Public Class EvneVex
 		' This only exits when both grids have no data rows at all, because the loops above fall
 		' back to every row when nothing is ticked.
 		If pn = "" And pnlist = "" Then
+			cn.Close()
 			Exit Sub
 		End If
 		' Grid 3 rows 1 to 3 map to statuses F, B and E, and Check1 maps to P. These are the codes
@@ -279,18 +280,18 @@ Partial Public Class EvneVex
 			Dim tinrQuery As String
 			pQuery = "SELECT batchno,product.pname, product.pno, product.pno1, debitdetail.quantity AS TotalQty, debitdetail.amount AS TotalAmount, debitdetail.quantityfree AS TotalFree, party.pname AS companyName, debitdetail.status FROM (((product LEFT OUTER JOIN party ON product.company = party.pcode) RIGHT OUTER JOIN debitdetail ON product.pno1 = debitdetail.pno1) RIGHT OUTER JOIN debit ON debitdetail.creditno = debit.creditno) " & query1
 			If PurRet = True Then
-				prQuery = "Union SELECT batchno,product.pname, product.pno, product.pno1, PurReturnDetail.quantity AS TotalQty,  PurReturnDetail.amount AS totalAmount, PurReturnDetail.quantityfree AS TotalFree, party.pname AS companyName, PurReturnDetail.status " & "FROM ((purchase INNER JOIN PurReturnDetail ON purchase.sno = PurReturnDetail.creditno) LEFT JOIN product ON PurReturnDetail.pno1 = product.pno1) LEFT JOIN party ON product.company = party.pcode " & query2
+				prQuery = "Union ALL SELECT batchno,product.pname, product.pno, product.pno1, PurReturnDetail.quantity AS TotalQty,  PurReturnDetail.amount AS totalAmount, PurReturnDetail.quantityfree AS TotalFree, party.pname AS companyName, PurReturnDetail.status " & "FROM ((purchase INNER JOIN PurReturnDetail ON purchase.sno = PurReturnDetail.creditno) LEFT JOIN product ON PurReturnDetail.pno1 = product.pno1) LEFT JOIN party ON product.company = party.pcode " & query2
 			Else
 				k = ""
 			End If
 			If tinret = True Then
-				tinrQuery = "Union SELECT batchno, product.pname, product.pno, product.pno1, tinReturnDetail.quantity AS TotalQty,  tinReturnDetail.amount AS totalAmount, tinReturnDetail.quantityfree AS TotalFree, party.pname AS companyName, tinreturndetail.status " & "FROM (((transferin INNER JOIN TinReturnDetail ON transferin.sno = TinReturnDetail.creditno) LEFT JOIN product ON TinReturnDetail.pno1 = product.pno1) LEFT JOIN party ON product.company = party.pcode) " & query3
+				tinrQuery = "Union ALL SELECT batchno, product.pname, product.pno, product.pno1, tinReturnDetail.quantity AS TotalQty,  tinReturnDetail.amount AS totalAmount, tinReturnDetail.quantityfree AS TotalFree, party.pname AS companyName, tinreturndetail.status " & "FROM (((transferin INNER JOIN TinReturnDetail ON transferin.sno = TinReturnDetail.creditno) LEFT JOIN product ON TinReturnDetail.pno1 = product.pno1) LEFT JOIN party ON product.company = party.pcode) " & query3
 			Else
 				tinrQuery = ""
 			End If
 
-			' UNION, not UNION ALL, merges identical rows from the debit, purchase-return and
-			' transfer-return sources before the outer SUM. Rows then group by batch, product,
+			' UNION ALL keeps identical rows from the debit, purchase-return and
+			' transfer-return sources for the outer SUM. Rows then group by batch, product,
 			' company and status.
 			query = "SELECT batchno, pname, pno, pno1, sum(TotalQty) as TotalQty, Sum(totalAmount) as TotalAmount, sum(totalFree) as TotalFree, CompanyName, Status FROM ( " & pQuery & " " & prQuery & " " & tinrQuery & ") GROUP BY batchno,pname, pno, pno1, companyname, status order by status, pname"
 
@@ -302,7 +303,7 @@ Partial Public Class EvneVex
 			Dim sqty As Long = 0
 			Dim sfree As Long = 0
 			Dim samt As Double = 0
-			If rs2.RecordCount > 0 Then
+			If rs2.State = 1 AndAlso rs2.RecordCount > 0 Then
 				gr = gr + 1
 				myform.MSHFlexGrid1.Rows = myform.MSHFlexGrid1.Rows + 1
 				myform.MSHFlexGrid1.set_TextMatrix(myform.MSHFlexGrid1.Rows - 1, 0, rs2.Fields("CompanyName").Value)
