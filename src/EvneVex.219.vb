@@ -176,6 +176,7 @@ Partial Public Class EvneVex
             ' Both lists are empty only when neither grid yields any codes. The report then stops
             ' before the grid is set up.
             If CStr11 = "" And Cstr2 = "" Then
+                CnReport.Close()
                 Exit Sub
             End If
 
@@ -381,15 +382,15 @@ Partial Public Class EvneVex
                     Cstr1 = "SELECT batchno,product.pname, product.pno, product.pno1, debitdetail.quantity AS TotalQty, debitdetail.amount AS TotalAmount, debitdetail.quantityfree AS TotalFree, party.pname AS companyName, debitdetail.status FROM (((product LEFT OUTER JOIN party ON product.company = party.pcode) RIGHT OUTER JOIN debitdetail ON product.pno1 = debitdetail.pno1) RIGHT OUTER JOIN debit ON debitdetail.creditno = debit.creditno) " & strBill
 
                     If PurRet = True Then
-                        ' UNION, not UNION ALL, drops a row that matches another row from these
-                        ' selects in every column before the outer SUM adds the quantities.
-                        str14Pur = "Union SELECT batchno,product.pname, product.pno, product.pno1, PurReturnDetail.quantity AS TotalQty,  PurReturnDetail.amount AS totalAmount, PurReturnDetail.quantityfree AS TotalFree, party.pname AS companyName, PurReturnDetail.status FROM ((purchase INNER JOIN PurReturnDetail ON purchase.sno = PurReturnDetail.creditno) LEFT JOIN product ON PurReturnDetail.pno1 = product.pno1) LEFT JOIN party ON product.company = party.pcode " & strBatch
+                        ' UNION ALL keeps a row that matches another row from these
+                        ' selects in every column, so the outer SUM adds the quantities.
+                        str14Pur = "Union ALL SELECT batchno,product.pname, product.pno, product.pno1, PurReturnDetail.quantity AS TotalQty,  PurReturnDetail.amount AS totalAmount, PurReturnDetail.quantityfree AS TotalFree, party.pname AS companyName, PurReturnDetail.status FROM ((purchase INNER JOIN PurReturnDetail ON purchase.sno = PurReturnDetail.creditno) LEFT JOIN product ON PurReturnDetail.pno1 = product.pno1) LEFT JOIN party ON product.company = party.pcode " & strBatch
                     Else
                         strPur = ""
                     End If
 
                     If tinret = True Then
-                        str14tin = "Union SELECT batchno, product.pname, product.pno, product.pno1, tinReturnDetail.quantity AS TotalQty,  tinReturnDetail.amount AS totalAmount, tinReturnDetail.quantityfree AS TotalFree, party.pname AS companyName, tinreturndetail.status FROM (((transferin INNER JOIN TinReturnDetail ON transferin.sno = TinReturnDetail.creditno) LEFT JOIN product ON TinReturnDetail.pno1 = product.pno1) LEFT JOIN party ON product.company = party.pcode) " & strBatch2
+                        str14tin = "Union ALL SELECT batchno, product.pname, product.pno, product.pno1, tinReturnDetail.quantity AS TotalQty,  tinReturnDetail.amount AS totalAmount, tinReturnDetail.quantityfree AS TotalFree, party.pname AS companyName, tinreturndetail.status FROM (((transferin INNER JOIN TinReturnDetail ON transferin.sno = TinReturnDetail.creditno) LEFT JOIN product ON TinReturnDetail.pno1 = product.pno1) LEFT JOIN party ON product.company = party.pcode) " & strBatch2
                     Else
                         str14tin = ""
                     End If
@@ -409,7 +410,7 @@ Partial Public Class EvneVex
 
                     ' A static cursor is opened so RecordCount holds the real row count. A company
                     ' with no matching rows adds nothing to the grid and is not counted in count.
-                    If CRec8.RecordCount > 0 Then
+                    If CRec8.State = 1 AndAlso CRec8.RecordCount > 0 Then
                         count = count + 1
                         .Rows = .Rows + 1
                         .set_TextMatrix(.Rows - 1, 0, CRec8.Fields("CompanyName").Value)
