@@ -120,6 +120,7 @@ Partial Public Class EvneVex
             ' When neither grid yields a code there is nothing to filter on, so the report stops
             ' and leaves the grid cleared.
             If Spar = "" And Spno = "" Then
+                cn.Close()
                 Exit Sub
             End If
             'finding,free,expired,breakage
@@ -344,16 +345,16 @@ Partial Public Class EvneVex
                     sitemtin = ""
                     If PurRet = True Then
                         ' Each part of the union must list the same nineteen columns in the same
-                        ' order as the debit select. UNION drops rows that are identical in every
-                        ' column, so two equal return lines from one source show only once.
-                        sitempurret = "Union  SELECT batchno,product.pname,product.pno,party_1.pname as PartyName, 'PURRET-' + PurReturnDetail.creditno as InvNo, Purchase.Sdate as InvDate, PurReturnDetail.quantity, " _
+                        ' order as the debit select. UNION ALL keeps rows that are identical in every
+                        ' column, so two equal return lines from one source both show.
+                        sitempurret = "Union ALL SELECT batchno,product.pname,product.pno,party_1.pname as PartyName, 'PURRET-' + PurReturnDetail.creditno as InvNo, Purchase.Sdate as InvDate, PurReturnDetail.quantity, " _
                             & " party.pname AS CompanyName,  PurReturnDetail.status, PurReturnDetail.mrp, PurReturnDetail.rate1, PurReturnDetail.rate2, " _
                             & " PurReturnDetail.taxamount , PurReturnDetail.amount, PurReturnDetail.discount, PurReturnDetail.discountper,PurReturnDetail.quantityfree, Purchase.invno as INo, purchase.Invdate as IDate" _
                             & " FROM ((((product LEFT OUTER JOIN party ON product.company = party.pcode) RIGHT OUTER JOIN PurReturnDetail ON product.pno1 = PurReturnDetail.pno1) RIGHT OUTER JOIN Purchase ON PurReturnDetail.creditno = Purchase.sno) LEFT JOIN party AS party_1 ON Purchase.pcode = party_1.pcode) " & sinpurret
                     End If
 
                     If tinret = True Then
-                        sitemtin = "Union SELECT batchno, product.pname,product.pno,party_1.pname as PartyName, 'TINRET-' + TinReturnDetail.creditno as InvNo, transferin.sdate as InvDate, TinReturnDetail.quantity," _
+                        sitemtin = "Union ALL SELECT batchno, product.pname,product.pno,party_1.pname as PartyName, 'TINRET-' + TinReturnDetail.creditno as InvNo, transferin.sdate as InvDate, TinReturnDetail.quantity," _
                             & " party.pname AS CompanyName,  TinReturnDetail.status, TinReturnDetail.mrp, TinReturnDetail.rate1, TinReturnDetail.rate2, " _
                             & " TinReturnDetail.taxamount , TinReturnDetail.amount, TinReturnDetail.discount, TinReturnDetail.discountper,TinReturnDetail.quantityfree, TransferIn.InvNo as INo, TransferIn.InvDate as IDate " _
                             & " FROM ((((product LEFT OUTER JOIN party ON product.company = party.pcode) RIGHT OUTER JOIN TinReturnDetail ON product.pno1 = TinReturnDetail.pno1) RIGHT OUTER JOIN transferin ON TinReturnDetail.creditno = transferin.sno) LEFT JOIN party AS party_1 ON transferin.pcode = party_1.pcode) " & sinTin
@@ -387,7 +388,7 @@ Partial Public Class EvneVex
                     ttaxaddqty = 0
 
 
-                    If rs.RecordCount > 0 Then
+                    If rs.State = 1 AndAlso rs.RecordCount > 0 Then
                         ' s counts only companies that returned rows, and it is shown in the grand
                         ' total line.
                         s = s + 1
@@ -420,7 +421,7 @@ Partial Public Class EvneVex
                                     .set_TextMatrix(.Rows - 1, 6, tqtyfree)
                                     .set_TextMatrix(.Rows - 1, 7, IIf(tfreeaddqty > 0, CStr(tfreeaddqty), ""))
                                     .set_TextMatrix(.Rows - 1, 8, IIf(tamountaddqty > 0, Format(tamountaddqty, "#0.00"), ""))
-                                    .set_TextMatrix(.Rows - 1, 12, IIf(tamountaddqty > 0, Format(ttaxaddqty, "#0.00"), ""))
+                                    .set_TextMatrix(.Rows - 1, 12, IIf(ttaxaddqty > 0, Format(ttaxaddqty, "#0.00"), ""))
 
                                     .set_TextMatrix(.Rows - 1, 13, IIf(rate2add > 0, Format(rate2add, "#0.00"), ""))
                                     .Row = .Rows - 1
@@ -579,6 +580,7 @@ Partial Public Class EvneVex
                         ' even when its first status equals the last one here.
                         sstatus2 = ""
                     End If
+                    If rs.State = 1 Then rs.Close()
 
                 Next
 
