@@ -56,6 +56,14 @@ Public Class R1Tests
         Assert.That(rows, Has.Some.Contains(Row("Total : 1", "", "", "", "", "", "", "", "", "250", "", "", "40")))
     End Sub
 
+    ' Cards issued before the period are left out, and a fee with paise is added in full.
+    <Test>
+    Public Sub CardTypeReportPeriod()
+        Dim rows = Cells(RunEntryOn("loyaltyperiod", "MR_CardTypeReport_Main", Year()))
+        Assert.That(rows, Has.None.Contains("OLD CARD HOLDER"))
+        Assert.That(rows, Has.Some.Contains(Row("Total : 1", "", "", "", "", "", "", "", "", "100.5", "", "", "10")))
+    End Sub
+
     <Test>
     Public Sub CashFlow()
         Dim rows = Cells(RunEntry("Sk_CashFlow_240310_main", Year()))
