@@ -167,6 +167,26 @@ Public Class R4Tests
         Assert.That(rows, Has.Some.EqualTo(total & vbTab & vbTab & vbTab & "8" & vbTab & "0" & vbTab & "194.00"))
     End Sub
 
+    ' Two equal purchase return lines of one bill (purretdup.sql) are both counted, in every layout; grouped by
+    ' invoice, both lines are listed and their status subtotal carries their tax.
+    <TestCase("AS_ProductWiseDebitNoteRegister_090311_MAIN", "COMPANY WISE", "")>
+    <TestCase("AS_ProductWiseDebitNoteRegister_090311_MAIN", "SUPPLIER WISE", "")>
+    <TestCase("AS_ProductWiseDebitNoteRegister_090311_MAIN_G140318", "COMPANY WISE", "")>
+    <TestCase("AS_ProductWiseDebitNoteRegister_090311_MAIN_G140318", "SUPPLIER WISE", "")>
+    <TestCase("AS_ProductWiseDebitNoteRegister_090311_MAIN", "COMPANY WISE", "GROUP BY INVOICE")>
+    <TestCase("AS_ProductWiseDebitNoteRegister_090311_MAIN", "SUPPLIER WISE", "GROUP BY INVOICE")>
+    <TestCase("AS_ProductWiseDebitNoteRegister_090311_MAIN_G140318", "COMPANY WISE", "GROUP BY INVOICE")>
+    <TestCase("AS_ProductWiseDebitNoteRegister_090311_MAIN_G140318", "SUPPLIER WISE", "GROUP BY INVOICE")>
+    Public Sub DebitNoteRegisterEqualReturnLines(ByVal routine As String, ByVal layout As String, ByVal grouping As String)
+        Dim rows = Cells(RunEntryOn("purretdup", routine, Period(#4/1/2025#, #4/30/2025#), Pick(layout, "INCLUDE PURCHASE RETURN"), If(grouping = "", Pick(), Pick(grouping))))
+        If grouping = "" Then
+            Assert.That(rows, Has.Some.EqualTo("COUGH SYRUP 100ML" & vbTab & "P003" & vbTab & "C3A" & vbTab & "4" & vbTab & "0" & vbTab & "112.00"))
+        Else
+            Assert.That(rows.Where(Function(r) r.StartsWith("COUGH SYRUP 100ML" & vbTab)).Count(), [Is].EqualTo(2))
+            Assert.That(rows, Has.Some.Matches("^TOTAL PURCHASE RETURN : 2\t+4\t\t112\.00\t\t\t\t10\.00\t"))
+        End If
+    End Sub
+
     ' Production 4001 under plan PLAN-4001 (r4.sql, April 2025); the two versions of each report take the same path.
     <TestCase("ProcessingReportDateWise_MAIN")>
     <TestCase("ProcessingReportDateWise_MAIN_g190318")>
