@@ -95,6 +95,13 @@ Public Class W45Tests
         Assert.That(rows.Last(), [Is].EqualTo("GRAND TOTAL" & T & T & "120.00" & T & "2.00" & T & "4360.00"))
     End Sub
 
+    ' A period ending on an earlier day of the month than it starts still offers its last month.
+    <Test>
+    Public Sub ExecutiveGroupSummaryLastMonth()
+        Dim rows = Run("as_MonthExecutiveProductGroupWiseSummary_Main", Period(#4/15/2024#, #6/10/2024#), Tick("DISTRIBUTION", "TABLETS", "CAPSULES", "SYRUPS"), Tick("Jun 24"))
+        Assert.That(rows.Last(), [Is].EqualTo("GRAND TOTAL" & T & T & "40.00" & T & "0.00" & T & "1860.00"))
+    End Sub
+
     ' Bill collections (w45.sql) grouped by salesman / HQtr / collector, in both entries.
     <TestCase("as_BillWiseCollectionReport_230911_Main")>
     <TestCase("as_BillWiseCollectionReport_230911_Main_g170318")>
