@@ -216,6 +216,13 @@ Public Class R1Tests
         Assert.That(rows, Has.Some.StartsWith(Row("TOTAL : ", "3260.00", "15", "25", "40", "25")))
     End Sub
 
+    ' After a gap, a salesman's next bills in a row are shown as one range (billgap.sql).
+    <Test>
+    Public Sub DailySalesManBillRange()
+        Dim rows = Cells(RunEntryOn("billgap", "SK_DailySalesManReport", Year(), Tick("RAVI KUMAR")))
+        Assert.That(rows, Has.Some.EqualTo(Row("15/07/24", "600.00", "0", "0", "30", "0", "3", "5001,5003 To 5004")))
+    End Sub
+
     ' Cancelling the period or the selection asked before an entry ends it before the report starts.
     <Test>
     Public Sub AskedPeriodCancelled()
