@@ -274,10 +274,12 @@ Partial Public Class EvneVex
         Sk_LoadCusparty(STRING1, 1, c1, c2, majorno, 2, cn, 0, "", "", WindowSaleReturn, 1, WindowBreakage, WindowExpired, ProductMajorNo, 1, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, "Select The Range", "", "", False)
 
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            cn.Close()
             Exit Function
         End If
 
         If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+            cn.Close()
             Exit Function
         End If
         FrmDebitNote = True
@@ -389,10 +391,12 @@ Partial Public Class EvneVex
 
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
 
+            cn.Close()
             Exit Function
         End If
 
         If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+            cn.Close()
             Exit Function
         End If
 
