@@ -54,11 +54,11 @@ Partial Public Class EvneVex
             End If
             rslocal.Close()
             ' A dialog result of 5 ends the run before the selection screen is shown.
-            If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+            If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then globalcn.Close() : Exit Function
         Else
 
             If IsDate(cdt1) = False Or CDate(cdt1) = CDate("12:00:00 AM") Or IsDate(cdt2) = False Or CDate(cdt2) = CDate("12:00:00 AM") Then
-                If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+                If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then globalcn.Close() : Exit Function
             End If
         End If
         ' Fixed MM/dd/yyyy text keeps the query dates independent of the machine's regional
@@ -98,10 +98,12 @@ Partial Public Class EvneVex
         ' headquarters and grid 4 the filter mode. Their row order fixes the indices read below.
         Sk_ModCusparty.Sk_LoadCusparty(strQuery, 1, head1, width1, flag1, 1, globalcn, 1, "", "HQtr SUB-TOTAL", MYSELECT, 0, head2, width2, flag2, 1, globalcn, MYSELECT1, 0, head3, width3, flag3, 1, globalcn, strQuery1, 1, head4, width4, flag4, 2, globalcn, "", 0, 0, 0, 0, 0, 0, 0, True, mYHead, "", "", False)
         If Sk_ModCusparty.SK_FrmCusparty.cbCheckReject.Checked = True Then
+            globalcn.Close()
             Exit Function
         End If
         ' A single row is only the header, so there is nothing to report.
         If Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+            globalcn.Close()
             Exit Function
         End If
         ' These checks run in order, so when several modes are ticked the last one sets selectby.
@@ -152,9 +154,9 @@ Partial Public Class EvneVex
                 If str9 = "" Then
                     ' Builds a quoted, comma-separated list such as 'A','B' for use in an SQL IN
                     ' list.
-                    str9 = "'" & Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid2.get_TextMatrix(I, 2) & "'"
+                    str9 = "'" & Replace(Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid2.get_TextMatrix(I, 2), "'", "''") & "'"
                 Else
-                    str9 = str9 & ",'" & Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid2.get_TextMatrix(I, 2) & "'"
+                    str9 = str9 & ",'" & Replace(Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid2.get_TextMatrix(I, 2), "'", "''") & "'"
                 End If
             End If
         Next
@@ -162,9 +164,9 @@ Partial Public Class EvneVex
         For I = 1 To Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid3.Rows - 1
             If Val(Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid3.get_TextMatrix(I, 1)) = 1 Then
                 If str13 = "" Then
-                    str13 = "'" & Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid3.get_TextMatrix(I, 2) & "'"
+                    str13 = "'" & Replace(Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid3.get_TextMatrix(I, 2), "'", "''") & "'"
                 Else
-                    str13 = str13 & ",'" & Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid3.get_TextMatrix(I, 2) & "'"
+                    str13 = str13 & ",'" & Replace(Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid3.get_TextMatrix(I, 2), "'", "''") & "'"
                 End If
             End If
         Next
