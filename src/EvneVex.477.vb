@@ -288,7 +288,7 @@ Partial Public Class EvneVex
                     myform.MSHFlexGrid1.Set_TextMatrix(rptcnt, ColCnt, Format(trate, "##########0.00"))
                     ColCnt = ColCnt + 1
                     gAmt = gAmt + rs.Fields("GROSS").Value
-                    gTotalAmt = gTotalAmt + (rs.Fields("gross").Value - rs.Fields("paid").Value)
+                    gTotalAmt = gTotalAmt + rs.Fields("paid").Value
                     tDaypaid = tDaypaid + tipqyrout
                     tHdaypaid = tHdaypaid + tingbalamt
                     tCreditadjamt = tCreditadjamt + trate
