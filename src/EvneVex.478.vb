@@ -41,6 +41,7 @@ Partial Public Class EvneVex
             pDradjust.MoveFirst()
             Dradjust = ""
             Do While pDradjust.EOF = False
+                MTN_Itots_Mno = ""
                 cInvNo = pDradjust.Fields("fromno").Value
                 lPrinAmt = pDradjust.Fields("amount").Value
                 If pDradjust.Fields("type").Value = 15 Then
@@ -56,7 +57,8 @@ Partial Public Class EvneVex
                         End If
                     End If
                 End If
-                If Dradjust = "" Then
+                If MTN_Itots_Mno = "" Then
+                ElseIf Dradjust = "" Then
                     Dradjust = MTN_Itots_Mno
                 Else
                     Dradjust = Dradjust & " union all " & MTN_Itots_Mno
@@ -92,7 +94,11 @@ Partial Public Class EvneVex
                 balTravelDue = DateDiff("d", duedate, cdt2)
                 dInt_Amt = ((P_Amt * in_rate * (balTravelDue / 365)) / 100)
                 ' Principal before the last period's interest, used for the total below.
-                temp_pp_amt = P_Amt
+                If INTEREST_TYPE = 1 Then
+                    temp_pp_amt = P_Amt
+                Else
+                    temp_pp_amt = P_Amt - dInt_Amt_Add
+                End If
                 If INTEREST_TYPE = 1 Then
                     P_Amt = P_Amt
                 Else
