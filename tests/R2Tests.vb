@@ -144,6 +144,15 @@ Public Class R2Tests
         Next
     End Sub
 
+    ' The summary layout of the same bill: nothing is entered as paid on it, so the PAID totals read 0.00, not the balance.
+    <Test>
+    Public Sub InterestDueDateSummary()
+        For Each routine As String In {"NK_interest_DueDate_Main", "NK_interest_DueDate_Main_Original"}
+            Dim rows = Cells(RunEntryOn("r2", routine, Year(), Pick("SUMMARY")))
+            Assert.That(rows, Has.Some.Contains(Row("1000.00", "0.00", "600.00", "", "98.93", "698.93")), routine)
+        Next
+    End Sub
+
     ' ---- branches these entries rest on ----
 
     ' A cancelled period in an Args_ function ends the entry before the report is called.
