@@ -153,6 +153,16 @@ Public Class R2Tests
         Next
     End Sub
 
+    ' Compound interest: the 45.37 of the first 92 days joins the 600 left, which earns 57.61 to 31/03/25, 102.98 in all;
+    ' the bill's due is 702.98, its interest counted once.
+    <Test>
+    Public Sub InterestDueDateCompound()
+        For Each routine As String In {"NK_interest_DueDate_Main", "NK_interest_DueDate_Main_Original"}
+            Dim rows = Cells(RunEntryOn("r2", routine, Year(), Pick("SUMMARY", "COMPOUND INTEREST")))
+            Assert.That(rows, Has.Some.Contains(Row("1000.00", "0.00", "600.00", "", "102.98", "702.98")), routine)
+        Next
+    End Sub
+
     ' ---- branches these entries rest on ----
 
     ' A cancelled period in an Args_ function ends the entry before the report is called.
