@@ -23,6 +23,14 @@ Public Class R7Tests
         Assert.That(Messages, [Is].Empty)
     End Sub
 
+    ' A salesman named with an apostrophe (tests/data/extra/quote.sql, no bills) joins the list of every salesman:
+    ' the report stays whole.
+    <Test>
+    Public Sub SalesmanOutstandingsAnalysisApostrophe()
+        Dim rows = Cells(RunEntryOn("quote", "SK_SalesmanOutstandingsAnalysis_Main", Period(FY1, FY2), Tick()))
+        Assert.That(rows, Has.Some.StartsWith("GRAND TOTAL :").And.Contains("8040.00" & T & "1000.00" & T & "7040.00"))
+    End Sub
+
     ' Product rows with one quantity/amount pair per salesman.
     <Test>
     Public Sub SalesManProdCompReport()
