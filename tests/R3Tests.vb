@@ -273,6 +273,15 @@ Public Class R3Tests
         Assert.That(rows, Has.Some.EqualTo(Row("TOTAL : ", "2900.00")))
     End Sub
 
+    ' A period from January (tests/data/extra/febreceipt.sql) lies in the calendar year after the year's start: only
+    ' the receipt of 14/02/25 is in it, none of June 2024.
+    <Test>
+    Public Sub MultiYearCollectionHQtrFromJanuary()
+        Dim rows = Cells(RunEntryOn("febreceipt", "SK_MultipleYearCollectionHqr_090210_Main", Tick(), Period(#1/1/2025#, #3/31/2025#), Tick()))
+        Assert.That(Messages, [Is].Empty)
+        Assert.That(rows, Has.Some.EqualTo(Row("KOCHI", "300.00")).And.None.Contains("MADURAI"))
+    End Sub
+
     ' Branches: a labour ledger with no labour rows says so and shows nothing.
     <Test>
     Public Sub LabourLedgerNoLabour()
