@@ -282,6 +282,14 @@ Public Class R3Tests
         Assert.That(rows, Has.Some.EqualTo(Row("KOCHI", "300.00")).And.None.Contains("MADURAI"))
     End Sub
 
+    ' Monthly break-up from 15/04/24 to 10/02/25: February, ending before its 15th, keeps its column and receipt.
+    <Test>
+    Public Sub MultiYearCollectionHQtrMonthly()
+        Dim rows = Cells(RunEntryOn("febreceipt", "SK_MultipleYearCollectionHqr_090210_Main", Tick(), Period(#4/15/2024#, #2/10/2025#), Pick("MONTHLY BREAK UP")))
+        Assert.That(Messages, [Is].Empty)
+        Assert.That(rows, Has.Some.EqualTo(Row("CITY MEDICALS", "0.00", "0.00", "1000.00", "0.00", "0.00", "0.00", "0.00", "0.00", "0.00", "0.00", "300.00", "1300.00")))
+    End Sub
+
     ' Branches: a labour ledger with no labour rows says so and shows nothing.
     <Test>
     Public Sub LabourLedgerNoLabour()
