@@ -290,6 +290,14 @@ Public Class R3Tests
         Assert.That(rows, Has.Some.EqualTo(Row("CITY MEDICALS", "0.00", "0.00", "1000.00", "0.00", "0.00", "0.00", "0.00", "0.00", "0.00", "0.00", "300.00", "1300.00")))
     End Sub
 
+    ' Monthly break-up grouped by area: the last area (SOUTH, two parties) gets its AREA TOTAL row.
+    <Test>
+    Public Sub MultiYearCollectionAreaMonthly()
+        Dim rows = Cells(RunEntryOn("febreceipt", "SK_MultipleYearCollectionHqr_090210_Main", Tick(), Year(0), Pick("GROUP BY AREA", "MONTHLY BREAK UP"), Tick()))
+        Assert.That(Messages, [Is].Empty)
+        Assert.That(rows, Has.Some.EqualTo(Row("AREA TOTAL", "0.00", "0.00", "1400.00", "200.00", "0.00", "0.00", "0.00", "0.00", "0.00", "0.00", "0.00", "0.00", "1600.00")))
+    End Sub
+
     ' Branches: a labour ledger with no labour rows says so and shows nothing.
     <Test>
     Public Sub LabourLedgerNoLabour()
