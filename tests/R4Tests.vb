@@ -12,6 +12,14 @@ Public Class R4Tests
         Assert.That(rows, Has.Some.Matches("^TOTAL\t0\t0.00\t190\t5080.00\t120\t4360.00\t.*\t310\t9440.00$"))
     End Sub
 
+    ' By group, with the company ALPHA LABS and the group TABLETS ticked: only ALPHA LABS' tablets are listed.
+    <Test>
+    Public Sub MultipleYearSaleReportCompByGroup()
+        Dim rows = Cells(RunEntryOn("r4", "SK_MultipleYearSaleReportComp_090210_Main", Pick(), Year, Pick("ALPHA LABS", "GROUP BY GROUP"), Pick("TABLETS")))
+        Assert.That(rows, Has.Some.Matches("^PARACETAMOL 500 TAB\t0\t0.00\t90\t1800\t50\t1000\t.*\t140\t2800$"))
+        Assert.That(rows, Has.None.Contains("VITAMIN C TAB").And.None.Contains("AMOXYCILLIN 250 CAP"))
+    End Sub
+
     <Test>
     Public Sub MultipleYearSaleReportHqr()
         Dim rows = Cells(RunEntryOn("r4", "SK_MultipleYearSaleReportHqr_090210_Main", Pick(), Year, Pick()))
