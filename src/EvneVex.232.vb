@@ -203,6 +203,7 @@ Partial Public Class EvneVex
                 day2 = Format(cdt2, "dd")
                 yr2 = Format(M_ConCdt2(i), "yyyy")
                 H_Dt1 = DateSerial(yr1, mon1, day1)
+                If H_Dt1 < M_ConCdt1(i) Then H_Dt1 = DateAdd("yyyy", 1, H_Dt1)
                 p_Dt1 = Format(H_Dt1, "MM/dd/yyyy")
                 H_Dt2 = DateSerial(yr2, mon2, day2)
                 p_Dt2 = Format(H_Dt2, "MM/dd/yyyy")
