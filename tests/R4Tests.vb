@@ -20,6 +20,15 @@ Public Class R4Tests
         Assert.That(rows, Has.None.Contains("VITAMIN C TAB").And.None.Contains("AMOXYCILLIN 250 CAP"))
     End Sub
 
+    ' A period from January (tests/data/extra/febsale.sql) lies in the calendar year after the year's start: only the
+    ' sale of 12/02/25 is in it.
+    <TestCase("SK_MultipleYearSaleReportComp_090210_Main", "^ALPHA LABS\t10\t200$")>
+    <TestCase("SK_MultipleYearSaleReportHqr_090210_Main", "^KOCHI\t10\t200\t10\t200$")>
+    Public Sub MultipleYearSaleReportFromJanuary(ByVal routine As String, ByVal row As String)
+        Dim rows = Cells(RunEntryOn("febsale", routine, Pick(), Period(#1/1/2025#, #3/31/2025#), Pick("ONLY HEAD-QTR SUMMARY")))
+        Assert.That(rows, Has.Some.Matches(row))
+    End Sub
+
     <Test>
     Public Sub MultipleYearSaleReportHqr()
         Dim rows = Cells(RunEntryOn("r4", "SK_MultipleYearSaleReportHqr_090210_Main", Pick(), Year, Pick()))
