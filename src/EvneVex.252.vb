@@ -75,7 +75,7 @@ Partial Public Class EvneVex
         Dim tmps1, dbn, tmprec4 As Object
         Dim totgrosspurchase As Double
         tmps1 = 0
-        Dim cname1(15), dname1(15) As String
+        Dim cname1(SK_FrmCusparty.MSHFlexGrid1.rows - 1), dname1(SK_FrmCusparty.MSHFlexGrid1.rows - 1) As String
         tmprec4 = New ADODB.Recordset
         tmpsup = "select name from company"
         tmprec4.Open(tmpsup, TMPCon11, 3, 1)
@@ -91,7 +91,7 @@ Partial Public Class EvneVex
         PRECarr = Split(seleparty, ".")
 
         ' Slot 0 is always the current company, so it is listed and reported first. The arrays
-        ' hold indices 0 to 15.
+        ' hold one slot more than the rows after the header.
         dname1(tmps1) = tmprec4.Fields("name").Value
         cname1(tmps1) = PRECarr(0)
         tmps1 = tmps1 + 1
@@ -145,7 +145,7 @@ Partial Public Class EvneVex
             qry3 = "Select Distinct Party.pname As Company,party.pcode as Code From ((Sale INNER JOIN Saledetail On Sale.invno = Saledetail.Invno) INNER JOIN Product On Saledetail.Pno1 = Product.Pno1) INNER JOIN Party On Product.Company = Party.Pcode Where Sale.Invdate Between #" & ddt1 & "# And #" & ddt2 & "#"
             qry4 = "Select Distinct Party.pname As Company,party.pcode as Code From ((Transferout INNER JOIN Transferoutdetail On Transferout.invno = Transferoutdetail.Invno) INNER JOIN Product On Transferoutdetail.Pno1 = Product.Pno1) INNER JOIN Party On Product.Company = Party.Pcode Where Transferout.Invdate Between #" & ddt1 & "# And #" & ddt2 & "#" & " And Transferout.postinginreport = true"
             If TMPCon12.State = 1 Then TMPCon12.Close()
-            TMPCon12.Open(constring)
+            TMPCon12.Open(tmpa2)
             ' UNION drops repeated company and code pairs found across purchases, transfers in,
             ' sales and transfers out. Transfers count only when postinginreport is true.
             ds = qry1 & " Union " & qry2 & " Union " & qry3 & " Union " & qry4 & " Order By Company"
