@@ -129,7 +129,7 @@ Partial Public Class EvneVex
 					myform.MSHFlexGrid1.set_TextMatrix(drow, dcnt, in_rate & "%")
 					dcnt = dcnt + 1
 
-					If IsDBNull(duedate) Then
+					If duedate = CDate("12:00:00 AM") Then
 						pdays = 0
 					Else
 						' Days run from the previous date to this receipt's date. Interest is
@@ -193,7 +193,7 @@ Partial Public Class EvneVex
 			pinterest = tinterest
 		Else
 
-			If Not IsDBNull(duedate) Then
+			If duedate <> CDate("12:00:00 AM") Then
 				pdays = DateDiff("d", duedate, cdt2)
 			Else
 				pdays = 0
