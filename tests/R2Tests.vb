@@ -163,6 +163,15 @@ Public Class R2Tests
         Next
     End Sub
 
+    ' OB MEDICOS (tests/data/extra/interestopening.sql): its opening balance with a due date is listed, and its
+    ' bill paid in two parts counts 31 + 61 + 181 = 273 days past due.
+    <Test>
+    Public Sub InterestDueDateOpeningAndParts()
+        Dim rows = Cells(RunEntryOn("interestopening", "NK_interest_DueDate_Main_Original", Year(), Ok()))
+        Assert.That(rows, Has.Some.StartsWith(Row("O-DIST-OB1", "01/03/24", "01/04/24", "1000.00")))
+        Assert.That(rows, Has.Some.StartsWith(Row("", "", "Intrest Amt On 31/03/25", "", "500.00", "500.00", "", "", "273")))
+    End Sub
+
     ' ---- branches these entries rest on ----
 
     ' A cancelled period in an Args_ function ends the entry before the report is called.
