@@ -314,6 +314,21 @@ Public Class R3Tests
         Assert.That(rows, Has.Some.StartsWith(Row("3001", "08/05/2024")))
     End Sub
 
+    ' Only "With LC No" ticked: the packing slip that has an LC number.
+    <Test>
+    Public Sub LCNumberWithLC()
+        Dim rows = RunOn("r3", "MR_LCNum_Main", Pick("With LC No"))
+        Assert.That(rows, Has.Some.StartsWith(Row("3002", "07/06/2024", "VRL", "SUN AGENCIES", "WEST MASI STREET", "1860.00", "LR-77")))
+        Assert.That(rows, Has.None.StartsWith(Row("3001", "08/05/2024")))
+    End Sub
+
+    ' A packing slip whose LC number was never set (tests/data/extra/nulllrno.sql) counts as one without.
+    <Test>
+    Public Sub LCNumberNullLC()
+        Dim rows = RunOn("nulllrno", "MR_LCNum_Main", Tick())
+        Assert.That(rows, Has.Some.EqualTo(Row("3101", "10/05/2024", "ROAD", "LIFE CARE PHARMACY", "MARINE DRIVE", "1500.00")))
+    End Sub
+
     ' A period cancelled in an Args_ dialog runs nothing.
     <Test>
     Public Sub LoyaltyCancelled()
