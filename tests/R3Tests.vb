@@ -128,12 +128,21 @@ Public Class R3Tests
     End Sub
 
     ' Labour ledger: the unloading charges of each labourer on the purchases.
+    ' SNO is Val(sno) in a UNION with a text column; the stand-in gives it as the text 1.0.
     <Test>
     Public Sub LabourLedger()
         Dim rows = RunOn("r3", "MR_Labourledger_Main", Tick())
-        Assert.That(rows, Has.Some.EqualTo(Row("", "02/05/2024", "PUR", "MURUGAN", "PARACETAMOL 500 TAB", "P1A", "200", "0.5", "100")))
-        Assert.That(rows, Has.Some.EqualTo(Row("", "03/06/2024", "PUR", "RAJU", "COUGH SYRUP 100ML", "C3A", "150", "1", "150")))
+        Assert.That(rows, Has.Some.EqualTo(Row("1.0", "02/05/2024", "PUR", "MURUGAN", "PARACETAMOL 500 TAB", "P1A", "200", "0.5", "100")))
+        Assert.That(rows, Has.Some.EqualTo(Row("2.0", "03/06/2024", "PUR", "RAJU", "COUGH SYRUP 100ML", "C3A", "150", "1", "150")))
         Assert.That(rows, Has.Some.EqualTo(Row("", "", "", "Total:", "", "", "450.00", "", "300.00")))
+    End Sub
+
+    ' Labour ledger grouped by name: each labourer's heading, rows and total.
+    <Test>
+    Public Sub LabourLedgerByName()
+        Dim rows = RunOn("r3", "MR_Labourledger_Main", UseLevel())
+        Assert.That(rows, Has.Some.EqualTo(Row("", "", "", "MURUGAN", "", "", "", "")))
+        Assert.That(rows, Has.Some.EqualTo(Row("", "", "", "Total:", "", "300.00", "", "150.00")))
     End Sub
 
     ' LC number report (both versions): packing slips without an LC number by default.
