@@ -338,6 +338,15 @@ Public Class R3Tests
         Assert.That(rows, Has.Some.EqualTo(Row("3101", "10/05/2024", "ROAD", "LIFE CARE PHARMACY", "MARINE DRIVE", "1500.00")))
     End Sub
 
+    ' A lorry ledger period ending after the 12th: only the transfers inside it.
+    <Test>
+    Public Sub LorryLedgerShortPeriod()
+        Dim rows = Cells(RunEntryOn("r3", "MR_Lorryledger_Main", Period(#6/1/2024#, #6/15/2024#), Tick()))
+        Assert.That(Messages, [Is].Empty)
+        Assert.That(rows, Has.Some.EqualTo(Row("3002", "15/06/2024", "KL-07-1234", "ANIL", "2.00", "30", "60.00")))
+        Assert.That(rows, Has.None.StartsWith("3001").And.None.StartsWith("3003"))
+    End Sub
+
     ' A period cancelled in an Args_ dialog runs nothing.
     <Test>
     Public Sub LoyaltyCancelled()
