@@ -197,6 +197,13 @@ Public Class R7Tests
         Assert.That(rows, Has.Some.StartsWith("303" & T & "NEW HEALTH STORES" & T & "TABLETS" & T & "PARACETAMOL 500 TAB" & T & "40" & T & "100" & T & "60"))
     End Sub
 
+    ' The company total of scheme 7001: 140 sold against 200 in the scheme, 60 short.
+    <Test>
+    Public Sub SchemeCircularCompPartyTotal()
+        Dim rows = RunR7("MR_SchemeCircularCompParty_main", Period(FY1, FY2), Tick("ALPHA LABS"))
+        Assert.That(rows, Has.Some.StartsWith(T & "Comp Total:" & T & T & T & "140" & T & "200" & T & "60"))
+    End Sub
+
     ' Bills of the scheme product with the scheme defined (10+1) against the free quantity given.
     <Test>
     Public Sub SchemeDiff()
