@@ -78,7 +78,7 @@ Partial Public Class EvneVex
         ex = 0
         cnt = 0
         pcStockGroup = 0
-        While Not rs.EOF
+        While rs.State = 1 AndAlso Not rs.EOF
             n = 0
             myform.MSHFlexGrid1.set_TextMatrix(j, n, rs.Fields("transferno").Value)
             n = n + 1
