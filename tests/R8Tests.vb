@@ -24,6 +24,18 @@ Public Class R8Tests
         Assert.That(rows, Has.Some.StartsWith("Total: 4" & vbTab & "205" & vbTab & "7" & vbTab & "" & vbTab & "6180.00"))
     End Sub
 
+    ' Salesman-wise net sale in July (smprofitloss.sql): RAVI KUMAR's profit of 50 and loss of 40 give 10 on the
+    ' whole 450 sold; SUNIL DAS's free goods give no discount percentage.
+    <Test>
+    Public Sub SmHqtrPartyWiseProfitAnalysisLossAndFree()
+        Dim rows = Cells(RunEntryOn("smprofitloss", "AS_sm_hqtr_party_WiseProfitAnalysis_271111_Main", Period(#7/1/2024#, #7/31/2024#), Tick("SALESMAN", "SALE"), Tick("RAVI KUMAR", "SUNIL DAS")))
+        ' One total row a salesman: RAVI KUMAR's, then SUNIL DAS's.
+        Dim totals = rows.FindAll(Function(r) r.StartsWith("Total: 2" & vbTab)).Select(Function(r) Split(r, vbTab)).ToList()
+        Assert.That(totals, Has.Count.EqualTo(2))
+        Assert.That(totals(0)(14) & vbTab & totals(0)(15), [Is].EqualTo("10.00" & vbTab & "2.22"))
+        Assert.That(totals(1)(6) & vbTab & totals(1)(8), [Is].EqualTo(vbTab))
+    End Sub
+
     ' Multi-year state collection (the current year): KERALA's receipts month by month.
     <Test>
     Public Sub StateCollMonthlyMYear()
