@@ -213,6 +213,15 @@ Public Class R3Tests
         Assert.That(rows, Has.Some.StartsWith("SMan TOTAL: 50").And.Some.StartsWith("GRAND TOTAL: 2"))
     End Sub
 
+    ' Manual receipt issue, NOT RECEIVED: each salesman's book numbers with no receipt written on them.
+    <Test>
+    Public Sub ManualReceiptIssueNotReceived()
+        Dim rows = Cells(RunEntryOn("r3", "As_ManualReceiptIssueDetailReport_240511_Main", Period(#5/1/2024#, #5/12/2024#), Tick("NOT RECEIVED")))
+        Assert.That(rows, Has.Some.StartsWith("RAVI KUMAR").And.Some.StartsWith("MR3"))
+        Assert.That(rows, Has.Some.StartsWith("SMan TOTAL: 48").And.Some.StartsWith("SMan TOTAL: 49").And.Some.StartsWith("GRAND TOTAL: 2"))
+        Assert.That(Messages, [Is].Empty)
+    End Sub
+
     ' Master monthly party (2019 version): each customer's primary sale by month under its headquarters.
     <Test>
     Public Sub MasterMonthlyPartyG13022019()
