@@ -49,6 +49,14 @@ Public Class R1Tests
         Assert.That(rows, Has.Some.StartsWith(Row("", "", "Total : 1", "250")))
     End Sub
 
+    ' A June period lists no card: the one card was issued on 02/05/24.
+    <Test>
+    Public Sub CardListOtherPeriod()
+        Dim rows = Cells(RunEntryOn("r1", "MR_CardList_Main", Period(#6/1/2024#, #6/30/2024#)))
+        Assert.That(rows, Has.Some.Contains("CARD NAME"))
+        Assert.That(rows, Has.None.Contains("CITY MEDICALS"))
+    End Sub
+
     <Test>
     Public Sub CardTypeReport()
         Dim rows = Cells(RunEntryOn("r1", "MR_CardTypeReport_Main", Year()))
