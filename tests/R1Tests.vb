@@ -49,11 +49,27 @@ Public Class R1Tests
         Assert.That(rows, Has.Some.StartsWith(Row("", "", "Total : 1", "250")))
     End Sub
 
+    ' A June period lists no card: the one card was issued on 02/05/24.
+    <Test>
+    Public Sub CardListOtherPeriod()
+        Dim rows = Cells(RunEntryOn("r1", "MR_CardList_Main", Period(#6/1/2024#, #6/30/2024#)))
+        Assert.That(rows, Has.Some.Contains("CARD NAME"))
+        Assert.That(rows, Has.None.Contains("CITY MEDICALS"))
+    End Sub
+
     <Test>
     Public Sub CardTypeReport()
         Dim rows = Cells(RunEntryOn("r1", "MR_CardTypeReport_Main", Year()))
         Assert.That(rows, Has.Some.StartsWith(Row("1000", "02/05/24", "CITY MEDICALS", "15/01/80", "RAJAN", "M", "OWNER", "9400001000", "1000", "01/05/25", "GOLD-5001", "250")))
         Assert.That(rows, Has.Some.Contains(Row("Total : 1", "", "", "", "", "", "", "", "", "250", "", "", "40")))
+    End Sub
+
+    ' Cards issued before the period are left out, and a fee with paise is added in full.
+    <Test>
+    Public Sub CardTypeReportPeriod()
+        Dim rows = Cells(RunEntryOn("loyaltyperiod", "MR_CardTypeReport_Main", Year()))
+        Assert.That(rows, Has.None.Contains("OLD CARD HOLDER"))
+        Assert.That(rows, Has.Some.Contains(Row("Total : 1", "", "", "", "", "", "", "", "", "100.5", "", "", "10")))
     End Sub
 
     <Test>
@@ -206,6 +222,13 @@ Public Class R1Tests
         Dim rows = Cells(RunEntry("SK_DailySalesManReport", Year(), Tick("SUNIL DAS")))
         Assert.That(rows, Has.None.Contains("RAVI KUMAR"))
         Assert.That(rows, Has.Some.StartsWith(Row("TOTAL : ", "3260.00", "15", "25", "40", "25")))
+    End Sub
+
+    ' After a gap, a salesman's next bills in a row are shown as one range (billgap.sql).
+    <Test>
+    Public Sub DailySalesManBillRange()
+        Dim rows = Cells(RunEntryOn("billgap", "SK_DailySalesManReport", Year(), Tick("RAVI KUMAR")))
+        Assert.That(rows, Has.Some.EqualTo(Row("15/07/24", "600.00", "0", "0", "30", "0", "3", "5001,5003 To 5004")))
     End Sub
 
     ' Cancelling the period or the selection asked before an entry ends it before the report starts.

@@ -144,6 +144,34 @@ Public Class R2Tests
         Next
     End Sub
 
+    ' The summary layout of the same bill: nothing is entered as paid on it, so the PAID totals read 0.00, not the balance.
+    <Test>
+    Public Sub InterestDueDateSummary()
+        For Each routine As String In {"NK_interest_DueDate_Main", "NK_interest_DueDate_Main_Original"}
+            Dim rows = Cells(RunEntryOn("r2", routine, Year(), Pick("SUMMARY")))
+            Assert.That(rows, Has.Some.Contains(Row("1000.00", "0.00", "600.00", "", "98.93", "698.93")), routine)
+        Next
+    End Sub
+
+    ' Compound interest: the 45.37 of the first 92 days joins the 600 left, which earns 57.61 to 31/03/25, 102.98 in all;
+    ' the bill's due is 702.98, its interest counted once.
+    <Test>
+    Public Sub InterestDueDateCompound()
+        For Each routine As String In {"NK_interest_DueDate_Main", "NK_interest_DueDate_Main_Original"}
+            Dim rows = Cells(RunEntryOn("r2", routine, Year(), Pick("SUMMARY", "COMPOUND INTEREST")))
+            Assert.That(rows, Has.Some.Contains(Row("1000.00", "0.00", "600.00", "", "102.98", "702.98")), routine)
+        Next
+    End Sub
+
+    ' OB MEDICOS (tests/data/extra/interestopening.sql): its opening balance with a due date is listed, and its
+    ' bill paid in two parts counts 31 + 61 + 181 = 273 days past due.
+    <Test>
+    Public Sub InterestDueDateOpeningAndParts()
+        Dim rows = Cells(RunEntryOn("interestopening", "NK_interest_DueDate_Main_Original", Year(), Ok()))
+        Assert.That(rows, Has.Some.StartsWith(Row("O-DIST-OB1", "01/03/24", "01/04/24", "1000.00")))
+        Assert.That(rows, Has.Some.StartsWith(Row("", "", "Intrest Amt On 31/03/25", "", "500.00", "500.00", "", "", "273")))
+    End Sub
+
     ' ---- branches these entries rest on ----
 
     ' A cancelled period in an Args_ function ends the entry before the report is called.

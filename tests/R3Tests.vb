@@ -128,12 +128,21 @@ Public Class R3Tests
     End Sub
 
     ' Labour ledger: the unloading charges of each labourer on the purchases.
+    ' SNO is Val(sno) in a UNION with a text column; the stand-in gives it as the text 1.0.
     <Test>
     Public Sub LabourLedger()
         Dim rows = RunOn("r3", "MR_Labourledger_Main", Tick())
-        Assert.That(rows, Has.Some.EqualTo(Row("", "02/05/2024", "PUR", "MURUGAN", "PARACETAMOL 500 TAB", "P1A", "200", "0.5", "100")))
-        Assert.That(rows, Has.Some.EqualTo(Row("", "03/06/2024", "PUR", "RAJU", "COUGH SYRUP 100ML", "C3A", "150", "1", "150")))
+        Assert.That(rows, Has.Some.EqualTo(Row("1.0", "02/05/2024", "PUR", "MURUGAN", "PARACETAMOL 500 TAB", "P1A", "200", "0.5", "100")))
+        Assert.That(rows, Has.Some.EqualTo(Row("2.0", "03/06/2024", "PUR", "RAJU", "COUGH SYRUP 100ML", "C3A", "150", "1", "150")))
         Assert.That(rows, Has.Some.EqualTo(Row("", "", "", "Total:", "", "", "450.00", "", "300.00")))
+    End Sub
+
+    ' Labour ledger grouped by name: each labourer's heading, rows and total.
+    <Test>
+    Public Sub LabourLedgerByName()
+        Dim rows = RunOn("r3", "MR_Labourledger_Main", UseLevel())
+        Assert.That(rows, Has.Some.EqualTo(Row("", "", "", "MURUGAN", "", "", "", "")))
+        Assert.That(rows, Has.Some.EqualTo(Row("", "", "", "Total:", "", "300.00", "", "150.00")))
     End Sub
 
     ' LC number report (both versions): packing slips without an LC number by default.
@@ -202,6 +211,15 @@ Public Class R3Tests
         Dim rows = Cells(RunEntryOn("r3", "As_ManualReceiptIssueDetailReport_240511_Main", Period(#5/1/2024#, #5/12/2024#), Tick("ALL")))
         Assert.That(rows, Has.Some.StartsWith("RAVI KUMAR").And.Some.StartsWith(Row("MR50", "", "", "0.00")))
         Assert.That(rows, Has.Some.StartsWith("SMan TOTAL: 50").And.Some.StartsWith("GRAND TOTAL: 2"))
+    End Sub
+
+    ' Manual receipt issue, NOT RECEIVED: each salesman's book numbers with no receipt written on them.
+    <Test>
+    Public Sub ManualReceiptIssueNotReceived()
+        Dim rows = Cells(RunEntryOn("r3", "As_ManualReceiptIssueDetailReport_240511_Main", Period(#5/1/2024#, #5/12/2024#), Tick("NOT RECEIVED")))
+        Assert.That(rows, Has.Some.StartsWith("RAVI KUMAR").And.Some.StartsWith("MR3"))
+        Assert.That(rows, Has.Some.StartsWith("SMan TOTAL: 48").And.Some.StartsWith("SMan TOTAL: 49").And.Some.StartsWith("GRAND TOTAL: 2"))
+        Assert.That(Messages, [Is].Empty)
     End Sub
 
     ' Master monthly party (2019 version): each customer's primary sale by month under its headquarters.
@@ -273,6 +291,31 @@ Public Class R3Tests
         Assert.That(rows, Has.Some.EqualTo(Row("TOTAL : ", "2900.00")))
     End Sub
 
+    ' A period from January (tests/data/extra/febreceipt.sql) lies in the calendar year after the year's start: only
+    ' the receipt of 14/02/25 is in it, none of June 2024.
+    <Test>
+    Public Sub MultiYearCollectionHQtrFromJanuary()
+        Dim rows = Cells(RunEntryOn("febreceipt", "SK_MultipleYearCollectionHqr_090210_Main", Tick(), Period(#1/1/2025#, #3/31/2025#), Tick()))
+        Assert.That(Messages, [Is].Empty)
+        Assert.That(rows, Has.Some.EqualTo(Row("KOCHI", "300.00")).And.None.Contains("MADURAI"))
+    End Sub
+
+    ' Monthly break-up from 15/04/24 to 10/02/25: February, ending before its 15th, keeps its column and receipt.
+    <Test>
+    Public Sub MultiYearCollectionHQtrMonthly()
+        Dim rows = Cells(RunEntryOn("febreceipt", "SK_MultipleYearCollectionHqr_090210_Main", Tick(), Period(#4/15/2024#, #2/10/2025#), Pick("MONTHLY BREAK UP")))
+        Assert.That(Messages, [Is].Empty)
+        Assert.That(rows, Has.Some.EqualTo(Row("CITY MEDICALS", "0.00", "0.00", "1000.00", "0.00", "0.00", "0.00", "0.00", "0.00", "0.00", "0.00", "300.00", "1300.00")))
+    End Sub
+
+    ' Monthly break-up grouped by area: the last area (SOUTH, two parties) gets its AREA TOTAL row.
+    <Test>
+    Public Sub MultiYearCollectionAreaMonthly()
+        Dim rows = Cells(RunEntryOn("febreceipt", "SK_MultipleYearCollectionHqr_090210_Main", Tick(), Year(0), Pick("GROUP BY AREA", "MONTHLY BREAK UP"), Tick()))
+        Assert.That(Messages, [Is].Empty)
+        Assert.That(rows, Has.Some.EqualTo(Row("AREA TOTAL", "0.00", "0.00", "1400.00", "200.00", "0.00", "0.00", "0.00", "0.00", "0.00", "0.00", "0.00", "0.00", "1600.00")))
+    End Sub
+
     ' Branches: a labour ledger with no labour rows says so and shows nothing.
     <Test>
     Public Sub LabourLedgerNoLabour()
@@ -287,6 +330,30 @@ Public Class R3Tests
         Dim rows = RunOn("r3", "MR_LCNum_Main_G140318", Tick("With LC No"))
         Assert.That(rows, Has.Some.StartsWith(Row("3002", "07/06/2024", "VRL", "SUN AGENCIES", "WEST MASI STREET", "1860.00", "LR-77")))
         Assert.That(rows, Has.Some.StartsWith(Row("3001", "08/05/2024")))
+    End Sub
+
+    ' Only "With LC No" ticked: the packing slip that has an LC number.
+    <Test>
+    Public Sub LCNumberWithLC()
+        Dim rows = RunOn("r3", "MR_LCNum_Main", Pick("With LC No"))
+        Assert.That(rows, Has.Some.StartsWith(Row("3002", "07/06/2024", "VRL", "SUN AGENCIES", "WEST MASI STREET", "1860.00", "LR-77")))
+        Assert.That(rows, Has.None.StartsWith(Row("3001", "08/05/2024")))
+    End Sub
+
+    ' A packing slip whose LC number was never set (tests/data/extra/nulllrno.sql) counts as one without.
+    <Test>
+    Public Sub LCNumberNullLC()
+        Dim rows = RunOn("nulllrno", "MR_LCNum_Main", Tick())
+        Assert.That(rows, Has.Some.EqualTo(Row("3101", "10/05/2024", "ROAD", "LIFE CARE PHARMACY", "MARINE DRIVE", "1500.00")))
+    End Sub
+
+    ' A lorry ledger period ending after the 12th: only the transfers inside it.
+    <Test>
+    Public Sub LorryLedgerShortPeriod()
+        Dim rows = Cells(RunEntryOn("r3", "MR_Lorryledger_Main", Period(#6/1/2024#, #6/15/2024#), Tick()))
+        Assert.That(Messages, [Is].Empty)
+        Assert.That(rows, Has.Some.EqualTo(Row("3002", "15/06/2024", "KL-07-1234", "ANIL", "2.00", "30", "60.00")))
+        Assert.That(rows, Has.None.StartsWith("3001").And.None.StartsWith("3003"))
     End Sub
 
     ' A period cancelled in an Args_ dialog runs nothing.

@@ -12,6 +12,23 @@ Public Class R4Tests
         Assert.That(rows, Has.Some.Matches("^TOTAL\t0\t0.00\t190\t5080.00\t120\t4360.00\t.*\t310\t9440.00$"))
     End Sub
 
+    ' By group, with the company ALPHA LABS and the group TABLETS ticked: only ALPHA LABS' tablets are listed.
+    <Test>
+    Public Sub MultipleYearSaleReportCompByGroup()
+        Dim rows = Cells(RunEntryOn("r4", "SK_MultipleYearSaleReportComp_090210_Main", Pick(), Year, Pick("ALPHA LABS", "GROUP BY GROUP"), Pick("TABLETS")))
+        Assert.That(rows, Has.Some.Matches("^PARACETAMOL 500 TAB\t0\t0.00\t90\t1800\t50\t1000\t.*\t140\t2800$"))
+        Assert.That(rows, Has.None.Contains("VITAMIN C TAB").And.None.Contains("AMOXYCILLIN 250 CAP"))
+    End Sub
+
+    ' A period from January (tests/data/extra/febsale.sql) lies in the calendar year after the year's start: only the
+    ' sale of 12/02/25 is in it.
+    <TestCase("SK_MultipleYearSaleReportComp_090210_Main", "^ALPHA LABS\t10\t200$")>
+    <TestCase("SK_MultipleYearSaleReportHqr_090210_Main", "^KOCHI\t10\t200\t10\t200$")>
+    Public Sub MultipleYearSaleReportFromJanuary(ByVal routine As String, ByVal row As String)
+        Dim rows = Cells(RunEntryOn("febsale", routine, Pick(), Period(#1/1/2025#, #3/31/2025#), Pick("ONLY HEAD-QTR SUMMARY")))
+        Assert.That(rows, Has.Some.Matches(row))
+    End Sub
+
     <Test>
     Public Sub MultipleYearSaleReportHqr()
         Dim rows = Cells(RunEntryOn("r4", "SK_MultipleYearSaleReportHqr_090210_Main", Pick(), Year, Pick()))
@@ -133,9 +150,11 @@ Public Class R4Tests
     ' The salesman in service (r4.sql) in April 2025: his load less his sale, product by product.
     <Test>
     Public Sub ProductChallan()
-        Dim rows = Cells(RunEntryOn("r4", "ProductChallan_MAIN", Period(#4/1/2025#, #4/30/2025#), Pick("ANIL MENON")))
-        Assert.That(rows, Has.Some.EqualTo("PARACETAMOL 500 TAB" & vbTab & "18" & vbTab & vbTab & vbTab))
-        Assert.That(rows, Has.Some.EqualTo("COUGH SYRUP 100ML" & vbTab & "10" & vbTab & vbTab & vbTab))
+        Dim report = RunEntryOn("r4", "ProductChallan_MAIN", Period(#4/1/2025#, #4/30/2025#), Pick("ANIL MENON"))
+        Dim rows = Cells(report)
+        Assert.That(report.Label3.Text, Does.StartWith("SalesMan Wise Challan ANIL MENON As On  30/04/25"))
+        Assert.That(rows, Has.Some.EqualTo("PARACETAMOL 500 TAB" & vbTab & vbTab & "60" & vbTab & "42" & vbTab & "18"))
+        Assert.That(rows, Has.Some.EqualTo("COUGH SYRUP 100ML" & vbTab & vbTab & "10" & vbTab & "0" & vbTab & "10"))
     End Sub
 
     ' Road challan of the same salesman: issued 60, sold 42 (boxes-units), sale amount 840.
@@ -163,6 +182,26 @@ Public Class R4Tests
         Assert.That(rows, Has.Some.EqualTo("VITAMIN C TAB" & vbTab & "P004" & vbTab & "V4A" & vbTab & "3" & vbTab & "0" & vbTab & "54.00"))
         Assert.That(rows, Has.Some.EqualTo("COUGH SYRUP 100ML" & vbTab & "P003" & vbTab & "C3A" & vbTab & "5" & vbTab & "0" & vbTab & "140.00"))
         Assert.That(rows, Has.Some.EqualTo(total & vbTab & vbTab & vbTab & "8" & vbTab & "0" & vbTab & "194.00"))
+    End Sub
+
+    ' Two equal purchase return lines of one bill (purretdup.sql) are both counted, in every layout; grouped by
+    ' invoice, both lines are listed and their status subtotal carries their tax.
+    <TestCase("AS_ProductWiseDebitNoteRegister_090311_MAIN", "COMPANY WISE", "")>
+    <TestCase("AS_ProductWiseDebitNoteRegister_090311_MAIN", "SUPPLIER WISE", "")>
+    <TestCase("AS_ProductWiseDebitNoteRegister_090311_MAIN_G140318", "COMPANY WISE", "")>
+    <TestCase("AS_ProductWiseDebitNoteRegister_090311_MAIN_G140318", "SUPPLIER WISE", "")>
+    <TestCase("AS_ProductWiseDebitNoteRegister_090311_MAIN", "COMPANY WISE", "GROUP BY INVOICE")>
+    <TestCase("AS_ProductWiseDebitNoteRegister_090311_MAIN", "SUPPLIER WISE", "GROUP BY INVOICE")>
+    <TestCase("AS_ProductWiseDebitNoteRegister_090311_MAIN_G140318", "COMPANY WISE", "GROUP BY INVOICE")>
+    <TestCase("AS_ProductWiseDebitNoteRegister_090311_MAIN_G140318", "SUPPLIER WISE", "GROUP BY INVOICE")>
+    Public Sub DebitNoteRegisterEqualReturnLines(ByVal routine As String, ByVal layout As String, ByVal grouping As String)
+        Dim rows = Cells(RunEntryOn("purretdup", routine, Period(#4/1/2025#, #4/30/2025#), Pick(layout, "INCLUDE PURCHASE RETURN"), If(grouping = "", Pick(), Pick(grouping))))
+        If grouping = "" Then
+            Assert.That(rows, Has.Some.EqualTo("COUGH SYRUP 100ML" & vbTab & "P003" & vbTab & "C3A" & vbTab & "4" & vbTab & "0" & vbTab & "112.00"))
+        Else
+            Assert.That(rows.Where(Function(r) r.StartsWith("COUGH SYRUP 100ML" & vbTab)).Count(), [Is].EqualTo(2))
+            Assert.That(rows, Has.Some.Matches("^TOTAL PURCHASE RETURN : 2\t+4\t\t112\.00\t\t\t\t10\.00\t"))
+        End If
     End Sub
 
     ' Production 4001 under plan PLAN-4001 (r4.sql, April 2025); the two versions of each report take the same path.

@@ -23,6 +23,14 @@ Public Class R7Tests
         Assert.That(Messages, [Is].Empty)
     End Sub
 
+    ' A salesman named with an apostrophe (tests/data/extra/quote.sql, no bills) joins the list of every salesman:
+    ' the report stays whole.
+    <Test>
+    Public Sub SalesmanOutstandingsAnalysisApostrophe()
+        Dim rows = Cells(RunEntryOn("quote", "SK_SalesmanOutstandingsAnalysis_Main", Period(FY1, FY2), Tick()))
+        Assert.That(rows, Has.Some.StartsWith("GRAND TOTAL :").And.Contains("8040.00" & T & "1000.00" & T & "7040.00"))
+    End Sub
+
     ' Product rows with one quantity/amount pair per salesman.
     <Test>
     Public Sub SalesManProdCompReport()
@@ -187,6 +195,13 @@ Public Class R7Tests
         Dim rows = RunR7("MR_SchemeCircularCompParty_main", Period(FY1, FY2), Tick("ALPHA LABS"))
         Assert.That(rows, Has.Some.StartsWith("301" & T & "CITY MEDICALS" & T & "TABLETS" & T & "PARACETAMOL 500 TAB" & T & "100" & T & "100" & T & "0" & T & "PARACETAMOL 500 TAB" & T & "10"))
         Assert.That(rows, Has.Some.StartsWith("303" & T & "NEW HEALTH STORES" & T & "TABLETS" & T & "PARACETAMOL 500 TAB" & T & "40" & T & "100" & T & "60"))
+    End Sub
+
+    ' The company total of scheme 7001: 140 sold against 200 in the scheme, 60 short.
+    <Test>
+    Public Sub SchemeCircularCompPartyTotal()
+        Dim rows = RunR7("MR_SchemeCircularCompParty_main", Period(FY1, FY2), Tick("ALPHA LABS"))
+        Assert.That(rows, Has.Some.StartsWith(T & "Comp Total:" & T & T & T & "140" & T & "200" & T & "60"))
     End Sub
 
     ' Bills of the scheme product with the scheme defined (10+1) against the free quantity given.
