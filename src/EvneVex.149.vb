@@ -96,13 +96,13 @@ Partial Public Class EvneVex
             Sk_LoadCusparty(STR211, 0, STR7, STR8, strgrpr, 1, conn, 0, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, STR, "", "", False)
 
             If SK_FrmCusparty.cbCheckReject.Checked = True Then
-                CloseCommissionReportConnections(conn, conn_arr)
+                SK_CloseMultiYearConns(conn, conn_arr)
                 Exit Function
             End If
 
             ' Rows = 1 means the grid holds only its header row, so there is nothing to choose.
             If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
-                CloseCommissionReportConnections(conn, conn_arr)
+                SK_CloseMultiYearConns(conn, conn_arr)
                 Exit Function
             End If
 
@@ -205,10 +205,10 @@ Partial Public Class EvneVex
             rsta.Close()
             ' A return of 5 from the date dialog ends the run before any temp table is cleared or
             ' filled.
-            If Sk_CallDateDialog(constring, 1) = 5 Then CloseCommissionReportConnections(conn, conn_arr) : Exit Function
+            If Sk_CallDateDialog(constring, 1) = 5 Then SK_CloseMultiYearConns(conn, conn_arr) : Exit Function
         Else
             If IsDate(cdt1) = False Or cdt1 = #12:00:00 AM# Or IsDate(cdt2) = False Or cdt2 = #12:00:00 AM# Then
-                If Sk_CallDateDialog(constring, 1) = 5 Then CloseCommissionReportConnections(conn, conn_arr) : Exit Function
+                If Sk_CallDateDialog(constring, 1) = 5 Then SK_CloseMultiYearConns(conn, conn_arr) : Exit Function
             End If
         End If
         ' The period is written as MM/dd/yyyy because these strings go inside #...# date literals
@@ -249,7 +249,7 @@ Partial Public Class EvneVex
         ' give fixed option lists instead of queries.
         Sk_LoadCusparty(STR122, 1, STR121, STR4, cmbx, 1, conn, 0, "COMM % ON SALE TOTAL", "", STR123, 1, STR5, STR10, cmbx1, 2, conn, STR124, 1, STR13, STR12, STR6, 2, conn, STR23, 1, STR25, STR26, cmbx2, 2, conn, "", 0, 0, 0, 0, 0, 0, 0, False, STR, "", "", False)
         ' Cancelling this picker ends the run before the Ref By set-up can change any data.
-        If SK_FrmCusparty.cbCheckReject.Checked = True Then CloseCommissionReportConnections(conn, conn_arr) : Exit Function
+        If SK_FrmCusparty.cbCheckReject.Checked = True Then SK_CloseMultiYearConns(conn, conn_arr) : Exit Function
 
         ' Ticking both invoice types, or neither, gives 3 (sale plus transfer). Ticking only row 1
         ' gives 1 (sale) and ticking only row 2 gives 2 (transfer). Every later query branches on
@@ -670,7 +670,7 @@ Partial Public Class EvneVex
 
             RecCount1 = 0
             If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
-                CloseCommissionReportConnections(conn, conn_arr)
+                SK_CloseMultiYearConns(conn, conn_arr)
                 Exit Function
             End If
 
@@ -712,7 +712,7 @@ Partial Public Class EvneVex
 
             RecCount1 = 0
             If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then
-                CloseCommissionReportConnections(conn, conn_arr)
+                SK_CloseMultiYearConns(conn, conn_arr)
                 Exit Function
             End If
             For T = 1 To (SK_FrmCusparty.MSHFlexGrid2.Rows - 1)
@@ -741,7 +741,7 @@ Partial Public Class EvneVex
 
             RecCount1 = 0
             If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
-                CloseCommissionReportConnections(conn, conn_arr)
+                SK_CloseMultiYearConns(conn, conn_arr)
                 Exit Function
             End If
             For T = 1 To (SK_FrmCusparty.MSHFlexGrid1.Rows - 1)
@@ -779,7 +779,7 @@ Partial Public Class EvneVex
 
             RecCount1 = 0
             If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then
-                CloseCommissionReportConnections(conn, conn_arr)
+                SK_CloseMultiYearConns(conn, conn_arr)
                 Exit Function
             End If
             For T = 1 To (SK_FrmCusparty.MSHFlexGrid2.Rows - 1)
@@ -816,7 +816,7 @@ Partial Public Class EvneVex
 
             RecCount1 = 0
             If SK_FrmCusparty.MSHFlexGrid3.Rows = 1 Then
-                CloseCommissionReportConnections(conn, conn_arr)
+                SK_CloseMultiYearConns(conn, conn_arr)
                 Exit Function
             End If
             For T = 1 To (SK_FrmCusparty.MSHFlexGrid3.Rows - 1)
@@ -843,7 +843,7 @@ Partial Public Class EvneVex
         End If
 
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
-            CloseCommissionReportConnections(conn, conn_arr)
+            SK_CloseMultiYearConns(conn, conn_arr)
             Exit Function
         End If
 
@@ -851,12 +851,12 @@ Partial Public Class EvneVex
         ' needed for the chosen mode is empty.
         If StrColstrp = "PARTY COMMISSION" Then
             If STR1 = "" Then
-                CloseCommissionReportConnections(conn, conn_arr)
+                SK_CloseMultiYearConns(conn, conn_arr)
                 Exit Function
             End If
         Else
             If STR2 = "" Then
-                CloseCommissionReportConnections(conn, conn_arr)
+                SK_CloseMultiYearConns(conn, conn_arr)
                 Exit Function
             End If
         End If
@@ -1199,12 +1199,12 @@ Partial Public Class EvneVex
         ' STR holds the bill query built above. In the multi-database path it reads tempptr
         ' through conn.
         Sk_LoadCusparty(STR, 0, "SELECT BILL NO", "3000", "1", 1, conn, 0, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, STR0, "", "", False)
-        If SK_FrmCusparty.cbCheckReject.Checked = True Then CloseCommissionReportConnections(conn, conn_arr) : Exit Function
+        If SK_FrmCusparty.cbCheckReject.Checked = True Then SK_CloseMultiYearConns(conn, conn_arr) : Exit Function
 
         RecCount1 = 0
         ' Only a header row means no bills matched, and the run ends without output.
         If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
-            CloseCommissionReportConnections(conn, conn_arr)
+            SK_CloseMultiYearConns(conn, conn_arr)
             Exit Function
         End If
         For T = 1 To (SK_FrmCusparty.MSHFlexGrid1.Rows - 1)
@@ -1296,14 +1296,5 @@ Partial Public Class EvneVex
         Return retval11
 
     End Function
-
-    Private Sub CloseCommissionReportConnections(ByVal conn As ADODB.Connection, ByVal conn_arr() As ADODB.Connection)
-        If conn IsNot Nothing AndAlso conn.State = 1 Then conn.Close()
-        If conn_arr IsNot Nothing Then
-            For Each c As ADODB.Connection In conn_arr
-                If c IsNot Nothing AndAlso c.State = 1 Then c.Close()
-            Next
-        End If
-    End Sub
 
 End Class

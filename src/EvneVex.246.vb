@@ -48,12 +48,12 @@ Partial Public Class EvneVex
         Sk_LoadCusparty(cquery, 0, cfield, cwidth, cformat, 1, mycon, 0, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, creportname, "", "", False)
         Dim cname As Object
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
-            SK_MultiYearSaleStateMonthly_CloseCons(mycon, myconnectorary)
+            SK_CloseMultiYearConns(mycon, myconnectorary)
             Exit Function
         End If
         ' A single row is only the header, so no organisation year was offered.
         If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
-            SK_MultiYearSaleStateMonthly_CloseCons(mycon, myconnectorary)
+            SK_CloseMultiYearConns(mycon, myconnectorary)
             Exit Function
         End If
         If SK_FrmCusparty.MSHFlexGrid1.Rows > 1 Then
@@ -136,13 +136,13 @@ Partial Public Class EvneVex
 
             ' A dialog result of 5 ends the routine.
             If Sk_CallDateDialog(constring, 0) = 5 Then
-                SK_MultiYearSaleStateMonthly_CloseCons(mycon, myconnectorary)
+                SK_CloseMultiYearConns(mycon, myconnectorary)
                 Exit Function
             End If
         Else
             If IsDate(cdt1) = False Or cdt1 = "12:00:00 AM" Or IsDate(cdt2) = False Or cdt2 = "12:00:00 AM" Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then
-                    SK_MultiYearSaleStateMonthly_CloseCons(mycon, myconnectorary)
+                    SK_CloseMultiYearConns(mycon, myconnectorary)
                     Exit Function
                 End If
             End If
@@ -177,11 +177,11 @@ Partial Public Class EvneVex
         Dim cstate As String
         Dim myitemcount2 As Integer
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
-            SK_MultiYearSaleStateMonthly_CloseCons(mycon, myconnectorary)
+            SK_CloseMultiYearConns(mycon, myconnectorary)
             Exit Function
         End If
         If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
-            SK_MultiYearSaleStateMonthly_CloseCons(mycon, myconnectorary)
+            SK_CloseMultiYearConns(mycon, myconnectorary)
             Exit Function
         End If
         Dim cbyarea As Integer
@@ -218,11 +218,11 @@ Partial Public Class EvneVex
 
             Sk_LoadCusparty(cqn, 0, cfield1, cwidth1, cformat1, 1, mycon, 0, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, creportname, "", "", False)
             If SK_FrmCusparty.cbCheckReject.Checked = True Then
-                SK_MultiYearSaleStateMonthly_CloseCons(mycon, myconnectorary)
+                SK_CloseMultiYearConns(mycon, myconnectorary)
                 Exit Function
             End If
             If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
-                SK_MultiYearSaleStateMonthly_CloseCons(mycon, myconnectorary)
+                SK_CloseMultiYearConns(mycon, myconnectorary)
                 Exit Function
             End If
 
@@ -311,14 +311,5 @@ Partial Public Class EvneVex
 
 
     End Function
-
-    Private Sub SK_MultiYearSaleStateMonthly_CloseCons(ByVal mycon As Connection, ByVal myconnectorary() As Connection)
-        If Not myconnectorary Is Nothing Then
-            For Each c As Connection In myconnectorary
-                If Not c Is Nothing AndAlso c.State = 1 Then c.Close()
-            Next
-        End If
-        If Not mycon Is Nothing AndAlso mycon.State = 1 Then mycon.Close()
-    End Sub
 
 End Class
