@@ -262,19 +262,9 @@ Partial Public Class EvneVex
             OpAmt = 0
             OpQty = 0
             pno1 = rstt5.Fields("pno1").Value
-            RstCrB.Filter = "pno1 = " & LTrim(Str(pno1))
-            RstRepB.Filter = "pno1 = " & LTrim(Str(pno1))
-            RstSrB.Filter = "pno1 = " & LTrim(Str(pno1))
-            RstPackB.Filter = "pno1 = " & LTrim(Str(pno1))
-            RstToutB.Filter = "pno1 = " & LTrim(Str(pno1))
-            RstCrE.Filter = "pno1 = " & LTrim(Str(pno1))
-            RstRepE.Filter = "pno1 = " & LTrim(Str(pno1))
-            RstSrE.Filter = "pno1 = " & LTrim(Str(pno1))
-            RstPackE.Filter = "pno1 = " & LTrim(Str(pno1))
-            RstToutE.Filter = "pno1 = " & LTrim(Str(pno1))
-            RstBrk.Filter = "pno1 = " & LTrim(Str(pno1))
-            RstDebit.Filter = "pno1 = " & LTrim(Str(pno1))
-            RstDebit1.Filter = "pno1 = " & LTrim(Str(pno1))
+            For Each RstF As ADODB.Recordset In {RstCrB, RstRepB, RstSrB, RstPackB, RstToutB, RstCrE, RstRepE, RstSrE, RstPackE, RstToutE, RstBrk, RstDebit, RstDebit1}
+                RstF.Filter = "pno1 = " & LTrim(Str(pno1))
+            Next
             myform.MSHFlexGrid1.set_TextMatrix(i, 0, Str(rstt5.Fields("pno1").Value))
             myform.MSHFlexGrid1.set_TextMatrix(i, 1, rstt5.Fields("pname").Value)
             myform.MSHFlexGrid1.set_TextMatrix(i, 2, LTrim(RTrim(Str(rstt5.Fields("pack1").Value))) & " X " & LTrim(RTrim(Str(rstt5.Fields("pack2").Value))))
