@@ -562,19 +562,13 @@ Partial Public Class EvneVex
             ' parties, and the third lists commission groups. Text1 now holds the TDS percentage.
             Sk_LoadCusparty(SalesQuery, 0, q106, "3000,1000", "1,1", 1, conn, 0, "TDS DEDUCTION %", "", PartyQuery, 0, q107, "3000,1000", "1,1", 1, conn, Query4, 0, q109, q209, q308, 1, conn, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, SK_PassLine, "", "", False)
             If SK_FrmCusparty.cbCheckReject.Checked = True Then
-                conn.Close()
-                For i = LBound(ConStrMul) To UBound(ConStrMul)
-                    ConStrMul(i).Close()
-                Next
+                SK_CloseMultiYearConns(conn, ConStrMul)
                 Exit Function
             End If
 
             RowSelCount = 0
             If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
-                conn.Close()
-                For i = LBound(ConStrMul) To UBound(ConStrMul)
-                    ConStrMul(i).Close()
-                Next
+                SK_CloseMultiYearConns(conn, ConStrMul)
                 Exit Function
             End If
             ' Ticked rows are collected. If none is ticked, every row is taken, so an empty choice
