@@ -140,7 +140,6 @@ Partial Public Class EvneVex
 
 
         If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
-            cn.Close()
             Exit Function
         End If
 

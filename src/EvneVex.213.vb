@@ -238,7 +238,6 @@ Partial Public Class EvneVex
             End If
             abcd = 0
             If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
-                cn.Close()
                 Exit Function
             End If
             ' Head11 is a comma list of column 3 from the ticked tax plans. With none ticked,

@@ -57,7 +57,6 @@ Partial Public Class EvneVex
         If SK_FrmCusparty.cbCheckReject.Checked Then 'If cancel_Renamed or close clicked
 
         ElseIf SK_FrmCusparty.cbCheckReject.Checked Then 'clicking cross button
-            cn.Close()
             Exit Function
         ElseIf SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
             MsgBox("No Record Found!")

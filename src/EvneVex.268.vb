@@ -94,7 +94,6 @@ Partial Public Class EvneVex
             scheme = 0
             track111 = 0
             If SK_FrmCusparty.MSHFlexGrid1.rows = 1 Then
-                cn.Close()
                 Exit Function
             End If
             ' A row counts as ticked when column 1 holds 1. Its code from column 3 is appended

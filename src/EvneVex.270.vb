@@ -131,7 +131,6 @@ Partial Public Class EvneVex
         '*START COMPANY SELECTION
 
         If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
-            cp.Close()
             Exit Function
         End If
         ' Column 1 holds the selection mark and column 3 the code. When no row is marked, every

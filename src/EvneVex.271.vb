@@ -177,7 +177,7 @@ Partial Public Class EvneVex
         End If
 
         j = 0
-        If Sk_Modcusparty.SK_FrmCusparty.MSHFlexGrid1.rows = 1 Then cn.Close() : Sk_Modcusparty.SK_FrmCusparty.Close() : Exit Function
+        If Sk_Modcusparty.SK_FrmCusparty.MSHFlexGrid1.rows = 1 Then Exit Function
         For i = 1 To Sk_Modcusparty.SK_FrmCusparty.MSHFlexGrid1.rows - 1
             If Sk_Modcusparty.SK_FrmCusparty.MSHFlexGrid1.TextMatrix(i, 1) = 1 Then
                 If partynamestr = "" Then
