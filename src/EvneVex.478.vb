@@ -96,12 +96,9 @@ Partial Public Class EvneVex
                 ' Principal before the last period's interest, used for the total below.
                 If INTEREST_TYPE = 1 Then
                     temp_pp_amt = P_Amt
-                Else
-                    temp_pp_amt = P_Amt - dInt_Amt_Add
-                End If
-                If INTEREST_TYPE = 1 Then
                     P_Amt = P_Amt
                 Else
+                    temp_pp_amt = P_Amt - dInt_Amt_Add
                     P_Amt = P_Amt + dInt_Amt
                 End If
 
