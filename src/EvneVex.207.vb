@@ -103,12 +103,7 @@ Partial Public Class EvneVex
             rsReport = New ADODB.Recordset
             ' A static cursor is needed so that RecordCount and AbsolutePosition below return real
             ' values; with a forward-only cursor ADO reports -1 for both.
-            Dim cmdReport As New ADODB.Command
-            cmdReport.ActiveConnection = mCn
-            cmdReport.CommandText = "SELECT LoyaltyParty.sno AS SNo, LoyaltyParty.sdate AS IssueDate, LoyaltyParty.cname AS CardName, LoyaltyParty.cvaliddate AS CValidDate, LoyaltyParty.cardno, LoyaltyParty.cardfee, loyaltyCardtype.series, loyaltyCardtype.Startno, loyaltyCardtype.totalcards FROM loyaltyparty INNER JOIN Loyaltycardtype ON loyaltyparty.sno=loyaltycardtype.cardtypeno WHERE loyaltyparty.sdate BETWEEN ? AND ? ORDER BY loyaltyparty.sdate"
-            cmdReport.Parameters.Append(cmdReport.CreateParameter("dt1", DataTypeEnum.adDate, ParameterDirectionEnum.adParamInput, , cdt1))
-            cmdReport.Parameters.Append(cmdReport.CreateParameter("dt2", DataTypeEnum.adDate, ParameterDirectionEnum.adParamInput, , cdt2))
-            rsReport.Open(cmdReport, , CursorTypeEnum.adOpenStatic)
+            rsReport.Open(Rpt_CmdT(mCn, "SELECT LoyaltyParty.sno AS SNo, LoyaltyParty.sdate AS IssueDate, LoyaltyParty.cname AS CardName, LoyaltyParty.cvaliddate AS CValidDate, LoyaltyParty.cardno, LoyaltyParty.cardfee, loyaltyCardtype.series, loyaltyCardtype.Startno, loyaltyCardtype.totalcards FROM loyaltyparty INNER JOIN Loyaltycardtype ON loyaltyparty.sno=loyaltycardtype.cardtypeno WHERE loyaltyparty.sdate BETWEEN ? AND ? ORDER BY loyaltyparty.sdate", cdt1, cdt2), , CursorTypeEnum.adOpenStatic)
             RecCount = rsReport.RecordCount
             If RecCount > 0 Then
                 'TOTVOUCHER 2

@@ -130,12 +130,7 @@ Partial Public Class EvneVex
             prep = New ADODB.Recordset
             ' A static cursor is needed so RecordCount gives the real row count; a
             ' forward-only cursor would report -1 and skip the whole grid.
-            Dim cmdLoy As New ADODB.Command
-            cmdLoy.ActiveConnection = cnn3
-            cmdLoy.CommandText = "Select sno,sdate,cname,dob,fmhname,caste,designation,mobileno,cardtype,cvaliddate,cardno,cardfee,email,choice,totalpoint,curradds,locadds From loyaltyparty Where sdate Between ? And ?"
-            cmdLoy.Parameters.Append(cmdLoy.CreateParameter("dt1", ADODB.DataTypeEnum.adDate, ADODB.ParameterDirectionEnum.adParamInput, , cdt1))
-            cmdLoy.Parameters.Append(cmdLoy.CreateParameter("dt2", ADODB.DataTypeEnum.adDate, ADODB.ParameterDirectionEnum.adParamInput, , cdt2))
-            prep.Open(cmdLoy, , ADODB.CursorTypeEnum.adOpenStatic)
+            prep.Open(Rpt_CmdT(cnn3, "Select sno,sdate,cname,dob,fmhname,caste,designation,mobileno,cardtype,cvaliddate,cardno,cardfee,email,choice,totalpoint,curradds,locadds From loyaltyparty Where sdate Between ? And ?", cdt1, cdt2), , ADODB.CursorTypeEnum.adOpenStatic)
             xSNO = prep.RecordCount
             If xSNO > 0 Then
                 ' This brings the grid to three rows, and k becomes 1, the first data row.
