@@ -18,14 +18,6 @@ Public Class R3Tests
         Return rows
     End Function
 
-    ' The level dialog: "USE LEVEL" (Check1) ticked, then OK with every level.
-    Private Shared Function UseLevel() As Action(Of Form)
-        Return Sub(f As Form)
-                   DirectCast(f, SK_FrmCuspartyForm).Check1.Checked = True
-                   Tick()(f)
-               End Sub
-    End Function
-
     ' Ledger with product detail: every party's bills with their products, and each party's totals.
     <Test>
     Public Sub LedgerWithProdDetail()

@@ -221,11 +221,7 @@ Public Class R5Tests
     ' "Show SuMMary Only" ticked: one line a maker.
     <Test>
     Public Sub PurchasePendingOrderSummary()
-        Dim rows = Cells(RunEntryOn("r5", "As_PurchasePendingOrderReport_220511_main", Year,
-                                    Sub(f As Form)
-                                        DirectCast(f, SK_FrmCuspartyForm).Check1.Checked = True
-                                        DirectCast(f, SK_FrmCuspartyForm).cmdOK.PerformClick()
-                                    End Sub))
+        Dim rows = Cells(RunEntryOn("r5", "As_PurchasePendingOrderReport_220511_main", Year, UseLevel()))
         Assert.That(rows, Has.Some.EqualTo("ALPHA LABS" & T & "KOCHI" & T & "6500.00" & T & "7000.00" & T & "-500.00"))
         Assert.That(rows, Has.Some.EqualTo("G TOTAL : 2" & T & T & "9300.00" & T & "13000.00" & T & "-3700.00"))
     End Sub

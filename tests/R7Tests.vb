@@ -78,11 +78,7 @@ Public Class R7Tests
     ' its 2% off his commission.
     <Test>
     Public Sub SalesmanWiseComReportSummaryWithReturns()
-        Dim withReturns As Action(Of Form) = Sub(f As Form)
-                                                 DirectCast(f, SK_FrmCuspartyForm).Check1.Checked = True
-                                                 Tick()(f)
-                                             End Sub
-        Dim rows = RunR7("SK_SalesmanWiseComReportSuMMary_050408_MAIN", Period(FY1, FY2), withReturns)
+        Dim rows = RunR7("SK_SalesmanWiseComReportSuMMary_050408_MAIN", Period(FY1, FY2), UseLevel())
         Assert.That(rows, Has.Some.EqualTo("SUNIL DAS" & T & "1400.00" & T & "700.00" & T & "14.00"))
     End Sub
 

@@ -125,6 +125,15 @@ Public Module ReportRunner
                End Sub
     End Function
 
+    ' Answers the selection dialog with its box Check1 ticked ("USE LEVEL", "Show SuMMary Only", returns included),
+    ' then OK with every row.
+    Public Function UseLevel() As Action(Of Form)
+        Return Sub(f As Form)
+                   DirectCast(f, SK_FrmCuspartyForm).Check1.Checked = True
+                   Tick()(f)
+               End Sub
+    End Function
+
     ' Answers the selection dialog: in each list holding one of the names, ticks those rows and unticks the rest;
     ' lists without a named row keep their ticks.
     Public Function Pick(ByVal ParamArray names() As String) As Action(Of Form)
