@@ -15,7 +15,7 @@ Partial Public Class EvneVex
         myform.text = "Loyalty Program, Loyalty Summary"
         myform.label3.text = "Loyalty Program, Loyalty Summary From - " & Format(cdt1, "dd/MM/yy") & " To " & Format(cdt2, "dd/MM/yy")
         Dim lsql, k As String
-        Dim abc, def, l1 As String
+        Dim abc, def, l1, l2 As String
         Dim lcode1 As Long
         Dim lcode11 As Long
 
@@ -41,10 +41,15 @@ Partial Public Class EvneVex
             def = Format(CDate(lrs.Fields("tdate").Value), "MM/dd/yy")
 
 
-            If P_Dt1 < abc Then
+            If cdt1 < CDate(lrs.Fields("fdate").Value) Then
                 l1 = abc
             Else
                 l1 = P_Dt1
+            End If
+            If cdt2 > CDate(lrs.Fields("tdate").Value) Then
+                l2 = def
+            Else
+                l2 = P_Dt2
             End If
 
 
@@ -58,14 +63,13 @@ Partial Public Class EvneVex
                     ' skipped.
                     If lrs.Fields("gno").Value > 0 Then
                         ' The constant test in brackets means a group rule also needs pno1 = 0, or
-                        ' it returns no rows. The date test only matches a report range that lies
-                        ' inside the rule's dates, or that starts before them and ends inside
-                        ' them.
-                        lsql = "select sale.pcode,sum(saledetail.amount-saledetail.discount) as amt,sum(saledetail.netamount) as gross2 from ((sale left join saledetail on sale.invno=saledetail.invno)left join product on saledetail.pno1=product.pno1)left join [group] on product.groupname=[group].groupname " & " where sale.pcode in (" & p_tprod & ") and  (" & lrs.Fields("gno").Value & " <> " & " 0" & " and " & lrs.Fields("pno1").Value & " = " & "0" & "  )" & "  and  sale.invdate between # " & P_Dt1 & " # and # " & P_Dt2 & " # and ((# " & P_Dt1 & " # >= # " & abc & " # and # " & P_Dt2 & " # <= # " & def & " #) or (# " & P_Dt1 & " # < # " & abc & " # and # " & P_Dt2 & " # <= # " & def & " # and # " & P_Dt2 & " # >= # " & abc & " #)) and [group].gno=" & lrs.Fields("gno").Value & " group by sale.pcode order by pcode"
+                        ' it returns no rows. The date test only matches sales that lie inside both
+                        ' the report range and the rule's dates.
+                        lsql = "select sale.pcode,sum(saledetail.amount-saledetail.discount) as amt,sum(saledetail.netamount) as gross2 from ((sale left join saledetail on sale.invno=saledetail.invno)left join product on saledetail.pno1=product.pno1)left join [group] on product.groupname=[group].groupname " & " where sale.pcode in (" & p_tprod & ") and  (" & lrs.Fields("gno").Value & " <> " & " 0" & " and " & lrs.Fields("pno1").Value & " = " & "0" & "  )" & "  and  sale.invdate between # " & l1 & " # and # " & l2 & " # and ((# " & l1 & " # >= # " & abc & " # and # " & l2 & " # <= # " & def & " #) or (# " & l1 & " # < # " & abc & " # and # " & l2 & " # <= # " & def & " # and # " & l2 & " # >= # " & abc & " #)) and [group].gno=" & lrs.Fields("gno").Value & " group by sale.pcode order by pcode"
                         'Give discount on group wise
                     Else
                         If lrs.Fields("pno1").Value > 0 Then
-                            lsql = "select sale.pcode,sum(saledetail.amount-saledetail.discount) as amt,sum(saledetail.netamount) as gross2 from ((sale left join saledetail on sale.invno=saledetail.invno)left join product on saledetail.pno1=product.pno1)left join [group] on product.groupname=[group].groupname " & " where sale.pcode in (" & p_tprod & ") and  (" & lrs.Fields("gno").Value & " = " & "0" & "  and " & lrs.Fields("pno1").Value & " <> " & "0" & " )" & " and  sale.invdate between # " & P_Dt1 & " # and # " & P_Dt2 & " # and        ((# " & P_Dt1 & " # >= # " & abc & " # and # " & P_Dt2 & " # <= # " & def & " #) or (# " & P_Dt1 & " # < # " & abc & " # and # " & P_Dt2 & " # <= # " & def & " # and # " & P_Dt2 & " # >= # " & abc & " #)) and Product.pno1=" & lrs.Fields("pno1").Value & "  group by sale.pcode order by pcode"
+                            lsql = "select sale.pcode,sum(saledetail.amount-saledetail.discount) as amt,sum(saledetail.netamount) as gross2 from ((sale left join saledetail on sale.invno=saledetail.invno)left join product on saledetail.pno1=product.pno1)left join [group] on product.groupname=[group].groupname " & " where sale.pcode in (" & p_tprod & ") and  (" & lrs.Fields("gno").Value & " = " & "0" & "  and " & lrs.Fields("pno1").Value & " <> " & "0" & " )" & " and  sale.invdate between # " & l1 & " # and # " & l2 & " # and        ((# " & l1 & " # >= # " & abc & " # and # " & l2 & " # <= # " & def & " #) or (# " & l1 & " # < # " & abc & " # and # " & l2 & " # <= # " & def & " # and # " & l2 & " # >= # " & abc & " #)) and Product.pno1=" & lrs.Fields("pno1").Value & "  group by sale.pcode order by pcode"
                             'for discount on item wise
                         End If
                     End If
@@ -74,11 +78,11 @@ Partial Public Class EvneVex
                     ' against the slab on its own. Any other invwise value builds no query.
                     If invwise = 1 Then
                         If lrs.Fields("gno").Value > 0 Then
-                            lsql = "select sale.pcode,sale.invno,[group].groupname,sum(saledetail.amount-saledetail.discount) as amt,sum(saledetail.netamount) as gross2 from ((sale left join saledetail on sale.invno=saledetail.invno)left join product on saledetail.pno1=product.pno1)left join [group] on product.groupname=[group].groupname " & " where sale.pcode in (" & p_tprod & ") and  (" & lrs.Fields("gno").Value & " <> " & " 0" & " and " & lrs.Fields("pno1").Value & " = " & "0" & "  )" & "  and  sale.invdate between # " & P_Dt1 & " # and # " & P_Dt2 & " # and ((# " & P_Dt1 & " # >= # " & abc & " # and # " & P_Dt2 & " # <= # " & def & " #) or (# " & P_Dt1 & " # < # " & abc & " # and # " & P_Dt2 & " # <= # " & def & " # and # " & P_Dt2 & " # >= # " & abc & " #)) and [group].gno=" & lrs.Fields("gno").Value & " group by sale.pcode,sale.invno,[group].groupname order by pcode"
+                            lsql = "select sale.pcode,sale.invno,[group].groupname,sum(saledetail.amount-saledetail.discount) as amt,sum(saledetail.netamount) as gross2 from ((sale left join saledetail on sale.invno=saledetail.invno)left join product on saledetail.pno1=product.pno1)left join [group] on product.groupname=[group].groupname " & " where sale.pcode in (" & p_tprod & ") and  (" & lrs.Fields("gno").Value & " <> " & " 0" & " and " & lrs.Fields("pno1").Value & " = " & "0" & "  )" & "  and  sale.invdate between # " & l1 & " # and # " & l2 & " # and ((# " & l1 & " # >= # " & abc & " # and # " & l2 & " # <= # " & def & " #) or (# " & l1 & " # < # " & abc & " # and # " & l2 & " # <= # " & def & " # and # " & l2 & " # >= # " & abc & " #)) and [group].gno=" & lrs.Fields("gno").Value & " group by sale.pcode,sale.invno,[group].groupname order by pcode"
                             'Give discount on group wise
                         Else
                             If lrs.Fields("pno1").Value > 0 Then
-                                lsql = "select sale.pcode,sale.invno,Product.pname,sum(saledetail.amount-saledetail.discount) as amt,sum(saledetail.netamount) as gross2 from ((sale left join saledetail on sale.invno=saledetail.invno)left join product on saledetail.pno1=product.pno1)left join [group] on product.groupname=[group].groupname " & " where sale.pcode in (" & p_tprod & ") and  (" & lrs.Fields("gno").Value & " = " & "0" & "  and " & lrs.Fields("pno1").Value & " <> " & "0" & " )" & " and  sale.invdate between # " & P_Dt1 & " # and # " & P_Dt2 & " # and        ((# " & P_Dt1 & " # >= # " & abc & " # and # " & P_Dt2 & " # <= # " & def & " #) or (# " & P_Dt1 & " # < # " & abc & " # and # " & P_Dt2 & " # <= # " & def & " # and # " & P_Dt2 & " # >= # " & abc & " #)) and Product.pno1=" & lrs.Fields("pno1").Value & "  group by sale.pcode,sale.invno,Product.pname order by pcode"
+                                lsql = "select sale.pcode,sale.invno,Product.pname,sum(saledetail.amount-saledetail.discount) as amt,sum(saledetail.netamount) as gross2 from ((sale left join saledetail on sale.invno=saledetail.invno)left join product on saledetail.pno1=product.pno1)left join [group] on product.groupname=[group].groupname " & " where sale.pcode in (" & p_tprod & ") and  (" & lrs.Fields("gno").Value & " = " & "0" & "  and " & lrs.Fields("pno1").Value & " <> " & "0" & " )" & " and  sale.invdate between # " & l1 & " # and # " & l2 & " # and        ((# " & l1 & " # >= # " & abc & " # and # " & l2 & " # <= # " & def & " #) or (# " & l1 & " # < # " & abc & " # and # " & l2 & " # <= # " & def & " # and # " & l2 & " # >= # " & abc & " #)) and Product.pno1=" & lrs.Fields("pno1").Value & "  group by sale.pcode,sale.invno,Product.pname order by pcode"
                                 'for discount on item wise
                             End If
                         End If
@@ -104,20 +108,17 @@ Partial Public Class EvneVex
                         ' it earns nothing.
                         If Val(lrs1.Fields("amt").Value) > Val(lrs.Fields("slabRs").Value) Then
                             a = a + Val(lrs1.Fields("Gross2").Value)
-                            ' The points are the amount divided by slabRs, rounded to a whole
-                            ' number when stored in the Integer, with halves going to the even
-                            ' number. For example, 2350 / 500 = 4.7 gives 5 points, and 2250 / 500
-                            ' = 4.5 gives 4. With AmtPerPoint 2, 5 points give a reward amount of
-                            ' 10.
-                            mi1 = mi1 + Val(CLng(Val(lrs1.Fields("amt").Value)) / CLng(Val(lrs.Fields("slabRs").Value)))
+                            ' The points are the whole number of slabs in the amount. For example,
+                            ' 2350 / 500 = 4.7 gives 4 points. With AmtPerPoint 2, 4 points give a
+                            ' reward amount of 8.
+                            mi1 = mi1 + Int(Val(CLng(Val(lrs1.Fields("amt").Value)) / CLng(Val(lrs.Fields("slabRs").Value))))
                             l_Amt = l_Amt + Val(mi1 * Val(lrs.Fields("AmtPerPoint").Value))
                         End If
                         lcode11 = lrs1.Fields("pcode").Value
 
 
-                        ' The insert is gated on gross2, not on amt. A row whose gross2 passes the
-                        ' slab but whose amt does not is stored with zeros.
-                        If Val(lrs1.Fields("gross2").Value) > Val(lrs.Fields("slabRs").Value) Then
+                        ' The insert is gated on amt, as the points are.
+                        If Val(lrs1.Fields("amt").Value) > Val(lrs.Fields("slabRs").Value) Then
                             k = "insert into temp1(dlong,pdouble1,pdouble2,pdouble3)values(" & lrs1.Fields("pcode").Value & "," & "" & a & "" & "," & "" & mi1 & "" & "," & "" & l_Amt & "" & ")"
                             cn.Execute(k)
                         End If
@@ -130,10 +131,10 @@ Partial Public Class EvneVex
                     If invwise = 0 Then
                         ' An invoice bill rule takes every item on the invoice, with no group or
                         ' product filter.
-                        lsql = "select sale.pcode,sum(saledetail.netamount) as gross2 from ((sale left join saledetail on sale.invno=saledetail.invno)left join product on saledetail.pno1=product.pno1)left join [group] on product.groupname=[group].groupname " & " where sale.pcode in (" & p_tprod & ")" & "  and  sale.invdate between # " & P_Dt1 & " # and # " & P_Dt2 & " # and        ((# " & P_Dt1 & " # >= # " & abc & " # and # " & P_Dt2 & " # <= # " & def & " #) or (# " & P_Dt1 & " # < # " & abc & " # and # " & P_Dt2 & " # <= # " & def & " # and # " & P_Dt2 & " # >= # " & abc & " #))" & "  group by sale.pcode order by pcode"
+                        lsql = "select sale.pcode,sum(saledetail.netamount) as gross2 from ((sale left join saledetail on sale.invno=saledetail.invno)left join product on saledetail.pno1=product.pno1)left join [group] on product.groupname=[group].groupname " & " where sale.pcode in (" & p_tprod & ")" & "  and  sale.invdate between # " & l1 & " # and # " & l2 & " # and        ((# " & l1 & " # >= # " & abc & " # and # " & l2 & " # <= # " & def & " #) or (# " & l1 & " # < # " & abc & " # and # " & l2 & " # <= # " & def & " # and # " & l2 & " # >= # " & abc & " #))" & "  group by sale.pcode order by pcode"
                     Else
                         If invwise = 1 Then
-                            lsql = "select sale.pcode,sale.invno,Product.pname,sum(saledetail.netamount) as gross2 from ((sale left join saledetail on sale.invno=saledetail.invno)left join product on saledetail.pno1=product.pno1)left join [group] on product.groupname=[group].groupname " & " where sale.pcode in (" & p_tprod & ")" & "  and  sale.invdate between # " & P_Dt1 & " # and # " & P_Dt2 & " # and        ((# " & P_Dt1 & " # >= # " & abc & " # and # " & P_Dt2 & " # <= # " & def & " #) or (# " & P_Dt1 & " # < # " & abc & " # and # " & P_Dt2 & " # <= # " & def & " # and # " & P_Dt2 & " # >= # " & abc & " #))" & "  group by sale.pcode,sale.invno,Product.pname order by pcode"
+                            lsql = "select sale.pcode,sale.invno,sum(saledetail.netamount) as gross2 from ((sale left join saledetail on sale.invno=saledetail.invno)left join product on saledetail.pno1=product.pno1)left join [group] on product.groupname=[group].groupname " & " where sale.pcode in (" & p_tprod & ")" & "  and  sale.invdate between # " & l1 & " # and # " & l2 & " # and        ((# " & l1 & " # >= # " & abc & " # and # " & l2 & " # <= # " & def & " #) or (# " & l1 & " # < # " & abc & " # and # " & l2 & " # <= # " & def & " # and # " & l2 & " # >= # " & abc & " #))" & "  group by sale.pcode,sale.invno order by pcode"
                         End If
                     End If
                     If lsql <> "" Then
@@ -153,7 +154,7 @@ Partial Public Class EvneVex
                             ' Here gross2 is used both for the slab test and for the points.
                             If Val(lrs1.Fields("gross2").Value) > Val(lrs.Fields("slabRs").Value) Then
                                 a = a + Val(lrs1.Fields("Gross2").Value)
-                                mi1 = mi1 + Val(CLng(Val(lrs1.Fields("gross2").Value)) / CLng(Val(lrs.Fields("slabRs").Value)))
+                                mi1 = mi1 + Int(Val(CLng(Val(lrs1.Fields("gross2").Value)) / CLng(Val(lrs.Fields("slabRs").Value))))
                                 l_Amt = l_Amt + Val(mi1 * Val(lrs.Fields("AmtPerPoint").Value))
                             End If
                             lcode11 = lrs1.Fields("pcode").Value
@@ -222,6 +223,9 @@ Partial Public Class EvneVex
         myform.mshflexgrid1.set_colalignment(5, 1)
         myform.mshflexgrid1.set_colalignmentfixed(5, 1)
 
+        lrs1.Close()
+        lrs.Close()
+        cn.Close()
         myform.show()
     End Sub
 End Class
