@@ -37,12 +37,12 @@ Partial Public Class EvneVex
                 If tmydata.Fields("gno").Value > 0 Then
                     ptable = "select sale.pcode,sale.invno,[group].groupname as pname,sum(saledetail.amount-saledetail.discount) as amt,sum(saledetail.netamount) as gross2 from ((sale left join saledetail on sale.invno=saledetail.invno)left join product on saledetail.pno1=product.pno1)left join [group] on product.groupname=[group].groupname " & _
                     " where sale.pcode in (" & p_tprod & ") and  (" & tmydata.Fields("gno").Value & " <>  0 and " & tmydata.Fields("pno1").Value & " = 0  )  and  sale.invdate between # " & P_Dt1 & " # and # " & P_Dt2 & " # and " & _
-                    "((# " & P_Dt1 & " # >= # " & fdaten1 & " # and # " & P_Dt2 & " # <= # " & fdaten2 & " #) or (# " & P_Dt1 & " # < # " & fdaten1 & " # and # " & P_Dt2 & " # <= # " & fdaten2 & " # and # " & P_Dt2 & " # >= # " & fdaten1 & " #)) and [group].gno=" & tmydata.Fields("gno").Value & " group by sale.pcode,sale.invno,[group].groupname order by pcode"
+                    "(sale.invdate between # " & fdaten1 & " # and # " & fdaten2 & " #) and [group].gno=" & tmydata.Fields("gno").Value & " group by sale.pcode,sale.invno,[group].groupname order by pcode"
                 Else
                     If tmydata.Fields("pno1").Value > 0 Then
                         ptable = "select sale.pcode,sale.invno,product.pname,sum(saledetail.amount-saledetail.discount) as amt,sum(saledetail.netamount) as gross2 from ((sale left join saledetail on sale.invno=saledetail.invno)left join product on saledetail.pno1=product.pno1)left join [group] on product.groupname=[group].groupname " & _
                               " where sale.pcode in (" & p_tprod & ") and  (" & tmydata.Fields("gno").Value & " = 0  and " & tmydata.Fields("pno1").Value & " <> 0 ) and  sale.invdate between # " & P_Dt1 & " # and # " & P_Dt2 & " # and " & _
-                              "       ((# " & P_Dt1 & " # >= # " & fdaten1 & " # and # " & P_Dt2 & " # <= # " & fdaten2 & " #) or (# " & P_Dt1 & " # < # " & fdaten1 & " # and # " & P_Dt2 & " # <= # " & fdaten2 & " # and # " & P_Dt2 & " # >= # " & fdaten1 & " #)) and Product.pno1=" & tmydata.Fields("pno1").Value & "  group by sale.pcode,sale.invno,product.pname order by pcode"
+                              "       (sale.invdate between # " & fdaten1 & " # and # " & fdaten2 & " #) and Product.pno1=" & tmydata.Fields("pno1").Value & "  group by sale.pcode,sale.invno,product.pname order by pcode"
                     End If
                 End If
 
@@ -61,7 +61,7 @@ Partial Public Class EvneVex
                         End If
 
                         c2 = inv.Fields("pcode").Value
-                        If Val(inv.Fields("gross2").Value) > Val(tmydata.Fields("slabRs").Value) Then
+                        If Val(inv.Fields("amt").Value) > Val(tmydata.Fields("slabRs").Value) Then
                             TmpSQLStmt = "insert into temp1(dlong,pdouble1,pdouble2,pdouble3,dstring,dstring1)values(" & inv.Fields("pcode").Value & "," & totAmt & "," & totPcs & "," & totpts & ",'" & Replace(inv.Fields("invno").Value & "", "'", "''") & "','" & Replace(inv.Fields("pname").Value & "", "'", "''") & "')"
                             P_Db1.Execute(TmpSQLStmt)
                         End If
@@ -72,10 +72,10 @@ Partial Public Class EvneVex
 
             ElseIf UCase(LTrim(RTrim(tmydata.Fields("ApplyOn").Value))) = "INVOICE BILL" Then
                 ptable = ""
-                ptable = "select sale.pcode,sale.invno,product.pname,sum(saledetail.netamount) as gross2 from ((sale left join saledetail on sale.invno=saledetail.invno)left join product on saledetail.pno1=product.pno1)left join [group] on product.groupname=[group].groupname " & _
+                ptable = "select sale.pcode,sale.invno,max(product.pname) as pname,sum(saledetail.netamount) as gross2 from ((sale left join saledetail on sale.invno=saledetail.invno)left join product on saledetail.pno1=product.pno1)left join [group] on product.groupname=[group].groupname " & _
                         " where sale.pcode in (" & p_tprod & ")  and  sale.invdate between # " & P_Dt1 & " # and # " & P_Dt2 & " # and " & _
-                        "       ((# " & P_Dt1 & " # >= # " & fdaten1 & " # and # " & P_Dt2 & " # <= # " & fdaten2 & " #) or (# " & P_Dt1 & " # < # " & fdaten1 & " # and # " & P_Dt2 & " # <= # " & fdaten2 & " # and # " & P_Dt2 & " # >= # " & fdaten1 & " #)) " & _
-                        " group by sale.pcode,sale.invno,product.pname order by pcode"
+                        "       (sale.invdate between # " & fdaten1 & " # and # " & fdaten2 & " #) " & _
+                        " group by sale.pcode,sale.invno order by pcode"
                 If ptable <> "" Then
                     inv = Nothing
                     inv = New ADODB.Recordset
@@ -161,7 +161,7 @@ Partial Public Class EvneVex
         myform.show() : myform.MSHFlexGrid1.AddItem("", 1)
         myform.MSHFlexGrid1.AddItem("", 2)
 
-        TmpSQLStmt = "select Format(sum(pdouble1),'########0.00') as [TOTAL AMT],Format(sum(pdouble2),'########0.00') AS [REWARD POINT],Format(sum(pdouble3),'########0.00') AS [REWARD AMT],party.pname as PARTY,party.phone1 as [MOB NO],PARTY.CITY,count(temp1.dlong) as pcount from (temp1 LEFT JOIN SALE ON temp1.dstring=sale.invno) left join party on temp1.dlong=party.pcode group by party.pname ,party.phone1,party.city order by party.pname "
+        TmpSQLStmt = "select Format(sum(p1),'########0.00') as [TOTAL AMT],Format(sum(p2),'########0.00') AS [REWARD POINT],Format(sum(p3),'########0.00') AS [REWARD AMT],pty as PARTY,mob as [MOB NO],cty as CITY,count(*) as pcount from (select sum(pdouble1) as p1,sum(pdouble2) as p2,sum(pdouble3) as p3,party.pname as pty,party.phone1 as mob,party.city as cty from (temp1 LEFT JOIN SALE ON temp1.dstring=sale.invno) left join party on temp1.dlong=party.pcode group by temp1.dstring,sale.invdate,temp1.dstring1,party.pname ,party.phone1,party.city,sale.CSNO) as t group by pty,mob,cty order by pty "
         tmydata = Nothing
         tmydata = New ADODB.Recordset
         tmydata.Open(TmpSQLStmt, P_Db1, ADODB.CursorTypeEnum.adOpenDynamic, ADODB.LockTypeEnum.adLockUnspecified)
@@ -212,6 +212,7 @@ Partial Public Class EvneVex
             End If
         End While
         myform.MSHFlexGrid1.set_Cols(myform.MSHFlexGrid1.get_Cols - 4)
+        P_Db1.Close()
 
     End Sub
 End Class
