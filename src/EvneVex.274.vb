@@ -60,7 +60,12 @@ Partial Public Class EvneVex
 				If Val(t_q) = 1 Then
 					ps = pmsSetProcess("Please Wait !!! Preparing Report.....", msg)
 				Else
-					If pmsProcessStatus(ps, "") Then Exit Sub
+					If pmsProcessStatus(ps, "") Then
+						pmsCloseProcess(ps)
+						Rstloyaltysetting.Close()
+						conAccount.Close()
+						Exit Sub
+					End If
 				End If
 				title = "Gathering Information....."
 			End If
@@ -79,18 +84,18 @@ Partial Public Class EvneVex
 				If invwise = 0 Then
 					If Rstloyaltysetting.Fields("gno").Value > 0 Then
 						
-						subsql = "select sale.pcode,sum(saledetail.amount-saledetail.discount) as amt,sum(saledetail.netamount) as gross2 from ((sale left join saledetail on sale.invno=saledetail.invno)left join product on saledetail.pno1=product.pno1)left join [group] on product.groupname=[group].groupname " & " where sale.pcode in (" & p_tprod & ") and  (" & Rstloyaltysetting.Fields("gno").Value & " <>  0" & " and " & Rstloyaltysetting.Fields("pno1").Value & " = 0  )  and  sale.invdate between # " & P_Dt1 & " # and # " & P_Dt2 & " # and ((# " & P_Dt1 & " # >= # " & x_fdate & " # and # " & P_Dt2 & " # <= # " & x_tdate & " #) or (# " & P_Dt1 & " # < # " & x_fdate & " # and # " & P_Dt2 & " # <= # " & x_tdate & " # and # " & P_Dt2 & " # >= # " & x_fdate & " #)) and [group].gno=" & Rstloyaltysetting.Fields("gno").Value & " group by sale.pcode order by pcode"
+						subsql = "select sale.pcode,sum(saledetail.amount-saledetail.discount) as amt,sum(saledetail.netamount) as gross2 from ((sale left join saledetail on sale.invno=saledetail.invno)left join product on saledetail.pno1=product.pno1)left join [group] on product.groupname=[group].groupname " & " where sale.pcode in (" & p_tprod & ") and  (" & Rstloyaltysetting.Fields("gno").Value & " <>  0" & " and " & Rstloyaltysetting.Fields("pno1").Value & " = 0  )  and  sale.invdate between # " & P_Dt1 & " # and # " & P_Dt2 & " # and sale.invdate >= # " & x_fdate & " # and sale.invdate <= # " & x_tdate & " # and [group].gno=" & Rstloyaltysetting.Fields("gno").Value & " group by sale.pcode order by pcode"
 					ElseIf Rstloyaltysetting.Fields("pno1").Value > 0 Then
 						
-						subsql = "select sale.pcode,sum(saledetail.amount-saledetail.discount) as amt,sum(saledetail.netamount) as gross2 from ((sale left join saledetail on sale.invno=saledetail.invno)left join product on saledetail.pno1=product.pno1)left join [group] on product.groupname=[group].groupname " & " where sale.pcode in (" & p_tprod & ") and  (" & Rstloyaltysetting.Fields("gno").Value & " = 0  and " & Rstloyaltysetting.Fields("pno1").Value & " <> 0 ) and  sale.invdate between # " & P_Dt1 & " # and # " & P_Dt2 & " # and        ((# " & P_Dt1 & " # >= # " & x_fdate & " # and # " & P_Dt2 & " # <= # " & x_tdate & " #) or (# " & P_Dt1 & " # < # " & x_fdate & " # and # " & P_Dt2 & " # <= # " & x_tdate & " # and # " & P_Dt2 & " # >= # " & x_fdate & " #)) and Product.pno1=" & Rstloyaltysetting.Fields("pno1").Value & "  group by sale.pcode order by pcode"
+						subsql = "select sale.pcode,sum(saledetail.amount-saledetail.discount) as amt,sum(saledetail.netamount) as gross2 from ((sale left join saledetail on sale.invno=saledetail.invno)left join product on saledetail.pno1=product.pno1)left join [group] on product.groupname=[group].groupname " & " where sale.pcode in (" & p_tprod & ") and  (" & Rstloyaltysetting.Fields("gno").Value & " = 0  and " & Rstloyaltysetting.Fields("pno1").Value & " <> 0 ) and  sale.invdate between # " & P_Dt1 & " # and # " & P_Dt2 & " # and sale.invdate >= # " & x_fdate & " # and        sale.invdate <= # " & x_tdate & " # and Product.pno1=" & Rstloyaltysetting.Fields("pno1").Value & "  group by sale.pcode order by pcode"
 					End If
 				ElseIf invwise = 1 Then
 					If Rstloyaltysetting.Fields("gno").Value > 0 Then
 						
-						subsql = "select sale.pcode,sale.invno,[group].groupname,sum(saledetail.amount-saledetail.discount) as amt,sum(saledetail.netamount) as gross2 from ((sale left join saledetail on sale.invno=saledetail.invno)left join product on saledetail.pno1=product.pno1)left join [group] on product.groupname=[group].groupname " & " where sale.pcode in (" & p_tprod & ") and  (" & Rstloyaltysetting.Fields("gno").Value & " <>  0" & " and " & Rstloyaltysetting.Fields("pno1").Value & " = 0  )  and  sale.invdate between # " & P_Dt1 & " # and # " & P_Dt2 & " # and ((# " & P_Dt1 & " # >= # " & x_fdate & " # and # " & P_Dt2 & " # <= # " & x_tdate & " #) or (# " & P_Dt1 & " # < # " & x_fdate & " # and # " & P_Dt2 & " # <= # " & x_tdate & " # and # " & P_Dt2 & " # >= # " & x_fdate & " #)) and [group].gno=" & Rstloyaltysetting.Fields("gno").Value & " group by sale.pcode,sale.invno,[group].groupname order by pcode"
+						subsql = "select sale.pcode,sale.invno,[group].groupname,sum(saledetail.amount-saledetail.discount) as amt,sum(saledetail.netamount) as gross2 from ((sale left join saledetail on sale.invno=saledetail.invno)left join product on saledetail.pno1=product.pno1)left join [group] on product.groupname=[group].groupname " & " where sale.pcode in (" & p_tprod & ") and  (" & Rstloyaltysetting.Fields("gno").Value & " <>  0" & " and " & Rstloyaltysetting.Fields("pno1").Value & " = 0  )  and  sale.invdate between # " & P_Dt1 & " # and # " & P_Dt2 & " # and sale.invdate >= # " & x_fdate & " # and sale.invdate <= # " & x_tdate & " # and [group].gno=" & Rstloyaltysetting.Fields("gno").Value & " group by sale.pcode,sale.invno,[group].groupname order by pcode"
 					ElseIf Rstloyaltysetting.Fields("pno1").Value > 0 Then
 						
-						subsql = "select sale.pcode,sale.invno,Product.pname,sum(saledetail.amount-saledetail.discount) as amt,sum(saledetail.netamount) as gross2 from ((sale left join saledetail on sale.invno=saledetail.invno)left join product on saledetail.pno1=product.pno1)left join [group] on product.groupname=[group].groupname " & " where sale.pcode in (" & p_tprod & ") and  (" & Rstloyaltysetting.Fields("gno").Value & " = 0  and " & Rstloyaltysetting.Fields("pno1").Value & " <> 0 ) and  sale.invdate between # " & P_Dt1 & " # and # " & P_Dt2 & " # and        ((# " & P_Dt1 & " # >= # " & x_fdate & " # and # " & P_Dt2 & " # <= # " & x_tdate & " #) or (# " & P_Dt1 & " # < # " & x_fdate & " # and # " & P_Dt2 & " # <= # " & x_tdate & " # and # " & P_Dt2 & " # >= # " & x_fdate & " #)) and Product.pno1=" & Rstloyaltysetting.Fields("pno1").Value & "  group by sale.pcode,sale.invno,Product.pname order by pcode"
+						subsql = "select sale.pcode,sale.invno,Product.pname,sum(saledetail.amount-saledetail.discount) as amt,sum(saledetail.netamount) as gross2 from ((sale left join saledetail on sale.invno=saledetail.invno)left join product on saledetail.pno1=product.pno1)left join [group] on product.groupname=[group].groupname " & " where sale.pcode in (" & p_tprod & ") and  (" & Rstloyaltysetting.Fields("gno").Value & " = 0  and " & Rstloyaltysetting.Fields("pno1").Value & " <> 0 ) and  sale.invdate between # " & P_Dt1 & " # and # " & P_Dt2 & " # and sale.invdate >= # " & x_fdate & " # and        sale.invdate <= # " & x_tdate & " # and Product.pno1=" & Rstloyaltysetting.Fields("pno1").Value & "  group by sale.pcode,sale.invno,Product.pname order by pcode"
 					End If
 				End If
 				
@@ -111,12 +116,12 @@ Partial Public Class EvneVex
 						incrementer = 0
 						If Val(Rstsale.Fields("amt").Value) > Val(Rstloyaltysetting.Fields("slabRs").Value) Then
 							slabRs = slabRs + Val(Rstsale.Fields("Gross2").Value)
-							totitemthr = totitemthr + Val(CLng(Val(Rstsale.Fields("amt").Value)) / CLng(Val(Rstloyaltysetting.Fields("slabRs").Value)))
+							totitemthr = totitemthr + Int(Val(CLng(Val(Rstsale.Fields("amt").Value)) / CLng(Val(Rstloyaltysetting.Fields("slabRs").Value))))
 							incrementer = incrementer + Val(totitemthr * Val(Rstloyaltysetting.Fields("AmtPerPoint").Value))
 						End If
 						spcode = Rstsale.Fields("pcode").Value
 						
-						If Val(Rstsale.Fields("gross2").Value) > Val(Rstloyaltysetting.Fields("slabRs").Value) Then
+						If Val(Rstsale.Fields("amt").Value) > Val(Rstloyaltysetting.Fields("slabRs").Value) Then
 							SqlStr = "insert into temp1(dlong,pdouble1,pdouble2,pdouble3)values(" & Rstsale.Fields("pcode").Value & "," & slabRs & "," & totitemthr & "," & incrementer & ")"
 							conAccount.Execute(SqlStr)
 						End If
@@ -133,11 +138,11 @@ Partial Public Class EvneVex
 
 				subsql = ""
 				If invwise = 0 Then
-					subsql = "select sale.pcode,sum(saledetail.netamount) as gross2 from ((sale left join saledetail on sale.invno=saledetail.invno)left join product on saledetail.pno1=product.pno1)left join [group] on product.groupname=[group].groupname " & " where sale.pcode in (" & p_tprod & ")  and  sale.invdate between # " & P_Dt1 & " # and # " & P_Dt2 & " # and        ((# " & P_Dt1 & " # >= # " & x_fdate & " # and # " & P_Dt2 & " # <= # " & x_tdate & " #) or (# " & P_Dt1 & " # < # " & x_fdate & " # and # " & P_Dt2 & " # <= # " & x_tdate & " # and # " & P_Dt2 & " # >= # " & x_fdate & " #))  group by sale.pcode order by pcode"
+					subsql = "select sale.pcode,sum(saledetail.netamount) as gross2 from ((sale left join saledetail on sale.invno=saledetail.invno)left join product on saledetail.pno1=product.pno1)left join [group] on product.groupname=[group].groupname " & " where sale.pcode in (" & p_tprod & ")  and  sale.invdate between # " & P_Dt1 & " # and # " & P_Dt2 & " # and sale.invdate >= # " & x_fdate & " # and        sale.invdate <= # " & x_tdate & " #  group by sale.pcode order by pcode"
 
 
 				ElseIf invwise = 1 Then
-					subsql = "select sale.pcode,sale.invno,Product.pname,sum(saledetail.netamount) as gross2 from ((sale left join saledetail on sale.invno=saledetail.invno)left join product on saledetail.pno1=product.pno1)left join [group] on product.groupname=[group].groupname " & " where sale.pcode in (" & p_tprod & ")  and  sale.invdate between # " & P_Dt1 & " # and # " & P_Dt2 & " # and        ((# " & P_Dt1 & " # >= # " & x_fdate & " # and # " & P_Dt2 & " # <= # " & x_tdate & " #) or (# " & P_Dt1 & " # < # " & x_fdate & " # and # " & P_Dt2 & " # <= # " & x_tdate & " # and # " & P_Dt2 & " # >= # " & x_fdate & " #))  group by sale.pcode,sale.invno,Product.pname order by pcode"
+					subsql = "select sale.pcode,sale.invno,sum(saledetail.netamount) as gross2 from ((sale left join saledetail on sale.invno=saledetail.invno)left join product on saledetail.pno1=product.pno1)left join [group] on product.groupname=[group].groupname " & " where sale.pcode in (" & p_tprod & ")  and  sale.invdate between # " & P_Dt1 & " # and # " & P_Dt2 & " # and sale.invdate >= # " & x_fdate & " # and        sale.invdate <= # " & x_tdate & " #  group by sale.pcode,sale.invno order by pcode"
 
 
 				End If
@@ -159,7 +164,7 @@ Partial Public Class EvneVex
 						incrementer = 0
 						If Val(Rstsale.Fields("gross2").Value) > Val(Rstloyaltysetting.Fields("slabRs").Value) Then
 							slabRs = slabRs + Val(Rstsale.Fields("Gross2").Value)
-							totitemthr = totitemthr + Val(CLng(Val(Rstsale.Fields("gross2").Value)) / CLng(Val(Rstloyaltysetting.Fields("slabRs").Value)))
+							totitemthr = totitemthr + Int(Val(CLng(Val(Rstsale.Fields("gross2").Value)) / CLng(Val(Rstloyaltysetting.Fields("slabRs").Value))))
 							incrementer = incrementer + Val(totitemthr * Val(Rstloyaltysetting.Fields("AmtPerPoint").Value))
 						End If
 						spcode = Rstsale.Fields("pcode").Value
