@@ -74,27 +74,31 @@ Partial Public Class EvneVex
                 pbarindex = pmsSetProcess("Please Wait !!! Preparing Report.....", d4)
             Else
                 If pmsProcessStatus(pbarindex, "") = True Then
+                    pmsCloseProcess(pbarindex)
+                    If rs.State = 1 Then rs.Close()
+                    cn.Close()
                     Exit Sub
                 End If
             End If
             pbarstr = "Gathering Information....."
             d10 = Format(CDate(rs.Fields("fdate").Value), "MM/dd/yy")
             d11 = Format(CDate(rs.Fields("tdate").Value), "MM/dd/yy")
-            If P_Dt1 < d10 Then d9 = d10 Else d9 = P_Dt1
+            If cdt1 < CDate(rs.Fields("fdate").Value) Then d9 = d10 Else d9 = P_Dt1
+            If cdt2 > CDate(rs.Fields("tdate").Value) Then d2 = d11 Else d2 = P_Dt2
             If UCase(LTrim(RTrim(rs.Fields("ApplyOn").Value))) = "AMOUNT" Then
                 d8 = ""
                 If rs.Fields("gno").Value > 0 Then
                     d8 = "select sale.pcode,sale.invno,[group].groupname as pname,sum(saledetail.amount-saledetail.discount) as amt,sum(saledetail.netamount) as gross2 from ((sale left join saledetail on sale.invno=saledetail.invno)left join product on saledetail.pno1=product.pno1)left join [group] on product.groupname=[group].groupname " & _
                     " where sale.pcode in (" & p_tprod & ") and  (" & rs.Fields("gno").Value & " <>  0" & " and " & rs.Fields("pno1").Value & " = 0  )  and " & _
-                    " sale.invdate between # " & P_Dt1 & " # and # " & P_Dt2 & " # and " & _
-                    "((# " & P_Dt1 & " # >= # " & d10 & " # and # " & P_Dt2 & " # <= # " & d11 & " #) or (# " & P_Dt1 & " # < # " & d10 & " # and # " & P_Dt2 & " # <= # " & d11 & " # and # " & P_Dt2 & " # >= # " & d10 & " #)) and [group].gno=" & rs.Fields("gno").Value & _
+                    " sale.invdate between # " & d9 & " # and # " & d2 & " # and " & _
+                    "((# " & d9 & " # <= # " & d2 & " #)) and [group].gno=" & rs.Fields("gno").Value & _
                     " group by sale.pcode,sale.invno,[group].groupname order by pcode"
                 Else
                     If rs.Fields("pno1").Value > 0 Then
                         d8 = "select sale.pcode,sale.invno,product.pname,sum(saledetail.amount-saledetail.discount) as amt,sum(saledetail.netamount) as gross2 from ((sale left join saledetail on sale.invno=saledetail.invno)left join product on saledetail.pno1=product.pno1)left join [group] on product.groupname=[group].groupname " & _
                         " where sale.pcode in (" & p_tprod & ") and  (" & rs.Fields("gno").Value & " = 0  and " & rs.Fields("pno1").Value & " <> 0 ) and " & _
-                        " sale.invdate between # " & P_Dt1 & " # and # " & P_Dt2 & " # and " & _
-                        "       ((# " & P_Dt1 & " # >= # " & d10 & " # and # " & P_Dt2 & " # <= # " & d11 & " #) or (# " & P_Dt1 & " # < # " & d10 & " # and # " & P_Dt2 & " # <= # " & d11 & " # and # " & P_Dt2 & " # >= # " & d10 & " #)) and Product.pno1=" & rs.Fields("pno1").Value & _
+                        " sale.invdate between # " & d9 & " # and # " & d2 & " # and " & _
+                        "       ((# " & d9 & " # <= # " & d2 & " #)) and Product.pno1=" & rs.Fields("pno1").Value & _
                         "  group by sale.pcode,sale.invno,product.pname order by pcode"
                     End If
                 End If
@@ -112,7 +116,7 @@ Partial Public Class EvneVex
                             d16 = d16 + Val(d17 * Val(rs.Fields("AmtPerPoint").Value))
                         End If
                         d13 = rs1.Fields("pcode").Value
-                        If Val(rs1.Fields("gross2").Value) > Val(rs.Fields("slabRs").Value) Then
+                        If Val(rs1.Fields("amt").Value) > Val(rs.Fields("slabRs").Value) Then
                             d3 = "insert into temp1(dlong,pdouble1,pdouble2,pdouble3,dstring,dstring1)" & "values(" & rs1.Fields("pcode").Value & "," & d15 & "," & d17 & "," & d16 & ",'" & Replace(rs1.Fields("invno").Value & "", "'", "''") & "','" & Replace(rs1.Fields("pname").Value & "", "'", "''") & "')"
                             cn.Execute(d3)
                         End If
@@ -125,10 +129,10 @@ Partial Public Class EvneVex
                 End If
             ElseIf UCase(LTrim(RTrim(rs.Fields("ApplyOn").Value))) = "INVOICE BILL" Then
                 d8 = ""
-                d8 = "select sale.pcode,sale.invno,product.pname,sum(saledetail.netamount) as gross2 from ((sale left join saledetail on sale.invno=saledetail.invno)left join product on saledetail.pno1=product.pno1)left join [group] on product.groupname=[group].groupname " & _
+                d8 = "select sale.pcode,sale.invno,max(product.pname) as pname,sum(saledetail.netamount) as gross2 from ((sale left join saledetail on sale.invno=saledetail.invno)left join product on saledetail.pno1=product.pno1)left join [group] on product.groupname=[group].groupname " & _
                 " where sale.pcode in (" & p_tprod & ")  and " & _
-                " sale.invdate between # " & P_Dt1 & " # and # " & P_Dt2 & " # and " & _
-                "       ((# " & P_Dt1 & " # >= # " & d10 & " # and # " & P_Dt2 & " # <= # " & d11 & " #) or (# " & P_Dt1 & " # < # " & d10 & " # and # " & P_Dt2 & " # <= # " & d11 & " # and # " & P_Dt2 & " # >= # " & d10 & " #))  group by sale.pcode,sale.invno,product.pname order by pcode"
+                " sale.invdate between # " & d9 & " # and # " & d2 & " # and " & _
+                "       ((# " & d9 & " # <= # " & d2 & " #))  group by sale.pcode,sale.invno order by pcode"
                 If d8 <> "" Then
                     rs1 = Nothing : rs1 = New ADODB.Recordset
                     rs1.Open(d8, cn, ADODB.CursorTypeEnum.adOpenDynamic)
@@ -214,7 +218,7 @@ Partial Public Class EvneVex
         myform.mshflexgrid1.set_colalignmentfixed(9, 1)
         myform.MSHFlexGrid1.AddItem("", 1)
         myform.MSHFlexGrid1.AddItem("", 2)
-        d3 = "select Format(sum(pdouble1),'########0.00') as [TOTAL AMT],Format(sum(pdouble2),'########0.00') AS [REWARD POINT],Format(sum(pdouble3),'########0.00') AS [REWARD AMT],party.pname as PARTY,party.phone1 as [MOB NO],PARTY.CITY,count(temp1.dlong) as pcount from (temp1 LEFT JOIN SALE ON temp1.dstring=sale.invno) left join party on temp1.dlong=party.pcode group by party.pname ,party.phone1,party.city order by party.pname "
+        d3 = "select Format(sum(p1),'########0.00') as [TOTAL AMT],Format(sum(p2),'########0.00') AS [REWARD POINT],Format(sum(p3),'########0.00') AS [REWARD AMT],pty as PARTY,mob as [MOB NO],cty as CITY,count(*) as pcount from (select sum(pdouble1) as p1,sum(pdouble2) as p2,sum(pdouble3) as p3,party.pname as pty,party.phone1 as mob,party.city as cty from (temp1 LEFT JOIN SALE ON temp1.dstring=sale.invno) left join party on temp1.dlong=party.pcode group by temp1.dstring,sale.invdate,temp1.dstring1,party.pname ,party.phone1,party.city,sale.CSNO) as t group by pty,mob,cty order by pty "
         rs = Nothing : rs = New ADODB.Recordset
         rs.Open(d3, cn, ADODB.CursorTypeEnum.adOpenDynamic)
         If rs.EOF = False Then
