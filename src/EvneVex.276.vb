@@ -49,11 +49,13 @@ Partial Public Class EvneVex
             frsetcls.Close()
             ' Choosing Ignore leaves without pushing a display record and returns Nothing.
             If Sk_CallDateDialog(constring, 0) = Windows.Forms.DialogResult.Ignore Then
+                cn.Close()
                 Exit Function
             End If
         Else
             If IsDate(cdt1) = False Or cdt1 = "12:00:00 AM" Or IsDate(cdt2) = False Or cdt2 = "12:00:00 AM" Then
                 If Sk_CallDateDialog(constring, 0) = Windows.Forms.DialogResult.Ignore Then
+                    cn.Close()
                     Exit Function
                 End If
             End If
@@ -72,10 +74,12 @@ Partial Public Class EvneVex
         SK_FrmCusparty.Text1.MaxLength = 5
         Sk_LoadCusparty(sname, 0, sname1, ssql, ssql1, 1, cn, 0, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, "Select The Range", "", "", False)
         If SK_FrmCusparty.cbCheckReject.Checked Then
+            cn.Close()
             Exit Function
         End If
         ' A grid with only its header row has nothing to choose from, so the report is not run.
         If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+            cn.Close()
             Exit Function
         End If
 
@@ -192,11 +196,13 @@ Partial Public Class EvneVex
             End If
             frsetcls.Close()
             If Sk_CallDateDialog(constring, 0) = Windows.Forms.DialogResult.Ignore Then
+                cn.Close()
                 Exit Function
             End If
         Else
             If IsDate(cdt1) = False Or cdt1 = "12:00:00 AM" Or IsDate(cdt2) = False Or cdt2 = "12:00:00 AM" Then
                 If Sk_CallDateDialog(constring, 0) = Windows.Forms.DialogResult.Ignore Then
+                    cn.Close()
                     Exit Function
                 End If
             End If
@@ -220,9 +226,11 @@ Partial Public Class EvneVex
         SK_FrmCusparty.Text1.MaxLength = 5
         Sk_LoadCusparty(sname, 0, sname1, ssql, ssql1, 1, cn, 0, "", "", sorderstr, 1, sname03, ssql003, ssql03, 2, cn, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, "Select The Range", "", "", False)
         If SK_FrmCusparty.cbCheckReject.Checked Then
+            cn.Close()
             Exit Function
         End If
         If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+            cn.Close()
             Exit Function
         End If
         prdcnt = 0
