@@ -123,7 +123,8 @@ Partial Public Class EvneVex
             ReDim ArrProduct(RowCnt, 2)
         Else
             MsgBox("No Virtual Product Found!, Exiting")
-
+            rsprProduct.Close()
+            conPMS.Close()
             Exit Sub
         End If
         'Filling Array
@@ -211,6 +212,10 @@ Partial Public Class EvneVex
                         PercPos = pmsSetProcess("Please Wait !!! Preparing Report.....", PStr1)
                     Else
                         If pmsProcessStatus(PercPos, "") = True Then
+                            Call pmsCloseProcess(PercPos)
+                            rs.Close()
+                            rsprProduct.Close()
+                            conPMS.Close()
                             Exit Sub
                         End If
                     End If
@@ -229,7 +234,7 @@ Partial Public Class EvneVex
                     i = i + 1
                     .MSHFlexGrid1.set_TextMatrix(CntrRow, i, rs.Fields("Sno").Value)
                     i = i + 1
-                    .MSHFlexGrid1.set_TextMatrix(CntrRow, i, Format(rs.Fields("ORDDATE").Value, "MM/dd/yy"))
+                    .MSHFlexGrid1.set_TextMatrix(CntrRow, i, Format(rs.Fields("ORDDATE").Value, "dd/MM/yy"))
 
                     i = i + 1
                     .MSHFlexGrid1.set_TextMatrix(CntrRow, i, rs.Fields("ORDQTY").Value)
