@@ -60,13 +60,13 @@ Partial Public Class EvneVex
             TESTrs.Close()
             ' When UseReportDateUniv is False, the date dialog is always shown. A result of 5
             ' ends the method without a report.
-            If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+            If Sk_CallDateDialog(constring, 0) = 5 Then inventdb.Close() : Exit Function
         Else
 
             ' With universal report dates, the dialog appears only when a date is missing.
             ' Otherwise the dates passed in are used as they are.
             If Not IsDate(cdt1) Or cdt1 = "12:00:00 AM" Or (Not IsDate(cdt2) Or cdt2 = "12:00:00 AM") Then
-                If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+                If Sk_CallDateDialog(constring, 0) = 5 Then inventdb.Close() : Exit Function
             End If
 
         End If
@@ -137,6 +137,7 @@ Partial Public Class EvneVex
             ' ends returning Nothing. A grid holding only its header row has nothing to
             ' choose, so the method ends.
             If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+                inventdb.Close()
                 Exit Function
             End If
             igroup = ""
@@ -241,6 +242,7 @@ Partial Public Class EvneVex
             ' igroup can be empty only when column 3 of every taken row is blank.
             If igroup = "" Then
                 MsgBox("No Group Found!!, Exiting")
+                inventdb.Close()
                 Exit Function
             End If
 
@@ -269,6 +271,7 @@ Partial Public Class EvneVex
                             lrs.MoveNext()
                         End While
                     End If
+                    lrs.Close()
                 End If
             End If
 
@@ -284,7 +287,7 @@ Partial Public Class EvneVex
                 ' qm adds the products of the chosen groups that are not in morderdb. The
                 ' union therefore lists every product of those groups, with moved ones
                 ' included once through DISTINCT.
-                qm = "Select distinct product.pname,Product.groupname,Product.pno1,Product.noofcase from product where product.groupname in(" & ss3 & ") and pno1 not in (" & morderdb & ")"
+                qm = "Select distinct product.pname,Product.groupname,Product.pno1,Product.noofcase from product where product.groupname in(" & ss3 & ")" & IIf(morderdb = "", "", " and pno1 not in (" & morderdb & ")")
                 prodrange = "Select distinct pname,groupname,pno1,noofcase from (" & fm & " union all " & qm & ") order by pname"
             Else
                 ' Without warehouses, the product list is simply every product in the chosen
@@ -322,6 +325,7 @@ Partial Public Class EvneVex
             If SK_FrmCusparty.cbCheckReject.Checked = True Then
             Else
                 If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+                    inventdb.Close()
                     Exit Function
                 Else
                     Dim cmbrangefrom11, cmbrangefrom12 As Object
@@ -383,6 +387,7 @@ Partial Public Class EvneVex
                     If cmbrangefrom11 = "" Then
 
                         MsgBox("No Transaction Found!!, Exiting")
+                        inventdb.Close()
                         Exit Function
                     Else
 
@@ -393,6 +398,7 @@ Partial Public Class EvneVex
                         ' A party grid with only its header row ends the method before
                         ' anything is pushed onto the stack.
                         If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then
+                            inventdb.Close()
                             Exit Function
                         Else
 
@@ -442,6 +448,7 @@ Partial Public Class EvneVex
 
                         If PartyOfArea1 = "" Then
                             MsgBox("No Party Found!!, Exiting")
+                            inventdb.Close()
                             Exit Function
                         Else
 
@@ -507,5 +514,6 @@ Partial Public Class EvneVex
                 End If
             End If
         End If
+        inventdb.Close()
     End Function
 End Class
