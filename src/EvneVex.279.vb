@@ -109,7 +109,7 @@ Partial Public Class EvneVex
 			dt21 = "Select distinct product.pname,Product.pno1,Product.noofcase from ((((((orderin left join orderindetail on orderin.sno=orderindetail.sno)left join quotation on cstr(orderin.sno)=QUOTATION.ORDERNO)left join pack on quotation.invno=pack.lrno) " & _
 " left join packdetail on pack.invno=packdetail.invno)left join product on packdetail.pno1=product.pno1)left join party on pack.pcode=party.pcode)left join district on party.partydistrict=district.districtno" & _
 " where packdetail.PNO1 IN(" & P_TPROD7 & ") and PARTY.PCODE in(" & P_TPROD1 & ") and pack.invdate between # " & p_Dt1 & "# and # " & p_Dt2 & "# "
-			dt1 = dt1 & " union all " & dt21 & " order by product.pname "
+			dt1 = dt1 & " union " & dt21 & " order by product.pname "
 		End If
 		
 		
@@ -124,6 +124,9 @@ Partial Public Class EvneVex
 			ReDim Preserve fields_name(v_cnt + 2 + k)
 		Else
 			MsgBox("No Transaction Found!, Exiting")
+			rs_product.Close()
+			rs_godown.Close()
+			Conn.Close()
 			Exit Sub
 		End If
 		i1 = 0
@@ -249,6 +252,11 @@ Partial Public Class EvneVex
 					v_num = pmsSetProcess("Please Wait !!! Preparing Report.....", i3)
 				Else
 					If pmsProcessStatus(v_num, "") = True Then
+						rs_tmpsale.Close()
+						rs_product.Close()
+						rs_godown.Close()
+						Conn.Close()
+						Call pmsCloseProcess(v_num)
 						Exit Sub
 					End If
 				End If
@@ -278,14 +286,14 @@ Partial Public Class EvneVex
 				cnt1.MSHFlexGrid1.set_TextMatrix(v_row, j, rs_tmpsale.Fields("qinv").Value)
 				
 				j = j + 1
-				cnt1.MSHFlexGrid1.set_TextMatrix(v_row, j, Format(CDate(rs_tmpsale.Fields("qdate").Value), "MM/dd/yy"))
+				cnt1.MSHFlexGrid1.set_TextMatrix(v_row, j, Format(CDate(rs_tmpsale.Fields("qdate").Value), "dd/MM/yy"))
 
 				j = j + 1
 				cnt1.MSHFlexGrid1.set_TextMatrix(v_row, j, rs_tmpsale.Fields("Sno").Value)
 				
 				j = j + 1
 				v_dbl3 = Format(CDate(rs_tmpsale.Fields("ORDDATE").Value), "dd/MM/yy")
-				cnt1.MSHFlexGrid1.set_TextMatrix(v_row, j, Format(CDate(rs_tmpsale.Fields("ORDDATE").Value), "MM/dd/yy"))
+				cnt1.MSHFlexGrid1.set_TextMatrix(v_row, j, Format(CDate(rs_tmpsale.Fields("ORDDATE").Value), "dd/MM/yy"))
 				v_dbl4 = Format(CDate(rs_tmpsale.Fields("ORDDATE").Value), "dd/MM/yy")
 
 				j = j + 1
