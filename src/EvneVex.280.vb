@@ -81,7 +81,7 @@ Partial Public Class EvneVex
              " left join packdetail on pack.invno=packdetail.invno)left join product on packdetail.pno1=product.pno1)left join party on pack.pcode=party.pcode)left join district on party.partydistrict=district.districtno where packdetail.PNO1 IN(" & P_TPROD7 & ") and PARTY.PCODE in(" & P_TPROD1 & ") and " & _
              "pack.invdate between # " & p_Dt1 & "# and # " & p_Dt2 & "# "
 
-            StrSelect = StrSelect & " union all " & LSTRSELECT & " order by product.pname "
+            StrSelect = StrSelect & " union " & LSTRSELECT & " order by product.pname "
 
         End If
         rsord = Nothing
@@ -95,6 +95,8 @@ Partial Public Class EvneVex
             ReDim Preserve HEADER(LINDEX + 1 + x)
         Else
             MsgBox("No Transaction Found!, Exiting")
+            rsord.Close()
+            DBComCn.Close()
             Exit Sub
         End If
         r = 0
@@ -185,6 +187,10 @@ Partial Public Class EvneVex
                         lprogress = SK_ModGlobal.pmsSetProcess("Please Wait !!! Preparing Report.....", lprogcap)
                     Else
                         If SK_ModGlobal.pmsProcessStatus(lprogress, "") Then
+                            rs1.Close()
+                            rsord.Close()
+                            SK_ModGlobal.pmsCloseProcess(lprogress)
+                            DBComCn.Close()
                             Exit Sub
                         End If
                     End If
@@ -215,7 +221,7 @@ Partial Public Class EvneVex
                     k = k + 1
                     LORDDT = Format(CDate(rs1.Fields("ORDDATE").Value), "dd/MM/yy")
                     If LORDDT <> LORDDT1 Then
-                        .MSHFlexGrid1.set_TextMatrix(INDEXARRAY, k, Format(rs1.Fields("ORDDATE").Value, "MM/dd/yy"))
+                        .MSHFlexGrid1.set_TextMatrix(INDEXARRAY, k, Format(rs1.Fields("ORDDATE").Value, "dd/MM/yy"))
                     End If
 
                     LORDDT1 = Format(CDate(rs1.Fields("ORDDATE").Value), "dd/MM/yy")
