@@ -55,11 +55,13 @@ Partial Public Class EvneVex
             rs1.Close()
             ' A dialog result of 5 ends the function before any report is built.
             If (Sk_CallDateDialog(constring, 0) = 5) Then
+                Conn.Close()
                 Exit Function
             End If
         Else
             If Not IsDate(cdt1) Or cdt1 = "12:00:00 AM" Or Not IsDate(cdt2) Or cdt2 = "12:00:00 AM" Then
                 If (Sk_CallDateDialog(constring, 0) = 5) Then
+                    Conn.Close()
                     Exit Function
                 End If
             End If
@@ -98,9 +100,11 @@ Partial Public Class EvneVex
         Call Sk_LoadCusparty(TMPSTR, 1, "", "3000", "1", 1, Conn, 1, "", "", sSQL, 1, "", "3500", "1", 2, Conn, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, strF, "", "", False)
 
         If (SK_FrmCusparty.cbCheckReject.Checked = True) Then
+            Conn.Close()
             Exit Function
         End If
         If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+            Conn.Close()
             Exit Function
         End If
         Dim i_control As Integer
@@ -115,6 +119,7 @@ Partial Public Class EvneVex
             End If
         Next Lgrid
         If i_control = 0 Then
+            Conn.Close()
             Exit Function
         End If
 
@@ -164,10 +169,11 @@ Partial Public Class EvneVex
         '*****Load Customer Party Name: Entry
         Call Sk_LoadCusparty(sSQL, 1, "", "3500", "1", 1, Conn, 0, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, strF, "", "", False)
         If (SK_FrmCusparty.cbCheckReject.Checked = True) Then
+            Conn.Close()
             Exit Function
         End If
 
-        If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then Exit Function
+        If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then Conn.Close() : Exit Function
 
         VALidCnt = 0
         For Lgrid = 1 To SK_FrmCusparty.MSHFlexGrid1.Rows - 1
