@@ -409,7 +409,12 @@ Partial Public Class EvneVex
                         ' When the status call returns True the method returns at once. The grid
                         ' keeps the product rows added so far, with no total row and no user log
                         ' entry.
-                        If SK_ModGlobal.pmsProcessStatus(Ret1, "") Then Exit Sub
+                        If SK_ModGlobal.pmsProcessStatus(Ret1, "") Then
+                            If Pmers.State = 1 Then Pmers.Close()
+                            SK_ModGlobal.pmsCloseProcess(Ret1)
+                            Pmeconn.Close()
+                            Exit Sub
+                        End If
                     End If
 
                     ProcessDate = "Gathering Information....."
@@ -542,10 +547,10 @@ Partial Public Class EvneVex
                         If Not IsDBNull(Pmers1.Fields("FAmt").Value) Then
                             FAmt = Pmers1.Fields("FAmt").Value
                         End If
-                        ' Only the queries for types 1, 2, 4 and 5 select Rpl and RAmt. The
+                        ' Only the queries for types 1, 2, 4, 5 and 9 to 13 select Rpl and RAmt. The
                         ' queries for types 3, 6, 7 and 8 have no such columns, so reading them
                         ' for those types would fail.
-                        If P_RTYPE = 1 Or P_RTYPE = 2 Or P_RTYPE = 4 Or P_RTYPE = 5 Then
+                        If P_RTYPE = 1 Or P_RTYPE = 2 Or P_RTYPE = 4 Or P_RTYPE = 5 Or (P_RTYPE >= 9 And P_RTYPE <= 13) Then
                             If Not IsDBNull(Pmers1.Fields("Rpl").Value) Then
                                 RepQty = Pmers1.Fields("Rpl").Value
                             End If
