@@ -192,6 +192,7 @@ Partial Public Class EvneVex
         SK_ProductStockReport_Main = retval11
 star9:
 exit9:
+        If Conn.State = ADODB.ObjectStateEnum.adStateOpen Then Conn.Close()
     End Function
 
 
