@@ -641,7 +641,12 @@ Partial Public Class EvneVex
                     If Val(PrintStatus) = 1 Then
                         ProgressBarHandle = SK_ModGlobal.pmsSetProcess("Please Wait !!! Preparing Report.....", ProgressBarCaption1)
                     Else
-                        If SK_ModGlobal.pmsProcessStatus(ProgressBarHandle, "") Then Exit Sub
+                        If SK_ModGlobal.pmsProcessStatus(ProgressBarHandle, "") Then
+                            rs.Close()
+                            con.Close()
+                            SK_ModGlobal.pmsCloseProcess(ProgressBarHandle)
+                            Exit Sub
+                        End If
                     End If
                     ProgressBarCaption2 = "Gathering Information....."
                     Pdt = rs.Fields("Product").Value
