@@ -583,7 +583,13 @@ Partial Public Class EvneVex
                     If VB.Val(record) = 1 Then
                         KQ1 = pmsSetProcess("Please Wait !!! Preparing Report.....", Sdt1) 'Set Processing
                     Else
-                        If pmsProcessStatus(KQ1, "") = True Then Exit Sub
+                        If pmsProcessStatus(KQ1, "") = True Then
+                            RecStk.Close()
+                            RecStk = Nothing
+                            mcon.Close()
+                            Call pmsCloseProcess(KQ1)
+                            Exit Sub
+                        End If
                     End If
 
                     Sq1 = "Gathering Information....."
