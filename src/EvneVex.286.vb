@@ -53,10 +53,11 @@ Partial Public Class EvneVex
             End If
             tmpRs24.Close()
             ' A dialog result of 5 cancels the report.
-            If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+            If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then Conn.Close() : Exit Function
         Else
             If Not IsDate(cdt1) Or cdt1 = "12:00:00 AM" Or (Not IsDate(cdt2) Or cdt2 = "12:00:00 AM") Then
                 If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then
+                    Conn.Close()
                     Exit Function
                 End If
             End If
@@ -104,6 +105,7 @@ Partial Public Class EvneVex
         Sk_ModCusparty.Sk_LoadCusparty(co66, 0, op65, ok21000, op66, 1, Conn, 0, "", "", yrmonth1, 1, "SELECT MONTH", d3000, d1310, 1, Conn, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, Caption33, "", "", False)
 
         If SK_FrmCusparty.cbCheckReject.Checked Then
+            Conn.Close()
             Exit Function
         End If
 
@@ -116,7 +118,7 @@ Partial Public Class EvneVex
         vlt = 0
         ' Only the header row means there are no parties to report on.
         If SK_FrmCusparty.mshflexgrid1.Rows = 1 Then
-
+            Conn.Close()
             Exit Function
         End If
         For i4 = 1 To SK_FrmCusparty.mshflexgrid1.Rows - 1
