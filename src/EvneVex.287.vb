@@ -217,6 +217,9 @@ Partial Public Class EvneVex
 				procId = pmsSetProcess("Please Wait !!! Preparing Report.....", msg)
 			Else
 				If pmsProcessStatus(procId, "") = True Then
+					rs.Close()
+					conn.Close()
+					Call pmsCloseProcess(procId)
 					Exit Sub
 				End If
 			End If
@@ -242,6 +245,9 @@ Partial Public Class EvneVex
 				rs.MoveFirst()
 			Else
 				' With no companies the report stops here, before any totals are written.
+				rs.Close()
+				conn.Close()
+				Call pmsCloseProcess(procId)
 				Exit Sub
 			End If
 
@@ -308,7 +314,7 @@ Partial Public Class EvneVex
 			myform.MSHFlexGrid1.Col = temp_Val1
 			myform.MSHFlexGrid1.CellBackColor = Color.Yellow
 
-			temp_Val1 = temp_Val1 + 1
+			temp_Val1 = temp_Val1 + 2
 
 			' Advances by the months that ReturnDate's bounds span, plus one. Bounds in the same
 			' month move ahead one month.
@@ -319,7 +325,7 @@ Partial Public Class EvneVex
 		ColIndex = 1
 		' j is one past the last company row here, so each company row is covered once.
 		Do While ColIndex < j
-			myform.MSHFlexGrid1.set_TextMatrix(ColIndex, RowCount - 1, Format(Val(CatsArray(ColIndex)), "########0.00"))
+			myform.MSHFlexGrid1.set_TextMatrix(ColIndex, RowCount - 2, Format(Val(CatsArray(ColIndex)), "########0.00"))
 			BColSum = CatsArray(ColIndex) + BColSum
 
 			ColIndex = ColIndex + 1
@@ -342,10 +348,10 @@ Partial Public Class EvneVex
 		myform.MSHFlexGrid1.Col = 0
 		myform.MSHFlexGrid1.CellBackColor = Color.Yellow
 
-		myform.MSHFlexGrid1.set_TextMatrix(ColIndex + 1, RowCount - 1, Format(Val(BColSum), "########0.00"))
+		myform.MSHFlexGrid1.set_TextMatrix(ColIndex + 1, RowCount - 2, Format(Val(BColSum), "########0.00"))
 
 		myform.MSHFlexGrid1.Row = ColIndex + 1
-		myform.MSHFlexGrid1.Col = RowCount - 1
+		myform.MSHFlexGrid1.Col = RowCount - 2
 		myform.MSHFlexGrid1.CellBackColor = Color.Yellow
 
 
