@@ -69,12 +69,14 @@ Partial Public Class EvneVex
             ' A result of 5 from the date dialog ends the function before any report or history
             ' entry.
             If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then
+                rscheck.Close()
                 Exit Function
             End If
         Else
             If IsDate(cdt1) = False Or cdt1 = "12:00:00 AM" Or IsDate(cdt2) = False Or cdt2 = "12:00:00 AM" Then
 
                 If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then
+                    rscheck.Close()
                     Exit Function
                 End If
             End If
@@ -116,12 +118,14 @@ Partial Public Class EvneVex
         Dim str4 As String
 
         If Sk_ModCusparty.SK_FrmCusparty.cbCheckReject.Checked = True Then
+            rscheck.Close()
             Exit Function
         End If
 
         trowcount = 0
         ' A grid with only its header row has nothing to choose from, so the function ends.
         If Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+            rscheck.Close()
             Exit Function
         End If
 
@@ -191,9 +195,11 @@ Partial Public Class EvneVex
             invtitle = "Select Invoice Type Party Wise "
             Call Sk_ModCusparty.Sk_LoadCusparty(str4, 0, str1, str, strwid, 1, rscheck, 0, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, invtitle, "", "", False)
             If Sk_ModCusparty.SK_FrmCusparty.cbCheckReject.Checked = True Then
+                rscheck.Close()
                 Exit Function
             End If
             If Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+                rscheck.Close()
                 Exit Function
             End If
 
