@@ -21,6 +21,8 @@ Partial Public Class EvneVex
         Dim rs1 As New ADODB.Recordset
         Dim rs2 As New ADODB.Recordset
         Dim strpcode As String
+        Dim strmnth As String = ""
+        Dim lastr As Long
 
         Call JK_Modprogress.JK_ShowProgressbar("Monthly Company Comparative Analysis... ", "Preparing...Plz Wait...", myform, 0, 0, "")
 
@@ -108,10 +110,13 @@ Partial Public Class EvneVex
         If P_code <> "" Then
             strpcode = "and sale.pcode in (" & P_code & ")"
         End If
+        If c_cmnth <> "" Then
+            strmnth = "and (format(sale.invdate,'MMM yy')) in (" & c_cmnth & ") "
+        End If
 
-        strsql = "select sum(quantity*rate) as sss,sum((quantity*rate)-discount+iif(isnull(tax),0,tax)) as netsss,party.pcode,party.pname,party.city,comp.pcode as compcode,comp.pname as [company],ucase(format(sale.invdate,'MMM yyyy')) as mnth from (((sale left join saledetail on sale.invno=saledetail.invno)left join product on saledetail.pno1=product.pno1)left join party on sale.pcode=party.pcode)left join party as [comp] on product.company=comp.pcode where invdate between #" & p_Dt1 & "# and #" & p_Dt2 & "# and (format(sale.invdate,'MMM yy')) in (" & c_cmnth & ") and Product.company in (" & c_code & ") " & strpcode & " group  by party.pcode,party.pname,comp.pcode,comp.pname,party.city,ucase(format(sale.invdate,'MMM yyyy')) order by comp.pname,party.pname"
+        strsql = "select sum(quantity*rate) as sss,sum((quantity*rate)-discount+iif(isnull(tax),0,tax)) as netsss,party.pcode,party.pname,party.city,comp.pcode as compcode,comp.pname as [company],ucase(format(sale.invdate,'MMM yyyy')) as mnth from (((sale left join saledetail on sale.invno=saledetail.invno)left join product on saledetail.pno1=product.pno1)left join party on sale.pcode=party.pcode)left join party as [comp] on product.company=comp.pcode where invdate between #" & p_Dt1 & "# and #" & p_Dt2 & "# " & strmnth & "and Product.company in (" & c_code & ") " & strpcode & " group  by party.pcode,party.pname,comp.pcode,comp.pname,party.city,ucase(format(sale.invdate,'MMM yyyy')) order by comp.pname,party.pname"
         If rlessdiswsamt = 1 Then
-            strsql = "select sum(quantity*rate-discount) as sss,sum((quantity*rate)-discount+iif(isnull(tax),0,tax)) as netsss,party.pcode,party.pname,party.city,comp.pcode as compcode,comp.pname as [company],ucase(format(sale.invdate,'MMM yyyy')) as mnth from (((sale left join saledetail on sale.invno=saledetail.invno)left join product on saledetail.pno1=product.pno1)left join party on sale.pcode=party.pcode)left join party as [comp] on product.company=comp.pcode where invdate between #" & p_Dt1 & "# and #" & p_Dt2 & "# and (format(sale.invdate,'MMM yy')) in (" & c_cmnth & ") and Product.company in (" & c_code & ") " & strpcode & " group  by party.pcode,party.pname,comp.pcode,comp.pname,party.city,ucase(format(sale.invdate,'MMM yyyy')) order by comp.pname,party.pname"
+            strsql = "select sum(quantity*rate-discount) as sss,sum((quantity*rate)-discount+iif(isnull(tax),0,tax)) as netsss,party.pcode,party.pname,party.city,comp.pcode as compcode,comp.pname as [company],ucase(format(sale.invdate,'MMM yyyy')) as mnth from (((sale left join saledetail on sale.invno=saledetail.invno)left join product on saledetail.pno1=product.pno1)left join party on sale.pcode=party.pcode)left join party as [comp] on product.company=comp.pcode where invdate between #" & p_Dt1 & "# and #" & p_Dt2 & "# " & strmnth & "and Product.company in (" & c_code & ") " & strpcode & " group  by party.pcode,party.pname,comp.pcode,comp.pname,party.city,ucase(format(sale.invdate,'MMM yyyy')) order by comp.pname,party.pname"
         End If
 
         rs1 = Nothing
@@ -131,6 +136,7 @@ Partial Public Class EvneVex
                 If rs1.RecordCount > 0 Then
                     While Not rs1.EOF
                         If JK_Modprogress.JK_ReSetProgressbar("Monthly Company Comparative Analysis... ", "Preparing...Plz Wait...", 0, 0, "") Then
+                            MRV_ReleaseReport(saleconn, rs1, rs2)
                             Exit Sub
                         End If
                         strs = rs1.Fields("company").Value
@@ -187,7 +193,7 @@ Partial Public Class EvneVex
                         End If
                         col1 = col3
                         rs2.Filter = ADODB.FilterGroupEnum.adFilterNone
-                        rs2.Filter = "pcode=" & rs1.Fields("pcode").Value & " and compcode=" & rs1.Fields("compcode").Value
+                        rs2.Filter = "pcode=" & CompPartyFilterValue(rs1.Fields("pcode").Value) & " and compcode=" & CompPartyFilterValue(rs1.Fields("compcode").Value)
                         If rs2.State = ADODB.ObjectStateEnum.adStateOpen Then
                             If Not rs2.EOF Then
                                 If rs2.RecordCount > 0 Then
@@ -221,6 +227,7 @@ Partial Public Class EvneVex
                                         End If
 
                                         If JK_Modprogress.JK_ReSetProgressbar("Monthly Company Comparative Analysis... ", "Preparing...Plz Wait...", 0, 0, "") Then
+                                            MRV_ReleaseReport(saleconn, rs1, rs2)
                                             Exit Sub
                                         End If
 
@@ -256,15 +263,18 @@ Partial Public Class EvneVex
             End If
         End If
         If JK_Modprogress.JK_ReSetProgressbar("Monthly Company Comparative Analysis... ", "Preparing...Plz Wait...", 0, 0, "") Then
+            MRV_ReleaseReport(saleconn, rs1, rs2)
             Exit Sub
         End If
         rno = 0
+        lastr = r
         While rno <= rowcnt - 1
             r = CLng(arr6(rno, 0))
             myform.MSHFlexGrid1.set_TextMatrix(r, col2 + 1, Format(Val(arr5(r, 0)), "########0.00"))
             myform.MSHFlexGrid1.set_TextMatrix(r, col2 + 2, Format(Val(arr5(r, 1)), "########0.00"))
             rno = rno + 1
         End While
+        r = lastr
         If compcnt > 1 Then
 
 
@@ -326,6 +336,7 @@ Partial Public Class EvneVex
 
         Do While col1 <= col2 'col loop
             If JK_Modprogress.JK_ReSetProgressbar("Monthly Company Comparative Analysis... ", "Preparing...Plz Wait...", 0, 0, "") Then
+                MRV_ReleaseReport(saleconn, rs1, rs2)
                 Exit Sub
             End If
             myform.MSHFlexGrid1.Row = r
@@ -361,6 +372,13 @@ Partial Public Class EvneVex
         rs1 = Nothing
         rs2 = Nothing
         GC.Collect()
+    End Sub
+
+    Private Sub MRV_ReleaseReport(ByVal conn As ADODB.Connection, ByVal rsa As ADODB.Recordset, ByVal rsb As ADODB.Recordset)
+        Call JK_Modprogress.JK_CloseProgressbar()
+        If rsa IsNot Nothing AndAlso rsa.State = ADODB.ObjectStateEnum.adStateOpen Then rsa.Close()
+        If rsb IsNot Nothing AndAlso rsb.State = ADODB.ObjectStateEnum.adStateOpen Then rsb.Close()
+        If conn IsNot Nothing AndAlso conn.State = ADODB.ObjectStateEnum.adStateOpen Then conn.Close()
     End Sub
 
 
