@@ -138,6 +138,7 @@ Partial Public Class EvneVex
                     Do While rs.EOF = False
 
                         If JK_ReSetProgressbar("Monthly Company Comparative Analysis... ", "Preparing...Plz Wait...", 0, 0) = True Then
+                            Call MRV_ReleaseReport(cnn, rs, rs1)
                             Exit Sub
                         End If
 
@@ -186,7 +187,7 @@ Partial Public Class EvneVex
                         End If
                         ptr = stptr
                         rs1.Filter = FilterGroupEnum.adFilterNone
-                        rs1.Filter = "pcode=" & rs.Fields("pcode").Value & " and compcode=" & rs.Fields("compcode").Value
+                        rs1.Filter = "pcode=" & CompPartyFilterValue(rs.Fields("pcode").Value) & " and compcode=" & CompPartyFilterValue(rs.Fields("compcode").Value)
 
                         If rs1.State = 1 Then
                             If rs1.EOF = False Then
@@ -216,6 +217,7 @@ Partial Public Class EvneVex
 
 
                                         If JK_ReSetProgressbar("Monthly Company Comparative Analysis... ", "Preparing...Plz Wait...", 0, 0) = True Then
+                                            Call MRV_ReleaseReport(cnn, rs, rs1)
                                             Exit Sub
                                         End If
                                         If rs.EOF = False Then
@@ -252,6 +254,7 @@ Partial Public Class EvneVex
             End If
         End If
         If JK_ReSetProgressbar("Monthly Company Comparative Analysis... ", "Preparing...Plz Wait...", 0, 0) = True Then
+            Call MRV_ReleaseReport(cnn, rs, rs1)
             Exit Sub
         End If
 
@@ -303,6 +306,7 @@ Partial Public Class EvneVex
         myform.MSHFlexGrid1.Set_TextMatrix(tptr1, 0, "GRAND TOTAL")
         Do While ptr <= totamount
             If JK_ReSetProgressbar("Monthly Company Comparative Analysis... ", "Preparing...Plz Wait...", 0, 0) = True Then
+                Call MRV_ReleaseReport(cnn, rs, rs1)
                 Exit Sub
             End If
             myform.MSHFlexGrid1.Row = tptr1
@@ -329,4 +333,9 @@ Partial Public Class EvneVex
         rs1 = Nothing
         GC.Collect()
     End Sub
+
+    Private Function CompPartyFilterValue(ByVal v As Object) As String
+        If v Is Nothing OrElse IsDBNull(v) Then Return "NULL"
+        Return CStr(v)
+    End Function
 End Class
