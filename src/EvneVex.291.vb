@@ -140,7 +140,7 @@ ByVal RptMenuPath As Object, ByVal RptLegend As Object, ByVal rlessdiswsamt As O
         myform.Show()
 
         cnt4 = 1
-        If DateDiff("M", tcd1, tcd2) = 0 Then
+        If DateDiff("M", tcd1, tcd2) >= 0 Then
             pos4 = 1
         End If
 
@@ -154,7 +154,7 @@ ByVal RptMenuPath As Object, ByVal RptLegend As Object, ByVal rlessdiswsamt As O
                 ' True means the user cancelled, and the routine returns with the grid filled as
                 ' far as it got.
                 If JK_Modprogress.JK_ReSetProgressbar("Monthly Company Comparative Analysis... ", "Preparing...Plz Wait...", 0, 0) = True Then
-                    Exit Sub
+                    GoTo CleanUp
                 End If
 
                 ReturnDate(tcd1, cd3, cd4)
@@ -165,7 +165,7 @@ ByVal RptMenuPath As Object, ByVal RptLegend As Object, ByVal rlessdiswsamt As O
                 If n_rs2.RecordCount > 0 Then
                     n_rs2.MoveFirst()
                 Else
-                    Exit Sub
+                    GoTo CleanUp
                 End If
 
                 oversold_amt = 0
@@ -248,7 +248,7 @@ ByVal RptMenuPath As Object, ByVal RptLegend As Object, ByVal rlessdiswsamt As O
                 End While 'n_rs2
 
                 If JK_Modprogress.JK_ReSetProgressbar("Monthly Company Comparative Analysis... ", "Preparing...Plz Wait...", 0, 0) = True Then
-                    Exit Sub
+                    GoTo CleanUp
                 End If
 
                 ' After the company loop j is n+1, so the monthly totals land at n+2, below one
@@ -317,6 +317,11 @@ ByVal RptMenuPath As Object, ByVal RptLegend As Object, ByVal rlessdiswsamt As O
         myform.MSHFlexGrid1.Col = cnt1 - 1
         myform.MSHFlexGrid1.CellBackColor = Color.Yellow
 
+
+CleanUp:
+        If Not IsNothing(n_rs2) Then
+            If n_rs2.State = 1 Then n_rs2.Close()
+        End If
 
         Call JK_Modprogress.JK_CloseProgressbar()
 
