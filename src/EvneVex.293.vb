@@ -62,11 +62,13 @@ Partial Public Class EvneVex
 
             ' A dialog result of 5 ends the run with nothing returned.
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                cnGlobal.Close()
                 Exit Function
             End If
         Else
             If IsDate(cdt1) = False Or cdt1 = "12:00:00 AM" Or IsDate(cdt2) = False Or cdt2 = "12:00:00 AM" Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    cnGlobal.Close()
                     Exit Function
                 End If
             End If
@@ -109,8 +111,8 @@ Partial Public Class EvneVex
         myMonthList = "Select Month"
 
         ' Gives one "MMM yy" entry per month from start to end, so a three-month period gives
-        ' three comma-separated names. The loop moves scdt1 to the first month after scdt2, and
-        ' that moved value is what gets recorded and passed on.
+        ' three comma-separated names. The loop moves scdt1 forward, so it is set back to the
+        ' period start afterwards.
         Do While CDate(scdt1) <= CDate(scdt2)
 
             If CheckMonthList = "" Then
@@ -122,6 +124,7 @@ Partial Public Class EvneVex
             scdt1 = DateAdd("M", 1, CDate(scdt1))
 
         Loop
+        scdt1 = Format(cdt1, "dd/MM/yyyy")
 
         Dim mysortstring As Object
 
@@ -174,12 +177,14 @@ Partial Public Class EvneVex
 
         If CBool(SK_FrmCusparty.cbCheckReject.Checked) = True Then
 
+            cnGlobal.Close()
             Exit Function
 
         End If
 
         ' A grid with one row has only its header, so there is nothing to report.
         If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+            cnGlobal.Close()
             Exit Function
         End If
 
@@ -200,6 +205,7 @@ Partial Public Class EvneVex
             End If
         End If
         If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then
+            cnGlobal.Close()
             Exit Function
         End If
 
@@ -233,6 +239,7 @@ Partial Public Class EvneVex
         trw = 0
 
         If SK_FrmCusparty.MSHFlexGrid4.Rows = 1 Then
+            cnGlobal.Close()
             Exit Function
         End If
 
@@ -263,6 +270,7 @@ Partial Public Class EvneVex
         'Amount Column
 
         If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+            cnGlobal.Close()
             Exit Function
         End If
 
@@ -303,6 +311,7 @@ Partial Public Class EvneVex
 
         ' Any empty list ends the run before a record is pushed.
         If companystring = "" Or partystring = "" Or manipulatestring = "" Then
+            cnGlobal.Close()
             Exit Function
         End If
 
