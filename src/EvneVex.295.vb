@@ -64,11 +64,11 @@ Partial Public Class EvneVex
             RS1.Close()
 
             ' A dialog result of 5 ends the function without running the report.
-            If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+            If Sk_CallDateDialog(constring, 0) = 5 Then CON1.Close() : Exit Function
         Else
 
             If Not IsDate(cdt1) Or cdt1 = CDate("12:00:00 AM") Or Not IsDate(cdt2) Or cdt2 = CDate("12:00:00 AM") Then
-                If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+                If Sk_CallDateDialog(constring, 0) = 5 Then CON1.Close() : Exit Function
             End If
 
         End If
@@ -126,6 +126,7 @@ Partial Public Class EvneVex
         Call Sk_ModCusparty.Sk_LoadCusparty(months, 1, "SELECT MONTH", Statement2, Statement3, 1, CON1, 0, "", "", SQL1, 0, InAs, Flddimen, fldType, 1, CON1, String1, 1, Statement1, Statement2, Statement3, 1, CON1, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, titleMsg1, "", "", False)
 
         If Sk_ModCusparty.SK_FrmCusparty.cbCheckReject.Checked = True Then
+            CON1.Close()
             Exit Function
 
         Else
@@ -145,6 +146,7 @@ Partial Public Class EvneVex
             Dim RecCount As Integer
             ' A grid with only its header row has nothing to choose, so no report is run.
             If Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+                CON1.Close()
                 Exit Function
             End If
             For i = 1 To Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid1.Rows - 1
@@ -182,6 +184,7 @@ Partial Public Class EvneVex
 
             intGhCount = 0
             If Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then
+                CON1.Close()
                 Exit Function
             End If
             ' Column 3 values are joined without quotes, for example A,B.
@@ -207,6 +210,7 @@ Partial Public Class EvneVex
                 Next i
             End If
             If Str_Comp01 = "" Then
+                CON1.Close()
                 Exit Function
             End If
 
