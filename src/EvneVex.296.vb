@@ -180,7 +180,7 @@ Partial Public Class EvneVex
 				If Val(mcnt) = 1 Then
 					ms = SK_ModGlobal.pmsSetProcess("Please Wait !!! Preparing Report.....", txtstring)
 				Else
-					If SK_ModGlobal.pmsProcessStatus(ms, "") Then Exit Sub
+					If SK_ModGlobal.pmsProcessStatus(ms, "") Then GoTo CleanUp
 				End If
 
 				msg = "Gathering Information....."
@@ -517,6 +517,13 @@ Partial Public Class EvneVex
 		rs1 = Nothing
 		rs2 = Nothing
 		GC.Collect()
+		Exit Sub
+
+CleanUp:
+		' Only the company list is open when the user stops between companies.
+		If rs2.State = 1 Then rs2.Close()
+		SK_ModGlobal.pmsCloseProcess(ms)
+		connAcc.Close()
 
 	End Sub
 
