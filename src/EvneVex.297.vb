@@ -148,6 +148,7 @@ Partial Public Class EvneVex
         End If
         Do While Not rsPdt.EOF
             mPno1 = rsPdt.Fields("pno1").Value
+            If RSx.State = 1 Then RSx.Close()
             RSx = Nothing : RSx = New ADODB.Recordset
             RSx.Open("select * from stock WHERE pno1=" & LTrim(RTrim(Str(mPno1))) & " order by stock.pno2 asc", cn, ADODB.CursorTypeEnum.adOpenStatic)
             If RSx.RecordCount > 0 Then
@@ -170,6 +171,7 @@ Partial Public Class EvneVex
         Do While Not rsPdt.EOF
 
             mPno1 = rsPdt.Fields("pno1").Value
+            If RSx.State = 1 Then RSx.Close()
             RSx = Nothing : RSx = New ADODB.Recordset
             RSx.Open("select * from stock WHERE pno1=" & LTrim(RTrim(Str(mPno1))) & " order by stock.pno2 asc", cn, ADODB.CursorTypeEnum.adOpenStatic)
             If RSx.RecordCount > 0 Then
@@ -270,6 +272,8 @@ Partial Public Class EvneVex
                 FrmNo = pmsSetProcess("Please Wait !!! Preparing Report.....", pTitle)
             Else
                 If pmsProcessStatus(FrmNo, "") = True Then
+                    Call pmsCloseProcess(FrmNo)
+                    cn.Close()
                     Exit Sub
                 End If
             End If
@@ -281,6 +285,7 @@ Partial Public Class EvneVex
             spSl = 0
             spSr = 0
             mPno1 = rsSr.Fields("pno1").Value
+            If RSx.State = 1 Then RSx.Close()
             RSx = Nothing
             RSx = New Recordset
             RSx.Open("select * from stock WHERE pno1=" & LTrim(RTrim(Str(mPno1))) & " order by pno2 asc", cn, ADODB.CursorTypeEnum.adOpenStatic)
@@ -312,10 +317,12 @@ Partial Public Class EvneVex
 
 
             pno1 = rsSr.Fields("pno1").Value
+            If rsPurx.State = 1 Then rsPurx.Close()
             rsPurx = Nothing
             rsPurx = New ADODB.Recordset
             rsPurx.Open("select sum((qtybilled*purchaserate)-discountamount) as sss211,sum(qtybilled+qtyfree+qtyrepl) as qsss211 from purchasedetail where ((pno1 =" & LTrim(RTrim(Str(pno1))) & ") and ((sno in (select purchase.sno " _
              & "from purchase where sdate Between #" & p_Dt1 & "# And #" & p_Dt2 & "#))))", cn, ADODB.CursorTypeEnum.adOpenStatic)
+            If rsTrFrInw.State = 1 Then rsTrFrInw.Close()
             rsTrFrInw = Nothing
             rsTrFrInw = New ADODB.Recordset
             rsTrFrInw.Open("select sum((qtybilled*purchaserate)-discountamount) as sss211,sum(qtybilled+qtyfree+qtyrepl) as qsss211 from transferindetail where ((pno1 =" & LTrim(RTrim(Str(pno1))) & ") and ((sno in (select transferin.sno " _
@@ -370,10 +377,12 @@ Partial Public Class EvneVex
             myform.MSHFlexGrid1.set_TextMatrix(nn, 6, Format(Val(gg), "########0.00"))
 
             pno1 = rsSr.Fields("pno1").Value
+            If RsStk.State = 1 Then RsStk.Close()
             RsStk = Nothing
             RsStk = New ADODB.Recordset
             RsStk.Open("select sum((quantity*rate)-discount) as sss211,sum(quantity+freequantity+repqty) as qsss211 from saledetail where ((pno1 =" & LTrim(RTrim(Str(pno1))) & ") and ((invno in (select sale.invno from sale where invdate " _
             & "Between #" & p_Dt1 & "# And #" & p_Dt2 & "#))))", cn, ADODB.CursorTypeEnum.adOpenStatic)
+            If cnSal.State = 1 Then cnSal.Close()
             cnSal = Nothing
             cnSal = New ADODB.Recordset
 
@@ -422,6 +431,7 @@ Partial Public Class EvneVex
             sta = 0
             sta1 = 0
             mPno1 = rsSr.Fields("pno1").Value
+            If RSx.State = 1 Then RSx.Close()
             RSx = Nothing
 
             RSx = New Recordset
