@@ -46,12 +46,14 @@ Partial Public Class EvneVex
             rsCmpInfo.Close()
             ' A return of 5 from the date dialog ends the call with nothing pushed onto the stack.
             If SK_CallDateDialog(constring, 0) = 5 Then
+                db.Close()
                 Exit Function
             End If
         Else
             ' With the universal report date, the dialog is shown only when a bound is unset.
             If IsDate(cdt1) = False Or cdt1 = "12:00:00 AM" Or IsDate(cdt2) = False Or cdt2 = "12:00:00 AM" Then
                 If SK_CallDateDialog(constring, 0) = 5 Then
+                    db.Close()
                     Exit Function
                 End If
             End If
@@ -102,6 +104,7 @@ Partial Public Class EvneVex
         SK_LoadCusparty(cusparty, 1, listqry1, totrows1, colwidth1, 1, db, 0, "", "", combolist1, 0, cusparty6, totrows1b, colwidth1b, 1, db, listqry1b, 0, cusparty2, totrows1a, SelectRows1a, 1, db, cusparty3, 1, totrows2, colwidth2, SelectRows2, 2, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, listqry2, "", "", False)
         ' A rejected dialog exits before the stack is touched.
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            db.Close()
             Exit Function
         Else
             Dim ijk As Integer
@@ -179,6 +182,7 @@ Partial Public Class EvneVex
             ' all-if-none rule.
             SK_LoadCusparty(listqry11, 0, colwidth11, listqry12a, combolist11, 1, db, 1, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, listqry2, "", "", False)
             If SK_FrmCusparty.cbCheckReject.Checked = True Then
+                db.Close()
                 Exit Function
             End If
             ijk = 0
