@@ -64,7 +64,7 @@ Partial Public Class EvneVex
                     If Val(k11) = 1 Then
                         k3 = pmsSetProcess("Please Wait !!! Preparing Report.....", tmon16)
                     Else
-                        If pmsProcessStatus(k3, "") Then Exit Sub
+                        If pmsProcessStatus(k3, "") Then rs.Close() : m1.Close() : Exit Sub
                     End If
                     tmon5 = "Gathering Information....."
                     k2 = .MSHFlexGrid1.Cols
@@ -96,7 +96,7 @@ Partial Public Class EvneVex
 
             If P_RTYPE = 1 Then SQLSTR = SQLSTR & " UNION " & SQLSTR1 & ""
             If P_RTYPE = 2 Then SQLSTR = SQLSTR & " UNION " & SqlStr2 & ""
-            If P_RTYPE = 3 Then SQLSTR = SQLSTR1 & " UNION " & SqlStr2 & ""
+            If P_RTYPE = 3 Then SQLSTR = SQLSTR1 & " UNION ALL " & SqlStr2 & ""
 
             If P_RT = 1 Then
                 rs = Nothing
