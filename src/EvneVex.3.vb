@@ -17,20 +17,20 @@ Partial Public Class EvneVex
 		If dblQty <> 0 And intCase > 0 Then
 			If ReturnType = 0 Then
 				' Example: qty 25, pack 12 gives "2-1"; Int drops fractional units.
-				strValue = LTrim(Str(Int(dblQty / intCase)))
-				If Int(dblQty Mod intCase) > 0 Then
-					strValue = strValue & "-" & LTrim(Str(Int(dblQty Mod intCase)))
+				strValue = LTrim(Str(Fix(dblQty / intCase)))
+				If Fix(dblQty Mod intCase) <> 0 Then
+					strValue = strValue & "-" & LTrim(Str(Fix(dblQty Mod intCase)))
 				Else
 					strValue = strValue & "-0"
 				End If
 			Else
 				If ReturnType = 1 Then 'Return only case
-					strValue = LTrim(Str(Int(dblQty / intCase)))
+					strValue = LTrim(Str(Fix(dblQty / intCase)))
 				Else
 					If ReturnType = 2 Then 'Return only qty
 						' A zero remainder leaves the result empty, not "0".
-						If Int(dblQty Mod intCase) > 0 Then
-							strValue = LTrim(Str(Int(dblQty Mod intCase)))
+						If Fix(dblQty Mod intCase) <> 0 Then
+							strValue = LTrim(Str(Fix(dblQty Mod intCase)))
 						End If
 					End If
 				End If
