@@ -130,6 +130,8 @@ Partial Public Class EvneVex
             Calls = pmsSetProcess("Please Wait !!! Preparing Report.....", t)
           Else
             If pmsProcessStatus(Calls, "") = True Then
+              rs.Close()
+              PrintCn.Close()
               Exit Sub
             End If
           End If
@@ -542,6 +544,7 @@ Showtot:
             .MSHFlexGrid1.set_TextMatrix(N, 6, Format(Convert.ToDateTime(rs.Fields("mdate").Value), "dd/MM/yy"))
           End If
           ' Mop codes other than C, H, D and E leave the payment mode column blank.
+          If IsDBNull(rs.Fields("Mop").Value) = False Then
           If rs.Fields("Mop").Value = "C" Then
             .MSHFlexGrid1.set_TextMatrix(N, 7, "CASH")
           End If
@@ -554,6 +557,7 @@ Showtot:
 
           If rs.Fields("Mop").Value = "E" Then
             .MSHFlexGrid1.set_TextMatrix(N, 7, "ECS")
+          End If
           End If
 
           If IsDBNull(rs.Fields("Mno").Value) = False Then
