@@ -50,10 +50,10 @@ Partial Public Class EvneVex
 
             rsDates.Close()
             ' A dialog return of 5 ends here without showing the report.
-            If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+            If Sk_CallDateDialog(constring, 0) = 5 Then cn.Close() : Exit Function
         Else
             If (Not IsDate(cdt1) Or cdt1 = "12:00:00 AM") Or (Not IsDate(cdt2) Or cdt2 = "12:00:00 AM") Then
-                If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+                If Sk_CallDateDialog(constring, 0) = 5 Then cn.Close() : Exit Function
             End If
         End If
 
@@ -100,6 +100,7 @@ Partial Public Class EvneVex
         Call Sk_LoadCusparty(Combo1, 1, combo2, combo3, TempTableCompany, 1, cn, False, "", "", ssql1, False, ssql2, tcFSize, tcColWidth, 1, cn, tcFrom, False, TcRestCols, TcColName1, tcColhead, 1, cn, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, str1, "", "", False)
 
         If SK_FrmCusparty.cbCheckReject.Checked <> False Then
+            cn.Close()
             Exit Function
         Else
 
@@ -117,7 +118,7 @@ Partial Public Class EvneVex
             Dim rslp1 As Integer, s_partype As String
             rslp1 = 0
             ' A grid with only its header row has nothing to choose, so no report is shown.
-            If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then Exit Function
+            If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then cn.Close() : Exit Function
             ' Column 1 holds the tick flag and column 3 the code. Ticked codes are joined with
             ' commas, for example "P1,P2".
             For lp = 1 To SK_FrmCusparty.MSHFlexGrid2.Rows - 1
@@ -146,7 +147,7 @@ Partial Public Class EvneVex
 
             Dim rslp As Integer, s_company As String
             rslp = 0
-            If SK_FrmCusparty.MSHFlexGrid3.Rows = 1 Then Exit Function
+            If SK_FrmCusparty.MSHFlexGrid3.Rows = 1 Then cn.Close() : Exit Function
             For lp = 1 To SK_FrmCusparty.MSHFlexGrid3.Rows - 1
                 If SK_FrmCusparty.MSHFlexGrid3.TextMatrix(lp, 1) = 1 Then
                     If s_company = "" Then
