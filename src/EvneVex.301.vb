@@ -144,11 +144,11 @@ Partial Public Class EvneVex
                  "And Credit.Creditdate Between #" & p_Dt1 & "# And #" & p_Dt2 & "# " & _
                  "GROUP BY party_1.pname, product.pname"
         If qtype1 = 1 Then
-            qstr = sqlstr & " UNION " & TReturnb & " Order By Party,Product"
+            qstr = sqlstr & " UNION ALL " & TReturnb & " Order By Party,Product"
         ElseIf qtype1 = 2 Then
-            qstr = Tsaleb & " UNION " & TReturnb & " Order By Party,Product"
+            qstr = Tsaleb & " UNION ALL " & TReturnb & " Order By Party,Product"
         ElseIf qtype1 = 3 Then
-            qstr = sqlstr & " UNION " & Tsaleb & " UNION " & TReturnb & " Order By Party,Product"
+            qstr = sqlstr & " UNION ALL " & Tsaleb & " UNION ALL " & TReturnb & " Order By Party,Product"
         End If
         myrec = Nothing
         myrec = New ADODB.Recordset
@@ -164,7 +164,7 @@ Partial Public Class EvneVex
                     If Val(tcount) = 1 Then
                         procid = pmsSetProcess("Please Wait !!! Preparing Report.....", otitle)
                     Else
-                        If pmsProcessStatus(procid, "") Then Exit Sub
+                        If pmsProcessStatus(procid, "") Then myrec.Close() : myconnection.Close() : Exit Sub
                     End If
                     gtitle = "Gathering Information....."
                 End If
