@@ -60,10 +60,10 @@ Partial Public Class EvneVex
 			End If
 			rscomp.Close()
 			' A dialog result of 5 ends the run before any option form is shown.
-			If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+			If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then _Cn.Close() : Exit Function
 		Else
 			If Not IsDate(cdt1) Or cdt1 = "12:00:00 AM" Or Not IsDate(cdt2) Or cdt2 = "12:00:00 AM" Then
-				If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+				If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then _Cn.Close() : Exit Function
 			End If
 		End If
 		dt1 = Format(cdt1, "MM/dd/yyyy")
@@ -92,6 +92,7 @@ Partial Public Class EvneVex
 		' A checked cbCheckReject means the user rejected the option form. No grid is read after
 		' that.
 		If SK_FrmCusparty.cbCheckReject.Checked Then
+			_Cn.Close()
 			Exit Function
 		End If
 		' Row 1 is the first option in vcustitle (PARTY / COMPANY) and row 2 is the second
@@ -158,12 +159,13 @@ Partial Public Class EvneVex
 		End If
 
 		If SK_FrmCusparty.cbCheckReject.Checked Then
+			_Cn.Close()
 			Exit Function
 		End If
 		Counter = 0
 		' A grid with only its header row has nothing to report, so the run ends without opening a
 		' report.
-		If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then Exit Function
+		If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then _Cn.Close() : Exit Function
 		For i = 1 To SK_FrmCusparty.MSHFlexGrid1.Rows - 1
 			If SK_FrmCusparty.MSHFlexGrid1.get_TextMatrix(i, 1) = 1 Then
 				If x1 = "" Then
@@ -190,7 +192,7 @@ Partial Public Class EvneVex
 			Next
 		End If
 		Counter = 0
-		If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then Exit Function
+		If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then _Cn.Close() : Exit Function
 		For i = 1 To SK_FrmCusparty.MSHFlexGrid2.Rows - 1
 			If SK_FrmCusparty.MSHFlexGrid2.get_TextMatrix(i, 1) = 1 Then
 				If y1 = "" Then
@@ -212,8 +214,8 @@ Partial Public Class EvneVex
 				Counter1 = Counter1 + 1
 			Next
 		End If
-		If y1 = "" Then Exit Function
-		If x1 = "" Then Exit Function
+		If y1 = "" Then _Cn.Close() : Exit Function
+		If x1 = "" Then _Cn.Close() : Exit Function
 		' The launch parameters are stored in the next DispRecord row. Index 0 is the report
 		' caption and indices 1 to 13 follow the SK_PartyCompReport arguments.
 		DispStack = DispStack + 1
