@@ -86,6 +86,9 @@ Partial Public Class EvneVex
 
 
         If rs_product1.RecordCount <= 0 Then
+            If rs_party1.State = 1 Then rs_party1.Close()
+            If rs_product1.State = 1 Then rs_product1.Close()
+            conn.Close()
             Exit Sub
         Else
             rs_product1.MoveFirst()
@@ -134,7 +137,12 @@ Partial Public Class EvneVex
                 If Val(frcoll) = 1 Then
                     processid = pmsSetProcess("Please Wait !!! Preparing Report.....", ammsg)
                 Else
-                    If pmsProcessStatus(processid, "") Then Exit Sub
+                    If pmsProcessStatus(processid, "") Then
+                        If rs_party1.State = 1 Then rs_party1.Close()
+                        If rs_product1.State = 1 Then rs_product1.Close()
+                        conn.Close()
+                        Exit Sub
+                    End If
                 End If
                 msg = "Gathering Information....."
             End If
@@ -181,6 +189,7 @@ Partial Public Class EvneVex
                         End If
                         RsReport.MoveNext()
                     Loop
+                    If RsReport.State = 1 Then RsReport.Close()
                     AMT = AMT - tcraddamt
                     tsum = tsum - tcraddamt
                 End If
