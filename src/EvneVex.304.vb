@@ -58,11 +58,11 @@ Partial Public Class EvneVex
             End If
             rs.Close()
             ' A result of 5 ends the function before anything is pushed onto the stack.
-            If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+            If Sk_CallDateDialog(constring, 0) = 5 Then c.Close() : Exit Function
         Else
 
             If IsDate(cdt1) = False Or cdt1 = "12:00:00 AM" Or IsDate(cdt2) = False Or cdt2 = "12:00:00 AM" Then
-                If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+                If Sk_CallDateDialog(constring, 0) = 5 Then c.Close() : Exit Function
             End If
 
         End If
@@ -128,7 +128,7 @@ Partial Public Class EvneVex
                 cntchk = 0
 
                 ' A grid with only its header row has no parties, so nothing is recorded or run.
-                If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then Exit Function
+                If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then c.Close() : Exit Function
 
                 ' Builds a comma-separated list of column 3 of the ticked rows, for example
                 ' "P01,P07".
@@ -245,6 +245,7 @@ Partial Public Class EvneVex
 
             End If
         End If
+        c.Close()
 
     End Function
 
