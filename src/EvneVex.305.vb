@@ -142,13 +142,13 @@ Partial Public Class EvneVex
         TinWordPrefix = "Select Party.Pname As Party,'MRT-' + Moneydetail.Mno As Sno,Moneydetail.Mdate As Sdate, '0' As Gross,'0' As TGross,'0' As CGross,Moneydetail.Cramount As Coll From Moneydetail INNER JOIN Party On Moneydetail.Pcode = Party.Pcode Where Party.PCODE In (" & P_TPROD1 & ") And Moneydetail.Mdate Between #" & p_Dt1 & "# And #" & p_Dt2 & "# And Moneydetail.Cramount > (0)"
 
         If qtype = 3 Then
-            tmpstring = tmpsale & " UNION " & tmp & " UNION " & PurchWordPrefix & " UNION " & TinWordPrefix & " Order By Party,Sdate,Sno"
+            tmpstring = tmpsale & " UNION ALL " & tmp & " UNION ALL " & PurchWordPrefix & " UNION ALL " & TinWordPrefix & " Order By Party,Sdate,Sno"
         Else
             If qtype = 1 Then
-                tmpstring = tmpsale & " UNION " & PurchWordPrefix & " UNION " & TinWordPrefix & " Order By Party,Sdate,Sno"
+                tmpstring = tmpsale & " UNION ALL " & PurchWordPrefix & " UNION ALL " & TinWordPrefix & " Order By Party,Sdate,Sno"
             Else
                 If qtype = 2 Then
-                    tmpstring = tmp & " UNION " & PurchWordPrefix & " UNION " & TinWordPrefix & " Order By Party,Sdate,Sno"
+                    tmpstring = tmp & " UNION ALL " & PurchWordPrefix & " UNION ALL " & TinWordPrefix & " Order By Party,Sdate,Sno"
                 End If
             End If
         End If
@@ -171,7 +171,12 @@ Partial Public Class EvneVex
                     If Val(j) = 1 Then
                         ProcessNo = pmsSetProcess("Please Wait !!! Preparing Report.....", strmain)
                     Else
-                        If pmsProcessStatus(ProcessNo, strmain) Then Exit Sub
+                        If pmsProcessStatus(ProcessNo, strmain) Then
+                            If rssell.State = 1 Then rssell.Close()
+                            rssell = Nothing
+                            dbcom.Close()
+                            Exit Sub
+                        End If
                     End If
                 End If
 
