@@ -172,6 +172,8 @@ Partial Public Class EvneVex
                                 tran_id = pmsSetProcess("Please Wait !!! Preparing Report.....", foot)
                             Else
                                 If (pmsProcessStatus(tran_id, foot)) Then
+                                    RecSub.Close()
+                                    oprdb.Close()
                                     Exit Sub
                                 End If
 
@@ -207,25 +209,25 @@ Partial Public Class EvneVex
 
                         If OP_QTYPE = 1 Then
                             If qtype = 3 Then
-                                strsql10 = strsql7 & " UNION " & strsql8 & " UNION " & strsql9 & " UNION " & strsql1 & " UNION " & strsql2 & " UNION " & strsql3 & " UNION " & strsql4 & " UNION " & strsql20 & " UNION " & strsql30 & " UNION " & strsql40 & " UNION " & strsql50 & " Order By Sdate,type1,Sno"
+                                strsql10 = strsql7 & " UNION ALL " & strsql8 & " UNION ALL " & strsql9 & " UNION ALL " & strsql1 & " UNION ALL " & strsql2 & " UNION ALL " & strsql3 & " UNION ALL " & strsql4 & " UNION ALL " & strsql20 & " UNION ALL " & strsql30 & " UNION ALL " & strsql40 & " UNION ALL " & strsql50 & " Order By Sdate,type1,Sno"
                             Else
                                 If qtype = 1 Then
-                                    strsql10 = strsql7 & " UNION " & strsql9 & " UNION " & strsql1 & " UNION " & strsql3 & " UNION " & strsql4 & " UNION " & strsql20 & " UNION " & strsql30 & " UNION " & strsql40 & " UNION " & strsql50 & " Order By Sdate,type1,Sno"
+                                    strsql10 = strsql7 & " UNION ALL " & strsql9 & " UNION ALL " & strsql1 & " UNION ALL " & strsql3 & " UNION ALL " & strsql4 & " UNION ALL " & strsql20 & " UNION ALL " & strsql30 & " UNION ALL " & strsql40 & " UNION ALL " & strsql50 & " Order By Sdate,type1,Sno"
                                 Else
                                     If qtype = 2 Then
-                                        strsql10 = strsql8 & " UNION " & strsql9 & " UNION " & strsql2 & " UNION " & strsql3 & " UNION " & strsql4 & " UNION " & strsql20 & " UNION " & strsql30 & " UNION " & strsql40 & " UNION " & strsql50 & " Order By Sdate,type1,Sno"
+                                        strsql10 = strsql8 & " UNION ALL " & strsql9 & " UNION ALL " & strsql2 & " UNION ALL " & strsql3 & " UNION ALL " & strsql4 & " UNION ALL " & strsql20 & " UNION ALL " & strsql30 & " UNION ALL " & strsql40 & " UNION ALL " & strsql50 & " Order By Sdate,type1,Sno"
                                     End If
                                 End If
                             End If
                         Else
                             If qtype = 3 Then
-                                strsql10 = strsql1 & " UNION " & strsql2 & " UNION " & strsql3 & " UNION " & strsql4 & " UNION " & strsql20 & " UNION " & strsql30 & " UNION " & strsql40 & " UNION " & strsql50 & " Order By Sdate,type1,Sno"
+                                strsql10 = strsql1 & " UNION ALL " & strsql2 & " UNION ALL " & strsql3 & " UNION ALL " & strsql4 & " UNION ALL " & strsql20 & " UNION ALL " & strsql30 & " UNION ALL " & strsql40 & " UNION ALL " & strsql50 & " Order By Sdate,type1,Sno"
                             Else
                                 If qtype = 1 Then
-                                    strsql10 = strsql1 & " UNION " & strsql3 & " UNION " & strsql4 & " UNION " & strsql20 & " UNION " & strsql30 & " UNION " & strsql40 & " UNION " & strsql50 & " Order By Sdate,type1,Sno"
+                                    strsql10 = strsql1 & " UNION ALL " & strsql3 & " UNION ALL " & strsql4 & " UNION ALL " & strsql20 & " UNION ALL " & strsql30 & " UNION ALL " & strsql40 & " UNION ALL " & strsql50 & " Order By Sdate,type1,Sno"
                                 Else
                                     If qtype = 2 Then
-                                        strsql10 = strsql2 & " UNION " & strsql3 & " UNION " & strsql4 & " UNION " & strsql20 & " UNION " & strsql30 & " UNION " & strsql40 & " UNION " & strsql50 & " Order By Sdate,type1,Sno"
+                                        strsql10 = strsql2 & " UNION ALL " & strsql3 & " UNION ALL " & strsql4 & " UNION ALL " & strsql20 & " UNION ALL " & strsql30 & " UNION ALL " & strsql40 & " UNION ALL " & strsql50 & " Order By Sdate,type1,Sno"
                                     End If
                                 End If
                             End If
