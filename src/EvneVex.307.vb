@@ -28,14 +28,14 @@ Partial Public Class EvneVex
         cmdoutjournal = "SELECT 8 AS TYPE1,SUM(Mjournaldetail.Cramount) AS GROSS FROM Mjournaldetail WHERE Mjournaldetail.pcode IN(" & pcode & ")" & " AND Mjournaldetail.mdate <  # " & datestr & "# "
         If qtype = 3 Then
 
-            cmdsale = cmdsale & " union " & cmdtransferout & " union " & cmdinjournaldetail & " union " & cmdoutjournaldetail & " union " & _
-                 cmdcredit & " union " & cmdmoneydetail & " union " & cmdinjournal & " union " & cmdoutjournal & " union " & strOPDebit & " union " & strOpCredit & " union " & strcredit
+            cmdsale = cmdsale & " union all " & cmdtransferout & " union all " & cmdinjournaldetail & " union all " & cmdoutjournaldetail & " union all " & _
+                 cmdcredit & " union all " & cmdmoneydetail & " union all " & cmdinjournal & " union all " & cmdoutjournal & " union all " & strOPDebit & " union all " & strOpCredit & " union all " & strcredit
         ElseIf qtype = 1 Then
-            cmdsale = cmdsale & " union " & cmdinjournaldetail & " union " & cmdoutjournaldetail & " union " & _
-                 cmdcredit & " union " & cmdmoneydetail & " union " & cmdinjournal & " union " & cmdoutjournal & " union " & strOPDebit & " union " & strcredit
+            cmdsale = cmdsale & " union all " & cmdinjournaldetail & " union all " & cmdoutjournaldetail & " union all " & _
+                 cmdcredit & " union all " & cmdmoneydetail & " union all " & cmdinjournal & " union all " & cmdoutjournal & " union all " & strOPDebit & " union all " & strcredit
         ElseIf qtype = 2 Then
-            cmdsale = cmdtransferout & " union " & cmdinjournaldetail & " union " & cmdoutjournaldetail & " union " & _
-                cmdcredit & " union " & cmdmoneydetail & " union " & cmdinjournal & " union " & cmdoutjournal & " union " & strOpCredit & " union " & strcredit
+            cmdsale = cmdtransferout & " union all " & cmdinjournaldetail & " union all " & cmdoutjournaldetail & " union all " & _
+                cmdcredit & " union all " & cmdmoneydetail & " union all " & cmdinjournal & " union all " & cmdoutjournal & " union all " & strOpCredit & " union all " & strcredit
         End If
         rs11 = Nothing
         Dim gross11 As Double
@@ -101,12 +101,14 @@ Partial Public Class EvneVex
             End If
             rs9.Close()
             If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then
+                cnAdoDetail.Close()
                 Exit Function
             End If
         Else
             If Not IsDate(cdt1) Or cdt1 = "12:00:00 AM" Or Not IsDate(cdt2) Or cdt2 = "12:00:00 AM" Then
 
                 If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then
+                    cnAdoDetail.Close()
                     Exit Function
                 End If
             End If
@@ -148,6 +150,7 @@ Partial Public Class EvneVex
         0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, lheader, "", "", False)
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
 
+            cnAdoDetail.Close()
             Exit Function
         End If
         Dim i, DispPartyType, HostDispPartyId, Partytype As Integer
@@ -160,6 +163,7 @@ Partial Public Class EvneVex
         Only_Product = 0
 
         If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+            cnAdoDetail.Close()
             Exit Function
         Else
             If SK_FrmCusparty.MSHFlexGrid1.get_TextMatrix(1, 1) = 1 Then
