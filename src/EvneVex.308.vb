@@ -274,6 +274,9 @@ Partial Public Class EvneVex
                 If Val(M) = 1 Then
                     gProcessNo = SK_ModGlobal.pmsSetProcess("Please Wait !!! Preparing Report.....", SKTitle)
                 ElseIf SK_ModGlobal.pmsProcessStatus(gProcessNo, "") Then
+                    o.Close()
+                    s.Close()
+                    k.Close()
                     Exit Sub
                 End If
                 Note = "Gathering Information....."
@@ -360,6 +363,7 @@ Partial Public Class EvneVex
                         NewRow = 1
                     End If
                     myform1.MSHFlexGrid1.set_TextMatrix(GRow, 0, o.Fields("Company").Value)
+                    GridFill = 1
                     myform1.MSHFlexGrid1.FillStyle = GridFill
                     myform1.MSHFlexGrid1.Row = GRow
                     myform1.MSHFlexGrid1.Col = 1
