@@ -59,11 +59,13 @@ Partial Public Class EvneVex
 
             ' A dialog result of 5 ends the step before any selection or report.
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                ccon.Close()
                 Exit Function
             End If
         Else
             If IsDate(cdt1) = False Or cdt1 = "12:00:00 AM" Or IsDate(cdt2) = False Or cdt2 = "12:00:00 AM" Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    ccon.Close()
                     Exit Function
                 End If
 
@@ -91,12 +93,14 @@ Partial Public Class EvneVex
         Dim csalesmancode As String
 
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            ccon.Close()
             Exit Function
         Else
             rcnt = 0
             i = 0
             ' A grid with only its header row has no salesman to pick.
             If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+                ccon.Close()
                 Exit Function
             End If
             ' A ticked row has 1 in column 1, and column 3 holds the code. Codes are comma-joined,
@@ -124,6 +128,7 @@ Partial Public Class EvneVex
                 Next
             End If
             If csalesmancode = "" Then
+                ccon.Close()
                 Exit Function
 
             End If
