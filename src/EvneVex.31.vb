@@ -45,6 +45,7 @@ Partial Public Class EvneVex
             ' On this path the date dialog is always shown. A result of 5 ends the function with
             ' no report.
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                cndReport.Close()
                 Exit Function
             End If
         Else
@@ -52,6 +53,7 @@ Partial Public Class EvneVex
             ' missing.
             If IsDate(cdt1) = False Or cdt1 = "12:00:00 AM" Or IsDate(cdt2) = False Or cdt2 = "12:00:00 AM" Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    cndReport.Close()
                     Exit Function
                 End If
             End If
@@ -87,6 +89,8 @@ Partial Public Class EvneVex
 
         ''Check if user checked in party
         If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+            SK_FrmCusparty.Close()
+            cndReport.Close()
             Exit Function
         End If
         ' Column 1 holds 1 on ticked rows and column 2 holds the value. Each value is quoted with
@@ -198,7 +202,8 @@ Partial Public Class EvneVex
         Return retval11
 
 PrintEnds:
-
+        SK_FrmCusparty.Close()
+        cndReport.Close()
         Exit Function
     End Function
 
