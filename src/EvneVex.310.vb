@@ -72,7 +72,7 @@ Partial Public Class EvneVex
         rng = New ADODB.Recordset
         rng.Open(smstr, con, ADODB.CursorTypeEnum.adOpenStatic)
         cnt6 = rng.RecordCount
-        Do While rng.EOF = False
+        Do While rng.State = 1 AndAlso rng.EOF = False
             tmpCD = 0
             SmRsPcode = rng.Fields("pcode").Value
             tstr = "SELECT 2 AS TYPE1, SUM(purchase.gross) AS AMT FROM purchase LEFT JOIN party ON party.pcode=purchase.pcode WHERE PURCHASE.SDATE < # " & p_Dt1 & "#  " & " and purchase.salespersonno in (" & SmRsPcode & ")"
@@ -145,6 +145,9 @@ Partial Public Class EvneVex
                 If Val(cnt1) = 1 Then
                     j = pmsSetProcess("Please Wait !!! Preparing Report.....", RptHead)
                 ElseIf pmsProcessStatus(j, "") = True Then
+                    If RS.State = 1 Then RS.Close()
+                    If rng.State = 1 Then rng.Close()
+                    con.Close()
                     Exit Sub
                 End If
                 RptHead4 = "Gathering Information....."
