@@ -38,10 +38,10 @@ Partial Public Class EvneVex
 
             rsPre101.Close()
             ' When the date dialog returns 5, the function ends here and returns nothing.
-            If SK_CallDateDialog(constring, 0) = 5 Then Exit Function
+            If SK_CallDateDialog(constring, 0) = 5 Then cn2.Close() : Exit Function
         Else
             If IsDate(cdt1) = False Or cdt1 = "12:00:00 AM" Or (IsDate(cdt2) = False Or cdt2 = "12:00:00 AM") Then
-                If SK_CallDateDialog(constring, 0) = 5 Then Exit Function
+                If SK_CallDateDialog(constring, 0) = 5 Then cn2.Close() : Exit Function
             End If
         End If
 
@@ -69,11 +69,12 @@ Partial Public Class EvneVex
         SK_LoadCusparty(str1, 0, myFld, myFldWidth, hdg, 1, cn2, 0, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, myFldsName, "", "", False)
         ' If the reject box is ticked, no report runs and nothing is returned.
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
-
+            cn2.Close()
         Else
 
             ' One row means only the heading is present, so there is nothing to pick.
             If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+                cn2.Close()
                 Exit Function
             End If
 
@@ -109,6 +110,7 @@ Partial Public Class EvneVex
             End If
 
             If newStr = "" Then
+                cn2.Close()
                 Exit Function
             End If
             ' The report reopens the data from constring, so this connection is no longer needed.
