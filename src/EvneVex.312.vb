@@ -76,7 +76,7 @@ Partial Public Class EvneVex
         rsReport = New ADODB.Recordset
         rsReport.Open(sqry, objConn, CursorTypeEnum.adOpenStatic)
 
-        While Not rsReport.EOF
+        While rsReport.State = ADODB.ObjectStateEnum.adStateOpen AndAlso Not rsReport.EOF
 
             Count = rsReport.AbsolutePosition
 
@@ -88,7 +88,11 @@ Partial Public Class EvneVex
             If Val(iRowCount) = 1 Then
                 cnt = pmsSetProcess("Please Wait !!! Preparing Report.....", status)
             Else
-                If pmsProcessStatus(cnt, "") Then Return
+                If pmsProcessStatus(cnt, "") Then
+                    rsReport.Close()
+                    objConn.Close()
+                    Return
+                End If
             End If
 
             sheading = "Gathering Information....."
