@@ -19,10 +19,13 @@ Partial Public Class EvneVex
         Dim titlestr As String
         Dim axfdate As String
         ' Any failing statement from here on is skipped and execution continues, so a failed open
-        ' or query does not stop the function.
+        ' or query is detected from the object's state instead.
         On Error Resume Next
         cnstr22 = New ADODB.Connection
         cnstr22.Open(constring)
+        If cnstr22.State <> ADODB.ObjectStateEnum.adStateOpen Then
+            Exit Function
+        End If
         myform.mshflexgrid1.rows = 0
         myform.mshflexgrid1.set_cols(0)
         myform.label3.text = ""
@@ -34,6 +37,10 @@ Partial Public Class EvneVex
             rsdate = New ADODB.Recordset
             sql0 = "SELECT yearfrom, yearto,prefix From company"
             rsdate.Open(sql0, cnstr22, ADODB.CursorTypeEnum.adOpenStatic)
+            If rsdate.State <> ADODB.ObjectStateEnum.adStateOpen Then
+                cnstr22.Close()
+                Exit Function
+            End If
             ' A date counts as missing when it is not a date or is the bare midnight default;
             ' either missing date switches both to the company's financial year.
             If Not IsDate(cdt1) Or cdt1 = "12:00:00 AM" Or Not IsDate(cdt2) Or cdt2 = "12:00:00 AM" Then
@@ -51,11 +58,13 @@ Partial Public Class EvneVex
 
             ' A dialog result of 5 ends the function without running the report.
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                cnstr22.Close()
                 Exit Function
             End If
         Else
             If Not IsDate(cdt1) Or cdt1 = "12:00:00 AM" Or Not IsDate(cdt2) Or cdt2 = "12:00:00 AM" Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    cnstr22.Close()
                     Exit Function
 
                 End If
@@ -77,10 +86,12 @@ Partial Public Class EvneVex
         titlestr = "Select Transport Wise Report"
         Sk_LoadCusparty(sql0, 0, tSelField, titlecol, sselcnt, 1, cnstr22, 0, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, titlestr, "", "", False)
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            cnstr22.Close()
             Exit Function
         End If
         ' Only the header row means no sales had a transport in the period.
         If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+            cnstr22.Close()
             Exit Function
         End If
         K = 0
@@ -92,9 +103,9 @@ Partial Public Class EvneVex
         For i = 1 To SK_FrmCusparty.MSHFlexGrid1.Rows - 1
             If SK_FrmCusparty.MSHFlexGrid1.get_TextMatrix(i, 1) = 1 Then
                 If tCustCodesel = "" Then
-                    tCustCodesel = "'" & SK_FrmCusparty.MSHFlexGrid1.get_TextMatrix(i, 2) & "'"
+                    tCustCodesel = "'" & Replace(SK_FrmCusparty.MSHFlexGrid1.get_TextMatrix(i, 2), "'", "''") & "'"
                 Else
-                    tCustCodesel = tCustCodesel & ",'" & SK_FrmCusparty.MSHFlexGrid1.get_TextMatrix(i, 2) & "'"
+                    tCustCodesel = tCustCodesel & ",'" & Replace(SK_FrmCusparty.MSHFlexGrid1.get_TextMatrix(i, 2), "'", "''") & "'"
                 End If
                 J = J + 1 'check entries at least one is selected
                 K = K + 1
@@ -105,15 +116,16 @@ Partial Public Class EvneVex
             For i = 1 To SK_FrmCusparty.MSHFlexGrid1.Rows - 1
                 If SK_FrmCusparty.MSHFlexGrid1.get_TextMatrix(i, 1) = 0 Then
                     If tCustCodesel = "" Then
-                        tCustCodesel = "'" & SK_FrmCusparty.MSHFlexGrid1.get_TextMatrix(i, 2) & "'"
+                        tCustCodesel = "'" & Replace(SK_FrmCusparty.MSHFlexGrid1.get_TextMatrix(i, 2), "'", "''") & "'"
                     Else
-                        tCustCodesel = tCustCodesel & ",'" & SK_FrmCusparty.MSHFlexGrid1.get_TextMatrix(i, 2) & "'"
+                        tCustCodesel = tCustCodesel & ",'" & Replace(SK_FrmCusparty.MSHFlexGrid1.get_TextMatrix(i, 2), "'", "''") & "'"
                     End If
                 End If
             Next i
         End If
         If tCustCodesel = "" Then
             MsgBox("No Selection....!!!")
+            cnstr22.Close()
             Exit Function
         End If
         cnstr22.Close()
