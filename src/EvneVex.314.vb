@@ -48,7 +48,7 @@ Partial Public Class EvneVex
         rss = New ADODB.Recordset
         rss.Open(strsql, Cn, 3)
         nrow = 0
-        While rss.EOF = False
+        While rss.State = 1 AndAlso rss.EOF = False
             N1 = rss.AbsolutePosition
             V1 = N1
             str = "Vehicle Report Summarty From : " & Format(cdt1, "dd/MM/yy") & " To " & Format(cdt2, "dd/MM/yy")
@@ -56,6 +56,8 @@ Partial Public Class EvneVex
                 CheckFlag = pmsSetProcess("Please Wait !!! Preparing Report.....", str)
             Else
                 If pmsProcessStatus(CheckFlag, "") Then
+                    rss.Close()
+                    Cn.Close()
                     Exit Sub
                 End If
             End If
