@@ -41,11 +41,13 @@ Partial Public Class EvneVex
             ' runs.
             If sk_frmcusparty.cbCheckReject.Checked = True Then
                 Form11Registers = Nothing
+                If Ocn.State = ObjectStateEnum.adStateOpen Then Ocn.Close()
                 Exit Function
             End If
             ' A single row is the header only, so nothing could be picked.
             If sk_frmcusparty.MSHFlexGrid1.Rows = 1 Then
                 Form11Registers = Nothing
+                If Ocn.State = ObjectStateEnum.adStateOpen Then Ocn.Close()
                 Exit Function
             End If
             ' Column 1 holds 1 on a chosen row, compared loosely under Option Strict Off. The
@@ -202,6 +204,7 @@ Partial Public Class EvneVex
         ' This returns the chosen report's result. If that call raised an error, W_Return is still
         ' its default of 0.
         Form11Registers = W_Return
+        If Ocn.State = ObjectStateEnum.adStateOpen Then Ocn.Close()
 
     End Function
 
