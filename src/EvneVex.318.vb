@@ -61,11 +61,13 @@ Partial Public Class EvneVex
             Comprs.Close()
             ' A dialog result of 5 ends the function without recording or running the report.
             If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then
+                MyConn.Close()
                 Exit Function
             End If
         Else
             If Not IsDate(Module1.cdt1) Or Module1.cdt1 = CDate("12:00:00 AM") Or (Not IsDate(Module1.cdt2) Or Module1.cdt2 = CDate("12:00:00 AM")) Then
                 If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then
+                    MyConn.Close()
                     Exit Function
                 End If
             End If
@@ -104,6 +106,7 @@ Partial Public Class EvneVex
         Sk_ModCusparty.Sk_LoadCusparty(Sk2ColStr, 1, SK2StrTable, SK2strCol, SK2StrAccess, 1, MyConn, 0, "", "", SK2forSeriesMonthStr, 1, strTable, strcol, strAccess, 2, MyConn, Sk2BillDateStr, 1, Sk2BillDateTable, strcol, Sk2BillDateAccess, 2, MyConn, Sk2ColTaxSaleStr, 1, Sk2TaxSaleTable, Sk2TaxSaleCol, Sk2TaxSaleAccess, 2, MyConn, "", 0, 0, 0, 0, 0, 0, 0, False, Sk2UpToDtStr, "", "", False)
         ' Only the header row means there was nothing to choose from.
         If Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+            MyConn.Close()
             Exit Function
         End If
 
@@ -227,9 +230,11 @@ Partial Public Class EvneVex
                     End If
 
                     If Sk_ModCusparty.SK_FrmCusparty.cbCheckReject.Checked Then
+                        MyConn.Close()
                         Exit Function
                     End If
                     If Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+                        MyConn.Close()
                         Exit Function
                     End If
 
@@ -299,9 +304,11 @@ Partial Public Class EvneVex
                 Sk2UpToDtStr = "Select Invoice Type Bill Series"
                 Sk_ModCusparty.Sk_LoadCusparty(Sk2ColStr, 1, SK2StrTable, SK2strCol, SK2StrAccess, 1, MyConn, 0, "", "", SK2forSeriesMonthStr, 1, strTable, strcol, strAccess, 2, MyConn, Sk2BillDateStr, 0, Sk2BillDateTable, Sk2BillDateCol, Sk2BillDateAccess, 1, MyConn, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, Sk2UpToDtStr, "", "", False)
                 If Sk_ModCusparty.SK_FrmCusparty.cbCheckReject.Checked Then
+                    MyConn.Close()
                     Exit Function
                 End If
                 If Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+                    MyConn.Close()
                     Exit Function
                 End If
 
@@ -320,7 +327,7 @@ Partial Public Class EvneVex
                         PRTYGROUP = 3
                     End If
                 End If
-                If Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid1.get_TextMatrix(2, 1) = 1 Then
+                If Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid1.get_TextMatrix(3, 1) = 1 Then
                     SK2StrGrp = 1
                 Else
                     SK2StrGrp = 0
@@ -382,9 +389,11 @@ Partial Public Class EvneVex
                 Sk_ModCusparty.Sk_LoadCusparty(sql, 0, SK2VarStr, SkVarColWidth, SkVarColPrntChk, 1, MyConn, 1, "", "GROUP BY BILL-SERIES", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, Sk2UpToDtStr, "", "", False)
 
                 If Sk_ModCusparty.SK_FrmCusparty.cbCheckReject.Checked Then
+                    MyConn.Close()
                     Exit Function
                 End If
                 If Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+                    MyConn.Close()
                     Exit Function
                 End If
 
@@ -453,6 +462,8 @@ Partial Public Class EvneVex
             retval11.Add("2", DispRecord)
             MyConn.Close()
             Return retval11
+        Else
+            MyConn.Close()
         End If
     End Function    'Sk_SaleRegister
 End Class
