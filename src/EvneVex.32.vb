@@ -96,7 +96,11 @@ Partial Public Class EvneVex
                     If Val(Prog1) = 1 Then
                         p_pgstatus = pmsSetProcess("Please Wait !!! Preparing Report.....", V1p2)
                     Else
-                        If pmsProcessStatus(p_pgstatus, "") = True Then Return
+                        If pmsProcessStatus(p_pgstatus, "") = True Then
+                            trs.Close() : tconn.Close()
+                            Call pmsCloseProcess(p_pgstatus)
+                            Return
+                        End If
                     End If
                     V2p2 = "Gathering Information....."
                     tSno = trs.Fields("Sno").Value
@@ -113,6 +117,7 @@ Partial Public Class EvneVex
                             End If
                             totbills = 0
                             totparty = 0
+                            tpss = ""
                         End If
                     End If
                     ':- Adjust Bill 
