@@ -87,6 +87,7 @@ Integer = 0) As Object
 
             ' A dialog result of 5 ends the routine with nothing returned.
             If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then
+                con.Close()
                 Exit Function
             End If
         Else
@@ -94,6 +95,7 @@ Integer = 0) As Object
             If IsDate(cdt1) = False Or cdt1 = "12:00:00 AM" Or _
                IsDate(cdt2) = False Or cdt2 = "12:00:00 AM" Then
                 If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then
+                    con.Close()
                     Exit Function
                 End If
             End If
@@ -137,15 +139,17 @@ Integer = 0) As Object
         Sk_ModCusparty.Sk_LoadCusparty(sql, 1, headings, width, colalign, 1, con _
         , False, "CREDIT VALUE EXCEED FROM", "", ParamValues1, 1, ParamSql1, ParamSize1, ParamType1, 1, _
         con, ParamValues2, 1, ParamSql2, ParamSize2, ParamType2, 2, con, _
-        ParamValues3, 1, ParamSql3, ParamSize3, ParamExtra, 2, con, "", 0, 0, _
+        ParamValues3, 1, ParamSql3, ParamSize3, ParamType3, 2, con, "", 0, 0, _
         0, 0, 0, 0, 0, False, Caption, _
         "", "", False)
 
         ' A rejected dialog, or one with only a header row, ends the routine returning Nothing.
         If Sk_ModCusparty.SK_FrmCusparty.cbCheckReject.Checked = True Then
+            con.Close()
             Exit Function
         ElseIf Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
             Sk_ModCusparty.SK_FrmCusparty.Close()
+            con.Close()
         Else
             ' And binds tighter than Or, so both rows ticked or both unticked give 3 (all); a
             ' single ticked row gives 1 or 2.
@@ -235,12 +239,14 @@ Integer = 0) As Object
             "", "", False)
 
             If Sk_ModCusparty.SK_FrmCusparty.cbCheckReject.Checked = True Then
+                con.Close()
                 Exit Function
             End If
 
             cnt = 0
 
             If Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+                con.Close()
                 Exit Function
             End If
 
