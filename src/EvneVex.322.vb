@@ -53,12 +53,14 @@ Partial Public Class EvneVex
             ' On this path the date dialog always opens, even when both dates were passed in. A
             ' return of 5 ends without running the report.
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                connect.Close()
                 Exit Function
             End If
         Else
             ' With the universal report date, the dialog opens only when a date is missing.
             If (Not IsDate(cdt1)) Or cdt1 = "12:00:00 AM" Or (Not IsDate(cdt2)) Or cdt2 = "12:00:00 AM" Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    connect.Close()
                     Exit Function
                 End If
             End If
@@ -96,11 +98,12 @@ Partial Public Class EvneVex
         ' to MSHFlexGrid4 in the same order, with row n matching the nth caption.
         Call Sk_LoadCusparty(headname1, 1, headname2, headname3, headname11, 2, connect, 0, "", "", headname4, 1, headname5, headname6, headname12, 2, connect, headname7, 1, headname8, headname9, headname13, 2, connect, headname14, 1, headname15, headname10, headname16, 1, connect, "", 0, 0, 0, 0, 0, 0, 0, False, helpname, "", "", False)
         Dim no1, no2, no3, no4, no5 As Integer
-        If SK_FrmCusparty.cbCheckReject.Checked Then Exit Function
+        If SK_FrmCusparty.cbCheckReject.Checked Then connect.Close() : Exit Function
         ' Only the header row means there is nothing to read, so the form closes and no report
         ' runs.
         If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
             SK_FrmCusparty.Close()
+            connect.Close()
         Else
 
             ' The checks run in row order and the last ticked row wins. With nothing ticked, no1
@@ -172,8 +175,9 @@ Partial Public Class EvneVex
 
                 Call Sk_LoadCusparty(headname17, 1, headname18, headname19, headname20, 1, connect, 0, "", "", headname21, 1, headname22, headname23, headname24, 2, connect, headname25, 1, headname26, headname27, headname28, 1, connect, headname29, 1, headname30, headname31, headname32, 1, connect, "", 0, 0, 0, 0, 0, 0, 0, False, helpname1, "", "", False)
 
-                If SK_FrmCusparty.cbCheckReject.Checked Then Exit Function
+                If SK_FrmCusparty.cbCheckReject.Checked Then connect.Close() : Exit Function
                 If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+                    connect.Close()
                     Exit Function
                 Else
                     ' Two-checkbox rule, used for no11, no33 and no44: only the first ticked gives
@@ -262,9 +266,10 @@ Partial Public Class EvneVex
                     helpname = "Select Party Wise Report"
                     Call Sk_LoadCusparty(StrSql, 0, tHead, tWidth, Call_ColumnLock, 1, connect, 1, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, helpname, "", "", False)
 
-                    If SK_FrmCusparty.cbCheckReject.Checked Then Exit Function
+                    If SK_FrmCusparty.cbCheckReject.Checked Then connect.Close() : Exit Function
                     ' Only the header row means no parties were listed, so the report is not run.
                     If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+                        connect.Close()
                         Exit Function
                     End If
                     ' p becomes 5 once any party row is ticked. If none is ticked, every listed
@@ -305,8 +310,9 @@ Partial Public Class EvneVex
 
                 Call Sk_LoadCusparty(headname25, 1, headname26, headname27, headname28, 1, connect, 0, "", "", headname29, 1, headname30, headname31, headname32, 1, connect, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, helpname1, "", "", False)
 
-                If SK_FrmCusparty.cbCheckReject.Checked Then Exit Function
+                If SK_FrmCusparty.cbCheckReject.Checked Then connect.Close() : Exit Function
                 If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+                    connect.Close()
                     Exit Function
                 Else
 
