@@ -73,10 +73,13 @@ Partial Public Class EvneVex
             ccsr1.Close()
             ' The date dialog runs in both modes when dates are missing. A return value of 5 ends
             ' without running the report.
-            If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+            If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then
+                csr.Close()
+                Exit Function
+            End If
         Else
             If Not IsDate(cdt1) Or cdt1 = CDate("12:00:00 AM") Or (Not IsDate(cdt2) Or cdt2 = CDate("12:00:00 AM")) Then
-                If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+                If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then csr.Close() : Exit Function
             End If
         End If
         ' These are US-style text dates; for example, 1 April 2009 becomes "04/01/2009".
@@ -89,9 +92,10 @@ Partial Public Class EvneVex
         Sk_ModCusparty.Sk_LoadCusparty("|SL|DATE WISE,BILL WISE,PARTY WISE", 1, "SELECT", "3000", "1", 2, csr, 0, "", "", "DAILY,|SL|MONTHLY", 1, "SELECT", "3500", "1", 2, csr, "ON AMT,|SL|NET AMT,SALE AMT", 1, "SELECT", "3500", "1", 2, csr, "INCLUDE PURCHASE RETURN,INCLUDE TIN RETURN", 1, "SELECT", "3500", "1", 1, csr, "", 0, 0, 0, 0, 0, 0, 0, False, "Select Invoice Type Daily/Monthly AMT", "", "", False)
 
         ' Ends on reject. A grid with only its header row has no choices to read.
-        If SK_FrmCusparty.cbCheckReject.Checked = True Then Exit Function
+        If SK_FrmCusparty.cbCheckReject.Checked = True Then csr.Close() : Exit Function
         If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
             SK_FrmCusparty.Close()
+            csr.Close()
             Exit Function
         End If
         ' Rows 1 to 3 mean date, bill and party wise. Each later tick overwrites the earlier one,
@@ -139,8 +143,8 @@ Partial Public Class EvneVex
         If Val(daterecflag) = 3 Then
             Sk_ModCusparty.Sk_LoadCusparty("|SL|REGISTERED,UNREGISTERED", 1, "SELECT", "3000", "1", 1, csr, 0, "", "", "|SL|SUMMARY,DETAIL", 1, "SELECT", "3500", "1", 2, csr, "|SL|POSTED,UNPOSTED", 1, "SELECT", "3500", "1", 1, csr, "ADJUSTED,UNADJUSTED", 1, "SELECT", "3500", "1", 1, csr, "", 0, 0, 0, 0, 0, 0, 0, False, "Select Invoice Type Daily/Monthly AMT", "", "", False)
 
-            If SK_FrmCusparty.cbCheckReject.Checked = True Then Exit Function
-            If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then Exit Function
+            If SK_FrmCusparty.cbCheckReject.Checked = True Then csr.Close() : Exit Function
+            If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then csr.Close() : Exit Function
             ' Two-tick lists map to one code. First only gives 1 and second only gives 2. Both
             ' ticked or neither ticked gives 3, and fileformat, fopt1 and fopt2 all follow this
             ' rule.
@@ -218,8 +222,8 @@ Partial Public Class EvneVex
             Sk_ModCusparty.Sk_LoadCusparty(cstr1, 0, lstcolheading1, lstcolwidth1, lstcolalign1, 1, csr, 1, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, "Select Party Wise Report", "", "", False)
 
 
-            If SK_FrmCusparty.cbCheckReject.Checked = True Then Exit Function
-            If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then Exit Function
+            If SK_FrmCusparty.cbCheckReject.Checked = True Then csr.Close() : Exit Function
+            If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then csr.Close() : Exit Function
 
 
             Dim plistctr As Object, plistcnt As Integer
@@ -251,8 +255,8 @@ Partial Public Class EvneVex
             ' 0.
             Sk_ModCusparty.Sk_LoadCusparty("|SL|POSTED,UNPOSTED", 1, "SELECT", "3500", "1", 1, csr, 0, "", "", "ADJUSTED,UNADJUSTED", 1, "SELECT", "3500", "1", 1, csr, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, "Select Invoice Type Report", "", "", False)
 
-            If SK_FrmCusparty.cbCheckReject.Checked = True Then Exit Function
-            If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then Exit Function
+            If SK_FrmCusparty.cbCheckReject.Checked = True Then csr.Close() : Exit Function
+            If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then csr.Close() : Exit Function
             If SK_FrmCusparty.MSHFlexGrid1.get_TextMatrix(1, 1) = 1 Then
                 If SK_FrmCusparty.MSHFlexGrid1.get_TextMatrix(2, 1) = 1 Then
                     fopt1 = 3
