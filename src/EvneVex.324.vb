@@ -54,12 +54,14 @@ Partial Public Class EvneVex
             comprs.Close()
 
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                mkConnection.Close()
                 Exit Function
             End If
         Else
 
             If (IsDate(cdt1) = False Or cdt1 = CDate("12:00:00 AM") Or (IsDate(cdt2) = False Or cdt2 = CDate("12:00:00 AM"))) Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    mkConnection.Close()
                     Exit Function
                 End If
             End If
@@ -81,11 +83,13 @@ Partial Public Class EvneVex
         ttop2 = "Select Invoice Type Daily / Monthly Wise Report"
         Call Sk_LoadCusparty(popretval, 1, sqlst3, ttop14, ttop11, 2, mkConnection, 0, "", "", ttop12, 1, sqlst3, ttop14, ttop11, 2, mkConnection, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, ttop2, "", "", False)
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            mkConnection.Close()
             Exit Function
         End If
         ' One row means the grid holds no option rows, so nothing can be read.
         If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
             SK_FrmCusparty.Close()
+            mkConnection.Close()
         Else
             ' Row 1 wins over row 2. If neither holds 1, rptFormat stays 0; rptPeriod below
             ' follows the same rule.
