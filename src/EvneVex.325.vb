@@ -247,22 +247,22 @@ Partial Public Class EvneVex
                         ' The CH/DD detail is filled only for a mode other than "C", as
                         ' "NO-no,DT-date,bank,payee". Blank parts still keep their commas.
                         If rstbl.Fields("Mop").Value <> "C" Then
-                            If rstbl.Fields("Mopno").Value <> "" Then
+                            If Not IsDBNull(rstbl.Fields("Mopno").Value) AndAlso rstbl.Fields("Mopno").Value <> "" Then
                                 MOpNo = rstbl.Fields("Mopno").Value
                             Else
                                 MOpNo = ""
                             End If
-                            If rstbl.Fields("Mopdate").Value <> "" Then
+                            If Not IsDBNull(rstbl.Fields("Mopdate").Value) AndAlso rstbl.Fields("Mopdate").Value <> "" Then
                                 MOpDate = Format(rstbl.Fields("Mopdate").Value, "dd/MM/yy")
                             Else
                                 MOpDate = ""
                             End If
-                            If rstbl.Fields("Mopbank").Value <> "" Then
+                            If Not IsDBNull(rstbl.Fields("Mopbank").Value) AndAlso rstbl.Fields("Mopbank").Value <> "" Then
                                 MOpBank = rstbl.Fields("Mopbank").Value
                             Else
                                 MOpBank = ""
                             End If
-                            If rstbl.Fields("Moppay").Value <> "" Then
+                            If Not IsDBNull(rstbl.Fields("Moppay").Value) AndAlso rstbl.Fields("Moppay").Value <> "" Then
                                 MOpPayee = rstbl.Fields("Moppay").Value
                             Else
                                 MOpPayee = ""
@@ -279,12 +279,12 @@ Partial Public Class EvneVex
                 End If
 
                 ' Blank amounts count as zero in both the group totals and the grand totals.
-                If rstbl.Fields("Cramount").Value <> "" Then
+                If Not IsDBNull(rstbl.Fields("Cramount").Value) AndAlso rstbl.Fields("Cramount").Value <> "" Then
                     CrAmount = rstbl.Fields("Cramount").Value
                 Else
                     CrAmount = 0
                 End If
-                If rstbl.Fields("dramount").Value <> "" Then
+                If Not IsDBNull(rstbl.Fields("dramount").Value) AndAlso rstbl.Fields("dramount").Value <> "" Then
                     DrAmount = rstbl.Fields("Dramount").Value
                 Else
                     DrAmount = 0
