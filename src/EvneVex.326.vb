@@ -376,11 +376,16 @@ Partial Public Class EvneVex
 					Pcno = ch_rec
 					Struform = "Money Receipt Register From : " & Format(cdt1, "dd/MM/yy") & " To " & Format(cdt2, "dd/MM/yy")
 					' The progress process is created on the first record. Every later record
-					' polls it, and returning here skips the close steps at the end of the method.
+					' polls it, and a cancel closes the recordset, connection and process first.
 					If Val(Pcno) = 1 Then
 						ProcID = pmsSetProcess("Please Wait !!! Preparing Report.....", Struform)
 					Else
-						If pmsProcessStatus(ProcID, "") Then Exit Sub
+						If pmsProcessStatus(ProcID, "") Then
+							rs.Close()
+							CCon.Close()
+							Call pmsCloseProcess(ProcID)
+							Exit Sub
+						End If
 					End If
 					MonthLbl = "Gathering Information....."
 					If P_Rt2 = 1 Then
@@ -466,22 +471,22 @@ Partial Public Class EvneVex
 							' "NO-<mopno>,DT-<dd/MM/yy>,<mopbank>,<moppay>". Blank parts leave
 							' empty slots, e.g. "NO-,DT-,,".
 							If rs.Fields("Mop").Value <> "C" Then
-								If rs.Fields("Mopno").Value <> "" Then
+								If Not IsDBNull(rs.Fields("Mopno").Value) AndAlso rs.Fields("Mopno").Value <> "" Then
 									mopno = rs.Fields("Mopno").Value
 								Else
 									mopno = ""
 								End If
-								If rs.Fields("Mopdate").Value <> "" Then
+								If Not IsDBNull(rs.Fields("Mopdate").Value) AndAlso rs.Fields("Mopdate").Value <> "" Then
 									mopdate = Format(rs.Fields("Mopdate").Value, "dd/MM/yy")
 								Else
 									mopdate = ""
 								End If
-								If rs.Fields("Mopbank").Value <> "" Then
+								If Not IsDBNull(rs.Fields("Mopbank").Value) AndAlso rs.Fields("Mopbank").Value <> "" Then
 									mopbank = rs.Fields("Mopbank").Value
 								Else
 									mopbank = ""
 								End If
-								If rs.Fields("Moppay").Value <> "" Then
+								If Not IsDBNull(rs.Fields("Moppay").Value) AndAlso rs.Fields("Moppay").Value <> "" Then
 									moppay = rs.Fields("Moppay").Value
 								Else
 									moppay = ""
@@ -497,12 +502,12 @@ Partial Public Class EvneVex
 						MpartyP = rs.Fields("Party").Value
 					End If
 					' A blank amount counts as 0.
-					If rs.Fields("Cramount").Value <> "" Then
+					If Not IsDBNull(rs.Fields("Cramount").Value) AndAlso rs.Fields("Cramount").Value <> "" Then
 						mcramount = rs.Fields("Cramount").Value
 					Else
 						mcramount = 0
 					End If
-					If rs.Fields("dramount").Value <> "" Then
+					If Not IsDBNull(rs.Fields("dramount").Value) AndAlso rs.Fields("dramount").Value <> "" Then
 						mdramount = rs.Fields("Dramount").Value
 					Else
 						mdramount = 0
