@@ -79,11 +79,11 @@ Partial Public Class EvneVex
 
             rsdate.Close()
 
-            If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then Return Nothing
+            If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then ch1.Close() : Return Nothing
 
         Else
             If IsDate(cdt1) = False Or cdt1 = "12:00:00 AM" Or IsDate(cdt2) = False Or cdt2 = "12:00:00 AM" Then
-                If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then Return Nothing
+                If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then ch1.Close() : Return Nothing
             End If
         End If
         ' Month-first text, e.g. 31 March 2010 becomes "03/31/2010".
