@@ -83,11 +83,13 @@ Partial Public Class EvneVex
 
             ' A return of 5 from the date dialog ends the function before any options are shown.
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                cn.Close()
                 Exit Function
             End If
         Else
             If Not IsDate(cdt1) Or cdt1 = "12:00:00 AM" Or Not IsDate(cdt2) Or cdt2 = "12:00:00 AM" Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    cn.Close()
                     Exit Function
                 End If
             End If
@@ -125,6 +127,7 @@ Partial Public Class EvneVex
         Selpartydate = "Select Invoice Type Company Series AMT"
         Sk_LoadCusparty(Selbillname, 1, Selbilltype, Selbillwidth, Selbillcol, 1, cn, 0, "", "INCLUDE DAY TOTAL (IF BILL WISE/DAILY)", Party_namelist, 0, Seltitle, Party_namelen, n, 1, cn, Selcbos2, 0, Selctype, Selitem, w, 1, cn, Selgroup, 1, Selamttypeopt, Selamtlen, t, 2, cn, "", 0, 0, 0, 0, 0, 0, 0, False, Selpartydate, "", "", False)
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            cn.Close()
             Exit Function
         End If
 
@@ -132,6 +135,7 @@ Partial Public Class EvneVex
         ' running the report.
         If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
             SK_FrmCusparty.Close()
+            cn.Close()
             Exit Function
         End If
 
