@@ -42,12 +42,14 @@ Partial Public Class EvneVex
             ' A dialog result of 5 leaves the function before anything is pushed on the stack or
             ' the report runs, so the caller gets Nothing back.
             If (Sk_CallDateDialog(constring, 0)) = 5 Then
+                myAdoConn.Close()
                 Exit Function
             End If
 
         Else
             If IsDate(cdt1) = False Or cdt1 = "12:00:00 AM" Or IsDate(cdt2) = False Or cdt2 = "12:00:00 AM" Then
                 If (Sk_CallDateDialog(constring, 0)) = 5 Then
+                    myAdoConn.Close()
                     Exit Function
                 End If
             End If
