@@ -63,10 +63,10 @@ Partial Public Class EvneVex
             End If
             rscompany.Close()
             ' A dialog result of 5 abandons the report before any query runs.
-            If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+            If Sk_CallDateDialog(constring, 0) = 5 Then asCon.Close() : Exit Function
         Else
             If Not IsDate(cdt1) Or cdt1 = "12:00:00 AM" Or Not IsDate(cdt2) Or cdt2 = "12:00:00 AM" Then
-                If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+                If Sk_CallDateDialog(constring, 0) = 5 Then asCon.Close() : Exit Function
             End If
         End If
 
@@ -80,9 +80,11 @@ Partial Public Class EvneVex
         cddt1 = cdt1
         cddt2 = cdt2
         If Not IsDate(cdt1) Then
+            asCon.Close()
             Exit Function
         End If
         If Not IsDate(cdt2) Then
+            asCon.Close()
             Exit Function
         End If
 
@@ -110,9 +112,10 @@ Partial Public Class EvneVex
         colw = "Select Sales Man / HQtr / Collected By "
 
         Call Sk_LoadCusparty(party_sql, , party_title1, party_col1, party_width1, 1, asCon, , "", , product_sql, , product_title2, product_col2, product_width2, 1, asCon, company_sql, , company_title3, company_col3, company_width3, 1, asCon, groupcaption, 1, grouping, comp, col, 1, asCon, , , , , , , , , , colw)
-        If SK_FrmCusparty.cbCheckReject.Checked Then Exit Function
+        If SK_FrmCusparty.cbCheckReject.Checked Then asCon.Close() : Exit Function
         ' A grid holding only its header row has no data row to choose, so the report stops here.
         If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+            asCon.Close()
             Exit Function
         End If
         Dim party_str As String
