@@ -154,8 +154,13 @@ Partial Public Class EvneVex
                 mb = pmsSetProcess("Please Wait !!! Preparing Report.....", tstr)
             Else
                 ' If pmsProcessStatus returns True, the sub exits with the grid partly filled,
-                ' before the log is written and before the connection is closed.
-                If pmsProcessStatus(mb) Then Exit Sub
+                ' before the log is written.
+                If pmsProcessStatus(mb) Then
+                    rs.Close()
+                    cn.Close()
+                    pmsCloseProcess(mb)
+                    Exit Sub
+                End If
             End If
 
             legendstr = "Gathering Information....."
