@@ -43,10 +43,10 @@ Partial Public Class EvneVex
             End If
             rs.Close()
             ' A dialog result of 5 ends the function before any selection lists are built.
-            If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+            If Sk_CallDateDialog(constring, 0) = 5 Then cn.Close() : Exit Function
         Else
             If IsDate(cdt1) = False Or cdt1 = "12:00:00 AM" Or IsDate(cdt2) = False Or cdt2 = "12:00:00 AM" Then
-                If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+                If Sk_CallDateDialog(constring, 0) = 5 Then cn.Close() : Exit Function
             End If
         End If
         ' Dates are written month first for use between # delimiters in the SQL, e.g. 1 April 2009
@@ -79,9 +79,9 @@ Partial Public Class EvneVex
         strparty = "Select Invoice Type Party Company Report"
         Sk_LoadCusparty(cmdsql, 1, strval, rptfield, seleccnt, 1, cn, 0, "", "", sqlbuf3, 0, sqlbuf4, sqlbuf6, tstrval, 1, cn, sqlbuf2, 0, sqlbuf5, sqlbuf6, tstrval, 1, cn, sqlbuf1, 1, strval, rptfield, seleccnt, 1, cn, "", 0, 0, 0, 0, 0, 0, 0, False, strparty, "", "", False)
         ' A checked reject box means the user left the form, so no report is run.
-        If SK_FrmCusparty.cbCheckReject.Checked = True Then Exit Function
+        If SK_FrmCusparty.cbCheckReject.Checked = True Then cn.Close() : Exit Function
         ' A single row is only the header, so there are no types to read.
-        If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then SK_FrmCusparty.Close() : Exit Function
+        If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then SK_FrmCusparty.Close() : cn.Close() : Exit Function
         Dim reportype As String
         reportype = ""
         ' Checked rows 1 to 4 add the codes E, B, P and F in that order, e.g. rows 1 and 3 give
@@ -94,7 +94,7 @@ Partial Public Class EvneVex
         If reportype = "" Then reportype = "'E','B','P','F'"
         sqlbuf7 = reportype
         ind = 0
-        If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then Exit Function
+        If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then cn.Close() : Exit Function
         ' Column 3 holds the party code; checked codes are joined with commas.
         For j = 1 To SK_FrmCusparty.MSHFlexGrid2.Rows - 1
             If SK_FrmCusparty.MSHFlexGrid2.get_TextMatrix(j, 1) = 1 Then
@@ -118,7 +118,7 @@ Partial Public Class EvneVex
             Next
         End If
         ind = 0
-        If SK_FrmCusparty.MSHFlexGrid3.Rows = 1 Then Exit Function
+        If SK_FrmCusparty.MSHFlexGrid3.Rows = 1 Then cn.Close() : Exit Function
         For j = 1 To SK_FrmCusparty.MSHFlexGrid3.Rows - 1
             If SK_FrmCusparty.MSHFlexGrid3.get_TextMatrix(j, 1) = 1 Then
                 If cuparty = "" Then
@@ -140,11 +140,11 @@ Partial Public Class EvneVex
                 tind = tind + 1
             Next
         End If
-        If cuparty = "" Then Exit Function
+        If cuparty = "" Then cn.Close() : Exit Function
         ' Row 1 selects sale returns and row 2 TOUT returns; each flag is 1 or 0.
         If SK_FrmCusparty.MSHFlexGrid4.get_TextMatrix(1, 1) = 1 Then cnt = 1 Else cnt = 0
         If SK_FrmCusparty.MSHFlexGrid4.get_TextMatrix(2, 1) = 1 Then prtcnt = 1 Else prtcnt = 0
-        If t = "" Then Exit Function
+        If t = "" Then cn.Close() : Exit Function
         cddt1 = cdt1
         cddt2 = cdt2
         ' The parameters are stored on a new stack entry so the same report can be shown again.
