@@ -143,6 +143,9 @@ Partial Public Class EvneVex
                         ProcessCode = pmsSetProcess("Please Wait !!! Preparing Report.....", ETYPE)
                     Else
                         If pmsProcessStatus(ProcessCode, "") Then
+                            rst.Close()
+                            PmsCn.Close()
+                            Call pmsCloseProcess(ProcessCode)
                             Exit Function
                         End If
                     End If
