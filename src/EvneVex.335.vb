@@ -126,7 +126,13 @@ Partial Public Class EvneVex
             If Val(i2) = 1 Then
                 ACDTNO = pmsSetProcess("Please Wait !!! Preparing Report.....", strData)
             Else
-                If pmsProcessStatus(ACDTNO, "") Then Exit Function
+                If pmsProcessStatus(ACDTNO, "") Then
+                    RsCrReg.Close()
+                    RsCrReg = Nothing
+                    cnnstring.Close()
+                    Call pmsCloseProcess(ACDTNO)
+                    Exit Function
+                End If
             End If
             Str1 = "Gathering Information....."
             Dtmp1 = RsCrReg.Fields("Party").Value
@@ -178,7 +184,7 @@ Partial Public Class EvneVex
                 myform.MSHFlexGrid1.Cellfontbold = True
                 myform.MSHFlexGrid1.TextMatrix(OrdOK, 0) = "BILL TOTAL"
                 myform.MSHFlexGrid1.Row = OrdOK
-                myform.MSHFlexGrid1.Col = 0
+                myform.MSHFlexGrid1.Col = 8
                 myform.MSHFlexGrid1.Cellfontbold = True
                 myform.MSHFlexGrid1.TextMatrix(OrdOK, 8) = Format(Val(OlDPbillTot), "########0.00")
                 OrdOK = myform.MSHFlexGrid1.Rows
