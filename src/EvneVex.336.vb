@@ -49,10 +49,10 @@ Partial Public Class EvneVex
             rsCO.Close()
             ' A result of 5 from the date dialog abandons the report before anything is selected
             ' or recorded.
-            If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+            If Sk_CallDateDialog(constring, 0) = 5 Then cn.Close() : Exit Function
         Else
             If (IsDate(cdt1) = False Or cdt1 = ("12:00:00 AM") Or IsDate(cdt2) = False Or cdt2 = ("12:00:00 AM")) Then
-                If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+                If Sk_CallDateDialog(constring, 0) = 5 Then cn.Close() : Exit Function
             End If
 
         End If
@@ -94,10 +94,11 @@ Partial Public Class EvneVex
         str96 = "Select Invoice Type Company Wise"
 
         Call Sk_LoadCusparty(str99, 0, prdname, h1, h2, 1, cn, 0, "", "", strrem, 1, fldid, h1, h2, 1, cn, acnt, 1, fldid, h1, h2, 1, cn, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, str96, "", "", False)
-        If SK_FrmCusparty.cbCheckReject.Checked = True Then Exit Function
+        If SK_FrmCusparty.cbCheckReject.Checked = True Then cn.Close() : Exit Function
         ' A grid with only its header row has nothing to choose from.
         If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
             SK_FrmCusparty.Close()
+            cn.Close()
             Exit Function
         Else
             ' A row is chosen when column 1 holds 1. Column 2 is quoted and joined into an SQL IN
@@ -105,9 +106,9 @@ Partial Public Class EvneVex
             For k = 1 To SK_FrmCusparty.MSHFlexGrid1.Rows - 1
                 If SK_FrmCusparty.MSHFlexGrid1.TextMatrix(k, 1) = 1 Then
                     If puk = "" Then
-                        puk = "'" & SK_FrmCusparty.MSHFlexGrid1.TextMatrix(k, 2) & "'"
+                        puk = "'" & Replace(SK_FrmCusparty.MSHFlexGrid1.TextMatrix(k, 2), "'", "''") & "'"
                     Else
-                        puk = puk & "," & "'" & SK_FrmCusparty.MSHFlexGrid1.TextMatrix(k, 2) & "'"
+                        puk = puk & "," & "'" & Replace(SK_FrmCusparty.MSHFlexGrid1.TextMatrix(k, 2), "'", "''") & "'"
                     End If
                     sr2 = sr2 + 1
                     k1 = k1 + 1
@@ -118,9 +119,9 @@ Partial Public Class EvneVex
             If k1 = 0 Then
                 For k = 1 To SK_FrmCusparty.MSHFlexGrid1.Rows - 1
                     If puk = "" Then
-                        puk = "'" & SK_FrmCusparty.MSHFlexGrid1.TextMatrix(k, 2) & "'"
+                        puk = "'" & Replace(SK_FrmCusparty.MSHFlexGrid1.TextMatrix(k, 2), "'", "''") & "'"
                     Else
-                        puk = puk & "," & "'" & SK_FrmCusparty.MSHFlexGrid1.TextMatrix(k, 2) & "'"
+                        puk = puk & "," & "'" & Replace(SK_FrmCusparty.MSHFlexGrid1.TextMatrix(k, 2), "'", "''") & "'"
                     End If
                     sr2 = sr2 + 1
                 Next
