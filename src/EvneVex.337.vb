@@ -184,6 +184,9 @@ ByVal h_cdt1 As Date, ByVal LoginOperator As String, Optional ByVal RptMenuPath 
                         pctr = pmsSetProcess("Please Wait !!! Preparing Report.....", pworks)
                     Else
                         If pmsProcessStatus(pctr, "") = True Then
+                            rs12.Close()
+                            serverdbsmconn.Close()
+                            pmsCloseProcess(pctr)
                             Exit Sub
                         End If
                     End If
