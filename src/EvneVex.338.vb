@@ -40,10 +40,10 @@ Partial Public Class EvneVex
             End If
             irs.Close()
             ' A return of 5 from the date dialog ends the report with nothing pushed.
-            If (Sk_CallDateDialog(constring, 0) = 5) Then Exit Function
+            If (Sk_CallDateDialog(constring, 0) = 5) Then connect.Close() : Exit Function
         Else
             If (IsDate(cdt1) = False Or cdt1 = CDate("12:00:00 AM")) Or (IsDate(cdt2) = False Or cdt2 = CDate("12:00:00 AM")) Then
-                If (Sk_CallDateDialog(constring, 0) = 5) Then Exit Function
+                If (Sk_CallDateDialog(constring, 0) = 5) Then connect.Close() : Exit Function
             End If
         End If
         Dim strcdt1 As String, strcdt2 As String
@@ -71,9 +71,10 @@ Partial Public Class EvneVex
 
         Call Sk_LoadCusparty(str, 0, str8, str12, str95, 1, connect, 1, "", "Show Free QTY", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, HeadingFlag, "", "", False)
         Dim nstr1 As String
-        If SK_FrmCusparty.cbCheckReject.Checked = True Then Exit Function
+        If SK_FrmCusparty.cbCheckReject.Checked = True Then connect.Close() : Exit Function
         ' A single row is only the heading, so there is nothing to choose and no report opens.
         If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+            connect.Close()
             SK_FrmCusparty.Close()
         Else
             Dim totalproduct As Integer
@@ -115,7 +116,7 @@ Partial Public Class EvneVex
             DispRecord(DispStack, 5) = CStr(cdt1)
             DispRecord(DispStack, 6) = CStr(cdt2)
             DispRecord(DispStack, 7) = nstr1
-            DispRecord(DispStack, 7) = CStr(Check1Value)
+            DispRecord(DispStack, 8) = CStr(Check1Value)
             RG_DailySaleview(Form11, constring, strcdt1, strcdt2, cdt1, cdt2, nstr1, Check1Value, LoginOperator, "", "", 0)
             retval11.Add("1", DispStack)
             retval11.Add("2", DispRecord)
