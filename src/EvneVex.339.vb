@@ -60,7 +60,7 @@ Partial Public Class EvneVex
         s = 1
         j = 1
 
-        While (myrs.EOF = False)
+        While (myrs.State = 1 AndAlso myrs.EOF = False)
             cs = myrs.AbsolutePosition
             Lngrec = cs
             pmsMsg = "Daily Sale Summary [DAILY-Z] From : " & Format(cdt1, "dd/MM/yy") & " To " & Format(cdt2, "dd/MM/yy")
@@ -68,6 +68,9 @@ Partial Public Class EvneVex
                 pmsProcessCt = pmsSetProcess("Please Wait !!! Preparing Report.....", pmsMsg)
             Else
                 If (pmsProcessStatus(pmsProcessCt, "")) Then
+                    If (myrs1.State = 1) Then myrs1.Close()
+                    myrs.Close()
+                    cn1.Close()
                     Exit Sub
                 End If
             End If
@@ -77,8 +80,10 @@ Partial Public Class EvneVex
             Form11.MSHFlexGrid1.TextMatrix(j, 1) = myrs.Fields("pno1").Value
             Form11.MSHFlexGrid1.TextMatrix(j, 2) = myrs.Fields("pname").Value
             If (frqty = 1) Then
-                Form11.MSHFlexGrid1.TextMatrix(j, 3) = Format(Val(myrs.Fields("Qty").Value + myrs.Fields("Free").Value), "######0.00")
-                gtsno = gtsno + myrs.Fields("Qty").Value + myrs.Fields("Free").Value
+                Dim FreeQty As Double = 0.0
+                If Not IsDBNull(myrs.Fields("Free").Value) Then FreeQty = myrs.Fields("Free").Value
+                Form11.MSHFlexGrid1.TextMatrix(j, 3) = Format(Val(myrs.Fields("Qty").Value + FreeQty), "######0.00")
+                gtsno = gtsno + myrs.Fields("Qty").Value + FreeQty
             Else
                 Form11.MSHFlexGrid1.TextMatrix(j, 3) = Format(myrs.Fields("Qty").Value, "######0.00")
                 gtsno = gtsno + myrs.Fields("Qty").Value
