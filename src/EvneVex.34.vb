@@ -186,7 +186,7 @@ Partial Public Class EvneVex
     ''' Fixes the date range, shows the selection form, turns the ticked salesmen, head quarters and
     ''' collectors into code lists, records them on the display stack and prepares the report.
     ''' </summary>
-    Public Sub as_BillWiseCollectionReport_230911_Main_g170318(ByVal myform As Object, ByVal constring As String, ByVal UseReportDateUniv As Object, ByVal cddt1 As Date, ByVal cddt2 As Date, ByVal DispStack As Object, ByVal DispRecord As Object, ByVal LoginOperator As String, Optional ByVal RptMenuPath As String = "", Optional ByVal RptLegend As String = "", Optional ByVal letterformat As Integer = 0)
+    Public Function as_BillWiseCollectionReport_230911_Main_g170318(ByVal myform As Object, ByVal constring As String, ByVal UseReportDateUniv As Object, ByVal cddt1 As Date, ByVal cddt2 As Date, ByVal DispStack As Object, ByVal DispRecord As Object, ByVal LoginOperator As String, Optional ByVal RptMenuPath As String = "", Optional ByVal RptLegend As String = "", Optional ByVal letterformat As Integer = 0) As Object
         On Error Resume Next
         myform.Text = ""
         myform.Text = "Bill Wise Collection Report"
@@ -233,10 +233,10 @@ Partial Public Class EvneVex
             accset.Close()
             ' In this branch the date dialog is always shown. In the other branch it is shown only
             ' when a date is unset.
-            If Sk_CallDateDialog(constring, 0) = 5 Then as_cn.Close() : Exit Sub
+            If Sk_CallDateDialog(constring, 0) = 5 Then as_cn.Close() : Exit Function
         Else
             If Not IsDate(cdt1) Or cdt1 = CDate("12:00:00 AM") Or Not IsDate(cdt2) Or cdt2 = CDate("12:00:00 AM") Then
-                If Sk_CallDateDialog(constring, 0) = 5 Then as_cn.Close() : Exit Sub
+                If Sk_CallDateDialog(constring, 0) = 5 Then as_cn.Close() : Exit Function
             End If
         End If
         ' Jet reads #...# date literals month first, so the MM/dd/yyyy format is kept whatever the
@@ -246,10 +246,10 @@ Partial Public Class EvneVex
         cddt1 = cdt1
         cddt2 = cdt2
         If IsDate(cdt1) = False Then
-            Exit Sub
+            Exit Function
         End If
         If IsDate(cdt2) = False Then
-            Exit Sub
+            Exit Function
         End If
         ' The right outer join keeps adjustments whose salesperson has no party row. They appear
         ' once as 'BLANK' with code 0, so they can still be picked.
@@ -280,12 +280,18 @@ Partial Public Class EvneVex
         Call Sk_LoadCusparty(sqlqry1, 0, stltital1, stlsno1, stlsize1, 1, as_cn, 0, "", "", sqlqry2, 0, stltital2, stlsno2, stlsize2, 1, as_cn, sqlqry3, 0, stltital3, stlsno3, stlsize3, 1, as_cn, sqlOrderby, 1, SQLGroup, stlsno4, stlsize4, 1, as_cn, "", 0, 0, 0, 0, 0, 0, 0, False, "Select The Range", "", "", False)
         ' A checked reject box ends the report here, before any grid is read.
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
-            Exit Sub
+            If as_cn.State = 1 Then
+                as_cn.Close()
+            End If
+            Exit Function
         Else
             ' A single row is only the header, meaning no adjustment falls in the range, so no
             ' report is prepared.
             If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
-                Exit Sub
+                If as_cn.State = 1 Then
+                    as_cn.Close()
+                End If
+                Exit Function
             End If
             Dim i As Integer
             Dim as_sales As String = ""
@@ -391,8 +397,13 @@ Partial Public Class EvneVex
             DispRecord(DispStack, 10) = cdt2str
             as_PrepairBillWiseCollectionReport_230911_g170318(myform, constring, as_sales, as_head, as_col, as_ortyp, as_compfin, as_group, cdt1str, cdt2str, LoginOperator)
             myform.Show()
+            ' The menu takes the new stack top back from key "1" and the records from key "2".
+            retval11.Clear()
+            retval11.Add("1", DispStack)
+            retval11.Add("2", DispRecord)
+            Return retval11
         End If
 
-    End Sub
+    End Function
 
 End Class ' end of class
