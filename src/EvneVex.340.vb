@@ -50,10 +50,10 @@ Partial Public Class EvneVex
             End If
             rs2Date.Close()
             ' A dialog result of 5 ends the routine before the grid is built.
-            If Sk_CallDateDialog(constring, 0) = 5 Then Exit Sub
+            If Sk_CallDateDialog(constring, 0) = 5 Then conn.Close() : Exit Sub
         Else
             If (IsDate(cdt1) = False) Or (cdt1 = CDate("12:00:00 AM")) Or (IsDate(cdt2) = False) Or (cdt2 = CDate("12:00:00 AM")) Then
-                If Sk_CallDateDialog(constring, 0) = 5 Then Exit Sub
+                If Sk_CallDateDialog(constring, 0) = 5 Then conn.Close() : Exit Sub
             End If
         End If
         Dim StrDateFrom, StrDateTo As String
@@ -68,7 +68,7 @@ Partial Public Class EvneVex
         srlngth = "3000,2000,1200,2500,1000"
         srtype = "1,1,1,1,1"
         Sk_LoadCusparty(sQl1, 0, srhead, srlngth, srtype, 1, conn, 1, "", "Show Free Quantity", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, "Select The Range", "", "", False)
-        If SK_FrmCusparty.cbCheckReject.Checked = True Then Exit Sub
+        If SK_FrmCusparty.cbCheckReject.Checked = True Then conn.Close() : Exit Sub
         Pcount = 0 : PcodeStr = ""
         For I = 1 To SK_FrmCusparty.MSHFlexGrid1.Rows - 1
             ' A value of 1 in column 1 marks a ticked row. Column 6 holds the product code used in
@@ -181,15 +181,17 @@ Partial Public Class EvneVex
         cusval = 1 : ind = 1
         Dim total As Double = 0.0
 
-        Do While rs.EOF = False
+        Do While rs.State = 1 AndAlso rs.EOF = False
 
             Form11.MSHFlexGrid1.set_TextMatrix(ind, 0, Format(cusval, "0000"))
             cusval = cusval + 1
             Form11.MSHFlexGrid1.set_TextMatrix(ind, 1, rs.Fields("pno1").Value)
             Form11.MSHFlexGrid1.set_TextMatrix(ind, 2, rs.Fields("pname").Value)
             If Op1 = 1 Then
-                Form11.MSHFlexGrid1.set_TextMatrix(ind, 3, Format(Val(rs.Fields("Qty").Value + rs.Fields("Free").Value), "######0.00"))
-                total = total + rs.Fields("Qty").Value + rs.Fields("Free").Value
+                Dim FreeQty As Double = 0.0
+                If Not IsDBNull(rs.Fields("Free").Value) Then FreeQty = rs.Fields("Free").Value
+                Form11.MSHFlexGrid1.set_TextMatrix(ind, 3, Format(Val(rs.Fields("Qty").Value + FreeQty), "######0.00"))
+                total = total + rs.Fields("Qty").Value + FreeQty
             Else
                 Form11.MSHFlexGrid1.set_TextMatrix(ind, 3, Format(rs.Fields("Qty").Value, "######0.00"))
                 total = total + rs.Fields("Qty").Value
