@@ -43,11 +43,13 @@ Partial Public Class EvneVex
             rs_company.Close()
             ' A dialog result of 5 ends the routine before any product selection or report.
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                cn1.Close()
                 Exit Function
             End If
         Else
             If IsDate(cdt1) = False Or cdt1 = "12:00:00 AM" Or IsDate(cdt2) = False Or cdt2 = "12:00:00 AM" Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    cn1.Close()
                     Exit Function
                 End If
             End If
@@ -66,7 +68,10 @@ Partial Public Class EvneVex
         clause_data = "1,1,1,1,1"
         sortorder = "Select Product Wise Report"
         Call Sk_LoadCusparty(Select_Condition1, 0, fieldlist, field_width, clause_data, 1, cn1, 1, "", "Show All Product", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, sortorder, "", "", False)
-        If SK_FrmCusparty.cbCheckReject.Checked = True Then Exit Function
+        If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            cn1.Close()
+            Exit Function
+        End If
         Dim co As Integer
         co = 0
         Dim srcondition As String
@@ -109,7 +114,7 @@ Partial Public Class EvneVex
         DispRecord(DispStack, 5) = CStr(cdt1)
         DispRecord(DispStack, 6) = CStr(cdt2)
         DispRecord(DispStack, 7) = srcondition
-        DispRecord(DispStack, 7) = CStr(withtax)
+        DispRecord(DispStack, 8) = CStr(withtax)
         Call RG_MonthlySaleview(Form11, constring, repdate, repdate1, cdt1, cdt2, srcondition, withtax, LoginOperator)
         ' Key "1" holds the stack position and key "2" the record array.
         retval11.Add("1", DispStack)
