@@ -92,14 +92,18 @@ Partial Public Class EvneVex
 
         rst = Nothing : rst = New ADODB.Recordset : rst.Open(s, cn, CursorTypeEnum.adOpenStatic)
         rd = 1 : x = 1
-        While rst.EOF = False
+        While rst.State = 1 AndAlso rst.EOF = False
             sno = rst.AbsolutePosition
             CURREC = sno
             MSG1 = "Monthly Sale Summary Report [DAILY-Z] From : " & Format(cdt1, "dd/MM/yy") & " To " & Format(cdt2, "dd/MM/yy")
             If Val(CURREC) = 1 Then
                 VBOX = pmsSetProcess("Please Wait !!! Preparing Report.....", MSG1)
             Else
-                If pmsProcessStatus(VBOX, "") Then Exit Sub
+                If pmsProcessStatus(VBOX, "") Then
+                    If rsds.State = 1 Then rsds.Close()
+                    rst.Close() : cn.Close() : pmsCloseProcess(VBOX)
+                    Exit Sub
+                End If
             End If
             MSG2 = "Gathering Information....."
 
@@ -124,7 +128,7 @@ Partial Public Class EvneVex
             End If
             cnt = cnt + Val(Form11.MSHFlexGrid1.get_TextMatrix(x, 7))
 
-            s = "SELECT sum(saledetail.quantity) as qtysale FROM sale LEFT JOIN saledetail ON sale.invno = saledetail.invno where pno1=" & rst.Fields("pno1").Value & " and invdate between #" & p_Dt1 & "# and #" & p_Dt2 & "#"
+            s = "SELECT sum(saledetail.quantity) as qtysale FROM sale LEFT JOIN saledetail ON sale.invno = saledetail.invno where pno1=" & rst.Fields("pno1").Value & " and invdate <= #" & p_Dt2 & "#"
             rsds = Nothing : rsds = New ADODB.Recordset : rsds.Open(s, cn, CursorTypeEnum.adOpenStatic)
             Form11.MSHFlexGrid1.set_TextMatrix(x, 8, IIf(IsDBNull(rsds.Fields("qtysale").Value), "0.00", Format(Val(rsds.Fields("qtysale").Value), "######0.00")))
             cn1 = cn1 + Val(Form11.MSHFlexGrid1.get_TextMatrix(x, 8))
