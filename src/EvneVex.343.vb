@@ -47,11 +47,13 @@ Partial Public Class EvneVex
             ' Any other dialog result goes on to the type picker; a result of 5 ends here with no
             ' report and no stack entry.
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                PmsCn.Close()
                 Exit Function
             End If
         Else
             If (IsDate(cdt1) = False Or cdt1 = "12:00:00 AM") Or (IsDate(cdt2) = False Or cdt2 = "12:00:00 AM") Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    PmsCn.Close()
                     Exit Function
                 End If
             End If
@@ -73,6 +75,7 @@ Partial Public Class EvneVex
         ' the fixed rows read below depend on that order.
         Sk_LoadCusparty(CustTitle, 1, "SELECT TYPE", "3000", "1", 1, PmsCn, 0, "", "", AcYrStr, 1, "SELECT TYPE", "3000", "1", 1, PmsCn, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, AcYrCap, "", "", False)
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            PmsCn.Close()
         Else
             Dim transout As Integer
             Dim transin As Integer
@@ -82,6 +85,7 @@ Partial Public Class EvneVex
             ' A grid holding only its header row means no options were loaded, so nothing runs.
             If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
                 SK_FrmCusparty.Close()
+                PmsCn.Close()
             Else
                 transout = 0
                 transin = 0
@@ -170,11 +174,13 @@ Partial Public Class EvneVex
             End If
             PmsRs.Close()
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                PmsCn.Close()
                 Exit Function
             End If
         Else
             If (IsDate(cdt1) = False Or cdt1 = "12:00:00 AM") Or (IsDate(cdt2) = False Or cdt2 = "12:00:00 AM") Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    PmsCn.Close()
                     Exit Function
                 End If
             End If
@@ -192,6 +198,7 @@ Partial Public Class EvneVex
         ' chosen kind.
         Sk_LoadCusparty(CustTitle, 1, "", "3000", "1", 2, PmsCn, 0, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, AcYrCap, "", "", False)
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            PmsCn.Close()
             Exit Function
         Else
             Dim tindex As Integer
@@ -199,6 +206,7 @@ Partial Public Class EvneVex
             Dim i As Object
             If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
                 SK_FrmCusparty.Close()
+                PmsCn.Close()
                 Exit Function
             End If
             tindex = 0
@@ -212,6 +220,10 @@ Partial Public Class EvneVex
                 tindex = 2
                 str = "COMPANY,CODE"
                 sstr = "SELECT PNAME,pcode FROM party where accounttype=2 order by pname"
+            Else
+                SK_FrmCusparty.Close()
+                PmsCn.Close()
+                Exit Function
             End If
             SK_FrmCusparty.Close()
 
@@ -220,9 +232,13 @@ Partial Public Class EvneVex
             AcYrCap = "Select Group / Company Wise Report"
             Sk_LoadCusparty(sstr, 0, str, "3000", "1", 1, PmsCn, 0, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, AcYrCap, "", "", False)
             If SK_FrmCusparty.cbCheckReject.Checked = True Then
+                SK_FrmCusparty.Close()
+                PmsCn.Close()
                 Exit Function
             End If
             If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+                SK_FrmCusparty.Close()
+                PmsCn.Close()
                 Exit Function
             Else
                 Dim transout As Integer
@@ -237,9 +253,9 @@ Partial Public Class EvneVex
                     If CDbl(SK_FrmCusparty.MSHFlexGrid1.TextMatrix(i, 1)) = 1 Then
                         If tindex = 1 Then
                             If groupstring = "" Then
-                                groupstring = "'" + SK_FrmCusparty.MSHFlexGrid1.TextMatrix(i, 2) + "'"
+                                groupstring = "'" + Replace(SK_FrmCusparty.MSHFlexGrid1.TextMatrix(i, 2), "'", "''") + "'"
                             Else
-                                groupstring = groupstring + ",'" + SK_FrmCusparty.MSHFlexGrid1.TextMatrix(i, 2) + "'"
+                                groupstring = groupstring + ",'" + Replace(SK_FrmCusparty.MSHFlexGrid1.TextMatrix(i, 2), "'", "''") + "'"
                             End If
                         Else
                             If companystring = "" Then
@@ -257,9 +273,9 @@ Partial Public Class EvneVex
                     For i = 1 To SK_FrmCusparty.MSHFlexGrid1.Rows - 1
                         If tindex = 1 Then
                             If groupstring = "" Then
-                                groupstring = "'" + SK_FrmCusparty.MSHFlexGrid1.TextMatrix(i, 2) + "'"
+                                groupstring = "'" + Replace(SK_FrmCusparty.MSHFlexGrid1.TextMatrix(i, 2), "'", "''") + "'"
                             Else
-                                groupstring = groupstring + ",'" + SK_FrmCusparty.MSHFlexGrid1.TextMatrix(i, 2) + "'"
+                                groupstring = groupstring + ",'" + Replace(SK_FrmCusparty.MSHFlexGrid1.TextMatrix(i, 2), "'", "''") + "'"
                             End If
                         Else
                             If companystring = "" Then
