@@ -166,7 +166,7 @@ Partial Public Class EvneVex
         rsH = New ADODB.Recordset
 
         rsH.Open(ssql, cn5, ADODB.CursorTypeEnum.adOpenStatic)
-        Do While rsH.EOF = False
+        Do While rsH.State = 1 AndAlso rsH.EOF = False
             dpTH = rsH.AbsolutePosition
             rowPos = dpTH
             hd1 = "Stock Summary On Transacted Rate From : " & Format(CDate(cdt1), "dd/MM/yy") & " To " & Format(CDate(cdt2), "dd/MM/yy")
@@ -174,15 +174,18 @@ Partial Public Class EvneVex
                 procHandle = pmsSetProcess("Please Wait !!! Preparing Report.....", hd1)
             Else
                 If pmsProcessStatus(procHandle, "") = True Then
+                    rsH.Close()
+                    cn5.Close()
+                    SK_ModGlobal.pmsCloseProcess(procHandle)
                     Exit Sub
                 End If
             End If
             msg = "Gathering Information....."
 
             If QTP = 1 Then
-                pname1 = rsH.Fields("groupname").Value
+                pname1 = rsH.Fields("groupname").Value & ""
             Else
-                pname1 = rsH.Fields("pname").Value
+                pname1 = rsH.Fields("pname").Value & ""
             End If
 
             If pname1 <> pname2 Then
@@ -245,9 +248,9 @@ Partial Public Class EvneVex
             End If
 
             If QTP = 1 Then
-                pname2 = rsH.Fields("groupname").Value
+                pname2 = rsH.Fields("groupname").Value & ""
             Else
-                pname2 = rsH.Fields("pname").Value
+                pname2 = rsH.Fields("pname").Value & ""
             End If
 
             opqty2 = opqty2 + Val(rsH.Fields("OPQTY").Value)
