@@ -52,11 +52,13 @@ Partial Public Class EvneVex
             ' A return of 5 from the date dialog ends the report before anything is stacked or
             ' shown.
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                cn11.Close()
                 Exit Function
             End If
         Else
             If Not IsDate(cdt1) Or cdt1 = "12:00:00 AM" Or Not IsDate(cdt2) Or cdt2 = "12:00:00 AM" Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    cn11.Close()
                     Exit Function
                 End If
             End If
@@ -77,11 +79,12 @@ Partial Public Class EvneVex
         With SK_FrmCusparty
 
             ' A rejected selection form ends the report without stacking it.
-            If .cbCheckReject.Checked = True Then Exit Function
+            If .cbCheckReject.Checked = True Then cn11.Close() : Exit Function
 
             ' One row is only the header, so there are no parties to choose from.
             If .MSHFlexGrid1.Rows = 1 Then
                 SK_FrmCusparty.Close()
+                cn11.Close()
                 Exit Function
             End If
 
