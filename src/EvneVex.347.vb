@@ -47,10 +47,17 @@ Partial Public Class EvneVex
             rs.Close()
             ' On this path the date dialog is always shown. A result of 5 ends the report before
             ' anything is pushed on the stack.
-            If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+            If Sk_CallDateDialog(constring, 0) = 5 Then
+                cn.Close()
+                Exit Function
+            End If
         Else
+            rs.Close()
             If Not IsDate(cdt1) Or cdt1 = "12:00:00 AM" Or Not IsDate(cdt2) Or cdt2 = "12:00:00 AM" Then
-                If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+                If Sk_CallDateDialog(constring, 0) = 5 Then
+                    cn.Close()
+                    Exit Function
+                End If
             End If
         End If
         ccdt1 = VB.Format(cdt1, "MM/dd/yyyy")
