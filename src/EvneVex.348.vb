@@ -38,7 +38,7 @@ Partial Public Class EvneVex
          & " union " _
         & "SELECT distinct product.pname, product.pno1 " _
         & "FROM (transferout LEFT JOIN transferoutdetail ON transferout.invno = transferoutdetail.invno) LEFT JOIN product ON transferoutdetail.pno1 = product.pno1 " _
-        & "WHERE transferout.invdate Between #" & p_Dt1 & "# And #" & p_Dt2 & "# and postinginaccount=true ORDER by product.pname" _
+        & "WHERE transferout.invdate Between #" & p_Dt1 & "# And #" & p_Dt2 & "# and postinginreport=true ORDER by product.pname" _
         & " Union " _
         & "SELECT distinct product.pname, product.pno1 " _
         & "FROM (credit LEFT JOIN creditdetail ON credit.creditno = creditdetail.creditno) LEFT JOIN product ON creditdetail.pno1 = product.pno1 " _
@@ -61,7 +61,11 @@ Partial Public Class EvneVex
         Dim V_ob As Double
         Rc = Rs2.RecordCount
         ' With no products there are no columns, so the form is never shown.
-        If Rc = 0 Then Exit Sub
+        If Rc = 0 Then
+            Rs2.Close()
+            cn.Close()
+            Exit Sub
+        End If
 
         ' Column 0 holds the date, followed by six blocks of Rc columns in the order opening,
         ' purchase, sale, transfer out, credit note, closing. With Rc = 3 that is 19 columns, and
@@ -170,7 +174,7 @@ Partial Public Class EvneVex
      & " FROM  sale WHERE sale.invdate Between #" & p_Dt1 & "# And #" & p_Dt2 & "#" _
      & " ORDER by invdate Union " _
      & "SELECT distinct invdate FROM transferout" _
-     & " WHERE transferout.invdate Between #" & p_Dt1 & "# And #" & p_Dt2 & "# and postinginaccount=true ORDER by invdate" _
+     & " WHERE transferout.invdate Between #" & p_Dt1 & "# And #" & p_Dt2 & "# and postinginreport=true ORDER by invdate" _
      & " Union " _
      & "SELECT distinct creditdate  as invdate FROM credit" _
      & " WHERE postinginaccount=true and credit.creditdate Between #" & p_Dt1 & "# And #" & p_Dt2 & "#" _
@@ -203,6 +207,9 @@ Partial Public Class EvneVex
                 prg = pmsSetProcess("Please Wait !!! Preparing Report.....", V_pSnowCnt)
             Else
                 If pmsProcessStatus(prg, "") Then
+                    pmsCloseProcess(prg)
+                    Rs2.Close()
+                    cn.Close()
                     Exit Sub
                 End If
             End If
@@ -235,6 +242,7 @@ Partial Public Class EvneVex
             Next
 
             For kk = 0 To UBound(pno1) - 1
+                If Not IsNothing(rs) AndAlso rs.State = 1 Then rs.Close()
                 rs = Nothing
                 rs = New Recordset
                 ' The IIf turns a Null sum, from no matching lines, into 0.
@@ -254,6 +262,7 @@ Partial Public Class EvneVex
 
 
             For kk = 0 To UBound(pno1) - 1
+                If Not IsNothing(rs) AndAlso rs.State = 1 Then rs.Close()
                 rs = Nothing
                 rs = New Recordset
                 rs.Open("select iif(isnull(sum(quantity)),0,sum(quantity)) as qty from sale left join saledetail on sale.invno=saledetail.invno where invdate=" & "#" & Format(Rs2.Fields("invdate").Value, "MM/dd/yy") & "#" & " and pno1=" & pno1(kk), cn, CursorTypeEnum.adOpenStatic)
@@ -273,6 +282,7 @@ Partial Public Class EvneVex
 
             For kk = 0 To UBound(pno1) - 1
 
+                If Not IsNothing(rs) AndAlso rs.State = 1 Then rs.Close()
                 rs = Nothing
                 rs = New Recordset
                 rs.Open("select iif(isnull(sum(quantity)),0,sum(quantity)) as qty from transferout left join transferoutdetail on transferout.invno=transferoutdetail.invno where postinginreport=true and invdate=" & "#" & Format(Rs2.Fields("invdate").Value, "MM/dd/yy") & "#" & " and pno1=" & pno1(kk), cn, CursorTypeEnum.adOpenStatic)
@@ -290,6 +300,7 @@ Partial Public Class EvneVex
 
             For kk = 0 To UBound(pno1) - 1
 
+                If Not IsNothing(rs) AndAlso rs.State = 1 Then rs.Close()
                 rs = Nothing
                 rs = New Recordset
                 rs.Open("select iif(isnull(sum(quantity)),0,sum(quantity)) as qty from credit left join creditdetail on credit.creditno=creditdetail.creditno where postinginaccount=true AND status='F' and creditdate=" & "#" & Format(Rs2.Fields("invdate").Value, "MM/dd/yy") & "#" & " and pno1=" & pno1(kk), cn, CursorTypeEnum.adOpenStatic)
