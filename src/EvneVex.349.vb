@@ -158,12 +158,14 @@ Partial Public Class EvneVex
             ' In this branch the date dialog is always shown. A result of 5 ends the method before
             ' any party list is shown.
             If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then
+                Rd_cn.Close()
                 Exit Function
             End If
         Else
             ' Here the dialog is shown only when a date is missing.
             If Not IsDate(cdt1) Or cdt1 = CDate("12:00:00 AM") Or Not IsDate(cdt2) Or cdt2 = CDate("12:00:00 AM") Then
                 If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then
+                    Rd_cn.Close()
                     Exit Function
                 End If
             End If
@@ -191,12 +193,14 @@ Partial Public Class EvneVex
         '**** DISPLAY SUPPLIER OPTION ****
         If (SK_FrmCusparty.cbCheckReject.Checked) Then
             ' Reject on the selection form ends the method with no report and no DispRecord entry.
+            Rd_cn.Close()
             Exit Function
         Else
             ' One row is the header alone, meaning no party has an outstanding invoice in the
             ' range.
             If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
                 SK_FrmCusparty.Close()
+                Rd_cn.Close()
                 Exit Function
             Else
                 Dim rowno As Object
@@ -233,6 +237,8 @@ Partial Public Class EvneVex
 
                 If Refname = "" Then '****** RETURN IF NO PARTY IS SELECTED AND "OK" IS CLICKED
                     MsgBox("Supplier Not Found... Exiting....!!!")
+                    SK_FrmCusparty.Close()
+                    Rd_cn.Close()
                     Exit Function
                 End If
             End If
