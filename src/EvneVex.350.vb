@@ -77,7 +77,7 @@ Partial Public Class EvneVex
 			If rs.State = 1 Then rs.Close()
 			rs = Nothing
 		End If
-		query = "select party.pname,party.pcode,party.city,party.address1,party.address2,party.address3,sale.invno,sale.invdate,sale.duedate,sale.gross from sale left join party on sale.pcode=party.pcode  where sale.pcode in (" & p_tprod & ") and int(sale.gross-sale.paid)> 0 and sale.invoicetype=2 and sale.duedate between # " & p_Dt1 & "# and # " & p_Dt2 & " # order by party.pname,sale.invdate"
+		query = "select party.pname,party.pcode,party.city,party.address1,party.address2,party.address3,sale.invno,sale.invdate,sale.duedate,sale.gross,sale.paid from sale left join party on sale.pcode=party.pcode  where sale.pcode in (" & p_tprod & ") and int(sale.gross-sale.paid)> 0 and sale.invoicetype=2 and sale.duedate between # " & p_Dt1 & "# and # " & p_Dt2 & " # order by party.pname,sale.invdate"
 		rs = Nothing
 		rs = New ADODB.Recordset
 		rs.Open(query, cn, ADODB.CursorTypeEnum.adOpenStatic)
@@ -92,6 +92,8 @@ Partial Public Class EvneVex
 				cproc = pmsSetProcess("Please Wait !!! Preparing Report.....", cprogressbarrow)
 			Else
 				If pmsProcessStatus(cproc, "") = True Then
+					If rs.State = 1 Then rs.Close()
+					cn.Close()
 					Exit Sub
 				End If
 			End If
@@ -152,9 +154,9 @@ Partial Public Class EvneVex
 			col = col + 1
 			myform.MSHFlexGrid1.set_TextMatrix(row, col, Format(rs.Fields("invdate").Value, "dd/MM/yy"))
 			If y <= CInt(myform.MSHFlexGrid1.get_Cols - 1) Then
-				myform.MSHFlexGrid1.set_TextMatrix(row, y, Format(rs.Fields("gross").Value, "########0.00"))
-				temptotal(y - 2) = temptotal(y - 2) + Val(rs.Fields("gross").Value)
-				temptotal1(y - 2) = temptotal1(y - 2) + Val(rs.Fields("gross").Value)
+				myform.MSHFlexGrid1.set_TextMatrix(row, y, Format(Val(rs.Fields("gross").Value) - Val(rs.Fields("paid").Value), "########0.00"))
+				temptotal(y - 2) = temptotal(y - 2) + Val(rs.Fields("gross").Value) - Val(rs.Fields("paid").Value)
+				temptotal1(y - 2) = temptotal1(y - 2) + Val(rs.Fields("gross").Value) - Val(rs.Fields("paid").Value)
 			End If
 			myform.MSHFlexGrid1.Rows = myform.MSHFlexGrid1.Rows + 1
 			row = row + 1
@@ -178,9 +180,6 @@ Partial Public Class EvneVex
 		If IsNothing(rs) = False Then
 			If rs.State = 1 Then rs.Close()
 			rs = Nothing
-		End If
-		If myform.MSHFlexGrid1.get_Cols > 8 Then
-			myform.MSHFlexGrid1.Cols = 2
 		End If
 		x1 = x1 + temprow
 		myform.MSHFlexGrid1.Rows = myform.MSHFlexGrid1.Rows + 1
