@@ -106,10 +106,10 @@ Partial Public Class EvneVex
 
             End If
             rsFin.Close()
-            If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+            If Sk_CallDateDialog(constring, 0) = 5 Then Cn.Close() : Exit Function
         Else
             If Not IsDate(cdt1) = True Or cdt1 = "12:00:00 AM" Or Not IsDate(cdt2) = True Or cdt2 = "12:00:00 AM" Then
-                If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+                If Sk_CallDateDialog(constring, 0) = 5 Then Cn.Close() : Exit Function
             End If
         End If
 
@@ -133,10 +133,11 @@ Partial Public Class EvneVex
         nodeCaption = "Select Supplier Wise Report"
         Call Sk_LoadCusparty(txtsql4, 0, txtstring2, txtstring5, txtstring8, 1, Cn, 0, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, nodeCaption, "", "", False)
         ' A ticked reject box means the user cancelled the selection.
-        If SK_FrmCusparty.cbCheckReject.Checked = True Then Exit Function
+        If SK_FrmCusparty.cbCheckReject.Checked = True Then SK_FrmCusparty.Close() : Cn.Close() : Exit Function
         ' A grid with one row has only its header, so no supplier has anything due.
         If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
             SK_FrmCusparty.Close()
+            Cn.Close()
             Exit Function
         Else
             Dim j As Object
