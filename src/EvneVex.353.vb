@@ -186,10 +186,11 @@ Partial Public Class EvneVex
                     Tempvalue = Tempnetvalue
                 End If
                 If RsL.Fields("afterbefore").Value = 1 Then
-                    ' taxsur 3 reduces NetTotal and leaves Cess and CalcNetTotalTax as they were.
+                    ' taxsur 3 reduces NetTotal and leaves Cess as it was.
                     If RsL.Fields("taxsur").Value = 3 Then
                         SurTaxValue = taxvalue - SurTaxValue + (((Tempnetvalue - GrosstaxVal) * RsL.Fields("percent").Value) / 100)
                         SurchargeVal = SurchargeVal + (((Tempnetvalue - GrosstaxVal) * RsL.Fields("percent").Value) / 100)
+                        CalcNetTotalTax = (((Tempnetvalue - GrosstaxVal) * RsL.Fields("percent").Value) / 100)
                         NetTotal = NetTotal - (((Tempnetvalue - GrosstaxVal) * RsL.Fields("percent").Value) / 100)
                     Else
                         taxvalue = taxvalue - SurTaxValue + (((Tempnetvalue - GrosstaxVal) * RsL.Fields("percent").Value) / 100)
@@ -200,9 +201,10 @@ Partial Public Class EvneVex
 
                 Else
                     If RsL.Fields("taxsur").Value = 3 Then
-                        SurTaxValue = taxvalue - SurTaxValue + (((Tempnetvalue - GrosstaxVal) * RsL.Fields("percent").Value) / 100)
-                        SurchargeVal = SurchargeVal + (((Tempnetvalue - GrosstaxVal) * RsL.Fields("percent").Value) / 100)
-                        NetTotal = NetTotal - (((Tempnetvalue - GrosstaxVal) * RsL.Fields("percent").Value) / 100)
+                        SurTaxValue = taxvalue - SurTaxValue + ((Tempnetvalue * RsL.Fields("percent").Value) / 100)
+                        SurchargeVal = SurchargeVal + ((Tempnetvalue * RsL.Fields("percent").Value) / 100)
+                        CalcNetTotalTax = ((Tempnetvalue * RsL.Fields("percent").Value) / 100)
+                        NetTotal = NetTotal - ((Tempnetvalue * RsL.Fields("percent").Value) / 100)
                     Else
                         ' A base of 100 at 12 percent adds 12 to taxvalue, Cess and NetTotal.
                         taxvalue = taxvalue - SurTaxValue + ((Tempnetvalue * RsL.Fields("percent").Value) / 100)
@@ -267,7 +269,7 @@ Partial Public Class EvneVex
             Dim item As String = Trim(part)
             Dim num As Decimal
             If item.Length = 0 Then
-                items.Add(item)
+                Continue For
             ElseIf item.Length >= 2 AndAlso item.StartsWith("'") AndAlso item.EndsWith("'") Then
                 items.Add("'" & Replace(Replace(item.Substring(1, item.Length - 2), "''", "'"), "'", "''") & "'")
             ElseIf Decimal.TryParse(item, Globalization.NumberStyles.AllowLeadingSign Or Globalization.NumberStyles.AllowDecimalPoint, Globalization.CultureInfo.InvariantCulture, num) Then
@@ -276,6 +278,7 @@ Partial Public Class EvneVex
                 items.Add("'" & Replace(item, "'", "''") & "'")
             End If
         Next
+        If items.Count = 0 Then Return "NULL"
         Return String.Join(",", items.ToArray())
     End Function
 
