@@ -58,6 +58,7 @@ Partial Public Class EvneVex
 
             ' A return of 5 from the date dialog ends the function before anything is queued.
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                cn.Close()
                 Exit Function
             End If
 
@@ -65,6 +66,7 @@ Partial Public Class EvneVex
 
             If Not IsDate(cdt1) Or cdt1 = CDate("12:00:00 AM") Or Not IsDate(cdt2) Or cdt2 = CDate("12:00:00 AM") Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    cn.Close()
                     Exit Function
                 End If
             End If
@@ -143,6 +145,7 @@ Partial Public Class EvneVex
         ' When this box is checked, the function ends without building any query or queuing a
         ' report.
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            cn.Close()
             Exit Function
         End If
 
@@ -251,6 +254,7 @@ Partial Public Class EvneVex
             Call Sk_LoadCusparty(q2, 1, Title1, TitleGrid1, TitleForm1, 1, cn, 0, "", "", "", 0, "", "", "", 0, Nothing, TitleStr9, 1, Title9, TitleGrid9, TitleForm9, 2, cn, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, q22, "", "", False)
 
             If SK_FrmCusparty.cbCheckReject.Checked = True Then
+                cn.Close()
                 Exit Function
             End If
 
@@ -315,7 +319,7 @@ Partial Public Class EvneVex
                            & "  union select distinct(saledetail.pno1), product.pname AS prod from (saledetail left join sale on " _
                            & "sale.invno=saledetail.invno)left join Product on saledetail.pno1 = product.pno1 where sale.salespersonno " _
                            & "in(" & pc & ") " _
-                           & "  union select distinct(transferoutdetail.pno1) " _
+                           & "  union select distinct(transferoutdetail.pno1), product.pname AS prod " _
                            & "from " _
                            & "(transferoutdetail left join transferout on transferout.invno=transferoutdetail.invno)left join Product " _
                            & "on transferoutdetail.pno1 = product.pno1 where transferout.salespersonno in(" & pc & ")  order by prod,pno1"
