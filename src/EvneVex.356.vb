@@ -127,6 +127,7 @@ Partial Public Class EvneVex
                 If Val(recPosL) = 1 Then
                     procId = SK_ModGlobal.pmsSetProcess("Please Wait !!! Preparing Report.....", s)
                 ElseIf SK_ModGlobal.pmsProcessStatus(procId, "") Then
+                    cn.Close()
                     Exit Sub
                 End If
                 statusMsg = "Gathering Information....."
@@ -136,6 +137,7 @@ Partial Public Class EvneVex
                     noofcase = 1
                 End If
                 rate = 0
+                If rsRate.State = 1 Then rsRate.Close()
                 rsRate = Nothing
                 rsRate = New ADODB.Recordset
                 rsRate.Open("select " & selectrate & " as Rate from stock where pno1 = " & LTrim(Str(pno1)) & " order by entdate desc", cn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
@@ -146,6 +148,7 @@ Partial Public Class EvneVex
                 End If
                 mrpSql = "select distinct Mrp as M_Val from saledetail where ((invno in (select sale.invno from sale where (invdate between #" & Mid(CStr(cdt1), 4, 2) & "-" & Mid(CStr(cdt1), 1, 2) & "-" & Mid(CStr(cdt1), 7, 4) & "# and #" & Mid(CStr(cdt2), 4, 2) & "-" & Mid(CStr(cdt2), 1, 2) & "-" & Mid(CStr(cdt2), 7, 4) & "# and salespersonno in (" & LTrim(RTrim(Str(form11var))) & ")))) and (pno1=" & LTrim(RTrim(Str(pno1))) & "))"
                 toutMrpSql = "select distinct Mrp as M_Val  from transferoutdetail where ((invno in (select transferout.invno from transferout where (invdate between #" & Mid(CStr(cdt1), 4, 2) & "-" & Mid(CStr(cdt1), 1, 2) & "-" & Mid(CStr(cdt1), 7, 4) & "# and #" & Mid(CStr(cdt2), 4, 2) & "-" & Mid(CStr(cdt2), 1, 2) & "-" & Mid(CStr(cdt2), 7, 4) & "# and salespersonno =" & LTrim(RTrim(Str(form11var))) & "))) and (pno1=" & LTrim(RTrim(Str(pno1))) & "))"
+                If rsCompOrder.State = 1 Then rsCompOrder.Close()
                 rsCompOrder = Nothing
                 rsCompOrder = New ADODB.Recordset
                 If hhsale = "" Then
@@ -157,6 +160,7 @@ Partial Public Class EvneVex
                     rsCompOrder.Open(compOrderSql, cn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
                 End If
                 saleAmt = 0
+                If rsSaleAmt.State = 1 Then rsSaleAmt.Close()
                 rsSaleAmt = Nothing
                 rsSaleAmt = New ADODB.Recordset
                 If hhsale = "" Then
@@ -631,7 +635,7 @@ Partial Public Class EvneVex
                         rsReturns = New ADODB.Recordset
                         rsReturns.Open(retSql, cn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
                     ElseIf qtype = 2 Then
-                        retSql = "select toutreturndetail.pno1,toutreturndetail.batchno,toutreturndetail.expdate,toutreturndetail.mrp,toutreturndetail.rate1,(toutreturndetail.quantity+toutreturndetail.quantityfree) as Qty,toutreturndetail.amount,product.pname,party.pname as Customer from ((toutreturndetail inner join product on toutreturndetail.pno1 = product.pno1)left join sale on toutreturndetail.creditno = transferout.invno) left join Party on transferout.pcode = party.pcode   where ((transferout.invno in (select transferout.invno from transferout where (invdate between #" & Mid(CStr(cdt1), 4, 2) & "-" & Mid(CStr(cdt1), 1, 2) & "-" & Mid(CStr(cdt1), 7, 4) & "# and #" & Mid(CStr(cdt2), 4, 2) & "-" & Mid(CStr(cdt2), 1, 2) & "-" & Mid(CStr(cdt2), 7, 4) & "# and salespersonno in (" & LTrim(RTrim(Str(form11var))) & ")))))"
+                        retSql = "select toutreturndetail.pno1,toutreturndetail.batchno,toutreturndetail.expdate,toutreturndetail.mrp,toutreturndetail.rate1,(toutreturndetail.quantity+toutreturndetail.quantityfree) as Qty,toutreturndetail.amount,product.pname,party.pname as Customer from ((toutreturndetail inner join product on toutreturndetail.pno1 = product.pno1)left join transferout on toutreturndetail.creditno = transferout.invno) left join Party on transferout.pcode = party.pcode   where ((transferout.invno in (select transferout.invno from transferout where (invdate between #" & Mid(CStr(cdt1), 4, 2) & "-" & Mid(CStr(cdt1), 1, 2) & "-" & Mid(CStr(cdt1), 7, 4) & "# and #" & Mid(CStr(cdt2), 4, 2) & "-" & Mid(CStr(cdt2), 1, 2) & "-" & Mid(CStr(cdt2), 7, 4) & "# and salespersonno in (" & LTrim(RTrim(Str(form11var))) & ")))))"
                         rsReturns = Nothing
                         rsReturns = New ADODB.Recordset
                         rsReturns.Open(retSql, cn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
@@ -686,6 +690,13 @@ Partial Public Class EvneVex
                         qtyStr = ""
                         qty = rsReturns.Fields("qty").Value
                         If Q_ucase = 1 Then
+                            rsProd = New ADODB.Recordset
+                            rsProd.Open(Rpt_CmdT(cn, "select product.noofcase from product where product.pno1 = ?", rsReturns.Fields("pno1").Value), , ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
+                            noofcase = CInt(rsProd.Fields("noofcase").Value)
+                            rsProd.Close()
+                            If noofcase = 0 Then
+                                noofcase = 1
+                            End If
                             qtyStr = CaseConvFull(noofcase, qty, 0)
                         Else
                             qtyStr = CStr(qty)
@@ -700,6 +711,17 @@ Partial Public Class EvneVex
                         row = row + 1
                         rsReturns.MoveNext()
                     Loop
+                    If custCount > 1 Then
+                        myform.MSHFlexGrid1.Col = 0
+                        myform.MSHFlexGrid1.Row = row
+                        myform.MSHFlexGrid1.CellBackColor = Color.Yellow
+                        myform.MSHFlexGrid1.TextMatrix(row, 0) = "TOTAL : " & custCount
+                        myform.MSHFlexGrid1.Col = 8
+                        myform.MSHFlexGrid1.CellBackColor = Color.Yellow
+                        myform.MSHFlexGrid1.TextMatrix(row, 8) = Format(custAmt, "#####0.00")
+                        myform.MSHFlexGrid1.Rows = myform.MSHFlexGrid1.Rows + 1
+                        row = row + 1
+                    End If
                     If grandCount > 1 Then
                         myform.MSHFlexGrid1.Rows = myform.MSHFlexGrid1.Rows + 1
                         row = row + 1
