@@ -97,10 +97,12 @@ Partial Public Class EvneVex
         msrch.Open(msql, mconn, ADODB.CursorTypeEnum.adOpenStatic)
         myearfrom = CDate(msrch!yearfrom).AddDays(-1)
         If myearfrom > cdt_2 Then
+            msrch.Close() : mconn.Close()
             Nk_OpennigBalance = OPQTY : Exit Function
         End If
         mdate1 = Format(myearfrom, "MM/dd/yyyy")
         mdate2 = Format(cdt_2.AddDays(-1), "MM/dd/yyyy")
+        form11var = NumericList(form11var) : ppno = NumericList(ppno)
         msql = "select sum(companyorderdetail.quantity+companyorderdetail.free)as isqty from companyorderdetail left join companyorder on companyorder.sno=companyorderdetail.sno where companyorder.salespersonno in (" & form11var & ") and companyorder.date between # " & mdate1 & "# and # " & mdate2 & "#  and companyorderdetail.pno1 in(" & ppno & ")"
         mppsrch = Nothing
         mppsrch = New ADODB.Recordset
@@ -163,7 +165,7 @@ Partial Public Class EvneVex
         mdate1 = Format(P_Date1, "MM/dd/yyyy")
         mdate2 = Format(P_Date2, "MM/dd/yyyy")
         If P_Salespersonno <> "" Then
-            Mskstring = "SELECT DISTINCT companyorder.sno  FROM companyorder INNER JOIN CompanyOrderbilldetails ON companyorder.sno = CompanyOrderbilldetails.sno Where CompanyOrder.salespersonno in (" & P_Salespersonno & ") And companyorder.date Between #" & mdate1 & "# And #" & mdate2 & "#  Order BY companyorder.sno"
+            Mskstring = "SELECT DISTINCT companyorder.sno  FROM companyorder INNER JOIN CompanyOrderbilldetails ON companyorder.sno = CompanyOrderbilldetails.sno Where CompanyOrder.salespersonno in (" & NumericList(P_Salespersonno) & ") And companyorder.date Between #" & mdate1 & "# And #" & mdate2 & "#  Order BY companyorder.sno"
         Else
             Mskstring = "SELECT DISTINCT companyorder.sno FROM companyorder INNER JOIN CompanyOrderbilldetails ON companyorder.sno = CompanyOrderbilldetails.sno Where companyorder.date Between #" & mdate1 & "# And #" & mdate2 & "# Order BY companyorder.sno"
         End If
@@ -173,13 +175,15 @@ Partial Public Class EvneVex
         Msrch.Open(Mcmd, mconn, ADODB.CursorTypeEnum.adOpenStatic)
         I = Msrch.RecordCount
         If Val(I) = 0 Then
-            Msrch.Close() : Sk_SalesmanBillsToTemp = "" : Exit Function
+            Msrch.Close() : mconn.Close() : Sk_SalesmanBillsToTemp = "" : Exit Function
         End If
         Dim P_mcols, P_mcoll, P_cnt, P_billno, P_Billsal, P_Billtout As String
         Dim P_Billnos As Integer
         P_mcols = "Select Invoice Type"
         Sk_ModCusparty.Sk_LoadCusparty(Mskstring, 0, "Select Sno", "4000", "1", 1, mconn, 1, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, P_mcols, "", "", False)
         If Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+            If Msrch.State = 1 Then Msrch.Close()
+            mconn.Close()
             Sk_SalesmanBillsToTemp = "" : Exit Function
         End If
         P_Billnos = 0
