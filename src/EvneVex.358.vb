@@ -45,12 +45,14 @@ Partial Public Class EvneVex
             rs.Close()
             ' A dialog result of 5 ends the method without a report.
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                cn.Close()
                 Exit Function
             End If
         Else
             ' Here the dialog is shown only when a passed date is unset.
             If IsDate(cdt1) = False Or cdt1 = "12:00:00 AM" Or IsDate(cdt2) = False Or cdt2 = "12:00:00 AM" Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    cn.Close()
                     Exit Function
                 End If
             End If
@@ -84,6 +86,7 @@ Partial Public Class EvneVex
         cuspartyform = Sk_FrmCusparty
 
         If cuspartyform.cbCheckReject.Checked = True Then
+            cn.Close()
             Exit Function
         End If
 
@@ -93,6 +96,7 @@ Partial Public Class EvneVex
 
         ' A single row is just the header, so there is no party to choose.
         If cuspartyform.MSHFlexGrid1.Rows = 1 Then
+            cn.Close()
             Exit Function
         End If
 
@@ -124,6 +128,7 @@ Partial Public Class EvneVex
 
         cuspartyform.Close()
         If selectedparty = "" Then
+            cn.Close()
             Exit Function
         End If
 
@@ -144,6 +149,7 @@ Partial Public Class EvneVex
 
         If selectedparty = "" Then
 
+            cn.Close()
             Exit Function
         End If
 
