@@ -106,7 +106,7 @@ Partial Public Class EvneVex
 		myform.MSHFlexGrid1.set_TextMatrix(0, I, "M ORDER NO")
 		myform.MSHFlexGrid1.set_ColWidth(I, 1500)
 		myform.MSHFlexGrid1.set_ColAlignment(I, 1)
-		myform.MSHFlexGrid1.set_ColAlignmentFixed(1, 1)
+		myform.MSHFlexGrid1.set_ColAlignmentFixed(I, 1)
 		
 		I = I + 1
 		I = 0
@@ -141,11 +141,17 @@ Partial Public Class EvneVex
                 
 				cnt = CLng(superscript)
 				
-				cur_prdesc = "Godown Transfer Product Wise From : " & Format(cdt1, "dd/MM/yy") & " To " & Format(cdt2, "dd/MM/yy")
+				cur_prdesc = "Sale Order Bill Wise Report From : " & Format(cdt1, "dd/MM/yy") & " To " & Format(cdt2, "dd/MM/yy")
 				If Val(cnt) = 1 Then
 					pmsProcess = pmsSetProcess("Please Wait !!! Preparing Report.....", cur_prdesc)
 				Else
-					If pmsProcessStatus(pmsProcess, "") = True Then Exit Sub
+					If pmsProcessStatus(pmsProcess, "") = True Then
+						Call pmsCloseProcess(pmsProcess)
+						rssby.Close()
+						rssby = Nothing
+						newconnect.Close()
+						Exit Sub
+					End If
 				End If
 				
 				mtime = "Gathering Information....."
@@ -196,7 +202,7 @@ Partial Public Class EvneVex
 					myform.MSHFlexGrid1.CellBackColor = System.Drawing.Color.Yellow
 					myform.MSHFlexGrid1.set_TextMatrix(N, 1, rssby.Fields("pname").Value)
 					
-					myform.MSHFlexGrid1.set_ColAlignment(N, 7)
+					myform.MSHFlexGrid1.CellAlignment = 7
 					
 					myform.MSHFlexGrid1.Rows = myform.MSHFlexGrid1.Rows + 1
 					N = N + 1
