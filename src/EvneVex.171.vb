@@ -22,19 +22,19 @@ Partial Public Class EvneVex
             If ReturnType = 0 Then
                 ' Str puts a leading space before positive numbers, which LTrim removes. Int drops
                 ' fractional pieces, so 25.5 with case 12 still gives "2-1".
-                sStr = LTrim(Str(Int(CaseConv_g170318 / lngCase)))
+                sStr = LTrim(Str(Fix(CaseConv_g170318 / lngCase)))
                 ' Pieces are written only for a positive remainder. A zero remainder gives "-0"
                 ' here and an empty string for ReturnType 2.
-                If Int(CaseConv_g170318 Mod lngCase) > 0 Then
-                    sStr = sStr & "-" & LTrim(Str(Int(CaseConv_g170318 Mod lngCase)))
+                If Fix(CaseConv_g170318 Mod lngCase) <> 0 Then
+                    sStr = sStr & "-" & LTrim(Str(Fix(CaseConv_g170318 Mod lngCase)))
                 Else
                     sStr = sStr & "-0"
                 End If
             ElseIf ReturnType = 1 Then
-                sStr = LTrim(Str(Int(CaseConv_g170318 / lngCase)))
+                sStr = LTrim(Str(Fix(CaseConv_g170318 / lngCase)))
             ElseIf ReturnType = 2 Then
-                If Int(CaseConv_g170318 Mod lngCase) > 0 Then
-                    sStr = LTrim(Str(Int(CaseConv_g170318 Mod lngCase)))
+                If Fix(CaseConv_g170318 Mod lngCase) <> 0 Then
+                    sStr = LTrim(Str(Fix(CaseConv_g170318 Mod lngCase)))
                 End If
             End If
             CaseConv_g170318 = sStr
