@@ -21,19 +21,19 @@ Partial Public Class EvneVex
             If ReturnType = 0 Then
                 ' Str gives positive numbers a leading space, which LTrim drops. Example: Qty 25
                 ' with 12 per case gives "2-1"; Qty 24 gives "2-0".
-                retincard = LTrim(Str(Int(QYT / CONVERSIONRATE)))
-                If Int(QYT Mod CONVERSIONRATE) > 0 Then
-                    retincard = retincard & "-" & LTrim(Str(Int(QYT Mod CONVERSIONRATE)))
+                retincard = LTrim(Str(Fix(QYT / CONVERSIONRATE)))
+                If Fix(QYT Mod CONVERSIONRATE) <> 0 Then
+                    retincard = retincard & "-" & LTrim(Str(Fix(QYT Mod CONVERSIONRATE)))
                 Else
                     retincard += "-0"
                 End If
             Else
                 If ReturnType = 1 Then
-                    retincard = LTrim(Str(Int(QYT / CONVERSIONRATE)))
+                    retincard = LTrim(Str(Fix(QYT / CONVERSIONRATE)))
                 ElseIf ReturnType = 2 Then
                     ' With no loose units, ReturnType 2 returns an empty string, not "0".
-                    If Int(QYT Mod CONVERSIONRATE) > 0 Then
-                        retincard = LTrim(Str(Int(QYT Mod CONVERSIONRATE)))
+                    If Fix(QYT Mod CONVERSIONRATE) <> 0 Then
+                        retincard = LTrim(Str(Fix(QYT Mod CONVERSIONRATE)))
                     End If
                 End If
             End If
