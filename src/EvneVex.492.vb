@@ -90,7 +90,7 @@ Partial Public Class EvneVex
         Else  'delivery order
             qn = "Select distinct product.pname,Product.pno1,Product.noofcase from ((((((orderin left join orderindetail on orderin.sno=orderindetail.sno)left join quotation on cstr(orderin.sno)=QUOTATION.ORDERNO)left join sale on quotation.invno=sale.lrno)  left join saledetail on sale.invno=saledetail.invno)left join product on orderindetail.pno1=product.pno1)left join party on sale.pcode=party.pcode)left join district on party.partydistrict=district.districtno where saledetail.PNO1 IN(" & P_TPROD7 & ") and PARTY.PCODE in(" & P_TPROD1 & ") and sale.invdate between # " & p_Dt1 & "# and # " & p_Dt2 & "# "
             q2 = "Select distinct product.pname,Product.pno1,Product.noofcase from ((((((orderin left join orderindetail on orderin.sno=orderindetail.sno)left join quotation on cstr(orderin.sno)=QUOTATION.ORDERNO)left join pack on quotation.invno=pack.lrno)  left join packdetail on pack.invno=packdetail.invno)left join product on packdetail.pno1=product.pno1)left join party on pack.pcode=party.pcode)left join district on party.partydistrict=district.districtno where packdetail.PNO1 IN(" & P_TPROD7 & ") and PARTY.PCODE in(" & P_TPROD1 & ") and pack.invdate between # " & p_Dt1 & "# and # " & p_Dt2 & "# "
-            qn = qn & " union all " & q2 & " order by product.pname "
+            qn = qn & " union " & q2 & " order by product.pname "
         End If
         rs14 = Nothing
         rs14 = New ADODB.Recordset
@@ -244,7 +244,7 @@ Partial Public Class EvneVex
                 frm_obj.MSHFlexGrid1.set_TextMatrix(crow, X, rs1("Sno").Value)
                 X = X + 1
                 PQO_W = Format(CDate(rs1("ORDDATE").Value), "dd/MM/yy")
-                frm_obj.MSHFlexGrid1.set_TextMatrix(crow, X, Format(rs1("ORDDATE").Value, "MM/dd/yy"))
+                frm_obj.MSHFlexGrid1.set_TextMatrix(crow, X, Format(rs1("ORDDATE").Value, "dd/MM/yy"))
                 PQO_WWW = Format(CDate(rs1("ORDDATE").Value), "dd/MM/yy")
                 X = X + 1
                 If chkval = True Then
