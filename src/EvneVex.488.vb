@@ -238,7 +238,7 @@ Partial Public Class EvneVex
             glstring3 = "Select distinct pname,groupname,pno1,noofcase from (" & glstring1 & " union all " & glstring2 & ") "
             ' Adds the products of the chosen groups whose pno1 is not in s1, so products with no
             ' sale or pack lines in the chosen godowns are still offered.
-            glstring = "Select distinct product.pname,Product.groupname,Product.pno1,Product.noofcase from product where product.groupname in(" & cgroupname & ") and pno1 not in (" & s1 & ")"
+            glstring = "Select distinct product.pname,Product.groupname,Product.pno1,Product.noofcase from product where product.groupname in(" & cgroupname & ")" & IIf(s1 = "", "", " and pno1 not in (" & s1 & ")")
             glstring = "Select distinct pname,groupname,pno1,noofcase from (" & glstring3 & " union all " & glstring & ") order by pname"
 
         Else
