@@ -313,7 +313,7 @@ Partial Public Class EvneVex
             bpk = "Select distinct product.pname,Product.groupname,Product.pno1,Product.noofcase from  (product left join packdetail " & _
                                           " on product.pno1=packdetail.pno1)left join godown on packdetail.godownname=godown.godownname where product.groupname in(" & bir & ") and packdetail.godownname in(" & GSSelect & ")   "
             bunion = "Select distinct pname,groupname,pno1,noofcase from (" & bmt & " union all " & bpk & ") "
-            bnot = "Select distinct product.pname,Product.groupname,Product.pno1,Product.noofcase from product where product.groupname in(" & bir & ") and pno1 not in (" & jpr & ")"
+            bnot = "Select distinct product.pname,Product.groupname,Product.pno1,Product.noofcase from product where product.groupname in(" & bir & ")" & IIf(jpr = "", "", " and pno1 not in (" & jpr & ")")
             sSelectStr1 = "Select distinct pname,groupname,pno1,noofcase from (" & bunion & " union all " & bnot & ") order by pname"
         Else
             sSelectStr1 = "Select distinct product.pname,Product.groupname,Product.pno1,Product.noofcase from Product where product.groupname in(" & bir & ")  order by product.pname "
