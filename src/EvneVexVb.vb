@@ -293,7 +293,7 @@ Partial Public Class EvneVex
             ' This part lists the products of the chosen groups whose pno1 is not in selstr. So
             ' products with no sale or pack line in the chosen godowns still appear, through this
             ' part.
-            selstr4 = "Select distinct product.pname,Product.groupname,Product.pno1,Product.noofcase from product where product.groupname in(" & Prnstr & ") and pno1 not in (" & selstr & ")"
+            selstr4 = "Select distinct product.pname,Product.groupname,Product.pno1,Product.noofcase from product where product.groupname in(" & Prnstr & ")" & IIf(selstr = "", "", " and pno1 not in (" & selstr & ")")
             l_prodqry = "Select distinct pname,groupname,pno1,noofcase from (" & selstr3 & " union all " & selstr4 & ") order by pname"
         Else
             l_prodqry = "Select distinct product.pname,Product.groupname,Product.pno1,Product.noofcase from Product where product.groupname in(" & Prnstr & ")  order by product.pname "
