@@ -87,11 +87,13 @@ Partial Public Class EvneVex
             rsr.Close()
             ' A result of 5 ends the function before anything is recorded or run.
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                con.Close()
                 Exit Function
             End If
         Else
             If IsDate(cdt1) = False Or cdt1 = "12:00:00 AM" Or IsDate(cdt2) = False Or cdt2 = "12:00:00 AM" Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    con.Close()
                     Exit Function
                 End If
             End If
@@ -172,10 +174,12 @@ Partial Public Class EvneVex
         End If
 
         If Sk_FrmCusparty.cbCheckReject.Checked = True Then
+            con.Close()
             Exit Function
         End If
         ' A grid holding only its header row means no groups exist.
         If Sk_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+            con.Close()
             Exit Function
         End If
         asrc = ""
@@ -272,6 +276,7 @@ Partial Public Class EvneVex
         ' An empty asrc means the grid produced no group numbers, so the report is not run.
         If asrc = "" Then
             MsgBox("No Group Found!!, Exiting")
+            con.Close()
             Exit Function
         End If
         Dim sbillnor As String, jpr As String
@@ -335,6 +340,7 @@ Partial Public Class EvneVex
         ' differ from those of the group pass.
         Call Sk_LoadCusparty(sSelectStr1, 0, dialogcaption, dcolwidth, arow, 1, con, 0, "", "Show Qty In Upper Limit", cbCaption, 1, Selectcaption, dwidth, showCol, 2, con, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, SelectsubgCheckstr, "", "", False)
         If Sk_FrmCusparty.cbCheckReject.Checked = True Then
+            con.Close()
             Exit Function
         End If
 
