@@ -69,6 +69,7 @@ Partial Public Class EvneVex
 
             ' A return of 5 from the date dialog ends without a report.
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                conn10.Close()
                 Exit Function
             End If
 
@@ -77,6 +78,7 @@ Partial Public Class EvneVex
             ' passed in.
             If Not IsDate(cdt1) Or cdt1 = "12:00:00 AM" Or Not IsDate(cdt2) Or cdt2 = "12:00:00 AM" Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    conn10.Close()
                     Exit Function
                 End If
             End If
@@ -130,9 +132,11 @@ Partial Public Class EvneVex
 
         ' Rejecting the dialog, or a grid with only its header row, ends without a report.
         If SK_FrmCusparty.cbCheckReject.Checked Then
+            conn10.Close()
             Exit Function
         End If
         If SK_FrmCusparty.MSHFlexGrid1.rows = 1 Then
+            conn10.Close()
             Exit Function
         End If
 
@@ -251,6 +255,7 @@ Partial Public Class EvneVex
         SK_FrmCusparty.Close()
         If grpnam = "" Then
             MsgBox("No Group Found!!, Exiting")
+            conn10.Close()
             Exit Function
         End If
         Dim selstr
@@ -324,9 +329,11 @@ Partial Public Class EvneVex
 
 
         If SK_FrmCusparty.cbCheckReject.Checked Then
+            conn10.Close()
             Exit Function
         End If
         If SK_FrmCusparty.MSHFlexGrid1.rows = 1 Then
+            conn10.Close()
             Exit Function
         End If
         Dim grpnam1
@@ -392,6 +399,7 @@ Partial Public Class EvneVex
         End If
         If grpnam1 = "" Then
             MsgBox("No Transaction Found!!, Exiting")
+            conn10.Close()
             Exit Function
         End If
 
@@ -402,6 +410,7 @@ Partial Public Class EvneVex
         ctr = 0
         ' The party grid lives on the same form, so it is read before the form is closed.
         If SK_FrmCusparty.MSHFlexGrid2.rows = 1 Then
+            conn10.Close()
             Exit Function
         End If
         ' Column 3 of the party grid is pcode. The party name in column 2 is not kept.
@@ -435,6 +444,7 @@ Partial Public Class EvneVex
         End If
         If grpnam_pcode = "" Then
             MsgBox("No Party Found!!, Exiting")
+            conn10.Close()
             Exit Function
         End If
         Dim grpnam3 As Integer
