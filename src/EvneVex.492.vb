@@ -102,6 +102,8 @@ Partial Public Class EvneVex
             ReDim Preserve arr(colwith + 1 + c_r)
         Else
             MsgBox("No Transaction Found!, Exiting")
+            rs14.Close()
+            cn.Close()
             Exit Sub
         End If
 
@@ -210,6 +212,9 @@ Partial Public Class EvneVex
                     mStep = pmsSetProcess("Please Wait !!! Preparing Report.....", v1)
                 Else
                     If pmsProcessStatus(mStep, "") = True Then
+                        rs1.Close()
+                        rs14.Close()
+                        cn.Close()
                         Exit Sub
                     End If
                 End If
