@@ -206,9 +206,13 @@ Partial Public Class EvneVex
             If Val(LineNo) = 1 Then
                 msgCounter = pmsSetProcess("Please Wait !!! Preparing Report.....", tmpMsg)
             Else
-                ' A True return ends the report here, before the total row, the user log entry and
-                ' the closing of the connection.
-                If pmsProcessStatus(msgCounter, "") Then Exit Sub
+                ' A True return ends the report here, before the total row and the user log entry.
+                If pmsProcessStatus(msgCounter, "") Then
+                    ors.Close()
+                    oconpes.Close()
+                    pmsCloseProcess(msgCounter)
+                    Exit Sub
+                End If
             End If
 
             showmessage = "Gathering Information....."
