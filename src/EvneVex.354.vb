@@ -93,7 +93,7 @@ Partial Public Class EvneVex
 			rsdb.Close()
 
 			' A dialog result of 5 ends the routine before any report is built.
-			If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+			If Sk_CallDateDialog(constring, 0) = 5 Then rsconn.Close() : Exit Function
 		Else
 			''''''Call for DATE once for all modules
 			''''''''''''''''''''''''''''''''''''''''''
@@ -101,7 +101,7 @@ Partial Public Class EvneVex
 			''''''''''''''''''''''''''''''''''''''''''
 
 			If IsDate(cdt1) = False Or cdt1 = CDate("12:00:00 AM") Or (IsDate(cdt2) = False Or cdt2 = CDate("12:00:00 AM")) Then
-				If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+				If Sk_CallDateDialog(constring, 0) = 5 Then rsconn.Close() : Exit Function
 			End If
 
 		End If
@@ -136,6 +136,7 @@ StartHere:
 		' All of them must be read before the form is closed further down.
 		Sk_LoadCusparty(partystring, 0, colheaders, colwidths, colparts, 2, rsconn, 0, "", "Use Ready Stock", opt1, 1, opt1title, opt1width, opt1parts, 2, rsconn, opt2, 1, opt2title, opt2width, opt2parts, 1, rsconn, opt3, 1, opt2title, opt2width, opt2parts, 1, rsconn, "", 0, 0, 0, 0, 0, 0, 0, False, dialogtitle, "", "", False)
 		If SK_FrmCusparty.cbCheckReject.Checked = True Then
+			rsconn.Close()
 			Exit Function
 		End If
 
@@ -336,6 +337,7 @@ StartHere:
 			dialogtitle = "Select Invoice Type"
 			Sk_LoadCusparty(cmd, 1, invtypetitle, invtypewidth, invtypeparts, 1, rsconn, 0, "", "", "", 0, "", "", "", 0, Nothing, opt2, 1, opt2title, opt2width, opt2parts, 2, rsconn, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, dialogtitle, "", "", False)
 			If SK_FrmCusparty.cbCheckReject.Checked = True Then
+				rsconn.Close()
 				Exit Function
 			End If
 			''''''''''''''''''''''''''''''''''''''''''''''''''
