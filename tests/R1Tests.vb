@@ -33,6 +33,13 @@ Public Class R1Tests
         Assert.That(rows, Has.Some.StartsWith(Row("", "", "GRAND TOTAL : ", "2400.00", "1000.00", "1400.00", "0.00")))
     End Sub
 
+    ' A party already counted on an earlier collection counts again on the next one (collparty.sql).
+    <Test>
+    Public Sub BillCollectionReportPartyPerCollection()
+        Dim rows = Cells(RunEntryOn("collparty", "Sk_BillCollectionReport_250310_Main", Year(), Tick()))
+        Assert.That(rows, Has.Some.EqualTo(Row("1002", "25/06/24", "RAVI KUMAR", "500.00", "500.00", "0.00", "0.00", "1", "1", "RAVI KUMAR")))
+    End Sub
+
     ' Brand level and salesman wise (the defaults), every brand and salesman.
     <Test>
     Public Sub BrandWiseMonthlyReport()
@@ -156,6 +163,19 @@ Public Class R1Tests
         Assert.That(rows, Has.Some.EqualTo(Row("GRAND TOTAL : ", "", "50", "2500.00", "15", "960.00", "55", "1980.00", "140", "2800.00", "50", "1200.00", "310", "9440.00")))
     End Sub
 
+    ' Sale and transfer: LIFE CARE's transfer of 30 COUGH SYRUP for 1080 (saletout) equals its sale line on 1002; both count.
+    <Test>
+    Public Sub CompPartyProductReportSaleAndTransfer()
+        Dim rows = Cells(RunEntryOn("saletout", "SK_CompPartyProductReport_Main", Year(), Tick("DISTRIBUTION", "TRANSFEROUT"), Tick()))
+        Assert.That(rows, Has.Some.EqualTo(Row("LIFE CARE PHARMACY", "KOCHI", "", "", "", "", "60", "2160.00", "", "", "25", "600.00", "85", "2760.00")))
+    End Sub
+
+    <Test>
+    Public Sub CompanyPartySaleReportSaleAndTransfer()
+        Dim rows = Cells(RunEntryOn("saletout", "SK_CompanyPartySaleReport_main", Year(), Tick("DISTRIBUTION", "TRANSFEROUT")))
+        Assert.That(rows, Has.Some.EqualTo(Row("COUGH SYRUP 100ML", "60", "0", "0", "2160.00", "0.00", "2160.00", "5", "180.00", "55", "1980.00")))
+    End Sub
+
     ' The last company ticked (BETA PHARMA) has several parties: its last one keeps its row above the company total.
     <Test>
     Public Sub CompPartyWiseSaleReport()
@@ -171,8 +191,30 @@ Public Class R1Tests
     <TestCase("CompProductWiseSaleReportCompany_All_Main_OriginalRunning07042021")>
     Public Sub CompProductWiseSaleReportCompanyAll(ByVal routine As String)
         Dim rows = Cells(RunEntry(routine, Year(), Tick()))
+        Dim head = rows(0).Split(CChar(vbTab))
         Assert.That(rows, Has.Some.Contains("5080.00"))
-        Assert.That(rows.Where(Function(r) r.StartsWith("GRAND TOTAL : ")).Single(), Does.EndWith(vbTab & "9440.00"))
+        Assert.That(rows.Where(Function(r) r.StartsWith("GRAND TOTAL : ")).Single().Split(CChar(vbTab))(Array.IndexOf(head, "TOTAL(AMT)")), [Is].EqualTo("9440.00"))
+    End Sub
+
+    ' Over a year each company row keeps its name, and a month's amount stays under that month's (AMT) heading.
+    <TestCase("CompProductWiseSaleReportCompany_All_Main")>
+    <TestCase("CompProductWiseSaleReportCompany_All_Main_OriginalRunning07042021")>
+    Public Sub CompProductWiseSaleReportCompanyAllByMonth(ByVal routine As String)
+        Dim rows = Cells(RunEntry(routine, Year(), Tick()))
+        Dim alpha = rows.Single(Function(r) r.StartsWith("ALPHA LABS" & vbTab)).Split(CChar(vbTab))
+        Assert.That(alpha(Array.IndexOf(rows(0).Split(CChar(vbTab)), "MAY 2024(AMT)")), [Is].EqualTo("2800.00"))
+    End Sub
+
+    ' Party wise (Check1), two companies: the last party of the last company keeps its row above the company total.
+    <Test>
+    Public Sub CompProductWiseSaleReportCompanyAllPartyWise()
+        Dim partyWise As Action(Of Form) = Sub(f As Form)
+                                               DirectCast(f, SK_FrmCuspartyForm).Check1.Checked = True
+                                               Tick("ALPHA LABS", "BETA PHARMA")(f)
+                                           End Sub
+        Dim rows = Cells(RunEntry("CompProductWiseSaleReportCompany_All_Main", Year(), partyWise, Tick()))
+        Assert.That(rows, Has.Some.StartsWith(Row("SUN AGENCIES", "MADURAI", "", "", "", "", "900.00")))
+        Assert.That(rows, Has.Some.StartsWith(Row("COMAPNY TOTAL:3", "", "0.00", "0.00", "2280.00")))
     End Sub
 
     <Test>

@@ -27,6 +27,14 @@ Public Class R2Tests
         Assert.That(rows, Has.Some.EqualTo(Row("", "", "Total : 5", "310.00", "", "7290.00", "", "9440.00", "2150.00", "740.00", "310.00")))
     End Sub
 
+    ' Free quantity shown: a product whose lines have no free quantity entered (Null) keeps its sale and counts in the total.
+    <Test>
+    Public Sub DailySalesummaryNullFree()
+        Dim rows = Cells(RunEntryOn("nullfree", "RG_DailySalesummary_g030119", Year(), UseLevel()))
+        Assert.That(rows, Has.Some.StartsWith(Row("0003", "3", "COUGH SYRUP 100ML", "55.00")))
+        Assert.That(rows, Has.Some.StartsWith(Row("", "", "Total : 5", "317.00")))
+    End Sub
+
     <Test>
     Public Sub DailySaleTransferReport()
         Dim rows = Cells(RunEntry("SK_DailySaleTransferReport_main", Year(), Tick("SALE")))
@@ -202,18 +210,30 @@ Public Class R2Tests
     <Test>
     Public Sub GPDetail()
         Dim rows = Cells(RunEntryOn("r2", "MR_GPDetail_Main", Year(), Tick(), Tick()))
-        Assert.That(rows, Has.Some.EqualTo(Row("05/07/24", "2002", "LIFE CARE PHARMACY", "KOCHI", "Q2000", "07/02/24", "ORD-2000", "07/31/24", "120", "", "", "70", "MAIN")))
+        Assert.That(rows, Has.Some.EqualTo(Row("05/07/24", "2002", "LIFE CARE PHARMACY", "KOCHI", "Q2000", "02/07/24", "ORD-2000", "31/07/24", "120", "", "", "70", "MAIN")))
         Assert.That(rows, Has.Some.StartsWith(Row("", "", "TOTAL", "", "", "", "", "", "", "70", "70", "70")))
         rows = Cells(RunEntryOn("r2", "MR_GPDetail_g26042018", Year(), Tick(), Tick()))
-        Assert.That(rows, Has.Some.EqualTo(Row("05/07/24", "2002", "LIFE CARE PHARMACY", "KOCHI", "ORD-2000", "07/31/24", "120", "", "", "70.00")))
+        Assert.That(rows, Has.Some.EqualTo(Row("05/07/24", "2002", "LIFE CARE PHARMACY", "KOCHI", "ORD-2000", "31/07/24", "120", "", "", "70.00")))
         Assert.That(rows, Has.Some.EqualTo(Row("", "", "TOTAL", "", "", "", "", "70.00", "70.00", "70.00")))
+    End Sub
+
+    ' Transacted products only: PARACETAMOL is both billed (sale 2100) and packed (pack 2100), and gets one
+    ' column holding both the bill's 10 and the pack's 20.
+    <Test>
+    Public Sub GPDetailTransactedOneColumnAProduct()
+        Dim rows = Cells(RunEntryOn("gpunion", "MR_GPDetail_Main", Year(), Tick(), Tick("Transacted")))
+        Assert.That(rows(0), Does.EndWith(Row("QTY", "PARACETAMOL 500 TAB", "GODOWN")))
+        Assert.That(rows, Has.Some.EqualTo(Row("", "", "TOTAL", "", "", "", "", "", "", "30", "")))
+        rows = Cells(RunEntryOn("gpunion", "MR_GPDetail_g26042018", Year(), Tick(), Tick("Transacted")))
+        Assert.That(rows(0), Does.EndWith(Row("QTY", "PARACETAMOL 500 TAB")))
+        Assert.That(rows, Has.Some.EqualTo(Row("", "", "TOTAL", "", "", "", "", "30.00")))
     End Sub
 
     ' The original report follows the order to pack 2000 (products of group PHYSICAL).
     <Test>
     Public Sub GPDetailOriginal()
         Dim rows = Cells(RunEntryOn("r2", "MR_GPDetail_Main_Original", Year(), Tick()))
-        Assert.That(rows, Has.Some.EqualTo(Row("06/07/24", "2000", "LIFE CARE PHARMACY", "KOCHI", "ORD-2000", "07/31/24", "120", "120.00")))
+        Assert.That(rows, Has.Some.EqualTo(Row("06/07/24", "2000", "LIFE CARE PHARMACY", "KOCHI", "ORD-2000", "31/07/24", "120", "120.00")))
     End Sub
 
     ' EMI 2000: the instalments of Jul and Aug 24 are due (Jun's is adjusted); the listing shows the EMI itself.

@@ -71,6 +71,16 @@ Public Class R3Tests
         Assert.That(rows(0), [Is].EqualTo(Row("INV NO", "INV DATE", "PARTY/PRODUCT", "MOB/TOTAL AMT", "CITY/REWARD PT ", "REWARD AMT")))
     End Sub
 
+    ' Loyalty detail (dates passed as text), schemes that run 1 to 20 June: only their June bills earn,
+    ' and a bill over the INVOICE BILL slab earns though no single product is over it.
+    <Test>
+    Public Sub LoyaltyDetailOriginalSchemeWindow()
+        Dim rows = RunOn("loyaltywindow", "LoyaltyDetailSummary_main_Original", Tick("Detail"))
+        Assert.That(rows, Has.Some.EqualTo(Row("1005", "18/06/24", "TABLETS", "1000.00", "2.00", "4.00")))
+        Assert.That(rows, Has.Some.EqualTo(Row("1004", "05/06/24", "COUGH SYRUP 100ML", "1860.00", "1.00", "1.00")))
+        Assert.That(rows, Has.None.StartsWith("1001"))
+    End Sub
+
     ' Branches: ticked months become the only month columns (the party list does not narrow the report).
     <Test>
     Public Sub MasterMonthlyPartyOneMonth()
@@ -172,12 +182,30 @@ Public Class R3Tests
         Assert.That(rows, Has.Some.EqualTo(Row(" ", "", "TOTAL:", "3200.00", "6.00", "12.00")))
     End Sub
 
-    ' Loyalty summary (through Args_): one row a customer with points and their worth.
+    ' Loyalty detail, schemes that run 1 to 20 June inside the year asked: only their June bills earn.
+    <Test>
+    Public Sub LoyaltyDetailSchemeWindow()
+        Dim rows = RunOn("loyaltywindow", "LoyaltyDetailDetail", Tick())
+        Assert.That(rows, Has.Some.EqualTo(Row("1005", "18/06/24", "TABLETS", "1000.00", "2.00", "4.00")))
+        Assert.That(rows, Has.Some.EqualTo(Row("1004", "05/06/24", "COUGH SYRUP 100ML", "1860.00", "1.00", "1.00")))
+        Assert.That(rows, Has.None.StartsWith("1001").And.None.StartsWith("1003"))
+    End Sub
+
+    ' Loyalty summary (through Args_): one row a customer with points and their worth; a partly
+    ' filled slab earns no point (1400 at 500 a point is 2 points).
     <Test>
     Public Sub LoyaltySummary()
         Dim rows = RunOn("r3", "LoyaltyDetailSummary", Tick())
         Assert.That(rows(1), [Is].EqualTo(Row("CITY MEDICALS", "0484-200301", "3200.00", "6.00", "12.00", "KOCHI")))
-        Assert.That(rows, Has.Some.EqualTo(Row("NEW HEALTH STORES", "0452-200303", "1400.00", "3.00", "6.00", "MADURAI")))
+        Assert.That(rows, Has.Some.EqualTo(Row("NEW HEALTH STORES", "0452-200303", "1400.00", "2.00", "4.00", "MADURAI")))
+    End Sub
+
+    ' Loyalty summary, schemes that run 1 to 20 June inside the year asked: only their June bills earn.
+    <Test>
+    Public Sub LoyaltySummarySchemeWindow()
+        Dim rows = RunOn("loyaltywindow", "LoyaltyDetailSummary", Tick())
+        Assert.That(rows, Has.Some.EqualTo(Row("CITY MEDICALS", "0484-200301", "3500.00", "3.00", "5.00", "KOCHI")))
+        Assert.That(rows, Has.None.StartsWith("NEW HEALTH STORES"))
     End Sub
 
     ' Data difference check: a purchase line whose rate differs from its batch's stock rate.
@@ -230,6 +258,15 @@ Public Class R3Tests
         Dim report = RunEntryOn(Nothing, "Sk_MoneyReceiptRegister_NOV2009_g311218", Year.Concat({Tick()}).ToArray())
         Assert.That(report.Label3.Text, [Is].EqualTo("Money Receipt Register From 01/04/2024 To 31/03/2025"))
         Assert.That(Cells(report), Has.Some.EqualTo(Row("JUN 24", "2400.00", "2400.00")))
+    End Sub
+
+    ' Bill wise, daily: a cheque without bank or payee, and lines with the other side blank
+    ' (mrnull.sql), take nothing from the lines and receipt before them.
+    <Test>
+    Public Sub MoneyReceiptRegisterBlankFields()
+        Dim rows = RunOn("mrnull", "Sk_MoneyReceiptRegister_NOV2009_g311218", Pick("BILL WISE", "DAILY"))
+        Assert.That(rows, Has.Some.EndsWith("NO-777,DT-25/06/24,,"))
+        Assert.That(rows, Has.Some.StartsWith(Row("GRAND TOTAL", "", "2900.00", "2900.00")))
     End Sub
 
     ' Executive expense summary (through Args_): each salesman's debit vouchers by month.

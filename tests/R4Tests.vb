@@ -165,6 +165,21 @@ Public Class R4Tests
         Assert.That(rows, Has.Some.StartsWith("TOTAL : " & vbTab & "840.00"))
     End Sub
 
+    ' Use Ready Stock ticked and neither invoice type: the products come from the union of the order, sale and transfer lists; issued 60.
+    <Test>
+    Public Sub ProductLedgerBySalesManTimeReadyStock()
+        Dim ready As Action(Of Form) = Sub(f As Form)
+                                           DirectCast(f, SK_FrmCuspartyForm).Check1.Checked = True
+                                           Pick("ANIL MENON")(f)
+                                       End Sub
+        Dim noType As Action(Of Form) = Sub(f As Form)
+                                            DirectCast(f, SK_FrmCuspartyForm).MSHFlexGrid1.set_TextMatrix(1, 1, "0")
+                                            Pick()(f)
+                                        End Sub
+        Dim rows = Cells(RunEntryOn("r4", "ProductLedgerBySalesMan_Time_Main_Original", Period(#4/1/2025#, #4/30/2025#), ready, noType))
+        Assert.That(rows, Has.Some.StartsWith("PARACETAMOL 500 TAB" & vbTab & "0" & vbTab & "0" & vbTab & "0-60"))
+    End Sub
+
     ' Debit note 4001 (r4.sql, April 2025) returned to BETA PHARMA.
     <Test>
     Public Sub ProductWiseReturnSupplier()
@@ -271,6 +286,13 @@ Public Class R4Tests
         Assert.That(rows, Has.Some.EqualTo("NEW HEALTH STORES" & vbTab & vbTab & vbTab & vbTab & vbTab))
         Assert.That(rows, Has.None.Contains("CITY MEDICALS").And.None.Contains("GRAND TOTAL"))
         Assert.That(rows, Has.Some.EqualTo("TOTAL : " & vbTab & vbTab & "1400.00" & vbTab & "0.00" & vbTab & "0.00" & vbTab & "1400.00"))
+    End Sub
+
+    ' With opening (box ticked): TWIN MEDICALS' opening sale balance and its sale before the year are equal (opendup); both count.
+    <Test>
+    Public Sub PartySummaryWithOpeningEqualAmounts()
+        Dim rows = Cells(RunEntryOn("opendup", "SK_PartySummaryReport_Main", Year, UseLevel()))
+        Assert.That(rows, Has.Some.EqualTo(String.Join(vbTab, "TWIN MEDICALS", "", "OP : 1000 Dr", "", "CL : 1000 Dr", "", "", "")))
     End Sub
 
     ' Cancelling the selection dialog ends the entry quietly, before the report.

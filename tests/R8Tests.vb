@@ -197,6 +197,15 @@ Public Class R8Tests
         Next
     End Sub
 
+    ' Vehicle summary (both entries) with a transport named O'BRIEN ROADWAYS ticked.
+    <Test>
+    Public Sub VehicleSummaryApostrophe()
+        For Each routine As String In {"MR_vehiclesummary", "MR_vehiclesummary_g18102019"}
+            Dim rows = Cells(RunEntryOn("transportquote", routine, Period(#6/1/2024#, #6/30/2024#), Tick("O'BRIEN ROADWAYS")))
+            Assert.That(rows, Has.Some.EqualTo("O'BRIEN ROADWAYS" & vbTab & "500.00" & vbTab & "1"), routine)
+        Next
+    End Sub
+
     ' Multi-type voucher register (both entries): the journal's credit line.
     <Test>
     Public Sub VoucherTypeMnodetail()

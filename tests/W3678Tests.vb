@@ -43,6 +43,22 @@ Public Class W3678Tests
         Assert.That(rows, Has.Some.EqualTo(Row("Total", "", "180.00")))
     End Sub
 
+    ' MONEY RECEIPT, bill wise and daily: a cheque without bank or payee (mrnull.sql) takes none
+    ' from the receipt before it.
+    <Test>
+    Public Sub Form11MoneyReceiptBlankFields()
+        Dim rows = Run("mrnull", "Form11Registers", Pick("MONEY RECEIPT"), Year, Pick("BILL WISE", "DAILY"))
+        Assert.That(rows, Has.Some.EndsWith("NO-777,DT-25/06/24,,"))
+    End Sub
+
+    ' DEBIT REG(P DIFF) with a company named O'BRIEN PHARMA (obrien.sql): its debit note is listed.
+    <Test>
+    Public Sub Form11PartyProdDebitRegisterApostrophe()
+        Dim rows = Run("obrien", "Form11Registers", Pick("DEBIT REG(P DIFF)"), Year, Pick())
+        Assert.That(rows, Has.Some.StartsWith("O'BRIEN PHARMA"))
+        Assert.That(rows, Has.Some.Contains("DDT-2703"))
+    End Sub
+
     ' DAILY: the cash book; the cash receipt of 10 June and the cash payment voucher of 15 June
     ' (registers27.sql) with the running balance.
     <Test>
@@ -70,6 +86,22 @@ Public Class W3678Tests
         Dim rows = Run(Nothing, "Form11Registers", Pick("DATE WISE STOCK SUMMARY"), Year, Pick())
         Assert.That(rows, Has.Some.EqualTo(Row("06/05/2024", "PARACETAMOL 500 TAB", "0.00", "55.00", "0.00", "-55.00")))
         Assert.That(rows, Has.Some.EqualTo(Row("Total", "", "550.00", "317.00", "0.00", "233.00")))
+    End Sub
+
+    ' MONTHLY SUMMARY for June: PARACETAMOL sold 50 in June and 140 up to its end (90 in May).
+    <Test>
+    Public Sub Form11MonthlySummaryCumulative()
+        Dim rows = Run(Nothing, "Form11Registers", Pick("MONTHLY SUMMARY"), Period(#6/1/2024#, #6/30/2024#), Tick())
+        Assert.That(rows, Has.Some.Contains("PARACETAMOL 500 TAB").And.EndsWith(T & "50.00" & T & "140.00"))
+    End Sub
+
+    ' SALE OUTSTANDING DUE DATE WISE: each unpaid bill under its due date with what is still owed;
+    ' bill 1001 (2000, 1000 paid) owes 1000.
+    <Test>
+    Public Sub Form11SalesOutstandingDueDate()
+        Dim rows = Run(Nothing, "Form11Registers", Pick("SALE OUTSTANDING DUE DATE WISE"), Year, Tick())
+        Assert.That(rows, Has.Some.StartsWith(Row("SALE-1001", "06/05/24", "1000.00")))
+        Assert.That(rows, Has.Some.EqualTo(Row("", "G TOTAL : 4", "1000.00", "1680.00", "1860.00", "2500.00")))
     End Sub
 
     ' The register picker cancelled: no report.
