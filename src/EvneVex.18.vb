@@ -121,7 +121,6 @@ Partial Public Class EvneVex
                 If Val(recpos) = 1 Then
                     processid = pmsSetProcess("Please Wait !!! Preparing Report.....", R_Val)
                 ElseIf pmsProcessStatus(processid, "") Then
-                    Call pmsCloseProcess(processid)
                     RsProduct.Close()
                     invconn.Close()
                     Exit Sub

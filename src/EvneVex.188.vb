@@ -120,7 +120,6 @@ Partial Public Class EvneVex
                     progress = pmsSetProcess("Please Wait !!! Preparing Report.....", rs31)
                 Else
                     If pmsProcessStatus(progress, "") Then
-                        pmsCloseProcess(progress)
                         If Not IsNothing(chk1) Then
                             If chk1.State = 1 Then chk1.Close() : chk1 = Nothing
                         End If

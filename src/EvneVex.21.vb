@@ -273,7 +273,6 @@ Partial Public Class EvneVex
                         If RsSM.State = 1 Then RsSM.Close()
                         RsSM = Nothing
                         Gcn.Close()
-                        Call pmsCloseProcess(i)
                         Exit Sub
                     End If
                 End If

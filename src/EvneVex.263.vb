@@ -85,7 +85,6 @@ Partial Public Class EvneVex
                 pBar = pmsSetProcess("Please Wait !!! Preparing Report.....", stTemp)
             Else
                 If pmsProcessStatus(pBar, "") Then
-                    pmsCloseProcess(pBar)
                     rs1.Close()
                     rs2.Close()
                     cn.Close()

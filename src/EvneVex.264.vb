@@ -170,7 +170,6 @@ Partial Public Class EvneVex
                     If cn.State = 1 Then
                         cn.Close()
                     End If
-                    pmsCloseProcess(ProcessId)
                     Exit Sub
                 End If
             End If

@@ -390,7 +390,6 @@ skcont:
                 Else
                     If pmsProcessStatus(rsm, "") = True Then
                         mchk5555.Close()
-                        Call pmsCloseProcess(rsm)
                         sCn.Close()
                         Exit Sub
                     End If

@@ -61,7 +61,6 @@ Partial Public Class EvneVex
 					ps = pmsSetProcess("Please Wait !!! Preparing Report.....", msg)
 				Else
 					If pmsProcessStatus(ps, "") Then
-						pmsCloseProcess(ps)
 						Rstloyaltysetting.Close()
 						conAccount.Close()
 						Exit Sub

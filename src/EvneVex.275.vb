@@ -74,7 +74,6 @@ Partial Public Class EvneVex
                 pbarindex = pmsSetProcess("Please Wait !!! Preparing Report.....", d4)
             Else
                 If pmsProcessStatus(pbarindex, "") = True Then
-                    pmsCloseProcess(pbarindex)
                     If rs.State = 1 Then rs.Close()
                     cn.Close()
                     Exit Sub

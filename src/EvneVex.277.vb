@@ -212,7 +212,6 @@ Partial Public Class EvneVex
                         PercPos = pmsSetProcess("Please Wait !!! Preparing Report.....", PStr1)
                     Else
                         If pmsProcessStatus(PercPos, "") = True Then
-                            Call pmsCloseProcess(PercPos)
                             rs.Close()
                             rsprProduct.Close()
                             conPMS.Close()

@@ -256,7 +256,6 @@ Partial Public Class EvneVex
 						rs_product.Close()
 						rs_godown.Close()
 						Conn.Close()
-						Call pmsCloseProcess(v_num)
 						Exit Sub
 					End If
 				End If

@@ -189,7 +189,6 @@ Partial Public Class EvneVex
                         If SK_ModGlobal.pmsProcessStatus(lprogress, "") Then
                             rs1.Close()
                             rsord.Close()
-                            SK_ModGlobal.pmsCloseProcess(lprogress)
                             DBComCn.Close()
                             Exit Sub
                         End If

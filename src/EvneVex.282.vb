@@ -411,7 +411,6 @@ Partial Public Class EvneVex
                         ' entry.
                         If SK_ModGlobal.pmsProcessStatus(Ret1, "") Then
                             If Pmers.State = 1 Then Pmers.Close()
-                            SK_ModGlobal.pmsCloseProcess(Ret1)
                             Pmeconn.Close()
                             Exit Sub
                         End If

@@ -644,7 +644,6 @@ Partial Public Class EvneVex
                         If SK_ModGlobal.pmsProcessStatus(ProgressBarHandle, "") Then
                             rs.Close()
                             con.Close()
-                            SK_ModGlobal.pmsCloseProcess(ProgressBarHandle)
                             Exit Sub
                         End If
                     End If

@@ -587,7 +587,6 @@ Partial Public Class EvneVex
                             RecStk.Close()
                             RecStk = Nothing
                             mcon.Close()
-                            Call pmsCloseProcess(KQ1)
                             Exit Sub
                         End If
                     End If

@@ -219,7 +219,6 @@ Partial Public Class EvneVex
 				If pmsProcessStatus(procId, "") = True Then
 					rs.Close()
 					conn.Close()
-					Call pmsCloseProcess(procId)
 					Exit Sub
 				End If
 			End If

@@ -272,7 +272,6 @@ Partial Public Class EvneVex
                 FrmNo = pmsSetProcess("Please Wait !!! Preparing Report.....", pTitle)
             Else
                 If pmsProcessStatus(FrmNo, "") = True Then
-                    Call pmsCloseProcess(FrmNo)
                     cn.Close()
                     Exit Sub
                 End If

@@ -98,7 +98,6 @@ Partial Public Class EvneVex
                     Else
                         If pmsProcessStatus(p_pgstatus, "") = True Then
                             trs.Close() : tconn.Close()
-                            Call pmsCloseProcess(p_pgstatus)
                             Return
                         End If
                     End If

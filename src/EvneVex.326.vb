@@ -376,14 +376,13 @@ Partial Public Class EvneVex
 					Pcno = ch_rec
 					Struform = "Money Receipt Register From : " & Format(cdt1, "dd/MM/yy") & " To " & Format(cdt2, "dd/MM/yy")
 					' The progress process is created on the first record. Every later record
-					' polls it, and a cancel closes the recordset, connection and process first.
+					' polls it, and a cancel closes the recordset and connection first.
 					If Val(Pcno) = 1 Then
 						ProcID = pmsSetProcess("Please Wait !!! Preparing Report.....", Struform)
 					Else
 						If pmsProcessStatus(ProcID, "") Then
 							rs.Close()
 							CCon.Close()
-							Call pmsCloseProcess(ProcID)
 							Exit Sub
 						End If
 					End If

@@ -158,7 +158,6 @@ Partial Public Class EvneVex
                 If pmsProcessStatus(mb) Then
                     rs.Close()
                     cn.Close()
-                    pmsCloseProcess(mb)
                     Exit Sub
                 End If
             End If

@@ -210,7 +210,6 @@ Partial Public Class EvneVex
                 If pmsProcessStatus(msgCounter, "") Then
                     ors.Close()
                     oconpes.Close()
-                    pmsCloseProcess(msgCounter)
                     Exit Sub
                 End If
             End If

@@ -145,7 +145,6 @@ Partial Public Class EvneVex
                         If pmsProcessStatus(ProcessCode, "") Then
                             rst.Close()
                             PmsCn.Close()
-                            Call pmsCloseProcess(ProcessCode)
                             Exit Function
                         End If
                     End If

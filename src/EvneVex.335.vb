@@ -130,7 +130,6 @@ Partial Public Class EvneVex
                     RsCrReg.Close()
                     RsCrReg = Nothing
                     cnnstring.Close()
-                    Call pmsCloseProcess(ACDTNO)
                     Exit Function
                 End If
             End If

@@ -186,7 +186,6 @@ ByVal h_cdt1 As Date, ByVal LoginOperator As String, Optional ByVal RptMenuPath 
                         If pmsProcessStatus(pctr, "") = True Then
                             rs12.Close()
                             serverdbsmconn.Close()
-                            pmsCloseProcess(pctr)
                             Exit Sub
                         End If
                     End If

@@ -101,7 +101,7 @@ Partial Public Class EvneVex
             Else
                 If pmsProcessStatus(VBOX, "") Then
                     If rsds.State = 1 Then rsds.Close()
-                    rst.Close() : cn.Close() : pmsCloseProcess(VBOX)
+                    rst.Close() : cn.Close()
                     Exit Sub
                 End If
             End If

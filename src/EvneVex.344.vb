@@ -176,7 +176,6 @@ Partial Public Class EvneVex
                 If pmsProcessStatus(procHandle, "") = True Then
                     rsH.Close()
                     cn5.Close()
-                    SK_ModGlobal.pmsCloseProcess(procHandle)
                     Exit Sub
                 End If
             End If

@@ -207,7 +207,6 @@ Partial Public Class EvneVex
                 prg = pmsSetProcess("Please Wait !!! Preparing Report.....", V_pSnowCnt)
             Else
                 If pmsProcessStatus(prg, "") Then
-                    pmsCloseProcess(prg)
                     Rs2.Close()
                     cn.Close()
                     Exit Sub

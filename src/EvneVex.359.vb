@@ -146,7 +146,6 @@ Partial Public Class EvneVex
 					pmsProcess = pmsSetProcess("Please Wait !!! Preparing Report.....", cur_prdesc)
 				Else
 					If pmsProcessStatus(pmsProcess, "") = True Then
-						Call pmsCloseProcess(pmsProcess)
 						rssby.Close()
 						rssby = Nothing
 						newconnect.Close()
