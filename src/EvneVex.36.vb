@@ -85,11 +85,13 @@ Partial Public Class EvneVex
             ' A dialog result of 5 ends the function before any grid or stack change, so nothing
             ' is returned.
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                conn.Close()
                 Exit Function
             End If
         Else
             If (IsDate(cdt1) = False) Or (cdt1 = "12:00:00 AM") Or (IsDate(cdt2) = False) Or (cdt2 = "12:00:00 AM") Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    conn.Close()
                     Exit Function
                 End If
             End If
@@ -138,6 +140,7 @@ Partial Public Class EvneVex
                 Sk_LoadCusparty(sKey, 1, sKey1, sFormLeft, sFormTop, 1, conn, 0, "", "", slable, 0, salias, sFormWidth, scolwidth, 1, conn, sfield, 0, kaliasfield, sformwidth1, scolwidth1, 1, conn, slable2, 0, field2text, sformwidth2, scolwidth2, 1, conn, "", 0, 0, 0, 0, 0, 0, 0, False, Label2, "", "", False)
 
                 If SK_FrmCusparty.cbCheckReject.Checked = True Then
+                    conn.Close()
                     Exit Function
                 End If
             Else
@@ -145,6 +148,7 @@ Partial Public Class EvneVex
                 Sk_LoadCusparty(sKey, 1, sKey1, sFormLeft, sFormTop, 1, conn, 0, "", "", slable, 0, salias, sFormWidth, scolwidth, 1, conn, sfield, 0, kaliasfield, sformwidth1, scolwidth1, 1, conn, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, Label2, "", "", False)
 
                 If SK_FrmCusparty.cbCheckReject.Checked = True Then
+                    conn.Close()
                     Exit Function
                 End If
             End If
@@ -160,6 +164,7 @@ Partial Public Class EvneVex
             ' A grid holding only its header row has no rows 1 to 3 to read the invoice types
             ' from.
             If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+                conn.Close()
                 Exit Function
             End If
 
@@ -319,6 +324,7 @@ Partial Public Class EvneVex
                 If rs.RecordCount > 0 Then
                     sizeofseries = rs.Fields("SeriesSize").Value
                 End If
+                rs.Close()
                 Dim ttg() As String
                 Dim bcd As Integer
                 ttg = Split(mbilllist, ",")
@@ -364,10 +370,12 @@ Partial Public Class EvneVex
 
             ' Cancelling the second dialog ends the function without adding a stack entry.
             If SK_FrmCusparty.cbCheckReject.Checked = True Then
+                conn.Close()
                 Exit Function
             Else
                 ' A header-only type grid means nothing to read, so the report is abandoned.
                 If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+                    conn.Close()
                     Exit Function
                 End If
                 minvtyp1 = ""
@@ -405,6 +413,8 @@ Partial Public Class EvneVex
                 Else
                     bwisepwise = "PWise"
                 End If
+
+                counter = 0
 
                 For mrow = 1 To SK_FrmCusparty.MSHFlexGrid3.Rows - 1
                     If Val(SK_FrmCusparty.MSHFlexGrid3.TextMatrix(mrow, 1)) = 1 Then
@@ -530,8 +540,7 @@ Partial Public Class EvneVex
         retval11.Clear()
         retval11.Add("1", DispStack)
         retval11.Add("2", DispRecord)
-        ' The connection opened at the start is closed only on this path. Every early exit above
-        ' returns before reaching it.
+        ' The connection opened at the start is closed here, and before each early exit above.
         conn.Close()
         Return retval11
     End Function
