@@ -195,13 +195,13 @@ Partial Public Class EvneVex
             rsinv.Close()
 
             ' A dialog result of 5 ends the report without building anything.
-            If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+            If Sk_CallDateDialog(constring, 0) = 5 Then MkCon1.Close() : Exit Function
         Else
             'cdt1 value is inheritated from code above
             'cdt2 value is inheritated from code above
             If Not IsDate(cdt1) Or cdt1 = "12:00:00 AM" Or _
                 Not IsDate(cdt2) Or cdt2 = "12:00:00 AM" Then
-                If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+                If Sk_CallDateDialog(constring, 0) = 5 Then MkCon1.Close() : Exit Function
             End If
         End If
 
@@ -243,12 +243,12 @@ Partial Public Class EvneVex
 
         ' If the picker was rejected nothing is built and the function returns Nothing.
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
-
+            MkCon1.Close()
         Else
             ' A grid with one row holds only its header, so there is nothing to report.
             If SK_FrmCusparty.MSHFlexGrid1.Rows = -1 Then Exit Function
-            If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then Exit Function
-            If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then Exit Function
+            If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then MkCon1.Close() : Exit Function
+            If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then MkCon1.Close() : Exit Function
 
             ' SC is 0 when no party is ticked and 5 when at least one is. It is passed on and
             ' stored in the display record.
