@@ -62,7 +62,11 @@ Partial Public Class EvneVex
                         pr = pmsSetProcess("Please Wait !!! Preparing Report.....", cap)
                     Else
                         ' A True status from the progress window ends the report early.
-                        If pmsProcessStatus(pr, "") = True Then Exit Sub
+                        If pmsProcessStatus(pr, "") = True Then
+                            If rs.State = 1 Then rs.Close()
+                            cn.Close()
+                            Exit Sub
+                        End If
                     End If
                     xMsg = "Gathering Information....."
 
