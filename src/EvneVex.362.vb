@@ -83,10 +83,12 @@ Partial Public Class EvneVex
 
             ' One row is the header alone, so nothing was offered to pick.
             If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+                If cn.State = 1 Then cn.Close()
                 Exit Sub
             End If
 
             If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then
+                If cn.State = 1 Then cn.Close()
                 Exit Sub
             End If
             rptfilename = 0
@@ -192,6 +194,7 @@ Partial Public Class EvneVex
 
             Call Sk_RemarksReport_160510_g170318(myform, constring, cdt1, cdt2, cdt1g, cdt2g, sqlstring_rep, passopt, rptfilename, LoginOperator)
         End If
+        If cn.State = 1 Then cn.Close()
     End Sub
 
 
