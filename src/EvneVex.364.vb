@@ -42,11 +42,13 @@ Partial Public Class EvneVex
             rs.Close()
             ' A dialog result of 5 ends the function with no report and no return value.
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                con.Close()
                 Exit Function
             End If
         Else
             If Not IsDate(cdt1) Or cdt1 = "12:00:00 AM" Or Not IsDate(cdt2) Or cdt2 = "12:00:00 AM" Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    con.Close()
                     Exit Function
                 End If
             End If
@@ -69,11 +71,15 @@ Partial Public Class EvneVex
 		TitleName = "Select Party Wise Report"
         sk_LoadCusparty(strQuery, 0, HeadingName, widths, align, 1, con, 0, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, TitleName, "", "", False)
 		If SK_FrmCusparty.cbCheckReject.Checked = True Then
+			SK_FrmCusparty.Close()
+			con.Close()
 			Exit Function
 		End If
 		xflag = 0
 		' One row means only the header row, so there are no parties to choose.
 		If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+			SK_FrmCusparty.Close()
+			con.Close()
 			Exit Function
 		End If
 		' A "1" in column 1 marks a ticked row; column 3 holds its code, joined as, for example,
