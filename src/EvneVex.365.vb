@@ -30,6 +30,10 @@ Partial Public Class EvneVex
 
         pmsCn = New ADODB.Connection
         pmsCn.Open(constring)
+        If Err.Number <> 0 Then
+            MsgBox(Err.Description)
+            Exit Sub
+        End If
 
         Dim i As Integer
         Dim irowcount As Integer
@@ -51,6 +55,11 @@ Partial Public Class EvneVex
         pmsrsData = Nothing
         pmsrsData = New ADODB.Recordset
         pmsrsData.Open(pmssql, pmsCn, CursorTypeEnum.adOpenStatic)
+        If Err.Number <> 0 Then
+            MsgBox(Err.Description)
+            pmsCn.Close()
+            Exit Sub
+        End If
         pmsForm.MSHFlexGrid1.Rows = 2
         pmsForm.MSHFlexGrid1.Cols = 12
         pmsForm.MSHFlexGrid1.Fixedrows = 1
