@@ -49,11 +49,13 @@ Partial Public Class EvneVex
 			rec.Close()
 			' A dialog result of 5 ends the routine without a report.
 			If Sk_CallDateDialog(constring, 0) = 5 Then
+				cCompany.Close()
 				Exit Function
 			End If
 		Else
 			If IsDate(cdt1) = False Or cdt1 = "12:00:00 AM" Or IsDate(cdt2) = False Or cdt2 = "12:00:00 AM" Then
 				If Sk_CallDateDialog(constring, 0) = 5 Then
+					cCompany.Close()
 					Exit Function
 				End If
 			End If
@@ -85,6 +87,8 @@ Partial Public Class EvneVex
 		Call SK_LoadCusparty(whereclause1, 0, fields, width, selectedcol2, 1, cCompany, 0, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, currentstyle, "", "", False)
 
 		If SK_FrmCusparty.cbCheckReject.Checked Then
+			SK_FrmCusparty.Close()
+			cCompany.Close()
 			Exit Function
 		End If
 
@@ -94,6 +98,8 @@ Partial Public Class EvneVex
 		Dim j As Integer
 		' A grid with only its header row has no parties, so the function returns Nothing.
 		If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+			SK_FrmCusparty.Close()
+			cCompany.Close()
 			Exit Function
 		Else
 			' Row 0 is the header. Column 1 holds 1 for a ticked row and column 3 the party code;
