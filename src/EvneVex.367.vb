@@ -86,7 +86,12 @@ Partial Public Class EvneVex
             If LetterFormat = 0 Then pmsProcess = pmsSetProcess("Please Wait !!! Preparing Report.....", ss)
             Do While rst.EOF = False
                 If LetterFormat = 0 Then
-                    If pmsProcessStatus(pmsProcess, "") Then Exit Sub
+                    If pmsProcessStatus(pmsProcess, "") Then
+                        rst.Close()
+                        rst = Nothing
+                        cnt.Close()
+                        Exit Sub
+                    End If
                 End If
                 .MSHFlexGrid1.set_TextMatrix(row, 0, LTrim(RTrim(rst.Fields("pno1").Value)))
                 .MSHFlexGrid1.set_TextMatrix(row, 1, rst.Fields("pname").Value)
