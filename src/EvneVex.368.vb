@@ -59,11 +59,11 @@ cdt2 = cddt2
 			End If
 			myrs.Close()
 			' When the date dialog returns 5, the routine stops before any party is listed.
-			If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+			If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then mycn.Close() : Exit Function
 		Else
 
 			If IsDate(cdt1) = False Or cdt1 = CDate("12:00:00 AM") Or IsDate(cdt2) = False Or cdt2 = CDate("12:00:00 AM") Then
-				If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+				If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then mycn.Close() : Exit Function
 			Else
 			End If
 
@@ -95,6 +95,7 @@ cdt2 = cddt2
         Sk_LoadCusparty(sqlstring, 0, colheading, widthstring, visiblestring, 1, mycn, 0, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, "Select Party Wise Report ", "", "",False)
 		' A ticked reject box means the operator cancelled the party selection.
 		If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            mycn.Close()
             Exit Function
         End If
 		'for filter party code
@@ -118,7 +119,7 @@ cdt2 = cddt2
         Dim isfilter As Integer = 0
         cnt1 = 0
 		' A single row is the header alone, so there are no parties to report.
-		If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then Exit Function
+		If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then mycn.Close() : Exit Function
 		For m = 1 To SK_FrmCusparty.MSHFlexGrid1.Rows - 1
 			' Column 1 holds the tick flag and column 3 the PCODE. Ticked codes 12 and 40 give
 			' "12,40".
