@@ -169,6 +169,7 @@ Partial Public Class EvneVex
         ProdwiseROutRegister_main = retval11
         Exit Function
 CloseFile:
+        Cn1.Close()
 
         ProdwiseROutRegister_main = Nothing
         Exit Function
