@@ -206,6 +206,7 @@ Partial Public Class EvneVex
 
                         .row = .rows - 1 : .col = 0 : .CellBackColor = Color.Yellow : .CellFontBold = True
                         Rpt = "" : tRow = 0 : PartyWeight = 0
+                        LastParty = ""
                         While Not rSQLx.EOF
                             If LastParty = "" Or LastParty <> rSQLx.Fields("partyname").value Then
                                 GrpCount = GrpCount + 1
@@ -585,7 +586,14 @@ Again:
                             If Val(Ft_AbsPos) = 1 Then
                                 Proc_Stats = pmsSetProcess("Please Wait !!! Preparing Report.....", NewCheckStr)
                             Else
-                                If pmsProcessStatus(Proc_Stats, "") Then Exit Sub
+                                If pmsProcessStatus(Proc_Stats, "") Then
+                                    rSQLx.Close() : rSQLx = Nothing
+                                    If Not IsNothing(rSQLx1) Then
+                                        If rSQLx1.State = 1 Then rSQLx1.Close()
+                                    End If
+                                    cnnEss.Close()
+                                    Exit Sub
+                                End If
                             End If
                             StrPQ = "Gathering Information....."
 
