@@ -131,8 +131,8 @@ Partial Public Class EvneVex
         If rst6.RecordCount > 0 Then rst6.MoveFirst()
         Do While Not rst6.EOF
             ' The progress window opens on the first record only (position 1). Later records ask
-            ' pmsProcessStatus, and a True result leaves at once with no totals, no log entry and
-            ' the connection still open.
+            ' pmsProcessStatus, and a True result closes the recordsets and connection, then
+            ' leaves with no totals and no log entry.
             pop = rst6.AbsolutePosition
             b1 = pop
             prgmsg = "Replacement Register From : " & Format(cdt1, "dd/MM/yy") & " To " & Format(cdt2, "dd/MM/yy")
@@ -140,6 +140,9 @@ Partial Public Class EvneVex
                 b = pmsSetProcess("Please Wait !!! Preparing Report.....", prgmsg)
             Else
                 If pmsProcessStatus(b, "") Then
+                    If rst1.State = 1 Then rst1.Close()
+                    If rst6.State = 1 Then rst6.Close()
+                    If tcpcm.State = 1 Then tcpcm.Close()
                     Exit Sub
                 End If
             End If
@@ -147,6 +150,7 @@ Partial Public Class EvneVex
             tn.MSHFlexGrid1.set_TextMatrix(mpdv, 0, LTrim(RTrim(rst6.Fields("creditno").Value)))
             tn.MSHFlexGrid1.set_TextMatrix(mpdv, 1, Format(rst6.Fields("creditdate").Value, "dd/MM/yy"))
             pcde = rst6.Fields("pcode").Value
+            If rst1.State = 1 Then rst1.Close()
             rst1 = Nothing
             rst1 = New ADODB.Recordset
             ' Party details are looked up again for each row. When no party matches, the three
@@ -254,6 +258,7 @@ Partial Public Class EvneVex
             tn.MSHFlexGrid1.set_TextMatrix(mpdv, 0, LTrim(RTrim(rst6.Fields("invno").Value)))
             tn.MSHFlexGrid1.set_TextMatrix(mpdv, 1, Format(rst6.Fields("invdate").Value, "dd/MM/yy"))
             pcde = rst6.Fields("pcode").Value
+            If rst1.State = 1 Then rst1.Close()
             rst1 = Nothing
             rst1 = New ADODB.Recordset
             rst1.Open("select * from party where party.pcode=" & pcde, tcpcm, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
@@ -280,7 +285,7 @@ Partial Public Class EvneVex
             r_off_tot = r_off_tot + Format(rst6.Fields("roundedoff").Value, "########0.00")
             tn.MSHFlexGrid1.set_TextMatrix(mpdv, 11, Format(rst6.Fields("gross").Value, "########0.00"))
             total = total + Format(rst6.Fields("gross").Value, "########0.00")
-            tn.MSHFlexGrid1.set_TextMatrix(mpdv, 12, rst6.Fields("remarks").Value.ToString)
+            tn.MSHFlexGrid1.set_TextMatrix(mpdv, 13, rst6.Fields("remarks").Value.ToString)
             tn.MSHFlexGrid1.Rows = tn.MSHFlexGrid1.Rows + 1
             mpdv = mpdv + 1
             mpc = mpc + 1
@@ -355,6 +360,7 @@ Partial Public Class EvneVex
             tcpcm.Close()
         End If
         tn = Nothing
+        If rst1.State = 1 Then rst1.Close()
         rst1 = Nothing
         rst6 = Nothing
 
