@@ -69,7 +69,7 @@ Partial Public Class EvneVex
         sqlStr1 = "SELECT PNAME,PCODE"
         Sk_LoadCusparty(SqlStr, 0, sqlStr1, CurrentYear2, CurrentYear1, 1, bcFrmCusparty, 0, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, "Select The Range", "", "", False)
         Dim y
-        If SK_FrmCusparty.cbCheckReject.Checked Then Exit Sub
+        If SK_FrmCusparty.cbCheckReject.Checked Then bcFrmCusparty.Close() : Exit Sub
         If SK_FrmCusparty.MSHFlexGrid1.Rows = -1 Then Exit Sub
         Dim psopencode : Dim pclosecode
         y = 0
@@ -77,6 +77,7 @@ Partial Public Class EvneVex
 
         ' One row means only the header, so there are no parties to report on.
         If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+            bcFrmCusparty.Close()
             Exit Sub
         End If
 
