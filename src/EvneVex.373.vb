@@ -135,7 +135,7 @@ Partial Public Class EvneVex
             If sRs.RecordCount > 0 Then
                 sRs.MoveFirst()
             End If
-            Do While Not sRs.EOF
+            Do While sRs.State = ADODB.ObjectStateEnum.adStateOpen AndAlso Not sRs.EOF
                 ' LTrim/RTrim remove padding from the stored number text.
                 .MSHFlexGrid1.set_TextMatrix(amount, 0, LTrim(RTrim(sRs.Fields("creditno").Value)))
                 .MSHFlexGrid1.set_TextMatrix(amount, 1, Format(sRs.Fields("creditdate").Value, "dd/MM/yy"))
@@ -262,7 +262,7 @@ Partial Public Class EvneVex
             If sRs.RecordCount > 0 Then
                 sRs.MoveFirst()
             End If
-            Do While Not sRs.EOF
+            Do While sRs.State = ADODB.ObjectStateEnum.adStateOpen AndAlso Not sRs.EOF
                 .MSHFlexGrid1.set_TextMatrix(amount, 0, LTrim(RTrim(sRs.Fields("invno").Value)))
                 .MSHFlexGrid1.set_TextMatrix(amount, 1, Format(sRs.Fields("invdate").Value, "dd/MM/yy"))
                 pcode = sRs.Fields("pcode").Value
@@ -302,7 +302,7 @@ Partial Public Class EvneVex
                 .MSHFlexGrid1.set_TextMatrix(amount, 11, Format(sRs.Fields("gross").Value, "########0.00"))
                 TOTAL_gross = TOTAL_gross + Format(sRs.Fields("gross").Value, "########0.00")
 
-                .MSHFlexGrid1.set_TextMatrix(amount, 12, sRs.Fields("remarks").Value)
+                .MSHFlexGrid1.set_TextMatrix(amount, 13, sRs.Fields("remarks").Value)
 
                 .MSHFlexGrid1.Rows = .MSHFlexGrid1.Rows + 1
                 amount = amount + 1
