@@ -56,12 +56,18 @@ Partial Public Class EvneVex
             End If
             rs.Close()
             ' A dialog result of 5 ends the call without a report.
-            If Sk_CallDateDialog(constring, 0) = 5 Then Return retval
+            If Sk_CallDateDialog(constring, 0) = 5 Then
+                cn.Close()
+                Return retval
+            End If
 
         Else        '''If Not both reportdate of report browser and universal date are used
 
             If Not (IsDate(cdt1)) Or cdt1 = "12:00:00 AM" Or Not (IsDate(cdt2)) Or cdt2 = "12:00:00 AM" Then
-                If Sk_CallDateDialog(constring, 0) = 5 Then Return retval
+                If Sk_CallDateDialog(constring, 0) = 5 Then
+                    cn.Close()
+                    Return retval
+                End If
             End If
 
         End If
@@ -82,7 +88,7 @@ Partial Public Class EvneVex
         Sk_LoadCusparty(itemlist2, 0, itemfilter2, itemlist22, itemlist23, 1, cn, 0, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, tblHead, "", "", False)
 
         If SK_FrmCusparty.cbCheckReject.Checked Then
-
+            cn.Close()
         Else
 
             Dim dd As Integer = 0, transclm As String = ""
@@ -95,6 +101,7 @@ Partial Public Class EvneVex
 
             ' A single row is only the header, so there are no parties to pick.
             If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+                cn.Close()
                 Return retval
             End If
 
