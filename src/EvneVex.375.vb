@@ -88,13 +88,15 @@ Partial Public Class EvneVex
         If pmsrs.RecordCount > 0 Then
             pmsrs.MoveFirst()
         End If
-        Do While Not pmsrs.EOF
+        Do While pmsrs.State = 1 AndAlso Not pmsrs.EOF
             inD = pmsrs.AbsolutePosition
             cnt = inD
             stcap = "Replace In Product Wise Report From : " & Format(cdt1, "dd/MM/yy") & " To " & Format(cdt2, "dd/MM/yy")
             If Val(cnt) = 1 Then
                 pos = SK_ModGlobal.pmsSetProcess("Please Wait !!! Preparing Report.....", stcap)
             ElseIf SK_ModGlobal.pmsProcessStatus(pos, "") Then
+                pmsrs.Close()
+                DDPmscon.Close()
                 Exit Sub
             End If
             infomsg = "Gathering Information....."
@@ -149,7 +151,7 @@ Partial Public Class EvneVex
         If pmsrs.RecordCount > 0 Then
             pmsrs.MoveFirst()
         End If
-        Do While Not pmsrs.EOF
+        Do While pmsrs.State = 1 AndAlso Not pmsrs.EOF
             selectRep.MSHFlexGrid1.set_TextMatrix(r, 0, LTrim(RTrim(pmsrs.Fields("pno1").Value)))
             selectRep.MSHFlexGrid1.set_TextMatrix(r, 1, pmsrs.Fields("pname").Value)
             selectRep.MSHFlexGrid1.set_TextMatrix(r, 2, pmsrs.Fields("ss").Value)
