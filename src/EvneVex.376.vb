@@ -71,7 +71,7 @@ Partial Public Class EvneVex
             ' A result of 5 from the date dialog ends the report with no output and no stack
             ' entry.
             If Sk_CallDateDialog(constring, 0) = 5 Then
-
+                conn.Close()
                 Exit Function
             End If
 
@@ -82,7 +82,7 @@ Partial Public Class EvneVex
             If IsDate(cdt1) = False Or cdt1 = "12:00:00 AM" Or IsDate(cdt2) = False Or cdt2 = "12:00:00 AM" Then
 
                 If Sk_CallDateDialog(constring, 0) = 5 Then
-
+                    conn.Close()
                     Exit Function
                 End If
             End If
@@ -113,12 +113,14 @@ Partial Public Class EvneVex
 
         ' When the reject box is ticked, nothing is recorded or run.
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
-
+            conn.Close()
         Else
 
             cnt1 = 0
             ' A grid with only its header row means no party had entries in the period.
             If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+                SK_FrmCusparty.Close()
+                conn.Close()
                 Exit Function
             End If
             For ctr = 1 To SK_FrmCusparty.MSHFlexGrid1.Rows - 1
