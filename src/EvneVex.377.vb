@@ -103,6 +103,8 @@ Partial Public Class EvneVex
                 myprocess = pmsSetProcess("Please Wait !!! Preparing Report.....", mypath)
             Else
                 If pmsProcessStatus(myprocess, "") Then
+                    If myrs.State = 1 Then myrs.Close()
+                    mycn.Close()
                     Exit Sub
                 End If
             End If
