@@ -57,12 +57,14 @@ Partial Public Class EvneVex
             ucur.Close()
             ' A dialog result of 5 ends the report with no output.
             If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then
+                uccon.Close()
                 Exit Function
             End If
         Else
 
             If (Not IsDate(cdt1)) Or cdt1 = "12:00:00 AM" Or (Not IsDate(cdt2)) Or cdt2 = "12:00:00 AM" Then
                 If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then
+                    uccon.Close()
                     Exit Function
                 End If
 
@@ -95,6 +97,8 @@ Partial Public Class EvneVex
 
         ' Ticking the reject box on the selection form ends the report.
         If SK_ModCusparty.SK_FrmCusparty.cbCheckReject.Checked = True Then
+            SK_ModCusparty.SK_FrmCusparty.Close()
+            uccon.Close()
             Exit Function
         End If
 
@@ -109,6 +113,8 @@ Partial Public Class EvneVex
         accno = 0
         ' A single row is only the header, so there are no parties to choose from.
         If SK_ModCusparty.SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+            SK_ModCusparty.SK_FrmCusparty.Close()
+            uccon.Close()
             Exit Function
         End If
         ' Column 1 holds 1 for ticked rows, and their column 3 codes are joined, e.g. ticked A1
@@ -139,6 +145,8 @@ Partial Public Class EvneVex
         ' both grids.
         accno = 0
         If SK_ModCusparty.SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then
+            SK_ModCusparty.SK_FrmCusparty.Close()
+            uccon.Close()
             Exit Function
         End If
         For q = 1 To SK_ModCusparty.SK_FrmCusparty.MSHFlexGrid2.Rows - 1
