@@ -145,6 +145,8 @@ Partial Public Class EvneVex
 					ProcVar = SK_ModGlobal.pmsSetProcess("Please Wait !!! Preparing Report.....", strsnam)
 				Else
 					If SK_ModGlobal.pmsProcessStatus(ProcVar, "") = True Then
+						If rs.State = 1 Then rs.Close()
+						cn.Close()
 						Exit Sub
 					End If
 				End If
@@ -329,6 +331,8 @@ Partial Public Class EvneVex
 
                 If rs.Fields("Type1").Value = 2 Then
                     nCre = rs.Fields("Ncase").Value
+                Else
+                    nCre = ""
                 End If
                 nSale = rs.Fields("DPack").Value
                 strpack2 = rs.Fields("Pack2").Value
@@ -459,7 +463,6 @@ Partial Public Class EvneVex
 		Else
 			myform.Hide()
 		End If
-		myform.Show()
 		cn.Close()
 		rs = Nothing
 		rs1 = Nothing
