@@ -47,12 +47,14 @@ Partial Public Class EvneVex
             ' The date dialog always opens on this path. A result of 5 ends the function before
             ' the picker appears.
             If Sk_CallDateDialog(ADOStrcnn, 0) = 5 Then
+                cnn.Close()
                 Exit Function
             End If
         Else
             ' Here the dialog opens only when a date is unset.
             If Not IsDate(Module1.cdt1) Or Module1.cdt1 = "12:00:00 AM" Or (Not IsDate(Module1.cdt2) Or Module1.cdt2 = "12:00:00 AM") Then
                 If Sk_CallDateDialog(ADOStrcnn, 0) = 5 Then
+                    cnn.Close()
                     Exit Function
                 End If
             End If
@@ -78,6 +80,8 @@ Partial Public Class EvneVex
         Sk_ModCusparty.Sk_LoadCusparty(strQuery, 1, strCaption1, strWidth1, strColCount1, 1, cnn, 0, "", "", strPartySql, 0, strCaption2, strWidths2, strColFlags2, 1, cnn, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, strTitle, "", "", False)
         ' When this box is checked, nothing is recorded or run and no value is returned.
         If Sk_ModCusparty.SK_FrmCusparty.cbCheckReject.Checked Then
+            Sk_ModCusparty.SK_FrmCusparty.Close()
+            cnn.Close()
         Else
             ' Rows 1 and 2 hold the type flags in column 1. Both or neither ticked gives type 1,
             ' only row 1 gives 2, and only row 2 gives 3.
@@ -94,6 +98,8 @@ Partial Public Class EvneVex
             End If
             ' A grid with only its header row has no companies, so the report does not run.
             If Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then
+                Sk_ModCusparty.SK_FrmCusparty.Close()
+                cnn.Close()
                 Exit Function
             End If
             For i = 1 To Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid2.Rows - 1
