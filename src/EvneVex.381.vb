@@ -62,6 +62,8 @@ Partial Public Class EvneVex
                     myboundary = pmsSetProcess("Please Wait !!! Preparing Report.....", msgmsg)
                 Else
                     If pmsProcessStatus(myboundary, "") Then
+                        If partyrs.State = 1 Then partyrs.Close()
+                        cn.Close()
                         Exit Sub
                     End If
                 End If
@@ -160,7 +162,7 @@ Partial Public Class EvneVex
                         trmk = "SELECT SUM(TRANSFERINdetail.qtyrepl) AS QTY1 FROM (TRANSFERINdetail LEFT JOIN TRANSFERIN ON TRANSFERIN.sno=TRANSFERINdetail.sno) " & _
                                "where TRANSFERIN.SDATE between # " & p_Dt1 & "# and # " & p_Dt2 & "# " & _
                                "AND PNO1 IN (" & productrs.Fields("PNO1").Value & ") "
-                        party = "SELECT SUM(QTY1) AS QTY FROM (" & ts & " UNION " & trmk & ")"
+                        party = "SELECT SUM(QTY1) AS QTY FROM (" & ts & " UNION ALL " & trmk & ")"
                     ElseIf qtype = 2 Then
                         party = "SELECT SUM(purchasedetail.qtyrepl) AS QTY FROM (purchasedetail LEFT JOIN purchase ON purchase.sno=purchasedetail.sno) " & _
                              "where PURCHASE.SDATE between # " & p_Dt1 & "# and # " & p_Dt2 & "# " & _
