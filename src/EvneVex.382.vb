@@ -42,12 +42,12 @@ Partial Public Class EvneVex
             rs11.Close()
 
             ' A return of 5 from the date dialog ends the function with no report.
-            If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+            If Sk_CallDateDialog(constring, 0) = 5 Then conn.Close() : Exit Function
 
         Else
             If IsDate(cdt1) = False Or cdt1 = CDate("12:00:00 AM") Or IsDate(cdt2) = False Or cdt2 = CDate("12:00:00 AM") Then
 
-                If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+                If Sk_CallDateDialog(constring, 0) = 5 Then conn.Close() : Exit Function
             End If
 
         End If
@@ -95,6 +95,7 @@ Partial Public Class EvneVex
                         , 0, 0, 0, 0, 0, 0, 0, False, "Select The Range", "", "", False)
 
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            conn.Close()
             Exit Function
         Else
             If SK_FrmCusparty.MSHFlexGrid1.Rows = -1 Then
@@ -145,6 +146,7 @@ Partial Public Class EvneVex
                 End If
                 ' An empty grid leaves no codes, so no report is made.
                 If selectstring = "" Then
+                    conn.Close()
                     Exit Function
                 End If
 
