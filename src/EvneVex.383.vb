@@ -134,7 +134,7 @@ Partial Public Class EvneVex
             ElseIf rptFrom = 2 Then
                 sqlstring = "Select tbltype,creditno, creditdate,pname,city,productname,companyname,batchno,scheme,quantity, quantityfree,mrp,netrate,discountper,discount,taxtype,taxamount,amount from( " + sqlstringReplaceout + " ) " + sqlorder
             Else
-                sqlstring = "Select tbltype,creditno, creditdate,pname,city,productname,companyname,batchno,scheme,quantity, quantityfree,mrp,netrate,discountper,discount,taxtype,taxamount,amount from( " + sqlstringReplacein + " union " + sqlstringReplaceout + " ) " + sqlorder
+                sqlstring = "Select tbltype,creditno, creditdate,pname,city,productname,companyname,batchno,scheme,quantity, quantityfree,mrp,netrate,discountper,discount,taxtype,taxamount,amount from( " + sqlstringReplacein + " union all " + sqlstringReplaceout + " ) " + sqlorder
             End If
 
             Dim rs As New ADODB.Recordset
@@ -500,7 +500,7 @@ Partial Public Class EvneVex
 
                 If grp Then
                     If PartyTotalentries > 1 Then
-                        If PartyTotalentries > 1 Then
+                        If partytypes > 1 Then
 
                             .Rows = .Rows + 1
                             irow = .Rows - 1
