@@ -130,6 +130,7 @@ Partial Public Class EvneVex
                             0, 0, 0, 0, 0, 0, 0, False, "Select The Range", "", "", False)
 
         If SK_FrmCusparty.cbCheckReject.Checked = True Then ' display reject parties
+            If cnn.State = 1 Then cnn.Close()
             Exit Sub
         End If
         If SK_FrmCusparty.MSHFlexGrid1.Rows = -1 Then
@@ -176,6 +177,7 @@ Partial Public Class EvneVex
         End If
         ' With an empty selection the routine stops and the picker stays open.
         If partynames = "" Then
+            If cnn.State = 1 Then cnn.Close()
             Exit Sub
 
         End If
