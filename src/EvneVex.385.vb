@@ -121,7 +121,7 @@ Partial Public Class EvneVex
                     "quantityfree,mrp,netrate,discountper,discount,taxtype,taxamount,amount from( " & strSql2 & " ) " & strOrderByCls
             Else
                 strTypeQuery = "Select tbltype,creditno, creditdate,pname,city,productname,companyname,batchno,scheme,quantity, " & _
-                   "quantityfree,mrp,netrate,discountper,discount,taxtype,taxamount,amount from( " & strSql & " union " & strSql2 & " ) " & strOrderByCls
+                   "quantityfree,mrp,netrate,discountper,discount,taxtype,taxamount,amount from( " & strSql & " union all " & strSql2 & " ) " & strOrderByCls
             End If
 
             Dim rs As New ADODB.Recordset
@@ -209,7 +209,7 @@ Partial Public Class EvneVex
                 strPCode = ""
                 RecCnt = 0
 
-                While rs.EOF = False
+                While rs.State = ADODB.ObjectStateEnum.adStateOpen AndAlso rs.EOF = False
                     If grp = True Then
                         If (strPCode = "" Or strPCode <> rs.Fields("pname").Value) Then
                             If Not strPCode = "" Then
@@ -473,7 +473,7 @@ Partial Public Class EvneVex
 
                 If grp = True Then
                     If TotGrpItmCnt > 1 Then
-                        If TotGrpItmCnt > 1 Then
+                        If PrintSno > 1 Then
                             .Rows = .Rows + 1
                             s = .Rows - 1
 
