@@ -61,11 +61,13 @@ Partial Public Class EvneVex
 
             ' A dialog result of 5 ends the report without running it.
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                If con.State = 1 Then con.Close()
                 Exit Function
             End If
         Else
             If (IsDate(cdt1) = False) Or (cdt1 = "12:00:00 AM") Or (IsDate(cdt2) = False) Or (cdt2 = "12:00:00 AM") Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    If con.State = 1 Then con.Close()
                     Exit Function
                 End If
             End If
@@ -105,6 +107,7 @@ Partial Public Class EvneVex
         Sk_LoadCusparty(sqlParty, 0, colHeads, colWidths, colFlags, 1, con, 0, "", "Group By Party", statusList, 1, statusTitle, statusWidths, statusFlags, 1, con, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, "Select The Range", "", "", False)
 
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            If con.State = 1 Then con.Close()
             Exit Function
         End If
 
@@ -187,6 +190,7 @@ Partial Public Class EvneVex
 
         ' An empty party list ends here, before anything is logged.
         If partyCodes = "" Then
+            If con.State = 1 Then con.Close()
             Exit Function
         End If
         SK_FrmCusparty.Close()
