@@ -505,7 +505,7 @@ Partial Public Class EvneVex
                 If grp = True Then
                     If GRDTotal3 > 1 Then
 
-                        If GRDTotal3 > 1 Then
+                        If SCount > 1 Then
 
                             .Rows = .Rows + 1
                             RCount = .Rows - 1
