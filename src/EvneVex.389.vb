@@ -169,7 +169,7 @@ ByVal DispStack As Object, ByVal DispRecord(,) As Object, ByVal LoginOperator As
 
         ' With no outgoing orders in the range, the report ends after the "In Report" heading,
         ' with no returns or balance rows.
-        If invnoout = "" Then Exit Sub
+        If invnoout = "" Then db.Close() : Exit Sub
 
         ' Returns are matched to this period's outgoing orders through Rploutno, whatever their
         ' own credit date.
