@@ -69,13 +69,13 @@ Partial Public Class EvneVex
 
             ' A return of 5 from the date dialog ends the function with no report and nothing on
             ' the stack.
-            If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+            If Sk_CallDateDialog(constring, 0) = 5 Then cn.Close() : Exit Function
 
         Else
 
             If Not IsDate(Module1.cdt1) Or Module1.cdt1 = CDate("12:00:00 AM") Or Not IsDate(Module1.cdt2) Or Module1.cdt2 = CDate("12:00:00 AM") Then
 
-                If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+                If Sk_CallDateDialog(constring, 0) = 5 Then cn.Close() : Exit Function
 
             End If
         End If
@@ -105,9 +105,10 @@ Partial Public Class EvneVex
         ' and TOUT. Rejecting it, or a grid holding only its header row, ends the function.
         Sk_LoadCusparty(SqlQuery1, 0, cPartyCodeList, cpartyNameList, cTypeCodeList, 1, cn, 0, "", "", cSubCatagoryNameList, 1, cSubCatagoryCodeList, cTypeNameList, cTypeAlignList, 2, cn, cCatagoryNameList, 1, cCatagoryHeaderList, cCatagoryWidthList, cCatagoryAlignList, 1, cn, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, cCatagoryCodeList, "", "", False)
         If SK_FrmCusparty.cbCheckReject.Checked Then
+            cn.Close()
             Exit Function
         Else
-            If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then Exit Function
+            If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then cn.Close() : Exit Function
         End If
 
         Dim clocationList, cPartyList As String
@@ -216,9 +217,10 @@ Partial Public Class EvneVex
         Sk_LoadCusparty(SqlQuery1, 0, cPartyCodeList, cpartyNameList, cTypeCodeList, 1, cn, 0, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, cCatagoryCodeList, "", "", False)
 
         If SK_FrmCusparty.cbCheckReject.Checked Then
+            cn.Close()
             Exit Function
         Else
-            If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then Exit Function
+            If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then cn.Close() : Exit Function
         End If
 
         ' isbrand is True only when at least one item was ticked. False means every item was taken
@@ -250,6 +252,7 @@ Partial Public Class EvneVex
         End If
 
         If cPartyList = "" Then
+            cn.Close()
             Exit Function
         End If
 
@@ -292,6 +295,7 @@ AS_SaleReport_Party_BrandWise_231111_Main_Err:
 
         ' After an error the function returns Nothing, and the stack height is not passed back.
         myerror.PmsErrorMsgWrite("cmd - Function - Command Module - 664 : 7084_Err", wstuid, constring)
+        If cn IsNot Nothing AndAlso cn.State = ObjectStateEnum.adStateOpen Then cn.Close()
 
         Exit Function
 
