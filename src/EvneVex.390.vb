@@ -41,10 +41,10 @@ Partial Public Class EvneVex
             End If
             ds_rset1.Close()
             ' A return of 5 from the date dialog ends here, before the display stack changes.
-            If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+            If Sk_CallDateDialog(constring, 0) = 5 Then ds.Close() : Exit Function
         Else
             If Not (IsDate(cdt1) And cdt1 <> "12:00:00 AM") Or Not (IsDate(cdt2) And cdt2 <> "12:00:00 AM") Then
-                If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+                If Sk_CallDateDialog(constring, 0) = 5 Then ds.Close() : Exit Function
             End If
         End If
         rsek = Format(cdt1, "MM/dd/yyyy")
