@@ -57,6 +57,7 @@ Partial Public Class EvneVex
             rs.Close()
             ' A return value of 5 from the date dialog cancels the report.
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                cnupdategrid.Close()
                 Exit Function
 
             End If
@@ -64,6 +65,7 @@ Partial Public Class EvneVex
             If IsDate(cdt1) = False Or cdt1 = "12:00:00 AM" Or (IsDate(cdt2) = False Or cdt2 = "12:00:00 AM") Then
 
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    cnupdategrid.Close()
                     Exit Function
                 End If
             End If
@@ -84,6 +86,7 @@ Partial Public Class EvneVex
         ' If the party list was rejected, the report is not built and nothing is pushed on the
         ' stack.
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            cnupdategrid.Close()
             Exit Function
         End If
 
