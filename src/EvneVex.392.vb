@@ -125,6 +125,9 @@ Partial Public Class EvneVex
                     ProcCnt = pmsSetProcess("Please Wait !!! Preparing Report.....", RepName)
                 Else
                     If pmsProcessStatus(ProcCnt, "") = True Then
+                        If RS.State = 1 Then RS.Close()
+                        If RS1.State = 1 Then RS1.Close()
+                        dbcon1.Close()
                         Exit Sub
                     End If
                 End If
@@ -251,6 +254,8 @@ Partial Public Class EvneVex
                 RS1 = Nothing
             End If
         End If
+        If RS.State = 1 Then RS.Close()
+        dbcon1.Close()
         WriteUserlog(myform.Text, Mid(CStr(myform.Label3.Text), 1, 200), constring, LoginOperator)
     End Sub
 
