@@ -45,10 +45,10 @@ Partial Public Class EvneVex
             End If
             rsc.Close()
             ' A dialog return of 5 ends the report before anything is loaded.
-            If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then Exit Sub
+            If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then cn2.Close() : Exit Sub
         Else
             If IsDate(cdt1) = False Or cdt1 = "12:00:00 AM" Or IsDate(cdt2) = False Or cdt2 = "12:00:00 AM" Then
-                If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then Exit Sub
+                If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then cn2.Close() : Exit Sub
             End If
         End If
 
@@ -66,9 +66,9 @@ Partial Public Class EvneVex
         Dim strFormat As String
         strFormat = "1,1,1,1,1"
         Call Sk_ModCusparty.Sk_LoadCusparty(Qstr, 0, str1, str2, strFormat, 1, cn2, 1, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, "Select The Range", "", "", False)
-        If SK_FrmCusparty.cbCheckReject.Checked = True Then Exit Sub
+        If SK_FrmCusparty.cbCheckReject.Checked = True Then cn2.Close() : Exit Sub
         ' A single row is only the header, so there are no parties to report.
-        If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then Exit Sub
+        If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then cn2.Close() : Exit Sub
 
         Dim f As Integer
         Dim m As Integer
