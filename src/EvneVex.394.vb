@@ -103,6 +103,7 @@ Partial Public Class EvneVex
         Sk_LoadCusparty(mstr, 0, mtitle, mwidth, mvisible, 1, Sk_connection1, 1, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, "Select The Range", "", "", False)
 
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            Sk_connection1.Close()
 
 
         Else
@@ -111,6 +112,7 @@ Partial Public Class EvneVex
             ' A single row in the picker grid is only its header, so there is no party to report.
             If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
 
+                Sk_connection1.Close()
                 Exit Sub
 
             End If
