@@ -141,12 +141,10 @@ Partial Public Class EvneVex
         Tstrvar = "3000,1000"
         TprInvty = "SELECT PARTY NAME,PCODE"
 
-        dt1 = cdt1
+        dt1 = DateSerial(Year(cdt1), Month(cdt1), 1)
         dt2 = cdt2
-        ' This steps by whole months from the start day, so the end month is listed only if its
-        ' day is not before the start day. A start on day 20 and an end on day 10, two months
-        ' later, gives only two labels. DateAdd clips day 31 to the month end, and later months
-        ' keep the clipped day.
+        ' This steps by whole months from the first day of the start month, so every month up to
+        ' and including the end month is listed.
         While (dt1 <= dt2)
             If cMonthValueSeries = "" Then
                 cMonthValueSeries = Format(dt1, "MMM yy")
@@ -164,6 +162,7 @@ Partial Public Class EvneVex
 
         Sk_LoadCusparty(ChkBox_Cs, 1, TprInv, SaloBill, TpopRecVmms2, 1, cn2, 0, "", "Show HQtr Total", cQry, 0, TprInvty, SaloBill, TpopRecVmms2, 1, cn2, cMonthValueSeries, 1, cCustMonth, Partyless, OptSel, 1, cn2, cPartyFields, 1, cCustFields, "2000", "1", 1, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, TabName, "", "", False)
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            cn2.Close()
             Exit Sub
         End If
         ' Both flags set, or both clear, give CaseOpt 3 and use Sale and Transferout together.
@@ -182,7 +181,7 @@ Partial Public Class EvneVex
 
         BillFound = 0
         ' A grid with only its header row has nothing to choose from, so the report stops here.
-        If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then Exit Sub
+        If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then cn2.Close() : Exit Sub
         For COUNTER = 1 To SK_FrmCusparty.MSHFlexGrid2.Rows - 1 Step 1
             If SK_FrmCusparty.MSHFlexGrid2.get_TextMatrix(COUNTER, 1) = 1 Then
                 If RcdSetSL = "" Then
@@ -217,7 +216,7 @@ Partial Public Class EvneVex
             .MSHFlexGrid1.set_ColWidth(0, 3000)
             .MSHFlexGrid1.set_ColAlignment(0, 1)
             .MSHFlexGrid1.set_ColAlignmentFixed(0, 1)
-            If SK_FrmCusparty.MSHFlexGrid3.Rows = 1 Then Exit Sub
+            If SK_FrmCusparty.MSHFlexGrid3.Rows = 1 Then cn2.Close() : Exit Sub
             For COUNTER = 1 To SK_FrmCusparty.MSHFlexGrid3.Rows - 1 Step 1
                 If SK_FrmCusparty.MSHFlexGrid3.get_TextMatrix(COUNTER, 1) = 1 Then
                     ' Month columns are added in the order of the dialog rows, after column 0.
@@ -298,9 +297,9 @@ Partial Public Class EvneVex
             ' Each query carries its own Type3 literal. UNION drops duplicate rows, so without it
             ' a sale row and a transfer row with the same date, party and amount would collapse
             ' into one.
-            cQry = "SELECT '2' As Type3,'2' As Type1,'REPORT FOR PRIMARY' As Type,'A' As Type2,Format(Sale.Invdate,'MMM yy') As sMonth,Format(Sale.Invdate,'yyyyMM') As Sdate, district.districtname As Area, Party.Pname As Hqr, Sum(Saledetail.quantity*Saledetail.rate-Saledetail.discount) AS Amount FROM ((Sale LEFT JOIN Saledetail ON Sale.Invno = Saledetail.Invno) Left Join Party On Sale.Pcode = Party.Pcode) LEFT JOIN (district LEFT JOIN area ON district.areano = area.areano) ON Party.Partydistrict = district.districtno Where Format(Sale.Invdate,'MMM yy') In (" & RcdSetSL2 & ")  GROUP BY Sale.Invdate, district.districtname, Party.Pname"
+            cQry = "SELECT '2' As Type3,'2' As Type1,'REPORT FOR PRIMARY' As Type,'A' As Type2,Format(Sale.Invdate,'MMM yy') As sMonth,Format(Sale.Invdate,'yyyyMM') As Sdate, district.districtname As Area, Party.Pname As Hqr, Sum(Saledetail.quantity*Saledetail.rate-Saledetail.discount) AS Amount FROM ((Sale LEFT JOIN Saledetail ON Sale.Invno = Saledetail.Invno) Left Join Party On Sale.Pcode = Party.Pcode) LEFT JOIN (district LEFT JOIN area ON district.areano = area.areano) ON Party.Partydistrict = district.districtno Where Format(Sale.Invdate,'MMM yy') In (" & RcdSetSL2 & ")  GROUP BY Format(Sale.Invdate,'MMM yy'), Format(Sale.Invdate,'yyyyMM'), district.districtname, Party.Pname"
 
-            cQry1 = "SELECT '3' As Type3,'2' As Type1,'REPORT FOR PRIMARY' As Type,'A' As Type2,Format(Transferout.Invdate,'MMM yy') As sMonth,Format(Transferout.Invdate,'yyyyMM') As Sdate, district.districtname As Area, Party.Pname As Hqr, Sum(Transferoutdetail.quantity*Transferoutdetail.rate-Transferoutdetail.discount) AS Amount FROM ((Transferout LEFT JOIN Transferoutdetail ON Transferout.Invno = Transferoutdetail.Invno) Left Join Party On Transferout.Pcode = Party.Pcode) LEFT JOIN (district LEFT JOIN area ON district.areano = area.areano) ON Party.Partydistrict = district.districtno Where Format(Transferout.Invdate,'MMM yy') In (" & RcdSetSL2 & ")  GROUP BY Transferout.Invdate, district.districtname, Party.Pname"
+            cQry1 = "SELECT '3' As Type3,'2' As Type1,'REPORT FOR PRIMARY' As Type,'A' As Type2,Format(Transferout.Invdate,'MMM yy') As sMonth,Format(Transferout.Invdate,'yyyyMM') As Sdate, district.districtname As Area, Party.Pname As Hqr, Sum(Transferoutdetail.quantity*Transferoutdetail.rate-Transferoutdetail.discount) AS Amount FROM ((Transferout LEFT JOIN Transferoutdetail ON Transferout.Invno = Transferoutdetail.Invno) Left Join Party On Transferout.Pcode = Party.Pcode) LEFT JOIN (district LEFT JOIN area ON district.areano = area.areano) ON Party.Partydistrict = district.districtno Where Format(Transferout.Invdate,'MMM yy') In (" & RcdSetSL2 & ")  GROUP BY Format(Transferout.Invdate,'MMM yy'), Format(Transferout.Invdate,'yyyyMM'), district.districtname, Party.Pname"
 
             ' Set1 must be built here, before cQry and cQry1 are overwritten with the net-sale
             ' text. The same holds for Set2 and Set3 before the next reassignments.
@@ -313,16 +312,16 @@ Partial Public Class EvneVex
             End If
 
             'credit note
-            cQry2 = "SELECT '4' As Type3,'3' As Type1,'REPORT FOR CREDIT NOTE' As Type,'A' As Type2,Format(Credit.Creditdate,'MMM yy') As sMonth,Format(Credit.Creditdate,'yyyyMM') As Sdate, district.districtname As Area, Party.Pname As Hqr, Sum(Creditdetail.Amount-Creditdetail.discount) AS Amount FROM ((Credit LEFT JOIN Creditdetail ON Credit.Creditno = Creditdetail.Creditno) Left Join Party On Credit.Pcode = Party.Pcode) LEFT JOIN (district LEFT JOIN area ON district.areano = area.areano) ON Party.Partydistrict = district.districtno Where Format(Credit.Creditdate,'MMM yy') In (" & RcdSetSL2 & ")  GROUP BY Credit.Creditdate, district.districtname, Party.Pname"
+            cQry2 = "SELECT '4' As Type3,'3' As Type1,'REPORT FOR CREDIT NOTE' As Type,'A' As Type2,Format(Credit.Creditdate,'MMM yy') As sMonth,Format(Credit.Creditdate,'yyyyMM') As Sdate, district.districtname As Area, Party.Pname As Hqr, Sum(Creditdetail.Amount-Creditdetail.discount) AS Amount FROM ((Credit LEFT JOIN Creditdetail ON Credit.Creditno = Creditdetail.Creditno) Left Join Party On Credit.Pcode = Party.Pcode) LEFT JOIN (district LEFT JOIN area ON district.areano = area.areano) ON Party.Partydistrict = district.districtno Where Format(Credit.Creditdate,'MMM yy') In (" & RcdSetSL2 & ")  GROUP BY Format(Credit.Creditdate,'MMM yy'), Format(Credit.Creditdate,'yyyyMM'), district.districtname, Party.Pname"
 
             'net sale
-            cQry = "SELECT '5' As Type3,'4' As Type1,'REPORT FOR NET SALE' As Type,'A' As Type2,Format(Sale.Invdate,'MMM yy') As sMonth,Format(Sale.Invdate,'yyyyMM') As Sdate, district.districtname As Area, Party.Pname As Hqr, Sum(Saledetail.quantity*Saledetail.rate-Saledetail.discount) AS Amount FROM ((Sale LEFT JOIN Saledetail ON Sale.Invno = Saledetail.Invno) Left Join Party On Sale.Pcode = Party.Pcode) LEFT JOIN (district LEFT JOIN area ON district.areano = area.areano) ON Party.Partydistrict = district.districtno Where Format(Sale.Invdate,'MMM yy') In (" & RcdSetSL2 & ")  GROUP BY Sale.Invdate, district.districtname, Party.Pname"
+            cQry = "SELECT '5' As Type3,'4' As Type1,'REPORT FOR NET SALE' As Type,'A' As Type2,Format(Sale.Invdate,'MMM yy') As sMonth,Format(Sale.Invdate,'yyyyMM') As Sdate, district.districtname As Area, Party.Pname As Hqr, Sum(Saledetail.quantity*Saledetail.rate-Saledetail.discount) AS Amount FROM ((Sale LEFT JOIN Saledetail ON Sale.Invno = Saledetail.Invno) Left Join Party On Sale.Pcode = Party.Pcode) LEFT JOIN (district LEFT JOIN area ON district.areano = area.areano) ON Party.Partydistrict = district.districtno Where Format(Sale.Invdate,'MMM yy') In (" & RcdSetSL2 & ")  GROUP BY Format(Sale.Invdate,'MMM yy'), Format(Sale.Invdate,'yyyyMM'), district.districtname, Party.Pname"
 
-            cQry1 = "SELECT '6' As Type3,'4' As Type1,'REPORT FOR NET SALE' As Type,'A' As Type2,Format(Transferout.Invdate,'MMM yy') As sMonth,Format(Transferout.Invdate,'yyyyMM') As Sdate, district.districtname As Area, Party.Pname As Hqr, Sum(Transferoutdetail.quantity*Transferoutdetail.rate-Transferoutdetail.discount) AS Amount FROM ((Transferout LEFT JOIN Transferoutdetail ON Transferout.Invno = Transferoutdetail.Invno) Left Join Party On Transferout.Pcode = Party.Pcode) LEFT JOIN (district LEFT JOIN area ON district.areano = area.areano) ON Party.Partydistrict = district.districtno Where Format(Transferout.Invdate,'MMM yy') In (" & RcdSetSL2 & ")  GROUP BY Transferout.Invdate, district.districtname, Party.Pname"
+            cQry1 = "SELECT '6' As Type3,'4' As Type1,'REPORT FOR NET SALE' As Type,'A' As Type2,Format(Transferout.Invdate,'MMM yy') As sMonth,Format(Transferout.Invdate,'yyyyMM') As Sdate, district.districtname As Area, Party.Pname As Hqr, Sum(Transferoutdetail.quantity*Transferoutdetail.rate-Transferoutdetail.discount) AS Amount FROM ((Transferout LEFT JOIN Transferoutdetail ON Transferout.Invno = Transferoutdetail.Invno) Left Join Party On Transferout.Pcode = Party.Pcode) LEFT JOIN (district LEFT JOIN area ON district.areano = area.areano) ON Party.Partydistrict = district.districtno Where Format(Transferout.Invdate,'MMM yy') In (" & RcdSetSL2 & ")  GROUP BY Format(Transferout.Invdate,'MMM yy'), Format(Transferout.Invdate,'yyyyMM'), district.districtname, Party.Pname"
 
             ' NET SALE adds Sale and Transferout rows ('A') and subtracts credit notes ('B'). For
             ' example, sales of 1000 and a credit of 150 in the same month show 850.
-            cPartyFields = "SELECT '7' As Type3,'4' As Type1,'REPORT FOR NET SALE' As Type,'B' As Type2,Format(Credit.Creditdate,'MMM yy') As sMonth,Format(Credit.Creditdate,'yyyyMM') As Sdate, district.districtname As Area, Party.Pname As Hqr, Sum(Creditdetail.Amount-Creditdetail.discount) AS Amount FROM ((Credit LEFT JOIN Creditdetail ON Credit.Creditno = Creditdetail.Creditno) Left Join Party On Credit.Pcode = Party.Pcode) LEFT JOIN (district LEFT JOIN area ON district.areano = area.areano) ON Party.Partydistrict = district.districtno Where Format(Credit.Creditdate,'MMM yy') In (" & RcdSetSL2 & ")  GROUP BY Credit.Creditdate, district.districtname, Party.Pname"
+            cPartyFields = "SELECT '7' As Type3,'4' As Type1,'REPORT FOR NET SALE' As Type,'B' As Type2,Format(Credit.Creditdate,'MMM yy') As sMonth,Format(Credit.Creditdate,'yyyyMM') As Sdate, district.districtname As Area, Party.Pname As Hqr, Sum(Creditdetail.Amount-Creditdetail.discount) AS Amount FROM ((Credit LEFT JOIN Creditdetail ON Credit.Creditno = Creditdetail.Creditno) Left Join Party On Credit.Pcode = Party.Pcode) LEFT JOIN (district LEFT JOIN area ON district.areano = area.areano) ON Party.Partydistrict = district.districtno Where Format(Credit.Creditdate,'MMM yy') In (" & RcdSetSL2 & ")  GROUP BY Format(Credit.Creditdate,'MMM yy'), Format(Credit.Creditdate,'yyyyMM'), district.districtname, Party.Pname"
 
             If CaseOpt = 1 Then
                 Set2 = cQry & " UNION " & cPartyFields & ""
@@ -333,16 +332,16 @@ Partial Public Class EvneVex
             End If
 
             'sec sale
-            cQry = "SELECT '8' As Type3,'5' As Type1,'REPORT FOR SEC SALE' As Type,'B' As Type2,Format(Sale.Invdate,'MMM yy') As sMonth,Format(Sale.Invdate,'yyyyMM') As Sdate, district.districtname As Area, Party.Pname As Hqr, Sum(Saledetail.quantity*Saledetail.rate-Saledetail.discount) AS Amount FROM ((Sale LEFT JOIN Saledetail ON Sale.Invno = Saledetail.Invno) Left Join Party On Sale.Pcode = Party.Pcode) LEFT JOIN (district LEFT JOIN area ON district.areano = area.areano) ON Party.Partydistrict = district.districtno Where Format(Sale.Invdate,'MMM yy') In (" & RcdSetSL2 & ")  GROUP BY Sale.Invdate, district.districtname, Party.Pname"
+            cQry = "SELECT '8' As Type3,'5' As Type1,'REPORT FOR SEC SALE' As Type,'A' As Type2,Format(Sale.Invdate,'MMM yy') As sMonth,Format(Sale.Invdate,'yyyyMM') As Sdate, district.districtname As Area, Party.Pname As Hqr, Sum(Saledetail.quantity*Saledetail.rate-Saledetail.discount) AS Amount FROM ((Sale LEFT JOIN Saledetail ON Sale.Invno = Saledetail.Invno) Left Join Party On Sale.Pcode = Party.Pcode) LEFT JOIN (district LEFT JOIN area ON district.areano = area.areano) ON Party.Partydistrict = district.districtno Where Format(Sale.Invdate,'MMM yy') In (" & RcdSetSL2 & ")  GROUP BY Format(Sale.Invdate,'MMM yy'), Format(Sale.Invdate,'yyyyMM'), district.districtname, Party.Pname"
 
-            cQry1 = "SELECT '9' As Type3,'5' As Type1,'REPORT FOR SEC SALE' As Type,'B' As Type2,Format(Transferout.Invdate,'MMM yy') As sMonth,Format(Transferout.Invdate,'yyyyMM') As Sdate, district.districtname As Area, Party.Pname As Hqr, Sum(Transferoutdetail.quantity*Transferoutdetail.rate-Transferoutdetail.discount) AS Amount FROM ((Transferout LEFT JOIN Transferoutdetail ON Transferout.Invno = Transferoutdetail.Invno) Left Join Party On Transferout.Pcode = Party.Pcode) LEFT JOIN (district LEFT JOIN area ON district.areano = area.areano) ON Party.Partydistrict = district.districtno Where Format(Transferout.Invdate,'MMM yy') In (" & RcdSetSL2 & ")  GROUP BY Transferout.Invdate, district.districtname, Party.Pname"
+            cQry1 = "SELECT '9' As Type3,'5' As Type1,'REPORT FOR SEC SALE' As Type,'A' As Type2,Format(Transferout.Invdate,'MMM yy') As sMonth,Format(Transferout.Invdate,'yyyyMM') As Sdate, district.districtname As Area, Party.Pname As Hqr, Sum(Transferoutdetail.quantity*Transferoutdetail.rate-Transferoutdetail.discount) AS Amount FROM ((Transferout LEFT JOIN Transferoutdetail ON Transferout.Invno = Transferoutdetail.Invno) Left Join Party On Transferout.Pcode = Party.Pcode) LEFT JOIN (district LEFT JOIN area ON district.areano = area.areano) ON Party.Partydistrict = district.districtno Where Format(Transferout.Invdate,'MMM yy') In (" & RcdSetSL2 & ")  GROUP BY Format(Transferout.Invdate,'MMM yy'), Format(Transferout.Invdate,'yyyyMM'), district.districtname, Party.Pname"
 
-            cPartyFields = "SELECT '10' As Type3,'5' As Type1,'REPORT FOR SEC SALE' As Type,'B' As Type2,Format(Credit.Creditdate,'MMM yy') As sMonth,Format(Credit.Creditdate,'yyyyMM') As Sdate, district.districtname As Area, Party.Pname As Hqr, Sum(Creditdetail.Amount-Creditdetail.discount) AS Amount FROM ((Credit LEFT JOIN Creditdetail ON Credit.Creditno = Creditdetail.Creditno) Left Join Party On Credit.Pcode = Party.Pcode) LEFT JOIN (district LEFT JOIN area ON district.areano = area.areano) ON Party.Partydistrict = district.districtno Where Format(Credit.Creditdate,'MMM yy') In (" & RcdSetSL2 & ")  GROUP BY Credit.Creditdate, district.districtname, Party.Pname"
+            cPartyFields = "SELECT '10' As Type3,'5' As Type1,'REPORT FOR SEC SALE' As Type,'B' As Type2,Format(Credit.Creditdate,'MMM yy') As sMonth,Format(Credit.Creditdate,'yyyyMM') As Sdate, district.districtname As Area, Party.Pname As Hqr, Sum(Creditdetail.Amount-Creditdetail.discount) AS Amount FROM ((Credit LEFT JOIN Creditdetail ON Credit.Creditno = Creditdetail.Creditno) Left Join Party On Credit.Pcode = Party.Pcode) LEFT JOIN (district LEFT JOIN area ON district.areano = area.areano) ON Party.Partydistrict = district.districtno Where Format(Credit.Creditdate,'MMM yy') In (" & RcdSetSL2 & ")  GROUP BY Format(Credit.Creditdate,'MMM yy'), Format(Credit.Creditdate,'yyyyMM'), district.districtname, Party.Pname"
 
             ' This compares against one month label, unlike the IN list used by the other queries.
-            Set4 = "SELECT '11' As Type3,'5' As Type1,'REPORT FOR SEC SALE' As Type,'C' As Type2,Format(inventory.dateofinventory,'MMM yy') As sMonth,Format(inventory.dateofinventory,'yyyyMM') As Sdate, district.districtname As Area, Party.Pname As Hqr, Sum(inventorydetail.quantity*inventorydetail.rate) AS Amount FROM ((inventory LEFT JOIN inventorydetail ON inventory.inventoryno = inventorydetail.inventoryno) Left Join Party On inventory.Pcode = Party.Pcode) LEFT JOIN (district LEFT JOIN area ON district.areano = area.areano) ON Party.Partydistrict = district.districtno Where Format(inventory.dateofinventory,'MMM yy') = '" & chkdate1 & "'  GROUP BY inventory.dateofinventory, district.districtname, Party.Pname"
+            Set4 = "SELECT '11' As Type3,'5' As Type1,'REPORT FOR SEC SALE' As Type,'C' As Type2,Format(inventory.dateofinventory,'MMM yy') As sMonth,Format(inventory.dateofinventory,'yyyyMM') As Sdate, district.districtname As Area, Party.Pname As Hqr, Sum(inventorydetail.quantity*inventorydetail.rate) AS Amount FROM ((inventory LEFT JOIN inventorydetail ON inventory.inventoryno = inventorydetail.inventoryno) Left Join Party On inventory.Pcode = Party.Pcode) LEFT JOIN (district LEFT JOIN area ON district.areano = area.areano) ON Party.Partydistrict = district.districtno Where Format(inventory.dateofinventory,'MMM yy') = '" & chkdate1 & "'  GROUP BY Format(inventory.dateofinventory,'MMM yy'), Format(inventory.dateofinventory,'yyyyMM'), district.districtname, Party.Pname"
 
-            Set5 = "SELECT '12' As Type3,'5' As Type1,'REPORT FOR SEC SALE' As Type,'D' As Type2,Format(inventory.dateofinventory,'MMM yy') As sMonth,Format(inventory.dateofinventory,'yyyyMM') As Sdate, district.districtname As Area, Party.Pname As Hqr, Sum(inventorydetail.quantity*inventorydetail.rate) AS Amount FROM ((inventory LEFT JOIN inventorydetail ON inventory.inventoryno = inventorydetail.inventoryno) Left Join Party On inventory.Pcode = Party.Pcode) LEFT JOIN (district LEFT JOIN area ON district.areano = area.areano) ON Party.Partydistrict = district.districtno Where Format(inventory.dateofinventory,'MMM yy') In (" & RcdSetSL2 & ")  GROUP BY inventory.dateofinventory, district.districtname, Party.Pname"
+            Set5 = "SELECT '12' As Type3,'5' As Type1,'REPORT FOR SEC SALE' As Type,'D' As Type2,Format(inventory.dateofinventory,'MMM yy') As sMonth,Format(inventory.dateofinventory,'yyyyMM') As Sdate, district.districtname As Area, Party.Pname As Hqr, Sum(inventorydetail.quantity*inventorydetail.rate) AS Amount FROM ((inventory LEFT JOIN inventorydetail ON inventory.inventoryno = inventorydetail.inventoryno) Left Join Party On inventory.Pcode = Party.Pcode) LEFT JOIN (district LEFT JOIN area ON district.areano = area.areano) ON Party.Partydistrict = district.districtno Where Format(inventory.dateofinventory,'MMM yy') In (" & RcdSetSL2 & ")  GROUP BY Format(inventory.dateofinventory,'MMM yy'), Format(inventory.dateofinventory,'yyyyMM'), district.districtname, Party.Pname"
 
             If CaseOpt = 1 Then
                 Set3 = cQry & " UNION " & cPartyFields & " UNION " & Set4 & " UNION " & Set5 & ""
@@ -353,15 +352,15 @@ Partial Public Class EvneVex
             End If
 
             'collection
-            Set6 = "SELECT '13' As Type3,'6' As Type1,'REPORT FOR COLLECTION' As Type,'A' As Type2,Format(Moneydetail.mdate,'MMM yy') As sMonth,Format(Moneydetail.mdate,'yyyyMM') As Sdate, district.districtname As Area, Party.Pname As Hqr, Sum(Moneydetail.Cramount) AS Amount FROM (Moneydetail LEFT JOIN Party On Moneydetail.Pcode = Party.Pcode) LEFT JOIN (district LEFT JOIN area ON district.areano = area.areano) ON Party.Partydistrict = district.districtno Where Format(Moneydetail.mdate,'MMM yy') In (" & RcdSetSL2 & ")  GROUP BY Moneydetail.mdate, district.districtname, Party.Pname"
+            Set6 = "SELECT '13' As Type3,'6' As Type1,'REPORT FOR COLLECTION' As Type,'A' As Type2,Format(Moneydetail.mdate,'MMM yy') As sMonth,Format(Moneydetail.mdate,'yyyyMM') As Sdate, district.districtname As Area, Party.Pname As Hqr, Sum(Moneydetail.Cramount) AS Amount FROM (Moneydetail LEFT JOIN Party On Moneydetail.Pcode = Party.Pcode) LEFT JOIN (district LEFT JOIN area ON district.areano = area.areano) ON Party.Partydistrict = district.districtno Where Format(Moneydetail.mdate,'MMM yy') In (" & RcdSetSL2 & ")  GROUP BY Format(Moneydetail.mdate,'MMM yy'), Format(Moneydetail.mdate,'yyyyMM'), district.districtname, Party.Pname"
 
             'inventory
-            Set7 = "SELECT '14' As Type3,'7' As Type1,'REPORT FOR INVENTORY' As Type,'A' As Type2,Format(inventory.dateofinventory,'MMM yy') As sMonth,Format(inventory.dateofinventory,'yyyyMM') As Sdate, district.districtname As Area, Party.Pname As Hqr, Sum(inventorydetail.quantity*inventorydetail.rate) AS Amount FROM ((inventory LEFT JOIN inventorydetail ON inventory.inventoryno = inventorydetail.inventoryno) Left Join Party On inventory.Pcode = Party.Pcode) LEFT JOIN (district LEFT JOIN area ON district.areano = area.areano) ON Party.Partydistrict = district.districtno Where Format(inventory.dateofinventory,'MMM yy') In (" & RcdSetSL2 & ")  GROUP BY inventory.dateofinventory, district.districtname, Party.Pname"
+            Set7 = "SELECT '14' As Type3,'7' As Type1,'REPORT FOR INVENTORY' As Type,'A' As Type2,Format(inventory.dateofinventory,'MMM yy') As sMonth,Format(inventory.dateofinventory,'yyyyMM') As Sdate, district.districtname As Area, Party.Pname As Hqr, Sum(inventorydetail.quantity*inventorydetail.rate) AS Amount FROM ((inventory LEFT JOIN inventorydetail ON inventory.inventoryno = inventorydetail.inventoryno) Left Join Party On inventory.Pcode = Party.Pcode) LEFT JOIN (district LEFT JOIN area ON district.areano = area.areano) ON Party.Partydistrict = district.districtno Where Format(inventory.dateofinventory,'MMM yy') In (" & RcdSetSL2 & ")  GROUP BY Format(inventory.dateofinventory,'MMM yy'), Format(inventory.dateofinventory,'yyyyMM'), district.districtname, Party.Pname"
 
             'outstandings
-            cQry = "SELECT '15' As Type3,'8' As Type1,'REPORT FOR OUTSTANDINGS' As Type,'A' As Type2,Format(Sale.Invdate,'MMM yy') As sMonth,Format(Sale.Invdate,'yyyyMM') As Sdate, district.districtname As Area, Party.Pname As Hqr, Sum(Sale.gross - Sale.Paid) AS Amount FROM (Sale LEFT JOIN Party On Sale.Pcode = Party.Pcode) LEFT JOIN (district LEFT JOIN area ON district.areano = area.areano) ON Party.Partydistrict = district.districtno Where Format(Sale.Invdate,'MMM yy') In (" & RcdSetSL2 & ")  And Sale.Gross > Sale.Paid GROUP BY Sale.Invdate, district.districtname, Party.Pname"
+            cQry = "SELECT '15' As Type3,'8' As Type1,'REPORT FOR OUTSTANDINGS' As Type,'A' As Type2,Format(Sale.Invdate,'MMM yy') As sMonth,Format(Sale.Invdate,'yyyyMM') As Sdate, district.districtname As Area, Party.Pname As Hqr, Sum(Sale.gross - Sale.Paid) AS Amount FROM (Sale LEFT JOIN Party On Sale.Pcode = Party.Pcode) LEFT JOIN (district LEFT JOIN area ON district.areano = area.areano) ON Party.Partydistrict = district.districtno Where Format(Sale.Invdate,'MMM yy') In (" & RcdSetSL2 & ")  And Sale.Gross > Sale.Paid GROUP BY Format(Sale.Invdate,'MMM yy'), Format(Sale.Invdate,'yyyyMM'), district.districtname, Party.Pname"
 
-            cQry1 = "SELECT '16' As Type3,'8' As Type1,'REPORT FOR OUTSTANDINGS' As Type,'A' As Type2,Format(Transferout.Invdate,'MMM yy') As sMonth,Format(Transferout.Invdate,'yyyyMM') As Sdate, district.districtname As Area, Party.Pname As Hqr, Sum(Transferout.Gross - Transferout.Paid) AS Amount FROM (Transferout LEFT JOIN Party On Transferout.Pcode = Party.Pcode) LEFT JOIN (district LEFT JOIN area ON district.areano = area.areano) ON Party.Partydistrict = district.districtno Where Format(Transferout.Invdate,'MMM yy') In (" & RcdSetSL2 & ")  And Transferout.Gross > Transferout.Paid GROUP BY Transferout.Invdate, district.districtname, Party.Pname"
+            cQry1 = "SELECT '16' As Type3,'8' As Type1,'REPORT FOR OUTSTANDINGS' As Type,'A' As Type2,Format(Transferout.Invdate,'MMM yy') As sMonth,Format(Transferout.Invdate,'yyyyMM') As Sdate, district.districtname As Area, Party.Pname As Hqr, Sum(Transferout.Gross - Transferout.Paid) AS Amount FROM (Transferout LEFT JOIN Party On Transferout.Pcode = Party.Pcode) LEFT JOIN (district LEFT JOIN area ON district.areano = area.areano) ON Party.Partydistrict = district.districtno Where Format(Transferout.Invdate,'MMM yy') In (" & RcdSetSL2 & ")  And Transferout.Gross > Transferout.Paid GROUP BY Format(Transferout.Invdate,'MMM yy'), Format(Transferout.Invdate,'yyyyMM'), district.districtname, Party.Pname"
 
             If CaseOpt = 1 Then
                 Set8 = cQry
@@ -372,7 +371,7 @@ Partial Public Class EvneVex
             End If
 
             BillFound = 0
-            If SK_FrmCusparty.MSHFlexGrid4.Rows = 1 Then Exit Sub
+            If SK_FrmCusparty.MSHFlexGrid4.Rows = 1 Then cn2.Close() : Exit Sub
             For COUNTER = 1 To SK_FrmCusparty.MSHFlexGrid4.Rows - 1 Step 1
                 If SK_FrmCusparty.MSHFlexGrid4.get_TextMatrix(COUNTER, 1) = 1 Then
                     If COUNTER = 1 Then
@@ -489,7 +488,7 @@ Partial Public Class EvneVex
                 Do While Not objRs.EOF
                     ' When pmsProcessStatus returns True the method leaves at once, with the grid
                     ' part-filled.
-                    If pmsProcessStatus(ProcessId, "") Then Exit Sub
+                    If pmsProcessStatus(ProcessId, "") Then objRs.Close() : cn2.Close() : Exit Sub
                     TypeVal = objRs.Fields("Type").Value
                     If TypeVal <> PrevTypeVal Then
                         ' An HQtr TOTAL row is written only when the check box set Cnt to 1 and
@@ -665,14 +664,20 @@ Partial Public Class EvneVex
                     End If
                     If RetrieveRowIndex > 0 Then
                         If objRs.Fields("Type1").Value = 5 Then
-                            If FltQty = 0 Then
-                                FltAmount = Val(FltAmount) + Val(SumQty)
+                            If FltQty <> RetrieveRowIndex Then
+                                .MSHFlexGrid1.set_TextMatrix(RowIndex, RetrieveRowIndex, Format(Val(.MSHFlexGrid1.get_TextMatrix(RowIndex, RetrieveRowIndex)) + Val(SumQty), "########0.00"))
+                                CntValue(RetrieveRowIndex - 1) = Val(CntValue(RetrieveRowIndex - 1)) + Val(SumQty)
+                                CntQtyNew(RetrieveRowIndex - 1) = Val(CntQtyNew(RetrieveRowIndex - 1)) + Val(SumQty)
+                                TotalColIndex = .MSHFlexGrid1.get_Cols() - 1
+                                .MSHFlexGrid1.set_TextMatrix(RowIndex, TotalColIndex, Format(Val(.MSHFlexGrid1.get_TextMatrix(RowIndex, TotalColIndex)) + Val(SumQty), "########0.00"))
+                                CntValue(TotalColIndex - 1) = Val(CntValue(TotalColIndex - 1)) + Val(SumQty)
+                                CntQtyNew(TotalColIndex - 1) = Val(CntQtyNew(TotalColIndex - 1)) + Val(SumQty)
+                                FltQty = RetrieveRowIndex
+                                SumQty = 0
                             End If
-                            FltQty = 5
-                            SumQty = 0
                         End If
                         ' Type2 decides how a row counts. 'A' adds to the month cell, 'B'
-                        ' subtracts, 'C' is only gathered into SumQty, and 'D' adds and is also
+                        ' subtracts, 'C' is only gathered into SumQty, and 'D' subtracts and is also
                         ' gathered. Each write updates four things: the month cell, the TOTAL
                         ' cell, and the HQtr and section accumulators at index column - 1.
                         If objRs.Fields("Type2").Value = "A" Then
@@ -701,16 +706,16 @@ Partial Public Class EvneVex
                         ElseIf objRs.Fields("Type2").Value = "C" Then
                             SumQty = Val(SumQty) + Val(FltAmount)
                         ElseIf objRs.Fields("Type2").Value = "D" Then
-                            .MSHFlexGrid1.set_TextMatrix(RowIndex, RetrieveRowIndex, Val(.MSHFlexGrid1.get_TextMatrix(RowIndex, RetrieveRowIndex)) + Val(FltAmount))
+                            .MSHFlexGrid1.set_TextMatrix(RowIndex, RetrieveRowIndex, Val(.MSHFlexGrid1.get_TextMatrix(RowIndex, RetrieveRowIndex)) - Val(FltAmount))
                             .MSHFlexGrid1.set_TextMatrix(RowIndex, RetrieveRowIndex, Format(Val(.MSHFlexGrid1.get_TextMatrix(RowIndex, RetrieveRowIndex)), "########0.00"))
-                            CntValue(RetrieveRowIndex - 1) = Val(CntValue(RetrieveRowIndex - 1)) + Val(FltAmount)
-                            CntQtyNew(RetrieveRowIndex - 1) = Val(CntQtyNew(RetrieveRowIndex - 1)) + Val(FltAmount)
+                            CntValue(RetrieveRowIndex - 1) = Val(CntValue(RetrieveRowIndex - 1)) - Val(FltAmount)
+                            CntQtyNew(RetrieveRowIndex - 1) = Val(CntQtyNew(RetrieveRowIndex - 1)) - Val(FltAmount)
                             SumQty = Val(SumQty) + Val(FltAmount)
                             TotalColIndex = .MSHFlexGrid1.get_Cols() - 1
-                            .MSHFlexGrid1.set_TextMatrix(RowIndex, TotalColIndex, Val(.MSHFlexGrid1.get_TextMatrix(RowIndex, TotalColIndex)) + Val(FltAmount))
+                            .MSHFlexGrid1.set_TextMatrix(RowIndex, TotalColIndex, Val(.MSHFlexGrid1.get_TextMatrix(RowIndex, TotalColIndex)) - Val(FltAmount))
                             .MSHFlexGrid1.set_TextMatrix(RowIndex, TotalColIndex, Format(Val(.MSHFlexGrid1.get_TextMatrix(RowIndex, TotalColIndex)), "########0.00"))
-                            CntValue(TotalColIndex - 1) = Val(CntValue(TotalColIndex - 1)) + Val(FltAmount)
-                            CntQtyNew(TotalColIndex - 1) = Val(CntQtyNew(TotalColIndex - 1)) + Val(FltAmount)
+                            CntValue(TotalColIndex - 1) = Val(CntValue(TotalColIndex - 1)) - Val(FltAmount)
+                            CntQtyNew(TotalColIndex - 1) = Val(CntQtyNew(TotalColIndex - 1)) - Val(FltAmount)
                         End If
                     Else
                         If objRs.Fields("Type2").Value = "C" Then
