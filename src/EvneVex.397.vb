@@ -45,6 +45,7 @@ Partial Public Class EvneVex
 
                 ' A True result leaves at once, so the title, Show and user log below are skipped.
                 If pmsProcessStatus(ii, "") Then
+                    pmsconnection.Close()
                     Exit Sub
                 End If
 
@@ -209,8 +210,9 @@ Partial Public Class EvneVex
                 End If
                 lsMonth = rsReport.Fields("sMonth").Value
                 ' ldAmount holds the grid column whose row-0 header matches the month, trimmed and
-                ' case-insensitive. 0 means no column was found yet for this party.
+                ' case-insensitive. 0 means no column matches this month.
                 If lsMonth <> lsMonthPrev Then
+                    ldAmount = 0
 
                     For J = 1 To varMsf.MSHFlexGrid1.get_Cols() - 1
 
@@ -225,25 +227,30 @@ Partial Public Class EvneVex
                 End If
                 lsMonthPrev = rsReport.Fields("sMonth").Value
                 If IsDBNull(rsReport.Fields("Amount").Value) = False Then
-
+                    ldAmount2 = rsReport.Fields("Amount").Value
+                Else
+                    ldAmount2 = 0
                 End If
-                ldAmount2 = rsReport.Fields("Amount").Value
                 If ldAmount > 0 Then
 
-                    ' The first Type1 = 5 record of a party takes in the C amounts carried so far.
-                    ' For example, C rows of 100 and 50 before a Type1 = 5 row of 200 post 350.
-                    ' ldQty = 5 stops any further carry until the next party resets it.
+                    ' The first Type1 = 5 record of each month column adds the stock carried so
+                    ' far (C rows, then the month before's D rows) to that month as its opening.
+                    ' ldQty holds the column that last took the carry.
                     If rsReport.Fields("Type1").Value = 5 Then
 
-                        If ldQty = 0 Then
-                            ldAmount2 = Val(ldAmount2) + Val(ldIAmount)
+                        If ldQty <> ldAmount Then
+                            varMsf.MSHFlexGrid1.set_TextMatrix(LRow, ldAmount, Format(Val(varMsf.MSHFlexGrid1.get_TextMatrix(LRow, ldAmount)) + Val(ldIAmount), "########0.00"))
+                            AryMonth(ldAmount - 1) = Val(AryMonth(ldAmount - 1)) + Val(ldIAmount)
+                            AryMonth1(ldAmount - 1) = Val(AryMonth1(ldAmount - 1)) + Val(ldIAmount)
+                            JY = varMsf.MSHFlexGrid1.get_Cols() - 1
+                            varMsf.MSHFlexGrid1.set_TextMatrix(LRow, JY, Format(Val(varMsf.MSHFlexGrid1.get_TextMatrix(LRow, JY)) + Val(ldIAmount), "########0.00"))
+                            ldQty = ldAmount
+                            ldIAmount = 0
                         End If
-                        ldQty = 5
-                        ldIAmount = 0
                     End If
 
                     ' A adds to the month cell, both totals and the last column. B subtracts from
-                    ' all of these. C is only carried in ldIAmount. D adds like A and is also
+                    ' all of these. C is only carried in ldIAmount. D subtracts like B and is also
                     ' carried.
                     If rsReport.Fields("Type2").Value = "A" Then
                         ' Grid cells hold text, so each sum reads the cell with Val, adds, and
@@ -275,13 +282,13 @@ Partial Public Class EvneVex
                             Else
                                 If rsReport.Fields("Type2").Value = "D" Then
 
-                                    varMsf.MSHFlexGrid1.set_TextMatrix(LRow, ldAmount, Val(varMsf.MSHFlexGrid1.get_TextMatrix(LRow, ldAmount)) + Val(ldAmount2))
+                                    varMsf.MSHFlexGrid1.set_TextMatrix(LRow, ldAmount, Val(varMsf.MSHFlexGrid1.get_TextMatrix(LRow, ldAmount)) - Val(ldAmount2))
                                     varMsf.MSHFlexGrid1.set_TextMatrix(LRow, ldAmount, Format(Val(varMsf.MSHFlexGrid1.get_TextMatrix(LRow, ldAmount)), "########0.00"))
-                                    AryMonth(ldAmount - 1) = Val(AryMonth(ldAmount - 1)) + Val(ldAmount2)
-                                    AryMonth1(ldAmount - 1) = Val(AryMonth1(ldAmount - 1)) + Val(ldAmount2)
+                                    AryMonth(ldAmount - 1) = Val(AryMonth(ldAmount - 1)) - Val(ldAmount2)
+                                    AryMonth1(ldAmount - 1) = Val(AryMonth1(ldAmount - 1)) - Val(ldAmount2)
                                     ldIAmount = Val(ldIAmount) + Val(ldAmount2)
                                     JY = varMsf.MSHFlexGrid1.get_Cols() - 1
-                                    varMsf.MSHFlexGrid1.set_TextMatrix(LRow, JY, Val(varMsf.MSHFlexGrid1.get_TextMatrix(LRow, JY)) + Val(ldAmount2))
+                                    varMsf.MSHFlexGrid1.set_TextMatrix(LRow, JY, Val(varMsf.MSHFlexGrid1.get_TextMatrix(LRow, JY)) - Val(ldAmount2))
                                     varMsf.MSHFlexGrid1.set_TextMatrix(LRow, JY, Format(Val(varMsf.MSHFlexGrid1.get_TextMatrix(LRow, JY)), "########0.00"))
 
                                 End If
