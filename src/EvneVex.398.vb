@@ -61,7 +61,7 @@ Partial Public Class EvneVex
         Dim ColDI As Integer
         Dim j1 As Integer
         Dim OpenAdded As Integer
-        Dim OpenStock As Integer
+        Dim OpenStock As Double
         Dim mAmount As Double
 
         Dim DADetail()
@@ -119,11 +119,13 @@ Partial Public Class EvneVex
             ' A return of 5 from the date dialog abandons the report. The grid has already been
             ' emptied above, so no old data stays on screen.
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                mcn.Close()
                 Exit Function
             End If
         Else
             If Not IsDate(cdt1) Or cdt1 = CDate("12:00:00 AM") Or Not IsDate(cdt2) Or cdt2 = CDate("12:00:00 AM") Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    mcn.Close()
                     Exit Function
                 End If
             End If
@@ -148,12 +150,12 @@ Partial Public Class EvneVex
 
         Dim dtm1 As Date
         Dim dtm2 As Date
-        dtm1 = cdt1
+        dtm1 = DateSerial(Year(cdt1), Month(cdt1), 1)
         dtm2 = cdt2
 
-        ' A month is listed while dtm1, which keeps cdt1's day of the month, is not past cdt2. For
-        ' example, from the 15th of one month to the 10th of the second month after it, only the
-        ' first two months are listed.
+        ' A month is listed while dtm1, which starts on the first day of cdt1's month, is not past
+        ' cdt2. For example, from the 15th of one month to the 10th of the second month after it,
+        ' all three months are listed.
         Do Until dtm1 > dtm2
             MonthDispColumn = Format(dtm1, "MMM yy")
             If RepNote3 = "" Then
@@ -179,6 +181,7 @@ Partial Public Class EvneVex
 
         ' When the reject box is checked, nothing is built and the grid stays empty.
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            mcn.Close()
             Exit Function
         End If
 
@@ -203,6 +206,7 @@ Partial Public Class EvneVex
         ' A grid with only its header row offers nothing to choose from, so the report is not
         ' built.
         If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then
+            mcn.Close()
             Exit Function
         Else
             For cnt = 1 To SK_FrmCusparty.MSHFlexGrid2.Rows - 1 Step 1
@@ -249,6 +253,7 @@ Partial Public Class EvneVex
             ' This exit happens after the grid has been cleared and given its first column, so an
             ' empty month list leaves a bare grid behind.
             If SK_FrmCusparty.MSHFlexGrid3.Rows = 1 Then
+                mcn.Close()
                 Exit Function
             Else
                 For cnt = 1 To SK_FrmCusparty.MSHFlexGrid3.Rows - 1 Step 1
@@ -309,7 +314,7 @@ Partial Public Class EvneVex
             ' PrevMonth is the month before cdt1, in the same "MMM yy" text as the month filters.
             ' If cdt1 falls in April, it is March's text.
             PrevDate = DateAdd("M", -1, cdt1)
-            PrevMonth = Format(PrevDate, "MMM yy")
+            PrevMonth = Format(CDate(PrevDate), "MMM yy")
 
             ' The first target query is the base that the chosen sections are joined onto with
             ' UNION. Its Type2 'M' matches none of the fill branches below, so its rows carry no
@@ -332,7 +337,7 @@ Partial Public Class EvneVex
             RepNote5 = "SELECT '2' As Type3,'2' As Type1,'REPORT FOR PRIMARY' As Type,'A' As Type2,Format(Sale.Invdate,'MMM yy') As sMonth,Format(Sale.Invdate,'yyyyMM') As " & vbCrLf & vbCrLf _
                     & "Sdate, area.areaname As Area, district.districtname As Hqr, Sum(Saledetail.quantity*Saledetail.rate-Saledetail.discount) AS Amount FROM ((Sale LEFT JOIN Saledetail ON " & vbCrLf & vbCrLf _
                     & "Sale.Invno = Saledetail.Invno) Left Join Party On Sale.Pcode = Party.Pcode) LEFT JOIN (district LEFT JOIN area ON district.areano = area.areano) ON Party.Partydistrict " & vbCrLf & vbCrLf _
-                    & "= district.districtno Where Format(Sale.Invdate,'MMM yy') In (" & RepNote3 & ") And district.districtname In (" & RepNote1 & ") GROUP BY Sale.Invdate, area.areaname, " & vbCrLf & vbCrLf _
+                    & "= district.districtno Where Format(Sale.Invdate,'MMM yy') In (" & RepNote3 & ") And district.districtname In (" & RepNote1 & ") GROUP BY Format(Sale.Invdate,'MMM yy'), Format(Sale.Invdate,'yyyyMM'), area.areaname, " & vbCrLf & vbCrLf _
                     & "district.districtname"
 
             ' Type1 is the same within a section, whatever the source table. Sale and Transferout
@@ -341,7 +346,7 @@ Partial Public Class EvneVex
                     & "(Transferout.Invdate,'yyyyMM') As Sdate, area.areaname As Area, district.districtname As Hqr, Sum(Transferoutdetail.quantity*Transferoutdetail.rate-" & vbCrLf & vbCrLf _
                     & "Transferoutdetail.discount) AS Amount FROM ((Transferout LEFT JOIN Transferoutdetail ON Transferout.Invno = Transferoutdetail.Invno) Left Join Party On " & vbCrLf & vbCrLf _
                     & "Transferout.Pcode = Party.Pcode) LEFT JOIN (district LEFT JOIN area ON district.areano = area.areano) ON Party.Partydistrict = district.districtno Where Format" & vbCrLf & vbCrLf _
-                    & "(Transferout.Invdate,'MMM yy') In (" & RepNote3 & ") And district.districtname In (" & RepNote1 & ") GROUP BY Transferout.Invdate, area.areaname, district.districtname"
+                    & "(Transferout.Invdate,'MMM yy') In (" & RepNote3 & ") And district.districtname In (" & RepNote1 & ") GROUP BY Format(Transferout.Invdate,'MMM yy'), Format(Transferout.Invdate,'yyyyMM'), area.areaname, district.districtname"
 
             If ChkI = 1 Then
                 RepNote10 = RepNote5
@@ -360,20 +365,20 @@ Partial Public Class EvneVex
                     & "(Credit.Creditdate,'yyyyMM') As Sdate, area.areaname As Area, district.districtname As Hqr, Sum(Creditdetail.Amount-Creditdetail.discount) AS Amount FROM ((Credit LEFT " & vbCrLf & vbCrLf _
                     & "JOIN Creditdetail ON Credit.Creditno = Creditdetail.Creditno) Left Join Party On Credit.Pcode = Party.Pcode) LEFT JOIN (district LEFT JOIN area ON district.areano = " & vbCrLf & vbCrLf _
                     & "area.areano) ON Party.Partydistrict = district.districtno Where Format(Credit.Creditdate,'MMM yy') In (" & RepNote3 & ") And district.districtname In (" & RepNote1 & ") " & vbCrLf & vbCrLf _
-                    & "GROUP BY Credit.Creditdate, area.areaname, district.districtname"
+                    & "GROUP BY Format(Credit.Creditdate,'MMM yy'), Format(Credit.Creditdate,'yyyyMM'), area.areaname, district.districtname"
 
             '= NET SALE =
             RepNote5 = "SELECT '5' As Type3,'4' As Type1,'REPORT FOR NET SALE' As Type,'A' As Type2,Format(Sale.Invdate,'MMM yy') As sMonth,Format(Sale.Invdate,'yyyyMM') " & vbCrLf & vbCrLf _
                     & "As Sdate, area.areaname As Area, district.districtname As Hqr, Sum(Saledetail.quantity*Saledetail.rate-Saledetail.discount) AS Amount FROM ((Sale LEFT JOIN Saledetail " & vbCrLf & vbCrLf _
                     & "ON Sale.Invno = Saledetail.Invno) Left Join Party On Sale.Pcode = Party.Pcode) LEFT JOIN (district LEFT JOIN area ON district.areano = area.areano) ON " & vbCrLf & vbCrLf _
                     & "Party.Partydistrict = district.districtno Where Format(Sale.Invdate,'MMM yy') In (" & RepNote3 & ") And district.districtname In (" & RepNote1 & ") GROUP BY " & vbCrLf & vbCrLf _
-                    & "Sale.Invdate, area.areaname, district.districtname"
+                    & "Format(Sale.Invdate,'MMM yy'), Format(Sale.Invdate,'yyyyMM'), area.areaname, district.districtname"
 
             RepNote4 = "SELECT '6' As Type3,'4' As Type1,'REPORT FOR NET SALE' As Type,'A' As Type2,Format(Transferout.Invdate,'MMM yy') As sMonth,Format" & vbCrLf & vbCrLf _
                     & "(Transferout.Invdate,'yyyyMM') As Sdate, area.areaname As Area, district.districtname As Hqr, Sum(Transferoutdetail.quantity*Transferoutdetail.rate-" & vbCrLf & vbCrLf _
                     & "Transferoutdetail.discount) AS Amount FROM ((Transferout LEFT JOIN Transferoutdetail ON Transferout.Invno = Transferoutdetail.Invno) Left Join Party On " & vbCrLf & vbCrLf _
                     & "Transferout.Pcode = Party.Pcode) LEFT JOIN (district LEFT JOIN area ON district.areano = area.areano) ON Party.Partydistrict = district.districtno Where Format" & vbCrLf & vbCrLf _
-                    & "(Transferout.Invdate,'MMM yy') In (" & RepNote3 & ") And district.districtname In (" & RepNote1 & ") GROUP BY Transferout.Invdate, area.areaname, district.districtname"
+                    & "(Transferout.Invdate,'MMM yy') In (" & RepNote3 & ") And district.districtname In (" & RepNote1 & ") GROUP BY Format(Transferout.Invdate,'MMM yy'), Format(Transferout.Invdate,'yyyyMM'), area.areaname, district.districtname"
 
             ' In NET SALE the credit notes are tagged 'B', so they are subtracted from the sale
             ' and transfer amounts of the same month.
@@ -381,7 +386,7 @@ Partial Public Class EvneVex
                     & "(Credit.Creditdate,'yyyyMM') As Sdate, area.areaname As Area, district.districtname As Hqr, Sum(Creditdetail.Amount-Creditdetail.discount) AS Amount FROM ((Credit LEFT " & vbCrLf & vbCrLf _
                     & "JOIN Creditdetail ON Credit.Creditno = Creditdetail.Creditno) Left Join Party On Credit.Pcode = Party.Pcode) LEFT JOIN (district LEFT JOIN area ON district.areano = " & vbCrLf & vbCrLf _
                     & "area.areano) ON Party.Partydistrict = district.districtno Where Format(Credit.Creditdate,'MMM yy') In (" & RepNote3 & ") And district.districtname In (" & RepNote1 & ") " & vbCrLf & vbCrLf _
-                    & "GROUP BY Credit.Creditdate, area.areaname, district.districtname"
+                    & "GROUP BY Format(Credit.Creditdate,'MMM yy'), Format(Credit.Creditdate,'yyyyMM'), area.areaname, district.districtname"
 
             If ChkI = 1 Then
                 RepNote7 = RepNote5 & " UNION " & RepNote8
@@ -398,25 +403,25 @@ Partial Public Class EvneVex
 
             '= SEC SALE =
 
-            RepNote5 = "SELECT '8' As Type3,'5' As Type1,'REPORT FOR SEC SALE' As Type,'B' As Type2,Format(Sale.Invdate,'MMM yy') As sMonth,Format(Sale.Invdate,'yyyyMM') " & vbCrLf & vbCrLf _
+            RepNote5 = "SELECT '8' As Type3,'5' As Type1,'REPORT FOR SEC SALE' As Type,'A' As Type2,Format(Sale.Invdate,'MMM yy') As sMonth,Format(Sale.Invdate,'yyyyMM') " & vbCrLf & vbCrLf _
                     & "As Sdate, area.areaname As Area, district.districtname As Hqr, Sum(Saledetail.quantity*Saledetail.rate-Saledetail.discount) AS Amount FROM ((Sale LEFT JOIN Saledetail " & vbCrLf & vbCrLf _
                     & "ON Sale.Invno = Saledetail.Invno) Left Join Party On Sale.Pcode = Party.Pcode) LEFT JOIN (district LEFT JOIN area ON district.areano = area.areano) ON " & vbCrLf & vbCrLf _
                     & "Party.Partydistrict = district.districtno Where Format(Sale.Invdate,'MMM yy') In (" & RepNote3 & ") And district.districtname In (" & RepNote1 & ") GROUP BY " & vbCrLf & vbCrLf _
-                    & "Sale.Invdate, area.areaname, district.districtname"
+                    & "Format(Sale.Invdate,'MMM yy'), Format(Sale.Invdate,'yyyyMM'), area.areaname, district.districtname"
 
-            RepNote4 = "SELECT '9' As Type3,'5' As Type1,'REPORT FOR SEC SALE' As Type,'B' As Type2,Format(Transferout.Invdate,'MMM yy') As sMonth,Format" & vbCrLf & vbCrLf _
+            RepNote4 = "SELECT '9' As Type3,'5' As Type1,'REPORT FOR SEC SALE' As Type,'A' As Type2,Format(Transferout.Invdate,'MMM yy') As sMonth,Format" & vbCrLf & vbCrLf _
                     & "(Transferout.Invdate,'yyyyMM') As Sdate, area.areaname As Area, district.districtname As Hqr, Sum(Transferoutdetail.quantity*Transferoutdetail.rate-" & vbCrLf & vbCrLf _
                     & "Transferoutdetail.discount) AS Amount FROM ((Transferout LEFT JOIN Transferoutdetail ON Transferout.Invno = Transferoutdetail.Invno) Left Join Party On " & vbCrLf & vbCrLf _
                     & "Transferout.Pcode = Party.Pcode) LEFT JOIN (district LEFT JOIN area ON district.areano = area.areano) ON Party.Partydistrict = district.districtno Where Format" & vbCrLf & vbCrLf _
-                    & "(Transferout.Invdate,'MMM yy') In (" & RepNote3 & ") And district.districtname In (" & RepNote1 & ") GROUP BY Transferout.Invdate, area.areaname, district.districtname"
+                    & "(Transferout.Invdate,'MMM yy') In (" & RepNote3 & ") And district.districtname In (" & RepNote1 & ") GROUP BY Format(Transferout.Invdate,'MMM yy'), Format(Transferout.Invdate,'yyyyMM'), area.areaname, district.districtname"
 
-            ' In SEC SALE the sale, transfer and credit rows are all tagged 'B' and subtracted.
-            ' The current inventory is tagged 'D' and added.
+            ' In SEC SALE the sale and transfer rows are tagged 'A' and added, the credit rows 'B'
+            ' and subtracted. The current inventory is tagged 'D' and subtracted.
             RepNote8 = "SELECT '10' As Type3,'5' As Type1,'REPORT FOR SEC SALE' As Type,'B' As Type2,Format(Credit.Creditdate,'MMM yy') As sMonth,Format" & vbCrLf & vbCrLf _
                     & "(Credit.Creditdate,'yyyyMM') As Sdate, area.areaname As Area, district.districtname As Hqr, Sum(Creditdetail.Amount-Creditdetail.discount) AS Amount FROM ((Credit LEFT " & vbCrLf & vbCrLf _
                     & "JOIN Creditdetail ON Credit.Creditno = Creditdetail.Creditno) Left Join Party On Credit.Pcode = Party.Pcode) LEFT JOIN (district LEFT JOIN area ON district.areano = " & vbCrLf & vbCrLf _
                     & "area.areano) ON Party.Partydistrict = district.districtno Where Format(Credit.Creditdate,'MMM yy') In (" & RepNote3 & ") And district.districtname In (" & RepNote1 & ") " & vbCrLf & vbCrLf _
-                    & "GROUP BY Credit.Creditdate, area.areaname, district.districtname"
+                    & "GROUP BY Format(Credit.Creditdate,'MMM yy'), Format(Credit.Creditdate,'yyyyMM'), area.areaname, district.districtname"
 
             ' The opening-stock query reads just the single month before the range, PrevMonth, not
             ' the chosen months. Its Sdate sorts ahead of every in-range month, so for each
@@ -425,13 +430,13 @@ Partial Public Class EvneVex
                     & "(inventory.dateofinventory,'yyyyMM') As Sdate, area.areaname As Area, district.districtname As Hqr, Sum(inventorydetail.quantity*inventorydetail.rate) AS Amount FROM " & vbCrLf & vbCrLf _
                     & "((inventory LEFT JOIN inventorydetail ON inventory.inventoryno = inventorydetail.inventoryno) Left Join Party On inventory.Pcode = Party.Pcode) LEFT JOIN (district " & vbCrLf & vbCrLf _
                     & "LEFT JOIN area ON district.areano = area.areano) ON Party.Partydistrict = district.districtno Where Format(inventory.dateofinventory,'MMM yy') = '" & PrevMonth & "' And " & vbCrLf & vbCrLf _
-                    & "district.districtname In (" & RepNote1 & ") GROUP BY inventory.dateofinventory, area.areaname, district.districtname"
+                    & "district.districtname In (" & RepNote1 & ") GROUP BY Format(inventory.dateofinventory,'MMM yy'), Format(inventory.dateofinventory,'yyyyMM'), area.areaname, district.districtname"
 
             RepNote6 = "SELECT '12' As Type3,'5' As Type1,'REPORT FOR SEC SALE' As Type,'D' As Type2,Format(inventory.dateofinventory,'MMM yy') As sMonth,Format" & vbCrLf & vbCrLf _
                     & "(inventory.dateofinventory,'yyyyMM') As Sdate, area.areaname As Area, district.districtname As Hqr, Sum(inventorydetail.quantity*inventorydetail.rate) AS Amount FROM " & vbCrLf & vbCrLf _
                     & "((inventory LEFT JOIN inventorydetail ON inventory.inventoryno = inventorydetail.inventoryno) Left Join Party On inventory.Pcode = Party.Pcode) LEFT JOIN (district " & vbCrLf & vbCrLf _
                     & "LEFT JOIN area ON district.areano = area.areano) ON Party.Partydistrict = district.districtno Where Format(inventory.dateofinventory,'MMM yy') In (" & RepNote3 & ") " & vbCrLf & vbCrLf _
-                    & "And district.districtname In (" & RepNote1 & ") GROUP BY inventory.dateofinventory, area.areaname, district.districtname"
+                    & "And district.districtname In (" & RepNote1 & ") GROUP BY Format(inventory.dateofinventory,'MMM yy'), Format(inventory.dateofinventory,'yyyyMM'), area.areaname, district.districtname"
 
             'No counts will take place in this & query should use union
             If ChkI = 1 Then
@@ -450,26 +455,26 @@ Partial Public Class EvneVex
             RepNote14 = "SELECT '13' As Type3,'6' As Type1,'REPORT FOR COLLECTION' As Type,'A' As Type2,Format(Moneydetail.mdate,'MMM yy') As sMonth,Format" & vbCrLf & vbCrLf _
                     & "(Moneydetail.mdate,'yyyyMM') As Sdate, area.areaname As Area, district.districtname As Hqr, Sum(Moneydetail.Cramount) AS Amount FROM (Moneydetail LEFT JOIN Party On " & vbCrLf & vbCrLf _
                     & "Moneydetail.Pcode = Party.Pcode) LEFT JOIN (district LEFT JOIN area ON district.areano = area.areano) ON Party.Partydistrict = district.districtno Where Format" & vbCrLf & vbCrLf _
-                    & "(Moneydetail.mdate,'MMM yy') In (" & RepNote3 & ") And district.districtname In (" & RepNote1 & ") GROUP BY Moneydetail.mdate, area.areaname, district.districtname"
+                    & "(Moneydetail.mdate,'MMM yy') In (" & RepNote3 & ") And district.districtname In (" & RepNote1 & ") GROUP BY Format(Moneydetail.mdate,'MMM yy'), Format(Moneydetail.mdate,'yyyyMM'), area.areaname, district.districtname"
 
             '= INVENTORY =
             RepNote15 = "SELECT '14' As Type3,'7' As Type1,'REPORT FOR INVENTORY' As Type,'A' As Type2,Format(inventory.dateofinventory,'MMM yy') As sMonth,Format" & vbCrLf & vbCrLf _
                     & "(inventory.dateofinventory,'yyyyMM') As Sdate, area.areaname As Area, district.districtname As Hqr, Sum(inventorydetail.quantity*inventorydetail.rate) AS Amount FROM " & vbCrLf & vbCrLf _
                     & "((inventory LEFT JOIN inventorydetail ON inventory.inventoryno = inventorydetail.inventoryno) Left Join Party On inventory.Pcode = Party.Pcode) LEFT JOIN (district " & vbCrLf & vbCrLf _
                     & "LEFT JOIN area ON district.areano = area.areano) ON Party.Partydistrict = district.districtno Where Format(inventory.dateofinventory,'MMM yy') In (" & RepNote3 & ") " & vbCrLf & vbCrLf _
-                    & "And district.districtname In (" & RepNote1 & ") GROUP BY inventory.dateofinventory, area.areaname, district.districtname"
+                    & "And district.districtname In (" & RepNote1 & ") GROUP BY Format(inventory.dateofinventory,'MMM yy'), Format(inventory.dateofinventory,'yyyyMM'), area.areaname, district.districtname"
 
             '= OUTSTANDING =
             RepNote5 = "SELECT '15' As Type3,'8' As Type1,'REPORT FOR OUTSTANDINGS' As Type,'A' As Type2,Format(Sale.Invdate,'MMM yy') As sMonth,Format" & vbCrLf & vbCrLf _
                     & "(Sale.Invdate,'yyyyMM') As Sdate, area.areaname As Area, district.districtname As Hqr, Sum(Sale.gross - Sale.Paid) AS Amount FROM (Sale LEFT JOIN Party On Sale.Pcode = " & vbCrLf & vbCrLf _
                     & "Party.Pcode) LEFT JOIN (district LEFT JOIN area ON district.areano = area.areano) ON Party.Partydistrict = district.districtno Where Format(Sale.Invdate,'MMM yy') In " & vbCrLf & vbCrLf _
-                    & "(" & RepNote3 & ") And district.districtname In (" & RepNote1 & ") And Sale.Gross > Sale.Paid GROUP BY Sale.Invdate, area.areaname, district.districtname"
+                    & "(" & RepNote3 & ") And district.districtname In (" & RepNote1 & ") And Sale.Gross > Sale.Paid GROUP BY Format(Sale.Invdate,'MMM yy'), Format(Sale.Invdate,'yyyyMM'), area.areaname, district.districtname"
 
             RepNote4 = "SELECT '16' As Type3,'8' As Type1,'REPORT FOR OUTSTANDINGS' As Type,'A' As Type2,Format(Transferout.Invdate,'MMM yy') As sMonth,Format" & vbCrLf & vbCrLf _
                     & "(Transferout.Invdate,'yyyyMM') As Sdate, area.areaname As Area, district.districtname As Hqr, Sum(Transferout.Gross - Transferout.Paid) AS Amount FROM (Transferout " & vbCrLf & vbCrLf _
                     & "LEFT JOIN Party On Transferout.Pcode = Party.Pcode) LEFT JOIN (district LEFT JOIN area ON district.areano = area.areano) ON Party.Partydistrict = district.districtno " & vbCrLf & vbCrLf _
                     & "Where Format(Transferout.Invdate,'MMM yy') In (" & RepNote3 & ") And district.districtname In (" & RepNote1 & ") And Transferout.Gross > Transferout.Paid GROUP BY " & vbCrLf & vbCrLf _
-                    & "Transferout.Invdate, area.areaname, district.districtname"
+                    & "Format(Transferout.Invdate,'MMM yy'), Format(Transferout.Invdate,'yyyyMM'), area.areaname, district.districtname"
 
             If ChkI = 1 Then
                 RepNote8 = RepNote5
@@ -593,6 +598,8 @@ Partial Public Class EvneVex
                         mProcessNo = pmsSetProcess("Please Wait !!! Preparing Report.....", RetStr2)
                     Else
                         If pmsProcessStatus(mProcessNo, "") = True Then
+                            rs.Close()
+                            mcn.Close()
                             Exit Function
                         End If
                     End If
@@ -802,15 +809,19 @@ Partial Public Class EvneVex
 
                     'Fill Data
                     If MonthTotal > 0 Then
-                        ' Type1 5 is the SEC SALE section. The opening stock gathered from its 'C'
-                        ' rows is folded into the first in-range row of that section for the
-                        ' headquarters, and it takes that row's sign. For example, an opening
-                        ' stock of 500 with a first 'B' row of 2000 gives 2500, which is then
-                        ' subtracted. OpenAdded stops it from being added a second time.
+                        ' Type1 5 is the SEC SALE section. The stock carried so far ('C' rows, then
+                        ' the month before's 'D' rows) is added to each month column as its opening
+                        ' by the first row of that month. OpenAdded holds the column that took it.
                         If rs.Fields("Type1").Value = 5 Then
-                            If OpenAdded = 0 Then
-                                mAmount = Val(mAmount) + Val(OpenStock)
-                                OpenAdded = 5
+                            If OpenAdded <> MonthTotal Then
+                                .MSHFlexGrid1.set_TextMatrix(RetLng, MonthTotal, Format(Val(.MSHFlexGrid1.get_TextMatrix(RetLng, MonthTotal)) + Val(OpenStock), "########0.00"))
+                                DADetail(MonthTotal - 1) = Val(DADetail(MonthTotal - 1)) + Val(OpenStock)
+                                DADetail1(MonthTotal - 1) = Val(DADetail1(MonthTotal - 1)) + Val(OpenStock)
+                                ColDI = .MSHFlexGrid1.get_Cols - 1
+                                .MSHFlexGrid1.set_TextMatrix(RetLng, ColDI, Format(Val(.MSHFlexGrid1.get_TextMatrix(RetLng, ColDI)) + Val(OpenStock), "########0.00"))
+                                DADetail(ColDI - 1) = Val(DADetail(ColDI - 1)) + Val(OpenStock)
+                                DADetail1(ColDI - 1) = Val(DADetail1(ColDI - 1)) + Val(OpenStock)
+                                OpenAdded = MonthTotal
                                 OpenStock = 0
                             End If
                         End If
@@ -855,26 +866,26 @@ Partial Public Class EvneVex
                                     OpenStock = Val(OpenStock) + Val(mAmount)
 
                                 Else
-                                    ' 'D' rows add the current inventory like an 'A' row, and they
-                                    ' also add it to OpenStock.
+                                    ' 'D' rows take off the current inventory like a 'B' row, and
+                                    ' they also add it to OpenStock.
                                     If rs.Fields("Type2").Value = "D" Then
-                                        .MSHFlexGrid1.set_TextMatrix(RetLng, MonthTotal, Val(.MSHFlexGrid1.get_TextMatrix(RetLng, MonthTotal)) + Val(mAmount))
+                                        .MSHFlexGrid1.set_TextMatrix(RetLng, MonthTotal, Val(.MSHFlexGrid1.get_TextMatrix(RetLng, MonthTotal)) - Val(mAmount))
                                         .MSHFlexGrid1.set_TextMatrix(RetLng, MonthTotal, Format(Val(.MSHFlexGrid1.get_TextMatrix(RetLng, MonthTotal)), "########0.00"))
                                         '1Area Total
-                                        DADetail(MonthTotal - 1) = Val(DADetail(MonthTotal - 1)) + Val(mAmount)
+                                        DADetail(MonthTotal - 1) = Val(DADetail(MonthTotal - 1)) - Val(mAmount)
 
                                         '2Area Total
-                                        DADetail1(MonthTotal - 1) = Val(DADetail1(MonthTotal - 1)) + Val(mAmount)
+                                        DADetail1(MonthTotal - 1) = Val(DADetail1(MonthTotal - 1)) - Val(mAmount)
 
                                         OpenStock = Val(OpenStock) + Val(mAmount)
 
                                         '******* TOTAL *******
                                         ColDI = .MSHFlexGrid1.get_Cols - 1
 
-                                        .MSHFlexGrid1.set_TextMatrix(RetLng, ColDI, Val(.MSHFlexGrid1.get_TextMatrix(RetLng, ColDI)) + Val(mAmount))
+                                        .MSHFlexGrid1.set_TextMatrix(RetLng, ColDI, Val(.MSHFlexGrid1.get_TextMatrix(RetLng, ColDI)) - Val(mAmount))
                                         .MSHFlexGrid1.set_TextMatrix(RetLng, ColDI, Format(Val(.MSHFlexGrid1.get_TextMatrix(RetLng, ColDI)), "########0.00"))
-                                        DADetail(ColDI - 1) = Val(DADetail(ColDI - 1)) + Val(mAmount)
-                                        DADetail1(ColDI - 1) = Val(DADetail1(ColDI - 1)) + Val(mAmount)
+                                        DADetail(ColDI - 1) = Val(DADetail(ColDI - 1)) - Val(mAmount)
+                                        DADetail1(ColDI - 1) = Val(DADetail1(ColDI - 1)) - Val(mAmount)
 
                                     End If
                                 End If
