@@ -82,7 +82,7 @@ Partial Public Class EvneVex
         Dim rowNo As Integer
         Dim monthCol As Integer
         Dim invAdded As Integer
-        Dim openInvAmt As Integer
+        Dim openInvAmt As Double
         Dim totalCol As Integer
         Dim amount As Double
         Dim recPos As Integer
@@ -119,11 +119,13 @@ Partial Public Class EvneVex
             ' In this branch the date dialog always runs, and a return of 5 ends the report.
             ' In the other branch it runs only when a date is missing.
             If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then
+                tdc2.Close()
                 Exit Function
             End If
         Else
             If Not IsDate(cdt1) Or cdt1 = CDate("12:00:00 AM") Or (Not IsDate(cdt2) Or cdt2 = CDate("12:00:00 AM")) Then
                 If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then
+                    tdc2.Close()
                     Exit Function
                 End If
             End If
@@ -144,11 +146,10 @@ Partial Public Class EvneVex
         areaCaptions = "AREA NAME,AREA NO"
         areaWidths = "3000,1000"
 
-        ' Builds one caption per month, starting at cdt1 and stepping a month at a time. The
-        ' step keeps cdt1's day, so the last month is listed only if that day in it is not
-        ' past cdt2. For example, 1 Apr 24 to 31 Mar 25 gives twelve captions, "Apr 24" to
-        ' "Mar 25".
-        monthDate = cdt1
+        ' Builds one caption per month, starting at the first of cdt1's month and stepping a
+        ' month at a time, so the month of cdt2 is always listed. For example, 1 Apr 24 to 31
+        ' Mar 25 gives twelve captions, "Apr 24" to "Mar 25".
+        monthDate = DateSerial(Year(cdt1), Month(cdt1), 1)
         endDate = cdt2
         Do Until monthDate > endDate
             monthStr = Format(monthDate, "MMM yy")
@@ -183,6 +184,7 @@ Partial Public Class EvneVex
 
         ' When cbCheckReject is checked, nothing below runs and the form stays cleared.
         If Sk_ModCusparty.SK_FrmCusparty.cbCheckReject.Checked Then
+            tdc2.Close()
         Else
             ' Both rows ticked or both unticked selects both sources (mode 3). Only row 1
             ' selects Sale (mode 1), and only row 2 selects Transferout (mode 2). And binds
@@ -205,6 +207,7 @@ Partial Public Class EvneVex
             ' A row count of 1 means the grid holds only its header, so there is nothing to
             ' report.
             If Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then
+                tdc2.Close()
                 Exit Function
             End If
             For i = 1 To Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid2.Rows - 1
@@ -245,6 +248,7 @@ Partial Public Class EvneVex
             frm.MSHFlexGrid1.set_ColAlignmentFixed(0, 1)
 
             If Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid3.Rows = 1 Then
+                tdc2.Close()
                 Exit Function
             End If
             For i = 1 To Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid3.Rows - 1
@@ -305,14 +309,14 @@ Partial Public Class EvneVex
             ' prevMonth is built from the date one month before cdt1. It is the only month the
             ' opening-inventory query accepts.
             prevMonthDate = CStr(DateAdd("m", -1, cdt1))
-            prevMonth = Format(prevMonthDate, "MMM YY")
+            prevMonth = Format(CDate(prevMonthDate), "MMM yy")
 
             ' Every sub-query returns the same nine columns in the same order, as UNION
             ' requires. Type3 differs in each sub-query, so UNION, which drops duplicate rows,
             ' cannot merge a sale row and a transfer row that share month, state, area and
             ' amount. Type1 numbers the section and fixes its place in the sort. Type2 tells
             ' the grid loop what to do with Amount: A adds, B subtracts, C is held as opening
-            ' inventory, and D adds and is also carried. M matches no branch, so those rows
+            ' inventory, and D subtracts and is also carried. M matches no branch, so those rows
             ' add no amount. reportSql already holds text here, so the section chain below
             ' always joins with UNION.
             reportSql = "SELECT '0' As Type3,'0' As Type1,'REPORT FOR TARGET' As Type,'M' As Type2,Format(target.targetmonth,'MMM YY') As sMonth,Format" & vbCrLf & vbCrLf & _
@@ -330,14 +334,14 @@ Partial Public Class EvneVex
             saleQry = "SELECT '2' As Type3,'2' As Type1,'REPORT FOR PRIMARY' As Type,'A' As Type2,Format(Sale.Invdate,'MMM YY') As sMonth,Format(Sale.Invdate,'yyyyMM') As " & vbCrLf & vbCrLf & _
                 "Sdate, State.Statename As Area, Area.Areaname As Hqr, Sum(Saledetail.quantity*Saledetail.rate-Saledetail.discount) AS Amount FROM ((Sale LEFT JOIN Saledetail ON " & vbCrLf & vbCrLf & _
                 "Sale.Invno = Saledetail.Invno) Left Join Party On Sale.Pcode = Party.Pcode) LEFT JOIN ((district LEFT JOIN area ON district.areano = area.areano) LEFT JOIN State On " & vbCrLf & vbCrLf & _
-                "Area.Stateno = State.Stateno) ON Party.Partydistrict = district.districtno Where Format(Sale.Invdate,'MMM YY') In (" & monthList & ") And Area.Areaname In (" & areaList & ") GROUP BY Sale.Invdate, State.Statename, Area.Areaname"
+                "Area.Stateno = State.Stateno) ON Party.Partydistrict = district.districtno Where Format(Sale.Invdate,'MMM YY') In (" & monthList & ") And Area.Areaname In (" & areaList & ") GROUP BY Format(Sale.Invdate,'MMM YY'), Format(Sale.Invdate,'yyyyMM'), State.Statename, Area.Areaname"
 
             transferQry = "SELECT '3' As Type3,'2' As Type1,'REPORT FOR PRIMARY' As Type,'A' As Type2,Format(Transferout.Invdate,'MMM YY') As sMonth,Format" & vbCrLf & vbCrLf & _
                 "(Transferout.Invdate,'yyyyMM') As Sdate, State.Statename As Area, Area.Areaname As Hqr, Sum(Transferoutdetail.quantity*Transferoutdetail.rate-" & vbCrLf & vbCrLf & _
                 "Transferoutdetail.discount) AS Amount FROM ((Transferout LEFT JOIN Transferoutdetail ON Transferout.Invno = Transferoutdetail.Invno) Left Join Party On " & vbCrLf & vbCrLf & _
                 "Transferout.Pcode = Party.Pcode) LEFT JOIN ((district LEFT JOIN area ON district.areano = area.areano) LEFT JOIN State On Area.Stateno = State.Stateno) ON " & vbCrLf & vbCrLf & _
                 "Party.Partydistrict = district.districtno Where Format(Transferout.Invdate,'MMM YY') In (" & monthList & ") And Area.Areaname In (" & areaList & ") GROUP BY " & vbCrLf & vbCrLf & _
-                "Transferout.Invdate, State.Statename, Area.Areaname"
+                "Format(Transferout.Invdate,'MMM YY'), Format(Transferout.Invdate,'yyyyMM'), State.Statename, Area.Areaname"
 
             If saleMode = 1 Then
                 primarySql = saleQry
@@ -354,21 +358,21 @@ Partial Public Class EvneVex
             creditNoteSql = "SELECT '4' As Type3,'3' As Type1,'REPORT FOR CREDIT NOTE' As Type,'A' As Type2,Format(Credit.Creditdate,'MMM YY') As sMonth,Format" & vbCrLf & vbCrLf & _
                 "(Credit.Creditdate,'yyyyMM') As Sdate, State.Statename As Area, Area.Areaname As Hqr, Sum(Creditdetail.Amount-Creditdetail.discount) AS Amount FROM ((Credit LEFT JOIN " & vbCrLf & vbCrLf & _
                 "Creditdetail ON Credit.Creditno = Creditdetail.Creditno) Left Join Party On Credit.Pcode = Party.Pcode) LEFT JOIN ((district LEFT JOIN area ON district.areano = " & vbCrLf & vbCrLf & _
-                "area.areano) LEFT JOIN State On Area.Stateno = State.Stateno) ON Party.Partydistrict = district.districtno Where Format(Credit.Creditdate,'MMM YY') In (" & monthList & ") And Area.Areaname In (" & areaList & ") GROUP BY Credit.Creditdate, State.Statename, Area.Areaname"
+                "area.areano) LEFT JOIN State On Area.Stateno = State.Stateno) ON Party.Partydistrict = district.districtno Where Format(Credit.Creditdate,'MMM YY') In (" & monthList & ") And Area.Areaname In (" & areaList & ") GROUP BY Format(Credit.Creditdate,'MMM YY'), Format(Credit.Creditdate,'yyyyMM'), State.Statename, Area.Areaname"
 
             ' saleQry, transferQry and creditQry are reused for each section. Each section's
             ' combination must be built before the next section overwrites them.
             saleQry = "SELECT '5' As Type3,'4' As Type1,'REPORT FOR NET SALE' As Type,'A' As Type2,Format(Sale.Invdate,'MMM YY') As sMonth,Format(Sale.Invdate,'yyyyMM') " & vbCrLf & vbCrLf & _
                 "As Sdate, State.Statename As Area, Area.Areaname As Hqr, Sum(Saledetail.quantity*Saledetail.rate-Saledetail.discount) AS Amount FROM ((Sale LEFT JOIN Saledetail ON " & vbCrLf & vbCrLf & _
                 "Sale.Invno = Saledetail.Invno) Left Join Party On Sale.Pcode = Party.Pcode) LEFT JOIN ((district LEFT JOIN area ON district.areano = area.areano) LEFT JOIN State On " & vbCrLf & vbCrLf & _
-                "Area.Stateno = State.Stateno) ON Party.Partydistrict = district.districtno Where Format(Sale.Invdate,'MMM YY') In (" & monthList & ") And Area.Areaname In (" & areaList & ") GROUP BY Sale.Invdate, State.Statename, Area.Areaname"
+                "Area.Stateno = State.Stateno) ON Party.Partydistrict = district.districtno Where Format(Sale.Invdate,'MMM YY') In (" & monthList & ") And Area.Areaname In (" & areaList & ") GROUP BY Format(Sale.Invdate,'MMM YY'), Format(Sale.Invdate,'yyyyMM'), State.Statename, Area.Areaname"
 
             transferQry = "SELECT '6' As Type3,'4' As Type1,'REPORT FOR NET SALE' As Type,'A' As Type2,Format(Transferout.Invdate,'MMM YY') As sMonth,Format" & vbCrLf & vbCrLf & _
                 "(Transferout.Invdate,'yyyyMM') As Sdate, State.Statename As Area, Area.Areaname As Hqr, Sum(Transferoutdetail.quantity*Transferoutdetail.rate-" & vbCrLf & vbCrLf & _
                 "Transferoutdetail.discount) AS Amount FROM ((Transferout LEFT JOIN Transferoutdetail ON Transferout.Invno = Transferoutdetail.Invno) Left Join Party On " & vbCrLf & vbCrLf & _
                 "Transferout.Pcode = Party.Pcode) LEFT JOIN ((district LEFT JOIN area ON district.areano = area.areano) LEFT JOIN State On Area.Stateno = State.Stateno) ON " & vbCrLf & vbCrLf & _
                 "Party.Partydistrict = district.districtno Where Format(Transferout.Invdate,'MMM YY') In (" & monthList & ") And Area.Areaname In (" & areaList & ") GROUP BY " & vbCrLf & vbCrLf & _
-                "Transferout.Invdate, State.Statename, Area.Areaname"
+                "Format(Transferout.Invdate,'MMM YY'), Format(Transferout.Invdate,'yyyyMM'), State.Statename, Area.Areaname"
 
             ' Net sale is the sale and/or transfer rows (A, added) minus the credit-note rows
             ' (B, subtracted). For example, sales of 10000.00 and credits of 1500.00 in one
@@ -376,7 +380,7 @@ Partial Public Class EvneVex
             creditQry = "SELECT '7' As Type3,'4' As Type1,'REPORT FOR NET SALE' As Type,'B' As Type2,Format(Credit.Creditdate,'MMM YY') As sMonth,Format" & vbCrLf & vbCrLf & _
                 "(Credit.Creditdate,'yyyyMM') As Sdate, State.Statename As Area, Area.Areaname As Hqr, Sum(Creditdetail.Amount-Creditdetail.discount) AS Amount FROM ((Credit LEFT JOIN " & vbCrLf & vbCrLf & _
                 "Creditdetail ON Credit.Creditno = Creditdetail.Creditno) Left Join Party On Credit.Pcode = Party.Pcode) LEFT JOIN ((district LEFT JOIN area ON district.areano = " & vbCrLf & vbCrLf & _
-                "area.areano) LEFT JOIN State On Area.Stateno = State.Stateno) ON Party.Partydistrict = district.districtno Where Format(Credit.Creditdate,'MMM YY') In (" & monthList & ") And Area.Areaname In (" & areaList & ") GROUP BY Credit.Creditdate, State.Statename, Area.Areaname"
+                "area.areano) LEFT JOIN State On Area.Stateno = State.Stateno) ON Party.Partydistrict = district.districtno Where Format(Credit.Creditdate,'MMM YY') In (" & monthList & ") And Area.Areaname In (" & areaList & ") GROUP BY Format(Credit.Creditdate,'MMM YY'), Format(Credit.Creditdate,'yyyyMM'), State.Statename, Area.Areaname"
 
             If saleMode = 1 Then
                 netSaleSql = saleQry & " UNION " & creditQry
@@ -390,22 +394,22 @@ Partial Public Class EvneVex
                 End If
             End If
 
-            saleQry = "SELECT '8' As Type3,'5' As Type1,'REPORT FOR SEC SALE' As Type,'B' As Type2,Format(Sale.Invdate,'MMM YY') As sMonth,Format(Sale.Invdate,'yyyyMM') " & vbCrLf & vbCrLf & _
+            saleQry = "SELECT '8' As Type3,'5' As Type1,'REPORT FOR SEC SALE' As Type,'A' As Type2,Format(Sale.Invdate,'MMM YY') As sMonth,Format(Sale.Invdate,'yyyyMM') " & vbCrLf & vbCrLf & _
                 "As Sdate, State.Statename As Area, Area.Areaname As Hqr, Sum(Saledetail.quantity*Saledetail.rate-Saledetail.discount) AS Amount FROM ((Sale LEFT JOIN Saledetail ON " & vbCrLf & vbCrLf & _
                 "Sale.Invno = Saledetail.Invno) Left Join Party On Sale.Pcode = Party.Pcode) LEFT JOIN ((district LEFT JOIN area ON district.areano = area.areano) LEFT JOIN State On " & vbCrLf & vbCrLf & _
-                "Area.Stateno = State.Stateno) ON Party.Partydistrict = district.districtno Where Format(Sale.Invdate,'MMM YY') In (" & monthList & ") And Area.Areaname In (" & areaList & ") GROUP BY Sale.Invdate, State.Statename, Area.Areaname"
+                "Area.Stateno = State.Stateno) ON Party.Partydistrict = district.districtno Where Format(Sale.Invdate,'MMM YY') In (" & monthList & ") And Area.Areaname In (" & areaList & ") GROUP BY Format(Sale.Invdate,'MMM YY'), Format(Sale.Invdate,'yyyyMM'), State.Statename, Area.Areaname"
 
-            transferQry = "SELECT '9' As Type3,'5' As Type1,'REPORT FOR SEC SALE' As Type,'B' As Type2,Format(Transferout.Invdate,'MMM YY') As sMonth,Format" & vbCrLf & vbCrLf & _
+            transferQry = "SELECT '9' As Type3,'5' As Type1,'REPORT FOR SEC SALE' As Type,'A' As Type2,Format(Transferout.Invdate,'MMM YY') As sMonth,Format" & vbCrLf & vbCrLf & _
                 "(Transferout.Invdate,'yyyyMM') As Sdate, State.Statename As Area, Area.Areaname As Hqr, Sum(Transferoutdetail.quantity*Transferoutdetail.rate-" & vbCrLf & vbCrLf & _
                 "Transferoutdetail.discount) AS Amount FROM ((Transferout LEFT JOIN Transferoutdetail ON Transferout.Invno = Transferoutdetail.Invno) Left Join Party On " & vbCrLf & vbCrLf & _
                 "Transferout.Pcode = Party.Pcode) LEFT JOIN ((district LEFT JOIN area ON district.areano = area.areano) LEFT JOIN State On Area.Stateno = State.Stateno) ON " & vbCrLf & vbCrLf & _
                 "Party.Partydistrict = district.districtno Where Format(Transferout.Invdate,'MMM YY') In (" & monthList & ") And Area.Areaname In (" & areaList & ") GROUP BY " & vbCrLf & vbCrLf & _
-                "Transferout.Invdate, State.Statename, Area.Areaname"
+                "Format(Transferout.Invdate,'MMM YY'), Format(Transferout.Invdate,'yyyyMM'), State.Statename, Area.Areaname"
 
             creditQry = "SELECT '10' As Type3,'5' As Type1,'REPORT FOR SEC SALE' As Type,'B' As Type2,Format(Credit.Creditdate,'MMM YY') As sMonth,Format" & vbCrLf & vbCrLf & _
                 "(Credit.Creditdate,'yyyyMM') As Sdate, State.Statename As Area, Area.Areaname As Hqr, Sum(Creditdetail.Amount-Creditdetail.discount) AS Amount FROM ((Credit LEFT JOIN " & vbCrLf & vbCrLf & _
                 "Creditdetail ON Credit.Creditno = Creditdetail.Creditno) Left Join Party On Credit.Pcode = Party.Pcode) LEFT JOIN ((district LEFT JOIN area ON district.areano = " & vbCrLf & vbCrLf & _
-                "area.areano) LEFT JOIN State On Area.Stateno = State.Stateno) ON Party.Partydistrict = district.districtno Where Format(Credit.Creditdate,'MMM YY') In (" & monthList & ") And Area.Areaname In (" & areaList & ") GROUP BY Credit.Creditdate, State.Statename, Area.Areaname"
+                "area.areano) LEFT JOIN State On Area.Stateno = State.Stateno) ON Party.Partydistrict = district.districtno Where Format(Credit.Creditdate,'MMM YY') In (" & monthList & ") And Area.Areaname In (" & areaList & ") GROUP BY Format(Credit.Creditdate,'MMM YY'), Format(Credit.Creditdate,'yyyyMM'), State.Statename, Area.Areaname"
 
             ' Opening inventory is filtered on prevMonth alone, not on monthList. Its rows
             ' carry Type2 'C', so the grid loop holds them instead of showing them in a
@@ -414,13 +418,13 @@ Partial Public Class EvneVex
                 "(inventory.dateofinventory,'yyyyMM') As Sdate, State.Statename As Area, Area.Areaname As Hqr, Sum(inventorydetail.quantity*inventorydetail.rate) AS Amount FROM " & vbCrLf & vbCrLf & _
                 "((inventory LEFT JOIN inventorydetail ON inventory.inventoryno = inventorydetail.inventoryno) Left Join Party On inventory.Pcode = Party.Pcode) LEFT JOIN ((district " & vbCrLf & vbCrLf & _
                 "LEFT JOIN area ON district.areano = area.areano) LEFT JOIN State On Area.Stateno = State.Stateno) ON Party.Partydistrict = district.districtno Where Format" & vbCrLf & vbCrLf & _
-                "(inventory.dateofinventory,'MMM YY') = '" & prevMonth & "' And Area.Areaname In (" & areaList & ") GROUP BY inventory.dateofinventory, State.Statename, Area.Areaname"
+                "(inventory.dateofinventory,'MMM YY') = '" & prevMonth & "' And Area.Areaname In (" & areaList & ") GROUP BY Format(inventory.dateofinventory,'MMM YY'), Format(inventory.dateofinventory,'yyyyMM'), State.Statename, Area.Areaname"
 
             closeInvSql = "SELECT '12' As Type3,'5' As Type1,'REPORT FOR SEC SALE' As Type,'D' As Type2,Format(inventory.dateofinventory,'MMM YY') As sMonth,Format" & vbCrLf & vbCrLf & _
                 "(inventory.dateofinventory,'yyyyMM') As Sdate, State.Statename As Area, Area.Areaname As Hqr, Sum(inventorydetail.quantity*inventorydetail.rate) AS Amount FROM " & vbCrLf & vbCrLf & _
                 "((inventory LEFT JOIN inventorydetail ON inventory.inventoryno = inventorydetail.inventoryno) Left Join Party On inventory.Pcode = Party.Pcode) LEFT JOIN ((district " & vbCrLf & vbCrLf & _
                 "LEFT JOIN area ON district.areano = area.areano) LEFT JOIN State On Area.Stateno = State.Stateno) ON Party.Partydistrict = district.districtno Where Format" & vbCrLf & vbCrLf & _
-                "(inventory.dateofinventory,'MMM YY') In (" & monthList & ") And Area.Areaname In (" & areaList & ") GROUP BY inventory.dateofinventory, State.Statename, Area.Areaname"
+                "(inventory.dateofinventory,'MMM YY') In (" & monthList & ") And Area.Areaname In (" & areaList & ") GROUP BY Format(inventory.dateofinventory,'MMM YY'), Format(inventory.dateofinventory,'yyyyMM'), State.Statename, Area.Areaname"
 
             If saleMode = 1 Then
                 secSaleSql = saleQry & " UNION " & creditQry & " UNION " & openInvSql & " UNION " & closeInvSql
@@ -438,27 +442,27 @@ Partial Public Class EvneVex
                 "(Moneydetail.mdate,'yyyyMM') As Sdate, State.Statename As Area, Area.Areaname As Hqr, Sum(Moneydetail.Cramount) AS Amount FROM (Moneydetail LEFT JOIN Party On " & vbCrLf & vbCrLf & _
                 "Moneydetail.Pcode = Party.Pcode) LEFT JOIN ((district LEFT JOIN area ON district.areano = area.areano) LEFT JOIN State On Area.Stateno = State.Stateno) ON " & vbCrLf & vbCrLf & _
                 "Party.Partydistrict = district.districtno Where Format(Moneydetail.mdate,'MMM YY') In (" & monthList & ") And Area.Areaname In (" & areaList & ") GROUP BY " & vbCrLf & vbCrLf & _
-                "Moneydetail.mdate, State.Statename, Area.Areaname"
+                "Format(Moneydetail.mdate,'MMM YY'), Format(Moneydetail.mdate,'yyyyMM'), State.Statename, Area.Areaname"
 
             inventorySql = "SELECT '14' As Type3,'7' As Type1,'REPORT FOR INVENTORY' As Type,'A' As Type2,Format(inventory.dateofinventory,'MMM YY') As sMonth,Format" & vbCrLf & vbCrLf & _
                 "(inventory.dateofinventory,'yyyyMM') As Sdate, State.Statename As Area, Area.Areaname As Hqr, Sum(inventorydetail.quantity*inventorydetail.rate) AS Amount FROM " & vbCrLf & vbCrLf & _
                 "((inventory LEFT JOIN inventorydetail ON inventory.inventoryno = inventorydetail.inventoryno) Left Join Party On inventory.Pcode = Party.Pcode) LEFT JOIN ((district " & vbCrLf & vbCrLf & _
                 "LEFT JOIN area ON district.areano = area.areano) LEFT JOIN State On Area.Stateno = State.Stateno) ON Party.Partydistrict = district.districtno Where Format" & vbCrLf & vbCrLf & _
-                "(inventory.dateofinventory,'MMM YY') In (" & monthList & ") And Area.Areaname In (" & areaList & ") GROUP BY inventory.dateofinventory, State.Statename, Area.Areaname"
+                "(inventory.dateofinventory,'MMM YY') In (" & monthList & ") And Area.Areaname In (" & areaList & ") GROUP BY Format(inventory.dateofinventory,'MMM YY'), Format(inventory.dateofinventory,'yyyyMM'), State.Statename, Area.Areaname"
 
             ' Only invoices whose gross is above paid count, each adding gross minus paid. For
             ' example, gross 5000 and paid 3200 adds 1800.
             saleQry = "SELECT '15' As Type3,'8' As Type1,'REPORT FOR OUTSTANDINGS' As Type,'A' As Type2,Format(Sale.Invdate,'MMM YY') As sMonth,Format" & vbCrLf & vbCrLf & _
                 "(Sale.Invdate,'yyyyMM') As Sdate, State.Statename As Area, Area.Areaname As Hqr, Sum(Sale.gross - Sale.Paid) AS Amount FROM (Sale LEFT JOIN Party On Sale.Pcode = " & vbCrLf & vbCrLf & _
                 "Party.Pcode) LEFT JOIN ((district LEFT JOIN area ON district.areano = area.areano) LEFT JOIN State On Area.Stateno = State.Stateno) ON Party.Partydistrict = " & vbCrLf & vbCrLf & _
-                "district.districtno Where Format(Sale.Invdate,'MMM YY') In (" & monthList & ") And Area.Areaname In (" & areaList & ") And Sale.Gross > Sale.Paid GROUP BY Sale.Invdate, " & vbCrLf & vbCrLf & _
+                "district.districtno Where Format(Sale.Invdate,'MMM YY') In (" & monthList & ") And Area.Areaname In (" & areaList & ") And Sale.Gross > Sale.Paid GROUP BY Format(Sale.Invdate,'MMM YY'), Format(Sale.Invdate,'yyyyMM'), " & vbCrLf & vbCrLf & _
                 "State.Statename, Area.Areaname"
 
             transferQry = "SELECT '16' As Type3,'8' As Type1,'REPORT FOR OUTSTANDINGS' As Type,'A' As Type2,Format(Transferout.Invdate,'MMM YY') As sMonth,Format" & vbCrLf & vbCrLf & _
                 "(Transferout.Invdate,'yyyyMM') As Sdate, State.Statename As Area, Area.Areaname As Hqr, Sum(Transferout.Gross - Transferout.Paid) AS Amount FROM (Transferout LEFT JOIN " & vbCrLf & vbCrLf & _
                 "Party On Transferout.Pcode = Party.Pcode) LEFT JOIN ((district LEFT JOIN area ON district.areano = area.areano) LEFT JOIN State On Area.Stateno = State.Stateno) ON " & vbCrLf & vbCrLf & _
                 "Party.Partydistrict = district.districtno Where Format(Transferout.Invdate,'MMM YY') In (" & monthList & ") And Area.Areaname In (" & areaList & ") And Transferout.Gross " & vbCrLf & vbCrLf & _
-                "> Transferout.Paid GROUP BY Transferout.Invdate, State.Statename, Area.Areaname"
+                "> Transferout.Paid GROUP BY Format(Transferout.Invdate,'MMM YY'), Format(Transferout.Invdate,'yyyyMM'), State.Statename, Area.Areaname"
 
             If saleMode = 1 Then
                 outstandingSql = saleQry
@@ -566,6 +570,8 @@ Partial Public Class EvneVex
                         progressId = SK_ModGlobal.pmsSetProcess("Please Wait !!! Preparing Report.....", processTitle)
                     Else
                         If SK_ModGlobal.pmsProcessStatus(progressId, "") Then
+                            tdr1.Close()
+                            tdc2.Close()
                             Exit Function
                         End If
                     End If
@@ -655,7 +661,7 @@ Partial Public Class EvneVex
 
                     ' An empty state name is grouped as UNKNOWN STATE for the break test. The
                     ' row caption still shows the field as read.
-                    If tdr1.Fields("Area").Value <> "" Then
+                    If Not IsDBNull(tdr1.Fields("Area").Value) AndAlso tdr1.Fields("Area").Value <> "" Then
                         currState = CStr(tdr1.Fields("Area").Value)
                     Else
                         currState = "UNKNOWN STATE"
@@ -693,7 +699,7 @@ Partial Public Class EvneVex
                             stateTotal(i) = 0
                         Next
                     End If
-                    If tdr1.Fields("Area").Value <> "" Then
+                    If Not IsDBNull(tdr1.Fields("Area").Value) AndAlso tdr1.Fields("Area").Value <> "" Then
                         prevState = CStr(tdr1.Fields("Area").Value)
                     Else
                         prevState = "UNKNOWN STATE"
@@ -740,17 +746,22 @@ Partial Public Class EvneVex
                         Next
                     End If
                     lastMonth = CStr(tdr1.Fields("sMonth").Value)
-                    amount = CDbl(tdr1.Fields("Amount").Value)
+                    amount = If(IsDBNull(tdr1.Fields("Amount").Value), 0, CDbl(tdr1.Fields("Amount").Value))
 
                     If monthCol > 0 Then
                         If tdr1.Fields("Type1").Value = 5 Then
-                            ' Opening inventory is added once per area. The first section-5
-                            ' row that lands in a month column gets openInvAmt added to its
-                            ' amount. invAdded then blocks further additions until a new area
-                            ' resets it.
-                            If invAdded = 0 Then
-                                amount = Val(amount) + Val(openInvAmt)
-                                invAdded = 5
+                            ' The stock carried so far (C rows, then the month before's D rows)
+                            ' is added to each month column as its opening by the first
+                            ' section-5 row of that month. invAdded holds the column that took it.
+                            If invAdded <> monthCol Then
+                                frm.MSHFlexGrid1.set_TextMatrix(rowNo, monthCol, Format(Val(frm.MSHFlexGrid1.get_TextMatrix(rowNo, monthCol)) + Val(openInvAmt), "########0.00"))
+                                stateTotal(monthCol - 1) = Val(stateTotal(monthCol - 1)) + Val(openInvAmt)
+                                typeTotal(monthCol - 1) = Val(typeTotal(monthCol - 1)) + Val(openInvAmt)
+                                totalCol = frm.MSHFlexGrid1.get_Cols - 1
+                                frm.MSHFlexGrid1.set_TextMatrix(rowNo, totalCol, Format(Val(frm.MSHFlexGrid1.get_TextMatrix(rowNo, totalCol)) + Val(openInvAmt), "########0.00"))
+                                stateTotal(totalCol - 1) = Val(stateTotal(totalCol - 1)) + Val(openInvAmt)
+                                typeTotal(totalCol - 1) = Val(typeTotal(totalCol - 1)) + Val(openInvAmt)
+                                invAdded = monthCol
                                 openInvAmt = 0
                             End If
                         End If
@@ -783,20 +794,20 @@ Partial Public Class EvneVex
                             typeTotal(totalCol - 1) = Val(typeTotal(totalCol - 1)) - Val(amount)
                         ElseIf tdr1.Fields("Type2").Value = "C" Then
                             ' C rows go into openInvAmt instead of a cell or a total.
-                            openInvAmt = CInt(Val(openInvAmt) + Val(amount))
+                            openInvAmt = Val(openInvAmt) + Val(amount)
                         ElseIf tdr1.Fields("Type2").Value = "D" Then
-                            frm.MSHFlexGrid1.set_TextMatrix(rowNo, monthCol, Val(frm.MSHFlexGrid1.get_TextMatrix(rowNo, monthCol)) + Val(amount))
+                            frm.MSHFlexGrid1.set_TextMatrix(rowNo, monthCol, Val(frm.MSHFlexGrid1.get_TextMatrix(rowNo, monthCol)) - Val(amount))
                             frm.MSHFlexGrid1.set_TextMatrix(rowNo, monthCol, Format(Val(frm.MSHFlexGrid1.get_TextMatrix(rowNo, monthCol)), "########0.00"))
-                            stateTotal(monthCol - 1) = Val(stateTotal(monthCol - 1)) + Val(amount)
-                            typeTotal(monthCol - 1) = Val(typeTotal(monthCol - 1)) + Val(amount)
-                            ' D rows add to the cell and both totals, and are also added to
+                            stateTotal(monthCol - 1) = Val(stateTotal(monthCol - 1)) - Val(amount)
+                            typeTotal(monthCol - 1) = Val(typeTotal(monthCol - 1)) - Val(amount)
+                            ' D rows take off the cell and both totals, and are also added to
                             ' openInvAmt.
-                            openInvAmt = CInt(Val(openInvAmt) + Val(amount))
+                            openInvAmt = Val(openInvAmt) + Val(amount)
                             totalCol = frm.MSHFlexGrid1.get_Cols - 1
-                            frm.MSHFlexGrid1.set_TextMatrix(rowNo, totalCol, Val(frm.MSHFlexGrid1.get_TextMatrix(rowNo, totalCol)) + Val(amount))
+                            frm.MSHFlexGrid1.set_TextMatrix(rowNo, totalCol, Val(frm.MSHFlexGrid1.get_TextMatrix(rowNo, totalCol)) - Val(amount))
                             frm.MSHFlexGrid1.set_TextMatrix(rowNo, totalCol, Format(Val(frm.MSHFlexGrid1.get_TextMatrix(rowNo, totalCol)), "########0.00"))
-                            stateTotal(totalCol - 1) = Val(stateTotal(totalCol - 1)) + Val(amount)
-                            typeTotal(totalCol - 1) = Val(typeTotal(totalCol - 1)) + Val(amount)
+                            stateTotal(totalCol - 1) = Val(stateTotal(totalCol - 1)) - Val(amount)
+                            typeTotal(totalCol - 1) = Val(typeTotal(totalCol - 1)) - Val(amount)
                         End If
                     Else
                         ' Before any month column has matched for this area, C amounts still
@@ -804,7 +815,7 @@ Partial Public Class EvneVex
                         ' before cdt1, which is not among the listed months, so they land in
                         ' this branch and are ready for the first matched month.
                         If tdr1.Fields("Type2").Value = "C" Then
-                            openInvAmt = CInt(Val(openInvAmt) + Val(amount))
+                            openInvAmt = Val(openInvAmt) + Val(amount)
                         End If
                     End If
                     tdr1.MoveNext()
