@@ -123,6 +123,7 @@ Partial Public Class EvneVex
                     strQuery2 = "SELECT party.pname, IIf(district.districtname Is Null,'BLANK',district.districtname) AS hqtr, Sum(transferoutdetail.quantity*transferoutdetail.rate) AS saleAmt " & xDisPart2 & ", ProdLevel4.Sname as brandname,sum(transferoutdetail.rate*transferoutdetail.quantity-transferoutdetail.discount) as NetAmt,sum(transferoutdetail.discountrs+transferoutdetail.disfornet) as ODis FROM (district RIGHT JOIN party ON district.districtno = party.partydistrict) RIGHT JOIN ((ProdLevel4 INNER JOIN LevelProducts ON ProdLevel4.Sno = LevelProducts.Levelno) INNER JOIN (transferout INNER JOIN transferoutdetail ON transferout.invno = transferoutdetail.invno) ON LevelProducts.Pno1 = transferoutdetail.pno1) ON party.pcode = transferout.pcode  where prodlevel4.sno in (" & ItemCode & ") and transferout.pcode in (" & PartyCode & ") and transferout.invdate between #" & Format(cdt1, "MM/dd/yyyy") & "# and #" & Format(cdt2, "MM/dd/yyyy") & "# GROUP BY party.pname, transferoutdetail.batchtoprint, district.districtname, ProdLevel4.Sname,transferoutdetail.discount,transferoutdetail.rate,transferoutdetail.quantity,transferoutdetail.discountper"
                     xItemDesc = "Sub Group Wise"
                 End If
+                myform.Label3.Text = "Brand Party Wise Sale Report [ " & xItemDesc & IIf(isGroup = True, "] [Grouped] ", " ]") & " From : " & Format(cdt1, "dd/MM/yy") & " To " & Format(cdt2, "dd/MM/yy")
                 If DataFrom = 1 Then
                     strQuery3 = "Select " & xGridOrderClause & "pname,hqtr,format(sum(saleAmt),'#0.00') as saleamt, sum(dis1amt) as Dis1Amt,sum(dis2Amt) as dis2Amt,format(sum(netamt),'#0.00') as netamt,format(sum(odis),'#0.00') as ODis from (" & strQuery1 & ") " & xGroupClause & xOrderClause
                 ElseIf DataFrom = 2 Then
@@ -167,6 +168,9 @@ Partial Public Class EvneVex
                             xPid = SK_ModGlobal.pmsSetProcess("Please Wait !!! Preparing Report.....", xTitle)
                         Else
                             If SK_ModGlobal.pmsProcessStatus(xPid, "") = True Then
+                                myrs.Close()
+                                myrs = Nothing
+                                objCn.Close()
                                 Exit Sub
                             End If
                         End If
@@ -240,7 +244,7 @@ Partial Public Class EvneVex
                         .set_TextMatrix(.Rows - 1, 4, Format(myrs.Fields("Dis2Amt").Value, "#0.00"))
 
                         xSalePrice = 0
-                        xSalePrice = Format(Val(myrs.Fields("saleamt").Value), "#0.00") - Format(Val(myrs.Fields("dis1amt").Value), "#0.00") + Format(Val(myrs.Fields("dis2amt").Value), "#0.00") + Format(Val(myrs.Fields("odis").Value), "#0.00")
+                        xSalePrice = Format(Val(myrs.Fields("saleamt").Value), "#0.00") - Format(Val(myrs.Fields("dis1amt").Value), "#0.00") - Format(Val(myrs.Fields("dis2amt").Value), "#0.00") - Format(Val(myrs.Fields("odis").Value), "#0.00")
                         .set_TextMatrix(.Rows - 1, 5, myrs.Fields("odis").Value)
                         .set_TextMatrix(.Rows - 1, 6, Format(Val(xSalePrice), "#0.00"))
                         xPrevPartyCode = myrs.Fields("pname").Value
