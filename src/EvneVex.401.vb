@@ -47,6 +47,7 @@ Partial Public Class EvneVex
         ' A reversed range skips every movement and returns just the opening value, which is 0
         ' unless Opy is 1.
         If dt2 < dt Then
+            If payconob.State = 1 Then payconob.Close()
             Return rditdebbaltot
         End If
         rditdebbal = Nothing
