@@ -47,7 +47,10 @@ Partial Public Class EvneVex
         rfrom.Open("select * from company", cn)
         r2.Open("select * from party where party.pcode=" & acc, cn)
         ' With no party row for acc, the function ends before any total is worked out.
-        If r2.RecordCount = 0 Then
+        If r2.EOF Then
+            If rfrom.State = 1 Then rfrom.Close()
+            If r2.State = 1 Then r2.Close()
+            If cn.State = 1 Then cn.Close()
             Exit Function
         End If
 
@@ -59,6 +62,9 @@ Partial Public Class EvneVex
         If cdat > cdtt Then
             totcl = ocl
             ReturnRound = totcl
+            If rfrom.State = 1 Then rfrom.Close()
+            If r2.State = 1 Then r2.Close()
+            If cn.State = 1 Then cn.Close()
         Else
 
             ' From here on, the range runs from the requested start to cdtt2.
