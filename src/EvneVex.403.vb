@@ -65,6 +65,9 @@ Partial Public Class EvneVex
         RS1.Open("select * from party where party.pcode=" & acc, conn, 3)
         ' An unknown party code leaves the Object return value unset.
         If RS1.RecordCount = 0 Then
+            If RS1.State = 1 Then RS1.Close()
+            If RS30.State = 1 Then RS30.Close()
+            If conn.State = 1 Then conn.Close()
             Exit Function
 
         End If
@@ -74,6 +77,9 @@ Partial Public Class EvneVex
         If CDate(RS30.Fields("yearfrom").Value) > cdtt Then
             totclbal = cAcc
             ReturnDiscount = totclbal
+            If RS1.State = 1 Then RS1.Close()
+            If RS30.State = 1 Then RS30.Close()
+            If conn.State = 1 Then conn.Close()
             Exit Function
         End If
         frmdate = cdtt
@@ -108,7 +114,7 @@ Partial Public Class EvneVex
 
             RS28 = Nothing
             RS28 = New ADODB.Recordset
-            RS28.Open("select sum(transferin." & snca & ") as billtot from transferin where sdate between #" & Mid(frmdate, 4, 2) & "-" & Mid(frmdate, 1, 2) & "-" & Mid(frmdate, 7, 4) & "# and #" & Mid(ldate, 4, 2) & "-" & Mid(ldate, 1, 2) & "-" & Mid(ldate, 7, 4) & "# and cashdiscountamount < 0 and postinginaccount = true", conn, 3)
+            RS28.Open("select sum(transferin.cashdiscountamount) as billtot from transferin where sdate between #" & Mid(frmdate, 4, 2) & "-" & Mid(frmdate, 1, 2) & "-" & Mid(frmdate, 7, 4) & "# and #" & Mid(ldate, 4, 2) & "-" & Mid(ldate, 1, 2) & "-" & Mid(ldate, 7, 4) & "# and cashdiscountamount < 0 and postinginaccount = true", conn, 3)
             RS31 = Nothing
             RS31 = New ADODB.Recordset
 
