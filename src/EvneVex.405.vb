@@ -56,6 +56,7 @@ Partial Public Class EvneVex
         rscompany.Open("select * from company", c, 3, -1)
         rspurparty.Open("select * from party where party.pcode=" & acc, c, 3, -1)
         If rspurparty.RecordCount = 0 Then
+            rspurparty.Close() : rscompany.Close() : c.Close()
             Exit Function
         End If
         ou = cdtt2
@@ -65,6 +66,7 @@ Partial Public Class EvneVex
         If dt > cdtt Then
             grandtot = adj
             ReturnFreight = grandtot
+            rspurparty.Close() : rscompany.Close() : c.Close()
             Exit Function
         Else
             dt = cdtt
