@@ -47,7 +47,11 @@ Partial Public Class EvneVex
         RSA.Open("select taxplan.* from taxplan where (taxname ='" & Replace(LTrim(RTrim(TaxPlan1)), "'", "''") & "') order by orderby", conn, CursorTypeEnum.adOpenStatic)
         ' An unknown plan ends the function with no value set, so it returns Nothing rather than
         ' 0.
-        If RSA.RecordCount <= 0 Then Exit Function
+        If RSA.RecordCount <= 0 Then
+            RSA.Close()
+            conn.Close()
+            Exit Function
+        End If
         ' When an account is given, the result is only the tax of rows posted to that account. If
         ' the plan has no such row the result is 0.
         If acname > 0 Then
@@ -64,6 +68,8 @@ Partial Public Class EvneVex
             End If
             If btotind = 0 Then
                 TaxCal = 0
+                RSA.Close()
+                conn.Close()
                 Exit Function
             End If
         End If
@@ -150,6 +156,7 @@ Partial Public Class EvneVex
             bef3 = 0
 
             bef2 = 0
+            tpscal = 0
             bef1 = calon
             bef = bef1
 
@@ -286,11 +293,13 @@ Partial Public Class EvneVex
             rssid.Close()
             ' A dialog result of 5 ends the function with nothing returned.
             If SK_CallDateDialog(constring, 0) = 5 Then
+                conn.Close()
                 Exit Function
             End If
         Else
             If Not IsDate(cdt1) Or cdt1 = "12:00:00 AM" Or Not IsDate(cdt2) Or cdt2 = "12:00:00 AM" Then
                 If SK_CallDateDialog(constring, 0) = 5 Then
+                    conn.Close()
                     Exit Function
                 End If
             End If
@@ -327,6 +336,7 @@ Partial Public Class EvneVex
         Else
             ' A grid with only its header row offers nothing to choose, so the report stops.
             If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+                conn.Close()
                 Exit Function
             End If
 
@@ -362,6 +372,7 @@ Partial Public Class EvneVex
             End If
 
             If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then
+                conn.Close()
                 Exit Function
             End If
 
@@ -395,6 +406,7 @@ Partial Public Class EvneVex
 
             If curcdt2 = "" Then
                 MsgBox("No Voucher Found...,Exiting!!")
+                conn.Close()
                 Exit Function
 
             Else
@@ -428,6 +440,6 @@ Partial Public Class EvneVex
 
         End If
 
-
+        If conn.State = 1 Then conn.Close()
     End Function
 End Class
