@@ -122,7 +122,11 @@ Partial Public Class EvneVex
                 mymsg = "Please Wait !!! Preparing Report....."
                 ProcessStep = pmsSetProcess(mymsg, progstr)
             Else
-                If pmsProcessStatus(ProcessStep, "") = True Then Exit Sub
+                If pmsProcessStatus(ProcessStep, "") = True Then
+                    If rsms.State = 1 Then rsms.Close()
+                    cn.Close()
+                    Exit Sub
+                End If
             End If
 
 
@@ -137,6 +141,7 @@ Partial Public Class EvneVex
             Else
                 stype = ""
             End If
+            vouchertype = 0
             If IsDBNull(rsTbl.Fields("entype").Value) = False Then
                 vouchertype = rsTbl.Fields("Entype").Value
             End If
@@ -156,11 +161,16 @@ Partial Public Class EvneVex
                 sql2 = "Select Mjournal.Mno As mno , Mjournal.Mdate As mdate , Party.Pname As Party,Mjournaldetail.Cramount As CrAmount,Mjournaldetail.dramount As DrAmount, mjournal.narration as remarks From Mjournal,Mjournaldetail,Party Where Mjournal.Mno = Mjournaldetail.Mno And Mjournaldetail.Pcode = Party.Pcode And Val(Mjournaldetail.cramount) = '0' And  Mjournaldetail.Type = '" & Replace(rsms.Fields("vchtype").Value & "", "'", "''") & "' and party.accounttype in (" & acnt & ") And Mjournal.Mdate Between #" & p_Dt1 & "# And #" & p_Dt2 & "#"
 
                 Sql = Sql1 & " Union " & sql2 & " Order By mdate,Mno"
+            Else
+                Sql = ""
             End If
             rsTbl = Nothing
             rsTbl = New ADODB.Recordset
-            rsTbl.Open(Sql, cn, ADODB.CursorTypeEnum.adOpenStatic)
-            l_i = rsTbl.RecordCount
+            l_i = 0
+            If Sql <> "" Then
+                rsTbl.Open(Sql, cn, ADODB.CursorTypeEnum.adOpenStatic)
+                l_i = rsTbl.RecordCount
+            End If
             If l_i > 0 Then
                 j = myform.MSHFlexGrid1.Rows
                 myform.MSHFlexGrid1.Rows = j + 1
@@ -212,6 +222,7 @@ Partial Public Class EvneVex
 
                     gtotal = Val(gtotal) + Val(myform.MSHFlexGrid1.get_TextMatrix(j, 4))
                     m = m + 1
+                    n = n + 1
 
                     rsTbl.MoveNext()
 
@@ -245,7 +256,7 @@ Partial Public Class EvneVex
             rsms.MoveNext()
         Loop
 
-        If m > 1 Then
+        If n > 1 Then
 
             j = myform.MSHFlexGrid1.Rows
             myform.MSHFlexGrid1.Rows = j + 1
