@@ -39,11 +39,13 @@ Partial Public Class EvneVex
             rsd.Close()
             ' A dialog result of 5 ends the routine before any report runs.
             If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then
+                cn.Close()
                 Exit Function
             End If
         Else
             If Not IsDate(cdt1) Or cdt1 = "12:00:00 AM" Or Not IsDate(cdt2) Or cdt2 = "12:00:00 AM" Then
                 If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then
+                    cn.Close()
                     Exit Function
                 End If
             End If
@@ -61,6 +63,7 @@ Partial Public Class EvneVex
         Sk_ModCusparty.Sk_LoadCusparty(qrystr, 0, formcnt, no2, no1, 1, cn, 0, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, heading, "", "", False)
         ' When the selection is rejected, no report runs and the function returns Nothing.
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            cn.Close()
         Else
             Dim j, t1 As Integer
             If SK_FrmCusparty.MSHFlexGrid1.Rows = -1 Then
@@ -69,6 +72,7 @@ Partial Public Class EvneVex
             j = 0
             ' A single row is only the header, so no voucher types exist in the period.
             If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+                cn.Close()
                 Exit Function
             End If
             For i = 1 To SK_FrmCusparty.MSHFlexGrid1.Rows - 1
