@@ -74,10 +74,10 @@ Partial Public Class EvneVex
             RsComp.Close()
 
             ' A result of 5 from the date dialog ends the report without output.
-            If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+            If Sk_CallDateDialog(constring, 0) = 5 Then Cn.Close() : Exit Function
         Else
             If IsDate(cdt1) = False Or cdt1 = "12:00:00 AM" Or IsDate(cdt2) = False Or cdt2 = "12:00:00 AM" Then
-                If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+                If Sk_CallDateDialog(constring, 0) = 5 Then Cn.Close() : Exit Function
             End If
         End If
 
@@ -107,9 +107,9 @@ Partial Public Class EvneVex
         Sk_LoadCusparty(cn1, 1, strdevice, cust, pname, 2, Cn, 0, "", "", BrandMan, 1, str3, addr3, NAME3, 2, Cn, act1, 1, str4, addr4, NAME4, 1, Cn, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, act2, "", "", False)
 
         'FR_NULL_CHECKING
-        If SK_FrmCusparty.cbCheckReject.Checked = True Then Exit Function
+        If SK_FrmCusparty.cbCheckReject.Checked = True Then Cn.Close() : Exit Function
         ' One row is only the header, so there is nothing to read.
-        If SK_FrmCusparty.MSHFlexGrid1.rows = 1 Then Exit Function
+        If SK_FrmCusparty.MSHFlexGrid1.rows = 1 Then Cn.Close() : Exit Function
         'FR_CODE_STARTED
         BrandIs = 1
         ConsumerNameId = 1
@@ -213,8 +213,8 @@ Partial Public Class EvneVex
         Sk_LoadCusparty(cn1, 0, strdevice, cust, pname, 1, Cn, 1, "", BrandNameArr, BrandMan, 0, str3, addr3, NAME3, 1, Cn, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, act2, "", "", False)
 
         'FR_NULL_CHECKING
-        If SK_FrmCusparty.cbCheckReject.Checked = True Then Exit Function
-        If SK_FrmCusparty.MSHFlexGrid1.rows = 1 Then Exit Function
+        If SK_FrmCusparty.cbCheckReject.Checked = True Then Cn.Close() : Exit Function
+        If SK_FrmCusparty.MSHFlexGrid1.rows = 1 Then Cn.Close() : Exit Function
         'FR_CODE_STARTED
 
         Dim slectechk As Integer
@@ -246,7 +246,7 @@ Partial Public Class EvneVex
         End If
         slectechk = 0
         ' An empty list here means the dialog returned no data rows.
-        If temppname = "" Then Exit Function
+        If temppname = "" Then Cn.Close() : Exit Function
 
         For I = 1 To SK_FrmCusparty.MSHFlexGrid2.rows - 1
             If Val(SK_FrmCusparty.MSHFlexGrid2.TextMatrix(I, 1)) = 1 Then
@@ -268,7 +268,7 @@ Partial Public Class EvneVex
             Next
         End If
         slectechk = 0
-        If SalesMan = "" Then Exit Function
+        If SalesMan = "" Then Cn.Close() : Exit Function
 
         ' Both selection grids are read above before the dialog is closed.
         SK_FrmCusparty.Close()
