@@ -90,6 +90,7 @@ Partial Public Class EvneVex
             Else
                 RYR = ""
             End If
+            vE = 0
             If IsDBNull(rs_output!entype) = False Then
                 vE = rs_output!entype
             End If
@@ -122,7 +123,7 @@ Partial Public Class EvneVex
 
             MRecCnt = rs_output.RecordCount
 
-            If MRecCnt > 0 Then
+            If MRecCnt > 0 And vE >= 1 And vE <= 3 Then
 
                 ActRowCnt = myform.MSHFlexGrid1.Rows
                 myform.MSHFlexGrid1.Rows = ActRowCnt + 1
@@ -149,6 +150,9 @@ Partial Public Class EvneVex
                         mproc = pmsSetProcess("Please Wait !!! Preparing Report.....", ReportHeader)
                     Else
                         If pmsProcessStatus(mproc, "") = True Then
+                            rs_output.Close()
+                            rs_output1.Close()
+                            MCn.Close()
                             Exit Sub
                         End If
                     End If
