@@ -55,12 +55,14 @@ Partial Public Class EvneVex
             rs44.Close()
             ' A dialog result of 5 ends the report before anything is pushed on the stack.
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                cn.Close()
                 Exit Function
             End If
         Else
             If Not IsDate(cdt1) Or cdt1 = "12:00:00 AM" Or (Not IsDate(cdt2) Or cdt2 = "12:00:00 AM") Then
 
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    cn.Close()
                     Exit Function
                 End If
             End If
@@ -105,7 +107,7 @@ Partial Public Class EvneVex
         Sk_LoadCusparty(sql, 1, rsfind, tempval, tempno, 2, cn, 0, "", "", myType, 1, rtype, tempval, tempno, 2, cn, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, title, "", "", False)
 
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
-
+            cn.Close()
             Exit Function
         End If
 
