@@ -389,8 +389,8 @@ Partial Public Class EvneVex
 
 
                     ' The depositing bank is the party with accounttype 17 posted on the same
-                    ' voucher. The voucher is matched on the text Type + '-' + Mno, with single
-                    ' quotes in the number doubled.
+                    ' voucher. The voucher is matched on the text Type + '-' + Mno (Mno alone for
+                    ' multi vouchers), with single quotes in the number doubled.
                     If rs.Fields("TYPE2").Value = "A" Then
 
                         ssql1 = "SELECT party.pname, party.pcode FROM (party INNER JOIN moneydetail ON party.pcode = moneydetail.pcode)INNER JOIN [MONEY] ON [MONEY].MNO=MONEYDETAIL.MNO WHERE party.accounttype=17 and " &
@@ -409,7 +409,7 @@ Partial Public Class EvneVex
                     ElseIf rs.Fields("TYPE2").Value = "D" Then
 
                         ssql1 = "SELECT party.pname, party.pcode FROM (party INNER JOIN MJOURNALdetail ON party.pcode = MJOURNALdetail.pcode)INNER JOIN MJOURNAL ON MJOURNAL.MNO=mjournalDETAIL.MNO WHERE party.accounttype=17 and " &
-                                "MJOURNAL.Type + '-' + MJOURNAL.Mno='" & Replace(rs.Fields("VCHNO").Value & "", "'", "''") & "'"
+                                "MJOURNAL.Mno='" & Replace(rs.Fields("VCHNO").Value & "", "'", "''") & "'"
                     End If
 
 
