@@ -67,11 +67,11 @@ Partial Public Class EvneVex
             rs1.Close()
 
             'closes if user presses cancel button
-            If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+            If Sk_CallDateDialog(constring, 0) = 5 Then cn3.Close() : Exit Function
         Else
             If Not (IsDate(cdt1)) = True Or cdt1 = "12:00:00 AM" Or ((Not (IsDate(cdt2)) = True) Or (cdt2 = "12:00:00 AM")) Then
                 'closes if user presses cancel button
-                If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+                If Sk_CallDateDialog(constring, 0) = 5 Then cn3.Close() : Exit Function
             End If
         End If
 
