@@ -44,11 +44,11 @@ Partial Public Class EvneVex
             retval = Sk_CallDateDialog(constring, 0)
             ' A dialog result of 5 leaves before the stack is touched, so the caller gets Nothing
             ' rather than the stack dictionary.
-            If retval = 5 Then Exit Function
+            If retval = 5 Then db.Close() : Exit Function
         Else
             If Not IsDate(cdt1) Or cdt1 = "12:00:00 AM" Or (Not IsDate(cdt2) Or cdt2 = "12:00:00 AM") Then
                 retval = Sk_CallDateDialog(constring, 0)
-                If retval = 5 Then Exit Function
+                If retval = 5 Then db.Close() : Exit Function
             End If
         End If
         ' The month always comes first whatever the locale, e.g. 1 April 2023 becomes
