@@ -89,7 +89,11 @@ Partial Public Class EvneVex
 						If Val(Cnt) = 1 Then
 							StatusMsg = pmsSetProcess("Please Wait !!! Preparing Report.....", Stitle)
 						Else
-							If pmsProcessStatus(StatusMsg, "") = True Then Exit Sub
+							If pmsProcessStatus(StatusMsg, "") = True Then
+								If rs3.State = 1 Then rs3.Close()
+								cn.Close()
+								Exit Sub
+							End If
 						End If
 						
 						RPN = "Gathering Information....."
