@@ -72,6 +72,7 @@ Partial Public Class EvneVex
         End With
 
         ' The queries below run on a connection opened with ADOStrcnn, not with constring.
+        If con.State = 1 Then con.Close()
         con = New ADODB.Connection
         rs1 = New ADODB.Recordset
         rs2 = New ADODB.Recordset
@@ -147,7 +148,11 @@ Partial Public Class EvneVex
             If Val(lngRecno2) = 1 Then
                 PrcsId = pmsSetProcess("Please Wait !!! Preparing Report.....", temp)
             Else
-                If pmsProcessStatus(PrcsId, "") = True Then Exit Sub
+                If pmsProcessStatus(PrcsId, "") = True Then
+                    rs1.Close()
+                    con.Close()
+                    Exit Sub
+                End If
             End If
             '-----
             statusStr = "Gathering Information....."
