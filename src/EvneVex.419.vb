@@ -39,11 +39,13 @@ ByVal LoginOperator As String, Optional ByVal RptMenuPath As String = "", Option
             ' The date dialog still opens after the company year is loaded; a result of 5 leaves
             ' without building the report.
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                cn.Close()
                 Exit Function
             End If
         Else
             If Not IsDate(cdt1) Or cdt1 = "12:00:00 AM" Or Not IsDate(cdt2) Or cdt2 = "12:00:00 AM" Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    cn.Close()
                     Exit Function
                 End If
             End If
