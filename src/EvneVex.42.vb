@@ -580,7 +580,11 @@ Partial Public Class EvneVex
                         ' the close at 713.
                         ProcessNo = pmsSetProcess("Please Wait !!! Preparing Report.....", Titles)
                     Else
-                        If pmsProcessStatus(ProcessNo, "") Then Exit Sub
+                        If pmsProcessStatus(ProcessNo, "") Then
+                            RcdSet.Close()
+                            Connection.Close()
+                            Exit Sub
+                        End If
                     End If
                     splstr = "Gathering Information....."
                     If isGroup Then
