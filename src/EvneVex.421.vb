@@ -50,6 +50,7 @@ Partial Public Class EvneVex
             Dim inputeddates = Sk_CallDateDialog(constring, 0)
             ' A dialog result of 5 ends here, before anything is pushed onto the display stack.
             If inputeddates = 5 Then
+                cn.Close()
                 Exit Function
             End If
         Else
@@ -57,6 +58,7 @@ Partial Public Class EvneVex
 
                 Dim inputeddates = Sk_CallDateDialog(constring, 0)
                 If inputeddates = 5 Then
+                    cn.Close()
                     Exit Function
                 End If
             End If
@@ -93,6 +95,7 @@ Partial Public Class EvneVex
         ' If the choice is rejected or the grid is empty, the function returns without running the
         ' report or recording it.
         If SK_FrmCusparty.cbCheckReject.Checked Then
+            cn.Close()
             Exit Function
         End If
         If SK_FrmCusparty.MSHFlexGrid1.Rows = -1 Then
