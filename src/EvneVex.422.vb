@@ -188,6 +188,8 @@ Partial Public Class EvneVex
                     PercentCount = pmsSetProcess("Please Wait !!! Preparing Report.....", bBrDt)
                 Else
                     If pmsProcessStatus(PercentCount, "") = True Then
+                        brecset.Close()
+                        vconn.Close()
                         Exit Sub
                     End If
                 End If
