@@ -83,6 +83,7 @@ Partial Public Class EvneVex
 
             ' If the user rejects the range form, the report does not run.
             If SK_FrmCusparty.cbCheckReject.Checked = True Then
+                cn2.Close()
 
             Else
                 ' A row count of -1 means the selection grid holds nothing, so stop here.
