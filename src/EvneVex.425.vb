@@ -53,11 +53,13 @@ Partial Public Class EvneVex
             Rs11.Close()
             ' A dialog result of 5 ends the routine before any report or history entry is made.
             If (SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5) Then
+                conn_Common.Close()
                 Exit Function
             End If
         Else
             If Not IsDate(cdt1) Or cdt1 = CDate("12:00:00 AM") Or Not IsDate(cdt2) Or cdt2 = CDate("12:00:00 AM") Then
                 If (SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5) Then
+                    conn_Common.Close()
                     Exit Function
                 End If
             End If
@@ -82,12 +84,14 @@ Partial Public Class EvneVex
         tr19 = "Select Invoice Type Company HQtr Wise Report"
         Call SK_LoadCusparty(constr6, 0, tr10, tr11, tr12, 1, conn_Common, 0, "", "", constr1, 0, tr16, tr17, tr18, 1, conn_Common, constr2, 1, constr3, constr4, constr5, 1, conn_Common, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, tr19, "", "", False)
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            conn_Common.Close()
             Exit Function
         End If
         CoRange = 0
         ' A row count of 1 means only the header row is present, so there is nothing to choose
         ' from.
         If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+            conn_Common.Close()
             Exit Function
         End If
         ' Ticked rows have 1 in column 1, and their column 3 values are joined with commas, for
@@ -117,6 +121,7 @@ Partial Public Class EvneVex
         CoRange = 0
         ' This applies the same header-only check as the first grid.
         If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then
+            conn_Common.Close()
             Exit Function
         End If
         For covalue = 1 To SK_FrmCusparty.MSHFlexGrid2.Rows - 1
