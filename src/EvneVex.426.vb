@@ -27,6 +27,7 @@ Partial Public Class EvneVex
         End If
         JK_ShowProgressbar("HQtr Wise Party [Summary] Company Sale", "Preparing...", myform, 0, 0, "")
         If JK_ReSetProgressbar("HQtr Wise Party [Summary] Company Sale", "Preparing...", 0, 0, "", -1) = True Then
+            p_con.Close()
             Exit Sub
         End If
 
@@ -49,7 +50,7 @@ Partial Public Class EvneVex
             p_rs1 = "Select Party.Pname As Company,Party.Pcode As Compno,district.districtname As district,Party_1.Pname As Party ,Sum(Saledetail.Quantity * Saledetail.rate - Saledetail.discount) As Amount From ((((Sale INNER JOIN Saledetail On Sale.Invno = Saledetail.Invno) INNER JOIN Product On Saledetail.Pno1 = Product.Pno1) INNER JOIN Party On Product.Company = Party.Pcode) INNER JOIN Party As Party_1 On Sale.Pcode = Party_1.Pcode) INNER JOIN district On Party_1.Partydistrict = district.districtno Where Sale.Invdate Between #" & p_Dt1 & "# And #" & p_Dt2 & "# And Party.PCODE In (" & P_TCOMP & ") And district.districtnO In (" & P_THQR & ") And val(Product.Pno1) = '0' Group By Party.Pname,Party.Pcode,district.districtname,Party_1.Pname"
             p_rs2 = "Select Party.Pname As Company,Party.Pcode As Compno,district.districtname As district,Party_1.Pname As Party ,Sum(Saledetail.Quantity * Saledetail.rate - Saledetail.discount) As Amount From ((((Sale INNER JOIN Saledetail On Sale.Invno = Saledetail.Invno) INNER JOIN Product On Saledetail.Pno1 = Product.Pno1) INNER JOIN Party On Product.Company = Party.Pcode) INNER JOIN Party As Party_1 On Sale.Pcode = Party_1.Pcode) INNER JOIN district On Party_1.Partydistrict = district.districtno Where Sale.Invdate Between #" & p_Dt1 & "# And #" & p_Dt2 & "# And Party.PCODE In (" & P_TCOMP & ") And district.districtnO In (" & P_THQR & ") Group By Party.Pname,Party.Pcode,district.districtname,Party_1.Pname"
             p_rs3 = "Select Party.Pname As Company,Party.Pcode As Compno,district.districtname As district,Party_1.Pname As Party,Sum(Transferoutdetail.Quantity * Transferoutdetail.rate - Transferoutdetail.discount) As Amount From ((((Transferout INNER JOIN Transferoutdetail On Transferout.Invno = Transferoutdetail.Invno) INNER JOIN Product On Transferoutdetail.Pno1 = Product.Pno1) INNER JOIN Party On Product.Company = Party.Pcode) INNER JOIN Party As Party_1 On Transferout.Pcode = Party_1.Pcode) INNER JOIN district On Party_1.Partydistrict = district.districtno Where Transferout.Invdate Between #" & p_Dt1 & "# And #" & p_Dt2 & "# And Party.PCODE In (" & P_TCOMP & ") And district.districtnO In (" & P_THQR & ") Group By Party.Pname,Party.Pcode,district.districtname,Party_1.Pname"
-            p_rs4 = "Select Distinct Party.Pname As Party,Party.Pcode As Pcode From ((((Sale INNER JOIN Saledetail On Sale.Invno = Saledetail.Invno) INNER JOIN Product On Saledetail.Pno1 = Product.Pno1) INNER JOIN Party On Product.Company = Party.Pcode) INNER JOIN Party As Party_1 On Sale.Pcode = Party_1.Pcode) INNER JOIN district On Party_1.Partydistrict = district.districtno Where Sale.Invdate Between #" & p_Dt1 & "# And #" & p_Dt2 & "# And Val(Product.Pno1) = '0'"
+            p_rs4 = "Select Distinct Party.Pname As Party,Party.Pcode As Pcode From ((((Sale INNER JOIN Saledetail On Sale.Invno = Saledetail.Invno) INNER JOIN Product On Saledetail.Pno1 = Product.Pno1) INNER JOIN Party On Product.Company = Party.Pcode) INNER JOIN Party As Party_1 On Sale.Pcode = Party_1.Pcode) INNER JOIN district On Party_1.Partydistrict = district.districtno Where Sale.Invdate Between #" & p_Dt1 & "# And #" & p_Dt2 & "# And Party.PCODE In (" & P_TCOMP & ") And district.districtnO In (" & P_THQR & ") And Val(Product.Pno1) = '0'"
             p_rs5 = "Select Distinct Party.Pname As Party,Party.Pcode As Pcode From ((((Sale INNER JOIN Saledetail On Sale.Invno = Saledetail.Invno) INNER JOIN Product On Saledetail.Pno1 = Product.Pno1) INNER JOIN Party On Product.Company = Party.Pcode) INNER JOIN Party As Party_1 On Sale.Pcode = Party_1.Pcode) INNER JOIN district On Party_1.Partydistrict = district.districtno Where Sale.Invdate Between #" & p_Dt1 & "# And #" & p_Dt2 & "# And Party.PCODE In (" & P_TCOMP & ") And district.districtnO In (" & P_THQR & ")"
             p_rs12 = "Select Distinct Party.Pname As Party,Party.Pcode As Pcode From ((((Transferout INNER JOIN Transferoutdetail On Transferout.Invno = Transferoutdetail.Invno) INNER JOIN Product On Transferoutdetail.Pno1 = Product.Pno1) INNER JOIN Party On Product.Company = Party.Pcode) INNER JOIN Party As Party_1 On Transferout.Pcode = Party_1.Pcode) INNER JOIN district On Party_1.Partydistrict = district.districtno Where Transferout.Invdate Between #" & p_Dt1 & "# And #" & p_Dt2 & "# And Party.PCODE In (" & P_TCOMP & ") And district.districtnO In (" & P_THQR & ")"
         Else
@@ -117,9 +118,11 @@ Partial Public Class EvneVex
         If colcount > 0 Then
             Do Until p_rs.EOF = True
                 If JK_ReSetProgressbar("HQtr Wise Party [Summary] Company Sale", "Preparing...", 0, 0, "", -1) = True Then
+                    If p_rs.State = 1 Then p_rs.Close()
+                    p_con.Close()
                     Exit Sub
                 End If
-                If p_rs.Fields("district").Value <> "" Then
+                If Not IsDBNull(p_rs.Fields("district").Value) AndAlso p_rs.Fields("district").Value <> "" Then
                     temp1 = p_rs.Fields("district").Value
                 Else
                     temp1 = "BLANK HQR"
@@ -164,7 +167,7 @@ Partial Public Class EvneVex
                         partytotal(I) = 0
                     Next I
                 End If
-                If p_rs.Fields("district").Value <> "" Then
+                If Not IsDBNull(p_rs.Fields("district").Value) AndAlso p_rs.Fields("district").Value <> "" Then
                     compare1 = p_rs.Fields("district").Value
                 Else
                     compare1 = "BLANK HQR"
