@@ -58,11 +58,13 @@ Partial Public Class EvneVex
 
             ' A dialog result of 5 ends the run before any selection or history entry is made.
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                GCon.Close()
                 Exit Function
             End If
         Else '301520
             If Not IsDate(cdt1) Or cdt1 = "12:00:00 AM" Or (Not IsDate(cdt2) Or cdt2 = "12:00:00 AM") Then ''301520
                 If Sk_CallDateDialog(constring, 0) = 5 Then ''301520
+                    GCon.Close()
                     Exit Function ''301520
                 End If
             End If
