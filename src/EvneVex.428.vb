@@ -44,13 +44,19 @@ Partial Public Class EvneVex
 
             ADOrs1.Close()
             ' A result of 5 from the date dialog ends the function without running the report.
-            If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+            If Sk_CallDateDialog(constring, 0) = 5 Then
+                ADOCon1.Close()
+                Exit Function
+            End If
 
 
         Else
 
             If IsDate(cdt1) = False Or cdt1 = "12:00:00 AM" Or IsDate(cdt2) = False Or cdt2 = "12:00:00 AM" Then
-                If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+                If Sk_CallDateDialog(constring, 0) = 5 Then
+                    ADOCon1.Close()
+                    Exit Function
+                End If
             End If
         End If
 
@@ -68,9 +74,15 @@ Partial Public Class EvneVex
         Dim APform As String = "Select Party Wise Report"
         Sk_LoadCusparty(SQLStr, 0, cLabel, cColLen, cEditable, 1, ADOCon1, 1, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, APform, "", "", False)
         With SK_FrmCusparty
-            If .cbCheckReject.Checked = True Then Exit Function
+            If .cbCheckReject.Checked = True Then
+                ADOCon1.Close()
+                Exit Function
+            End If
             ' A single row is only the header, so there are no parties to choose from.
-            If .MSHFlexGrid1.Rows = 1 Then Exit Function
+            If .MSHFlexGrid1.Rows = 1 Then
+                ADOCon1.Close()
+                Exit Function
+            End If
             Dim cntrec As Integer = 0
             Dim cnt1 As Object
             ' If any row has column 1 set to 1, only those ticked rows are used; if none is
