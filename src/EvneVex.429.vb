@@ -111,7 +111,7 @@ Partial Public Class EvneVex
                   "FROM ([money] " & _
                   "INNER JOIN moneydetail ON [money].mno = moneydetail.mno) " & _
                   "INNER JOIN party ON moneydetail.pcode = party.pcode " & _
-                  "Where iif([money].cleardate<>null,[money].cleardate,[money].mdate) < #" & p_Dt1 & "#  " & _
+                  "Where iif([money].cleardate is not null,[money].cleardate,[money].mdate) < #" & p_Dt1 & "#  " & _
                   "GROUP BY Party.Pname"
 
             ss1 = "Select First(B.Pname) From Moneydetail As A LEFT JOIN Party As B On A.Pcode = B.Pcode Where A.Mno = [Money].Mno And A.acctype = 'DR'"
@@ -121,7 +121,7 @@ Partial Public Class EvneVex
                   "FROM (Voucher " & _
                   "INNER JOIN Voucherdetail ON Voucher.mno = Voucherdetail.mno) " & _
                   "INNER JOIN party ON Voucherdetail.pcode = party.pcode " & _
-                  "Where iif(Voucher.cleardate<>null,Voucher.cleardate,Voucher.mdate) < #" & p_Dt1 & "#  " & _
+                  "Where iif(Voucher.cleardate is not null,Voucher.cleardate,Voucher.mdate) < #" & p_Dt1 & "#  " & _
                   "GROUP BY Party.Pname"
 
             ss2 = "Select First(B.Pname) From Journaldetail As A LEFT JOIN Party As B On A.Pcode = B.Pcode Where A.Mno = Journal.Mno And A.acctype = 'DR'"
@@ -131,7 +131,7 @@ Partial Public Class EvneVex
                   "FROM (Journal " & _
                   "INNER JOIN Journaldetail ON Journal.mno = Journaldetail.mno) " & _
                   "INNER JOIN party ON Journaldetail.pcode = party.pcode " & _
-                  "Where iif(Journal.cleardate<>null,Journal.cleardate,Journal.mdate) < #" & p_Dt1 & "#  " & _
+                  "Where iif(Journal.cleardate is not null,Journal.cleardate,Journal.mdate) < #" & p_Dt1 & "#  " & _
                   "GROUP BY Party.Pname"
 
 
@@ -145,7 +145,7 @@ Partial Public Class EvneVex
              "FROM (Mjournal " & _
              "INNER JOIN MJournaldetail ON Mjournal.mno = MJournaldetail.mno) " & _
              "INNER JOIN party ON MJournaldetail.pcode = party.pcode " & _
-             "Where iif(Mjournal.cleardate<>null,Mjournal.cleardate,Mjournal.mdate) < #" & p_Dt1 & "# " & _
+             "Where iif(Mjournal.cleardate is not null,Mjournal.cleardate,Mjournal.mdate) < #" & p_Dt1 & "# " & _
              "GROUP BY Party.Pname"
 
 
@@ -153,71 +153,71 @@ Partial Public Class EvneVex
             ss7 = "Select First(B.Pname) From MJournaldetail As A LEFT JOIN Party As B On A.Pcode = B.Pcode Where A.Mno = MJournal.Mno And A.acctype = 'CR'"
 
             'transaction detail reflects by amount
-            strQuery5 = "SELECT '1' As Type,party.pname AS Party,[money].mdate As Trdate, iif([money].cleardate<>null,[money].cleardate,[money].mdate) As Cleardate,'CR' AS Acctype,(" & ss1 & ") AS Particulars,[Money].Type + '-' + [money].mno As Mno,Sum(moneydetail.dramount) AS dramount, Sum(moneydetail.cramount) AS Cramount, [money].mopno As mopno,[money].mopdate As mopdate,[money].mopbank As mopbank,[Money].Narration As Remarks " & _
+            strQuery5 = "SELECT '1' As Type,party.pname AS Party,[money].mdate As Trdate, iif([money].cleardate is not null,[money].cleardate,[money].mdate) As Cleardate,'CR' AS Acctype,(" & ss1 & ") AS Particulars,[Money].Type + '-' + [money].mno As Mno,Sum(moneydetail.dramount) AS dramount, Sum(moneydetail.cramount) AS Cramount, [money].mopno As mopno,[money].mopdate As mopdate,[money].mopbank As mopbank,[Money].Narration As Remarks " & _
                   "FROM ([money] " & _
                   "INNER JOIN moneydetail ON [money].mno = moneydetail.mno) " & _
                   "INNER JOIN party ON moneydetail.pcode = party.pcode " & _
-                  "Where iif([money].cleardate<>null,[money].cleardate,[money].mdate) Between #" & p_Dt1 & "# And #" & p_Dt2 & "# And Moneydetail.acctype = 'CR' " & _
+                  "Where iif([money].cleardate is not null,[money].cleardate,[money].mdate) Between #" & p_Dt1 & "# And #" & p_Dt2 & "# And Moneydetail.acctype = 'CR' " & _
                   "GROUP BY Party.Pname,[money].mno,[money].mdate,[money].mopno,[money].cleardate,[money].Narration,[Money].Type,[money].mopdate,[money].mopbank"
 
-            strQuery6 = "SELECT '1' As Type,party.pname AS Party,Voucher.mdate As Trdate, iif(Voucher.cleardate<>null,Voucher.cleardate,Voucher.mdate) As Cleardate,'CR' AS Acctype,(" & ss & ") AS Particulars,Voucher.Type + '-' + Voucher.mno As Mno,Sum(Voucherdetail.dramount) AS dramount, Sum(Voucherdetail.cramount) AS Cramount, Voucher.mopno As mopno,Voucher.mopdate As mopdate,Voucher.mopbank As mopbank,Voucher.Narration As Remarks " & _
+            strQuery6 = "SELECT '1' As Type,party.pname AS Party,Voucher.mdate As Trdate, iif(Voucher.cleardate is not null,Voucher.cleardate,Voucher.mdate) As Cleardate,'CR' AS Acctype,(" & ss & ") AS Particulars,Voucher.Type + '-' + Voucher.mno As Mno,Sum(Voucherdetail.dramount) AS dramount, Sum(Voucherdetail.cramount) AS Cramount, Voucher.mopno As mopno,Voucher.mopdate As mopdate,Voucher.mopbank As mopbank,Voucher.Narration As Remarks " & _
                   "FROM (Voucher " & _
                   "INNER JOIN Voucherdetail ON Voucher.mno = Voucherdetail.mno) " & _
                   "INNER JOIN party ON Voucherdetail.pcode = party.pcode " & _
-                  "Where iif(Voucher.cleardate<>null,Voucher.cleardate,Voucher.mdate) Between #" & p_Dt1 & "# And #" & p_Dt2 & "# And Voucherdetail.acctype = 'CR' " & _
+                  "Where iif(Voucher.cleardate is not null,Voucher.cleardate,Voucher.mdate) Between #" & p_Dt1 & "# And #" & p_Dt2 & "# And Voucherdetail.acctype = 'CR' " & _
                   "GROUP BY Party.Pname,Voucher.mno,Voucher.mdate,Voucher.mopno,Voucher.cleardate,Voucher.Narration,Voucher.Type,Voucher.mopdate,Voucher.mopbank"
 
-            strQuery7 = "SELECT '1' As Type,party.pname AS Party,Journal.mdate As Trdate, iif(Journal.cleardate<>null,Journal.cleardate,Journal.mdate) As Cleardate,'CR' AS Acctype,(" & ss2 & ") AS Particulars,Journal.Type + '-' + Journal.mno As Mno,Sum(Journaldetail.dramount) AS dramount, Sum(Journaldetail.cramount) AS Cramount, Journal.mopno As mopno,Journal.mopdate As mopdate,Journal.mopbank As mopbank,Journal.Narration As Remarks " & _
+            strQuery7 = "SELECT '1' As Type,party.pname AS Party,Journal.mdate As Trdate, iif(Journal.cleardate is not null,Journal.cleardate,Journal.mdate) As Cleardate,'CR' AS Acctype,(" & ss2 & ") AS Particulars,Journal.Type + '-' + Journal.mno As Mno,Sum(Journaldetail.dramount) AS dramount, Sum(Journaldetail.cramount) AS Cramount, Journal.mopno As mopno,Journal.mopdate As mopdate,Journal.mopbank As mopbank,Journal.Narration As Remarks " & _
                      "FROM (Journal " & _
                      "INNER JOIN Journaldetail ON Journal.mno = Journaldetail.mno) " & _
                      "INNER JOIN party ON Journaldetail.pcode = party.pcode " & _
-                     "Where iif(Journal.cleardate<>null,Journal.cleardate,Journal.mdate) Between #" & p_Dt1 & "# And #" & p_Dt2 & "# And Journaldetail.acctype = 'CR' " & _
+                     "Where iif(Journal.cleardate is not null,Journal.cleardate,Journal.mdate) Between #" & p_Dt1 & "# And #" & p_Dt2 & "# And Journaldetail.acctype = 'CR' " & _
                      "GROUP BY Party.Pname,Journal.mno,Journal.mdate,Journal.mopno,Journal.cleardate,Journal.Narration,Journal.Type,Journal.mopdate,Journal.mopbank"
 
             ' Mno here is the bare mno with no Type prefix, and Type is not in the GROUP BY.
-            strQuery8 = "SELECT '1' As Type,party.pname AS Party,Mjournal.mdate As Trdate, iif(Mjournal.cleardate<>null,Mjournal.cleardate,Mjournal.mdate) As Cleardate,'CR' AS Acctype,(" & ss3 & ") AS Particulars,Mjournal.mno As Mno,Sum(MJournaldetail.dramount) AS dramount, Sum(MJournaldetail.cramount) AS Cramount, Mjournal.mopno As mopno,MJournal.mopdate As mopdate,MJournal.mopbank As mopbank,Mjournal.Narration As Remarks " & _
+            strQuery8 = "SELECT '1' As Type,party.pname AS Party,Mjournal.mdate As Trdate, iif(Mjournal.cleardate is not null,Mjournal.cleardate,Mjournal.mdate) As Cleardate,'CR' AS Acctype,(" & ss3 & ") AS Particulars,Mjournal.mno As Mno,Sum(MJournaldetail.dramount) AS dramount, Sum(MJournaldetail.cramount) AS Cramount, Mjournal.mopno As mopno,MJournal.mopdate As mopdate,MJournal.mopbank As mopbank,Mjournal.Narration As Remarks " & _
                           "FROM (Mjournal " & _
                           "INNER JOIN MJournaldetail ON Mjournal.mno = MJournaldetail.mno) " & _
                           "INNER JOIN party ON MJournaldetail.pcode = party.pcode " & _
-                          "Where iif(Mjournal.cleardate<>null,Mjournal.cleardate,Mjournal.mdate) Between #" & p_Dt1 & "# And #" & p_Dt2 & "# And MJournaldetail.acctype = 'CR' " & _
+                          "Where iif(Mjournal.cleardate is not null,Mjournal.cleardate,Mjournal.mdate) Between #" & p_Dt1 & "# And #" & p_Dt2 & "# And MJournaldetail.acctype = 'CR' " & _
                           "GROUP BY Party.Pname,Mjournal.mno,Mjournal.mdate,Mjournal.mopno,Mjournal.cleardate,Mjournal.Narration,MJournal.mopdate,MJournal.mopbank"
 
             'transaction detail reflects by amount
-            strQuery9 = "SELECT '1' As Type,party.pname AS Party,[money].mdate As Trdate, iif([money].cleardate<>null,[money].cleardate,[money].mdate) As Cleardate,'DR' AS Acctype,(" & ss4 & ") AS Particulars,[Money].Type + '-' + [money].mno As Mno,Sum(moneydetail.dramount) AS dramount, Sum(moneydetail.cramount) AS Cramount, [money].mopno As mopno,[money].mopdate As mopdate,[money].mopbank As mopbank,[Money].Narration As Remarks " & _
+            strQuery9 = "SELECT '1' As Type,party.pname AS Party,[money].mdate As Trdate, iif([money].cleardate is not null,[money].cleardate,[money].mdate) As Cleardate,'DR' AS Acctype,(" & ss4 & ") AS Particulars,[Money].Type + '-' + [money].mno As Mno,Sum(moneydetail.dramount) AS dramount, Sum(moneydetail.cramount) AS Cramount, [money].mopno As mopno,[money].mopdate As mopdate,[money].mopbank As mopbank,[Money].Narration As Remarks " & _
                   "FROM ([money] " & _
                   "INNER JOIN moneydetail ON [money].mno = moneydetail.mno) " & _
                   "INNER JOIN party ON moneydetail.pcode = party.pcode " & _
-                  "Where iif([money].cleardate<>null,[money].cleardate,[money].mdate) Between #" & p_Dt1 & "# And #" & p_Dt2 & "# And Moneydetail.acctype = 'DR' " & _
+                  "Where iif([money].cleardate is not null,[money].cleardate,[money].mdate) Between #" & p_Dt1 & "# And #" & p_Dt2 & "# And Moneydetail.acctype = 'DR' " & _
                   "GROUP BY Party.Pname,[money].mno,[money].mdate,[money].mopno,[money].cleardate,[money].Narration,[Money].Type,[money].mopdate,[money].mopbank"
 
-            strQuery10 = "SELECT '1' As Type,party.pname AS Party,Voucher.mdate As Trdate, iif(Voucher.cleardate<>null,Voucher.cleardate,Voucher.mdate) As Cleardate,'DR' AS Acctype,(" & ss5 & ") AS Particulars,Voucher.Type + '-' + Voucher.mno As Mno,Sum(Voucherdetail.dramount) AS dramount, Sum(Voucherdetail.cramount) AS Cramount, Voucher.mopno As mopno,Voucher.mopdate As mopdate,Voucher.mopbank As mopbank,Voucher.Narration As Remarks " & _
+            strQuery10 = "SELECT '1' As Type,party.pname AS Party,Voucher.mdate As Trdate, iif(Voucher.cleardate is not null,Voucher.cleardate,Voucher.mdate) As Cleardate,'DR' AS Acctype,(" & ss5 & ") AS Particulars,Voucher.Type + '-' + Voucher.mno As Mno,Sum(Voucherdetail.dramount) AS dramount, Sum(Voucherdetail.cramount) AS Cramount, Voucher.mopno As mopno,Voucher.mopdate As mopdate,Voucher.mopbank As mopbank,Voucher.Narration As Remarks " & _
                  "FROM (Voucher " & _
                  "INNER JOIN Voucherdetail ON Voucher.mno = Voucherdetail.mno) " & _
                  "INNER JOIN party ON Voucherdetail.pcode = party.pcode " & _
-                 "Where iif(Voucher.cleardate<>null,Voucher.cleardate,Voucher.mdate) Between #" & p_Dt1 & "# And #" & p_Dt2 & "# And Voucherdetail.acctype = 'DR' " & _
+                 "Where iif(Voucher.cleardate is not null,Voucher.cleardate,Voucher.mdate) Between #" & p_Dt1 & "# And #" & p_Dt2 & "# And Voucherdetail.acctype = 'DR' " & _
                  "GROUP BY Party.Pname,Voucher.mno,Voucher.mdate,Voucher.mopno,Voucher.cleardate,Voucher.Narration,Voucher.Type,Voucher.mopdate,Voucher.mopbank"
 
-            strQuery11 = "SELECT '1' As Type,party.pname AS Party,Journal.mdate As Trdate, iif(Journal.cleardate<>null,Journal.cleardate,Journal.mdate) As Cleardate,'DR' AS Acctype,(" & ss6 & ") AS Particulars,Journal.Type + '-' + Journal.mno As Mno,Sum(Journaldetail.dramount) AS dramount, Sum(Journaldetail.cramount) AS Cramount, Journal.mopno As mopno,Journal.mopdate As mopdate,Journal.mopbank As mopbank,Journal.Narration As Remarks " & _
+            strQuery11 = "SELECT '1' As Type,party.pname AS Party,Journal.mdate As Trdate, iif(Journal.cleardate is not null,Journal.cleardate,Journal.mdate) As Cleardate,'DR' AS Acctype,(" & ss6 & ") AS Particulars,Journal.Type + '-' + Journal.mno As Mno,Sum(Journaldetail.dramount) AS dramount, Sum(Journaldetail.cramount) AS Cramount, Journal.mopno As mopno,Journal.mopdate As mopdate,Journal.mopbank As mopbank,Journal.Narration As Remarks " & _
                         "FROM (Journal " & _
                         "INNER JOIN Journaldetail ON Journal.mno = Journaldetail.mno) " & _
                         "INNER JOIN party ON Journaldetail.pcode = party.pcode " & _
-                        "Where iif(Journal.cleardate<>null,Journal.cleardate,Journal.mdate) Between #" & p_Dt1 & "# And #" & p_Dt2 & "# And Journaldetail.acctype = 'DR' " & _
+                        "Where iif(Journal.cleardate is not null,Journal.cleardate,Journal.mdate) Between #" & p_Dt1 & "# And #" & p_Dt2 & "# And Journaldetail.acctype = 'DR' " & _
                         "GROUP BY Party.Pname,Journal.mno,Journal.mdate,Journal.mopno,Journal.cleardate,Journal.Narration,Journal.Type,Journal.mopdate,Journal.mopbank"
 
-            strQuery12 = "SELECT '1' As Type,party.pname AS Party,Mjournal.mdate As Trdate, iif(Mjournal.cleardate<>null,Mjournal.cleardate,Mjournal.mdate) As Cleardate,'DR' AS Acctype,(" & ss7 & ") AS Particulars,Mjournal.mno As Mno,Sum(MJournaldetail.dramount) AS dramount, Sum(MJournaldetail.cramount) AS Cramount, Mjournal.mopno As mopno,MJournal.mopdate As mopdate,MJournal.mopbank As mopbank,Mjournal.Narration As Remarks " & _
+            strQuery12 = "SELECT '1' As Type,party.pname AS Party,Mjournal.mdate As Trdate, iif(Mjournal.cleardate is not null,Mjournal.cleardate,Mjournal.mdate) As Cleardate,'DR' AS Acctype,(" & ss7 & ") AS Particulars,Mjournal.mno As Mno,Sum(MJournaldetail.dramount) AS dramount, Sum(MJournaldetail.cramount) AS Cramount, Mjournal.mopno As mopno,MJournal.mopdate As mopdate,MJournal.mopbank As mopbank,Mjournal.Narration As Remarks " & _
                         "FROM (Mjournal " & _
                         "INNER JOIN MJournaldetail ON Mjournal.mno = MJournaldetail.mno) " & _
                         "INNER JOIN party ON MJournaldetail.pcode = party.pcode " & _
-                        "Where iif(Mjournal.cleardate<>null,Mjournal.cleardate,Mjournal.mdate) Between #" & p_Dt1 & "# And #" & p_Dt2 & "# And MJournaldetail.acctype = 'DR' " & _
+                        "Where iif(Mjournal.cleardate is not null,Mjournal.cleardate,Mjournal.mdate) Between #" & p_Dt1 & "# And #" & p_Dt2 & "# And MJournaldetail.acctype = 'DR' " & _
                         "GROUP BY Party.Pname,Mjournal.mno,Mjournal.mdate,Mjournal.mopno,Mjournal.cleardate,Mjournal.Narration,MJournal.mopdate,MJournal.mopbank"
 
             ' Type is the string '0' or '1', so within a party every opening row sorts before the
             ' period entries. The period entries then run in clearing-date order. The loop relies
             ' on this order for resets, headings and totals.
-            strQueryAll = strQuery & " UNION " & strQuery1 & " UNION " & strQuery2 & " UNION " & strQuery3 & _
-                        " UNION " & strQuery4 & " UNION " & strQuery5 & " UNION " & strQuery6 & " UNION " & strQuery7 & _
-                        " UNION " & strQuery8 & " UNION " & strQuery9 & " UNION " & strQuery10 & " UNION " & strQuery11 & _
-                        " UNION " & strQuery12 & _
+            strQueryAll = strQuery & " UNION ALL " & strQuery1 & " UNION ALL " & strQuery2 & " UNION ALL " & strQuery3 & _
+                        " UNION ALL " & strQuery4 & " UNION ALL " & strQuery5 & " UNION ALL " & strQuery6 & " UNION ALL " & strQuery7 & _
+                        " UNION ALL " & strQuery8 & " UNION ALL " & strQuery9 & " UNION ALL " & strQuery10 & " UNION ALL " & strQuery11 & _
+                        " UNION ALL " & strQuery12 & _
                         " Order By Party,Type,Cleardate"
 
             Dim drcount As Integer
@@ -261,8 +261,8 @@ Partial Public Class EvneVex
                 Do While rst.EOF = False
                     p_Operator = rst.Fields("Party").Value
                     ' Amounts are rounded to two decimals before they are summed.
-                    p_Totcr = VB.Format(rst.Fields("Cramount").Value, "########0.00")
-                    P_Totdr = VB.Format(rst.Fields("Dramount").Value, "########0.00")
+                    If IsDBNull(rst.Fields("Cramount").Value) Then p_Totcr = 0 Else p_Totcr = VB.Format(rst.Fields("Cramount").Value, "########0.00")
+                    If IsDBNull(rst.Fields("Dramount").Value) Then P_Totdr = 0 Else P_Totdr = VB.Format(rst.Fields("Dramount").Value, "########0.00")
 
                     ' The running sums restart when the party changes. Because of the sort, this
                     ' happens on the party's first row, which is an opening row if it has one.
