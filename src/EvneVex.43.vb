@@ -68,11 +68,13 @@ Partial Public Class EvneVex
 
                 ' A dialog result of 5 ends the function before anything is recorded or built.
                 If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then
+                    conn.Close()
                     Exit Function
                 End If
             Else
                 If Not IsDate(cdt1) Or cdt1 = CDate("12:00:00 AM") Or Not IsDate(cdt2) Or cdt2 = CDate("12:00:00 AM") Then
                     If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then
+                        conn.Close()
                         Exit Function
                     End If
                 End If
@@ -118,9 +120,11 @@ Partial Public Class EvneVex
             ' If the dialog was rejected or its grid has only the header row, the function exits
             ' with nothing recorded.
             If Sk_ModCusparty.SK_FrmCusparty.cbCheckReject.Checked = True Then
+                conn.Close()
                 Exit Function
             End If
                 If Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+                    conn.Close()
                     Exit Function
                 End If
                 Dim slective_pg1, slective_pg2 As Integer
@@ -228,9 +232,11 @@ Partial Public Class EvneVex
                 Sk_ModCusparty.Sk_LoadCusparty(tmptbl, 0, fldpgr1, sizepgr1, tmpstock, 1, conn, 1, "", "", strpgr1, 0, strpgr2, sizepgr2, fldpgr2, 1, conn, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, "Select SalesMan / Customer Name / HQtr / Brand Name ", "", "", False)
 
                 If Sk_ModCusparty.SK_FrmCusparty.cbCheckReject.Checked = True Then
+                    conn.Close()
                     Exit Function
                 End If
                 If Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+                    conn.Close()
                     Exit Function
                 End If
                 Dim tselected As Integer
@@ -289,9 +295,11 @@ Partial Public Class EvneVex
                 ' An empty list would leave the report with no codes to filter on, so the function
                 ' stops here.
                 If tempcolm = "" Then
+                    conn.Close()
                     Exit Function
                 End If
                 If tempcolm2 = "" Then
+                    conn.Close()
                     Exit Function
                 End If
 
