@@ -38,12 +38,14 @@ Partial Public Class EvneVex
             rs.Close()
             ' A result of 5 from the date dialog ends the function with no report.
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                lcn.Close()
                 Exit Function
             End If
         Else
             'XXXXX FLAG FOR ASKING DATES XXXXXXXXX
             If Not (IsDate(cdt1) = True) Or cdt1 = "12:00:00 AM" Or Not (IsDate(cdt2) = True) Or cdt2 = "12:00:00 AM" Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    lcn.Close()
                     Exit Function
                 End If
             End If
@@ -155,5 +157,6 @@ Partial Public Class EvneVex
         retval11.Add("2", DispRecord)
         Return retval11
 cancel:
+        lcn.Close()
     End Function
 End Class
