@@ -120,7 +120,13 @@ Partial Public Class EvneVex
         rs = Nothing
         rs = New ADODB.Recordset
 
+        Err.Clear()
         rs.Open(sqlstr & " UNION " & sqlstr1 & " Order By Product", cnn, 3)
+        If Err.Number <> 0 Then
+            MsgBox(Err.Description)
+            cnn.Close()
+            Exit Sub
+        End If
         pbno = rs.RecordCount
 
         cdtxt = "Purchase Product Wise Report From : " & Format(cdt1, "dd/MM/yy") & " To " & Format(cdt2, "dd/MM/yy")
@@ -132,6 +138,9 @@ Partial Public Class EvneVex
             Do While Not rs.EOF
                 If letterformat = 0 Then
                     If pmsProcessStatus(pbar, "") Then
+                        rs.Close()
+                        rs = Nothing
+                        cnn.Close()
                         Exit Sub
                     End If
                 End If
