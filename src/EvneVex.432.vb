@@ -56,10 +56,10 @@ Partial Public Class EvneVex
                 End If
                 rsyear.Close()
                 ' A result of 5 from the date dialog ends the routine before anything is shown.
-                If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+                If Sk_CallDateDialog(constring, 0) = 5 Then cn.Close() : Exit Function
             Else
                 If Not IsDate(cdt1) Or cdt1 = "12:00:00 AM" Or Not IsDate(cdt2) Or cdt2 = "12:00:00 AM" Then
-                    If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+                    If Sk_CallDateDialog(constring, 0) = 5 Then cn.Close() : Exit Function
                 End If
             End If
 
@@ -81,6 +81,7 @@ Partial Public Class EvneVex
             Call Sk_LoadCusparty(ssql, 1, "Select Type", "1500", "1", 1, cn, 0, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, "Select Invoice Type Report", "", "", False)
 
             If SK_FrmCusparty.cbCheckReject.Checked = True Then
+                cn.Close()
                 Exit Function
             Else
                 If SK_FrmCusparty.MSHFlexGrid1.Rows = -1 Then
