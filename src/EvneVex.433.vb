@@ -142,7 +142,7 @@ Partial Public Class EvneVex
                   " Sale.Frieght As Frieght ," & _
                   " Sale.Roundedoff As Roundedoff , Sale.Gross As Gross From Sale,Saledetail,Product,Party" & _
                   " Where Sale.Invno = Saledetail.Invno And Sale.Pcode = Party.Pcode And" & _
-                  " Saledetail.Pno1 = Product.Pno1 And Sale.Invdate between #" & cdt1 & "# And #" & cdt2 & "# Order By Sale.Invdate, sale.invno"
+                  " Saledetail.Pno1 = Product.Pno1 And Sale.Invdate between #" & p_Dt1 & "# And #" & p_Dt2 & "# Order By Sale.Invdate, sale.invno"
         ElseIf P_RTYPE = "Transferout" Then
             Sql = "Select Party.pname As Party , Party.Address1 As Add1," & _
                  "Party.Address2 As Add2,Party.bstno As tinno, Transferout.Invno As Invno ," & _
@@ -153,7 +153,7 @@ Partial Public Class EvneVex
                  " Transferout.Frieght As Frieght ," & _
                  " Transferout.Roundedoff As Roundedoff , Transferout.Gross As Gross From Transferout,Transferoutdetail,Product,Party" & _
                  " Where Transferout.Invno = Transferoutdetail.Invno And Transferout.Pcode = Party.Pcode And" & _
-                 " Transferoutdetail.Pno1 = Product.Pno1 And Transferout.Invdate between #" & cdt1 & "# And #" & cdt2 & "# Order By Transferout.Invdate, Transferout.Invno"
+                 " Transferoutdetail.Pno1 = Product.Pno1 And Transferout.Invdate between #" & p_Dt1 & "# And #" & p_Dt2 & "# Order By Transferout.Invdate, Transferout.Invno"
         ElseIf P_RTYPE = "Both" Then
             SQLString1 = "Select Party.pname As Party , Party.Address1 As Add1," & _
                 "Party.Address2 As Add2,Party.bstno As tinno , Sale.Invno As Invno ," & _
@@ -164,7 +164,7 @@ Partial Public Class EvneVex
                 " Sale.Frieght As Frieght ," & _
                 " Sale.Roundedoff As Roundedoff , Sale.Gross As Gross From Sale,Saledetail,Product,Party" & _
                 " Where Sale.Invno = Saledetail.Invno And Sale.Pcode = Party.Pcode And" & _
-                " Saledetail.Pno1 = Product.Pno1 And Sale.Invdate between #" & cdt1 & "# And #" & cdt2 & "#"
+                " Saledetail.Pno1 = Product.Pno1 And Sale.Invdate between #" & p_Dt1 & "# And #" & p_Dt2 & "#"
             SQLString2 = "Select Party.pname As Party , Party.Address1 As Add1," & _
                 "Party.Address2 As Add2,Party.bstno As tinno, Transferout.Invno As Invno ," & _
                 "Transferout.Type As Type ,Transferout.Invdate As Invdate,Product.Pname As Product," & _
@@ -175,11 +175,11 @@ Partial Public Class EvneVex
                 " Transferout.Frieght As Frieght ," & _
                 " Transferout.Roundedoff As Roundedoff , Transferout.Gross As Gross From Transferout,Transferoutdetail,Product,Party" & _
                 " Where Transferout.Invno = Transferoutdetail.Invno And Transferout.Pcode = Party.Pcode And" & _
-                " Transferoutdetail.Pno1 = Product.Pno1 And Transferout.Invdate between #" & cdt1 & "# And #" & cdt2 & "#"
-            ' UNION applies the ORDER BY to the combined rows by alias name. UNION also drops
-            ' duplicate rows, so two identical detail lines of one invoice show as a single line
-            ' in "Both" mode.
-            Sql = SQLString1 & " Union " & SQLString2 & " Order By Invdate, invno"
+                " Transferoutdetail.Pno1 = Product.Pno1 And Transferout.Invdate between #" & p_Dt1 & "# And #" & p_Dt2 & "#"
+            ' UNION applies the ORDER BY to the combined rows by alias name. UNION ALL keeps
+            ' duplicate rows, so two identical detail lines of one invoice both show in "Both"
+            ' mode.
+            Sql = SQLString1 & " Union All " & SQLString2 & " Order By Invdate, invno"
         End If
         rs = Nothing
         rs = New ADODB.Recordset
@@ -202,9 +202,13 @@ Partial Public Class EvneVex
                 If Val(LcTmp) = 1 Then
                     hStatus = pmsSetProcess("Please Wait !!! Preparing Report.....", dd)
                 Else
-                    ' A True result ends the run at once. The remaining rows, the totals, the
-                    ' closing steps below and the user log entry are all skipped.
-                    If pmsProcessStatus(hStatus, "") Then Exit Sub
+                    ' A True result ends the run at once. The recordset and connection are closed,
+                    ' and the remaining rows, the totals and the user log entry are skipped.
+                    If pmsProcessStatus(hStatus, "") Then
+                        rs.Close()
+                        myConn.Close()
+                        Exit Sub
+                    End If
                 End If
                 P = "Gathering Information....."
                 ' Every detail record appends one grid row before the invoice-break test, and the
@@ -280,15 +284,16 @@ Partial Public Class EvneVex
                     ' Party, address, TIN, invoice number and date are written only on the first
                     ' line of each invoice. Later lines carry only the product columns.
                     myform.MSHFlexGrid1.set_TextMatrix(rowcnt2, 0, rs.Fields("Party").Value)
-                    ' A null address part keeps the previous party's value. For example, " Main St
+                    ' A null address part is shown as empty. For example, " Main St
                     ' " and "Area " join as "Main St, Area".
-                    If Not (IsDBNull(rs.Fields("Add1").Value)) Then R_Add1 = rs.Fields("Add1").Value
-                    If Not (IsDBNull(rs.Fields("Add2").Value)) Then R_Add2 = rs.Fields("Add2").Value
+                    If Not (IsDBNull(rs.Fields("Add1").Value)) Then R_Add1 = rs.Fields("Add1").Value Else R_Add1 = ""
+                    If Not (IsDBNull(rs.Fields("Add2").Value)) Then R_Add2 = rs.Fields("Add2").Value Else R_Add2 = ""
                     R_Add3 = LTrim(RTrim(R_Add1)) & ", " & LTrim(RTrim(R_Add2))
                     myform.MSHFlexGrid1.set_TextMatrix(rowcnt2, 1, R_Add3)
                     If Not (IsDBNull(rs.Fields("tinno").Value)) Then
                     End If
-                    If IsDBNull(BSTNO) Then
+                    BSTNO = rs.Fields("tinno").Value
+                    If Not (IsDBNull(BSTNO)) Then
                         myform.MSHFlexGrid1.set_TextMatrix(rowcnt2, 2, rs.Fields("tinno").Value)
                         myform.MSHFlexGrid1.set_TextMatrix(rowcnt2, 2, rs.Fields("tinno").Value)
                     End If
@@ -502,7 +507,7 @@ Partial Public Class EvneVex
         WriteUserlog(myform.Text, Mid(myform.Label3.Text, 1, 200), constring, LoginOperator)
 
         myform = Nothing
-        ' The connection is closed only when the run reaches this point.
+        ' The connection is closed here when the run completes.
         myConn.Close()
         rs = Nothing
         rs1 = Nothing
