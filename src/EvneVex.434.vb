@@ -43,10 +43,10 @@ Partial Public Class EvneVex
                 End If
                 rs.Close()
                 ' A dialog result of 5 ends the function without a report.
-                If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+                If Sk_CallDateDialog(constring, 0) = 5 Then cn.Close() : Exit Function
             Else
                 If Not IsDate(cdt1) Or cdt1 = "12:00:00 AM" Or Not IsDate(cdt2) Or cdt2 = "12:00:00 AM" Then
-                    If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+                    If Sk_CallDateDialog(constring, 0) = 5 Then cn.Close() : Exit Function
                 End If
             End If
 
@@ -73,7 +73,7 @@ Partial Public Class EvneVex
             Else
 
                 ' A grid with only its header row offers no types, so no report is built.
-                If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then Exit Function
+                If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then cn.Close() : Exit Function
 
                 Dim cp As Integer
                 Dim acsCountStr As String
