@@ -165,6 +165,7 @@ Partial Public Class EvneVex
 		Return retval11
 ' Paths that jump here return Nothing rather than the history pair.
 getout:
+		cnn.Close()
 	End Function
 	
 End Class
