@@ -48,7 +48,7 @@ Partial Public Class EvneVex
             txt08 = "SELECT '1' As Type,district.districtname As Hqr, party.pname As Party, party.address1 As Add1, party.address2 As Add2, party.city As City, party.phone1 As Phone1, party.phone2 As Phone2, party.phone3 As Phone3,Party.contactperson As Cperson,Party.transport As transport,Format(Party.cdate,'dd/MM/yy') As Cdate, Sum(Voucherdetail.dramount) AS Dramount, Sum(Voucherdetail.cramount) AS Cramount FROM ([Voucher] INNER JOIN Voucherdetail ON Voucher.mno = Voucherdetail.mno) INNER JOIN (party INNER JOIN district ON party.partydistrict = district.districtno) ON Voucherdetail.pcode = party.pcode Where [Voucher].Mdate Between #" & p_Dt1 & "# And #" & p_Dt2 & "# And District.districtnO In (" & P_THQR & ")  GROUP BY district.districtname, party.pname, party.address1, party.address2, party.city, party.phone1, party.phone2, party.phone3,Party.contactperson,Party.transport,Party.cdate "
             txt09 = "SELECT '1' As Type,district.districtname As Hqr, party.pname As Party, party.address1 As Add1, party.address2 As Add2, party.city As City, party.phone1 As Phone1, party.phone2 As Phone2, party.phone3 As Phone3,Party.contactperson As Cperson,Party.transport As transport,Format(Party.cdate,'dd/MM/yy') As Cdate, Sum(Journaldetail.dramount) AS Dramount, Sum(Journaldetail.cramount) AS Cramount FROM ([Journal] INNER JOIN Journaldetail ON Journal.mno = Journaldetail.mno) INNER JOIN (party INNER JOIN district ON party.partydistrict = district.districtno) ON Journaldetail.pcode = party.pcode Where [Journal].Mdate Between #" & p_Dt1 & "# And #" & p_Dt2 & "# And District.districtnO In (" & P_THQR & ")  GROUP BY district.districtname, party.pname, party.address1, party.address2, party.city, party.phone1, party.phone2, party.phone3,Party.contactperson,Party.transport,Party.cdate "
             txStr10 = "SELECT '1' As Type,district.districtname As Hqr, party.pname As Party, party.address1 As Add1, party.address2 As Add2, party.city As City, party.phone1 As Phone1, party.phone2 As Phone2, party.phone3 As Phone3,Party.contactperson As Cperson,Party.transport As transport,Format(Party.cdate,'dd/MM/yy') As Cdate, Sum(MJournaldetail.dramount) AS Dramount, Sum(MJournaldetail.cramount) AS Cramount FROM ([MJournal] INNER JOIN MJournaldetail ON MJournal.mno = MJournaldetail.mno) INNER JOIN (party INNER JOIN district ON party.partydistrict = district.districtno) ON MJournaldetail.pcode = party.pcode Where [MJournal].Mdate Between #" & p_Dt1 & "# And #" & p_Dt2 & "# And District.districtnO In (" & P_THQR & ")  GROUP BY district.districtname, party.pname, party.address1, party.address2, party.city, party.phone1, party.phone2, party.phone3,Party.contactperson,Party.transport,Party.cdate "
-            txStr11 = txStr & " UNION " & txStr1 & " UNION " & txStr2 & " UNION " & txStr3 & " UNION " & Txtsrc & " UNION " & txStr4 & " UNION " & txStr5 & " UNION " & txStr6 & " UNION " & txStr7 & " UNION " & txStr8 & " UNION " & txStr9 & " UNION " & txt01 & " UNION " & txt02 & " UNION " & txt03 & " UNION " & txt04 & " UNION " & txt05 & " UNION " & txt06 & " UNION " & txt07 & " UNION " & txt08 & " UNION " & txt09 & " UNION " & txStr10 & ""
+            txStr11 = txStr & " UNION ALL " & txStr1 & " UNION ALL " & txStr2 & " UNION ALL " & txStr3 & " UNION ALL " & Txtsrc & " UNION ALL " & txStr4 & " UNION ALL " & txStr5 & " UNION ALL " & txStr6 & " UNION ALL " & txStr7 & " UNION ALL " & txStr8 & " UNION ALL " & txStr9 & " UNION ALL " & txt01 & " UNION ALL " & txt02 & " UNION ALL " & txt03 & " UNION ALL " & txt04 & " UNION ALL " & txt05 & " UNION ALL " & txt06 & " UNION ALL " & txt07 & " UNION ALL " & txt08 & " UNION ALL " & txt09 & " UNION ALL " & txStr10 & ""
             If Val(P_Rt1) = 1 Then
                 .MSHFlexGrid1.Clear()
                 .MSHFlexGrid1.Rows = 1
@@ -87,7 +87,7 @@ Partial Public Class EvneVex
                     Dim P_Lng4 As Integer : P_Lng4 = RS1.AbsolutePosition
                     P_Lng1 = P_Lng4
                     Dim str As String = "HQtr Outstandings Detail/Summary From " & Format(cdt1, "dd/MM/yy") & " To " & Format(cdt2, "dd/MM/yy")
-                    If Val(P_Lng1) = 1 Then txNIncrT = pmsSetProcess("Please Wait !!! Preparing Report.....", str) Else If pmsProcessStatus(txNIncrT, "") = True Then Exit Sub
+                    If Val(P_Lng1) = 1 Then txNIncrT = pmsSetProcess("Please Wait !!! Preparing Report.....", str) Else If pmsProcessStatus(txNIncrT, "") = True Then RS1.Close() : Cn.Close() : Exit Sub
                     Dim str1 As String = "Gathering Information....."
                     txStr16 = RS1!Hqr.Value
                     If txStr16 <> txStr15 Then
@@ -123,8 +123,7 @@ Partial Public Class EvneVex
                                 If Val(txval9) > 0 Then
                                     If (Val(txval8) <> 0) And Val(txval9) > 0 Then
                                         txval11 = Val(txval9) / Val(txval8) * 100
-                                        If Val(txval11) > 0 Then .MSHFlexGrid1.set_TextMatrix(txNIncr, c + 4, Format(Val(txval11), "########0.00")) Else txval11 = 0 - Val(txval11)
-                                        .MSHFlexGrid1.set_TextMatrix(txNIncr, c + 4, "{" & Format(Val(txval11), "########0.00") & "}")
+                                        If Val(txval11) > 0 Then .MSHFlexGrid1.set_TextMatrix(txNIncr, c + 4, Format(Val(txval11), "########0.00")) Else txval11 = 0 - Val(txval11) : .MSHFlexGrid1.set_TextMatrix(txNIncr, c + 4, "{" & Format(Val(txval11), "########0.00") & "}")
                                     Else
                                         .MSHFlexGrid1.set_TextMatrix(txNIncr, c + 4, "")
                                     End If
@@ -132,8 +131,7 @@ Partial Public Class EvneVex
                                     If Val(txval10) > 0 Then
                                         If (Val(txval8) <> 0) And Val(txval10) > 0 Then
                                             txval16 = Val(txval10) / Val(txval8) * 100
-                                            If Val(txval16) > 0 Then .MSHFlexGrid1.set_TextMatrix(txNIncr, c + 4, "{" & Format(Val(txval16), "########0.00") & "}") Else txval16 = 0 - Val(txval16)
-                                            .MSHFlexGrid1.set_TextMatrix(txNIncr, c + 4, Format(Val(txval16), "########0.00"))
+                                            If Val(txval16) > 0 Then .MSHFlexGrid1.set_TextMatrix(txNIncr, c + 4, "{" & Format(Val(txval16), "########0.00") & "}") Else txval16 = 0 - Val(txval16) : .MSHFlexGrid1.set_TextMatrix(txNIncr, c + 4, Format(Val(txval16), "########0.00"))
                                         Else
                                             .MSHFlexGrid1.set_TextMatrix(txNIncr, c + 4, "")
                                         End If
@@ -213,8 +211,7 @@ Partial Public Class EvneVex
                         If Val(txval9) > 0 Then
                             If (Val(txval8) <> 0) And Val(txval9) > 0 Then
                                 txval11 = Val(txval9) / Val(txval8) * 100
-                                If Val(txval11) > 0 Then .MSHFlexGrid1.set_TextMatrix(txNIncr, c + 4, Format(Val(txval11), "########0.00")) Else txval11 = 0 - Val(txval11)
-                                .MSHFlexGrid1.set_TextMatrix(txNIncr, c + 4, "{" & Format(Val(txval11), "########0.00") & "}")
+                                If Val(txval11) > 0 Then .MSHFlexGrid1.set_TextMatrix(txNIncr, c + 4, Format(Val(txval11), "########0.00")) Else txval11 = 0 - Val(txval11) : .MSHFlexGrid1.set_TextMatrix(txNIncr, c + 4, "{" & Format(Val(txval11), "########0.00") & "}")
                             Else
                                 .MSHFlexGrid1.set_TextMatrix(txNIncr, c + 4, "")
                             End If
@@ -222,8 +219,7 @@ Partial Public Class EvneVex
                             If Val(txval10) > 0 Then
                                 If (Val(txval8) <> 0) And Val(txval10) > 0 Then
                                     txval16 = Val(txval10) / Val(txval8) * 100
-                                    If Val(txval16) > 0 Then .MSHFlexGrid1.set_TextMatrix(txNIncr, c + 4, "{" & Format(Val(txval16), "########0.00") & "}") Else txval16 = 0 - Val(txval16)
-                                    .MSHFlexGrid1.set_TextMatrix(txNIncr, c + 4, Format(Val(txval16), "########0.00"))
+                                    If Val(txval16) > 0 Then .MSHFlexGrid1.set_TextMatrix(txNIncr, c + 4, "{" & Format(Val(txval16), "########0.00") & "}") Else txval16 = 0 - Val(txval16) : .MSHFlexGrid1.set_TextMatrix(txNIncr, c + 4, Format(Val(txval16), "########0.00"))
                                 Else
                                     .MSHFlexGrid1.set_TextMatrix(txNIncr, c + 4, "")
                                 End If
@@ -265,8 +261,7 @@ Partial Public Class EvneVex
                         If Val(txval9) > 0 Then
                             If (Val(txval8) <> 0) And Val(txval9) > 0 Then
                                 txval11 = Val(txval9) / Val(txval8) * 100
-                                If Val(txval11) > 0 Then .MSHFlexGrid1.set_TextMatrix(txNIncr, c + 4, Format(Val(txval11), "########0.00")) Else txval11 = 0 - Val(txval11)
-                                .MSHFlexGrid1.set_TextMatrix(txNIncr, c + 4, "{" & Format(Val(txval11), "########0.00") & "}")
+                                If Val(txval11) > 0 Then .MSHFlexGrid1.set_TextMatrix(txNIncr, c + 4, Format(Val(txval11), "########0.00")) Else txval11 = 0 - Val(txval11) : .MSHFlexGrid1.set_TextMatrix(txNIncr, c + 4, "{" & Format(Val(txval11), "########0.00") & "}")
                             Else
                                 .MSHFlexGrid1.set_TextMatrix(txNIncr, c + 4, "")
                             End If
@@ -274,8 +269,7 @@ Partial Public Class EvneVex
                             If Val(txval10) > 0 Then
                                 If (Val(txval8) <> 0) And Val(txval10) > 0 Then
                                     txval16 = Val(txval10) / Val(txval8) * 100
-                                    If Val(txval16) > 0 Then .MSHFlexGrid1.set_TextMatrix(txNIncr, c + 4, "{" & Format(Val(txval16), "########0.00") & "}") Else txval16 = 0 - Val(txval16)
-                                    .MSHFlexGrid1.set_TextMatrix(txNIncr, c + 4, Format(Val(txval16), "########0.00"))
+                                    If Val(txval16) > 0 Then .MSHFlexGrid1.set_TextMatrix(txNIncr, c + 4, "{" & Format(Val(txval16), "########0.00") & "}") Else txval16 = 0 - Val(txval16) : .MSHFlexGrid1.set_TextMatrix(txNIncr, c + 4, Format(Val(txval16), "########0.00"))
                                 Else
                                     .MSHFlexGrid1.set_TextMatrix(txNIncr, c + 4, "")
                                 End If
@@ -316,8 +310,7 @@ Partial Public Class EvneVex
                         If Val(txval9) > 0 Then
                             If (Val(txval8) <> 0) And Val(txval9) > 0 Then
                                 txval11 = Val(txval9) / Val(txval8) * 100
-                                If Val(txval11) > 0 Then .MSHFlexGrid1.set_TextMatrix(txNIncr, c + 4, Format(Val(txval11), "########0.00")) Else txval11 = 0 - Val(txval11)
-                                .MSHFlexGrid1.set_TextMatrix(txNIncr, c + 4, "{" & Format(Val(txval11), "########0.00") & "}")
+                                If Val(txval11) > 0 Then .MSHFlexGrid1.set_TextMatrix(txNIncr, c + 4, Format(Val(txval11), "########0.00")) Else txval11 = 0 - Val(txval11) : .MSHFlexGrid1.set_TextMatrix(txNIncr, c + 4, "{" & Format(Val(txval11), "########0.00") & "}")
                             Else
                                 .MSHFlexGrid1.set_TextMatrix(txNIncr, c + 4, "")
                             End If
@@ -325,8 +318,7 @@ Partial Public Class EvneVex
                             If Val(txval10) > 0 Then
                                 If (Val(txval8) <> 0) And Val(txval10) > 0 Then
                                     txval16 = Val(txval10) / Val(txval8) * 100
-                                    If Val(txval16) > 0 Then .MSHFlexGrid1.set_TextMatrix(txNIncr, c + 4, "{" & Format(Val(txval16), "########0.00") & "}") Else txval16 = 0 - Val(txval16)
-                                    .MSHFlexGrid1.set_TextMatrix(txNIncr, c + 4, Format(Val(txval16), "########0.00"))
+                                    If Val(txval16) > 0 Then .MSHFlexGrid1.set_TextMatrix(txNIncr, c + 4, "{" & Format(Val(txval16), "########0.00") & "}") Else txval16 = 0 - Val(txval16) : .MSHFlexGrid1.set_TextMatrix(txNIncr, c + 4, Format(Val(txval16), "########0.00"))
                                 Else
                                     .MSHFlexGrid1.set_TextMatrix(txNIncr, c + 4, "")
                                 End If
