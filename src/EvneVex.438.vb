@@ -126,10 +126,18 @@ Partial Public Class EvneVex
             If Val(REC) = 1 Then
                 hndl = pmsSetProcess("Please Wait !!! Preparing Report.....", sts)
             Else
-                If pmsProcessStatus(hndl, "") Then Exit Sub
+                If pmsProcessStatus(hndl, "") Then
+                    If rsb.State = 1 Then
+                        rsb.Close()
+                    End If
+                    rsb = Nothing
+                    cn.Close()
+                    Exit Sub
+                End If
             End If
             sWstr = "Gathering Information....."
             sGrp = Replace(rsb.Fields("GROUPNAME").Value & "", "'", "''")
+            Err.Clear()
 
             'Opening
             rsa = Nothing
@@ -530,6 +538,15 @@ Partial Public Class EvneVex
 
             'Closing
             closqty = Val(opbalqty) + Val(putqty) + Val(Qty) - Val(salesqty) - Val(dbtqty)
+
+            If Err.Number <> 0 Then
+                myAdd = myform.MSHFlexGrid1.Rows
+                myform.MSHFlexGrid1.Rows = myAdd + 1
+                myform.MSHFlexGrid1.set_TextMatrix(myAdd, 0, rsb.Fields("GROUPNAME").Value)
+                Err.Clear()
+                rsb.MoveNext()
+                Continue While
+            End If
 
             myAdd = myform.MSHFlexGrid1.Rows
 
