@@ -51,10 +51,10 @@ Partial Public Class EvneVex
             End If
             Rs.Close()
             ' A result of 5 from the date dialog ends the report with no output.
-            If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+            If Sk_CallDateDialog(constring, 0) = 5 Then PmsConn.Close() : Exit Function
         Else
             If Not IsDate(cdt1) Or cdt1 = "12:00:00 AM" Or Not IsDate(cdt2) Or cdt2 = "12:00:00 AM" Then
-                If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+                If Sk_CallDateDialog(constring, 0) = 5 Then PmsConn.Close() : Exit Function
             End If
         End If
         '---Mseldate1 = Year From 
@@ -65,8 +65,8 @@ Partial Public Class EvneVex
         mseldate2 = Format(cdt2, "MM/dd/yyyy")
         cddt1 = cdt1
         cddt2 = cdt2
-        If Not IsDate(cdt1) Then Exit Function
-        If Not IsDate(cdt2) Then Exit Function
+        If Not IsDate(cdt1) Then PmsConn.Close() : Exit Function
+        If Not IsDate(cdt2) Then PmsConn.Close() : Exit Function
 
         ad = "Select groupname, groupaccno From groupaccount order By groupname"
         mleftcaption = "Group Name"
@@ -79,9 +79,11 @@ Partial Public Class EvneVex
         Dim msersaccodeFrom As String, mLastBusname As String
         ' When the reject box is checked, nothing is recorded and no report runs.
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            PmsConn.Close()
         Else
             ' A single row is only the header, so there are no groups to report on.
             If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+                PmsConn.Close()
                 Exit Function
             Else
                 mingroup = 0
