@@ -339,6 +339,7 @@ Partial Public Class EvneVex
                 queryStr = "Select " & Car2 & " monthname,sum(totqty) as totqty,sum(totweight) as totweight,sum(totcases) as totcases,sum(netamt) as netamt from (" & asql & "union all " & Car3 & ") " & Car4 & Car5
                 reportTitle = reportTitle & " (Sale/Tout)"
             End If
+            .Label3.Text = reportTitle & " From : " & Format(cdt1, "dd/MM/yy") & " To " & Format(cdt2, "dd/MM/yy")
             rsTemp4 = Nothing
             rsTemp4 = New ADODB.Recordset
             rsTemp4.Open(queryStr, cn4a, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
@@ -367,6 +368,8 @@ Partial Public Class EvneVex
                         Pmsproces = pmsSetProcess("Please Wait !!! Preparing Report.....", processCaption)
                     Else
                         If pmsProcessStatus(Pmsproces, "") = True Then
+                            rsTemp4.Close()
+                            cn4a.Close()
                             Exit Sub
                         End If
                     End If
@@ -442,6 +445,7 @@ Partial Public Class EvneVex
                             gf_PrevQty = 0
                             gf_Curr = 0
                             subtotgrpcnt = 0
+                            PrevMonth = ""
                             subtotbrandcnt = 0
                             fincnt = fincnt + 1
                             mflxgrid1.Row = mflxgrid1.Rows - 1
@@ -450,7 +454,9 @@ Partial Public Class EvneVex
                             mflxgrid1.CellFontBold = True
                         End If
                         If Mgroup = True Then
+                            CurrMonth = rsTemp4.Fields("groupname").Value
                             If LTrim(RTrim(CurrMonth)) <> LTrim(RTrim(PrevMonth)) Then
+                                PrevMonth = CurrMonth
                                 If subtotgrpcnt > 1 Then
                                     mflxgrid1.Rows = mflxgrid1.Rows + 1
                                     mflxgrid1.set_TextMatrix(mflxgrid1.Rows - 1, 0, UCase(Car6) & " TOTAL : " & subtotgrpcnt)
@@ -515,7 +521,7 @@ Partial Public Class EvneVex
                 Loop
 
                 If isGroup = True Then
-                    If subtotgrpcnt > 1 Then
+                    If Mgroup = True And subtotgrpcnt > 1 Then
                         mflxgrid1.Rows = mflxgrid1.Rows + 1
                         mflxgrid1.set_TextMatrix(mflxgrid1.Rows - 1, 0, UCase(Car6) & " TOTAL : " & subtotgrpcnt)
                         mflxgrid1.Row = mflxgrid1.Rows - 1
