@@ -52,10 +52,10 @@ Partial Public Class EvneVex
 			.set_ColAlignment(0, 1)
 			.set_ColAlignmentFixed(0, 1)
 		End With
-		Cdt3 = cdt1
+		Cdt3 = DateSerial(Year(cdt1), Month(cdt1), 1)
 		Dim Cdt4 As Date = cdt2
 		A = 0
-		Do While Cdt3 < Cdt4
+		Do While Cdt3 <= Cdt4
 			
 			TMonth = Format(Cdt3, "MMM yy")
 			
@@ -123,7 +123,12 @@ Partial Public Class EvneVex
 				If Val(vno) = 1 Then
 					Process = pmsSetProcess("Please Wait !!! Preparing Report.....", statusbar)
 				Else
-					If pmsProcessStatus(Process, "") Then Exit Sub
+					If pmsProcessStatus(Process, "") Then
+						r1.Close()
+						r1 = Nothing
+						Cn.Close()
+						Exit Sub
+					End If
 				End If
 
 				statusbar = "Gathering Information....."
