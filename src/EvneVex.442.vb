@@ -93,9 +93,12 @@ Partial Public Class EvneVex
                         lnI = pmsSetProcess("Please Wait !!! Preparing Report.....", strgtext)
                     Else
 
-                        ' On cancel the method returns at once. Rows written so far stay in the
-                        ' grid, and the user log entry and pmsCloseProcess are skipped.
+                        ' On cancel the method closes the recordset and connection and returns.
+                        ' Rows written so far stay in the grid, and the user log entry and
+                        ' pmsCloseProcess are skipped.
                         If pmsProcessStatus(lnI, "") = True Then
+                            myadors1.Close()
+                            ADOCOMM1.Close()
                             Exit Sub
                         End If
 
@@ -240,6 +243,7 @@ Partial Public Class EvneVex
                         ttpamt = 0
                         ttqrem = 0
                         varTpTag = 0
+                        tprvmrv = ""
                         If myadors1.Fields("Type1").Value <> "L" Then
                             varDCount = varDCount + 1
                         End If
