@@ -95,6 +95,7 @@ Partial Public Class EvneVex
                         "", "", 0, Nothing, "", 0, 0, _
                         0, 0, 0, 0, 0, False, Dlgtitle, "", "", False)
         If SK_FrmCusparty.cbCheckReject.Checked Then 'if user clicks close button
+            secondcon.Close()
             Return retval
         End If
 
