@@ -55,10 +55,10 @@ Partial Public Class EvneVex
             End If
             Rs.Close()
             ' A return of 5 from the date dialog ends the function without a report.
-            If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+            If Sk_CallDateDialog(constring, 0) = 5 Then cn.Close() : Exit Function
         Else
             If Not IsDate(cdt1) Or cdt1 = "12:00:00 AM" Or Not IsDate(cdt2) Or cdt2 = "12:00:00 AM" Then
-                If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+                If Sk_CallDateDialog(constring, 0) = 5 Then cn.Close() : Exit Function
             End If
         End If
 
@@ -70,8 +70,8 @@ Partial Public Class EvneVex
         cddt1 = cdt1
         cddt2 = cdt2
 
-        If Not IsDate(cdt1) Then Exit Function
-        If Not IsDate(cdt2) Then Exit Function
+        If Not IsDate(cdt1) Then cn.Close() : Exit Function
+        If Not IsDate(cdt2) Then cn.Close() : Exit Function
 
         Dim HL1 As String, v1 As String, ptype As String, v4 As String, v3 As String, v5 As String, v6 As String, v7 As String, v8 As String
         Dim v9 As String, v10 As String, v11 As String, v12 As String, v16 As String
@@ -107,7 +107,7 @@ Partial Public Class EvneVex
             If SK_FrmCusparty.MSHFlexGrid1.Rows = -1 Then Exit Function
             Dim occur As Integer = 0
             ' A grid with one row holds no parties, so there is nothing to report.
-            If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then Exit Function
+            If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then cn.Close() : Exit Function
             For loopp = 1 To SK_FrmCusparty.MSHFlexGrid1.Rows - 1
                 ' Column 1 holds 1 for a ticked party and column 2 its name. Single quotes are
                 ' doubled so each name stays inside its SQL literal. For example, O'Brien becomes
@@ -227,6 +227,7 @@ Partial Public Class EvneVex
             SK_ClaimRegister_Main = retval11
             Exit Function
         End If
+        cn.Close()
 
     End Function
 
