@@ -205,6 +205,9 @@ Partial Public Class EvneVex
                     vProcessId = SK_ModGlobal.pmsSetProcess("Please Wait !!! Preparing Report.....", vtot1)
                 Else
                     If SK_ModGlobal.pmsProcessStatus(vProcessId, "") = True Then
+                        If RS.State = 1 Then RS.Close()
+                        RS = Nothing
+                        cn.Close()
                         Exit Sub
                     End If
                 End If
@@ -227,7 +230,7 @@ Partial Public Class EvneVex
                         myform.MSHFlexGrid1.row = vSrno
                         myform.MSHFlexGrid1.col = 0
                         myform.MSHFlexGrid1.CellfontBold = True
-                        myform.MSHFlexGrid1.set_TextMatrix(vSrno, 0, "TOTAL : ")
+                        If vPartyT > 1 Then myform.MSHFlexGrid1.set_TextMatrix(vSrno, 0, "TOTAL : ")
                         myform.MSHFlexGrid1.row = vSrno
                         myform.MSHFlexGrid1.col = 8
                         myform.MSHFlexGrid1.CellfontBold = True
