@@ -60,7 +60,11 @@ Partial Public Class EvneVex
                     If Val(l_process) = 1 Then
                         l_pid = pmsSetProcess("Please Wait !!! Preparing Report.....", l_BatchName)
                     Else
-                        If pmsProcessStatus(l_pid, "") Then Exit Sub
+                        If pmsProcessStatus(l_pid, "") Then
+                            rs.Close()
+                            DBConnection.Close()
+                            Exit Sub
+                        End If
                     End If
                     l_qry = "Gathering Information....."
                     L_Smonth = rs.Fields("Smonth").Value
@@ -75,8 +79,8 @@ Partial Public Class EvneVex
                     L_clrow = L_clrow + 1
                     L_Mth = rs.Fields("Smonth").Value
                     ' Dramount feeds IN FLOW and Cramount feeds OUT FLOW.
-                    l_Kcredit = rs.Fields("Dramount").Value
-                    l_Kdebit = rs.Fields("Cramount").Value
+                    l_Kcredit = IIf(IsDBNull(rs.Fields("Dramount").Value), 0, rs.Fields("Dramount").Value)
+                    l_Kdebit = IIf(IsDBNull(rs.Fields("Cramount").Value), 0, rs.Fields("Cramount").Value)
                     l_kbradebit = Val(l_kbradebit) + Val(l_Kcredit)
                     l_npdebit = Val(l_npdebit) + Val(l_Kcredit)
                     l_npcredit = Val(l_npcredit) + Val(l_Kdebit)
