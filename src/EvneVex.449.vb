@@ -64,12 +64,14 @@ Partial Public Class EvneVex
 
             ' A return of 5 means cancel; leaving here adds no display record and returns nothing.
             If Sk_CallDateDialog(constring, 0) = 5 Then '---when cancel button is clicked
+                cn.Close()
                 Exit Function
             End If
         Else
             'when date is being used
             If IsDate(cdt1) = False Or cdt1 = "12:00:00 AM" Or IsDate(cdt2) = False Or cdt2 = "12:00:00 AM" Then  '--blank date field
                 If Sk_CallDateDialog(constring, 0) = 5 Then '---when cancel button is clicked
+                    cn.Close()
                     Exit Function
                 End If
             End If
@@ -82,9 +84,11 @@ Partial Public Class EvneVex
 
         'check for date fields
         If Not IsDate(cdt1) Then '--blank date field
+            cn.Close()
             Exit Function
         End If
         If Not IsDate(cdt2) Then '--blank date field
+            cn.Close()
             Exit Function
         End If
 
@@ -101,6 +105,7 @@ Partial Public Class EvneVex
         title1 = "Select Invoice Type Supplier Wise Report"
         Call Sk_LoadCusparty(str1, 1, "Select Type", tempstr2, 1, 1, cn, 0, "", "", list1, 0, "SUPPLIER", templegend, 1, 1, cn, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, title1, "", "", False)
         If SK_FrmCusparty.cbCheckReject.Checked = True Then '--user rejected ?
+            cn.Close()
             Exit Function
         Else
             If SK_FrmCusparty.MSHFlexGrid1.rows = -1 Then
@@ -128,14 +133,10 @@ Partial Public Class EvneVex
                 cmd.ActiveConnection = cn
                 ' The value goes in as a parameter, so quotes in the text cannot break the
                 ' statement.
-                cmd.CommandText = "insert into temp (dstring ) values( ? )"
+                ' Each checked supplier gives one temp row: the column 2 text in dstring and
+                ' the column 3 number in dinteger.
+                cmd.CommandText = "insert into temp (dstring, dinteger ) values( ?, ? )"
                 cmd.Parameters.Append(cmd.CreateParameter("dstring", DataTypeEnum.adVarWChar, ParameterDirectionEnum.adParamInput, 255, SK_FrmCusparty.MSHFlexGrid2.TextMatrix(i, 2)))
-                cmd.Execute()
-                cmd = New ADODB.Command
-                cmd.ActiveConnection = cn
-                ' Each checked supplier gives two separate temp rows: the column 2 text in
-                ' dstring, then the column 3 number in dinteger.
-                cmd.CommandText = "insert into temp (dinteger ) values( ? )"
                 cmd.Parameters.Append(cmd.CreateParameter("dinteger", DataTypeEnum.adInteger, ParameterDirectionEnum.adParamInput, , SK_FrmCusparty.MSHFlexGrid2.TextMatrix(i, 3)))
                 cmd.Execute()
                 ccc = ccc + 1
@@ -146,12 +147,14 @@ Partial Public Class EvneVex
         'check if a selection has been done or not
         If ccc = 0 Then
             MsgBox("Supplier Not Selected...!!!")
+            cn.Close()
             Exit Function
         End If
 
         'getch checkbox value from flex grid
         If SK_FrmCusparty.MSHFlexGrid1.TextMatrix(1, 1) = 0 And SK_FrmCusparty.MSHFlexGrid1.TextMatrix(2, 1) = 0 Then
             MsgBox("Not Selected...!!!")
+            cn.Close()
             Exit Function
         End If
 
