@@ -60,6 +60,7 @@ Partial Public Class EvneVex
                 ' A return of 5 from the date dialog ends the function with no report and no
                 ' history entry.
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    myconn.Close()
                     Exit Function
                 End If
             Else
@@ -67,6 +68,7 @@ Partial Public Class EvneVex
 
 
                     If Sk_CallDateDialog(constring, 0) = 5 Then
+                        myconn.Close()
                         Exit Function
                     End If
 
@@ -135,12 +137,13 @@ Partial Public Class EvneVex
             Call Sk_ModCusparty.Sk_LoadCusparty(Cusparty1, 0, Cusparty2, Cusparty3, Cusparty4, 1, myconn, 0, "", "", Cusparty5, 0, Cusparty6, Cusparty7, Cusparty8, 1, myconn, Cusparty9, 0, Cusparty10, Cusparty11, Cusparty12, 1, myconn, Cusparty13, 1, Cusparty14, Cusparty15, Cusparty16, 1, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, pform, "", "", False)
 
             If Sk_ModCusparty.SK_FrmCusparty.cbCheckReject.Checked = True Then
+                myconn.Close()
                 Exit Function
             End If
 
             ' A grid with only its header row has nothing to choose from, so the report is
             ' dropped.
-            If Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then Exit Function
+            If Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then myconn.Close() : Exit Function
             Dim i, iC1, iC5 As Integer
             Dim sC1, sC2, sC3 As String
             iC1 = 0
