@@ -101,7 +101,7 @@ Partial Public Class EvneVex
             If (Val(sr) = 1) Then
                 procid = pmsSetProcess("Please Wait !!! Preparing Report.....", cTitle)
             Else
-                If (pmsProcessStatus(procid, "")) Then Exit Sub
+                If (pmsProcessStatus(procid, "")) Then csr1.Close() : ctcln.Close() : Exit Sub
             End If
             cmsg = "Gathering Information....."
             myform.MSHFlexGrid1.set_TextMatrix(i, 0, csr1.Fields("pno1").Value)
@@ -130,8 +130,8 @@ Partial Public Class EvneVex
             End If
             csr1 = Nothing
         End If
-        ' The grand total, closing the progress window and the user log all happen only when some
-        ' total is above zero.
+        ' The grand total and the user log happen only when some total is above zero. The
+        ' progress window is closed whenever it was opened.
         If (TQty > 0) Or (TRqty > 0) Or (TAmt > 0) Or (TNetAmt > 0) Then
             ' This second increment leaves one blank row between the data and the grand total.
             i = i + 1
@@ -162,6 +162,8 @@ Partial Public Class EvneVex
             myform.MSHFlexGrid1.Rows = myform.MSHFlexGrid1.Rows + 1
             ' The log message is cut to its first 200 characters.
             WriteUserlog(myform.Text, Mid(myform.Label3.Text, 1, 200), constring, loginoperator)
+        ElseIf sr > 0 Then
+            Call pmsCloseProcess(procid)
         End If
         ctcln.Close()
         csr1 = Nothing
