@@ -66,10 +66,10 @@ Partial Public Class EvneVex
             RcsCompanyDet = Nothing
 
             ' A dialog result of 5 ends the report with nothing recorded.
-            If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+            If Sk_CallDateDialog(constring, 0) = 5 Then gCnnBuild.Close() : Exit Function
         Else
             If IsDate(cdt1) = False Or cdt1 = #12:00:00 AM# Or IsDate(cdt2) = False Or cdt2 = #12:00:00 AM# Then
-                If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+                If Sk_CallDateDialog(constring, 0) = 5 Then gCnnBuild.Close() : Exit Function
             End If
         End If
 
@@ -102,6 +102,7 @@ Partial Public Class EvneVex
         Else
             ' Only the header row means there is nothing to choose.
             If Sk_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+                gCnnBuild.Close()
                 Exit Function
             Else
 
@@ -151,6 +152,7 @@ Partial Public Class EvneVex
                 Return retval11
             End If
         End If
+        gCnnBuild.Close()
         Exit Function
     End Function
 End Class
