@@ -68,12 +68,14 @@ Partial Public Class EvneVex
 
             ' An early exit returns Nothing and records nothing on the stack.
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                cn.Close()
                 Exit Function
             End If
 
         Else
             If IsDate(cdt1) = False Or cdt1 = "12:00:00 AM" Or IsDate(cdt2) = False Or cdt2 = "12:00:00 AM" Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    cn.Close()
                     Exit Function
                 End If
             End If
@@ -119,6 +121,7 @@ Partial Public Class EvneVex
         Sk_FrmCusparty.Height = 9360
 
         If Sk_FrmCusparty.cbCheckReject.Checked = True Then
+            cn.Close()
             Exit Function
         End If
 
@@ -129,6 +132,7 @@ Partial Public Class EvneVex
 
         ' A single row is only the header, so no bank parties were listed.
         If Sk_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+            cn.Close()
             Exit Function
         End If
 
