@@ -13,6 +13,7 @@ Partial Public Class EvneVex
         Dim mlog As New clsPmsErrorLog
         Dim cn As New ADODB.Connection
         cn.Open(constring)
+        If cn.State <> 1 Then Exit Sub
         Dim REPNAMEO1 As Double, REPNAMEO1_T As Double, REPNAMEO1_G As Double
         Dim p_TYPE As Double
         Dim RS17 As New ADODB.Recordset
@@ -133,6 +134,10 @@ Partial Public Class EvneVex
                 ' A static cursor is needed for RecordCount to give the real row count rather than
                 ' -1.
                 Call RS24.Open(REPNAMEO2, cn, ADODB.CursorTypeEnum.adOpenStatic)
+                If RS24.State <> 1 Then
+                    cn.Close()
+                    Exit Sub
+                End If
 
                 If RS24.RecordCount > 0 Then
 
@@ -145,6 +150,12 @@ Partial Public Class EvneVex
                         RS17 = Nothing
                         RS17 = New ADODB.Recordset
                         RS17.Open(REPNAMEO2, cn, ADODB.CursorTypeEnum.adOpenStatic)
+                        If RS17.State <> 1 Then
+                            pmsCloseProcess(lngHCount)
+                            RS24.Close()
+                            cn.Close()
+                            Exit Sub
+                        End If
 
                         ' Subtotals restart for every entry (sno), while CMP1, REPnameiio and
                         ' REPnameiiio keep running across all parties.
@@ -160,12 +171,18 @@ Partial Public Class EvneVex
                                 CURRREC = RS17.AbsolutePosition
                                 REPNAMEO = "Party Wise Report Form : " & Format(cdt1, "dd/MM/yy") & " To " & Format(cdt2, "dd/MM/yy")
                                 If Val(CURRREC) = 1 Then
+                                    If lngHCount <> 0 Then pmsCloseProcess(lngHCount)
                                     lngHCount = pmsSetProcess("Please Wait !!! Preparing Report.....", REPNAMEO)
                                 Else
                                     ' When the progress status returns true the method ends at
                                     ' once. Grand totals, captions, the form's display and the
                                     ' user log are then never produced.
-                                    If pmsProcessStatus(lngHCount, "") Then Exit Sub
+                                    If pmsProcessStatus(lngHCount, "") Then
+                                        RS17.Close()
+                                        RS24.Close()
+                                        cn.Close()
+                                        Exit Sub
+                                    End If
                                 End If
                                 strHmsg = "Gathering Information....."
                                 .MSHFlexGrid1.Rows = .MSHFlexGrid1.Rows + 1
@@ -268,9 +285,10 @@ Partial Public Class EvneVex
                         RS17.Close()
                         RS24.MoveNext()
                     End While
-                    ' One progress window is closed per party, and only when that party had
+                    ' The last progress window is closed per party, and only when that party had
                     ' entries.
                     pmsCloseProcess(lngHCount)
+                    lngHCount = 0
                 End If
                 RS24.Close()
             Next
