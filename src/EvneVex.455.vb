@@ -44,12 +44,14 @@ Partial Public Class EvneVex
 
             ' A dialog result of 5 ends the request with no report shown.
             If (Sk_CallDateDialog(constring, 0)) = 5 Then
+                OpnCn.Close()
                 Exit Function
             End If
         Else
 
             If Not IsDate(cdt1) Or cdt1 = CDate("12:00:00 AM") Or Not IsDate(cdt2) Or cdt2 = CDate("12:00:00 AM") Then
                 If (Sk_CallDateDialog(constring, 0)) = 5 Then
+                    OpnCn.Close()
                     Exit Function
                 End If
             End If
@@ -89,6 +91,7 @@ Partial Public Class EvneVex
 
             ' A single row is only the header, so there is nothing to pick from.
             If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+                OpnCn.Close()
                 Exit Function
             End If
             For i = 1 To SK_FrmCusparty.MSHFlexGrid1.Rows - 1
@@ -120,6 +123,7 @@ Partial Public Class EvneVex
             ' The flag is reset so the account grid is judged on its own checks.
             accnotaken = 0
             If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then
+                OpnCn.Close()
                 Exit Function
             End If
 
@@ -162,6 +166,7 @@ Partial Public Class EvneVex
 
             If PMSelectedGroupList = "" Then
                 SK_FrmCusparty.Close()
+                OpnCn.Close()
                 Exit Function
 
             End If
@@ -169,6 +174,7 @@ Partial Public Class EvneVex
 
             If PMSelectedaccountList = "" Then
                 SK_FrmCusparty.Close()
+                OpnCn.Close()
                 Exit Function
             End If
 
@@ -196,5 +202,6 @@ Partial Public Class EvneVex
             Return retval11
 
         End If
+        OpnCn.Close()
     End Function
 End Class
