@@ -4,6 +4,10 @@ Partial Public Class EvneVex
         Dim errlog As New clsPmsErrorLog
         Dim Con1 As New ADODB.Connection
         Con1.Open(constring)
+        If Err.Number <> 0 Then
+            MsgBox(Err.Description)
+            Exit Sub
+        End If
         Dim i As Long, Str As String, grp, prevgrp As String, cno As Integer
         Dim rds As New ADODB.Recordset
         Dim rstr, rGstr As String
@@ -65,7 +69,13 @@ Partial Public Class EvneVex
 
                 rds = Nothing
                 rds = New ADODB.Recordset
+                Err.Clear()
                 rds.Open(rstr, Con1, ADODB.CursorTypeEnum.adOpenStatic)
+                If Err.Number <> 0 Then
+                    MsgBox(Err.Description)
+                    Con1.Close()
+                    Exit Sub
+                End If
                 grcnt1 = 0
                 grcnt2 = 0
                 p = 0
@@ -85,7 +95,11 @@ Partial Public Class EvneVex
                         If Val(i) = 1 Then
                             pr = pmsSetProcess("Please Wait !!! Preparing Report.....", Str)
                         Else
-                            If pmsProcessStatus(pr, "") Then Exit Sub
+                            If pmsProcessStatus(pr, "") Then
+                                rds.Close()
+                                Con1.Close()
+                                Exit Sub
+                            End If
                         End If
                         rGstr = "Gathering Information....."
 
