@@ -84,18 +84,18 @@ Partial Public Class EvneVex
             End If
             ao_rs1.Close()
             ' A return of 5 from the date dialog ends the routine with no report.
-            If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+            If Sk_CallDateDialog(constring, 0) = 5 Then Ao_Ark.Close() : Exit Function
         Else
             If Not IsDate(cdt1) Or cdt1 = "12:00:00 AM" Or Not IsDate(cdt2) Or cdt2 = "12:00:00 AM" Then
 
-                If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+                If Sk_CallDateDialog(constring, 0) = 5 Then Ao_Ark.Close() : Exit Function
             End If
         End If
         ao_df1 = Format(cdt1, "MM/dd/yyyy")
         ao_dt2cddt2 = Format(cdt2, "MM/dd/yyyy")
         cddt1 = cdt1 : cddt2 = cdt2
-        If Not IsDate(cdt1) Then Exit Function
-        If Not IsDate(cdt2) Then Exit Function
+        If Not IsDate(cdt1) Then Ao_Ark.Close() : Exit Function
+        If Not IsDate(cdt2) Then Ao_Ark.Close() : Exit Function
 
         Ao_rst = New ADODB.Recordset
         ao_crit = "BIRTH DATE,IMPORTANT DATE"
@@ -116,11 +116,12 @@ Partial Public Class EvneVex
         Call SK_LoadCusparty(ao_crit, 1, Ao_krc, ao_decc, ao_dec, 1, Ao_Ark, 0, "", "", ao_itemtextf, 1, ao_trty, ao_br, ao_inssno, 2, Ao_Ark, Ao_mfm, 0, ao_dgrd3, ao_gno, ao_heading, 1, Ao_Ark, "", 0, "", "", "", 0, Nothing, "", 0, 0, _
        0, 0, 0, 0, 0, 0, 0, False, ao_heading1, "", "", False)
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            Ao_Ark.Close()
             Exit Function
 
         End If
         ' One row is only the header, so there is nothing to pick.
-        If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then Exit Function
+        If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then Ao_Ark.Close() : Exit Function
         Ao_days = 1
 
 
@@ -181,7 +182,7 @@ Partial Public Class EvneVex
         ElseIf Ao_days = 2 Then
             ao_ddate = DateAdd("d", 14, cdt1)
         ElseIf Ao_days = 3 Then
-            ao_ddate = DateAdd("d", 30, cdt1)
+            ao_ddate = DateAdd("d", 29, cdt1)
         End If
         ao_frmdate = cdt1
         ' The loop stops one day past ao_ddate, and that later value of ao_frmdate is what gets
