@@ -158,7 +158,13 @@ Partial Public Class EvneVex
 		rs = Nothing
 		rs = New ADODB.Recordset
 		' A static cursor is opened so RecordCount and AbsolutePosition give real values.
+		Err.Clear()
 		rs.Open(sql, mycon, ADODB.CursorTypeEnum.adOpenStatic)
+		If rs.State <> ADODB.ObjectStateEnum.adStateOpen Then
+			VB.MsgBox(Err.Description)
+			mycon.Close()
+			Exit Sub
+		End If
 		
 		If rs.RecordCount > 0 Then
 			Do While Not rs.EOF
@@ -171,6 +177,8 @@ Partial Public Class EvneVex
 					MyID = SK_ModGlobal.pmsSetProcess("Please Wait !!! Preparing Report.....", TitleName)
 				Else
 					If SK_ModGlobal.pmsProcessStatus(MyID, "") = True Then
+						rs.Close()
+						mycon.Close()
 						Exit Sub
 					End If
 				End If
@@ -203,7 +211,7 @@ Partial Public Class EvneVex
 					End If
 				End If
 				myform.MSHFlexGrid1.set_TextMatrix(myform.MSHFlexGrid1.Rows - 1, 3, rs.Fields("pname").Value)
-				myform.MSHFlexGrid1.set_TextMatrix(myform.MSHFlexGrid1.Rows - 1, 4, IIf(IsDBNull(rs.Fields("address").Value), "", rs.Fields("address").Value))
+				myform.MSHFlexGrid1.set_TextMatrix(myform.MSHFlexGrid1.Rows - 1, 4, Trim(IIf(IsDBNull(rs.Fields("address1").Value), "", rs.Fields("address1").Value) & " " & IIf(IsDBNull(rs.Fields("address2").Value), "", rs.Fields("address2").Value)))
 				myform.MSHFlexGrid1.set_TextMatrix(myform.MSHFlexGrid1.Rows - 1, 5, IIf(IsDBNull(rs.Fields("phone1").Value), "", rs.Fields("phone1").Value))
 				myform.MSHFlexGrid1.set_TextMatrix(myform.MSHFlexGrid1.Rows - 1, 6, IIf(IsDBNull(rs.Fields("contactperson").Value), "", rs.Fields("contactperson").Value))
 				myform.MSHFlexGrid1.set_TextMatrix(myform.MSHFlexGrid1.Rows - 1, 7, IIf(IsDBNull(rs.Fields("pincode").Value), "", rs.Fields("pincode").Value))
@@ -305,7 +313,7 @@ Partial Public Class EvneVex
 		End If
 		
 		myform.Label3.Font = New System.Drawing.Font(myform.Label3.Font.name.ToString, myform.Label3.Font.size, System.Drawing.FontStyle.Bold)
-		myform.Label3.Text = "Cap & upa Report From : " & Format(cdt1, "dd/MM/yy") & " To " & Format(cdt2, "dd/MM/yy")
+		myform.Label3.Text = Title & " From : " & Format(cdt1, "dd/MM/yy") & " To " & Format(cdt2, "dd/MM/yy")
 		myform.Text = "Cap & upa Report"
 		' This overwrites the previous caption, so TitleName2 is the caption shown and logged.
 		myform.Text = TitleName2
