@@ -55,8 +55,8 @@ GetMonth_Err:
         '-----------------------------------------------------
         For i = 1 To grid.Rows - 1
             ' The cell text is converted to a number for this comparison. A cell that cannot
-            ' convert raises an error, which ends the scan and returns the flag as found so far.
-            If grid.TextMatrix(i, 1) = Val("1") Then
+            ' convert counts as 0, so it is treated as unticked and the scan continues.
+            If Val(grid.TextMatrix(i, 1)) = 1 Then
                 flag = True
                 Exit For
             End If
@@ -115,10 +115,10 @@ Optional ByVal RptLegend As String = "", Optional ByVal letterformat As Integer 
             End If
             rsfy.Close()
             ' A dialog result of 5 ends the run before anything prints.
-            If Sk_CallDateDialog(constring) = 5 Then Exit Function
+            If Sk_CallDateDialog(constring) = 5 Then GoTo AA
         Else
             If Not IsDate(cdt1) Or cdt1 = "12:00:00 AM" Or Not IsDate(cdt2) Or cdt2 = "12:00:00 AM" Then
-                If Sk_CallDateDialog(constring) = 5 Then Exit Function
+                If Sk_CallDateDialog(constring) = 5 Then GoTo AA
             End If
         End If
         Dim strf1 As String
@@ -144,7 +144,7 @@ Optional ByVal RptLegend As String = "", Optional ByVal letterformat As Integer 
 
         Else
             ' A grid with only its header row offers no options, so nothing can be chosen.
-            If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then Exit Function
+            If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then GoTo AA
             Dim strtype As Integer = 0
             Dim selParty As Boolean = False
             Dim vtype As String = ""
@@ -223,6 +223,9 @@ Optional ByVal RptLegend As String = "", Optional ByVal letterformat As Integer 
             Return retval11
         End If
 AA:
+        If mPmsdb1.State = 1 Then
+            mPmsdb1.Close()
+        End If
         Exit Function
 as_invoiceprintreport_200911_err:
         ls.ErrorLog(Err.Description, Err.Number, "as_invoiceprintreport_200911", "EvneVex")
