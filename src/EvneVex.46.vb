@@ -90,6 +90,7 @@ Partial Public Class EvneVex
                         If Val(nRec) = 1 Then
                             status = pmsSetProcess("Please Wait !!! Preparing Report.....", Text)
                         ElseIf pmsProcessStatus(status) Then
+                            tRs.Close() : tRs = Nothing : cnloc.Close()
                             Exit Sub
                         End If
                         Passmsg = "Gathering Information....." 'setting passing of messege
