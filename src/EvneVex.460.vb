@@ -326,6 +326,7 @@ Partial Public Class EvneVex
         ' With no known name in FromTbl there is no query. The grid keeps its heading and blank
         ' row, and the form is not shown.
         If gstring = "" Then
+            If (cnSaleReport.State = 1) Then cnSaleReport.Close()
             Exit Sub
         End If
 
