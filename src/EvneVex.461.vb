@@ -266,6 +266,9 @@ Partial Public Class EvneVex
                 ' its heading and spacer rows, Label3 is unchanged, no log entry is written and
                 ' the form is not shown.
                 If sqlUnion = "" Then
+                    If con.State = 1 Then
+                        con.Close()
+                    End If
                     Exit Sub
                 End If
                 strSql = ""
@@ -279,6 +282,12 @@ Partial Public Class EvneVex
                 ' A static cursor makes RecordCount return the real row count. That count drives
                 ' the check below and the grand total.
                 rs.Open(strSql, con, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified, -1)
+                If rs.State <> 1 Then
+                    If con.State = 1 Then
+                        con.Close()
+                    End If
+                    Exit Sub
+                End If
                 Dim lastType As String
                 If rs.RecordCount > 0 Then
                     lastType = ""
@@ -360,13 +369,15 @@ Partial Public Class EvneVex
                 totalRowList = Split(totalRows, ",")
                 typeRowList = Split(typeRows, ",")
                 j = 0
-                For j = LBound(totalRowList) To UBound(totalRowList)
-                    ' The stored index text is converted to an integer when it is assigned to Row.
-                    .Row = totalRowList(j)
-                    .Col = 0
-                    .CellFontItalic = True
-                    .CellFontBold = True
-                Next
+                If totalRows <> "" Then
+                    For j = LBound(totalRowList) To UBound(totalRowList)
+                        ' The stored index text is converted to an integer when it is assigned to Row.
+                        .Row = totalRowList(j)
+                        .Col = 0
+                        .CellFontItalic = True
+                        .CellFontBold = True
+                    Next
+                End If
                 j = 0
                 For j = LBound(typeRowList) To UBound(typeRowList)
                     .Row = typeRowList(j)
