@@ -73,6 +73,7 @@ Partial Public Class EvneVex
             Rs11.Close()
             ' A result of 5 from the date dialog ends the report here.
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                If cnCompany.State = 1 Then cnCompany.Close()
                 Exit Function
             End If
 
@@ -80,6 +81,7 @@ Partial Public Class EvneVex
             ' With the shared report date, the dialog opens only when a date is unset.
             If Not IsDate(cdt1) Or cdt1 = CDate("12:00:00 AM") Or (Not IsDate(cdt2) Or cdt2 = CDate("12:00:00 AM")) Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    If cnCompany.State = 1 Then cnCompany.Close()
                     Exit Function
                 End If
             End If
@@ -154,9 +156,11 @@ Partial Public Class EvneVex
         ' When the filter dialog is rejected, the Else branch is skipped and the function returns
         ' without a value and without running the report.
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            If cnCompany.State = 1 Then cnCompany.Close()
         Else
             ' A single row is only the header, so there is nothing to filter on.
             If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+                If cnCompany.State = 1 Then cnCompany.Close()
                 Exit Function
             End If
             scnt = 0
@@ -335,6 +339,7 @@ Partial Public Class EvneVex
             Sk_LoadCusparty(as_string, 1, "", Width1, Cyear, 2, cnCompany, 1, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, "Select The Range", "", "", False)
 
             If SK_FrmCusparty.cbCheckReject.Checked = True Then
+                If cnCompany.State = 1 Then cnCompany.Close()
                 Exit Function
             End If
 
