@@ -49,11 +49,13 @@ Partial Public Class EvneVex
             rs1.Close()
             ' A result of 5 ends here, before anything is recorded.
             If SK_CallDateDialog(constring, 0) = 5 Then
+                myconn1.Close()
                 Exit Function
             End If
         Else
             If Not IsDate(cdt1) Or cdt1 = "12:00:00 AM" Or Not IsDate(cdt2) Or cdt2 = "12:00:00 AM" Then
                 If SK_CallDateDialog(constring, 0) = 5 Then
+                    myconn1.Close()
                     Exit Function
                 End If
             End If
@@ -71,6 +73,7 @@ Partial Public Class EvneVex
         Table_ord = "3000"
         Sk_LoadCusparty(partycode, 1, sqlstring1, Table_ord, Table_invtype, 1, myconn1, 0, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, "Select Invoice Type Report", "", "", False)
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            myconn1.Close()
             Exit Function
         End If
         ' Row 1 is SALE and row 2 is TRANSFEROUT, in the order of the list above. Ticking both or
@@ -114,6 +117,7 @@ Partial Public Class EvneVex
         Table_ord = "3000" : Q8 = "3000" : Q9 = "3500,1000" : Q10 = "3500,1000"
         Sk_LoadCusparty(partycode, 1, sqlstring1, Table_ord, Table_invtype, 2, myconn1, 0, "", "", prodwisetype, 1, Q2, Q8, Q5, 2, myconn1, Q1, 0, Q3, Q9, Q6, 1, myconn1, q11, 0, Q4, Q10, q7, 1, myconn1, "", 0, 0, 0, 0, 0, 0, 0, False, "Select Invoice Type / Customer / Party Wise", "", "", False)
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            myconn1.Close()
             Exit Function
         End If
 
@@ -136,6 +140,7 @@ Partial Public Class EvneVex
         cuscode = "" : ind1 = 0
         ' Only the header row means nobody dealt in the range, so there is nothing to report.
         If SK_FrmCusparty.MSHFlexGrid3.Rows = 1 Then
+            myconn1.Close()
             Exit Function
         End If
 
@@ -171,6 +176,7 @@ Partial Public Class EvneVex
         partycode = ""
         ind1 = 0
         If SK_FrmCusparty.MSHFlexGrid4.Rows = 1 Then
+            myconn1.Close()
             Exit Function
         End If
 
