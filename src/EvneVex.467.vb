@@ -317,7 +317,7 @@ Partial Public Class EvneVex
             & " WHERE product.company IN(" & P_TPROD2 & ") AND transferout.PCODE IN(" & P_TPROD1 & ")" _
             & " GROUP BY product.pname, product.pack1,product.pack2,party.pname,product.groupname"
 
-            SQL2 = SQL & " UNION " & SQL1
+            SQL2 = SQL & " UNION ALL " & SQL1
             SQL = "SELECT  PRODUCT,PNAME,PACK1,PACK2,groupname,SUM(AMT1) AS AMT,SUM(DIS1) AS DIS, SUM(QTY1) AS QTY, SUM(NCOUNT1) AS NCOUNT FROM (" & SQL2 & ")" & " GROUP BY PRODUCT,PNAME,PACK1,PACK2,groupname " & ORDERSTR & ""
 
         End If
@@ -340,7 +340,11 @@ Partial Public Class EvneVex
                 If Val(a) = 1 Then
                     rserial = pmsSetProcess("Please Wait !!! Preparing Report.....", formdate1)
                 Else
-                    If pmsProcessStatus(rserial, "") Then Exit Sub
+                    If pmsProcessStatus(rserial, "") Then
+                        rst.Close()
+                        myconn.Close()
+                        Exit Sub
+                    End If
                 End If
                 Stx = "Gathering Information....."
                 If OTYPE = 2 Then           'FOR OPERATOR TYPE = PARTY+PRODUCT
