@@ -64,7 +64,7 @@ Partial Public Class EvneVex
             rs1.Close()
 
             '####################################################
-            If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+            If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then connsub.Close() : Exit Function
             '########################################################
         Else                         '###########################################################################
 
@@ -75,6 +75,7 @@ Partial Public Class EvneVex
                 ' A dialog result of 5 ends the function without running the report or touching
                 ' the stack.
                 If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then
+                    connsub.Close()
                     Exit Function
 
                 End If
@@ -167,6 +168,7 @@ Partial Public Class EvneVex
 
 
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            If connsub.State = ADODB.ObjectStateEnum.adStateOpen Then connsub.Close()
             Exit Function
         Else        '######################################################################################
             'Get CallClass.Cusparty.ModCusparty Selected Data 
@@ -188,7 +190,7 @@ Partial Public Class EvneVex
             CurCount = 0
 
             ' A single row means only the header is present, so no company was offered.
-            If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then Exit Function
+            If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then connsub.Close() : Exit Function
 
             ' Party codes come from column 3 of the ticked rows, joined as "C01,C07".
             For i = 1 To SK_FrmCusparty.MSHFlexGrid2.Rows - 1
@@ -222,7 +224,7 @@ Partial Public Class EvneVex
             End If
 
 
-            If distcode = "" Then Exit Function
+            If distcode = "" Then connsub.Close() : Exit Function
 
 
             ''############################################################################################################################################
