@@ -190,6 +190,8 @@ Partial Public Class EvneVex
                 proc = pmsSetProcess("Please Wait !!! Preparing Report.....", strText)
             Else
                 If pmsProcessStatus(proc, "") Then
+                    rsTemp.Close()
+                    cn.Close()
                     Exit Sub
                 End If
             End If
