@@ -451,7 +451,7 @@ Partial Public Class EvneVex
                     If pipcount > 1 Then
 
 
-                        If pipcount > 1 Then
+                        If cip > 1 Then
 
                             .Rows = .Rows + 1
                             j = .Rows - 1
