@@ -56,6 +56,7 @@ Partial Public Class EvneVex
         ' 1, and no movement query runs.
         If xdtt2 < cdtt Then
             ReturnOpeningStockValueTotal_p = tper
+            If constring <> "" Then xOpenedCon.Close()
             Exit Function
         End If
 
