@@ -38,6 +38,7 @@ Partial Public Class EvneVex
         ' With no party row for acc the function exits before assigning a result, so it returns
         ' Nothing.
         If rsmax.RecordCount = 0 Then
+            If constring <> "" Then cts.Close()
             Exit Function
         End If
         rsmain2.Open("select * from company", cts, ADODB.CursorTypeEnum.adOpenStatic)
@@ -53,6 +54,7 @@ Partial Public Class EvneVex
         If (openingdate > cdtt2) Then
             h = ss16
             ReturnDiscountBalance_p = h
+            If constring <> "" Then cts.Close()
             Exit Function
         Else
             openingdate = cdtt
