@@ -42,7 +42,10 @@ Partial Public Class EvneVex
         rstact.Open(rstr, conn, 3)
         ' With no party row, the function exits before assigning a result, so it returns Nothing
         ' rather than a number.
-        If rstact.RecordCount = 0 Then Exit Function
+        If rstact.RecordCount = 0 Then
+            If constring <> "" Then conn.Close()
+            Exit Function
+        End If
         rstcomp = Nothing
         rstcomp = New ADODB.Recordset
         rstcomp.Open("Select * from company", conn, 3)
@@ -57,6 +60,7 @@ Partial Public Class EvneVex
         If yrfrom > cdtt2 Then
             cLB = dronlyopen
             ReturnRoundBalance_p = cLB
+            If constring <> "" Then conn.Close()
             Exit Function
         End If
         ' From here the range starts at cdtt instead of the year start, so cdtt to cdtt2 bounds
