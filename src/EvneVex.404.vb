@@ -47,6 +47,7 @@ Partial Public Class EvneVex
         ' With no matching party row the function exits before assigning a result, so the caller
         ' gets Nothing rather than a number.
         If recsl.RecordCount = 0 Then
+            recsl.Close() : rec4.Close() : cn.Close()
             Exit Function
         End If
         d2 = cdtt2
