@@ -140,9 +140,9 @@ Partial Public Class EvneVex
                       "transferIn.Sdate between ? And ?"
 
                 ' Both halves take Sno through val(), so this Order By sorts it as a number and
-                ' "9" comes before "10". Union, unlike Union All, drops rows identical in every
-                ' column, so two identical lines on one invoice appear once.
-                vQry = Purchase_Qry & " Union " & Transfer_In_Qry & " Order By sdate , sno"
+                ' "9" comes before "10". Union All keeps rows identical in every column, so two
+                ' identical lines on one invoice both appear.
+                vQry = Purchase_Qry & " Union All " & Transfer_In_Qry & " Order By sdate , sno"
 
             End If
             Dim cmd As New ADODB.Command
