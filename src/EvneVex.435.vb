@@ -180,7 +180,7 @@ Partial Public Class EvneVex
                     If Val(vmbRowx) = 1 Then
                         lngPcId = pmsSetProcess("Please Wait !!! Preparing Report.....", PROCESS_NAME)
                     Else
-                        If pmsProcessStatus(lngPcId, "") = True Then Exit Sub
+                        If pmsProcessStatus(lngPcId, "") = True Then rs4.Close() : CN.Close() : Exit Sub
                     End If
 
                     OPERATION_NAME = "Gathering Information....."
