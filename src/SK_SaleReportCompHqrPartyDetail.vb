@@ -64,6 +64,7 @@ Partial Public Class EvneVex
         If rs.State = 1 AndAlso rs.RecordCount > 0 Then rs.MoveFirst()
         Do While rs.State = 1 AndAlso Not rs.EOF
             If JK_ReSetProgressbar("HQtr Wise Party [Detail] Company Sale", "Preparing...", 0, 0, "", -1) = True Then
+                rs.Close() : p_con.Close()
                 Exit Sub
             End If
             h = IIf(rs.Fields("hq").Value & "" <> "", rs.Fields("hq").Value & "", "BLANK HQR")
