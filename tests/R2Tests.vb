@@ -49,6 +49,13 @@ Public Class R2Tests
         Assert.That(rows, Has.Some.StartsWith(Row("GRAND TOTAL : ", "", "9440.00", "0.00")))
     End Sub
 
+    ' CITY MEDICALS closes the party summary of 10 June and opens that of 18 June: both days show it.
+    <Test>
+    Public Sub DailyStatusReportPartySummary()
+        Dim rows = Cells(RunEntry("SK_DailyStatusReport_Main", Year(), Tick("PARTY SUMMARY")))
+        Assert.That(rows, Has.Some.StartsWith(Row("PARTY SUMMARY", "CITY MEDICALS", "2500.00", "0.00")))
+    End Sub
+
     ' One supplier ticked: only its products, with free quantity and its value.
     <Test>
     Public Sub FreeRplDiscountReport()
@@ -80,6 +87,13 @@ Public Class R2Tests
         Dim rows = Cells(RunEntry("SK_HeadQtrOutstandings_NOV2009_main", Year(), Tick("SUMMARY")))
         Assert.That(rows, Has.Some.StartsWith(Row("KOCHI", "0.00 DR", "8580.00", "8180.00", "400.00 DR")))
         Assert.That(rows, Has.Some.StartsWith(Row("GRAND TOTAL", "0.00 DR", "11840.00", "15580.00", "3740.00 CR")))
+    End Sub
+
+    ' CITY MEDICALS' journal J7101 credits 1000, as its receipt 1 does (commjournal): both count.
+    <Test>
+    Public Sub HeadQtrOutstandingsEqualSources()
+        Dim rows = Cells(RunEntryOn("commjournal", "SK_HeadQtrOutstandings_NOV2009_main", Year(), Tick("SUMMARY")))
+        Assert.That(rows, Has.Some.StartsWith(Row("KOCHI", "0.00 DR", "8580.00", "9180.00")))
     End Sub
 
     <Test>
@@ -260,6 +274,13 @@ Public Class R2Tests
         Dim rows = Cells(RunEntryOn("r2", "SK_ExpenseReport_NOV2009_Main", Year(), Tick("EXPENSES")))
         Assert.That(rows, Has.Some.EqualTo(Row("TRAVEL EXPENSE", "0.00", "0.00", "300.00", "0.00", "0.00", "0.00", "0.00", "0.00", "0.00", "0.00", "0.00", "0.00", "300.00", "25.00")))
         Assert.That(rows, Has.Some.EqualTo(Row("TOTAL : ", "0.00", "0.00", "300.00", "5000.00", "0.00", "0.00", "0.00", "0.00", "0.00", "0.00", "0.00", "0.00", "5300.00", "441.67")))
+    End Sub
+
+    ' A period from 28 April to 25 July keeps July, whose rent (20 July) counts.
+    <Test>
+    Public Sub ExpenseReportMonthlyLastMonth()
+        Dim rows = Cells(RunEntryOn("r2", "SK_ExpenseReport_NOV2009_Main", Period(#4/28/2024#, #7/25/2024#), Tick("EXPENSES")))
+        Assert.That(rows, Has.Some.StartsWith(Row("TOTAL : ", "0.00", "0.00", "300.00", "5000.00", "5300.00")))
     End Sub
 
     ' Only the voucher paid through a salesman (RAVI KUMAR, sale type RETAIL, KERALA) counts.

@@ -90,6 +90,27 @@ Public Class R3Tests
         Assert.That(rows, Has.Some.EqualTo(Row("PRIMARY TOTAL", "5080.00", "5080.00")))
     End Sub
 
+    ' Secondary sale, party wise: sales add to it and credit notes come off it.
+    <Test>
+    Public Sub MasterMonthlyPartySecSale()
+        Dim rows = Run("SK_MasterMonthlyReportParty", Tick("SEC"))
+        Assert.That(rows, Has.Some.StartsWith(Row("SEC SALE TOTAL", "0.00", "5080.00", "4180.00")))
+    End Sub
+
+    ' A period from the 20th to the 10th of two months later offers all three months.
+    <Test>
+    Public Sub MasterMonthlyPartyLastMonth()
+        Dim rows = Cells(RunEntryOn(Nothing, "SK_MasterMonthlyReportParty", Period(#4/20/2024#, #6/10/2024#), Tick()))
+        Assert.That(rows(0), [Is].EqualTo(Row("HQtr / PARTY NAME", "Apr 24", "May 24", "Jun 24", "TOTAL")))
+    End Sub
+
+    ' Master monthly, headquarters wise: two bills of equal amount in one month both count.
+    <Test>
+    Public Sub MasterMonthlyHQtrEqualBills()
+        Dim rows = RunOn("samesum", "SK_MasterMonthlyReportHQR_Main", Tick("PRIMARY"))
+        Assert.That(rows, Has.Some.StartsWith(Row("KOCHI", "0.00", "5360.00")))
+    End Sub
+
     ' Cancelling the selection ends the entry before it writes its report.
     <Test>
     Public Sub MasterMonthlyCancelled()
@@ -299,6 +320,13 @@ Public Class R3Tests
         Dim rows = Run("NK_MOST_FASTMOVINGREPORT_Main", Tick(), Tick())
         Assert.That(rows(1), [Is].EqualTo(Row("PARACETAMOL 500 TAB", "10x10", "03", "140", "2800.00", "0.00", "2800.00", "ALPHA LABS", "TABLETS")))
         Assert.That(rows, Has.Some.StartsWith(Row("TOTAL : 5", "", "", "", "9440.00", "0.00", "9440.00")))
+    End Sub
+
+    ' Sale and transfer: LIFE CARE's transfer of 30 COUGH SYRUP for 1080 (saletout) equals its sale line on 1002; both count.
+    <Test>
+    Public Sub FastMovingSaleAndTransfer()
+        Dim rows = RunOn("saletout", "NK_MOST_FASTMOVINGREPORT_Main", Tick("SALE", "TRANSFEROUT"), Tick("LIFE CARE PHARMACY"))
+        Assert.That(rows, Has.Some.Matches("^COUGH SYRUP 100ML\t.*\t02\t60\t2160\.00\t"))
     End Sub
 
     ' Salesman manual receipt books: each book issued, with the receipts written on it.

@@ -93,6 +93,15 @@ Public Class R4Tests
         Assert.That(rows, Has.Some.Matches("^\t\tGRAND TOTAL : \t+310\t9440.00\t0.00\t9440.00\t0.00\t0.00\t0.00\t9440.00$"))
     End Sub
 
+    ' June 2024 (a day up to 12 first, read day-first): the June bills only, not May's SALE-1001;
+    ' bill 35001 (dupline.sql) holds the same line twice and both count with both types ticked.
+    <Test>
+    Public Sub PartySaleTranSferOutReportJune()
+        Dim rows = Cells(RunEntryOn("dupline", "SK_PartySaleTranSferOutReport_Main", Period(#6/1/2024#, #6/30/2024#), Pick("Sale", "Transferout")))
+        Assert.That(rows, Has.None.Contains("SALE-1001"))
+        Assert.That(rows, Has.Some.Matches("^\t\tINV TOTAL : \t+20\t400.00\t"))
+    End Sub
+
     <Test>
     Public Sub PartySummaryReport()
         Dim rows = Cells(RunEntry("SK_PartySummaryReport_Main", Year, Pick()))
@@ -189,6 +198,13 @@ Public Class R4Tests
         Assert.That(rows, Has.Some.EqualTo("4" & vbTab & "VITAMIN C TAB" & vbTab & vbTab & "3" & vbTab & "0" & vbTab & "3.00" & vbTab & "0" & vbTab & "3"))
     End Sub
 
+    ' Purchase and transfer-in replace 2 each of the 5 returned (rplunion.sql): 4 replaced, 1 left.
+    <Test>
+    Public Sub ProductWiseReturnSupplierEqualReplacements()
+        Dim rows = Cells(RunEntryOn("rplunion", "NK_PRODUCT_WISE_RETURN_SUPPLIER_MAIN", Period(#5/1/2025#, #5/31/2025#), Pick("PURCHASE", "TRANSFER IN")))
+        Assert.That(rows, Has.Some.EqualTo("3" & vbTab & "COUGH SYRUP 100ML" & vbTab & "5" & vbTab & "0.00" & vbTab & "0" & vbTab & "5.00" & vbTab & "4" & vbTab & "1"))
+    End Sub
+
     ' Both debit note registers group the same note by kind; the price difference line is left out.
     <TestCase("AS_ProductWiseDebitNoteRegister_090311_MAIN", "G TOTAL : 1")>
     <TestCase("AS_ProductWiseDebitNoteRegister_090311_MAIN_G140318", "GRAND TOTAL : 1")>
@@ -261,6 +277,15 @@ Public Class R4Tests
         Dim rows = Cells(RunEntryOn("r4", "As_PartyBirthDateAndImportantDateReport_040611_MAIN", Year, Pick("BIRTH DATE", "IN 7 DAYS FROM 01/04/24")))
         Assert.That(rows, Has.Some.Contains(vbTab & "CITY MEDICALS" & vbTab))
         Assert.That(rows, Has.None.Contains("SUN AGENCIES"))
+    End Sub
+
+    ' 30 days from 1 April end on 30 April, so LIFE CARE's important day on 15 May (r4.sql) is left out. The address
+    ' column and the label show the party's address and the report's title.
+    <Test>
+    Public Sub PartyBirthDateInThirtyDays()
+        Dim report = RunEntryOn("r4", "As_PartyBirthDateAndImportantDateReport_040611_MAIN", Year, Pick("IN 30 DAYS FROM 01/04/24"))
+        Assert.That(Cells(report), Has.None.Contains("LIFE CARE PHARMACY").And.Some.Contains(vbTab & "CITY MEDICALS" & vbTab & "MG ROAD" & vbTab))
+        Assert.That(report.Label3.Text, Does.StartWith("Party Birth Date"))
     End Sub
 
     ' Bills of one salesman only: his subtotal, and no grand total.

@@ -82,12 +82,12 @@ Public Class R5Tests
         Assert.That(rows, Has.None.Contains("PUR-1"))
     End Sub
 
-    ' Cash and bank receipts per party with the cheque details.
+    ' Cash and bank receipts per party with the cheque details; a cheque stands at its clearing date.
     <Test>
     Public Sub PartyWiseReconcile()
         Dim rows = Cells(RunEntry("SK_Reconcile_main", Year, Tick()))
         Assert.That(rows, Has.Some.StartsWith("10/06/24" & T & "CITY MEDICALS" & T & "RECEIPT-1" & T & "1000.00"))
-        Assert.That(rows, Has.Some.StartsWith("20/06/24" & T & "STATE BANK" & T & "RECEIPT-2" & T & T & "1400.00").And.EndsWith("123456-DT:20/06/24 -SBI KOCHI"))
+        Assert.That(rows, Has.Some.StartsWith("22/06/24" & T & "STATE BANK" & T & "RECEIPT-2" & T & T & "1400.00").And.EndsWith("123456-DT:20/06/24 -SBI KOCHI"))
         Assert.That(rows, Has.Some.StartsWith(T & "G TOTAL : " & T & T & "2400.00" & T & "2400.00"))
     End Sub
 
@@ -124,6 +124,16 @@ Public Class R5Tests
         Assert.That(rows, Has.Some.Contains("Grand Total: 2").And.EndsWith("750.00" & T & T & T & "0.00" & T & T & "0.00" & T & "600.00"))
     End Sub
 
+    ' Grouped by party (Check1): the two identical lines of bill 4502 (rplunion.sql) are two rows, 540 in all
+    ' with 4503, and the only party, with two bills of one type and one status, gets no party total.
+    <TestCase("AS_ReplaceInOutBillCopyRegister_150911_MAIN"), TestCase("AS_ReplaceInOutBillCopyRegister_150911_MAIN_g160318")>
+    <TestCase("NK_ReplaceInOutBillCopy_status_MAIN"), TestCase("NK_ReplaceInOutBillCopy_status_g160318")>
+    Public Sub ReplacementBillCopyDuplicateLines(ByVal routine As String)
+        Dim rows = Cells(RunEntryOn("rplunion", routine, Period(#5/1/2025#, #5/31/2025#), UseLevel()))
+        Assert.That(rows, Has.Some.Contains("Grand Total: 2").And.Contains(T & "540.00"))
+        Assert.That(rows, Has.None.Contains("Party Total"))
+    End Sub
+
     ' Replacement stock per product: in 10 syrups, out 10 tablets.
     <Test>
     Public Sub ReplacementStockLedger()
@@ -152,7 +162,7 @@ Public Class R5Tests
     Public Sub ReplaceInOutRegister(ByVal routine As String)
         Dim rows = Cells(RunEntryOn("r5", routine, Year, Tick("LIFE CARE PHARMACY")))
         Assert.That(rows, Has.Some.StartsWith("5001" & T & "25/05/24" & T & "LIFE CARE PHARMACY" & T & "MARINE DRIVE" & T & "KOCHI" & T & "360.00"))
-        Assert.That(rows, Has.Some.StartsWith("5001" & T & "08/06/24" & T & "LIFE CARE PHARMACY").And.Contains("240.00" & T & "AGAINST RI-5001"))
+        Assert.That(rows, Has.Some.StartsWith("5001" & T & "08/06/24" & T & "LIFE CARE PHARMACY").And.Contains("240.00" & T & T & "AGAINST RI-5001"))
     End Sub
 
     ' Cancelling the period asked by Args_ ends the entry before the report writes its grid.

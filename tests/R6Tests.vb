@@ -105,6 +105,13 @@ Public Class R6Tests
         Assert.That(rows.Contains("PHARMA" & New String(CChar(T), 6)), [Is].EqualTo(brand <> ""))
     End Sub
 
+    ' Other discounts come off the net amount: LIFE CARE PHARMACY's second bill carries 50.
+    <Test>
+    Public Sub SaleReportPartyBrandWiseOtherDiscount()
+        Dim rows = Run("samesum", "AS_SaleReport_Party_BrandWise_231111_Main", Period(FY1, FY2), Tick(), Tick())
+        Assert.That(rows, Has.Some.EqualTo(String.Join(T, "LIFE CARE PHARMACY", "KOCHI", "3360.00", "0.00", "0.00", "50.00", "3310.00")))
+    End Sub
+
     <Test>
     Public Sub SaleReportCompHqrParty()
         Dim rows = Run(Nothing, "SK_SaleReportCompHqrPartySuMMary_MAIN", Period(FY1, FY2), Tick())

@@ -118,6 +118,13 @@ Public Class R7Tests
         Assert.That(rows, Has.Some.StartsWith("GRAND TOTAL : 2").And.EndsWith("308.00"))
     End Sub
 
+    ' A bill series ticked (dupline data) and no party: every party is taken all the same.
+    <Test>
+    Public Sub SalesManWiseSalesReportBillSeries()
+        Dim rows = Cells(RunEntryOn("dupline", "AS_SalesManWiseSalesReport_030411_Main", Period(FY1, FY2), Tick("CREDIT NOTE", "GENERAL"), Tick()))
+        Assert.That(rows, Has.Some.StartsWith("CDT-1" & T & "12/06/24" & T & "LIFE CARE PHARMACY").And.EndsWith("180.00"))
+    End Sub
+
     ' One row per sale bill, the tax account (r7 data) between the discount and cash-discount columns
     ' (the five discount-split headings show only with the three-discount option, as the rows do).
     <Test>

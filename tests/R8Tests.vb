@@ -216,6 +216,23 @@ Public Class R8Tests
         Next
     End Sub
 
+    ' Multi vouchers (multivch.sql): a type missing from vchtype is left out, and the grand total follows a last type of one row.
+    <Test>
+    Public Sub VoucherTypeMnodetailGrandTotal()
+        For Each routine As String In {"SK_VoucherTypeMnodetail_Main", "SK_VoucherTypeMnodetail_Main_g31072019"}
+            Dim rows = Cells(RunEntryOn("multivch", routine, Period(#6/1/2024#, #6/30/2024#), Tick()))
+            Assert.That(rows, Has.None.StartsWith("MISC"), routine)
+            Assert.That(rows, Has.Some.Match("^G(RAND)? TOTAL : \t\t\t800\.00\t0\.00"), routine)
+        Next
+    End Sub
+
+    ' The multi voucher's cheque shows the bank it was deposited in.
+    <Test>
+    Public Sub VoucherReportChequeMultiBank()
+        Dim rows = Cells(RunEntryOn("multivch", "SK_VoucherReportCheque_MAIN", Period(#6/1/2024#, #6/30/2024#), Tick("ALL", "MDATE")))
+        Assert.That(rows, Has.Some.Match("^MJ9\t26/06/24\t654321\t.*\tCITY MEDICALS\t\t\tSTATE BANK\t"))
+    End Sub
+
     ' No group ticked: the code's own message, and no report.
     <Test>
     Public Sub StockRecGodownGroupNoGroup()

@@ -50,7 +50,7 @@ Public Class ReportTests
         Assert.That(rs.Fields("details").Value, [Is].EqualTo(report.Label3.Text))
     End Sub
 
-    ' A tax ledger (DUTIES & TAXES): the purchase's CGST, 6% of 2500, as taxcal_p reckons it, on an
+    ' A tax ledger (DUTIES & TAXES): the purchase's CGST, 6% of 2500 (the plan's subtractive row adds none), as taxcal_p reckons it, on an
     ' opening of 0 in the year's first ledger.
     <Test>
     Public Sub TaxLedgerPurchaseTax()

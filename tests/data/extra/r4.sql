@@ -1,7 +1,7 @@
 -- R4 extra rows (ids from 4000). The company list names this year's own file as a second year, for the multi-year reports.
 INSERT INTO companylist (companyno, datafile) VALUES ('4001', 'pms17');
--- Birth day of CITY MEDICALS' owner on 3 April, an important day of SUN AGENCIES on 20 April.
-INSERT INTO partydetail (pcode, dob, impdate) VALUES (301, '1980-04-03 00:00:00', NULL), (304, NULL, '2015-04-20 00:00:00');
+-- Birth day of CITY MEDICALS' owner on 3 April, an important day of SUN AGENCIES on 20 April and of LIFE CARE PHARMACY on 15 May.
+INSERT INTO partydetail (pcode, dob, impdate) VALUES (301, '1980-04-03 00:00:00', NULL), (304, NULL, '2015-04-20 00:00:00'), (302, NULL, '2019-05-15 00:00:00');
 -- A salesman in service (status Continue), with a load (company order) and a sale in April 2025, after the seeded year.
 INSERT INTO party (pcode, pname, accounttype, partydistrict, msrno, city, statecode, [state], status) VALUES
  (4001, 'ANIL MENON', 30, 1, NULL, 'KOCHI', 1, 'KERALA', 'Continue');

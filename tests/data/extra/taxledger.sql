@@ -1,7 +1,7 @@
--- A tax ledger (group DUTIES & TAXES): tax account CGST 6% of plan GST12, and a purchase of 50 ANTACID GEL at 50 taxed by it.
+-- A tax ledger (group DUTIES & TAXES): tax account CGST 6% of plan GST12 (and a subtractive 1% row on it), and a purchase of 50 ANTACID GEL at 50 taxed by it.
 INSERT INTO party (pcode, pname, accounttype, partydistrict, statecode, [state]) VALUES (2020, 'CGST 6%', 20, 1, 1, 'KERALA');
 INSERT INTO taxplan (taxname, account, percent, orderby, afterbefore, applicablefor, calculateon, taxonrate, taxonfree, lessperonamt, taxsur, schemewisetaxplan) VALUES
- ('GST12', 2020, 6, 1, 0, 0, '', 1, 0, 0, 0, '0');
+ ('GST12', 2020, 6, 1, 0, 0, '', 1, 0, 0, 0, '0'), ('GST12', 2020, 1, 2, 0, 0, '', 1, 0, 0, 3, '0');
 INSERT INTO taxplanstructure (accountno, gsttype) VALUES (2020, 1);
 INSERT INTO purchase (sno, sdate, invno, invdate, pcode, gross, total, invamt, paid, invoicetype, purtype, noitem, cashdiscount, frieght, roundedoff, otheradj, salespersonno, printcopy, [type]) VALUES
  ('2002', '2024-08-01 00:00:00', 'GH/2002', '2024-08-01 00:00:00', 103, 2800, 2800, 2800, 0, 2, 1, 1, 0, 0, 0, 0, 0, 0, 'PUR');
