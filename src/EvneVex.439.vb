@@ -65,8 +65,8 @@ Partial Public Class EvneVex
         mseldate2 = Format(cdt2, "MM/dd/yyyy")
         cddt1 = cdt1
         cddt2 = cdt2
-        If Not IsDate(cdt1) Then PmsConn.Close() : Exit Function
-        If Not IsDate(cdt2) Then PmsConn.Close() : Exit Function
+        If Not IsDate(cdt1) Then Exit Function
+        If Not IsDate(cdt2) Then Exit Function
 
         ad = "Select groupname, groupaccno From groupaccount order By groupname"
         mleftcaption = "Group Name"

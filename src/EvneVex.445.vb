@@ -70,8 +70,8 @@ Partial Public Class EvneVex
         cddt1 = cdt1
         cddt2 = cdt2
 
-        If Not IsDate(cdt1) Then cn.Close() : Exit Function
-        If Not IsDate(cdt2) Then cn.Close() : Exit Function
+        If Not IsDate(cdt1) Then Exit Function
+        If Not IsDate(cdt2) Then Exit Function
 
         Dim HL1 As String, v1 As String, ptype As String, v4 As String, v3 As String, v5 As String, v6 As String, v7 As String, v8 As String
         Dim v9 As String, v10 As String, v11 As String, v12 As String, v16 As String

@@ -94,8 +94,8 @@ Partial Public Class EvneVex
         ao_df1 = Format(cdt1, "MM/dd/yyyy")
         ao_dt2cddt2 = Format(cdt2, "MM/dd/yyyy")
         cddt1 = cdt1 : cddt2 = cdt2
-        If Not IsDate(cdt1) Then Ao_Ark.Close() : Exit Function
-        If Not IsDate(cdt2) Then Ao_Ark.Close() : Exit Function
+        If Not IsDate(cdt1) Then Exit Function
+        If Not IsDate(cdt2) Then Exit Function
 
         Ao_rst = New ADODB.Recordset
         ao_crit = "BIRTH DATE,IMPORTANT DATE"
