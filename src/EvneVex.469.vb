@@ -69,7 +69,7 @@ Partial Public Class EvneVex
         RsQ = Nothing
         RsQ = New ADODB.Recordset
         RsQ.Open(strsql, dbcon, ADODB.CursorTypeEnum.adOpenStatic)
-        If RsQ.RecordCount > 0 Then RsQ.MoveFirst() Else Exit Sub
+        If RsQ.RecordCount > 0 Then RsQ.MoveFirst() Else RsQ.Close() : dbcon.Close() : Exit Sub
 
         Do While Not RsQ.EOF
             If W_DETAIL = 1 Then
@@ -116,7 +116,7 @@ Partial Public Class EvneVex
         RsP = Nothing
         RsP = New ADODB.Recordset
         RsP.Open(strsql, dbcon, ADODB.CursorTypeEnum.adOpenStatic)
-        If RsP.RecordCount > 0 Then RsP.MoveFirst() Else Exit Sub
+        If RsP.RecordCount > 0 Then RsP.MoveFirst() Else RsP.Close() : RsQ.Close() : dbcon.Close() : Exit Sub
 
         Do While Not RsP.EOF
 
@@ -127,7 +127,7 @@ Partial Public Class EvneVex
             If Val(key_Renamed) = 1 Then
                 n = pmsSetProcess("Please Wait !!! Preparing Report.....", mtotalstr1)
             Else
-                If pmsProcessStatus(n, "") = True Then Exit Sub
+                If pmsProcessStatus(n, "") = True Then RsP.Close() : RsQ.Close() : dbcon.Close() : Exit Sub
             End If
 
 
