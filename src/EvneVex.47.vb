@@ -122,6 +122,10 @@ Partial Public Class EvneVex
         Dim qq As Integer
         ' If the user rejects the dialog, no report is built.
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            SK_FrmCusparty.Close()
+            If cn_Rptdb.State = 1 Then
+                cn_Rptdb.Close()
+            End If
         Else
             Dim z2 As Integer
             ' A grid with one row has only its header, so there is nothing to choose from.
