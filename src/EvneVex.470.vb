@@ -54,10 +54,10 @@ Partial Public Class EvneVex
             End If
             rs1.Close()
             ' A result of 5 from the date dialog ends the function before any report is run.
-            If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+            If Sk_CallDateDialog(constring, 0) = 5 Then cn1.Close() : Exit Function
         Else      ' Use the Start Date and end Date form the main form
             If Not IsDate(cdt1) Or cdt1 = CDate("12:00:00 AM") Or Not IsDate(cdt2) Or cdt2 = CDate("12:00:00 AM") Then
-                If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+                If Sk_CallDateDialog(constring, 0) = 5 Then cn1.Close() : Exit Function
             End If
         End If
         '******** End Date Validation
@@ -97,6 +97,7 @@ Partial Public Class EvneVex
 
         ' When cbCheckReject is ticked, no report runs and the function returns Nothing.
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            cn1.Close()
         Else
 
             ' Handle Option With Out Select One 
@@ -107,6 +108,7 @@ Partial Public Class EvneVex
 
             ' A single row means the grid holds no states to choose from.
             If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+                cn1.Close()
                 Exit Function
             End If
 
