@@ -145,6 +145,7 @@ Partial Public Class EvneVex
             If Val(SCM) = 1 Then
                 PROCNO = pmsSetProcess("Please Wait !!! Preparing Report.....", A1)
             ElseIf pmsProcessStatus(PROCNO, "") Then
+                conpks.Close()
                 Exit Sub
             End If
             DUEDATE = "Gathering Information....."
@@ -152,6 +153,7 @@ Partial Public Class EvneVex
             ' yellow in column 0.
             myform.MSHFlexGrid1.Rows = myform.MSHFlexGrid1.Rows + 1
             depth1 = depth1 + 1
+            depth2 = depth1 + 1
             myform.MSHFlexGrid1.Row = depth1
             myform.MSHFlexGrid1.Col = 0
             myform.MSHFlexGrid1.CellBackColor = Color.Yellow
@@ -190,6 +192,7 @@ Partial Public Class EvneVex
                 ' Opening entries of type 'Distribution' are debits still partly unpaid, so they
                 ' are added as positive amounts.
                 s = "select openingbalance.* from openingbalance where paid < dramount and type = 'Distribution' and pcode = " & LTrim(Str(YY)) & " order by date,[no1]"
+                If rsdetj2 IsNot Nothing AndAlso rsdetj2.State = 1 Then rsdetj2.Close()
                 rsdetj2 = Nothing
                 rsdetj2 = New ADODB.Recordset
                 rsdetj2.Open(s, conpks, ADODB.CursorTypeEnum.adOpenStatic)
@@ -200,6 +203,7 @@ Partial Public Class EvneVex
                 ' Opening entries of type 'Credit' with an unpaid part are shown as negative
                 ' amounts and reduce every total.
                 s = "select openingbalance.* from openingbalance where paid < cramount and type = 'Credit' and pcode = " & LTrim(Str(YY)) & " order by date,no1"
+                If rsdetj1 IsNot Nothing AndAlso rsdetj1.State = 1 Then rsdetj1.Close()
                 rsdetj1 = Nothing
                 rsdetj1 = New ADODB.Recordset
                 rsdetj1.Open(s, conpks, ADODB.CursorTypeEnum.adOpenStatic)
@@ -208,6 +212,7 @@ Partial Public Class EvneVex
                     rsdetj1.MoveFirst()
                 End If
                 s = "select sale.* from sale where paid < gross  and pcode = " & LTrim(Str(YY)) & " order by [invdate],autoinc"
+                If rsdet1 IsNot Nothing AndAlso rsdet1.State = 1 Then rsdet1.Close()
                 rsdet1 = Nothing
                 rsdet1 = New ADODB.Recordset
                 rsdet1.Open(s, conpks, ADODB.CursorTypeEnum.adOpenStatic)
@@ -219,6 +224,7 @@ Partial Public Class EvneVex
                 ' Credits are chosen by paid <> gross, unlike sales and transfers, which use paid
                 ' < gross.
                 s = "select credit.* from credit where paid <> gross and pcode = " & LTrim(Str(YY)) & " order by [creditdate],val(creditno)"
+                If rsdet3 IsNot Nothing AndAlso rsdet3.State = 1 Then rsdet3.Close()
                 rsdet3 = Nothing
                 rsdet3 = New ADODB.Recordset
                 rsdet3.Open(s, conpks, ADODB.CursorTypeEnum.adOpenStatic)
@@ -227,6 +233,7 @@ Partial Public Class EvneVex
                     rsdet3.MoveFirst()
                 End If
                 s = "select transferout.* from transferout where paid < gross and pcode = " & LTrim(Str(YY)) & " Order by [invdate],val(invno)"
+                If rsdet5 IsNot Nothing AndAlso rsdet5.State = 1 Then rsdet5.Close()
                 rsdet5 = Nothing
                 rsdet5 = New ADODB.Recordset
                 rsdet5.Open(s, conpks, ADODB.CursorTypeEnum.adOpenStatic)
@@ -237,6 +244,7 @@ Partial Public Class EvneVex
                 ' The LEFT JOIN keeps receipt lines even when no money header matches, and their
                 ' narration then comes back as null.
                 s = "select moneydetail.*,money.narration from moneydetail LEFT JOIN [money] ON [money].mno=moneydetail.mno where paid < cramount and pcode = " & LTrim(Str(YY)) & " order by moneydetail.[mdate],val(moneydetail.mno)"
+                If rsdetm IsNot Nothing AndAlso rsdetm.State = 1 Then rsdetm.Close()
                 rsdetm = Nothing
                 rsdetm = New ADODB.Recordset
                 rsdetm.Open(s, conpks, ADODB.CursorTypeEnum.adOpenStatic)
@@ -247,6 +255,7 @@ Partial Public Class EvneVex
                 ' A journal line is open when either its debit or its credit side is not fully
                 ' paid.
                 s = "select journaldetail.*,journal.narration from journaldetail LEFT JOIN journal ON journal.mno=journaldetail.mno where (paid < dramount or paid < cramount) and pcode = " & LTrim(Str(YY)) & " order by journaldetail.[mdate],val(journaldetail.mno)"
+                If rsdet4 IsNot Nothing AndAlso rsdet4.State = 1 Then rsdet4.Close()
                 rsdet4 = Nothing
                 rsdet4 = New ADODB.Recordset
                 rsdet4.Open(s, conpks, ADODB.CursorTypeEnum.adOpenStatic)
@@ -255,6 +264,7 @@ Partial Public Class EvneVex
                     rsdet4.MoveFirst()
                 End If
                 s = "select mjournaldetail.*,Mjournal.narration from mjournaldetail LEFT JOIN Mjournal ON Mjournal.mno=Mjournaldetail.mno where (paid < dramount or paid < cramount) and pcode = " & LTrim(Str(YY)) & " order by mjournaldetail.[mdate],val(mjournaldetail.mno)"
+                If rsdetp IsNot Nothing AndAlso rsdetp.State = 1 Then rsdetp.Close()
                 rsdetp = Nothing
                 rsdetp = New ADODB.Recordset
                 rsdetp.Open(s, conpks, ADODB.CursorTypeEnum.adOpenStatic)
@@ -383,7 +393,7 @@ Partial Public Class EvneVex
                         myform.MSHFlexGrid1.set_TextMatrix(depth1, 1, "O-Credit-" & LTrim(rsdetj1.Fields("no1").Value))
                         myform.MSHFlexGrid1.set_TextMatrix(depth1, 2, Format(rsdetj1.Fields("cramount").Value, "########0.00"))
                         myform.MSHFlexGrid1.set_TextMatrix(depth1, 3, Format(rsdetj1.Fields("date").Value, "dd/MM/yy"))
-                        If Not IsDBNull(Format(rsdetj1.Fields("duedate").Value, "dd/MM/yy")) Then
+                        If Not IsDBNull(rsdetj1.Fields("duedate").Value) Then
                             myform.MSHFlexGrid1.set_TextMatrix(depth1, 5, Format(rsdetj1.Fields("duedate").Value, "dd/MM/yy"))
                         Else
                             myform.MSHFlexGrid1.set_TextMatrix(depth1, 5, "")
@@ -587,7 +597,6 @@ Partial Public Class EvneVex
                                         A4 = rsdet4.Fields("dramount").Value - T
                                         myform.MSHFlexGrid1.set_TextMatrix(depth1, 2, Format(A4, "########0.00"))
                                     End If
-                                    myform.MSHFlexGrid1.Rows = myform.MSHFlexGrid1.Rows + 1
                                     JRTOT = 0 : JRTOT = JRTOT + A4
                                     myform.MSHFlexGrid1.set_TextMatrix(depth1, 6, Format(A4, "########0.00"))
                                     DA1 = DA1 + A4
@@ -623,7 +632,6 @@ Partial Public Class EvneVex
                                         A4 = rsdetp.Fields("dramount").Value - T
                                         myform.MSHFlexGrid1.set_TextMatrix(depth1, 2, Format(A4, "########0.00"))
                                     End If
-                                    myform.MSHFlexGrid1.Rows = myform.MSHFlexGrid1.Rows + 1
                                     JRTOT = 0 : JRTOT = JRTOT + A4
                                     myform.MSHFlexGrid1.set_TextMatrix(depth1, 6, Format(A4, "########0.00"))
                                     DA1 = DA1 + A4
