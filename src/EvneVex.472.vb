@@ -59,11 +59,13 @@ Partial Public Class EvneVex
             rcrdst.Close()
             ' A dialog result of 5 ends the function and returns Nothing, so no report runs.
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                PmsCnn.Close()
                 Exit Function
             End If
         Else
             If Not IsDate(cdt1) Or cdt1 = "12:00:00 AM" Or (Not IsDate(cdt2) Or cdt2 = "12:00:00 AM") Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    PmsCnn.Close()
                     Exit Function
                 End If
             End If
@@ -80,12 +82,14 @@ Partial Public Class EvneVex
         Call Sk_LoadCusparty(SQLstring, 0, SelectClause, ColWidth, ColAlign, 1, PmsCnn, 0, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, "Select The Range", "", "", False)
         With SK_FrmCusparty
             If .cbCheckReject.Checked = True Then
+                PmsCnn.Close()
                 Exit Function
             Else
                 RecCount = 0
                 AreaWise = ""
                 ' A single row is only the header, so there are no areas to choose from.
                 If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+                    PmsCnn.Close()
                     Exit Function
                 End If
                 For ctr1 = 1 To SK_FrmCusparty.MSHFlexGrid1.Rows - 1
@@ -113,6 +117,7 @@ Partial Public Class EvneVex
                     Next
                 End If
                 If CferArea = "" Then
+                    PmsCnn.Close()
                     Exit Function
                 Else
                     ' The connection is closed first because the report is given the connection
