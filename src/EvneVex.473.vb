@@ -176,7 +176,7 @@ Partial Public Class EvneVex
                                             sss = sss + "O" + Trim(SerRecSet1.Fields("fromno").Value)
                                             vv = SerRecSet1.Fields("fromno").Value
                                             If CrRecSet.State = 1 Then CrRecSet.Close()
-                                            ssq = "select openingbalance.* from openingbalance where no1='" & Replace(Trim(MONEYNO), "'", "''") & "' and type='Distribution'"
+                                            ssq = "select openingbalance.* from openingbalance where no1='" & Replace(Trim(vv), "'", "''") & "' and type='Distribution'"
                                             CrRecSet.Open(ssq, DataCon1, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
                                             If CrRecSet.RecordCount > 0 Then
                                                 CrRecSet.MoveFirst()
@@ -212,7 +212,7 @@ Partial Public Class EvneVex
                                             sss = sss + "O" + Trim(SerRecSet1.Fields("tono").Value)
                                             vv = SerRecSet1.Fields("tono").Value
                                             If CrRecSet.State = 1 Then CrRecSet.Close()
-                                            ssq = "select openingbalance.* from openingbalance where no1='" & Replace(Trim(MONEYNO), "'", "''") & "' and type='Distribution'"
+                                            ssq = "select openingbalance.* from openingbalance where no1='" & Replace(Trim(vv), "'", "''") & "' and type='Distribution'"
                                             CrRecSet.Open(ssq, DataCon1, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
                                             If CrRecSet.RecordCount > 0 Then
                                                 CrRecSet.MoveFirst()
