@@ -68,11 +68,13 @@ Public Function NK_interest_PURCHASE_Main(ByVal myform As Object, ByVal constrin
             yrflds.Close()
             ' A dialog result of 5 ends the function without a report.
             If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then
+                mscn.Close()
                 Exit Function
             End If
         Else
             If Not IsDate(cdt1) Or cdt1 = "12:00:00 AM" Or Not IsDate(cdt2) Or cdt2 = "12:00:00 AM" Then
                 If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then
+                    mscn.Close()
                     Exit Function
                 End If
 
@@ -120,6 +122,7 @@ Public Function NK_interest_PURCHASE_Main(ByVal myform As Object, ByVal constrin
             flagvalu1 = 0
             'PRINTS SELECTED PARTY
             If SK_ModCusparty.SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then
+                mscn.Close()
                 Exit Function
             Else
                 For j = 1 To SK_ModCusparty.SK_FrmCusparty.MSHFlexGrid2.Rows - 1
@@ -157,6 +160,7 @@ Public Function NK_interest_PURCHASE_Main(ByVal myform As Object, ByVal constrin
                 End If
             End If
             If accountgrp = "" Then
+                mscn.Close()
                 Exit Function
             End If
             ' The stack counter moves up first, so this request fills the next free row of
@@ -190,6 +194,7 @@ Public Function NK_interest_PURCHASE_Main(ByVal myform As Object, ByVal constrin
             mscn.Close()
             Return retval11
         End If
+        mscn.Close()
         Exit Function
 
     End Function
