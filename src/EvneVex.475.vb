@@ -143,6 +143,9 @@ Partial Public Class EvneVex
 					pros = pmsSetProcess("Please Wait !!! Preparing Report.....", sptr)
 				Else
 					If pmsProcessStatus(pros, "") Then
+						rsRep.Close()
+						rsRep = Nothing
+						DSJRec.Close()
 						Exit Sub
 					End If
 				End If
