@@ -39,24 +39,25 @@ Partial Public Class EvneVex
             While Not cmd.EOF
                 pinvno = cmd.Fields("fromno").Value
                 AMT = cmd.Fields("amount").Value
+                cursql3 = ""
                 ' The adjustment type picks the source table for the date: 4 is a voucher, 20 a
                 ' journal and 11 a debit note.
                 If cmd.Fields("type").Value = 4 Then
                     ' The amount comes from the adjustment row as a literal. The source table
                     ' supplies only the date, and rows dated before the due date are left out.
-                    cursql3 = "select " & CStr(AMT) & " as amount ,VOUCHER.mdate as mdate  from VOUCHER where VOUCHER.mno='" & Replace(pinvno, "'", "''") & "' and mdate >= #" & duedate & "#"
+                    cursql3 = "select " & CStr(AMT) & " as amount ,VOUCHER.mdate as mdate  from VOUCHER where VOUCHER.mno='" & Replace(pinvno, "'", "''") & "' and mdate >= #" & Format(duedate, "MM/dd/yyyy") & "#"
                 Else
                     If cmd.Fields("type").Value = 20 Then
-                        cursql3 = "select " & CStr(AMT) & " as amount,journal.mdate as mdate from journal where journal.mno ='" & Replace(pinvno, "'", "''") & "'and mdate >= #" & duedate & "#"
+                        cursql3 = "select " & CStr(AMT) & " as amount,journal.mdate as mdate from journal where journal.mno ='" & Replace(pinvno, "'", "''") & "'and mdate >= #" & Format(duedate, "MM/dd/yyyy") & "#"
                     Else
                         If cmd.Fields("type").Value = 11 Then
-                            cursql3 = "select " & CStr(AMT) & " as amount,DEBIT.creditdate as mdate from DEBIT where DEBIT.creditno ='" & Replace(pinvno, "'", "''") & "'and creditdate >= #" & duedate & "#"
+                            cursql3 = "select " & CStr(AMT) & " as amount,DEBIT.creditdate as mdate from DEBIT where DEBIT.creditno ='" & Replace(pinvno, "'", "''") & "'and creditdate >= #" & Format(duedate, "MM/dd/yyyy") & "#"
                         End If
                     End If
                 End If
                 If cursql2 = "" Then
                     cursql2 = cursql3
-                Else
+                ElseIf cursql3 <> "" Then
                     ' Union all keeps duplicate rows, so two identical adjustments each reduce the
                     ' balance.
                     cursql2 = cursql2 & " union all " & cursql3
@@ -65,8 +66,8 @@ Partial Public Class EvneVex
             End While
             forcmd = Nothing
             forcmd = New ADODB.Recordset
-            forcmd.Open(cursql2, dbconn, CursorTypeEnum.adOpenStatic)
-            If forcmd.RecordCount > 0 Then
+            forcmd.Open(cursql2 & " order by mdate", dbconn, CursorTypeEnum.adOpenStatic)
+            If forcmd.State = 1 AndAlso forcmd.RecordCount > 0 Then
                 While Not forcmd.EOF
 
                     ' Counts the days from the start of the current interval to this payment.
@@ -91,16 +92,16 @@ Partial Public Class EvneVex
                     duedate = forcmd.Fields("mdate").Value
                     forcmd.MoveNext()
                 End While
-                ' Final interval, from the last payment up to the report end date.
-                DAYSS = DateDiff("d", duedate, cdt2)
-                COM_INT = P_Amt * in_rate * ((DAYSS) / 365) / 100
-                If INTEREST_TYPE = 1 Then
-                    P_Amt = P_Amt
-                Else
-                    P_Amt = P_Amt + COM_INT
-                End If
-                DAYS = DAYS + COM_INT
             End If
+            ' Final interval, from the last payment up to the report end date.
+            DAYSS = DateDiff("d", duedate, cdt2)
+            COM_INT = P_Amt * in_rate * ((DAYSS) / 365) / 100
+            If INTEREST_TYPE = 1 Then
+                P_Amt = P_Amt
+            Else
+                P_Amt = P_Amt + COM_INT
+            End If
+            DAYS = DAYS + COM_INT
             If Not IsNothing(forcmd) Then
                 If forcmd.State = 1 Then
                     forcmd.Close()
@@ -235,10 +236,12 @@ Partial Public Class EvneVex
 
 
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            dbconn.Close()
             Exit Function
         End If
 
         If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+            dbconn.Close()
             Exit Function
         End If
 
@@ -255,6 +258,7 @@ Partial Public Class EvneVex
         IntYes = 0
 
         If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then
+            dbconn.Close()
             Exit Function
         End If
         Dim i As Integer, I2 As Object
@@ -291,6 +295,7 @@ Partial Public Class EvneVex
         End If
 
         If stMerge2 = "" Then
+            dbconn.Close()
             Exit Function
 
         End If
