@@ -36,7 +36,7 @@ Partial Public Class EvneVex
         pDradjust = Nothing
         pDradjust = New ADODB.Recordset
         pDradjust.Open(Dradjust, dbPayment, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
-        If pDradjust.RecordCount > 0 Then
+        If pDradjust.State = 1 AndAlso pDradjust.RecordCount > 0 Then
 
             pDradjust.MoveFirst()
             Dradjust = ""
@@ -71,7 +71,7 @@ Partial Public Class EvneVex
             pDradjust1.Open(Dradjust & " order by mdate ", dbPayment, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
             Dim icount As Integer
             icount = pDradjust1.RecordCount
-            If pDradjust1.RecordCount > 0 Then
+            If pDradjust1.State = 1 AndAlso pDradjust1.RecordCount > 0 Then
                 Do While Not pDradjust1.EOF
                     balTravelDue = DateDiff("d", duedate, pDradjust1.Fields("mdate").Value)
                     ' Example: 10000 at 12 for 73 days gives 10000*12*0.2/100 = 240.
@@ -89,22 +89,21 @@ Partial Public Class EvneVex
                     duedate = pDradjust1.Fields("mdate").Value
                     pDradjust1.MoveNext()
                 Loop
-
-                ' The last period runs from the last repayment, or the due date, to cdt2.
-                balTravelDue = DateDiff("d", duedate, cdt2)
-                dInt_Amt = ((P_Amt * in_rate * (balTravelDue / 365)) / 100)
-                ' Principal before the last period's interest, used for the total below.
-                If INTEREST_TYPE = 1 Then
-                    temp_pp_amt = P_Amt
-                    P_Amt = P_Amt
-                Else
-                    temp_pp_amt = P_Amt - dInt_Amt_Add
-                    P_Amt = P_Amt + dInt_Amt
-                End If
-
-                dInt_Amt_Add = dInt_Amt_Add + dInt_Amt
-
             End If
+
+            ' The last period runs from the last repayment, or the due date, to cdt2.
+            balTravelDue = DateDiff("d", duedate, cdt2)
+            dInt_Amt = ((P_Amt * in_rate * (balTravelDue / 365)) / 100)
+            ' Principal before the last period's interest, used for the total below.
+            If INTEREST_TYPE = 1 Then
+                temp_pp_amt = P_Amt
+                P_Amt = P_Amt
+            Else
+                temp_pp_amt = P_Amt - dInt_Amt_Add
+                P_Amt = P_Amt + dInt_Amt
+            End If
+
+            dInt_Amt_Add = dInt_Amt_Add + dInt_Amt
             If IsNothing(pDradjust1) = False Then
                 If pDradjust1.State = 1 Then
                     pDradjust1.Close()
