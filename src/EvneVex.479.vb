@@ -164,6 +164,9 @@ Partial Public Class EvneVex
                 sp = SK_ModGlobal.pmsSetProcess("Please Wait !!! Preparing Report.....", T_Err)
             Else
                 If SK_ModGlobal.pmsProcessStatus(sp, "") Then
+                    If rset2.State = 1 Then rset2.Close()
+                    If rset1.State = 1 Then rset1.Close()
+                    If Conn.State = 1 Then Conn.Close()
                     Exit Sub
                 End If
             End If
@@ -261,6 +264,7 @@ Partial Public Class EvneVex
                         TFDE = "SELECT sum(amount) as amt FROM adjustvalue inner join moneydetail on adjustvalue.fromno=moneydetail.mno" & _
                                 " WHERE ucase(totype) in ('Distribution','transferout') and tono ='" & Replace(rset1.Fields("INVNO").Value & "", "'", "''") & "' and" & _
                                 " adjustvalue.type=15 and moneydetail.acctype='Cr' and mdate between #" & ERec_DATE & "# and  #" & STR & "#"
+                        If rset2.State = 1 Then rset2.Close()
                         rset2 = Nothing
                         rset2 = New ADODB.Recordset
                         rset2.Open(TFDE, Conn, ADODB.CursorTypeEnum.adOpenStatic)
@@ -320,6 +324,8 @@ Partial Public Class EvneVex
             End If
             rset1.MoveNext()
         Loop
+        If rset2.State = 1 Then rset2.Close()
+        If rset1.State = 1 Then rset1.Close()
 
         If K1 > 1 Then
 
