@@ -6,7 +6,12 @@ Partial Public Class EvneVex
     Public Sub as_SaleReportHqtr_ProductGroupWise_1_191111_g170318(ByVal myform As Object, ByVal constring As String, ByVal cdt1 As Date, ByVal cdt2 As Date, ByVal p_Dt1 As String, ByVal p_Dt2 As String, ByVal hqtrCode As String, ByVal PartyCode As String, ByVal GroupName As String, ByVal tblfrom As Integer, ByVal loginoperator As String)
         On Error Resume Next
         Dim mCon As New ADODB.Connection
+        Err.Clear()
         mCon.Open(constring)
+        If Err.Number <> 0 Then
+            MsgBox(Err.Description)
+            Exit Sub
+        End If
         myform.mshflexgrid1.rows = 0
         myform.mshflexgrid1.set_cols(0)
         myform.Label3.Text = "Sale Report Hqtr/Party Group Wise From " & Format(cdt1, "dd/MM/yy") & " To " & Format(cdt2, "dd/MM/yy")
@@ -32,11 +37,11 @@ Partial Public Class EvneVex
                 .set_ColWidth(a, 2000)
                 .set_ColAlignment(a, 7)
                 .set_TextMatrix(.Rows - 1, a + 1, "DIS1 AMT")
-                .set_ColWidth(a, 1500)
-                .set_ColAlignment(a, 7)
+                .set_ColWidth(a + 1, 1500)
+                .set_ColAlignment(a + 1, 7)
                 .set_TextMatrix(.Rows - 1, a + 2, "DIS2 AMT")
-                .set_ColWidth(a, 1500)
-                .set_ColAlignment(a, 7)
+                .set_ColWidth(a + 2, 1500)
+                .set_ColAlignment(a + 2, 7)
                 a = a + 3
             Next
             .set_TextMatrix(.Rows - 1, .get_Cols() - 3, "SALE AMT")
@@ -90,7 +95,13 @@ Partial Public Class EvneVex
                     grpCmd.Parameters.Append(grpCmd.CreateParameter("", ADODB.DataTypeEnum.adVarWChar, ADODB.ParameterDirectionEnum.adParamInput, Math.Max(1, Len(tmpGroupArray(d))), tmpGroupArray(d)))
                 Next
             Next
+            Err.Clear()
             rs.Open(grpCmd, , ADODB.CursorTypeEnum.adOpenStatic)
+            If Err.Number <> 0 Then
+                MsgBox(Err.Description)
+                If (mCon.State = 1) Then mCon.Close()
+                Exit Sub
+            End If
             Dim partyCode1 As Long, partyCode11 As Long
             Dim GetTotalSale As Double, TotDisc1 As Double, GetTotalSale1 As Double
             Dim TotDisc2 As Double, GetTotalSale2 As Double, GetTotalSale3 As Double
