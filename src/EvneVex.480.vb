@@ -165,8 +165,9 @@ Partial Public Class EvneVex
 					duedate = rsadjust.Fields("mdate").Value
 					rsadjust.MoveNext()
 				End While
+			End If
 
-				' The last stretch runs from the final receipt to cdt2. Its days and interest are
+				' The last stretch runs from the final receipt, or the due date when there is none, to cdt2. Its days and interest are
 				' kept in tminus and tpint for the subtotal row and the totals.
 				pdays = DateDiff("d", duedate, cdt2)
 				tminus = 0
@@ -182,7 +183,6 @@ Partial Public Class EvneVex
 				End If
 
 				tinterest = tinterest + pinterest
-			End If
 
 			If Not IsNothing(rsadjust) Then
 				If rsadjust.State = ObjectStateEnum.adStateOpen Then
@@ -277,7 +277,8 @@ Partial Public Class EvneVex
 
 			myform.MSHFlexGrid1.set_TextMatrix(drow, 10, Format(pinterest, "#######0.00"))
 		Else
-			myform.MSHFlexGrid1.set_TextMatrix(drow, 10, Format(pinterest - tpint, "#######0.00"))
+			pinterest = pinterest - tpint
+			myform.MSHFlexGrid1.set_TextMatrix(drow, 10, Format(pinterest, "#######0.00"))
 		End If
 
 		If vobjcon.State = 1 Then
