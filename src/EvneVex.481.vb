@@ -64,11 +64,13 @@ Partial Public Class EvneVex
             rstcomp.Close()
             ' A dialog result of 5 ends the report with nothing built or stacked.
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                cn.Close()
                 Exit Function
             End If
         Else
             If Not IsDate(cdt1) Or cdt1 = "12:00:00 AM" Or Not IsDate(cdt2) Or cdt2 = "12:00:00 AM" Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    cn.Close()
                     Exit Function
                 End If
             End If
@@ -89,6 +91,7 @@ Partial Public Class EvneVex
         Sk_LoadCusparty(sqlstr, 0, "PARTY NAME,PCODE", "3000,2000", "1,1", 1, cn, 0, "", "Batchwise", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, rptcap, "", "", False)
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
             MsgBox("User has aborted report preparation!", MsgBoxStyle.Information, "Report Cancel")
+            cn.Close()
             Exit Function
         End If
 
@@ -101,6 +104,7 @@ Partial Public Class EvneVex
         SelCount1 = 0
         ' A grid with only its header row means there is nothing to choose, so the report stops.
         If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+            cn.Close()
             Exit Function
         End If
         ' Rows whose column 1 is 1 are ticked, and their column 3 values are joined with commas.
@@ -129,6 +133,7 @@ Partial Public Class EvneVex
         End If
         SK_FrmCusparty.Close()
         If llprejoinstring = "" Then
+            cn.Close()
             Exit Function
         End If
 
