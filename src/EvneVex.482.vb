@@ -79,7 +79,12 @@ Partial Public Class EvneVex
                 If Val(recNo) = 1 Then
                     processId = pmsSetProcess("Please Wait !!! Preparing Report.....", processCaption)
                 Else
-                    If pmsProcessStatus(processId, "") Then Exit Sub
+                    If pmsProcessStatus(processId, "") Then
+                        rs.Close()
+                        cmnSmGn.Close()
+                        rs = Nothing
+                        Exit Sub
+                    End If
                 End If
 
                 statusText = "Gathering Information....."
