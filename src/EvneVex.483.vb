@@ -78,6 +78,9 @@ Partial Public Class EvneVex
                         rptno = pmsSetProcess("Please Wait !!! Preparing Report.....", tmpstr)
                     Else
                         If pmsProcessStatus(rptno, "") = True Then
+                            rs1.Close()
+                            NK.Close()
+                            rs1 = Nothing
                             Exit Sub
                         End If
                     End If
