@@ -51,10 +51,10 @@ myskip1:
             End If
             rsTmp.Close()
             ' A result of 5 from the date dialog ends the function, which then returns Nothing.
-            If (Sk_CallDateDialog(constring, 0) = 5) Then Exit Function
+            If (Sk_CallDateDialog(constring, 0) = 5) Then mcon.Close() : Exit Function
         Else
             If Not IsDate(cdt1) Or cdt1 = CDate("12:00:00 AM") Or Not IsDate(cdt2) Or cdt2 = CDate("12:00:00 AM") Then
-                If (Sk_CallDateDialog(constring, 0) = 5) Then Exit Function
+                If (Sk_CallDateDialog(constring, 0) = 5) Then mcon.Close() : Exit Function
             End If
         End If
         ' Dates are passed on as month-first text; 1 April 2023 becomes "04/01/2023".
@@ -71,7 +71,7 @@ myskip1:
         ' A checked reject box returns Nothing without touching the stack.
         If SK_FrmCusparty.cbCheckReject.Checked = True Then GoTo mskip1
         ' One row means the picker listed only its header row and no parties.
-        If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then Exit Function
+        If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then GoTo mskip1
         Dim m As Integer
         Dim CK As Integer
         Dim k As Object
@@ -107,7 +107,7 @@ myskip1:
         SK_FrmCusparty.Close()
 
 
-        If PartyCodes = "" Then Exit Function
+        If PartyCodes = "" Then mcon.Close() : Exit Function
         ' Columns 0 to 9 keep the form, connection string, dates and party codes in fixed
         ' positions so the report's settings stay on the stack.
         DispStack = DispStack + 1
@@ -131,6 +131,8 @@ myskip1:
         mcon.Close()
         Return retval11
 mskip1:
+        SK_FrmCusparty.Close()
+        mcon.Close()
         Exit Function
     End Function
 End Class
