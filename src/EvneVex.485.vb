@@ -71,12 +71,14 @@ Partial Public Class EvneVex
 
             ' A dialog result of 5 ends the function, returning Nothing with no report run.
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                con.Close()
                 Exit Function
             End If
         Else
             If Not IsDate(cdt1) Or cdt1 = CDate("12:00:00 AM") Or Not IsDate(cdt2) Or cdt2 = CDate("12:00:00 AM") Then
 
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    con.Close()
                     Exit Function
                 Else
                 End If
@@ -130,9 +132,11 @@ Partial Public Class EvneVex
         ' A reject, or an empty grid (header row only), leaves the function without a return
         ' value, so the caller receives Nothing.
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            con.Close()
         Else
 
             If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+                con.Close()
                 Exit Function
             End If
 
@@ -183,7 +187,7 @@ Partial Public Class EvneVex
             End If
 
             ' Same rule for warehouses: ticked rows, or every row when none are ticked. These
-            ' names are quoted without doubling embedded quotes.
+            ' names are quoted with embedded quotes doubled.
             If (Val(Godown)) > 0 Then
                 TotStr_Godown = ""
                 TotGodown = ""
@@ -200,9 +204,9 @@ Partial Public Class EvneVex
                         End If
 
                         If TotGodown = "" Then
-                            TotGodown = "'" & SK_FrmCusparty.MSHFlexGrid2.get_TextMatrix(i, 2) & "'"
+                            TotGodown = "'" & Replace(SK_FrmCusparty.MSHFlexGrid2.get_TextMatrix(i, 2), "'", "''") & "'"
                         Else
-                            TotGodown = TotGodown & ",'" & SK_FrmCusparty.MSHFlexGrid2.get_TextMatrix(i, 2) & "'"
+                            TotGodown = TotGodown & ",'" & Replace(SK_FrmCusparty.MSHFlexGrid2.get_TextMatrix(i, 2), "'", "''") & "'"
                         End If
 
                         k = k + 1
@@ -221,9 +225,9 @@ Partial Public Class EvneVex
                         End If
 
                         If TotGodown = "" Then
-                            TotGodown = "'" & SK_FrmCusparty.MSHFlexGrid2.get_TextMatrix(i, 2) & "'"
+                            TotGodown = "'" & Replace(SK_FrmCusparty.MSHFlexGrid2.get_TextMatrix(i, 2), "'", "''") & "'"
                         Else
-                            TotGodown = TotGodown & ",'" & SK_FrmCusparty.MSHFlexGrid2.get_TextMatrix(i, 2) & "'"
+                            TotGodown = TotGodown & ",'" & Replace(SK_FrmCusparty.MSHFlexGrid2.get_TextMatrix(i, 2), "'", "''") & "'"
                         End If
 
                         k = k + 1
@@ -237,6 +241,7 @@ Partial Public Class EvneVex
 
             If das = "" Then
                 MsgBox("No Group Found!!, Exiting")
+                con.Close()
                 Exit Function
             End If
 
@@ -258,10 +263,12 @@ Partial Public Class EvneVex
             Sk_LoadCusparty(SUNION, 0, SX1, SX2, SX3, 1, con, 0, "", "Show Qty In Upper Limit", SUNION1, 1, SX_Godown, SX_Group, SX_Flags, 2, con, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, "Select The Range", "", "", False)
 
             If SK_FrmCusparty.cbCheckReject.Checked = True Then
+                con.Close()
                 Exit Function
             End If
 
             If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+                con.Close()
                 Exit Function
             End If
 
@@ -322,6 +329,7 @@ Partial Public Class EvneVex
             ' report.
             If GP_TRANS_STR = "" Then
                 MsgBox("No Transaction Found!!, Exiting")
+                con.Close()
                 Exit Function
             End If
 
