@@ -77,12 +77,14 @@ Partial Public Class EvneVex
 			rs.Close()
 			' A dialog result of 5 ends the report before any query runs.
 			If Sk_CallDateDialog(constring, 0) = 5 Then
+				mycon.Close()
 				Exit Function
 			End If
 			
 		Else
 			If IsDate(cdt1) = False Or cdt1 = CDate("12:00:00 AM") Or (IsDate(cdt2) = False Or cdt2 = CDate("12:00:00 AM")) Then 
 				If Sk_CallDateDialog(constring, 0) = 5 Then
+					mycon.Close()
 					Exit Function
 				End If
 			End If
@@ -148,12 +150,13 @@ Partial Public Class EvneVex
 		Call Sk_LoadCusparty(myrepname, 1, sales, temp, temp1, 1, mycon, 0, "", "SHOW CASES", smnm2, 0, hcalls, wdths, hvals, 1, mycon, sqlstring1, 1, cptypes, cns2, hvals2, 1, mycon, "Select groupname,gno from [group] order by groupname", 0, "Group,Code", "1200,800", "1,1", 1, mycon, "", 0, 0, 0, 0, 0, 0, 0, False, "Select The Range", "", "", False)
 		
 		If SK_FrmCusparty.cbCheckReject.Checked = True Then
+			mycon.Close()
 		Else
 			
 			' FOR CHECKING THE SELECTION OF PARTY AND PRODUCT IS NULL
-			If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then Exit Function
+			If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then mycon.Close() : Exit Function
 			SK_FrmCusparty.MSHFlexGrid4.Visible = False
-			If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then Exit Function
+			If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then mycon.Close() : Exit Function
 			
 			' Column 1 holds 1 for a ticked row. If no row is ticked, the loop below takes every
 			' row.
@@ -178,7 +181,7 @@ Partial Public Class EvneVex
 					cntgroup2 = cntgroup2 + 1
 				Next 
 			End If
-			If smnm3 = "" Then Exit Function
+			If smnm3 = "" Then mycon.Close() : Exit Function
 			cntgroup = 0
 			' Group values go out quoted, for example 'A','B'. With none ticked, column 4 of every
 			' row is used instead of column 2.
