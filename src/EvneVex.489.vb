@@ -138,6 +138,7 @@ Partial Public Class EvneVex
             strhold = " and holddetail.godownname in (" & G_DWN2 & ") "
             strsurplus = " and surplusdetail.godownname in (" & G_DWN2 & ") "
             strsale = " and saledetail.godownname in (" & G_DWN2 & ") "
+            strsample = " and sampledetail.godownname in (" & G_DWN2 & ") "
             strtransferout = " and transferoutdetail.godownname in (" & G_DWN2 & ") "
             strdebit = " and debitdetail.godownname in (" & G_DWN2 & ") "
             strpurreturn = " and purreturndetail.godownname in (" & G_DWN2 & ") "
@@ -300,10 +301,15 @@ Partial Public Class EvneVex
             If rsTemp3.RecordCount > 0 Then
             Else
                 MsgBox("No Transaction Found!, Exiting")
+                rsTemp3.Close()
+                rs_tmp2.Close()
+                con.Close()
                 Exit Sub
             End If
         Else
             MsgBox("No Transaction Found!, Exiting")
+            rs_tmp2.Close()
+            con.Close()
             Exit Sub
         End If
         row = 0
@@ -479,6 +485,11 @@ Partial Public Class EvneVex
                     tool = pmsSetProcess("Please Wait !!! Preparing Report.....", LANGSTR)
                 Else
                     If pmsProcessStatus(tool, "") Then
+                        rsTemp3.Close()
+                        rsTemp8.Close()
+                        rsTemp10.Close()
+                        rs_tmp2.Close()
+                        con.Close()
                         Exit Sub
                     End If
                 End If
@@ -511,9 +522,9 @@ Partial Public Class EvneVex
 
                             If chkval = True Then
                                 If Val(nooftm) > 0 Then
-                                    .MSHFlexGrid1.set_TextMatrix(J, curcol, Format((Val(tail) + rsTemp10.Fields("temp2").Value) / Val(nooftm), "########0.000"))
-                                    tail = (Val(.MSHFlexGrid1.get_TextMatrix(J, curcol)))
-                                    ArCu(curcol) = ArCu(curcol) + Val(tail)
+                                    tail = Val(tail) + rsTemp10.Fields("temp2").Value
+                                    .MSHFlexGrid1.set_TextMatrix(J, curcol, Format(Val(tail) / Val(nooftm), "########0.000"))
+                                    ArCu(curcol) = ArCu(curcol) + Val(tail) / Val(nooftm)
                                 Else
                                     .MSHFlexGrid1.set_TextMatrix(J, curcol, "0.000")
                                 End If
