@@ -176,6 +176,7 @@ Partial Public Class EvneVex
                 End If
 
                 Reportname = Reportname & " From : " & Format(cdt1, "dd/MM/yy") & " To " & Format(cdt2, "dd/MM/yy")
+                myform.Label3.Text = Reportname
 
                 rs = Nothing
                 rs = New ADODB.Recordset
@@ -197,6 +198,9 @@ Partial Public Class EvneVex
                             GrTotal = Val(GrTotal) + rs!netamt
                             GCount = GCount + 1
                             PCount = PCount + 1
+                            If PCount = Record Then
+                                Exit Do
+                            End If
                             rs.MoveNext()
                         Loop
                         If PCount > 1 Then
@@ -219,7 +223,7 @@ Partial Public Class EvneVex
                     Dim rs1 As ADODB.Recordset
                     For iu = LBound(varItem) To UBound(varItem)
                         rs1 = New ADODB.Recordset
-                        rs.Filter = " groupname='" & varItem(iu) & "'"
+                        rs.Filter = " groupname='" & Replace(varItem(iu), "'", "''") & "'"
                         rs1 = rs
                         If rs1.RecordCount > 0 Then
                             .Rows = .Rows + 1
