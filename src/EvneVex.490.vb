@@ -36,11 +36,13 @@ Partial Public Class EvneVex
             rs.Close()
             ' A dialog result of 5 ends the report with no output.
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                dbc1.Close()
                 Exit Function ' added on 02/02/10
             End If
         Else ' added on 02/02/10
             If IsDate(cdt1) = False Or cdt1 = CDate("12:00:00 AM") Or (IsDate(cdt2) = False) Or cdt2 = CDate("12:00:00 AM") Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    dbc1.Close()
                     Exit Function
                 End If
             End If
@@ -64,10 +66,11 @@ Partial Public Class EvneVex
                         False, "Select The Range", "", "", False)
         ' Rejecting the picker ends the report here.
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            dbc1.Close()
             Exit Function
         End If
         ' One row is just the header, so there is nothing to choose from.
-        If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then Exit Function
+        If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then dbc1.Close() : Exit Function
         Dim groupnostr As Object = "", pcodestr As Object = "", pnostr As Object, ci As Integer, ci1 As Integer, trantype1 As Integer, vi As Integer
         ci = 0
         ' Column 1 holding 1 marks a ticked row. Column 3 goes into a plain comma list, and column
@@ -105,7 +108,7 @@ Partial Public Class EvneVex
         End If
         SK_FrmCusparty.Close()
         ' This guard only fires when the grid rows gave no value in column 3.
-        If groupnostr = "" Then MsgBox("No Group Found!!, Exiting") : Exit Function
+        If groupnostr = "" Then dbc1.Close() : MsgBox("No Group Found!!, Exiting") : Exit Function
         ' The quoted group names from the first picker limit the product list.
         pnamestr = "Select distinct product.pname,Product.groupname,Product.pno1,Product.noofcase from Product where product.groupname in(" & pcodestr & ")  order by product.pname "
         'if nothing selected then display all
@@ -125,9 +128,10 @@ Partial Public Class EvneVex
                         0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0,
                         False, "Select The Range", "", "", False)
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            dbc1.Close()
             Exit Function
         End If
-        If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then Exit Function
+        If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then dbc1.Close() : Exit Function
         Dim Trantypestr As String = "", pnamestr1 As String
         pnostr = ""
         ci = 0
@@ -176,7 +180,7 @@ Partial Public Class EvneVex
                 ci1 += 1
             Next
         End If
-        If Trantypestr = "" Then MsgBox("No Transaction Found!!, Exiting") : Exit Function
+        If Trantypestr = "" Then dbc1.Close() : MsgBox("No Transaction Found!!, Exiting") : Exit Function
         ' Only the first row of the second grid is read. A 1 in its column 1 gives trantype1 = 1,
         ' and anything else gives 0.
         If SK_FrmCusparty.MSHFlexGrid2.TextMatrix(1, 1) = 1 Then
@@ -213,7 +217,7 @@ Partial Public Class EvneVex
         ' The same dictionary is reused, so it is cleared before the two entries are added again.
         retval11.Clear()
         retval11.Add("1", DispStack) : retval11.Add("2", DispRecord)
-        ' The connection is closed only on this full path, after the report has run.
+        ' On this full path the connection is closed after the report has run.
         dbc1.Close()
         MR_ProductWiseStock_Main_Original = retval11
     End Function
