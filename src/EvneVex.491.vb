@@ -137,7 +137,7 @@ Partial Public Class EvneVex
                     "select * from (" & mstr42 & vbCr & " UNION ALL " & vbCr & mstr43 & "))" & vbCr & " UNION ALL " & vbCr & _
                     "select * from (" & mstr44 & vbCr & ")"
 
-        mstr1 = "Select product.pname,Product.pno1,Product.noofcase from Product where Product.pno1 IN(select distinct PNO1 from (" & mstring & ")) order by Product.pname"
+        If trans <> 0 Then mstr1 = "Select product.pname,Product.pno1,Product.noofcase from Product where Product.pno1 IN(select distinct PNO1 from (" & mstring & ")) order by Product.pname"
 
         regrs4 = Nothing
         regrs4 = New ADODB.Recordset
@@ -146,6 +146,8 @@ Partial Public Class EvneVex
         If regrs4.RecordCount > 0 Then
         Else
             MsgBox("No Transaction Found!, Exiting")
+            regrs4.Close()
+            regConObj1.Close()
             Exit Sub
         End If
 
@@ -303,6 +305,10 @@ Partial Public Class EvneVex
                 celcnt = pmsSetProcess("Please Wait !!! Preparing Report.....", mla5)
             Else
                 If pmsProcessStatus(celcnt, "") Then
+                    regrs4.Close()
+                    regrs16.Close()
+                    regrs23.Close()
+                    regConObj1.Close()
                     Exit Sub
                 End If
             End If
