@@ -36,10 +36,10 @@ Partial Public Class EvneVex
             End If
             rsc.Close()
             ' A result of 5 from the date dialog ends the function before any report is built.
-            If (Sk_CallDateDialog(constring, 0) = 5) Then Exit Function
+            If (Sk_CallDateDialog(constring, 0) = 5) Then cnx.Close() : Exit Function
         Else
             If IsDate(cdt1) = False Or cdt1 = "12:00:00 AM" Or IsDate(cdt2) = False Or cdt2 = "12:00:00 AM" Then
-                If (Sk_CallDateDialog(constring, 0) = 5) Then Exit Function
+                If (Sk_CallDateDialog(constring, 0) = 5) Then cnx.Close() : Exit Function
             End If
         End If
 
@@ -74,18 +74,18 @@ Partial Public Class EvneVex
         Dim cb_wdth As String = "3700,1000,2000"
         Dim cb_header As String = "COMPANY NAME,CODE,FILE"
         Call Sk_LoadCusparty(cb_combos, 0, cb_header, cb_wdth, cb_leng, 1, cnx, 0, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, "Select The Range", "", "", False)
-        If SK_FrmCusparty.cbCheckReject.Checked Then Exit Function
+        If SK_FrmCusparty.cbCheckReject.Checked Then cnx.Close() : Exit Function
         For i = 1 To mxcol
             Dim ii As Integer
-            ' Passes 1 and 2 both read grid row 1, because row 0 holds the headers. With 3
-            ' companies, rows 1, 1 and 2 are read.
+            ' Pass i reads grid row i, because row 0 holds the headers. With 3
+            ' companies, rows 1, 2 and 3 are read.
             If i >= 2 Then
-                ii = i - 1
+                ii = i
             Else : ii = i
             End If
-            ' Row 1 is always used on the first pass. Later rows count only when column 1 holds 1.
+            ' A row counts only when column 1 holds 1.
             ' Each match overwrites dbstr, so the last one read is kept.
-            If (i = 1 Or (i >= 2 And SK_FrmCusparty.MSHFlexGrid1.get_TextMatrix(ii, 1) = 1)) Then
+            If Val(SK_FrmCusparty.MSHFlexGrid1.get_TextMatrix(ii, 1)) = 1 Then
                 If i = 1 Then
                     Dim fname
                     fname = SK_FrmCusparty.MSHFlexGrid1.get_TextMatrix(ii, 4)
@@ -108,7 +108,7 @@ aa:
         Dim cb_wdth1 As String = "3000"
         Dim cb_header1 As String = "Select:"
         Call Sk_LoadCusparty(cb_combos1, 1, cb_header1, cb_wdth1, cb_leng1, 1, cnx, 0, "PROFIT ON %", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, "Select The Range", "", "", False)
-        If SK_FrmCusparty.cbCheckReject.Checked Then Exit Function
+        If SK_FrmCusparty.cbCheckReject.Checked Then cnx.Close() : Exit Function
         ' A grid with only its header row gives nothing to choose from.
         If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then Exit Function
         Dim Chk As Integer = 0
@@ -166,10 +166,10 @@ aa:
             Else : cdt1 = cddt1 : cdt2 = cddt2
             End If
             rsc.Close()
-            If (Sk_CallDateDialog(constring, 0) = 5) Then Exit Function
+            If (Sk_CallDateDialog(constring, 0) = 5) Then cnx.Close() : Exit Function
         Else
             If IsDate(cdt1) = False Or cdt1 = "12:00:00 AM" Or IsDate(cdt2) = False Or cdt2 = "12:00:00 AM" Then
-                If (Sk_CallDateDialog(constring, 0) = 5) Then Exit Function
+                If (Sk_CallDateDialog(constring, 0) = 5) Then cnx.Close() : Exit Function
             End If
         End If
 
@@ -183,7 +183,7 @@ aa:
         Dim cb_header1 As String = "Select:"
         Dim cb_msg1 As String = "Select To Show Detail Report"
         Call Sk_LoadCusparty(cb_combos1, 1, cb_header1, cb_wdth1, cb_leng1, 1, cnx, 0, "PROFIT ON %", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, cb_msg1, "", "", False)
-        If SK_FrmCusparty.cbCheckReject.Checked Then Exit Function
+        If SK_FrmCusparty.cbCheckReject.Checked Then cnx.Close() : Exit Function
         If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then Exit Function
         Dim Chk As Integer = 0
         If (SK_FrmCusparty.MSHFlexGrid1.get_TextMatrix(1, 1)) = 1 Then Chk = 1
