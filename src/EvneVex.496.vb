@@ -59,10 +59,16 @@ Partial Public Class EvneVex
             rsReportDate.Close()
             ' The date dialog is called on this path even when the dates were accepted; a return
             ' of 5 ends the function before anything is listed.
-            If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+            If Sk_CallDateDialog(constring, 0) = 5 Then
+                cn.Close()
+                Exit Function
+            End If
         Else
             If IsDate(cdt1) = False Or cdt1 = "12:00:00 AM" Or IsDate(cdt2) = False Or cdt2 = "12:00:00 AM" Then
-                If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+                If Sk_CallDateDialog(constring, 0) = 5 Then
+                    cn.Close()
+                    Exit Function
+                End If
 
             End If
 
@@ -95,7 +101,10 @@ Partial Public Class EvneVex
         Call JK_ShowProgressbar("EMI Listing Report ", "Preparing...", myform, 0, 0, "")
 
         ' A True result ends the function before the query runs.
-        If JK_ReSetProgressbar("EMI Listing Report ", "Preparing...", 0, 0, "", -1) = True Then Exit Function
+        If JK_ReSetProgressbar("EMI Listing Report ", "Preparing...", 0, 0, "", -1) = True Then
+            cn.Close()
+            Exit Function
+        End If
 
 
         k = 0
@@ -139,6 +148,8 @@ Partial Public Class EvneVex
         ' sign, so 12.5 shows as 12.5%.
         Do While k <= myform.MSHFlexGrid1.Rows - 1
             If JK_ReSetProgressbar("EMI Listing Report ", "Preparing...", 0, 0, "", -1) = True Then
+                r.Close()
+                cn.Close()
                 Exit Function
             End If
 
@@ -150,7 +161,9 @@ Partial Public Class EvneVex
             'EMI Listing
 
             myform.MSHFlexGrid1.set_TextMatrix(k, 8, Format(CDate(myform.MSHFlexGrid1.get_TextMatrix(k, 8)), "MMM yy"))
-            myform.MSHFlexGrid1.set_TextMatrix(k, 9, myform.MSHFlexGrid1.get_TextMatrix(k, 9) & "%")
+            If k > 0 And myform.MSHFlexGrid1.get_TextMatrix(k, 9) <> "" Then
+                myform.MSHFlexGrid1.set_TextMatrix(k, 9, myform.MSHFlexGrid1.get_TextMatrix(k, 9) & "%")
+            End If
 
 
             k = k + 1
