@@ -50,11 +50,13 @@ Partial Public Class EvneVex
             rscompy.Close()
             ' A return of 5 from the date dialog abandons the report and returns Nothing.
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                cn.Close()
                 Return Nothing
             End If
         Else
             If IsDate(cdt1) = False Or cdt1 = "12:00:00 AM" Or IsDate(cdt2) = False Or cdt2 = "12:00:00 AM" Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    cn.Close()
                     Return Nothing
                 End If
             End If
@@ -93,6 +95,8 @@ Partial Public Class EvneVex
         Else
             ' One row means only the header, so no district has instalments in the period.
             If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+                SK_FrmCusparty.Close()
+                cn.Close()
                 Return Nothing
             Else
                 For i = 1 To SK_FrmCusparty.MSHFlexGrid1.Rows - 1
@@ -141,7 +145,7 @@ Partial Public Class EvneVex
         If HeadQtrFlag = 1 Then
             SSQL = "select DISTINCT emi.partyname,emi.pcode,emi.mobileno from emi left join emidetail on emi.emino=emidetail.emino where emidetail.emimonth BETWEEN # " & DtStringFrom & "# and # " & DtStringTo & " # order by partyname "
         ElseIf HeadQtrFlag = 0 And SelectedDist <> "" And Districtcondition <> "" Then
-            SSQL = "select DISTINCT emi.partyname,emi.pcode,emi.mobileno from ((emi left join emidetail on emi.emino=emidetail.emino)left join party on emi.pcode=party.pcode)left join district on party.partydistrict=district.districtno where emidetail.emimonth BETWEEN # " & DtStringFrom & "# and # " & DtStringTo & " # and district.districtname in (" & SelectedDist & ") " & Districtcondition & " order by partyname "
+            SSQL = "select DISTINCT emi.partyname,emi.pcode,emi.mobileno from ((emi left join emidetail on emi.emino=emidetail.emino)left join party on emi.pcode=party.pcode)left join district on party.partydistrict=district.districtno where emidetail.emimonth BETWEEN # " & DtStringFrom & "# and # " & DtStringTo & " # and (district.districtname in (" & SelectedDist & ") " & Districtcondition & ") order by partyname "
         ElseIf HeadQtrFlag = 0 And SelectedDist <> "" And Districtcondition = "" Then
             SSQL = "select DISTINCT emi.partyname,emi.pcode,emi.mobileno from ((emi left join emidetail on emi.emino=emidetail.emino)left join party on emi.pcode=party.pcode)left join district on party.partydistrict=district.districtno where emidetail.emimonth BETWEEN # " & DtStringFrom & "# and # " & DtStringTo & " # and district.districtname in (" & SelectedDist & ")" & " order by partyname "
         ElseIf HeadQtrFlag = 0 And SelectedDist = "" And Districtcondition <> "" Then
@@ -155,9 +159,13 @@ Partial Public Class EvneVex
 
 
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            SK_FrmCusparty.Close()
+            cn.Close()
             Return Nothing
         Else
             If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+                SK_FrmCusparty.Close()
+                cn.Close()
                 Return Nothing
             Else
                 For i = 1 To SK_FrmCusparty.MSHFlexGrid1.Rows - 1
@@ -185,7 +193,7 @@ Partial Public Class EvneVex
                     Next
                 End If
                 ' Exit Function returns Nothing, as a cancel does.
-                If jcndist = "" Then MsgBox("No Party Found!!, Exiting...") : Exit Function
+                If jcndist = "" Then MsgBox("No Party Found!!, Exiting...") : SK_FrmCusparty.Close() : cn.Close() : Exit Function
                 ' Check1 chooses the detailed list (1) or the summary (0).
                 If SK_FrmCusparty.Check1.Checked Then
                     Condetail = 1
