@@ -92,6 +92,8 @@ Partial Public Class EvneVex
         mrs.Open(SQLSTR, mcn, ADODB.CursorTypeEnum.adOpenStatic)
 
         If JK_ReSetProgressbar("EMI Due List Interest Calculation ", "Preparing...") = True Then
+            If mrs.State = ADODB.ObjectStateEnum.adStateOpen Then mrs.Close()
+            If mcn.State = ADODB.ObjectStateEnum.adStateOpen Then mcn.Close()
             Exit Sub
         End If
 
@@ -104,8 +106,10 @@ Partial Public Class EvneVex
         smpcode = 0
         psmcode = 0
         prow = 1
-        Do While mrs.EOF = False
+        Do While mrs.State = 1 AndAlso mrs.EOF = False
             If JK_ReSetProgressbar("EMI Due List Interest Calculation ", "Preparing...") = True Then
+                If mrs.State = ADODB.ObjectStateEnum.adStateOpen Then mrs.Close()
+                If mcn.State = ADODB.ObjectStateEnum.adStateOpen Then mcn.Close()
                 Exit Sub
             End If
 
