@@ -18,6 +18,7 @@ Partial Public Class EvneVex
         Dim K_Totamt, K_dueamt, g_btotamt, g_bdue, K_prvSrno1, K_CurSrno1 As Double
         Dim k_billdt As Date
         Dim a_todt, p2_cdt1 As String
+        Dim k_prvpcode As String = ""
         Dim rs5 As New ADODB.Recordset
         Dim rs4 As New ADODB.Recordset
 
@@ -123,7 +124,12 @@ Partial Public Class EvneVex
         rs5 = New ADODB.Recordset
         rs5.Open(s1, cndd, ADODB.CursorTypeEnum.adOpenStatic)
 
-        If JK_ReSetProgressbar("EMI Due List Interest Calculation ", "Preparing...", 0, 0, "", -1) Then Exit Sub
+        If JK_ReSetProgressbar("EMI Due List Interest Calculation ", "Preparing...", 0, 0, "", -1) Then
+            If rs4.State = 1 Then rs4.Close()
+            If rs5.State = 1 Then rs5.Close()
+            If cndd.State = 1 Then cndd.Close()
+            Exit Sub
+        End If
 
         lastdt = ""
         slctamt1 = ""
@@ -133,8 +139,13 @@ Partial Public Class EvneVex
         cnt = 0
         k_CurSrno = 1
 
-        Do While Not rs5.EOF
-            If JK_ReSetProgressbar("EMI Due List Interest Calculation ", "Preparing...", 0, 0, "", -1) Then Exit Sub
+        Do While rs5.State = 1 AndAlso Not rs5.EOF
+            If JK_ReSetProgressbar("EMI Due List Interest Calculation ", "Preparing...", 0, 0, "", -1) Then
+                If rs4.State = 1 Then rs4.Close()
+                If rs5.State = 1 Then rs5.Close()
+                If cndd.State = 1 Then cndd.Close()
+                Exit Sub
+            End If
             k = 0
             myform.MSHFlexGrid1.set_TextMatrix(k_CurSrno, k, rs5.Fields("emino").Value)
             k += 1
@@ -158,7 +169,8 @@ Partial Public Class EvneVex
             If rs4.State = 1 Then
                 If rs4.RecordCount > 0 Then
                     rs4.Filter = "PCODE=" & rs5.Fields("pcode").Value
-                    If rs4.RecordCount > 0 Then
+                    If rs4.RecordCount > 0 AndAlso rs5.Fields("pcode").Value.ToString <> k_prvpcode Then
+                        k_prvpcode = rs5.Fields("pcode").Value.ToString
                         myform.MSHFlexGrid1.set_TextMatrix(k_CurSrno, k, rs4.Fields("EMICOUNT").Value)
                         k += 1
                         myform.MSHFlexGrid1.set_TextMatrix(k_CurSrno, k, VB.Format(rs4.Fields("TOTDUE").Value, "########0.00"))
