@@ -40,11 +40,11 @@ Partial Public Class EvneVex
             End If
             mrstemp.Close()
             ' A dialog result of 5 ends the report without output.
-            If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+            If Sk_CallDateDialog(constring, 0) = 5 Then mc.Close() : Exit Function
         Else
             If Not IsDate(cdt1) Or cdt1 = #12:00:00 AM# Or _
           Not IsDate(cdt2) Or cdt2 = #12:00:00 AM# Then
-                If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+                If Sk_CallDateDialog(constring, 0) = 5 Then mc.Close() : Exit Function
             End If
         End If
         ' Dates are formatted month/day/year, whatever the regional settings.
@@ -73,10 +73,12 @@ Partial Public Class EvneVex
         Sk_LoadCusparty(l_str1, 0, l_str2, l_header1, l_header2, 1, mc, 1, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, caption, "", "", False)
         ' A checked reject box ends the report.
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            mc.Close()
             Exit Function
         End If
 
         If SK_FrmCusparty.MSHFlexGrid1.rows = 1 Then
+            mc.Close()
             Exit Function
         End If
 
@@ -111,7 +113,7 @@ Partial Public Class EvneVex
         End If
         SK_FrmCusparty.Close()
 
-        If p_str = "" Then Exit Function
+        If p_str = "" Then mc.Close() : Exit Function
         ' DispStack is passed ByVal, so callers get the new stack depth only through the returned
         ' dictionary.
         DispStack = DispStack + 1
