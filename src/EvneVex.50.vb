@@ -91,11 +91,11 @@ Partial Public Class EvneVex
                 lTable = "Select distinct groupname from (" & lName & ")"
                 Label3Msg = Label3Msg & " (Sale)"
             ElseIf FromTbl = 2 Then
-                lMain = "Select " & pField & " custname,hqtrname,sum(netamt2) as netamt from (" & lName3 & ")" & pGrpBy
+                lMain = "Select " & pField & " GroupName,custname,hqtrname,sum(netamt2) as netamt from (" & lName3 & ")" & pGrpBy
                 lTable = "Select distinct groupname from (" & lName3 & ")"
                 Label3Msg = Label3Msg & " (Tout)"
             Else
-                lMain = "Select " & pField & " custname,hqtrname,sum(netamt2) as netamt from (" & lName & " union all " & lName3 & ")" & pGrpBy
+                lMain = "Select " & pField & " GroupName,custname,hqtrname,sum(netamt2) as netamt from (" & lName & " union all " & lName3 & ")" & pGrpBy
                 lTable = "Select distinct groupname from (" & lName & " union all " & lName3 & ")"
                 Label3Msg = Label3Msg & " (Sale/Tout)"
             End If
