@@ -112,7 +112,7 @@ Partial Public Class EvneVex
         mRs = Nothing
         mRs = New ADODB.Recordset
         mRs.Open(strqry, mCn, ADODB.CursorTypeEnum.adOpenStatic)
-        If JK_ReSetProgressbar("EMI Due List Interest Calculation ", "Preparing...") <> 0 Then Exit Sub
+        If JK_ReSetProgressbar("EMI Due List Interest Calculation ", "Preparing...") <> 0 Then GoTo CleanUp
         mpartyname = ""
         mEMINo = ""
         memimonth = ""
@@ -124,8 +124,8 @@ Partial Public Class EvneVex
         MydataGridRow = 2
         mbilno = 0
         CNT = 0
-        Do While Not mRs.EOF
-            If JK_ReSetProgressbar("EMI Due List Interest Calculation ", "Preparing...") <> 0 Then Exit Sub
+        Do While mRs.State = 1 AndAlso Not mRs.EOF
+            If JK_ReSetProgressbar("EMI Due List Interest Calculation ", "Preparing...") <> 0 Then GoTo CleanUp
             mdistrictname = mRs.Fields("DISTRICTNAME").Value
             If mdistrictname <> PrevDistName Then
 
@@ -273,7 +273,7 @@ Partial Public Class EvneVex
             GTEMIDueListTotDueAmt = GTEMIDueListTotDueAmt + Val(mRs.Fields("TOTDUEAMT").Value.ToString)
 
             CNT = CNT + 1
-            If JK_ReSetProgressbar("EMI Due List Interest Calculation ", "Preparing...") <> 0 Then Exit Sub
+            If JK_ReSetProgressbar("EMI Due List Interest Calculation ", "Preparing...") <> 0 Then GoTo CleanUp
             MydataGridRow = myform.MSHFlexGrid1.Rows
             myform.MSHFlexGrid1.Rows = myform.MSHFlexGrid1.Rows + 1
             mRs.MoveNext()
@@ -333,6 +333,7 @@ Partial Public Class EvneVex
         MydataGridRow = myform.MSHFlexGrid1.Rows
         myform.MSHFlexGrid1.Rows = myform.MSHFlexGrid1.Rows + 1
         Call JK_CloseProgressbar()
+CleanUp:
         If mRs.State = 1 Then mRs.Close()
         If mCn.State = 1 Then mCn.Close()
     End Sub
