@@ -15,6 +15,7 @@ Partial Public Class EvneVex
         Dim cryear As Date
         Dim cdt1str, cdt2str As String
         Dim chkDistrict, curDistrict As Object
+        Dim prvPcode As String = ""
 
         Dim rsloop1, rsLoop2 As New ADODB.Recordset
         Dim TotalEmiAmt1, TotalDueAmt1, TotalPrevDueAmt, TotalPrevDueAmt1 As Double
@@ -121,7 +122,7 @@ Partial Public Class EvneVex
         rsLoop2.Open(st, cn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
 
         If JK_ReSetProgressbar("EMI Due List Interest Calculation ", "Preparing...", 0, 0, "", -1) = True Then
-            Exit Sub
+            GoTo CleanUp
         End If
         st = "select EMINO,INVNO,PARTYNAME,ADDRESS1,CITY,DISTRICTNAME,MOBILENO,STATENAME,PCODE,LOANAMOUNT,sum(TOTEMIAMT1) AS TOTEMIAMT,SUM(TOTPAID1) AS TOTPAID, SUM(TOTADJAMT1) AS TOTADJAMT, SUM(TOTDUEAMT1) AS TOTDUEAMT " & _
             "FROM (select EMINO,INVNO,PARTYNAME,ADDRESS1,CITY,[DISTRICT] AS DISTRICTNAME,MOBILENO,STATENAME,PCODE,LOANAMOUNT,EMIMONTH,sum(EMIAMOUNT2) AS TOTEMIAMT1,SUM(PAID2) AS TOTPAID1, SUM(ADJAMT2) AS TOTADJAMT1, SUM(DUEAMT2) AS TOTDUEAMT1 " & _
@@ -142,7 +143,7 @@ Partial Public Class EvneVex
 
 
         If JK_ReSetProgressbar("EMI Due List Interest Calculation ", "Preparing...", 0, 0, "", -1) = True Then
-            Exit Sub
+            GoTo CleanUp
         End If
 
         Dim motcnt, toti, DistTCnt As Object
@@ -156,9 +157,9 @@ Partial Public Class EvneVex
         CatTTi = 0
         DistTCnt = 2
 
-        Do Until rsloop1.EOF
+        Do Until rsloop1.State <> 1 OrElse rsloop1.EOF
             If JK_ReSetProgressbar("EMI Due List Interest Calculation ", "Preparing...", 0, 0, "", -1) = True Then
-                Exit Sub
+                GoTo CleanUp
             End If
             curDistrict = rsloop1.Fields("DISTRICTNAME").Value
             If curDistrict <> chkDistrict Then
@@ -223,8 +224,9 @@ Partial Public Class EvneVex
             'PreviousDues 
             If rsLoop2.State = ADODB.ObjectStateEnum.adStateOpen Then
                 If rsLoop2.RecordCount > 0 Then
-                    rsLoop2.Filter = "PCODE=" & rsloop1.Fields("pcode").Value & " and DISTRICTNAME='" & rsloop1.Fields("DISTRICTNAME").Value & "'"
-                    If rsLoop2.RecordCount > 0 Then
+                    rsLoop2.Filter = "PCODE=" & rsloop1.Fields("pcode").Value & " and DISTRICTNAME='" & Replace(rsloop1.Fields("DISTRICTNAME").Value.ToString, "'", "''") & "'"
+                    If rsLoop2.RecordCount > 0 AndAlso rsloop1.Fields("pcode").Value.ToString <> prvPcode Then
+                        prvPcode = rsloop1.Fields("pcode").Value.ToString
                         myform.MSHFlexGrid1.set_TextMatrix(DistTCnt, coli, rsLoop2.Fields("EMICOUNT").Value)
                         coli = coli + 1
                         myform.MSHFlexGrid1.set_TextMatrix(DistTCnt, coli, Format(rsLoop2.Fields("TOTDUE").Value, "########0.00"))
@@ -236,7 +238,7 @@ Partial Public Class EvneVex
             End If
 
             If JK_ReSetProgressbar("EMI Due List Interest Calculation ", "Preparing...", 0, 0, "", -1) = True Then
-                Exit Sub
+                GoTo CleanUp
             End If
             motcnt = motcnt + 1
             DistTCnt = myform.MSHFlexGrid1.Rows
@@ -302,7 +304,9 @@ Partial Public Class EvneVex
 
         JK_CloseProgressbar()
 
+CleanUp:
         If rsloop1.State = ADODB.ObjectStateEnum.adStateOpen Then rsloop1.Close()
+        If rsLoop2.State = ADODB.ObjectStateEnum.adStateOpen Then rsLoop2.Close()
         If cn.State = ADODB.ObjectStateEnum.adStateOpen Then cn.Close()
 
     End Sub
