@@ -192,6 +192,9 @@ Partial Public Class EvneVex
                 sadd = "select sno,sdate,invno,invdate,transferin.pcode,total,gross,proddis,frieght,remarks,[type],cashdiscountamount,exciseamt,otheradj,roundedoff,party.pname,party.city,party.bstno,party.cstno from  (transferin left join party on party.pcode=transferin.pcode) where (" + choicedate + " between # " & p_Dt1 & "# and # " & p_Dt2 & " # ) and (party.pcode in (" + p_tprod + ")) order by party.pname,invdate,invno"
             Else
                 MsgBox("No Selection !!!!")
+                If objprice2.State = 1 Then objprice2.Close()
+                db2.Close()
+                Exit Function
             End If
 
             objprice = Nothing
@@ -262,6 +265,9 @@ Partial Public Class EvneVex
                         lProcess = pmsSetProcess("Please Wait !!! Preparing Report.....", st1)
                     Else
                         If pmsProcessStatus(lProcess, "") = True Then
+                            If objprice.State = 1 Then objprice.Close()
+                            If objprice2.State = 1 Then objprice2.Close()
+                            db2.Close()
                             Exit Function
                         End If
                     End If
