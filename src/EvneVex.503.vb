@@ -45,6 +45,7 @@ Partial Public Class EvneVex
         rsCompanyDate.Open("select * from company", ADOCn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
         cdt1 = rsCompanyDate.Fields("yearfrom").Value
         cdt2 = rsCompanyDate.Fields("yearto").Value
+        rsCompanyDate.Close()
 
         Dim headarray(15) As String
 
@@ -79,12 +80,14 @@ Partial Public Class EvneVex
             ' above. cdt1 and cdt2 are read after this call, so any change the dialog makes to
             ' them reaches the report.
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                ADOCn.Close()
                 Exit Function
             End If
 
         Else
             If IsDate(cdt1) = False Or cdt1 = "12:00:00 AM" Or IsDate(cdt2) = False Or cdt2 = "12:00:00 AM" Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    ADOCn.Close()
                     Exit Function
                 End If
             End If
@@ -121,7 +124,7 @@ Partial Public Class EvneVex
 
 
         ' A cancelled selection ends the function with only the cleared grid.
-        If SK_FrmCusparty.cbCheckReject.Checked = True Then Exit Function
+        If SK_FrmCusparty.cbCheckReject.Checked = True Then ADOCn.Close() : Exit Function
 
         If SK_FrmCusparty.Check1.Checked = True Then
             chk1 = 1
@@ -274,6 +277,7 @@ Partial Public Class EvneVex
         ' Row 0 of the selection grid is its heading, so a count of 1 means no accounts were
         ' listed.
         If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+            ADOCn.Close()
             Exit Function
         End If
         srno = 1
@@ -880,7 +884,7 @@ Partial Public Class EvneVex
         retval11.Clear()
         retval11.Add("1", DispStack)
         retval11.Add("2", DispRecord)
-        ' The connection opened at the start is closed only on this path.
+        ' The connection opened at the start is closed here and on each early exit.
         ADOCn.Close()
 
         Return retval11
