@@ -93,7 +93,9 @@ Partial Public Class EvneVex
 
         Sk_InvSummaryAsString_p = LocaString
 
-        loca_Cn.Close()
+        If constring <> "" Then
+            loca_Cn.Close()
+        End If
     End Function
 
 End Class
