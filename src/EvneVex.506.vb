@@ -79,13 +79,16 @@ Partial Public Class EvneVex
         ' With no matching party row the function ends here and returns Nothing instead of a
         ' number.
         If rsmain4.RecordCount = 0 Then
+            rsmain4.Close()
+            rsCom.Close()
+            If constring <> "" Then cnX.Close()
             Exit Function
         End If
 
         Acntid = rsmain4.Fields("accounttype").Value
-        ' dt2 is the day after cdtt and is the upper bound of every BETWEEN range below. BETWEEN
+        ' dt2 is cdtt itself and is the upper bound of every BETWEEN range below. BETWEEN
         ' includes both ends.
-        dt2 = DateAdd("d", 1, cdtt)
+        dt2 = cdtt
         ' Only the first company row is read, and its yearfrom is the start of every date range.
         dt1 = rsCom.Fields("yearfrom").Value
         ' Opening balance is held as debit minus credit, so a credit opening gives a negative
@@ -121,7 +124,7 @@ Partial Public Class EvneVex
             ' value is appended.
             mySql1 = "select sum(transferout.gross) as billtot from transferout where invdate between #" & Mid(dt1, 4, 2) & "-" & Mid(dt1, 1, 2) & "-" & Mid(dt1, 7, 4) & "# and #" & Mid(dt2, 4, 2) & "-" & Mid(dt2, 1, 2) & "-" & Mid(dt2, 7, 4) & "# and postinginaccount = true and pcode = " & LTrim(Str(acc))
             mySql2 = "select sum(debit.gross) as billtot from debit where creditdate between #" & Mid(dt1, 4, 2) & "-" & Mid(dt1, 1, 2) & "-" & Mid(dt1, 7, 4) & "# and #" & Mid(dt2, 4, 2) & "-" & Mid(dt2, 1, 2) & "-" & Mid(dt2, 7, 4) & "# and postinginaccount = true and pcode = " & LTrim(Str(acc))
-            mySql = mySql & " UNION " & mySql1 & " UNION " & mySql2
+            mySql = mySql & " UNION ALL " & mySql1 & " UNION ALL " & mySql2
             rsmain2 = Nothing
             rsmain2 = New ADODB.Recordset
             rsmain2.Open(mySql, cnX, adOpenStatic, adLockUnspecified, -1)
@@ -146,7 +149,7 @@ Partial Public Class EvneVex
             mySql = "select sum(purchase.invamt) as purtot from purchase where sdate between #" & Mid(dt1, 4, 2) & "-" & Mid(dt1, 1, 2) & "-" & Mid(dt1, 7, 4) & "# and #" & Mid(dt2, 4, 2) & "-" & Mid(dt2, 1, 2) & "-" & Mid(dt2, 7, 4) & "# and pcode = " & LTrim(Str(acc))
             mySql1 = "select sum(transferin.invamt) as purtot from transferin where sdate between #" & Mid(dt1, 4, 2) & "-" & Mid(dt1, 1, 2) & "-" & Mid(dt1, 7, 4) & "# and #" & Mid(dt2, 4, 2) & "-" & Mid(dt2, 1, 2) & "-" & Mid(dt2, 7, 4) & "# and postinginaccount = true and pcode = " & LTrim(Str(acc))
             mySql2 = "select sum(credit.gross) as purtot from credit where creditdate between #" & Mid(dt1, 4, 2) & "-" & Mid(dt1, 1, 2) & "-" & Mid(dt1, 7, 4) & "# and #" & Mid(dt2, 4, 2) & "-" & Mid(dt2, 1, 2) & "-" & Mid(dt2, 7, 4) & "# and pcode = " & LTrim(Str(acc)) & " and postinginaccount = true"
-            mySql = mySql & " UNION " & mySql1 & " UNION " & mySql2
+            mySql = mySql & " UNION ALL " & mySql1 & " UNION ALL " & mySql2
             rsmain2 = Nothing
             rsmain2 = New ADODB.Recordset
             rsmain2.Open(mySql, cnX, adOpenStatic, adLockUnspecified, -1)
@@ -211,15 +214,14 @@ Partial Public Class EvneVex
             RSmain3 = New Recordset
             mySql = "select sum(purchase.otheradj) as puractot from purchase where sdate between #" & Mid(dt1, 4, 2) & "-" & Mid(dt1, 1, 2) & "-" & Mid(dt1, 7, 4) & "# and #" & Mid(dt2, 4, 2) & "-" & Mid(dt2, 1, 2) & "-" & Mid(dt2, 7, 4) & "# "
             RSmain3.Open(mySql, cnX, adOpenStatic, adLockUnspecified, -1)
-            ' This assigns over the debit-note total from the query above rather than adding to
-            ' it.
+            ' This adds to the debit-note total from the query above.
             If Not IsDBNull(RSmain3.Fields("puractot").Value) Then
                 ' Only the size of the summed adjustment is kept. A total of -250 becomes 250, so
-                ' this value is never negative.
+                ' the amount added is never negative.
                 If RSmain3.Fields("puractot").Value > 0 Then
-                    ppentgrosstot = RSmain3.Fields("puractot").Value
+                    ppentgrosstot = ppentgrosstot + RSmain3.Fields("puractot").Value
                 Else
-                    ppentgrosstot = RSmain3.Fields("puractot").Value * -1
+                    ppentgrosstot = ppentgrosstot + RSmain3.Fields("puractot").Value * -1
                 End If
             End If
             If Not IsNothing(RSmain3) Then
@@ -271,7 +273,7 @@ Partial Public Class EvneVex
         ' footerdetail carries its own mdate, so it needs no header join.
         mySql4 = "select sum(footerdetail.cramount) as mf1 from footerdetail where (mdate between #" & Mid(dt1, 4, 2) & "-" & Mid(dt1, 1, 2) & "-" & Mid(dt1, 7, 4) & "# and #" & Mid(dt2, 4, 2) & "-" & Mid(dt2, 1, 2) & "-" & Mid(dt2, 7, 4) & "#) and footerdetail.pcode = " & LTrim(Str(acc))
         mySql5 = "select sum(mjournaldetail.cramount) as mf1 from mjournaldetail left join mjournal on mjournaldetail.mno = mjournal.mno where (mjournal.mdate between #" & Mid(dt1, 4, 2) & "-" & Mid(dt1, 1, 2) & "-" & Mid(dt1, 7, 4) & "# and #" & Mid(dt2, 4, 2) & "-" & Mid(dt2, 1, 2) & "-" & Mid(dt2, 7, 4) & "#) and mjournaldetail.pcode = " & LTrim(Str(acc))
-        mySql = mySql1 & " UNION " & mySql2 & " UNION " & mySql3 & " UNION " & mySql4 & " UNION " & mySql5
+        mySql = mySql1 & " UNION ALL " & mySql2 & " UNION ALL " & mySql3 & " UNION ALL " & mySql4 & " UNION ALL " & mySql5
         rsmain2 = Nothing
         rsmain2 = New ADODB.Recordset
         rsmain2.Open(mySql, cnX, adOpenStatic, adLockUnspecified, -1)
@@ -298,7 +300,7 @@ Partial Public Class EvneVex
         mySql3 = "select sum(journaldetail.dramount) as mt from journaldetail left join journal on journaldetail.mno = journal.mno where (journal.mdate between #" & Mid(dt1, 4, 2) & "-" & Mid(dt1, 1, 2) & "-" & Mid(dt1, 7, 4) & "# and #" & Mid(dt2, 4, 2) & "-" & Mid(dt2, 1, 2) & "-" & Mid(dt2, 7, 4) & "#) and journaldetail.pcode = " & LTrim(Val(acc))
         mySql4 = "select sum(footerdetail.dramount) as mt from footerdetail where (mdate between #" & Mid(dt1, 4, 2) & "-" & Mid(dt1, 1, 2) & "-" & Mid(dt1, 7, 4) & "# and #" & Mid(dt2, 4, 2) & "-" & Mid(dt2, 1, 2) & "-" & Mid(dt2, 7, 4) & "#) and footerdetail.pcode = " & LTrim(Val(acc))
         mySql5 = "select sum(mjournaldetail.dramount) as mt from mjournaldetail left join mjournal on mjournaldetail.mno = mjournal.mno where (mjournal.mdate between #" & Mid(dt1, 4, 2) & "-" & Mid(dt1, 1, 2) & "-" & Mid(dt1, 7, 4) & "# and #" & Mid(dt2, 4, 2) & "-" & Mid(dt2, 1, 2) & "-" & Mid(dt2, 7, 4) & "#) and mjournaldetail.pcode = " & LTrim(Val(acc))
-        mySql = mySql1 & " UNION " & mySql2 & " UNION " & mySql3 & " UNION " & mySql4 & " UNION " & mySql5
+        mySql = mySql1 & " UNION ALL " & mySql2 & " UNION ALL " & mySql3 & " UNION ALL " & mySql4 & " UNION ALL " & mySql5
         rsmain2 = Nothing
         rsmain2 = New ADODB.Recordset
         rsmain2.Open(mySql, cnX, adOpenStatic, adLockUnspecified, -1)
@@ -324,8 +326,10 @@ Partial Public Class EvneVex
         retval = Val(mtamt) + Val(dbt) + Val(ppentpttot) + Val(ppenttrtot) + Val(ssentgrosstot) + Val(openamt) - (Val(openval) + Val(crt) + Val(ssenttrtot) + Val(ssentpttot) + Val(stkvalue) + Val(ppentgrosstot))
 
         ReturnBalance_p = retval
-        ' This closes cnX in both cases, including when it is the connection passed in as Con.
-        cnX.Close()
+        ' This closes cnX only when it was opened here from constring.
+        rsmain4.Close()
+        rsCom.Close()
+        If constring <> "" Then cnX.Close()
     End Function
 
 End Class
