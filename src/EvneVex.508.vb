@@ -12,7 +12,7 @@ Partial Public Class EvneVex
         Dim strResult As String
         Dim strjoin As String = ""
         ' A non-empty connection string opens a private connection; otherwise the caller's
-        ' connection is used, and it is closed at the end as well.
+        ' connection is used and left open for the caller.
         If constring <> "" Then
             MyCon.Open(constring)
         Else
@@ -58,7 +58,11 @@ Partial Public Class EvneVex
             ' value returns an empty string.
             If ttype = 1 Then
                 While Not x.EOF
-                    strpname = x.Fields("Product").Value
+                    If IsDBNull(x.Fields("Product").Value) Then
+                        strpname = ""
+                    Else
+                        strpname = x.Fields("Product").Value
+                    End If
                     strpno1 = x.Fields("RATE").Value
                     strResult = strpname
 
@@ -111,7 +115,7 @@ Partial Public Class EvneVex
 
         End If
         Nk_InvSummaryAsString = strjoin
-        MyCon.Close()
+        If constring <> "" Then MyCon.Close()
 
 
     End Function
