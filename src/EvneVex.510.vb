@@ -53,6 +53,7 @@ Partial Public Class EvneVex
             AccountType = rs_pp.Fields("accounttype").Value
         Else
             MsgBox("party Not Found")
+            M_pcn.Close()
             Exit Function
         End If
 
@@ -148,7 +149,7 @@ Partial Public Class EvneVex
         If rsmjournal.RecordCount > 0 Then rsmjournal.MoveFirst()
 
 
-        Dt4 = cdt1
+        Dt4 = p_dt11
         DT = 0
         C_brs = 0
         CROs = 0
@@ -163,7 +164,7 @@ Partial Public Class EvneVex
 
         I = I + 1
 
-        While Dt4 <= cdt2
+        While Dt4 <= p_dt22
             DoY = 0
             DOs = 0
             DoY = ReturnOpeningStockValueTotal_p(Dt4, Dt4, 2, , ADOStrcnn)
@@ -178,8 +179,8 @@ Partial Public Class EvneVex
                     C_brs = C_brs + DoY
                 ElseIf DoY < 0 Then
                     myform.MSHFlexGrid1.set_TextMatrix(I, 4, Format(DoY * -1, "########0.00"))
-                    OS = OS + (DoY * -1)
-                    C_brs = C_brs + (DoY * -1)
+                    OS = OS - (DoY * -1)
+                    CROs = CROs + (DoY * -1)
                 End If
                 If DOs >= 0 Then
                     myform.MSHFlexGrid1.set_TextMatrix(I, 4, Format(DOs, "########0.00"))
@@ -306,8 +307,8 @@ Partial Public Class EvneVex
                                 D_Rs.Open(strSQL, M_pcn, ADODB.CursorTypeEnum.adOpenStatic)
                                 If D_Rs.RecordCount > 0 Then
                                     myform.MSHFlexGrid1.set_TextMatrix(I, 6, D_Rs.Fields("narration").Value)
-                                    If c_Rs.Fields("mop").Value <> "C" Then
-                                        myform.MSHFlexGrid1.set_TextMatrix(I, 8, "No. " & LTrim(RTrim(D_Rs.Fields("mopno").Value)) & " Dt." & Format(D_Rs.Fields("mopdate").Value, "DD/MM/YY") & ", " & LTrim(RTrim(D_Rs.Fields("moppay").Value)) & ", " & LTrim(RTrim(D_Rs.Fields("mopbank").Value)) & " C. Dt." & Format(D_Rs.Fields("cleardate").Value, "DD/mm/YY"))
+                                    If D_Rs.Fields("mop").Value <> "C" Then
+                                        myform.MSHFlexGrid1.set_TextMatrix(I, 8, "No. " & LTrim(RTrim(D_Rs.Fields("mopno").Value)) & " Dt." & Format(D_Rs.Fields("mopdate").Value, "dd/MM/yy") & ", " & LTrim(RTrim(D_Rs.Fields("moppay").Value)) & ", " & LTrim(RTrim(D_Rs.Fields("mopbank").Value)) & " C. Dt." & Format(D_Rs.Fields("cleardate").Value, "dd/MM/yy"))
                                     End If
                                 End If
                             Else
@@ -360,5 +361,6 @@ Partial Public Class EvneVex
         End If
 
         WriteUserlog(myform.text, Mid(myform.Label3.text, 1, 200), "", "")
+        M_pcn.Close()
     End Function
 End Class
