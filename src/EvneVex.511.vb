@@ -68,6 +68,7 @@ Partial Public Class EvneVex
             ptype = rsparty.Fields("accounttype").Value
         Else
             MsgBox("party Not Found")
+            gconsmith.Close()
             Exit Function
         End If
 
@@ -665,7 +666,7 @@ Partial Public Class EvneVex
 
                                 If rs_tot.RecordCount > 0 Then
                                     myform.MSHFlexGrid1.set_TextMatrix(I, 6, rs_tot.Fields("narration").Value)
-                                    If rs_parameter.Fields("mop").Value <> "C" Then
+                                    If rs_tot.Fields("mop").Value <> "C" Then
                                         myform.MSHFlexGrid1.set_TextMatrix(I, 8, "No. " & LTrim(RTrim(rs_tot.Fields("mopno").Value)) & " Dt." & Format(rs_tot.Fields("mopdate").Value, "dd/MM/yy") & ", " & LTrim(RTrim(rs_tot.Fields("moppay").Value)) & ", " & LTrim(RTrim(rs_tot.Fields("mopbank").Value)) & " C. Dt." & Format(rs_tot.Fields("cleardate").Value, "dd/MM/yy"))
 
                                     End If
@@ -727,6 +728,7 @@ Partial Public Class EvneVex
         End If
 
 
+        gconsmith.Close()
         V3Ledger_p = I
         WriteUserlog(myform.text, Mid(myform.Label3.text, 1, 200), "", "")
 
