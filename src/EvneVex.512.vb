@@ -95,6 +95,7 @@ Partial Public Class EvneVex
         Else
             ' An unknown party stops the report before the grid is touched, and nothing is logged.
             MsgBox("Party Not Found...!!!")
+            SillyExcCon.Close()
             Exit Function
         End If
 
@@ -729,7 +730,7 @@ przn:
                                     myform.MSHFlexGrid1.set_TextMatrix(I, 9, rs_glumain.Fields("narration").Value)
                                     ' Instrument number, date, payee, bank and clearing date go to
                                     ' column 11 unless mop is "C".
-                                    If rs_com.Fields("mop").Value.ToString <> "C" Then
+                                    If rs_glumain.Fields("mop").Value.ToString <> "C" Then
                                         myform.MSHFlexGrid1.set_TextMatrix(I, 11, "No. " & LTrim(RTrim(rs_glumain.Fields("mopno").Value)) & " Dt." & VB.Format(rs_glumain.Fields("mopdate").Value, "dd/MM/yy") & ", " & LTrim(RTrim(rs_glumain.Fields("moppay").Value)) & ", " & LTrim(RTrim(rs_glumain.Fields("mopbank").Value)) & " C. Dt." & VB.Format(rs_glumain.Fields("cleardate").Value, "dd/MM/yy"))
                                     End If
                                 End If
@@ -780,6 +781,8 @@ przn:
             myform.MSHFlexGrid1.set_TextMatrix(I, 8, VB.Format(Val(op_bal * -1), "########0.00") & " Cr.")
 
         End If
+        ' Closing the connection also closes every recordset opened on it.
+        SillyExcCon.Close()
         ' Returns the index of the total row, so the caller knows where the grid ends.
         V3Ledger_withp = I
         '==========Write Log=========
