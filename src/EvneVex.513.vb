@@ -102,6 +102,7 @@ Partial Public Class EvneVex
             M1 = RsPartyCode.Fields("accounttype").Value
         Else
             MsgBox("party Not Found")
+            Conn.Close()
             V4Ledger_p = Nothing
             Exit Function
         End If
@@ -528,6 +529,7 @@ Partial Public Class EvneVex
                                 End If
 
                                 myform.MSHFlexGrid1.set_TextMatrix(I, 1, ("To " & Rs1.Fields("p2str").Value))
+                                Rs1.Close()
 
                                 myform.MSHFlexGrid1.set_TextMatrix(I, 4, "")
 
@@ -557,6 +559,7 @@ Partial Public Class EvneVex
 
 
                                     myform.MSHFlexGrid1.set_TextMatrix(I, 1, ("By " & Rs1.Fields("p2str").Value))
+                                    Rs1.Close()
                                     myform.MSHFlexGrid1.set_TextMatrix(I, 4, Rs2.Fields("cramount").Value)
                                     TA = TA + Rs2.Fields("cramount").Value
                                     myform.MSHFlexGrid1.set_TextMatrix(I, 3, "")
@@ -632,5 +635,6 @@ Partial Public Class EvneVex
         End If
         V4Ledger_p = I
         WriteUserlog(myform.text, Mid(myform.Label3.Text, 1, 200), "", "")
+        Conn.Close()
     End Function
 End Class
