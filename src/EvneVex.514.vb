@@ -74,6 +74,7 @@ Partial Public Class EvneVex
             inacctype = rspary.Fields("accounttype").Value
         Else
             MsgBox("party Not Found")
+            db.Close()
             Exit Function
         End If
 
@@ -342,6 +343,7 @@ Partial Public Class EvneVex
 
                         ' Passing the value through Format rounds the discount to two places
                         ' before it is compared and summed, e.g. 12.3456 becomes 12.35.
+                        amt = 0
                         amt = VB.Format(sourcers.Fields(damkambal).Value, "########0.00")
                         If amt <> 0 Then
                             myform.MSHFlexGrid1.Rows = myform.MSHFlexGrid1.Rows + 1
@@ -422,6 +424,7 @@ Partial Public Class EvneVex
                             damkambal = "cashdiscount"
                         End If
 
+                        amt = 0
                         amt = VB.Format(sourcers.Fields(damkambal).Value, "########0.00")
                         If amt <> 0 Then
                             myform.MSHFlexGrid1.Rows = myform.MSHFlexGrid1.Rows + 1
@@ -478,6 +481,7 @@ Partial Public Class EvneVex
                         damkambal = "cashdiscountamt"
                     End If
 
+                    amt = 0
                     amt = VB.Format(rscredit.Fields(damkambal).Value, "########0.00")
                     If amt <> 0 Then
                         myform.MSHFlexGrid1.Rows = myform.MSHFlexGrid1.Rows + 1
@@ -646,7 +650,7 @@ Partial Public Class EvneVex
                                 rstxn.Open("select " & accmodestr & ".* from  " & accmodestr & " where mno='" & VB.LTrim(sourcers.Fields("mno").Value) & "'", db, ADODB.CursorTypeEnum.adOpenStatic)
                                 If rstxn.RecordCount > 0 Then
                                     myform.MSHFlexGrid1.Set_TextMatrix(I, 9, rstxn.Fields("narration").Value)
-                                    If rsstxn.Fields("mop").Value <> "C" Then
+                                    If rstxn.Fields("mop").Value <> "C" Then
                                         myform.MSHFlexGrid1.Set_TextMatrix(I, 11, "No. " & VB.LTrim(VB.RTrim(rstxn.Fields("mopno").Value)) & " Dt." & VB.Format(rstxn.Fields("mopdate").Value, "dd/MM/yy") & ", " & VB.LTrim(VB.RTrim(rstxn.Fields("moppay").Value)) & ", " & VB.LTrim(VB.RTrim(rstxn.Fields("mopbank").Value)) & " C. Dt." & VB.Format(rstxn.Fields("cleardate").Value, "dd/MM/yy"))
                                     End If
                                 End If
@@ -710,6 +714,7 @@ Partial Public Class EvneVex
 
         ' Logs the report with the form caption and at most the first 200 characters of Label3.
         WriteUserlog(myform.Text, Mid(myform.Label3.Text, 1, 200), "", "")
+        db.Close()
 
     End Function
 
