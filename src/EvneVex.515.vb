@@ -80,6 +80,7 @@ Partial Public Class EvneVex
             PartyType = rs12("accounttype").Value
         Else
             MsgBox("party Not Found")
+            ADOCONN.Close()
             Exit Function
         End If
 
@@ -700,7 +701,7 @@ Partial Public Class EvneVex
                                     myform.MSHFlexGrid1.set_TextMatrix(I, 6, Rs4.Fields("narration").Value)
                                     ' When mop is not "C", column 8 gets the instrument number,
                                     ' date, payee, bank and clearing date.
-                                    If Rs1.Fields("mop").Value <> "C" Then
+                                    If Rs4.Fields("mop").Value <> "C" Then
                                         myform.MSHFlexGrid1.set_TextMatrix(I, 8, "No. " + LTrim(RTrim(Rs4.Fields("mopno").Value)) + " Dt." + Format(Rs4.Fields("mopdate").Value, "dd/MM/yy") + ", " + LTrim(RTrim(Rs4.Fields("moppay").Value)) + ", " + LTrim(RTrim(Rs4.Fields("mopbank").Value)) + " C. Dt." + Format(Rs4.Fields("cleardate").Value, "dd/MM/yy"))
                                     End If
                                 End If
@@ -760,6 +761,7 @@ Partial Public Class EvneVex
         I = I + 1
 
         V5Ledger_p = I
+        ADOCONN.Close()
 
         ' Each view is logged with the form caption and at most 200 characters of Label3.
         SK_ModGlobal.WriteUserlog(myform.Text, Mid(myform.Label3.Text, 1, 200), "", "")
