@@ -92,6 +92,7 @@ Partial Public Class EvneVex
             ' With no matching party the function exits without setting its return value, so the
             ' caller gets Nothing rather than a row index.
             MsgBox("party Not Found")
+            cnn.Close()
             Exit Function
         End If
 
@@ -594,9 +595,8 @@ Partial Public Class EvneVex
                             If RRF <> 4 Then
                                 myform.MSHFlexGrid1.set_TextMatrix(I, 2, extable & LTrim(myrs6.Fields("mno").Value))
                             Else
+                                myform.MSHFlexGrid1.set_TextMatrix(I, 2, myrs6.Fields("type").Value & "-" & LTrim(myrs6.Fields("mno").Value))
                             End If
-
-                            myform.MSHFlexGrid1.set_TextMatrix(I, 2, myrs6.Fields("type").Value & "-" & LTrim(myrs6.Fields("mno").Value))
                             dcno = LTrim(myrs6.Fields("mno").Value)
                             If UCase(myrs6.Fields("acctype").Value) = "DR" Then
 
@@ -653,7 +653,7 @@ Partial Public Class EvneVex
                                 rsfin.Open("select " & mop & ".* from  " & mop & " where mno='" & Replace(LTrim(myrs6.Fields("mno").Value), "'", "''") & "'", cnn, ADODB.CursorTypeEnum.adOpenStatic)
                                 If rsfin.RecordCount > 0 Then
                                     myform.MSHFlexGrid1.set_TextMatrix(I, 9, rsfin.Fields("narration").Value)
-                                    If myrs.Fields("mop").Value <> "C" Then
+                                    If rsfin.Fields("mop").Value <> "C" Then
                                         myform.MSHFlexGrid1.set_TextMatrix(I, 11, "No. " & LTrim(RTrim(rsfin.Fields("mopno").Value)) & " Dt." & Format(rsfin.Fields("mopdate").Value, "dd/MM/yy") & ", " & LTrim(RTrim(rsfin.Fields("moppay").Value)) & ", " & LTrim(RTrim(rsfin.Fields("mopbank").Value)) & " C. Dt." & Format(rsfin.Fields("cleardate").Value, "dd/MM/yy"))
 
                                     End If
@@ -714,6 +714,7 @@ Partial Public Class EvneVex
             myform.MSHFlexGrid1.set_TextMatrix(I, 8, Format(Val(cp * -1), "########0.00") & " Cr.")
         End If
         I = I + 1
+        cnn.Close()
         ' The caller can continue writing at the returned row.
         V5Ledger_withp = I   'note it returns the latest row used
         ' Only the first 200 characters of Label3 go to the user log.
