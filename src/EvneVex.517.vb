@@ -82,8 +82,12 @@ Partial Public Class EvneVex
         If rs16.RecordCount > 0 Then
             PartyName = rs16.Fields("pname").Value
             PartyType = rs16.Fields("accounttype").Value
+            rs16.Close()
+            rs16 = New ADODB.Recordset()
+            rs16.Open("Select * from Party", objConn, ADODB.CursorTypeEnum.adOpenStatic)
         Else
             MsgBox("party Not Found")
+            objConn.Close()
             Exit Function
         End If
 
@@ -315,6 +319,12 @@ Partial Public Class EvneVex
             rs2.MoveFirst()
         End If
 
+        strb = "select mjournaldetail.* from " & _
+        " mjournaldetail where mno in (select mjournaldetail.mno from " & _
+        " mjournaldetail where pcode = " & LTrim(Val(PC)) & " and " & _
+        " mdate between #" & p_Dt1 & "# and #" & p_Dt2 & "#)" & _
+        " order by [mdate],val(mno)"
+
         rs3 = Nothing
         rs3 = New ADODB.Recordset
         rs3.Open(strb, objConn, ADODB.CursorTypeEnum.adOpenStatic)
@@ -410,7 +420,6 @@ Partial Public Class EvneVex
                                 myform.MSHFlexGrid1.set_TextMatrix(I, 6, rs41.Fields("remarks").Value)
 
                                 I = I + 1
-                                myform.MSHFlexGrid1.Rows = myform.MSHFlexGrid1.Rows + 1
 
                             End If
                             If Not IsNothing(rs51) Then
@@ -683,12 +692,12 @@ Partial Public Class EvneVex
                             If (Srs <> 4) Then
                                 myform.MSHFlexGrid1.set_TextMatrix(I, 2, Sstr & LTrim(rs41.Fields("mno").Value))
                             Else
+                                myform.MSHFlexGrid1.set_TextMatrix(I, 2, rs41.Fields("type").Value & "-" & LTrim(rs41.Fields("mno").Value))
 
 
                             End If
 
 
-                            myform.MSHFlexGrid1.set_TextMatrix(I, 2, rs41.Fields("type").Value & "-" & LTrim(rs41.Fields("mno").Value))
                             MnoStr = LTrim(rs41.Fields("mno").Value)
 
                             If (UCase(rs41.Fields("acctype").Value) = "DR") Then
@@ -832,6 +841,7 @@ Partial Public Class EvneVex
 
         End If
         I = myform.MSHFlexGrid1.Rows
+        objConn.Close()
         Return I
 
     End Function
