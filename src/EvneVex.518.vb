@@ -71,6 +71,7 @@ Partial Public Class EvneVex
             aType = Rs21.Fields("accounttype").Value
         Else
             MsgBox("party Not Found")
+            cnn.Close()
             Return Nothing
         End If
 
@@ -243,6 +244,7 @@ Partial Public Class EvneVex
             Rs23.MoveFirst()
         End If
 
+        sqlstr = "select mjournaldetail.* from  mjournaldetail where mno in (select mjournal.mno from  mjournal where mno in (select mjournaldetail.mno from  mjournaldetail where pcode = " & LTrim(Val(PC)) & ") and  mdate between #" & p_Dt1 & "# and #" & p_Dt2 & "#) order by [mdate],val(mno)"
         Rs24.Open(sqlstr, cnn, ADODB.CursorTypeEnum.adOpenStatic)
         If Rs24.RecordCount > 0 Then
             Rs24.MoveFirst()
@@ -298,10 +300,7 @@ Partial Public Class EvneVex
                                 PAMT = PAMT + Rsfg.Fields("TSALE").Value
                                 myform.MSHFlexGrid1.Rows = myform.MSHFlexGrid1.Rows + 1
                                 myform.MSHFlexGrid1.set_TextMatrix(I, 0, Format((ADate1), "dd/MM/yy"))
-                                Rs21.Filter = "pcode=" & rs8.Fields("pcode").Value
-                                If Rs21.RecordCount > 0 Then
-                                    myform.MSHFlexGrid1.set_TextMatrix(I, 1, "By - " & LTrim(RTrim(Rs21.Fields("pname").Value)) & " (" & Val(rs8.Fields("gross").Value) & " )")
-                                End If
+                                myform.MSHFlexGrid1.set_TextMatrix(I, 1, "By - " & LTrim(RTrim(rs8.Fields("pname").Value)) & " (" & Val(rs8.Fields("gross").Value) & " )")
                                 myform.MSHFlexGrid1.set_TextMatrix(I, 2, (ptablename) & LTrim(RTrim(rs8.Fields("sno").Value)))
                                 myform.MSHFlexGrid1.set_TextMatrix(I, 7, (""))
                                 slb = slb + Rsfg.Fields("TSALE").Value
@@ -312,7 +311,6 @@ Partial Public Class EvneVex
                                 End If
                                 myform.MSHFlexGrid1.set_TextMatrix(I, 9, rs8.Fields("remarks").Value)
                                 I = CInt(I) + 1
-                                myform.MSHFlexGrid1.Rows = myform.MSHFlexGrid1.Rows + 1
                             End If
                             If Not IsNothing(Rsfg) Then
                                 If Rsfg.State = 1 Then Rsfg.Close()
@@ -450,7 +448,7 @@ Partial Public Class EvneVex
                                 Else
                                     myform.MSHFlexGrid1.set_TextMatrix(I, 8, Format(Val(slb * -1), "########0.00") & " Cr.")
                                 End If
-                                myform.MSHFlexGrid1.set_TextMatrix(I, 6, Rs13.Fields("remarks").Value)
+                                myform.MSHFlexGrid1.set_TextMatrix(I, 9, Rs13.Fields("remarks").Value)
 
                                 I = CInt(I) + 1
                             End If
@@ -506,8 +504,9 @@ Partial Public Class EvneVex
                             myform.MSHFlexGrid1.set_TextMatrix(I, 0, Format((ADate1), "dd/MM/yy"))
                             If tablename <> 4 Then
                                 myform.MSHFlexGrid1.set_TextMatrix(I, 2, ptablename & LTrim((rs8.Fields("mno").Value)))
+                            Else
+                                myform.MSHFlexGrid1.set_TextMatrix(I, 2, rs8.Fields("type").Value & "-" & LTrim((rs8.Fields("mno").Value)))
                             End If
-                            myform.MSHFlexGrid1.set_TextMatrix(I, 2, rs8.Fields("type").Value & "-" & LTrim((rs8.Fields("mno").Value)))
                             coflg = Replace(LTrim(rs8.Fields("mno").Value), "'", "''")
                             If UCase(rs8.Fields("acctype").Value) = "DR" Then
 
@@ -568,8 +567,8 @@ Partial Public Class EvneVex
                                 Rs3.Open(sqlstr, cnn, ADODB.CursorTypeEnum.adOpenStatic)
                                 If Rs3.RecordCount > 0 Then
                                     myform.MSHFlexGrid1.set_TextMatrix(I, 9, Rs3.Fields("narration").Value)
-                                    If rs8.Fields("mop").Value <> "C" Then
-                                        myform.MSHFlexGrid1.set_TextMatrix(I, 8, "No. " & LTrim(RTrim(Rs3.Fields("mopno").Value)) & " Dt." & Format(Rs3.Fields("mopdate").Value, "dd/MM/yy") & ", " & LTrim(RTrim(Rs3.Fields("moppay").Value)) & ", " & LTrim(RTrim(Rs3.Fields("mopbank").Value)) & " C. Dt." & Format(Rs3.Fields("cleardate").Value, "dd/MM/yy"))
+                                    If Rs3.Fields("mop").Value <> "C" Then
+                                        myform.MSHFlexGrid1.set_TextMatrix(I, 11, "No. " & LTrim(RTrim(Rs3.Fields("mopno").Value)) & " Dt." & Format(Rs3.Fields("mopdate").Value, "dd/MM/yy") & ", " & LTrim(RTrim(Rs3.Fields("moppay").Value)) & ", " & LTrim(RTrim(Rs3.Fields("mopbank").Value)) & " C. Dt." & Format(Rs3.Fields("cleardate").Value, "dd/MM/yy"))
                                     End If
                                 End If
                             Else
@@ -615,6 +614,7 @@ Partial Public Class EvneVex
         myform.Text = "|| Ledger With Product Detail Accounts Special ||"
         myform.Label3.Text = "Ledger With Product Detail From : " & Format(cdt1, "dd/MM/yy") & " To " & Format(cdt2, "dd/MM/yy")
         I = myform.MSHFlexGrid1.Rows
+        cnn.Close()
         Return I
 
     End Function
