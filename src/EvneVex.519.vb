@@ -479,7 +479,7 @@ Partial Public Class EvneVex
                             If (T_16.Fields("status").Value = "F" Or T_16.Fields("status").Value = "B" Or _
                                 T_16.Fields("status").Value = "E") Then
                                 s_prm = T_16.Fields("scheme").Value
-                                If s_prm = "" Then
+                                If s_prm = "" Or InStr(s_prm, "+") = 0 Then
 
                                     dAmt9 = T_16.Fields("rate1").Value * T_16.Fields("quantity").Value
                                 Else
@@ -520,6 +520,7 @@ Partial Public Class EvneVex
 
                         End While
                     End If
+                    If T_16.State = ADODB.ObjectStateEnum.adStateOpen Then T_16.Close()
 
 
                     If I8 > 0 And dAmt4 <> 0 Then
@@ -575,7 +576,7 @@ Partial Public Class EvneVex
                             If (T_16.Fields("status").Value = "F" Or T_16.Fields("status").Value = "B" Or _
                                 T_16.Fields("status").Value = "E") Then
                                 s_prm = T_16.Fields("scheme").Value
-                                If s_prm = "" Then
+                                If s_prm = "" Or InStr(s_prm, "+") = 0 Then
 
                                     dAmt9 = T_16.Fields("rate1").Value * T_16.Fields("quantity").Value
                                 Else
@@ -616,6 +617,7 @@ Partial Public Class EvneVex
 
                         End While
                     End If
+                    If T_16.State = ADODB.ObjectStateEnum.adStateOpen Then T_16.Close()
 
 
                     If I8 > 0 And dAmt4 <> 0 Then
@@ -796,21 +798,21 @@ Partial Public Class EvneVex
         myform.MSHFlexGrid1.TextMatrix(I, 1) = "TOTAL : "
 
         myform.MSHFlexGrid1.Row = I
-        myform.MSHFlexGrid1.Col = 4
+        myform.MSHFlexGrid1.Col = 7
 
 
         myform.MSHFlexGrid1.CellFontBold = True
 
         myform.MSHFlexGrid1.TextMatrix(I, 7) = dTotCr
         myform.MSHFlexGrid1.Row = I
-        myform.MSHFlexGrid1.Col = 3
+        myform.MSHFlexGrid1.Col = 6
 
 
         myform.MSHFlexGrid1.CellFontBold = True
 
         myform.MSHFlexGrid1.TextMatrix(I, 6) = dTotDr
         myform.MSHFlexGrid1.Row = I
-        myform.MSHFlexGrid1.Col = 5
+        myform.MSHFlexGrid1.Col = 8
 
 
         myform.MSHFlexGrid1.CellFontBold = True
@@ -825,6 +827,7 @@ Partial Public Class EvneVex
         myform.Label3.Font = New Drawing.Font(myform.Label3.Font.name.ToString, CType(myform.Label3.Font.size, Single), Drawing.FontStyle.Bold)
         myform.Text = "|| Ledger With Product Detail Accounts Special ||"
         myform.Label3.Text = "Ledger With Product Detail From : " & Format(cdt1, "dd/MM/yy") & " To " & Format(cdt2, "dd/MM/yy")
+        cnl.Close()
         V2Ledger_withp = I
         WriteUserlog(myform.Text, Mid(myform.Label3.Text, 1, 200), "", "")
 
