@@ -128,7 +128,7 @@ Partial Public Class EvneVex
         ' In grouped mode no data rows are written and gcount1 stays 0.
         If Not isGroup Then
             With myform
-                If mrs1.RecordCount > 0 Then
+                If mrs1.State = 1 AndAlso mrs1.RecordCount > 0 Then
 
                     Dim tCustName As String = ""
 
