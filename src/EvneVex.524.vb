@@ -51,7 +51,12 @@ Partial Public Class EvneVex
         ' are doubled for the SQL text.
         RecTempRs1.Open("select taxplan.* from taxplan where (taxname ='" & Replace(LTrim(RTrim(TaxPlan1)), "'", "''") & "')" _
                         & " order by orderby", Con, ADODB.CursorTypeEnum.adOpenStatic)
-        If RecTempRs1.RecordCount <= 0 Then Exit Function
+        If RecTempRs1.RecordCount <= 0 Then
+            RecTempRs1.Close()
+            RstParameter1.Close()
+            Con.Close()
+            Exit Function
+        End If
         Dim CFLAG As Double
 
         '*********************************ACNAME CHECK*********************
@@ -72,6 +77,9 @@ Partial Public Class EvneVex
 
             If CFLAG = 0 Then
                 PmsTaxCal = 0
+                RecTempRs1.Close()
+                RstParameter1.Close()
+                Con.Close()
                 Exit Function
             End If
         End If
@@ -356,11 +364,13 @@ Partial Public Class EvneVex
             Yrecset.Close()
             ' A dialog result of 5 ends the report with no output.
             If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then
+                Con.Close()
                 Exit Function
             End If
         Else
             If Not VB.IsDate(Module1.cdt1) Or (Module1.cdt1 = "12:00:00 AM") Or (Not VB.IsDate(Module1.cdt2) Or (Module1.cdt2 = "12:00:00 AM")) Then
                 If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then
+                    Con.Close()
                     Exit Function
                 End If
             End If
@@ -391,6 +401,7 @@ Partial Public Class EvneVex
 
         ' The reject box ends the report with no output.
         If Sk_ModCusparty.SK_FrmCusparty.cbCheckReject.Checked = True Then
+            Con.Close()
             Exit Function
         End If
 
