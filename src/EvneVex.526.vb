@@ -58,11 +58,11 @@ Partial Public Class EvneVex
 
             mrd.Close()
             ' A dialog result of 5 ends the function without running the report.
-            If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+            If Sk_CallDateDialog(constring, 0) = 5 Then rs.Close() : Exit Function
 
         Else
             If IsDate(cdt1) = False Or cdt1 = "12:00:00 AM" Or IsDate(cdt2) = False Or cdt2 = "12:00:00 AM" Then
-                If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+                If Sk_CallDateDialog(constring, 0) = 5 Then rs.Close() : Exit Function
             End If
         End If
 
@@ -102,6 +102,7 @@ Partial Public Class EvneVex
             Loop
 
         End If
+        rs3.Close()
         ' Only parties with entries in money receipts, journals or vouchers are offered, sorted by
         ' name.
         rs2 = "select pname,pcode  from party where pcode in(" & temppayment & ") order by pname"
@@ -110,7 +111,7 @@ Partial Public Class EvneVex
 
         Sk_LoadCusparty(type1, 1, Selextra, selpcode, prefix, 1, rs, 0, "", "", seltype, 1, "Select Type ", "3000", "1", 2, rs, rs2, 0, "Select Party ", "2500,1000", "1,1", 2, rs, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, ld, "", "", False)
 
-        If SK_FrmCusparty.cbCheckReject.Checked Then Exit Function
+        If SK_FrmCusparty.cbCheckReject.Checked Then rs.Close() : Exit Function
 
         Dim rparty11 As String
         ' Ticked type rows are gathered as row numbers, e.g. rows 1 and 3 give "0,2"; with none
@@ -152,6 +153,7 @@ Partial Public Class EvneVex
         Next
         If vparty = "" Then
             MsgBox("Select Party First !!!")
+            rs.Close()
             Exit Function
         End If
 
