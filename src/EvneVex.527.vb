@@ -341,9 +341,9 @@ Partial Public Class EvneVex
 
 
       With myform
-         ' Rows starts at 3 and grows by one per entry, while icount starts at 0 and is bumped
-         ' first, so entries land in rows 1 to n. After n entries the grid has n + 3 rows.
-         .MSHFlexGrid1.Rows = 3
+         ' Rows starts at 2 and grows by one per entry, while icount starts at 0 and is bumped
+         ' first, so entries land in rows 1 to n. After n entries the grid has n + 2 rows.
+         .MSHFlexGrid1.Rows = 2
          .MSHFlexGrid1.fixedRows = 1
          'for moneyreceipt
          If cancel_flg(0) = False Then
@@ -427,6 +427,18 @@ Partial Public Class EvneVex
                   End If
 
 
+                  If Not IsNothing(crtot_rs) Then
+                     If crtot_rs.State = 1 Then
+                        crtot_rs.Close()
+                     End If
+                  End If
+                  If Not IsNothing(bal_rs) Then
+                     If bal_rs.State = 1 Then
+                        bal_rs.Close()
+                     End If
+                     bal_rs = Nothing
+                  End If
+
                   .MSHFlexGrid1.set_TextMatrix(icount, 7, p_rs.Fields("mopbank").Value)
                   If Not IsDBNull(p_rs.Fields("mopdate").Value) Then
                      .MSHFlexGrid1.set_TextMatrix(icount, 8, Format(p_rs.Fields("mopdate").Value, "dd/MM/yy"))
@@ -463,7 +475,17 @@ Partial Public Class EvneVex
                      ' once, before the log entry and closing steps that follow.
                      errReply = pmsSetProcess("Please Wait !!! Preparing Report.....", msg0)
                   Else
-                     If pmsProcessStatus(errReply, "") = True Then Exit Sub
+                     If pmsProcessStatus(errReply, "") = True Then
+                        If Not IsNothing(p_rs) Then
+                           If p_rs.State = 1 Then p_rs.Close()
+                        End If
+                        If Not IsNothing(j_rs) Then
+                           If j_rs.State = 1 Then j_rs.Close()
+                        End If
+                        If v_rs.State = 1 Then v_rs.Close()
+                        Cn.Close()
+                        Exit Sub
+                     End If
                   End If
                   'process status
                   msg1 = "Gathering Information....."
@@ -525,6 +547,17 @@ Partial Public Class EvneVex
                      Else
                         .MSHFlexGrid1.set_TextMatrix(icount, 5, "")
                      End If
+                  End If
+                  If Not IsNothing(crtot_rs) Then
+                     If crtot_rs.State = 1 Then
+                        crtot_rs.Close()
+                     End If
+                  End If
+                  If Not IsNothing(bal_rs) Then
+                     If bal_rs.State = 1 Then
+                        bal_rs.Close()
+                     End If
+                     bal_rs = Nothing
                   End If
                   .MSHFlexGrid1.set_TextMatrix(icount, 7, v_rs.Fields("mopbank").Value)
                   ' A null instrument date is replaced by an empty string before formatting.
@@ -602,6 +635,11 @@ Partial Public Class EvneVex
                         .MSHFlexGrid1.set_TextMatrix(icount, 5, crtot_rs.Fields("pname").Value)
                      Else
                         .MSHFlexGrid1.set_TextMatrix(icount, 5, "")
+                     End If
+                  End If
+                  If Not IsNothing(crtot_rs) Then
+                     If crtot_rs.State = 1 Then
+                        crtot_rs.Close()
                      End If
                   End If
                   ' The journal loop also closes the counterparty query at the end of each row.
