@@ -64,11 +64,13 @@ Partial Public Class EvneVex
             cmprs.Close()
             ' A dialog result of 5 ends the function without building a report.
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                ledcon.Close()
                 Exit Function
             End If
         Else
             If Not IsDate(cdt1) Or cdt1 = "12:00:00 AM" Or (Not IsDate(cdt2) Or cdt2 = "12:00:00 AM") Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    ledcon.Close()
                     Exit Function
                 End If
 
@@ -138,6 +140,7 @@ Partial Public Class EvneVex
         Call Sk_LoadCusparty(Tstr, 0, fldcap, fldwid, dispfld, 1, ledcon, 0, "", "Show SuMMary Only", dclauses, 0, fldcap1, fldwid1, dispfld1, 1, ledcon, fldcap2, 1, fldsel2, fldwid2, dispfld2, 1, ledcon, fldcap3, 1, fldsel3, fldwid3, dispfld3, 1, ledcon, "", 0, 0, 0, 0, 0, 0, 0, False, gridcap4, "", "", False)
 
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            ledcon.Close()
             Exit Function
         Else
             'all values are done
@@ -163,6 +166,7 @@ Partial Public Class EvneVex
             ' Rows = 1 leaves only the header row, so there is nothing to choose and the function
             ' returns Nothing.
             If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+                ledcon.Close()
                 Exit Function
             End If
 
@@ -196,6 +200,7 @@ Partial Public Class EvneVex
 
             i = 0
             If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then
+                ledcon.Close()
                 Exit Function
             End If
 
