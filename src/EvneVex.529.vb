@@ -81,7 +81,7 @@ Partial Public Class EvneVex
                 CNTGoverner = 0 : TotaOrdQtyGover = 0
                 PendItemAmtGED = 0 : TotaPendQtyGover = 0
                 TotaOrdAmtGED = 0 : PendAmtGED = 0 : TotaPendAmtGED = 0
-                If RsReports.RecordCount > 0 Then
+                If RsReports.State = 1 AndAlso RsReports.RecordCount > 0 Then
                     Do While Not RsReports.EOF
                         ReportCounter = RsReports.AbsolutePosition
                         TotalReport = ReportCounter
@@ -89,7 +89,12 @@ Partial Public Class EvneVex
                         If Val(TotalReport) = 1 Then
                             ProcessNo = pmsSetProcess("Please Wait !!! Preparing Report.....", LineStr1)
                         Else
-                            If pmsProcessStatus(ProcessNo, "") Then Exit Sub
+                            If pmsProcessStatus(ProcessNo, "") Then
+                                RsReports.Close()
+                                RsReports = Nothing
+                                MyCn.Close()
+                                Exit Sub
+                            End If
                         End If
 
                         LineStr3 = "Gathering Information....."
