@@ -76,12 +76,14 @@ Partial Public Class EvneVex
             rs.Close()
             ' A dialog result of 5 ends the method with nothing recorded.
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                dbcon.Close()
                 Exit Function
             End If
         Else
             ' With the shared report date, the dialog appears only when one of the dates is unset.
             If IsDate(cdt1) = False Or cdt1 = "12:00:00 AM" Or IsDate(cdt2) = False Or cdt2 = "12:00:00 AM" Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    dbcon.Close()
                     Exit Function
                 End If
             End If
@@ -115,9 +117,11 @@ Partial Public Class EvneVex
             ' A ticked reject box means the picker was cancelled. Rows = 1 means only the header
             ' row is there, so there is nothing to choose.
             If SK_FrmCusparty.cbCheckReject.Checked = True Then
+                dbcon.Close()
                 Exit Function
             Else
                 If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+                    dbcon.Close()
                     Exit Function
 
                 Else
@@ -184,9 +188,11 @@ Partial Public Class EvneVex
                     Sk_LoadCusparty(dbstring01, IIf(SELECTCRCO = 5, 1, 0), ReportTitle, SETSTR, SETSTR1, IIf(SELECTCRCO < 5, 1, 2), dbcon, 0, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, ReportTitleStr, "", "", False)
                     '----------------product criteria---------------------
                     If SK_FrmCusparty.cbCheckReject.Checked = True Then
+                        dbcon.Close()
                         Exit Function
                     Else
                         If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+                            dbcon.Close()
                             Exit Function
                         Else
                             PARTYGROUPBRK_TDS = False
@@ -235,9 +241,11 @@ Partial Public Class EvneVex
                                 ReportTitleStr = "Select Brand / Group Wise Report "
                                 Sk_LoadCusparty(dbstring01, 0, ReportTitle, SETSTR, SETSTR1, 1, dbcon, 0, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, ReportTitleStr, "", "", False)
                                 If SK_FrmCusparty.cbCheckReject.Checked = True Then
+                                    dbcon.Close()
                                     Exit Function
                                 Else
                                     If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+                                        dbcon.Close()
                                         Exit Function
                                     Else
                                         ' Column 3 of each ticked row is joined with commas, for
@@ -275,8 +283,8 @@ Partial Public Class EvneVex
                                                 Else
                                                     Paratay1 = Paratay1 & "," & SK_FrmCusparty.MSHFlexGrid1.TextMatrix(K1, 2)
                                                 End If
+                                                K = 1
                                             End If
-                                            K = 1
                                         Next K1
                                         If K = 0 Then
                                             For K1 = 1 To SK_FrmCusparty.MSHFlexGrid1.Rows - 1
@@ -322,8 +330,8 @@ Partial Public Class EvneVex
                                         Else
                                             Paratay1 = Paratay1 & "," & SK_FrmCusparty.MSHFlexGrid1.TextMatrix(K1, 2)
                                         End If
+                                        K = 1
                                     End If
-                                    K = 1
                                 Next K1
                                 If K = 0 Then
                                     For K1 = 1 To SK_FrmCusparty.MSHFlexGrid1.Rows - 1
@@ -339,6 +347,7 @@ Partial Public Class EvneVex
                             ' An empty selection ends the method before anything is pushed or
                             ' shown.
                             If Paratay = "" Then
+                                dbcon.Close()
                                 Exit Function
                             End If
                             ' DispStack is passed by value, so the caller sees the new depth only
