@@ -114,7 +114,7 @@ Partial Public Class EvneVex
         TRecVal = 0
         TPendVal = 0
 
-        If rstSelect.RecordCount > 0 Then
+        If rstSelect.State = 1 AndAlso rstSelect.RecordCount > 0 Then
             Do While Not rstSelect.EOF
                 iRow = rstSelect.AbsolutePosition
                 rst = iRow
@@ -125,7 +125,11 @@ Partial Public Class EvneVex
                     ProgressID = pmsSetProcess("Please Wait !!! Preparing Report.....", CurrentRow)
                 Else
                     '  in case of process being cancelled.
-                    If pmsProcessStatus(ProgressID, "") Then Exit Sub
+                    If pmsProcessStatus(ProgressID, "") Then
+                        rstSelect.Close()
+                        conn1.Close()
+                        Exit Sub
+                    End If
                 End If
                 DispStr3 = "Gathering Information....."
                 With myform.MSHFlexGrid1
