@@ -229,11 +229,13 @@ Partial Public Class EvneVex
 
            
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                If conn.State = 1 Then conn.Close()
                 Exit Function
             End If
         Else
             If IsDate(cdt1) = False Or cdt1 = #12:00:00 AM# Or IsDate(cdt2) = False Or cdt2 = #12:00:00 AM# Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    If conn.State = 1 Then conn.Close()
                     Exit Function
                 End If
             End If
@@ -278,9 +280,11 @@ Partial Public Class EvneVex
 
         ' With reject checked, no report runs and Nothing is returned.
         If SK_FrmCusparty.cbCheckReject.Checked Then
+            If conn.State = 1 Then conn.Close()
         Else
             ' A single row is only the header, so there is nothing to choose from.
             If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+                If conn.State = 1 Then conn.Close()
                 Exit Function
             End If
             ' Row 1 of the type grid is BILL WISE. If it is ticked, the bill-wise report runs;
@@ -385,11 +389,13 @@ Partial Public Class EvneVex
             ' An empty party list exits silently, while an empty product list shows a message
             ' first.
             If VEnumName = "" Then
+                If conn.State = 1 Then conn.Close()
                 Exit Function
 
             End If
             If Prdval = "" Then
                 MsgBox("Product Not Found...Exiting...!!!", MsgBoxStyle.OkOnly)
+                If conn.State = 1 Then conn.Close()
                 Exit Function
             End If
 
