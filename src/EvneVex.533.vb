@@ -100,7 +100,7 @@ Partial Public Class EvneVex
             Dim grpby As String = ""
             itcnt = 0 : gitem = 0 : compcnt = 0
             tatm = 0 : gcomp = 0 : gtatm = 0
-            If rk.RecordCount > 0 Then
+            If rk.State = 1 AndAlso rk.RecordCount > 0 Then
                 Do While rk.EOF = False
                     z = rk.AbsolutePosition
                     mr = z
@@ -108,7 +108,11 @@ Partial Public Class EvneVex
                     If Val(mr) = 1 Then
                         ROWC = pmsSetProcess("Please Wait !!! Preparing Report.....", spc)
                     Else
-                        If pmsProcessStatus(ROWC, "") Then Exit Sub
+                        If pmsProcessStatus(ROWC, "") Then
+                            rk.Close()
+                            cn.Close()
+                            Exit Sub
+                        End If
                     End If
 
                     Cx = "Gathering Information....."
