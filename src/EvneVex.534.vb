@@ -85,9 +85,8 @@ Partial Public Class EvneVex
 			End If
 			
 			' The dates go into the query as MM/dd/yyyy inside # delimiters, while the title uses
-			' dd/MM/yy. Grouping by company splits a product and batch into separate rows per
-			' company even when not grouped.
-			sql_ = "SELECT product.pname,stock.batchno, party.pname AS Company, " & " sum(companyorderdetail.quantity) as TotQty, sum(companyorderdetail.free) as TotFree, " & " sum(companyorderdetail.amount) as TotAmt" & " FROM ((party RIGHT OUTER JOIN companyorder ON party.pcode = companyorder.pcode) LEFT OUTER JOIN (product RIGHT OUTER JOIN companyorderdetail ON product.pno1 = companyorderdetail.pno1) ON companyorder.sno = companyorderdetail.sno) left join stock on " & " companyorderdetail.pno1=stock.pno1 and companyorderdetail.batchno=stock.batchno " & " WHERE (companyorder.[date] BETWEEN #" & Format(cdt1, "MM/dd/yyyy") & "# AND #" & Format(cdt2, "MM/dd/yyyy") & "#) " & " AND (companyorder.pcode IN (" & cCode1 & "))" & " AND (companyorderdetail.pno1 IN (" & pcode & ")) " & " Group by product.pname,stock.batchno, party.pname " & mOrderBy
+			' dd/MM/yy. Rows are split by company only when grouped by company.
+			sql_ = "SELECT product.pname,stock.batchno, " & IIf(grp, "party.pname AS Company, ", "") & " sum(companyorderdetail.quantity) as TotQty, sum(companyorderdetail.free) as TotFree, " & " sum(companyorderdetail.amount) as TotAmt" & " FROM ((party RIGHT OUTER JOIN companyorder ON party.pcode = companyorder.pcode) LEFT OUTER JOIN (product RIGHT OUTER JOIN companyorderdetail ON product.pno1 = companyorderdetail.pno1) ON companyorder.sno = companyorderdetail.sno) left join stock on " & " companyorderdetail.pno1=stock.pno1 and companyorderdetail.batchno=stock.batchno " & " WHERE (companyorder.[date] BETWEEN #" & Format(cdt1, "MM/dd/yyyy") & "# AND #" & Format(cdt2, "MM/dd/yyyy") & "#) " & " AND (companyorder.pcode IN (" & cCode1 & "))" & " AND (companyorderdetail.pno1 IN (" & pcode & ")) " & " Group by product.pname,stock.batchno" & IIf(grp, ", party.pname ", " ") & mOrderBy
 			Recordobj.Open(sql_, cn_, CursorTypeEnum.adOpenStatic)
 			
 			Dim mCatCode As String
@@ -101,7 +100,7 @@ Partial Public Class EvneVex
 			catTotQty = 0
 			catTotFree = 0
 			totsale = 0
-			If Recordobj.RecordCount > 0 Then
+			If Recordobj.State = 1 AndAlso Recordobj.RecordCount > 0 Then
 				Do While Not Recordobj.EOF
 					
 					If grp Then
