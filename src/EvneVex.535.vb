@@ -80,13 +80,13 @@ Partial Public Class EvneVex
             ' The RIGHT OUTER joins keep orders with no matching party, and those rows get a null
             ' Company. Dates use the #MM/dd/yyyy# literal form, and BETWEEN includes both end
             ' dates.
-            qrystr = "SELECT product.pname, party.pname AS Company, " & _
+            qrystr = "SELECT product.pname, " & IIf(grp, "party.pname AS Company, ", "") & _
                      " sum(companyorderdetail.quantity) as TotQty, sum(companyorderdetail.free) as TotFree, " & _
                      " sum(companyorderdetail.amount) as TotAmt " & _
                      "FROM ((party RIGHT OUTER JOIN companyorder ON party.pcode = companyorder.pcode) " & _
                      "LEFT OUTER JOIN (product RIGHT OUTER JOIN companyorderdetail ON product.pno1 = companyorderdetail.pno1) ON companyorder.sno = companyorderdetail.sno) " & _
                      "WHERE (companyorder.[date] BETWEEN #" & Format(cdt1, "MM/dd/yyyy") & "# AND #" & Format(cdt2, "MM/dd/yyyy") & "#) " & _
-                     " AND (companyorder.pcode IN (" & scode & ")) AND (companyorderdetail.pno1 IN (" & pcode & ")) Group by product.pname, party.pname " & ordby
+                     " AND (companyorder.pcode IN (" & scode & ")) AND (companyorderdetail.pno1 IN (" & pcode & ")) Group by product.pname" & IIf(grp, ", party.pname ", " ") & ordby
             ' A static cursor is needed so that RecordCount and AbsolutePosition return real
             ' values. A forward-only cursor would report -1.
             r.Open(qrystr, cn1, ADODB.CursorTypeEnum.adOpenStatic)
@@ -101,7 +101,7 @@ Partial Public Class EvneVex
             gtot = 0
             ttotamt = 0
 
-            If r.RecordCount > 0 Then
+            If r.State = ADODB.ObjectStateEnum.adStateOpen AndAlso r.RecordCount > 0 Then
                 Do While r.EOF = False
                     i = r.AbsolutePosition
                     r_var = i
@@ -113,6 +113,9 @@ Partial Public Class EvneVex
                         m_process = pmsSetProcess("Please Wait !!! Preparing Report.....", m_showprocess)
                     Else
                         If pmsProcessStatus(m_process, "") Then
+                            r.Close()
+                            Call cn1.Close()
+                            r = Nothing
                             Exit Sub
                         End If
                     End If
