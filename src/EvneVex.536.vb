@@ -138,7 +138,13 @@ Partial Public Class EvneVex
         ReportTitle = "Select Invoice Type Company Wise Report "
         Sk_ModCusparty.Sk_LoadCusparty(RepCri, 1, SelectField, SelectWidth, SelectIsCombon, 1, CN1, 1, "", "", SrcSqlQry, 0, DestField, DestWidth, DestIsCombon, 1, CN1, RsrcSrcField, 1, SrcField1, SrcWidth, SrcIsCombon, 2, CN1, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, ReportTitle, "", "", False)
         ' If the user rejects the dialog, nothing is pushed on the history and no report runs.
-        If Sk_ModCusparty.SK_FrmCusparty.cbCheckReject.Checked = True Then Exit Function
+        If Sk_ModCusparty.SK_FrmCusparty.cbCheckReject.Checked = True Then
+            retval11.Clear()
+            retval11.Add("1", DispStack)
+            retval11.Add("2", DispRecord)
+            CN1.Close()
+            Return retval11
+        End If
 
         Dim fld As String = ""
         Dim IsCompanyComboFound As Boolean = False
