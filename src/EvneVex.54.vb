@@ -220,7 +220,7 @@ Partial Public Class EvneVex
 
 
         If isGroup = False Then
-            If rsTPold.RecordCount > 0 Then
+            If rsTPold.State = 1 AndAlso rsTPold.RecordCount > 0 Then
                 Dim GroupRec As String
                 GroupRec = ""
                 With rsTPold
@@ -233,6 +233,9 @@ Partial Public Class EvneVex
                         GrandTotalAmount = Val(GrandTotalAmount) + rsTPold.Fields("netamt").Value
                         CountRecord = CountRecord + 1
                         GrandCountRecord = GrandCountRecord + 1
+                        If GrandCountRecord = Record Then
+                            Exit Do
+                        End If
                         .MoveNext()
                     Loop
 
@@ -259,7 +262,7 @@ Partial Public Class EvneVex
                     Dim rsitem As New ADODB.Recordset
                     rsTPold.Filter = " groupname='" & Replace(TempArray(ii), "'", "''") & "'"
                     rsitem = rsTPold
-                    If rsitem.RecordCount > 0 Then
+                    If rsitem.State = 1 AndAlso rsitem.RecordCount > 0 Then
                         '*********************for printing group name******************************
                         myform.MSHFlexGrid1.Rows = myform.MSHFlexGrid1.Rows + 1
                         myform.MSHFlexGrid1.set_TextMatrix(myform.MSHFlexGrid1.Rows - 1, 0, TempArray(ii) & " ")
