@@ -51,11 +51,13 @@ Partial Public Class EvneVex
             ss2.Close()
             ' A dialog result of 5 abandons the report.
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                cn.Close()
                 Exit Function
             End If
         Else
             If Not IsDate(cdt1) Or cdt1 = "12:00:00 AM" Or Not IsDate(cdt2) Or cdt2 = "12:00:00 AM" Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    cn.Close()
                     Exit Function
                 End If
             End If
@@ -88,10 +90,12 @@ Partial Public Class EvneVex
                     , "", 0, "", "", "", 0, Nothing _
                     , "", 0, 0, 0, 0, 0, 0, 0, False, titlestring, "", "", False)
         If SK_FrmCusparty.cbCheckReject.Checked Then
+            cn.Close()
             Exit Function
         End If
         ' A grid with one row has only its header, so there is nothing to pick.
         If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+            cn.Close()
             Exit Function
         End If
         Dim ssn As Integer = 1
@@ -150,9 +154,11 @@ Partial Public Class EvneVex
                   , "", 0, 0, 0, 0, 0, 0, 0, False, titlestring, "", "", False)
 
         If SK_FrmCusparty.cbCheckReject.Checked Then
+            cn.Close()
             Exit Function
         End If
         If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+            cn.Close()
             Exit Function
         End If
 
@@ -186,7 +192,7 @@ Partial Public Class EvneVex
         End If
 
 
-        If CustomerString = "" Then Exit Function
+        If CustomerString = "" Then cn.Close() : Exit Function
         If SK_FrmCusparty.Check1.Checked = True Then
             fl = True
         End If
