@@ -35,6 +35,7 @@ Partial Public Class EvneVex
 		' The code list is rebuilt here before it is spliced into the IN clauses of all the
 		' queries below.
 		ItemCode = ToSqlValueList(ItemCode)
+		If ItemCode = "" Then ItemCode = "NULL"
 
 		If ShowScreen = 0 Then
 			myform.Show()
@@ -234,7 +235,7 @@ Partial Public Class EvneVex
 					xDataSource = "SALE/TRANSFEROUT"
 				End If
 
-				If rs1.RecordCount > 0 Then
+				If rs1.State = 1 AndAlso rs1.RecordCount > 0 Then
 					xTotODis4 = 0
 					Do While Not rs1.EOF
 						' The first record opens the progress window. Later records poll
@@ -247,6 +248,8 @@ Partial Public Class EvneVex
 							ProcessID = pmsSetProcess("Please Wait !!! Preparing Report.....", ctitle)
 						Else
 							If pmsProcessStatus(ProcessID, "") Then
+								rs1.Close()
+								cn1.Close()
 								Exit Sub
 							End If
 						End If
