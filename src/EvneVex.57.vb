@@ -57,12 +57,12 @@ Partial Public Class EvneVex
             End If
             rs.Close()
             If Sk_CallDateDialog(constring, 0) = 5 Then
-                Exit Function
+                GoTo label1Invalid
             End If
         Else
             If (Not IsDate(cdt1) Or cdt1 = CDate("12:00:00 AM") Or (Not IsDate(cdt2) Or cdt2 = CDate("12:00:00 AM"))) Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then
-                    Exit Function
+                    GoTo label1Invalid
                 End If
             End If
         End If
@@ -148,6 +148,7 @@ Partial Public Class EvneVex
         as_SalesmanWiseHqtrSummary_061211_Main = retval11
         Exit Function
 label1Invalid:
+        cn.Close()
     End Function
 
 End Class
