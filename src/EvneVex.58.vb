@@ -244,7 +244,7 @@ Partial Public Class EvneVex
                 strSMName = ""
 
                 cnt = rsSMHql.RecordCount
-                While Not rsSMHql.EOF
+                While rsSMHql.State = 1 AndAlso Not rsSMHql.EOF
                     GrandTotal = GrandTotal + 1
                     myNo = rsSMHql.AbsolutePosition
                     pro = myNo
@@ -253,6 +253,11 @@ Partial Public Class EvneVex
                         oSm_curr = pmsSetProcess("Please Wait !!! Preparing Report.....", RawstrSaleTout)
                     Else
                         If pmsProcessStatus(oSm_curr, "") Then
+                            rsSMHql.Close()
+                            rsEntityHql.Close()
+                            rsHqlDr.Close()
+                            rsHqlCr.Close()
+                            cnSmPost.Close()
                             Exit Sub
                         End If
                     End If
@@ -356,7 +361,7 @@ Partial Public Class EvneVex
                     dblTax = 0
                     dblGrossBill = 0
 
-                    strFilter = " smname='" & rsSMHql.Fields("smname").Value & "' and invdate=#" & rsSMHql.Fields("invdate").Value & "# and districtname='" & rsSMHql.Fields("districtname").Value & "'"
+                    strFilter = " smname='" & Replace(rsSMHql.Fields("smname").Value & "", "'", "''") & "' and invdate=#" & rsSMHql.Fields("invdate").Value & "# and districtname='" & Replace(rsSMHql.Fields("districtname").Value & "", "'", "''") & "'"
                     rsEntityHql.Filter = strFilter
                     rsEntity = rsEntityHql
 
@@ -379,9 +384,9 @@ Partial Public Class EvneVex
 
                     flgIsEntityExists = False
 
-                    rsHqlDr.Filter = " smname='" & rsSMHql.Fields("smname").Value & "' and districtname='" & rsSMHql.Fields("districtname").Value & "' AND invdate=#" & rsSMHql.Fields("invdate").Value & "#"
+                    rsHqlDr.Filter = " smname='" & Replace(rsSMHql.Fields("smname").Value & "", "'", "''") & "' and districtname='" & Replace(rsSMHql.Fields("districtname").Value & "", "'", "''") & "' AND invdate=#" & rsSMHql.Fields("invdate").Value & "#"
 
-                    rsHqlCr.Filter = " smname='" & rsSMHql.Fields("smname").Value & "' and districtname='" & rsSMHql.Fields("districtname").Value & "' AND invdate=#" & rsSMHql.Fields("invdate").Value & "#"
+                    rsHqlCr.Filter = " smname='" & Replace(rsSMHql.Fields("smname").Value & "", "'", "''") & "' and districtname='" & Replace(rsSMHql.Fields("districtname").Value & "", "'", "''") & "' AND invdate=#" & rsSMHql.Fields("invdate").Value & "#"
 
                     rsSMHalf = rsHqlDr
 
@@ -404,9 +409,9 @@ Partial Public Class EvneVex
 
                         For lngEntity = 0 To EntCnt - 1
 
-                            rsHqlDr.Filter = " smname='" & rsSMHql.Fields("smname").Value & "' and districtname='" & rsSMHql.Fields("districtname").Value & "' and pname='" & Trim(.get_TextMatrix(0, lngEntity + 8)) & "' AND invdate=#" & rsSMHql.Fields("invdate").Value & "#"
+                            rsHqlDr.Filter = " smname='" & Replace(rsSMHql.Fields("smname").Value & "", "'", "''") & "' and districtname='" & Replace(rsSMHql.Fields("districtname").Value & "", "'", "''") & "' and pname='" & Replace(Trim(.get_TextMatrix(0, lngEntity + 8)), "'", "''") & "' AND invdate=#" & rsSMHql.Fields("invdate").Value & "#"
 
-                            rsHqlCr.Filter = " smname='" & rsSMHql.Fields("smname").Value & "' and districtname='" & rsSMHql.Fields("districtname").Value & "' and pname='" & Trim(.get_TextMatrix(0, lngEntity + 8)) & "' AND invdate=#" & rsSMHql.Fields("invdate").Value & "#"
+                            rsHqlCr.Filter = " smname='" & Replace(rsSMHql.Fields("smname").Value & "", "'", "''") & "' and districtname='" & Replace(rsSMHql.Fields("districtname").Value & "", "'", "''") & "' and pname='" & Replace(Trim(.get_TextMatrix(0, lngEntity + 8)), "'", "''") & "' AND invdate=#" & rsSMHql.Fields("invdate").Value & "#"
 
                             rsSMView = rsHqlDr
                             rsEntityView = rsHqlCr
