@@ -45,11 +45,13 @@ Partial Public Class EvneVex
             End If
             rs7.Close()
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                cn.Close()
                 Exit Function
             End If
         Else
             If IsDate(cdt1) = False Or cdt1 = "12:00:00 AM" Or (IsDate(cdt2) = False Or cdt2 = "12:00:00 AM") Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    cn.Close()
                     Exit Function
                 End If
             End If
@@ -90,6 +92,7 @@ Partial Public Class EvneVex
         Else
             ' A grid holding only its header row has no salesmen to offer.
             If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+                cn.Close()
                 Exit Function
             End If
             strSalesman_Cod = ""
@@ -190,6 +193,7 @@ Partial Public Class EvneVex
                 Return retval11
             End If
         End If
+        cn.Close()
     End Function
 
 End Class
