@@ -71,11 +71,13 @@ Partial Public Class EvneVex
             RS.Close()
             ' A dialog result of 5 ends the function before any report runs.
             If (Sk_CallDateDialog(constring, 0) = 5) Then
+                CON.Close()
                 Exit Function
             End If
         Else
             If (IsDate(cdt1) = False) Or (cdt1 = CDate("12:00:00 AM")) Or (IsDate(cdt2) = False) Or (cdt2 = CDate("12:00:00 AM")) Then
                 If (Sk_CallDateDialog(constring, 0) = 5) Then
+                    CON.Close()
                     Exit Function
                 End If
             End If
@@ -132,6 +134,7 @@ Partial Public Class EvneVex
             cbCheck = 0
             ' A grid with only its header row has nothing to choose, so the report is not run.
             If SK_FrmCusparty.MSHFlexGrid2.rows = 1 Then
+                CON.Close()
                 Exit Function
             End If
             For p = 1 To SK_FrmCusparty.MSHFlexGrid2.rows - 1
@@ -164,6 +167,7 @@ Partial Public Class EvneVex
             cbCheck = 0
 
             If SK_FrmCusparty.MSHFlexGrid3.rows = 1 Then
+                CON.Close()
                 Exit Function
             End If
 
@@ -173,6 +177,7 @@ Partial Public Class EvneVex
             For p = 1 To SK_FrmCusparty.MSHFlexGrid3.rows - 1
                 If CDbl(SK_FrmCusparty.MSHFlexGrid3.TextMatrix(p, 1)) = 1 Then
                     exc = p
+                    cbCheck = cbCheck + 1
                     If Sstring = "" Then
 
                         Sstring = exc
@@ -230,6 +235,7 @@ Partial Public Class EvneVex
         End If
 
 
+        CON.Close()
     End Function
 
 End Class
