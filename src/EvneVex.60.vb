@@ -54,7 +54,7 @@ Partial Public Class EvneVex
         rs3.Open(ghj, cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
         Dim fff1 As String = ""
 
-        If rs3.RecordCount <> 0 Then
+        If rs3.State = 1 AndAlso rs3.RecordCount <> 0 Then
             Do While Not rs3.EOF
 
                 If fg = "" Then
@@ -218,7 +218,7 @@ Partial Public Class EvneVex
             Dim coldic As New HashSet(Of String)
 
             rs1.MoveFirst()
-            Do While Not rs1.EOF
+            Do While rs1.State = 1 AndAlso Not rs1.EOF
                 If Not coldic.Contains(rs1.Fields("company").Value.ToString()) Then
                     coldic.Add(rs1.Fields("company").Value.ToString)
                 End If
@@ -234,7 +234,7 @@ Partial Public Class EvneVex
 
             Dim dicRows As New Dictionary(Of String, DataRow)
             rs1.MoveFirst()
-            Do While Not rs1.EOF
+            Do While rs1.State = 1 AndAlso Not rs1.EOF
                 Dim dateval As String = Format(rs1.Fields("invdate").Value, "dd/MM/yy")
                 Dim key As String = dateval & "|" + rs1.Fields("salesman").Value.ToString() & "|" + rs1.Fields("districtname").Value.ToString()
                 If Not dicRows.ContainsKey(key) Then
@@ -251,14 +251,14 @@ Partial Public Class EvneVex
                 Dim x As Object = Val(rs1.Fields("amount").Value.ToString())
 
                 If Not colname.Trim() = "" Then
-                    dicRows(key)(colname) = x
+                    dicRows(key)(colname) = CDbl(IIf(IsDBNull(dicRows(key)(colname)), 0, dicRows(key)(colname))) + CDbl(x)
                 End If
                 rs1.MoveNext()
             Loop
 
 
 
-            If rs2.RecordCount > 0 Then
+            If rs2.State = 1 AndAlso rs2.RecordCount > 0 Then
 
 
                 Do While rs2.EOF = False
@@ -367,6 +367,10 @@ Partial Public Class EvneVex
             .FixedRows = 1
             .Col = 1
         End With
+        rs1.Close()
+        rs2.Close()
+        rs3.Close()
+        cn.Close()
     End Sub
 
 End Class
