@@ -71,12 +71,14 @@ Partial Public Class EvneVex
             ' the function without a report.
             retval = Sk_CallDateDialog(constring, 0)
             If retval = 5 Then  'ESC
+                sk2.Close()
                 Exit Function
             End If
         Else
             If IsDate(cdt1) = False Or CDate(cdt1) = CDate("12:00:00 AM") Or IsDate(cdt2) = False Or CDate(cdt2) = CDate("12:00:00 AM") Then
                 retval = Sk_CallDateDialog(constring, 0)
                 If retval = 5 Then  'ESC
+                    sk2.Close()
                     Exit Function
                 End If
             End If
@@ -106,9 +108,11 @@ SelectGL:
         ' When the reject box is checked, nothing is raised and the function returns Nothing.
         If SK_FrmCusparty.cbCheckReject.checked _
         Then
+            sk2.Close()
         Else
             ' A single row is only the header, so there are no companies to report.
             If SK_FrmCusparty.MSHFlexGrid1.rows = 1 Then
+                sk2.Close()
                 Exit Function
             End If
             found = 0
