@@ -185,7 +185,12 @@ Partial Public Class EvneVex
                         If Val(j) = 1 Then
                             csinsi = pmsSetProcess("Please Wait !!! Preparing Report.....", ProgMsg)
                         Else
-                            If pmsProcessStatus(csinsi) Then Exit Sub
+                            If pmsProcessStatus(csinsi) Then
+                                myds.Close()
+                                myds = Nothing
+                                LocCnn.Close()
+                                Exit Sub
+                            End If
                         End If
 
                         Msg1 = "Gathering Information....."
