@@ -178,11 +178,13 @@ Partial Public Class EvneVex
             yrRecordset.Close()
             ' A dialog result of 5 ends the report before any selection is shown.
             If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then
+                cn1.Close()
                 Exit Function
             End If
         Else
             If Not IsDate(cdt1) Or cdt1 = "12:00:00 AM" Or (Not IsDate(cdt2) Or cdt2 = "12:00:00 AM") Then
                 If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then
+                    cn1.Close()
                     Exit Function
                 End If
             End If
@@ -229,12 +231,14 @@ Partial Public Class EvneVex
         Sk_ModCusparty.Sk_LoadCusparty(hqname1, 0, hqcode1, hqruleid, hqcheck, 1, cn1, 0, "", "", compname1, 0, compcode1, compruleid, compcheck, 1, cn1, cusname1, 1, cuscode1, cusruleid, cuscheck, 1, cn1, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, FrmCusLabel, "", "", False)
 
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            cn1.Close()
             Exit Function
         Else
 
 
             ' A grid holding only its header row has nothing to choose from.
             If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+                cn1.Close()
                 Exit Function
             End If
             hqcode = ""
@@ -269,6 +273,7 @@ Partial Public Class EvneVex
             csrpoption = 0
 
             If hqcode = "" Then
+                cn1.Close()
                 Exit Function
             End If
 
@@ -296,6 +301,7 @@ Partial Public Class EvneVex
             End If
 
             If compcode = "" Then
+                cn1.Close()
                 Exit Function
             End If
 
