@@ -134,8 +134,8 @@ Partial Public Class EvneVex
                 SQLTout1 = " SELECT DISTINCT " & _
                                 "Compx.pname AS CompanyName, " & _
                                 "Compx.pcode AS CompanyCode," & _
-                                "district.districtname as HQTRName," & _
-                                "district.districtno as HQTRCode " & _
+                                "iif(district.districtname is null,'BLANK',district.districtname) as HQTRName," & _
+                                "IIF(district.districtno IS NULL,0,district.districtno) as HQTRCode " & _
                             "FROM (party Compx " & _
                                 "RIGHT OUTER JOIN (district " & _
                                     "RIGHT OUTER JOIN (party PartyTbl " & _
@@ -237,6 +237,7 @@ Partial Public Class EvneVex
                     StrAmtSQL = "Select districtname,districtno,sum(totAmt) as totAmt from (" & subSQL1 & " union all " & subSQL2 & ") group by districtname,districtno"
                     rptHqtr = "Root Coverage Report (Sale/Tout)"
                 End If
+                myform.Label3.Text = rptHqtr & " From : " & Format(cdt1, "dd/MM/yy") & " To " & Format(cdt2, "dd/MM/yy")
 
                 rsComp = Nothing
                 rsComp = New ADODB.Recordset
@@ -285,6 +286,11 @@ Partial Public Class EvneVex
                             Itm = pmsSetProcess("Please Wait !!! Preparing Report.....", cDescription)
                         Else
                             If pmsProcessStatus(Itm, "") = True Then
+                                rsComp.Close()
+                                rsPartySale.Close()
+                                rsPartyTout.Close()
+                                rsParty.Close()
+                                cn.Close()
                                 Exit Sub
                             End If
                         End If
@@ -342,7 +348,7 @@ Partial Public Class EvneVex
                             Dim rsall As New ADODB.Recordset
                             Dim lngTotInv As Long
                             If IsDBNull(rsComp.Fields("HqtrName").Value) = False Then
-                                StrSQL = " districtname=" & "'" & rsComp.Fields("HqtrName").Value & "'"
+                                StrSQL = " districtname=" & "'" & Replace(CStr(rsComp.Fields("HqtrName").Value), "'", "''") & "'"
                                 rsParty.Filter = StrSQL
                             End If
                             rsall = rsParty
@@ -355,7 +361,7 @@ Partial Public Class EvneVex
                             StrSQL = ""
                             rsPartySale.Filter = ""
                             If IsDBNull(rsComp.Fields("HqtrName").Value) = False Then
-                                StrSQL = " districtname=" & "'" & rsComp.Fields("HqtrName").Value & "'"
+                                StrSQL = " districtname=" & "'" & Replace(CStr(rsComp.Fields("HqtrName").Value), "'", "''") & "'"
                                 rsPartySale.Filter = StrSQL
                             End If
                             rsall = rsPartySale
@@ -365,7 +371,7 @@ Partial Public Class EvneVex
                             StrSQL = ""
                             rsPartySale.Filter = ""
                             If IsDBNull(rsComp.Fields("HqtrName").Value) = False Then
-                                StrSQL = " districtname=" & "'" & rsComp.Fields("HqtrName").Value & "'"
+                                StrSQL = " districtname=" & "'" & Replace(CStr(rsComp.Fields("HqtrName").Value), "'", "''") & "'"
                                 lngTotInv = 0
                                 rsPartySale.Filter = StrSQL
                                 rsall = rsPartySale
@@ -389,7 +395,7 @@ Partial Public Class EvneVex
                             StrSQL = ""
                             rsPartySale.Filter = ""
                             If IsDBNull(rsComp.Fields("HqtrName").Value) = False Then
-                                StrSQL = " districtname=" & "'" & rsComp.Fields("HqtrName").Value & "'"
+                                StrSQL = " districtname=" & "'" & Replace(CStr(rsComp.Fields("HqtrName").Value), "'", "''") & "'"
                                 rsPartyTout.Filter = StrSQL
                             End If
                             rsall = rsPartyTout
@@ -411,9 +417,9 @@ Partial Public Class EvneVex
 
                             Dim strCom As String = ""
                             strCom = AS_GetResult_291111(constring, rsComp.Fields("CompanyCode").Value, rsComp.Fields("hqtrcode").Value, FromData)
-                            Dim strFilter As String
+                            Dim strFilter As String = " districtname='BLANK'"
                             If IsDBNull(rsComp.Fields("HqtrName").Value) = False Then
-                                strFilter = " districtname=" & "'" & rsComp.Fields("hqtrname").Value & "'"
+                                strFilter = " districtname=" & "'" & Replace(CStr(rsComp.Fields("hqtrname").Value), "'", "''") & "'"
                             End If
                             Dim rsall As New Recordset
                             rsParty.Filter = strFilter
