@@ -114,8 +114,11 @@ Partial Public Class EvneVex
         MyRecordSet = New ADODB.Recordset
         MyRecordSet.Open(ssql2, myCn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
         If MyRecordSet.RecordCount > 0 Then
-            ' Only the current row's totAmt is read. With no rows, cnt2 stays 0.
-            cnt2 = CDbl(MyRecordSet.Fields!TotAmt.Value)
+            ' totAmt is summed over every district row. With no rows, cnt2 stays 0.
+            Do While Not MyRecordSet.EOF
+                cnt2 = cnt2 + CDbl(MyRecordSet.Fields!TotAmt.Value)
+                MyRecordSet.MoveNext()
+            Loop
         End If
         ssql = ""
         ssql1 = ""
@@ -156,6 +159,7 @@ Partial Public Class EvneVex
         & "invno,hqtrname,hqtrno,companyname,companyno from (" & ssql & " union all " & ssql1 & ")"
         End If
 
+        If MyRecordSet.State = ADODB.ObjectStateEnum.adStateOpen Then MyRecordSet.Close()
         MyRecordSet = Nothing
         MyRecordSet = New ADODB.Recordset
         MyRecordSet.Open(ssql2, myCn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
@@ -271,9 +275,10 @@ Partial Public Class EvneVex
 
         ' When this is checked, nothing is selected and no report is built.
         If SK_FrmCusparty.cbCheckReject.Checked Then
+            If frmMain.State = ADODB.ObjectStateEnum.adStateOpen Then frmMain.Close()
         Else
             ' A single row is only the header, so there are no districts to choose from.
-            If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then Exit Sub
+            If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then frmMain.Close() : Exit Sub
             HqtrCode = ""
             CompCode = ""
             RmvFrmCustCode = 1
@@ -300,7 +305,7 @@ Partial Public Class EvneVex
             End If
 
             iHqtr = 0
-            If HqtrCode = "" Then Exit Sub
+            If HqtrCode = "" Then frmMain.Close() : Exit Sub
 
             For icnt = 1 To SK_FrmCusparty.MSHFlexGrid2.Rows - 1
                 If Val(SK_FrmCusparty.MSHFlexGrid2.get_TextMatrix(icnt, 1)) = 1 Then
@@ -324,7 +329,7 @@ Partial Public Class EvneVex
                     End If
                 Next
             End If
-            If CompCode = "" Then Exit Sub
+            If CompCode = "" Then frmMain.Close() : Exit Sub
 
             ' Row 1 is SALE and row 2 is TOUT. Only sale gives 1, only transfer-out gives 2, and
             ' both or neither gives 3. This is the same 1/2/other convention as DataFrom.
