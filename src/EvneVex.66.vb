@@ -100,7 +100,7 @@ Partial Public Class EvneVex
                     "sale.invdate between #" & Format(cdt1, "MM/dd/yyyy") & "# and #" & Format(cdt2, "MM/dd/yyyy") & "#"
 
                 'transferoutdata
-                xsql2 = " SELECT DISTINCT Compx.pname AS CompanyName, Compx.pcode AS CompanyCode,district.districtname as HQTRName,district.districtno as HQTRCode " & _
+                xsql2 = " SELECT DISTINCT Compx.pname AS CompanyName, Compx.pcode AS CompanyCode,iif(district.districtname is null,'BLANK',district.districtname) as HQTRName,IIF(district.districtno IS NULL,0,district.districtno) as HQTRCode " & _
                     "FROM (party Compx RIGHT OUTER JOIN (district RIGHT OUTER JOIN (party PartyTbl RIGHT OUTER JOIN ((product RIGHT OUTER JOIN  transferoutdetail ON [product].[pno1] = transferoutdetail.pno1) RIGHT OUTER JOIN transferout ON transferoutdetail.invno = transferout.invno) ON PartyTbl.pcode = transferout.pcode) ON district.districtno = PartyTbl.partydistrict) ON Compx.pcode = [product].[company]) " & _
                     "WHERE ([product].[company] IN (" & CompCode & ")) and partytbl.partydistrict in (" & Hqtr & ") and " & _
                     "transferout.invdate between #" & Format(cdt1, "MM/dd/yyyy") & "# and #" & Format(cdt2, "MM/dd/yyyy") & "#"
@@ -248,7 +248,7 @@ Partial Public Class EvneVex
 
                             'total party
                             If IsDBNull(Rc.Fields("HqtrName").Value) = False Then
-                                strfltrdisname = " districtname='" & Rc.Fields("HqtrName").Value & "'"
+                                strfltrdisname = " districtname='" & Replace(Rc.Fields("HqtrName").Value, "'", "''") & "'"
                                 Rc3.Filter = strfltrdisname
                             End If
 
@@ -262,7 +262,7 @@ Partial Public Class EvneVex
                             Rc1.Filter = ""
 
                             If IsDBNull(Rc.Fields("HqtrName").Value) = False Then
-                                strfltrdisname = " districtname='" & Rc.Fields("HqtrName").Value & "'"
+                                strfltrdisname = " districtname='" & Replace(Rc.Fields("HqtrName").Value, "'", "''") & "'"
                                 Rc1.Filter = strfltrdisname
                             End If
 
@@ -276,7 +276,7 @@ Partial Public Class EvneVex
                             strfltrdisname = ""
                             Rc1.Filter = ""
                             If IsDBNull(Rc.Fields("HqtrName").Value) = False Then
-                                strfltrdisname = " districtname='" & Rc.Fields("HqtrName").Value & "'"
+                                strfltrdisname = " districtname='" & Replace(Rc.Fields("HqtrName").Value, "'", "''") & "'"
                                 sum1 = 0
                                 Rc1.Filter = strfltrdisname
                                 rcCP = Rc1
@@ -307,7 +307,7 @@ Partial Public Class EvneVex
                             Rc1.Filter = ""
 
                             If IsDBNull(Rc.Fields("HqtrName").Value) = False Then
-                                strfltrdisname = " districtname='" & Rc.Fields("HqtrName").Value & "'"
+                                strfltrdisname = " districtname='" & Replace(Rc.Fields("HqtrName").Value, "'", "''") & "'"
                                 Rc2.Filter = strfltrdisname
                             End If
 
@@ -334,7 +334,7 @@ Partial Public Class EvneVex
                             strqryResult = AS_GetResult_291111(constring, Rc.Fields("CompanyCode").Value, Rc.Fields("hqtrcode").Value, FromData)
 
                             If IsDBNull(Rc.Fields("HqtrName").Value) = False Then
-                                districtname = " districtname='" & Rc.Fields("hqtrname").Value & "'"
+                                districtname = " districtname='" & Replace(Rc.Fields("hqtrname").Value, "'", "''") & "'"
                             End If
 
                             Dim rcAmt As New ADODB.Recordset
