@@ -63,11 +63,13 @@ Partial Public Class EvneVex
             chkrs.Close()
             ' A return of 5 ends the report with no output.
             If Sk_CallDateDialog(constring) = 5 Then
+                cn.Close()
                 Exit Function
             End If
         Else
             If IsDate(cdt1) = False Or cdt1 = "12:00:00 AM" Or IsDate(cdt2) = False Or cdt2 = "12:00:00 AM" Then
                 If Sk_CallDateDialog(constring) = 5 Then
+                    cn.Close()
                     Exit Function
                 End If
             End If
@@ -115,6 +117,7 @@ Partial Public Class EvneVex
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
         Else
             If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+                cn.Close()
                 Exit Function
             End If
             Dim pcode, cr As String
@@ -157,8 +160,12 @@ Partial Public Class EvneVex
             Dim ctr As Integer
             Sk_LoadCusparty(AllCreditors, 0, RetStr, NoSet, UserWiseCreditorRight, 1, cn, 0, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, str, "", "", False)
 
-            If SK_FrmCusparty.cbCheckReject.Checked = True Then Exit Function
+            If SK_FrmCusparty.cbCheckReject.Checked = True Then
+                cn.Close()
+                Exit Function
+            End If
             If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+                cn.Close()
                 Exit Function
             End If
             ' Salesman codes are read from column 3 and bill series codes from column 2. If no row
@@ -186,6 +193,7 @@ Partial Public Class EvneVex
                 ' ct is reset so the bill series branch does not see a leftover value.
                 ct = 0
                 If AllCreditorCodes = "" Then
+                    cn.Close()
                     Exit Function
                 End If
             Else
@@ -215,7 +223,10 @@ Partial Public Class EvneVex
 
             End If
 
-            If AllCreditorCodes = "" Then Exit Function
+            If AllCreditorCodes = "" Then
+                cn.Close()
+                Exit Function
+            End If
             textstr = "Select * FROM BILLSERIES"
             myRs = Nothing
             myRs = New Recordset
@@ -272,10 +283,11 @@ Partial Public Class EvneVex
             retval11.Clear()
             retval11.Add("1", DispStack)
             retval11.Add("2", DispRecord)
-            ' The connection is closed only on this path. The early exits leave it open.
+            ' The connection is closed here and before each early exit.
             cn.Close()
             Return retval11
         End If
+        cn.Close()
         Exit Function
 
 
