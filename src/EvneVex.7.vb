@@ -56,12 +56,14 @@ Partial Public Class EvneVex
             End If
             rsdate.close()
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                GaltaTroNetDatabase.Close()
                 Exit Function
             End If
         Else
 
             If IsDate(cdt1) = False Or cdt1 = "12:00:00 AM" Or IsDate(cdt2) = False Or cdt2 = "12:00:00 AM" Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    GaltaTroNetDatabase.Close()
                     Exit Function
                 End If
             End If
@@ -104,7 +106,7 @@ Partial Public Class EvneVex
 
             ' xd counts the ticked companies. If none are ticked, every listed company is used.
             xd = 0
-            If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then Exit Function
+            If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then GaltaTroNetDatabase.Close() : Exit Function
             For xc = 1 To SK_FrmCusparty.MSHFlexGrid2.Rows - 1
                 If SK_FrmCusparty.MSHFlexGrid2.TextMatrix(xc, 1) = 1 Then
                     If cc = "" Then
@@ -155,5 +157,6 @@ Partial Public Class EvneVex
             Return retval11
 
         End If
+        GaltaTroNetDatabase.Close()
     End Function
 End Class
