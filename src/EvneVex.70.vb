@@ -53,6 +53,7 @@ Partial Public Class EvneVex
                 & " FROM (sale INNER JOIN ([money] INNER JOIN adjustvalue ON money.mno = adjustvalue.fromno) ON sale.invdate <> money.mdate " _
                 & " AND sale.invno = adjustvalue.tono) " _
                 & " WHERE (UCASE(adjustvalue.totype) = 'DISTRIBUTION') AND ([money].mop = 'H') " _
+                & " AND NOT ([money].mdate between #" & Format(cdt1, "MM/dd/yyyy") & "# and #" & Format(cdt2, "MM/dd/yyyy") & "#) " _
                 & "and sale.invdate between #" & Format(cdt1, "MM/dd/yyyy") & "# and #" & Format(cdt2, "MM/dd/yyyy") & "# and " _
                 & " LEFT(SALE.INVNO," & BillSize & ") in (" & SalesPerson & ") GROUP BY SALE.INVDATE,LEFT(SALE.INVNO," & BillSize & ") " _
                 & " Union all  " _
