@@ -17,20 +17,20 @@ Partial Public Class EvneVex
         Dim Str, SaleStr, GetStr, ReturnStr As String
         Dim UMRs As New ADODB.Recordset
 
-        SaleStr = "SELECT SUM(adjustvalue.amount) AS GetMoney, SUM(sale.gross) AS SaleMoney, SaleMoney - Getmoney AS CreditMoney " & _
+        SaleStr = "SELECT SUM(adjustvalue.amount) AS GetMoney, sale.gross AS SaleMoney, SaleMoney - Getmoney AS CreditMoney " & _
         "FROM  (([money] INNER JOIN adjustvalue ON [money].mno = adjustvalue.fromno) INNER JOIN sale ON adjustvalue.tono = sale.invno AND [money].mdate = sale.invdate) " & _
-        "WHERE ([money].mdate < #" & Format(LastDate, "MM/dd/yyyy") & "#) AND (LEFT(sale.invno, " & BillSize & ") = '" & Microsoft.VisualBasic.Replace(BS, "'", "''") & "') AND (adjustvalue.totype = 'Distribution') Union All " & _
-        " SELECT SUM(adjustvalue_1.amount) AS GetMoney, SUM(sale_1.gross) AS SaleMoney, SaleMoney - Getmoney AS CreditMoney " & _
+        "WHERE ([money].mdate < #" & Format(LastDate, "MM/dd/yyyy") & "#) AND (LEFT(sale.invno, " & BillSize & ") = '" & Microsoft.VisualBasic.Replace(BS, "'", "''") & "') AND (adjustvalue.totype = 'Distribution') GROUP BY sale.invno, sale.gross Union All " & _
+        " SELECT SUM(adjustvalue_1.amount) AS GetMoney, sale_1.gross AS SaleMoney, SaleMoney - Getmoney AS CreditMoney " & _
         "FROM         (([money] money_1 INNER JOIN adjustvalue adjustvalue_1 ON money_1.mno = adjustvalue_1.fromno) INNER JOIN sale sale_1 ON adjustvalue_1.tono = sale_1.invno AND money_1.mdate > sale_1.invdate) " & _
-        "WHERE (money_1.mdate = #" & Format(LastDate, "MM/dd/yyyy") & "#) AND (LEFT(sale_1.invno, " & BillSize & ") = '" & Microsoft.VisualBasic.Replace(BS, "'", "''") & "') AND (adjustvalue_1.totype = 'Distribution')"
+        "WHERE (money_1.mdate = #" & Format(LastDate, "MM/dd/yyyy") & "#) AND (LEFT(sale_1.invno, " & BillSize & ") = '" & Microsoft.VisualBasic.Replace(BS, "'", "''") & "') AND (adjustvalue_1.totype = 'Distribution') GROUP BY sale_1.invno, sale_1.gross"
 
 
-        GetStr = "SELECT SUM(adjustvalue.amount) AS GetMoney, SUM(transferout.gross) AS SaleMoney, SaleMoney - Getmoney AS CreditMoney " & _
+        GetStr = "SELECT SUM(adjustvalue.amount) AS GetMoney, transferout.gross AS SaleMoney, SaleMoney - Getmoney AS CreditMoney " & _
         "FROM  (([money] INNER JOIN adjustvalue ON [money].mno = adjustvalue.fromno) INNER JOIN transferout ON adjustvalue.tono = transferout.invno AND [money].mdate = transferout.invdate) " & _
-        "WHERE ([money].mdate < #" & Format(LastDate, "MM/dd/yyyy") & "#) AND (LEFT(transferout.invno, " & BillSize & ") = '" & Microsoft.VisualBasic.Replace(BS, "'", "''") & "') AND (adjustvalue.totype = 'Transferout') Union All " & _
-        " SELECT SUM(adjustvalue_1.amount) AS GetMoney, SUM(transferout.gross) AS SaleMoney, SaleMoney - Getmoney AS CreditMoney " & _
+        "WHERE ([money].mdate < #" & Format(LastDate, "MM/dd/yyyy") & "#) AND (LEFT(transferout.invno, " & BillSize & ") = '" & Microsoft.VisualBasic.Replace(BS, "'", "''") & "') AND (adjustvalue.totype = 'Transferout') GROUP BY transferout.invno, transferout.gross Union All " & _
+        " SELECT SUM(adjustvalue_1.amount) AS GetMoney, transferout.gross AS SaleMoney, SaleMoney - Getmoney AS CreditMoney " & _
         "FROM         (([money] money_1 INNER JOIN adjustvalue adjustvalue_1 ON money_1.mno = adjustvalue_1.fromno) INNER JOIN transferout ON adjustvalue_1.tono = transferout.invno AND money_1.mdate > transferout.invdate) " & _
-        "WHERE (money_1.mdate = #" & Format(LastDate, "MM/dd/yyyy") & "#) AND (LEFT(transferout.invno, " & BillSize & ") = '" & Microsoft.VisualBasic.Replace(BS, "'", "''") & "') AND (adjustvalue_1.totype = 'Transferout')"
+        "WHERE (money_1.mdate = #" & Format(LastDate, "MM/dd/yyyy") & "#) AND (LEFT(transferout.invno, " & BillSize & ") = '" & Microsoft.VisualBasic.Replace(BS, "'", "''") & "') AND (adjustvalue_1.totype = 'Transferout') GROUP BY transferout.invno, transferout.gross"
 
 
         Str = ""
