@@ -42,7 +42,7 @@ Partial Public Class EvneVex
                     "SALE.INVDATE FROM (sale INNER JOIN ([money] INNER JOIN adjustvalue ON money.mno = adjustvalue.fromno) " & _
                     "ON sale.invdate <> money.mdate AND sale.invno = adjustvalue.tono) " & _
                     "left join party on sale.salespersonno=party.pcode " & _
-                    "WHERE (UCASE(adjustvalue.totype) = 'DISTRIBUTION') AND ([money].mop = 'H') and sale.invdate between #" & Format(cdt1, "MM/dd/yyyy") & "# and #" & Format(cdt1, "MM/dd/yyyy") & "# and sale.salespersonno in (" & SalesPerson & ")" & _
+                    "WHERE (UCASE(adjustvalue.totype) = 'DISTRIBUTION') AND ([money].mop = 'H') AND NOT ([money].mdate between #" & Format(cdt1, "MM/dd/yyyy") & "# and #" & Format(cdt2, "MM/dd/yyyy") & "#) and sale.invdate between #" & Format(cdt1, "MM/dd/yyyy") & "# and #" & Format(cdt2, "MM/dd/yyyy") & "# and sale.salespersonno in (" & SalesPerson & ")" & _
                     " GROUP BY SALE.INVDATE,party.pname,party.pcode" & _
                     " Union all " & _
                     " SELECT party.pname AS groupname,party.pcode as GroupNo, " & _
@@ -116,7 +116,7 @@ Partial Public Class EvneVex
                         " SELECT LEFT(SALE.INVNO," & BillSize & ") as groupname,SALE.INVDATE" & _
                         " FROM (sale INNER JOIN ([money] INNER JOIN adjustvalue ON money.mno = adjustvalue.fromno) " & _
                         "ON sale.invdate <> money.mdate AND sale.invno = adjustvalue.tono) " & _
-                        " WHERE (UCASE(adjustvalue.totype) = 'DISTRIBUTION') AND ([money].mop = 'H') and sale.invdate between #" & Format(cdt1, "MM/dd/yyyy") & "# and #" & Format(cdt1, "MM/dd/yyyy") & "# and LEFT(SALE.INVNO," & BillSize & ") in (" & SalesPerson & ")" & _
+                        " WHERE (UCASE(adjustvalue.totype) = 'DISTRIBUTION') AND ([money].mop = 'H') AND NOT ([money].mdate between #" & Format(cdt1, "MM/dd/yyyy") & "# and #" & Format(cdt2, "MM/dd/yyyy") & "#) and sale.invdate between #" & Format(cdt1, "MM/dd/yyyy") & "# and #" & Format(cdt2, "MM/dd/yyyy") & "# and LEFT(SALE.INVNO," & BillSize & ") in (" & SalesPerson & ")" & _
                         " GROUP BY SALE.INVDATE,LEFT(SALE.INVNO," & BillSize & ")" & _
                         " Union all " & _
                         " SELECT LEFT(SALE.INVNO," & BillSize & ") AS groupname, [money].mdate as invdate" & _
