@@ -110,11 +110,11 @@ Partial Public Class EvneVex
             RS1.Close()
             ' On this path the date dialog always opens. A return of 5 ends the call with no
             ' report and no history entry.
-            If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+            If Sk_CallDateDialog(constring, 0) = 5 Then cn.Close() : Exit Function
         Else
             ' With the shared report date in use, the dialog opens only when a date is unset.
             If Not IsDate(cdt1) = True Or cdt1 = "12:00:00 AM" Or Not IsDate(cdt2) = True Or cdt2 = "12:00:00 AM" Then
-                If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+                If Sk_CallDateDialog(constring, 0) = 5 Then cn.Close() : Exit Function
             End If
         End If
 
@@ -146,7 +146,7 @@ Partial Public Class EvneVex
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
             GoTo users2
         End If
-        If SK_FrmCusparty.MSHFlexGrid1.Rows = -1 Then
+        If SK_FrmCusparty.MSHFlexGrid1.Rows <= 1 Then
             GoTo users2
         End If
         ' Row 1 is the sales flag and row 2 the transfers-out flag. Sales alone gives 1 and
@@ -185,5 +185,6 @@ Partial Public Class EvneVex
         cn.Close()
         Return retval11
 users2:
+        cn.Close()
     End Function
 End Class
