@@ -134,7 +134,9 @@ Partial Public Class EvneVex
                     IntProcessID = SK_ModGlobal.pmsSetProcess("Please Wait !!! Preparing Report.....", prgstring)
                 Else
                     If SK_ModGlobal.pmsProcessStatus(IntProcessID, "") = True Then
-
+                        rs.Close()
+                        rsinsert.Close()
+                        rptcon.Close()
                         Exit Sub
 
                     End If
