@@ -48,12 +48,12 @@ Partial Public Class EvneVex
             End If
             rs1.Close()
             ' A dialog result of 5 ends the step before any report is built.
-            If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+            If Sk_CallDateDialog(constring, 0) = 5 Then cn.Close() : Exit Function
         Else
             ' The dialog is shown only when a date is missing. Dates that were passed in are used
             ' as they stand.
             If IsDate(cdt1) = False Or cdt1 = "12:00:00 AM" Or IsDate(cdt2) = False Or cdt2 = "12:00:00 AM" Then
-                If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+                If Sk_CallDateDialog(constring, 0) = 5 Then cn.Close() : Exit Function
             End If
         End If
 
@@ -101,10 +101,11 @@ Partial Public Class EvneVex
             Sk_ModCusparty.Sk_LoadCusparty(sql, 0, Head1, cwidth, cwidth1, 1, cn, 0, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, "Select The Range", "", "", False)
         End If
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            cn.Close()
             Exit Function
         End If
         ' A single row is only the header row, so there is nothing to pick.
-        If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then Exit Function
+        If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then cn.Close() : Exit Function
         cgroupcode = ""
         flage1 = 0
         ' Column 1 holds 1 for a ticked row, column 3 holds the code and column 2 the name. Names
@@ -189,6 +190,7 @@ Partial Public Class EvneVex
         ' No group codes means there is nothing to list products for.
         If cgroupcode = "" Then
             MsgBox("No Group Found!!, Exiting")
+            cn.Close()
             Exit Function
         End If
 
@@ -259,10 +261,11 @@ Partial Public Class EvneVex
         Sk_ModCusparty.Sk_LoadCusparty(glstring, 0, Head1, cwidth, cwidth1, 1, cn, 0, "", "Show Qty In Upper Limit", cstring, 1, clabel1, clabel2, cwidth2, 2, cn, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, "Select The Range", "", "", False)
 
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            cn.Close()
             Exit Function
         End If
 
-        If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then Exit Function
+        If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then cn.Close() : Exit Function
         Dim pnocode As String
         cpcode = ""
         pnocode = ""
@@ -317,6 +320,7 @@ Partial Public Class EvneVex
         ' An empty product code list ends the step before any record is pushed.
         If cpcode = "" Then
             MsgBox("No Transaction Found!!, Exiting")
+            cn.Close()
             Exit Function
         End If
 
