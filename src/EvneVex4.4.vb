@@ -376,7 +376,7 @@ Partial Public Class EvneVex
                                 If Orec.RecordCount > 0 Then
                                     myform.MSHFlexGrid1.set_TextMatrix(I, 9, Orec.Fields("narration").Value)
 
-                                    If subcalrec.Fields("mop").Value <> "C" Then
+                                    If Orec.Fields("mop").Value <> "C" Then
                                         myform.MSHFlexGrid1.set_TextMatrix(I, 11, "No. " & LTrim(RTrim(Orec.Fields("mopno").Value)) & " Dt." & Format(Orec.Fields("mopdate").Value, "dd/MM/yy") & ", " & LTrim(RTrim(Orec.Fields("moppay").Value)) & ", " & LTrim(RTrim(Orec.Fields("mopbank").Value)) & " C. Dt." & Format(Orec.Fields("cleardate").Value, "dd/MM/yy"))
                                     End If
                                 End If
