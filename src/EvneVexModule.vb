@@ -949,7 +949,7 @@ Partial Public Class EvneVex
 
                                     myform.MSHFlexGrid1.TextMatrix(I, 6) = rst7.Fields("narration").Value
 
-                                    If rst5.Fields("mop").Value.ToString <> "C" Then
+                                    If rst7.Fields("mop").Value.ToString <> "C" Then
                                         myform.MSHFlexGrid1.TextMatrix(I, 8) = "No. " & LTrim(RTrim(rst7.Fields("mopno").Value)) & " Dt." & Format(rst7.Fields("mopdate").Value, "dd/MM/yy") & ", " & LTrim(RTrim(rst7.Fields("moppay").Value)) & ", " & LTrim(RTrim(rst7.Fields("mopbank").Value)) & " C. Dt." & Format(rst7.Fields("cleardate").Value, "dd/MM/yy")
                                     End If
                                 End If
