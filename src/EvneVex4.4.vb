@@ -215,8 +215,8 @@ Partial Public Class EvneVex
 
                 ElseIf (prevdrsum < 0) Then
                     myform.MSHFlexGrid1.set_TextMatrix(I, 7, Format(prevdrsum * -1, "########0.00"))
-                    Openingstockvalue = Openingstockvalue + prevdrsum * -1
-                    tdrsum = tdrsum + prevdrsum * -1
+                    Openingstockvalue = Openingstockvalue - prevdrsum * -1
+                    tcrsum = tcrsum + prevdrsum * -1
 
                 End If
 
