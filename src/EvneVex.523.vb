@@ -43,6 +43,7 @@ Partial Public Class EvneVex
         ' With no party row, the function exits before assigning a result, so it returns Nothing
         ' rather than a number.
         If rstact.RecordCount = 0 Then
+            rstact.Close()
             If constring <> "" Then conn.Close()
             Exit Function
         End If
@@ -55,6 +56,8 @@ Partial Public Class EvneVex
         dronlyopen = rstact.Fields("dropening").Value - rstact.Fields("cropening").Value
         asdon = cdtt2
         yrfrom = rstcomp.Fields("yearfrom").Value
+        rstact.Close()
+        rstcomp.Close()
         ' If the company year starts after the end date, no postings can count. The raw opening
         ' balance is returned as a Double rather than a formatted string.
         If yrfrom > cdtt2 Then
@@ -76,7 +79,7 @@ Partial Public Class EvneVex
         scr4 = "Select sum(debit." & sfild & ") As billtot from  debit where creditdate between #" & Mid(yrfrom, 4, 2) & "-" & Mid(yrfrom, 1, 2) & "-" & Mid(yrfrom, 7, 4) & "# And #" & Mid(asdon, 4, 2) & "-" & Mid(asdon, 1, 2) & "-" & Mid(asdon, 7, 4) & "# And postinginaccount = True"
         ' Each part of the UNION is a single-row SUM. A table with no rows in range yields NULL,
         ' which the loop treats as zero.
-        rstr = scr1 & " UNION " & scr2 & " UNION " & scr3 & " UNION " & scr4
+        rstr = scr1 & " UNION ALL " & scr2 & " UNION ALL " & scr3 & " UNION ALL " & scr4
         rsttb = Nothing
         rsttb = New ADODB.Recordset
         rsttb.Open(rstr, conn, 3)
@@ -104,7 +107,7 @@ Partial Public Class EvneVex
         scr1 = "Select sum(purchase." & sfild & ") As billtot from  purchase where sdate between #" & Mid(yrfrom, 4, 2) & "-" & Mid(yrfrom, 1, 2) & "-" & Mid(yrfrom, 7, 4) & "# And #" & Mid(asdon, 4, 2) & "-" & Mid(asdon, 1, 2) & "-" & Mid(asdon, 7, 4) & "# "
         scr2 = "Select sum(transferin." & sfild & ") As billtot from  transferin where sdate between #" & Mid(yrfrom, 4, 2) & "-" & Mid(yrfrom, 1, 2) & "-" & Mid(yrfrom, 7, 4) & "# And #" & Mid(asdon, 4, 2) & "-" & Mid(asdon, 1, 2) & "-" & Mid(asdon, 7, 4) & "# And postinginaccount = True"
         scr3 = "Select sum(credit." & sfild & ") As billtot from  credit where creditdate between #" & Mid(yrfrom, 4, 2) & "-" & Mid(yrfrom, 1, 2) & "-" & Mid(yrfrom, 7, 4) & "# And #" & Mid(asdon, 4, 2) & "-" & Mid(asdon, 1, 2) & "-" & Mid(asdon, 7, 4) & "# And postinginaccount = True"
-        rstr = scr1 & " UNION " & scr2 & " UNION " & scr3
+        rstr = scr1 & " UNION ALL " & scr2 & " UNION ALL " & scr3
         rsttb = Nothing
         rsttb = New ADODB.Recordset
         rsttb.Open(rstr, conn, 3)
@@ -135,7 +138,7 @@ Partial Public Class EvneVex
         scr3 = "Select sum(journaldetail.cramount) As mf1 from  (journaldetail left join journal On journal.mno=journaldetail.mno)where journal.mdate between #" & Mid(yrfrom, 4, 2) & "-" & Mid(yrfrom, 1, 2) & "-" & Mid(yrfrom, 7, 4) & "# And #" & Mid(asdon, 4, 2) & "-" & Mid(asdon, 1, 2) & "-" & Mid(asdon, 7, 4) & "# And journaldetail.pcode = " & LTrim(Str(acc))
         scr4 = "Select sum(mjournaldetail.cramount) As mf1 from  (mjournaldetail left join mjournal On mjournaldetail.mno=mjournal.mno)where mjournal.mdate between #" & Mid(yrfrom, 4, 2) & "-" & Mid(yrfrom, 1, 2) & "-" & Mid(yrfrom, 7, 4) & "# And #" & Mid(asdon, 4, 2) & "-" & Mid(asdon, 1, 2) & "-" & Mid(asdon, 7, 4) & "# And mjournaldetail.pcode = " & LTrim(Str(acc))
         scr5 = "Select sum(footerdetail.cramount) As mf1 from  footerdetail  where mdate between #" & Mid(yrfrom, 4, 2) & "-" & Mid(yrfrom, 1, 2) & "-" & Mid(yrfrom, 7, 4) & "# And #" & Mid(asdon, 4, 2) & "-" & Mid(asdon, 1, 2) & "-" & Mid(asdon, 7, 4) & "# And pcode = " & LTrim(Str(acc))
-        rstr = scr1 & " UNION " & scr2 & " UNION " & scr3 & " UNION " & scr4 & " UNION " & scr5
+        rstr = scr1 & " UNION ALL " & scr2 & " UNION ALL " & scr3 & " UNION ALL " & scr4 & " UNION ALL " & scr5
         rsttb = Nothing
         rsttb = New ADODB.Recordset
         rsttb.Open(rstr, conn, 3)
@@ -163,7 +166,7 @@ Partial Public Class EvneVex
         scr3 = "Select sum(voucherdetail.dramount) As mt1 from  (voucherdetail left join voucher On voucher.mno=voucherdetail.mno) where voucher.mdate between #" & Mid(yrfrom, 4, 2) & "-" & Mid(yrfrom, 1, 2) & "-" & Mid(yrfrom, 7, 4) & "# And #" & Mid(asdon, 4, 2) & "-" & Mid(asdon, 1, 2) & "-" & Mid(asdon, 7, 4) & "# And voucherdetail.pcode = " & LTrim(Str(acc))
         scr4 = "Select sum(journaldetail.dramount) As mt1 from  (journaldetail left join journal On journal.mno=journaldetail.mno)where journal.mdate between #" & Mid(yrfrom, 4, 2) & "-" & Mid(yrfrom, 1, 2) & "-" & Mid(yrfrom, 7, 4) & "# And #" & Mid(asdon, 4, 2) & "-" & Mid(asdon, 1, 2) & "-" & Mid(asdon, 7, 4) & "# And journaldetail.pcode = " & LTrim(Str(acc))
         scr5 = "Select sum(footerdetail.dramount) As mt1 from  footerdetail  where mdate between #" & Mid(yrfrom, 4, 2) & "-" & Mid(yrfrom, 1, 2) & "-" & Mid(yrfrom, 7, 4) & "# And #" & Mid(asdon, 4, 2) & "-" & Mid(asdon, 1, 2) & "-" & Mid(asdon, 7, 4) & "# And pcode = " & LTrim(Str(acc))
-        rstr = scr1 & " UNION " & scr2 & " UNION " & scr3 & " UNION " & scr4 & " UNION " & scr5
+        rstr = scr1 & " UNION ALL " & scr2 & " UNION ALL " & scr3 & " UNION ALL " & scr4 & " UNION ALL " & scr5
         rsttb = Nothing
         rsttb = New ADODB.Recordset
         rsttb.Open(rstr, conn, 3)
