@@ -175,6 +175,13 @@ Public Class R2Tests
         Next
     End Sub
 
+    ' A bill paid 400 before its due date (tests/data/extra/interestearly.sql): the 600 left earns 18% for 273 days.
+    <Test>
+    Public Sub InterestDueDatePaidEarly()
+        Dim rows = Cells(RunEntryOn("interestearly", "NK_interest_DueDate_Main", Year(), Pick("SUMMARY")))
+        Assert.That(rows, Has.Some.EqualTo(Row("2201", "01/06/24", "01/07/24", "1000.00", "400.00", "600.00", "18%", "80.78", "680.78")))
+    End Sub
+
     ' Compound interest: the 45.37 of the first 92 days joins the 600 left, which earns 57.61 to 31/03/25, 102.98 in all;
     ' the bill's due is 702.98, its interest counted once.
     <Test>
@@ -192,6 +199,14 @@ Public Class R2Tests
         Dim rows = Cells(RunEntryOn("interestopening", "NK_interest_DueDate_Main_Original", Year(), Ok()))
         Assert.That(rows, Has.Some.StartsWith(Row("O-DIST-OB1", "01/03/24", "01/04/24", "1000.00")))
         Assert.That(rows, Has.Some.StartsWith(Row("", "", "Intrest Amt On 31/03/25", "", "500.00", "500.00", "", "", "273")))
+    End Sub
+
+    ' EARLY MEDICOS (tests/data/extra/interestearly.sql) pays 400 of its bill before the due date: the 600 left still earns
+    ' 273 days of interest to 31/03/25, 80.78.
+    <Test>
+    Public Sub InterestDueDatePaidBeforeDue()
+        Dim rows = Cells(RunEntryOn("interestearly", "NK_interest_DueDate_Main", Year(), Ok()))
+        Assert.That(rows, Has.Some.StartsWith(Row("", "", "Intrest Amt On 31/03/25", "", "400.00", "600.00", "", "", "273", "", "80.78")))
     End Sub
 
     ' ---- branches these entries rest on ----
@@ -259,6 +274,16 @@ Public Class R2Tests
         Assert.That(rows, Has.Some.StartsWith(Row("", "G Total : ", "", "", "2000.00", "2000.00")))
         rows = Cells(RunEntryOn("r2", "MR_EmiList", Year()))
         Assert.That(rows, Has.Some.EqualTo(Row("06/05/2024", "2000", "1001", "3000", "9400002000", "CITY MEDICALS", "301")))
+    End Sub
+
+    ' LIFE CARE PHARMACY has two EMIs due in July: its June dues (2 instalments, 1000) show once and count once.
+    <Test>
+    Public Sub EmiDueListPrevDuesOnce()
+        For Each district As String In {"", "KOCHI"}
+            Dim rows = Cells(RunEntryOn("emiprev", "MR_EmiDueList", Period(#7/1/2024#, #8/31/2024#), Tick(district), Tick()))
+            Assert.That(rows, Has.Exactly(1).EndsWith(Row("", "2", "1000.00")), district)
+            Assert.That(rows, Has.Some.Matches("G Total.*\t1000\.00$"), district)
+        Next
     End Sub
 
     <Test>

@@ -28,6 +28,14 @@ Public Class R3Tests
         Assert.That(rows, Has.Some.Contains(Row("TOTAL : ", "", "1680", "180", "1500.00 Dr.")))
     End Sub
 
+    ' Ledger of a party whose only sale falls on the day after the year start: the opening balance at the year start
+    ' leaves that sale out, so its row carries the balance 700 once.
+    <Test>
+    Public Sub LedgerOpeningLeavesNextDayOut()
+        Dim rows = RunOn("nextday", "ledgerpartywise_Main_p", Tick("EARLY MEDICALS"))
+        Assert.That(rows, Has.Some.Contains(Row("SALE-1007", "700", "", "700.00 Dr.")))
+    End Sub
+
     ' Master monthly, state / area wise: the primary sale of each area by month.
     <Test>
     Public Sub MasterMonthlyArea()
@@ -124,6 +132,13 @@ Public Class R3Tests
         Dim rows = RunOn("r3", "NK_interest_PURCHASE_Main", Tick())
         Assert.That(rows, Has.Some.EqualTo(Row("3000", "10/05/24", "09/06/24", "1600.00", "0.00", "1600.00", "12%", "155.18", "1755.18")))
         Assert.That(rows, Has.Some.EqualTo(Row("", "", "GRAND TOTAL : 1", "1600.00", "0.00", "1600.00", "", "155.18", "1755.18")))
+    End Sub
+
+    ' Payments after the due date, taken in date order: 1600 for 20 days, 1200 for 11 and 600 for 264 to 31/03/25.
+    <Test>
+    Public Sub InterestPurchasePaid()
+        Dim rows = RunOn("purinterest", "NK_interest_PURCHASE_Main", Tick())
+        Assert.That(rows, Has.Some.EqualTo(Row("3000", "10/05/24", "09/06/24", "1600.00", "1000.00", "600.00", "12%", "67.00", "667.00")))
     End Sub
 
     ' Invoice print report: the sale bills not yet printed.

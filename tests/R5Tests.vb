@@ -13,6 +13,13 @@ Public Class R5Tests
         Assert.That(rows, Has.Some.StartsWith("TOTAL:5" & T & "500").And.EndsWith(T & "740"))
     End Sub
 
+    ' Shown in cases (Check1): PARACETAMOL's running stock in units, 155 at the year end, shows as 1.550 cases of 100.
+    <Test>
+    Public Sub ProductWiseDayWiseStockInCases()
+        Dim rows = Cells(RunEntry("MR_ProductWiseStock_Main", Year, Tick(), UseLevel()))
+        Assert.That(rows, Has.Some.StartsWith("PARACETAMOL 500 TAB" & T).And.EndsWith(T & "1.550"))
+    End Sub
+
     ' Replace-in products of the parties (none ticked = all).
     <Test>
     Public Sub ProductWiseReplaceIn()
@@ -204,6 +211,13 @@ Public Class R5Tests
         Assert.That(rows, Has.Some.StartsWith("TOTAL:5" & T & "500.00").And.EndsWith(T & "740.00"))
     End Sub
 
+    ' The same with All instead of Transacted: every product of the groups is listed.
+    <Test>
+    Public Sub ProductWiseDayWiseStockOriginalAll()
+        Dim rows = Cells(RunEntry("MR_ProductWiseStock_Main_Original", Year, Tick(), Pick("All")))
+        Assert.That(rows, Has.Some.StartsWith("PARACETAMOL 500 TAB" & T & "100").And.EndsWith(T & "155"))
+    End Sub
+
     ' Purchase orders bill-wise (preselected): orders 5001 and 5002.
     <Test>
     Public Sub PurchaseOrderBillWise()
@@ -218,6 +232,24 @@ Public Class R5Tests
         Dim rows = Cells(RunEntryOn("r5", "As_PurchaseOrderReport_200511_MAIN", Year, Choose(1, 2)))
         Assert.That(rows, Has.Some.EqualTo("PARACETAMOL 500 TAB" & T & "300" & T & "10" & T & "4500.00"))
         Assert.That(rows, Has.Some.EqualTo("G TOTAL : 3" & T & "450" & T & "10" & T & "9300.00"))
+    End Sub
+
+    ' Not grouped by company: one product ordered from two makers is one row.
+    <Test>
+    Public Sub PurchaseOrderProductWiseTwoMakers()
+        Dim rows = Cells(RunEntryOn("orderboth", "As_PurchaseOrderReport_200511_MAIN", Year, Choose(1, 2)))
+        Assert.That(rows, Has.Some.EqualTo("PARACETAMOL 500 TAB" & T & "200" & T & "0" & T & "3000.00"))
+    End Sub
+
+    ' The same with BATCHWISE ticked: one row for the product and batch.
+    <Test>
+    Public Sub PurchaseOrderBatchWiseTwoMakers()
+        Dim rows = Cells(RunEntryOn("orderboth", "As_PurchaseOrderReport_200511_MAIN", Year,
+                                    Sub(f As Form)
+                                        DirectCast(f, SK_FrmCuspartyForm).MSHFlexGrid4.set_TextMatrix(2, 1, "1")
+                                        Choose(1, 2)(f)
+                                    End Sub))
+        Assert.That(rows, Has.Some.EqualTo("PARACETAMOL 500 TAB" & T & "P1A" & T & "200" & T & "0" & T & "3000.00"))
     End Sub
 
     ' Pending purchase orders: ordered less purchased from the same maker in the year.

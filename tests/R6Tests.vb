@@ -24,6 +24,15 @@ Public Class R6Tests
         Assert.That(rows, Has.Some.EndsWith(String.Join(T, "4", "4", "5", "1.25", "9440.00", "1888.00")))
     End Sub
 
+    ' Sale and transfer together: FAR MEDICALS has no HQ; its transfer (blankhq.sql) makes one BLANK row.
+    <TestCase("as_RootCoverageReport_291111_Main")>
+    <TestCase("as_RootCoverageReport_291111_Main_g170318")>
+    Public Sub RootCoverageBlankHq(ByVal routine As String)
+        Dim rows = Run("blankhq", routine, Period(FY1, FY2), Tick("SALE", "TOUT"))
+        Assert.That(rows, Has.Some.EqualTo(String.Join(T, "BLANK", "1", "1", "1", "1.00", "200.00", "200.00")))
+        Assert.That(rows, Has.Some.EndsWith(String.Join(T, "5", "5", "6", "1.20", "9640.00", "1606.67")))
+    End Sub
+
     <TestCase("RG_RplInOutRegister_Detail")>
     <TestCase("RG_RplInOutRegister_Detail_g01082018")>
     <TestCase("RG_RplInOutRegister_Detail_g160318")>
@@ -139,6 +148,13 @@ Public Class R6Tests
         Dim rows = Run(Nothing, "as_SalesmanHqtrCompanySummary_Main", Period(FY1, FY2), Tick())
         Assert.That(rows, Has.Some.EqualTo(String.Join(T, "05/06/24", "MADURAI", "0.00", "900.00", "960.00")))
         Assert.That(rows, Has.Some.EqualTo(String.Join(T, "GRAND TOTAL", "", "5300.00", "3180.00", "960.00")))
+    End Sub
+
+    ' Two salesmen of one name selling to one HQ on one day: both bills count.
+    <Test>
+    Public Sub SalesmanHqtrCompanySummarySameName()
+        Dim rows = Run("samesmname", "as_SalesmanHqtrCompanySummary_Main", Period(FY1, FY2), Tick())
+        Assert.That(rows, Has.Some.EqualTo(String.Join(T, "05/06/24", "MADURAI", "0.00", "900.00", "1280.00")))
     End Sub
 
     <Test>

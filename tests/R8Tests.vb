@@ -139,6 +139,18 @@ Public Class R8Tests
         Assert.That(rows, Has.Some.EqualTo("TOTAL : 2" & vbTab & "" & vbTab & "5300.00"))
     End Sub
 
+    ' Not grouped, top 1 asked: only the party with the largest net sale.
+    <Test>
+    Public Sub TopCustomerReportTopOne()
+        Dim rows = Cells(RunEntry("as_TopCustomerReport_031211_Main_Original", Period(#5/1/2024#, #6/30/2024#),
+                                  Sub(f As Form)
+                                      DirectCast(f, SK_FrmCuspartyForm).Text1.Text = "1"
+                                      Tick()(f)
+                                  End Sub, Tick()))
+        Assert.That(rows, Has.Some.EqualTo("CITY MEDICALS" & vbTab & "KOCHI" & vbTab & "4500.00"))
+        Assert.That(rows, Has.None.StartsWith("NEW HEALTH STORES"))
+    End Sub
+
     ' HQ trial balance of KOCHI: each party's debits and credits in the period.
     <Test>
     Public Sub TrailBalanceHqtr()

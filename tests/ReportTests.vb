@@ -11,6 +11,15 @@ Public Class ReportTests
         Assert.That(Messages, [Is].Empty)
     End Sub
 
+    ' With two states ticked, the second state's heading keeps its row and its parties follow below it.
+    <Test>
+    Public Sub AgeOutTwoStates()
+        Dim rows = Cells(RunEntry("AgeOutState_main", Period(#4/1/2024#, #3/31/2025#), Tick("KERALA", "TAMIL NADU")))
+        Dim heading = rows.FindIndex(Function(r) r.StartsWith("TAMIL NADU" & vbTab))
+        Assert.That(heading, [Is].GreaterThan(0))
+        Assert.That(rows(heading + 1), Does.StartWith("Name:SUN AGENCIES, MADURAI" & vbTab & "SALE-1004" & vbTab & "1860.00"))
+    End Sub
+
     ' Cancelling the period dialog ends the entry before it writes its grid.
     <Test>
     Public Sub AgeOutStateCancelled()
@@ -57,5 +66,24 @@ Public Class ReportTests
         Dim rows = Cells(RunEntryOn("taxledger", "ledgerpartywise_Main_p", Period(#4/1/2024#, #3/31/2025#), Tick("CGST 6%")))
         Assert.That(rows, Has.Some.StartsWith(vbTab & "OP BALANCE : " & vbTab & vbTab & vbTab & vbTab & "0.00 Dr."))
         Assert.That(rows, Has.Some.StartsWith("01/08/24" & vbTab & "By - GAMMA HEALTH ( 2800 )" & vbTab & "PUR-2002" & vbTab & "150" & vbTab & vbTab & "150.00 Dr."))
+    End Sub
+
+    ' A purchase account's ledger with product detail: its footer entry shows once, so the total and balance are 100.
+    <Test>
+    Public Sub LedgerWithProdDetailFooterOnce()
+        Dim rows = Cells(RunEntryOn("footerledger", "ledgerpartywise_Main_p", Period(#4/1/2024#, #3/31/2025#),
+            Sub(f As Form)
+                DirectCast(f, SK_FrmCuspartyForm).Check1.Checked = True
+                Tick("PURCHASE A/C")(f)
+            End Sub))
+        Assert.That(rows.Where(Function(r) r.Contains("PUR-7")).Count(), [Is].EqualTo(1))
+        Assert.That(rows, Has.Some.Contains("TOTAL : " & vbTab & vbTab & vbTab & vbTab & vbTab & "100" & vbTab & "0" & vbTab & "100.00 Dr."))
+    End Sub
+
+    ' The rounding account's ledger from October: two equal credits of 5 before it both count in the opening balance.
+    <Test>
+    Public Sub RoundOffLedgerOpening()
+        Dim rows = Cells(RunEntryOn("roundoff", "ledgerpartywise_Main_p", Period(#10/1/2024#, #3/31/2025#), Tick("ROUNDED OFF")))
+        Assert.That(rows, Has.Some.StartsWith(vbTab & "Op. Bal. :" & vbTab & vbTab & vbTab & vbTab & "10.00 Cr."))
     End Sub
 End Class

@@ -149,6 +149,13 @@ Public Class W12Tests
         Assert.That(rows, Has.Some.StartsWith(T & T & T & "TOTAL : 5" & T & "9440.00" & T & "7" & T & "0"))
     End Sub
 
+    ' Only the ticked scheme column is shown.
+    <Test>
+    Public Sub SchemeLedgerOneColumn()
+        Dim rows = Run("SK_SchemeLedger_MAIN", Period(FY1, FY2), Tick("FREE"))
+        Assert.That(rows(0), [Is].EqualTo("TYPE" & T & "DATE" & T & "BILL NO" & T & "PARTY" & T & "FREE"))
+    End Sub
+
     ' Cancelling the period ends the scheme ledger before any dialog or report.
     <Test>
     Public Sub SchemeLedgerCancelled()

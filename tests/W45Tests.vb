@@ -86,6 +86,20 @@ Public Class W45Tests
         Assert.That(rows.Last(), Does.StartWith("GRAND TOTAL" & T & T & T & "9440.00").And.EndsWith("2400.00"))
     End Sub
 
+    ' By bill series (bseries.sql): the cheque of 20 June for bill 1003 of 20 May counts once.
+    <Test>
+    Public Sub CollectionSheetBillSeries()
+        Dim rows = Cells(RunEntryOn("bseries", "AS_Salesman_BillSeriesWiseCollectionSheet_141211_Main", Period(FY1, FY2), Tick("BILL SERIES", "SALE"), Tick("10")))
+        Assert.That(rows, Has.Some.EqualTo("TOTAL : 10" & T & T & T & "9440.00" & T & String.Join(T, "0.00", "0.00", "0.00", "1000.00", "1400.00", "2400.00")))
+    End Sub
+
+    ' May alone: bill 1003 (20 May) is settled by the cheque of 20 June, after the period; it shows on the bill's day.
+    <Test>
+    Public Sub CollectionSheetLaterCheque()
+        Dim rows = Run("AS_Salesman_BillSeriesWiseCollectionSheet_141211_Main", Period(#5/1/2024#, #5/31/2024#), Tick("SALES MAN", "SALE"), Tick("SUNIL DAS"))
+        Assert.That(rows, Has.Some.EqualTo("20/05/2024" & T & "1" & T & "1003-1003" & T & "1400.00" & T & String.Join(T, "0.00", "0.00", "0.00", "0.00", "1400.00", "1400.00")))
+    End Sub
+
     ' Executive x product group sale of the ticked months: June alone leaves bills 1004 and 1005.
     <Test>
     Public Sub ExecutiveGroupSummary()
