@@ -215,8 +215,8 @@ Partial Public Class EvneVex
 
                 ElseIf (prevdrsum < 0) Then
                     myform.MSHFlexGrid1.set_TextMatrix(I, 7, Format(prevdrsum * -1, "########0.00"))
-                    Openingstockvalue = Openingstockvalue + prevdrsum * -1
-                    tdrsum = tdrsum + prevdrsum * -1
+                    Openingstockvalue = Openingstockvalue - prevdrsum * -1
+                    tcrsum = tcrsum + prevdrsum * -1
 
                 End If
 
@@ -376,7 +376,7 @@ Partial Public Class EvneVex
                                 If Orec.RecordCount > 0 Then
                                     myform.MSHFlexGrid1.set_TextMatrix(I, 9, Orec.Fields("narration").Value)
 
-                                    If subcalrec.Fields("mop").Value <> "C" Then
+                                    If Orec.Fields("mop").Value <> "C" Then
                                         myform.MSHFlexGrid1.set_TextMatrix(I, 11, "No. " & LTrim(RTrim(Orec.Fields("mopno").Value)) & " Dt." & Format(Orec.Fields("mopdate").Value, "dd/MM/yy") & ", " & LTrim(RTrim(Orec.Fields("moppay").Value)) & ", " & LTrim(RTrim(Orec.Fields("mopbank").Value)) & " C. Dt." & Format(Orec.Fields("cleardate").Value, "dd/MM/yy"))
                                     End If
                                 End If
