@@ -167,22 +167,23 @@ Partial Public Class EvneVex
 				End While
 			End If
 
-				' The last stretch runs from the final receipt, or the due date when there is none, to cdt2. Its days and interest are
-				' kept in tminus and tpint for the subtotal row and the totals.
-				pdays = DateDiff("d", duedate, cdt2)
-				tminus = 0
-				tminus = pdays
-				totaldays = totaldays + pdays
-				tpint = 0
-				pinterest = P_Amt * in_rate * (pdays / 365) / 100
-				tpint = pinterest
-				If INTEREST_TYPE = 1 Then
-					P_Amt = P_Amt 'pay amount-duration in the month
-				Else
-					P_Amt = P_Amt + pinterest
-				End If
+			' The last stretch runs from the final receipt, or the due date when there is none, to
+			' cdt2. Its days and interest are kept in tminus and tpint for the subtotal row and the
+			' totals.
+			pdays = DateDiff("d", duedate, cdt2)
+			tminus = 0
+			tminus = pdays
+			totaldays = totaldays + pdays
+			tpint = 0
+			pinterest = P_Amt * in_rate * (pdays / 365) / 100
+			tpint = pinterest
+			If INTEREST_TYPE = 1 Then
+				P_Amt = P_Amt 'pay amount-duration in the month
+			Else
+				P_Amt = P_Amt + pinterest
+			End If
 
-				tinterest = tinterest + pinterest
+			tinterest = tinterest + pinterest
 
 			If Not IsNothing(rsadjust) Then
 				If rsadjust.State = ObjectStateEnum.adStateOpen Then

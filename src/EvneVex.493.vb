@@ -77,12 +77,9 @@ Partial Public Class EvneVex
         If SK_FrmCusparty.cbCheckReject.Checked Then cnx.Close() : Exit Function
         For i = 1 To mxcol
             Dim ii As Integer
-            ' Pass i reads grid row i, because row 0 holds the headers. With 3
-            ' companies, rows 1, 2 and 3 are read.
-            If i >= 2 Then
-                ii = i
-            Else : ii = i
-            End If
+            ' Pass i reads grid row i, because row 0 holds the headers. With 3 companies, rows 1, 2
+            ' and 3 are read.
+            ii = i
             ' A row counts only when column 1 holds 1.
             ' Each match overwrites dbstr, so the last one read is kept.
             If Val(SK_FrmCusparty.MSHFlexGrid1.get_TextMatrix(ii, 1)) = 1 Then
