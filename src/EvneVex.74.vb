@@ -304,15 +304,19 @@ Partial Public Class EvneVex
                 While Not rs.EOF
                     ' AbsolutePosition starts at 1, so the progress window is opened only for the
                     ' first company row. Each later row checks pmsProcessStatus, and a True result
-                    ' ends the method at once, before the label text, the log entry and
-                    ' pmsCloseProcess below.
+                    ' closes the recordset and the connection, then ends the method at once, before
+                    ' the label text and the log entry below.
                     IUpperLimit = rs.AbsolutePosition
                     IProcessCounter = IUpperLimit
                     ProcessTitle = "Contribution Report Company SalesMan" & " From : " & Format(cdt1, "dd/MM/yy") & " To " & Format(cdt2, "dd/MM/yy")
                     If Val(IProcessCounter) = 1 Then
                         IProcessNo = pmsSetProcess("Please Wait !!! Preparing Report.....", ProcessTitle)
                     Else
-                        If pmsProcessStatus(IProcessNo, "") Then Exit Sub
+                        If pmsProcessStatus(IProcessNo, "") Then
+                            rs.Close()
+                            con.Close()
+                            Exit Sub
+                        End If
                     End If
                     ProcessText = "Gathering Information....."
                     .MSHFlexGrid1.Rows = .MSHFlexGrid1.Rows + 1
@@ -325,11 +329,11 @@ Partial Public Class EvneVex
                     ' Each percent is the row's share of the overall total read above. Example:
                     ' SAmt 2500 of TSale 10000 shows 25.00. The outstanding share is shown as a
                     ' whole number ("#0"), while the other two keep two decimals.
-                    .MSHFlexGrid1.TextMatrix(.MSHFlexGrid1.Rows - 1, 3) = Format((rs("SAmt").Value * 100) / TSale, "#0.00")
+                    .MSHFlexGrid1.TextMatrix(.MSHFlexGrid1.Rows - 1, 3) = Format(IIf(TSale <> 0, (rs("SAmt").Value * 100) / TSale, 0), "#0.00")
                     .MSHFlexGrid1.TextMatrix(.MSHFlexGrid1.Rows - 1, 4) = Format(rs("OutStanding").Value, "#0.00")
-                    .MSHFlexGrid1.TextMatrix(.MSHFlexGrid1.Rows - 1, 5) = Format(((rs("OutStanding").Value * 100) / GetOut), "#0")
+                    .MSHFlexGrid1.TextMatrix(.MSHFlexGrid1.Rows - 1, 5) = Format(IIf(GetOut <> 0, (rs("OutStanding").Value * 100) / GetOut, 0), "#0")
                     .MSHFlexGrid1.TextMatrix(.MSHFlexGrid1.Rows - 1, 6) = Format(rs("CreditAmt").Value, "#0.00")
-                    .MSHFlexGrid1.TextMatrix(.MSHFlexGrid1.Rows - 1, 7) = Format(((rs("CreditAmt").Value * 100) / GetCredit), "#0.00")
+                    .MSHFlexGrid1.TextMatrix(.MSHFlexGrid1.Rows - 1, 7) = Format(IIf(GetCredit <> 0, (rs("CreditAmt").Value * 100) / GetCredit, 0), "#0.00")
                     rs.MoveNext()
                 End While
             End If
@@ -397,11 +401,11 @@ Partial Public Class EvneVex
                     .MSHFlexGrid1.Rows = .MSHFlexGrid1.Rows + 1
                     .MSHFlexGrid1.TextMatrix(.MSHFlexGrid1.Rows - 1, 0) = rs("pname").Value
                     .MSHFlexGrid1.TextMatrix(.MSHFlexGrid1.Rows - 1, 2) = Format(rs("TotSale").Value, "#0.00")
-                    .MSHFlexGrid1.TextMatrix(.MSHFlexGrid1.Rows - 1, 3) = Format((rs("TotSale").Value * 100) / TSale, "#0.00")
+                    .MSHFlexGrid1.TextMatrix(.MSHFlexGrid1.Rows - 1, 3) = Format(IIf(TSale <> 0, (rs("TotSale").Value * 100) / TSale, 0), "#0.00")
                     .MSHFlexGrid1.TextMatrix(.MSHFlexGrid1.Rows - 1, 4) = Format(rs("Out").Value, "#0.00")
-                    .MSHFlexGrid1.TextMatrix(.MSHFlexGrid1.Rows - 1, 5) = Format(((rs("Out").Value * 100) / GetOut), "#0")
+                    .MSHFlexGrid1.TextMatrix(.MSHFlexGrid1.Rows - 1, 5) = Format(IIf(GetOut <> 0, (rs("Out").Value * 100) / GetOut, 0), "#0")
                     .MSHFlexGrid1.TextMatrix(.MSHFlexGrid1.Rows - 1, 6) = Format(rs("Credit").Value, "#0.00")
-                    .MSHFlexGrid1.TextMatrix(.MSHFlexGrid1.Rows - 1, 7) = Format(((rs("Credit").Value * 100) / GetCredit), "#0.00")
+                    .MSHFlexGrid1.TextMatrix(.MSHFlexGrid1.Rows - 1, 7) = Format(IIf(GetCredit <> 0, (rs("Credit").Value * 100) / GetCredit, 0), "#0.00")
                     rs.MoveNext()
                 End While
             End If
