@@ -54,12 +54,14 @@ Partial Public Class EvneVex
 
                 ' A dialog result of 5 ends the function with nothing pushed or prepared.
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    readt.Close()
                     Exit Function
                 End If
 
             Else
                 If (IsDate(cdt1) = False) Or (cdt1 = "12:00:00 AM") Or (IsDate(cdt2) = False) Or (cdt2 = "12:00:00 AM") Then
                     If Sk_CallDateDialog(constring, 0) = 5 Then
+                        readt.Close()
                         Exit Function
                     End If
                 End If
@@ -104,6 +106,7 @@ Partial Public Class EvneVex
 
             ' A checked reject box means the selection was abandoned, so nothing is recorded.
             If SK_FrmCusparty.cbCheckReject.Checked = True Then
+                readt.Close()
                 Exit Function
             Else
 
