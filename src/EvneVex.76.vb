@@ -252,15 +252,20 @@ Partial Public Class EvneVex
                     ContributionPER = 0
                     While (Not rst.EOF)
                         ' Position 1 starts the progress display. Later rows check it, and if it
-                        ' is cancelled the sub exits at once, skipping the log entry and the
-                        ' closing steps below.
+                        ' is cancelled the recordsets are closed and the sub jumps to the log
+                        ' entry and closing steps at the end.
                         i = rst.AbsolutePosition
                         Loopcnt = i
                         Status = "Contribution Analysis Party Vs Company From : " & Format(cdt1, "dd/MM/yy") & " To " & Format(cdt2, "dd/MM/yy")
                         If Val(Loopcnt) = 1 Then
                             vProcessID = pmsSetProcess("Please Wait !!! Preparing Report.....", Status)
                         Else
-                            If pmsProcessStatus(vProcessID, "") = True Then Exit Sub
+                            If pmsProcessStatus(vProcessID, "") = True Then
+                                If rst.State = 1 Then rst.Close()
+                                If cnRecordset.State = 1 Then cnRecordset.Close()
+                                If cnRecordset1.State = 1 Then cnRecordset1.Close()
+                                GoTo ReportDone
+                            End If
                         End If
                         PreItem = "Gathering Information....."
                         RepID = RepID + 1
@@ -374,7 +379,7 @@ Partial Public Class EvneVex
                             ' equal the company's party name exactly, or its amount is never
                             ' placed or totalled.
                             For ColIdx = 4 To .get_Cols - 1 Step 2
-                                If .get_TextMatrix(0, ColIdx) = cnRecordset5.Fields("compname").Value Then
+                                If .get_TextMatrix(0, ColIdx) = cnRecordset5.Fields("compname").Value AndAlso cnRecordset5.Fields("partycode").Value = rst.Fields("partycode").Value Then
                                     .set_TextMatrix(.Rows - 1, ColIdx, Format(cnRecordset5.Fields("saleAmt").Value, "#0.00"))
                                     If cnRecordset5.Fields("saleAmt").Value > 0 Then
                                         ' This is the company's share of this party's month
@@ -485,6 +490,7 @@ Partial Public Class EvneVex
 
         End With
 
+ReportDone:
         ' Only the first 200 characters of the heading are logged.
         WriteUserlog(myform.Text, Mid(myform.Label3.Text, 1, 200), constring, loginoperator)
         pmsCloseProcess(vProcessID)
