@@ -71,12 +71,12 @@ Partial Public Class EvneVex
 
             ' A result of 5 from the date dialog ends the report.
             If Sk_CallDateDialog(constring, 0) = 5 Then
-                Exit Sub
+                GoTo gout
             End If
 
         Else
             If Not IsDate(cdt1) Or cdt1 = "12:00:00 AM" Or Not IsDate(cdt2) Or cdt2 = "12:00:00 AM" Then
-                If Sk_CallDateDialog(constring, 0) = 5 Then Exit Sub
+                If Sk_CallDateDialog(constring, 0) = 5 Then GoTo gout
             End If
         End If
 
@@ -200,7 +200,7 @@ Partial Public Class EvneVex
         ' Without any codes from the first grid, no report is built.
         If compc = "" Then
             SK_FrmCusparty.Close()
-            Exit Sub
+            GoTo gout
         End If
         AS_PrepairReport_g170318(myform, dbconn, cdt1, cdt2, mstr1, mstr2, LoginOperator, compc, myareacode, stcode, coption)
 gout:
