@@ -221,7 +221,7 @@ Partial Public Class EvneVex
                         Dim iparam As Long
                         For iparam = 4 To (.get_Cols() - 1) Step 2
                             ''append value of rssaleamtm is in same column name convention
-                            If .get_TextMatrix(0, iparam) = rsRowM.Fields("compname").Value Then
+                            If .get_TextMatrix(0, iparam) = rsRowM.Fields("compname").Value AndAlso rsRowM.Fields("partycode").Value = rsRowM2.Fields("partycode").Value Then
                                 .set_TextMatrix((.Rows - 1), iparam, Format((rsRowM.Fields("saleAmt").Value), "#0.00"))
                                 If (rsRowM.Fields("saleAmt").Value) > 0 Then
                                     .set_TextMatrix((.Rows - 1), iparam + 1, IIf(rsRowM2.Fields("SaleAmt").Value = 0, "0.00", Format((rsRowM.Fields("saleAmt").Value * 100) / rsRowM2.Fields("SaleAmt").Value, "#0.00")))
