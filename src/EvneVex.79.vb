@@ -116,6 +116,7 @@ Partial Public Class EvneVex
 
             ' A dialog result of 5 abandons the report and returns Nothing.
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                skcn.Close()
                 Return Nothing
             End If
         Else
@@ -123,6 +124,7 @@ Partial Public Class EvneVex
             If Not IsDate(cdt1) = True Or cdt1 = CDate("12:00:00 AM") Or Not IsDate(cdt2) = True Or cdt2 = CDate("12:00:00 AM") Then
 
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    skcn.Close()
                     Return Nothing
                 End If
             End If
@@ -165,6 +167,7 @@ Partial Public Class EvneVex
 
 
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            skcn.Close()
             Exit Function
         Else
             ' A single row is only the header, so there is nothing to pick from.
@@ -181,7 +184,7 @@ Partial Public Class EvneVex
             Count1 = 0
             ' Column 3 codes of the ticked rows are joined with commas, for example "D01,D04".
             For i = 1 To SK_FrmCusparty.MSHFlexGrid2.Rows - 1
-                If SK_FrmCusparty.MSHFlexGrid2.TextMatrix(i, 1) = 1 Then
+                If Val(SK_FrmCusparty.MSHFlexGrid2.TextMatrix(i, 1)) = 1 Then
                     If str1 = "" Then
                         str1 = SK_FrmCusparty.MSHFlexGrid2.TextMatrix(i, 3)
                     Else
@@ -236,11 +239,13 @@ Partial Public Class EvneVex
             ' is closed before leaving.
             If str1 = "" Then
                 SK_FrmCusparty.Close()
+                skcn.Close()
                 Exit Function
             End If
 
             If str2 = "" Then
                 SK_FrmCusparty.Close()
+                skcn.Close()
                 Exit Function
             End If
 
