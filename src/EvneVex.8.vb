@@ -158,10 +158,10 @@ Partial Public Class EvneVex
 							Qty = Qty + Rsinv.Fields("ss").Value
 						End If
 						If Not IsDBNull(Rsinv.Fields("ssfree").Value) Then
-							QtyP = CDbl(Rsinv.Fields("ssfree").Value)
+							QtyP = QtyP + CDbl(Rsinv.Fields("ssfree").Value)
 						End If
 						If Not IsDBNull(Rsinv.Fields("ssrepl").Value) Then
-							Qtyr = CDbl(Rsinv.Fields("ssrepl").Value)
+							Qtyr = Qtyr + CDbl(Rsinv.Fields("ssrepl").Value)
 						End If
 						If Not IsDBNull(Rsinv.Fields("ss1").Value) Then
 							NetAmt = NetAmt + Rsinv.Fields("ss1").Value
