@@ -50,7 +50,7 @@ Partial Public Class EvneVex
         dt2 = DateAdd("d", -1, CDate(dt4))
         dt2 = dt2
 
-        CheckWeek = DateDiff("d", dt1, dt2)
+        CheckWeek = DateDiff("d", dt1, dt2) + 1
         TotalWeek = CheckWeek / 7
 
         If (TotalWeek * 7) < CheckWeek Then
@@ -171,6 +171,8 @@ Partial Public Class EvneVex
                         TOpt = pmsSetProcess("Please Wait !!! Preparing Report.....", prcs)
                     Else
                         If pmsProcessStatus(TOpt) = True Then
+                            If tRs.State = ADODB.ObjectStateEnum.adStateOpen Then tRs.Close()
+                            CN.Close()
                             Exit Sub
                         End If
                     End If
