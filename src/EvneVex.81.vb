@@ -70,7 +70,7 @@ ByVal tp As Integer, ByVal What As Integer, Optional ByVal ConType As Integer = 
             ' Combines the sales and transfer totals for this outlet, company and district into
             ' one amount.
             TmpSql = " select sum(amt) as amt" & _
-                        " from (" & sSql & " union " & ssql1 & ") group by oname,cname,dname"
+                        " from (" & sSql & " union all " & ssql1 & ") group by oname,cname,dname"
         End If
         rs = Nothing
         rs = New ADODB.Recordset
@@ -99,6 +99,7 @@ ByVal tp As Integer, ByVal What As Integer, Optional ByVal ConType As Integer = 
             End If
             as_LastMonthAmt_290712 = tamt
         End If
+        cn.Close()
     End Function
 
     ''' <summary>
@@ -147,10 +148,10 @@ Optional ByVal RptMenuPath As String = "", Optional ByVal RptLegend As String = 
             End If
             rs.Close()
             ' A dialog result of 5 ends the report without output.
-            If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+            If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then cn.Close() : Exit Function
         Else
             If Not IsDate(Module1.cdt1) Or Module1.cdt1 = CDate("12:00:00 AM") Or (Not IsDate(Module1.cdt2) Or Module1.cdt2 = CDate("12:00:00 AM")) Then
-                If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+                If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then cn.Close() : Exit Function
             End If
         End If
 
@@ -268,6 +269,7 @@ Optional ByVal RptMenuPath As String = "", Optional ByVal RptLegend As String = 
                 Return retval11
             End If
         End If
+        cn.Close()
     End Function
 
 End Class
