@@ -271,7 +271,11 @@ Partial Public Class EvneVex
                     If Val(lngCount) = 1 Then
                         lngerr = pmsSetProcess("Please Wait !!! Preparing Report.....", strReportTitle)
                     Else
-                        If pmsProcessStatus(lngerr, "") Then Exit Sub
+                        If pmsProcessStatus(lngerr, "") Then
+                            oRS.Close()
+                            cn.Close()
+                            Exit Sub
+                        End If
                     End If
 
                     'Filling Grid Start
@@ -314,17 +318,17 @@ Partial Public Class EvneVex
                                     End If
                                 End If
                             Next i
-                            ' The company total row is set italic, and the company accumulators
-                            ' are cleared for the next company.
-                            For i = 0 To UBound(str3) - 1
-                                If F > 1 Then
-                                    .Col = i
-                                    .Row = .Rows - 1
-                                    .CellFontItalic = True
-                                End If
-                                str3(i) = ""
-                            Next
                         End If
+                        ' The company total row is set italic, and the company accumulators
+                        ' are cleared for the next company.
+                        For i = 0 To UBound(str3) - 1
+                            If F > 1 Then
+                                .Col = i
+                                .Row = .Rows - 1
+                                .CellFontItalic = True
+                            End If
+                            str3(i) = ""
+                        Next
 
                         If Cnt_dr > 1 Then
                             .Rows = .Rows + 1
@@ -340,17 +344,17 @@ Partial Public Class EvneVex
                                     End If
                                 End If
                             Next i
-                            ' The salesman total row is set bold, and the salesman accumulators
-                            ' are cleared for the next salesman.
-                            For i = 0 To UBound(str2) - 1
-                                If F > 1 Then
-                                    .Col = i
-                                    .Row = .Rows - 1
-                                    .CellFontBold = True
-                                End If
-                                str2(i) = ""
-                            Next
                         End If
+                        ' The salesman total row is set bold, and the salesman accumulators
+                        ' are cleared for the next salesman.
+                        For i = 0 To UBound(str2) - 1
+                            If Cnt_dr > 1 Then
+                                .Col = i
+                                .Row = .Rows - 1
+                                .CellFontBold = True
+                            End If
+                            str2(i) = ""
+                        Next
 
                         Br = SM
 
@@ -393,15 +397,15 @@ Partial Public Class EvneVex
                                     End If
                                 End If
                             Next i
-                            For i = 0 To UBound(str3) - 1
-                                If F > 1 Then
-                                    .Col = i
-                                    .Row = .Rows - 1
-                                    .CellFontbold = True
-                                End If
-                                str3(i) = ""
-                            Next
                         End If
+                        For i = 0 To UBound(str3) - 1
+                            If F > 1 Then
+                                .Col = i
+                                .Row = .Rows - 1
+                                .CellFontbold = True
+                            End If
+                            str3(i) = ""
+                        Next
 
                         dr = oRS.Fields("companyname").Value
                         .Rows = .Rows + 1
@@ -488,7 +492,7 @@ Partial Public Class EvneVex
                             sqry1 = sqryPO & " order by sm.pname,cmp.pname,district.districtname,transferout.invdate"
                         Else
                             'SM Qry salesslip + transferout
-                            sqry1 = "Select invno,invdate,Amt, pno1,districtname,companyname,salesman from (" & sqry & " Union " & sqryPO & ") order by salesman,companyname,districtname,invdate"
+                            sqry1 = "Select invno,invdate,Amt, pno1,districtname,companyname,salesman from (" & sqry & " Union All " & sqryPO & ") order by salesman,companyname,districtname,invdate"
                         End If
 
                         oRSCR = Nothing
@@ -546,7 +550,7 @@ Partial Public Class EvneVex
                                 End If
 
                                 sDay = ""
-                                sDay = WeekdayName(Weekday(oRSCR.Fields("invdate").Value), True)
+                                sDay = WeekdayName(Weekday(oRSCR.Fields("invdate").Value), True, FirstDayOfWeek.Sunday)
                                 If InStr(i2, sDay) = 0 Then
                                     If i2 = "" Then
                                         i2 = sDay
@@ -675,7 +679,7 @@ Partial Public Class EvneVex
                     End If
                 Next i
                 For i = 0 To UBound(str2) - 1
-                    If F > 1 Then
+                    If Cnt_dr > 1 Then
                         .Col = i
                         .Row = .Rows - 1
                         .CellFontBold = True
