@@ -48,10 +48,10 @@ Partial Public Class EvneVex
             rsdata.Close()
             ' The date dialog is shown on this path whatever the dates were. A return of 5 ends
             ' the run with no report and no stack entry.
-            If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+            If Sk_CallDateDialog(constring, 0) = 5 Then con_monthrs.Close() : Exit Function
         Else
             If Not IsDate(cdt1) Or cdt1 = "12:00:00 AM" Or Not IsDate(cdt2) Or cdt2 = "12:00:00 AM" Then
-                If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+                If Sk_CallDateDialog(constring, 0) = 5 Then con_monthrs.Close() : Exit Function
             End If
         End If
         ' Both dates go on as month/day/year text with two-digit month and day.
@@ -96,6 +96,7 @@ SelectCriteria:
                              sp_distcolflex, 1, con_monthrs, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, sp_formname, "", "", False)
         ' A ticked cbCheckReject ends the run before anything is pushed onto the stack.
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            con_monthrs.Close()
             Exit Function
         End If
         ' If rows 1 and 2 are both ticked or both unticked, ctype3 is 3. If only one is ticked,
@@ -116,6 +117,7 @@ SelectCriteria:
         ' A grid with only its header row has nothing to choose from, so the run ends and returns
         ' Nothing.
         If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then
+            con_monthrs.Close()
             Exit Function
         End If
         ' Column 1 holds the tick flag and column 3 the number added to the comma list. For
@@ -145,6 +147,7 @@ SelectCriteria:
         'check atleast for one checked items...end
         checkeditems = 0
         If SK_FrmCusparty.MSHFlexGrid3.Rows = 1 Then
+            con_monthrs.Close()
             Exit Function
         End If
         For j = 1 To SK_FrmCusparty.MSHFlexGrid3.Rows - 1
@@ -177,6 +180,7 @@ SelectCriteria:
                 SK_FrmCusparty.Close()
                 GoTo SelectCriteria
             Else
+                con_monthrs.Close()
                 Exit Function
             End If
         ElseIf strtdistrict = Nothing Then
@@ -185,6 +189,7 @@ SelectCriteria:
                 SK_FrmCusparty.Close()
                 GoTo Start_4
             Else
+                con_monthrs.Close()
                 Exit Function
             End If
         End If
@@ -223,6 +228,7 @@ SelectCriteria:
 ErrHandler:
         Call mdlsd.Sk_PmsErrorLog(Err.Description, System.Reflection.MethodInfo.GetCurrentMethod.Name)
         MsgBox(Err.Description)
+        If con_monthrs.State = 1 Then con_monthrs.Close()
         Exit Function
     End Function
     '*****SD-RS MONTH SR WISE VALUE REPORT*****
