@@ -120,15 +120,15 @@ Partial Public Class EvneVex
             "LEFT JOIN party ON party.pcode=CREDIT.pcode) LEFT JOIN party as salesman ON salesman.pcode=credit.salespersonno " & _
             "WHERE credit.salespersonno IN(" & msrn & ") AND CREDIT.CREDITDATE " & _
             "between # " & p_Dt1 & "# and # " & p_Dt2 & "#  " & _
-            "GROUP BY salesman.pname, party.pname,party.pcode, format(CREDIT.CREDITDATE,'MMM'), FORMAT(CREDIT.CREDITDATE,'YYMM')) AS P_SC"
+            "GROUP BY party.pname,party.pcode, format(CREDIT.CREDITDATE,'MMM'), FORMAT(CREDIT.CREDITDATE,'YYMM')) AS P_SC"
         End If
         If (cc > 0) Then
             If IN_CD = 1 Then 'IN CALCULATION OF MSR/PSR/DP
                 If P_RTYPE = 1 Then
                     sssq = "" & _
-                    "SELECT msr.msrname, party.pname AS party,party.pcode, party.city AS city, sum(sale.gross-IIF(p_sc.camt is null,0,p_sc.camt)) AS gross, " & _
+                    "SELECT msr.msrname, party.pname AS party,party.pcode, party.city AS city, sum(sale.gross)-IIF(max(p_sc.camt) is null,0,max(p_sc.camt)) AS gross, " & _
                     "format(sale.invdate,'MMM') AS mdate, FORMAT(sale.invdate,'YYMM') AS m_date FROM ((sale LEFT JOIN party ON " & _
-                    "party.pcode=sale.pcode) LEFT JOIN msr ON party.msrno=msr.msrno)LEFT JOIN " & S_C & " ON P_SC.Pcode=PARTY.Pcode " & _
+                    "party.pcode=sale.pcode) LEFT JOIN msr ON party.msrno=msr.msrno)LEFT JOIN " & S_C & " ON (P_SC.Pcode=PARTY.Pcode AND P_SC.m_date1=FORMAT(sale.invdate,'YYMM')) " & _
                     " WHERE MSR.MSRNO IN(" & msrn & ") AND SALE.INVDATE " & _
                     "between # " & p_Dt1 & "# and # " & p_Dt2 & "#  " & _
                     "GROUP BY msr.msrname, party.pname,party.pcode, format(sale.invdate,'MMM'), FORMAT(sale.invdate,'YYMM'), party.city " & _
@@ -136,29 +136,29 @@ Partial Public Class EvneVex
                 Else
                     If P_RTYPE = 2 Then
                         sssq = "" & _
-                        "SELECT msr.msrname, party.pname AS party,party.pcode, party.city AS city, sum(TRANSFEROUT.gross-IIF(p_sc.camt is null,0,p_sc.camt)) AS gross, " & _
+                        "SELECT msr.msrname, party.pname AS party,party.pcode, party.city AS city, sum(TRANSFEROUT.gross)-IIF(max(p_sc.camt) is null,0,max(p_sc.camt)) AS gross, " & _
                         "format(TRANSFEROUT.invdate,'MMM') AS mdate, FORMAT(TRANSFEROUT.invdate,'YYMM') AS m_date FROM ((TRANSFEROUT LEFT JOIN party ON " & _
-                        "party.pcode=TRANSFEROUT.pcode) LEFT JOIN msr ON party.msrno=msr.msrno)LEFT JOIN " & S_C & " ON P_SC.Pcode=PARTY.Pcode " & _
+                        "party.pcode=TRANSFEROUT.pcode) LEFT JOIN msr ON party.msrno=msr.msrno)LEFT JOIN " & S_C & " ON (P_SC.Pcode=PARTY.Pcode AND P_SC.m_date1=FORMAT(TRANSFEROUT.invdate,'YYMM')) " & _
                         " WHERE MSR.MSRNO IN(" & msrn & ") AND TRANSFEROUT.INVDATE " & _
                         "between # " & p_Dt1 & "# and # " & p_Dt2 & "#  " & _
                         "GROUP BY msr.msrname, party.pname,party.pcode, format(TRANSFEROUT.invdate,'MMM'), FORMAT(TRANSFEROUT.invdate,'YYMM'), party.city " & _
                         "ORDER BY msr.msrname, party.pname, FORMAT(TRANSFEROUT.invdate,'YYMM')"
                     Else
                         SSSSQ_RS = "" & _
-                         "SELECT msr.msrname AS msrname, party.pname AS party1,party.pcode as pcode, party.city AS city, sum(sale.gross-IIF(p_sc.camt is null,0,p_sc.camt)) AS gross1, " & _
+                         "SELECT msr.msrname AS msrname, party.pname AS party1,party.pcode as pcode, party.city AS city, sum(sale.gross) AS gross1, max(p_sc.camt) AS camt1, " & _
                          "format(sale.invdate,'MMM') AS mdate, FORMAT(sale.invdate,'YYMM') AS m_date FROM ((sale LEFT JOIN party ON " & _
-                         "party.pcode=sale.pcode) LEFT JOIN msr ON party.msrno=msr.msrno)LEFT JOIN " & S_C & " ON P_SC.Pcode=PARTY.Pcode" & _
+                         "party.pcode=sale.pcode) LEFT JOIN msr ON party.msrno=msr.msrno)LEFT JOIN " & S_C & " ON (P_SC.Pcode=PARTY.Pcode AND P_SC.m_date1=FORMAT(sale.invdate,'YYMM'))" & _
                          " WHERE MSR.MSRNO IN(" & msrn & ") AND SALE.INVDATE " & _
                          "between # " & p_Dt1 & "# and # " & p_Dt2 & "#  " & _
                          "GROUP BY msr.msrname, party.pname,PARTY.PCODE, format(sale.invdate,'MMM'), FORMAT(sale.invdate,'YYMM'), party.city "
                         ssssq = "" & _
-                         "SELECT msr.msrname AS  msrname, party.pname AS party1,party.pcode as pcode, party.city AS city, sum(TRANSFEROUT.gross-IIF(p_sc.camt is null,0,p_sc.camt)) AS gross1, " & _
+                         "SELECT msr.msrname AS  msrname, party.pname AS party1,party.pcode as pcode, party.city AS city, sum(TRANSFEROUT.gross) AS gross1, max(p_sc.camt) AS camt1, " & _
                          "format(TRANSFEROUT.invdate,'MMM') AS mdate, FORMAT(TRANSFEROUT.invdate,'YYMM') AS m_date FROM ((TRANSFEROUT LEFT JOIN party ON " & _
-                         "party.pcode=TRANSFEROUT.pcode) LEFT JOIN msr ON party.msrno=msr.msrno)LEFT JOIN " & S_C & " ON P_SC.Pcode=PARTY.Pcode" & _
+                         "party.pcode=TRANSFEROUT.pcode) LEFT JOIN msr ON party.msrno=msr.msrno)LEFT JOIN " & S_C & " ON (P_SC.Pcode=PARTY.Pcode AND P_SC.m_date1=FORMAT(TRANSFEROUT.invdate,'YYMM'))" & _
                          " WHERE MSR.MSRNO IN(" & msrn & ") AND TRANSFEROUT.INVDATE " & _
                          "between # " & p_Dt1 & "# and # " & p_Dt2 & "#  " & _
                          "GROUP BY msr.msrname, party.pname,PARTY.PCODE, format(TRANSFEROUT.invdate,'MMM'), FORMAT(TRANSFEROUT.invdate,'YYMM'), party.city "
-                        sssq = " SELECT msrname, party1 AS PARTY, city, sum(GROSS1) AS gross,  mdate,  m_date FROM (" & SSSSQ_RS & " UNION ALL " & _
+                        sssq = " SELECT msrname, party1 AS PARTY, city, sum(GROSS1)-IIF(max(camt1) is null,0,max(camt1)) AS gross,  mdate,  m_date FROM (" & SSSSQ_RS & " UNION ALL " & _
                          ssssq & ") GROUP BY msrname, party1, city ,  mdate,  m_date ORDER BY msrname, party1,  m_date"
                     End If
                 End If
@@ -203,9 +203,9 @@ Partial Public Class EvneVex
             If IN_CD = 1 Then 'IN CALCULATION OF MSR/PSR/DP
                 If P_RTYPE = 1 Then
                     sssq = "" & _
-                    "SELECT SALESMAN.PNAME AS msrname, party.pname AS party,party.pcode, party.city AS city, sum(sale.gross-IIF(p_sc.camt is null,0,p_sc.camt)) AS gross, " & _
+                    "SELECT SALESMAN.PNAME AS msrname, party.pname AS party,party.pcode, party.city AS city, sum(sale.gross)-IIF(max(p_sc.camt) is null,0,max(p_sc.camt)) AS gross, " & _
                     "format(sale.invdate,'MMM') AS mdate, FORMAT(sale.invdate,'YYMM') AS m_date FROM ((sale LEFT JOIN party ON " & _
-                    "party.pcode=sale.pcode) LEFT JOIN PARTY AS SALESMAN ON SALESMAN.PCODE=SALE.salespersonno)LEFT JOIN " & S_C & " ON P_SC.Pcode=PARTY.Pcode " & _
+                    "party.pcode=sale.pcode) LEFT JOIN PARTY AS SALESMAN ON SALESMAN.PCODE=SALE.salespersonno)LEFT JOIN " & S_C & " ON (P_SC.Pcode=PARTY.Pcode AND P_SC.m_date1=FORMAT(sale.invdate,'YYMM')) " & _
                     " WHERE SALE.salespersonno IN(" & msrn & ") AND SALE.INVDATE " & _
                     "between # " & p_Dt1 & "# and # " & p_Dt2 & "#  " & _
                     "GROUP BY SALESMAN.PNAME, party.pname,party.pcode, format(sale.invdate,'MMM'), FORMAT(sale.invdate,'YYMM'), party.city " & _
@@ -213,29 +213,29 @@ Partial Public Class EvneVex
                 Else
                     If P_RTYPE = 2 Then
                         sssq = "" & _
-                        "SELECT SALESMAN.PNAME AS msrname, party.pname AS party,party.pcode, party.city AS city, sum(TRANSFEROUT.gross-IIF(p_sc.camt is null,0,p_sc.camt)) AS gross, " & _
+                        "SELECT SALESMAN.PNAME AS msrname, party.pname AS party,party.pcode, party.city AS city, sum(TRANSFEROUT.gross)-IIF(max(p_sc.camt) is null,0,max(p_sc.camt)) AS gross, " & _
                         "format(TRANSFEROUT.invdate,'MMM') AS mdate, FORMAT(TRANSFEROUT.invdate,'YYMM') AS m_date FROM ((TRANSFEROUT LEFT JOIN party ON " & _
-                        "party.pcode=TRANSFEROUT.pcode) LEFT JOIN PARTY AS SALESMAN ON SALESMAN.PCODE=TRANSFEROUT.salespersonno)LEFT JOIN " & S_C & " ON P_SC.Pcode=PARTY.Pcode " & _
+                        "party.pcode=TRANSFEROUT.pcode) LEFT JOIN PARTY AS SALESMAN ON SALESMAN.PCODE=TRANSFEROUT.salespersonno)LEFT JOIN " & S_C & " ON (P_SC.Pcode=PARTY.Pcode AND P_SC.m_date1=FORMAT(TRANSFEROUT.invdate,'YYMM')) " & _
                         " WHERE SALESMAN.PCODE IN(" & msrn & ") AND TRANSFEROUT.INVDATE " & _
                         "between # " & p_Dt1 & "# and # " & p_Dt2 & "#  " & _
                         "GROUP BY SALESMAN.PNAME, party.pname,party.pcode, format(TRANSFEROUT.invdate,'MMM'), FORMAT(TRANSFEROUT.invdate,'YYMM'), party.city " & _
                         "ORDER BY SALESMAN.PNAME, party.pname, FORMAT(TRANSFEROUT.invdate,'YYMM')"
                     Else
                         sq = "" & _
-                        "SELECT SALESMAN.PNAME AS msrname, party.pname AS party1,PARTY.PCODE, party.city AS city, sum(SALE.gross-IIF(p_sc.camt is null,0,p_sc.camt)) AS gross1, " & _
+                        "SELECT SALESMAN.PNAME AS msrname, party.pname AS party1,PARTY.PCODE, party.city AS city, sum(SALE.gross) AS gross1, max(p_sc.camt) AS camt1, " & _
                         "format(sale.invdate,'MMM') AS mdate, FORMAT(sale.invdate,'YYMM') AS m_date FROM ((sale LEFT JOIN party ON " & _
-                        "party.pcode=sale.pcode) LEFT JOIN PARTY AS SALESMAN ON SALESMAN.PCODE=SALE.salespersonno)LEFT JOIN " & S_C & " ON P_SC.Pcode=PARTY.Pcode" & _
+                        "party.pcode=sale.pcode) LEFT JOIN PARTY AS SALESMAN ON SALESMAN.PCODE=SALE.salespersonno)LEFT JOIN " & S_C & " ON (P_SC.Pcode=PARTY.Pcode AND P_SC.m_date1=FORMAT(sale.invdate,'YYMM'))" & _
                         " WHERE SALESMAN.PCODE IN(" & msrn & ") AND SALE.INVDATE " & _
                         "between # " & p_Dt1 & "# and # " & p_Dt2 & "#  " & _
                         "GROUP BY SALESMAN.PNAME, party.pname,PARTY.PCODE, format(sale.invdate,'MMM'), FORMAT(sale.invdate,'YYMM'), party.city "
                         ssssq = "" & _
-                         "SELECT SALESMAN.PNAME AS msrname, party.pname AS party1,PARTY.PCODE, party.city AS city, sum(TRANSFEROUT.gross-IIF(p_sc.camt is null,0,p_sc.camt)) AS gross1, " & _
+                         "SELECT SALESMAN.PNAME AS msrname, party.pname AS party1,PARTY.PCODE, party.city AS city, sum(TRANSFEROUT.gross) AS gross1, max(p_sc.camt) AS camt1, " & _
                          "format(TRANSFEROUT.invdate,'MMM') AS mdate, FORMAT(TRANSFEROUT.invdate,'YYMM') AS m_date FROM ((TRANSFEROUT LEFT JOIN party ON " & _
-                         "party.pcode=TRANSFEROUT.pcode) LEFT JOIN PARTY AS SALESMAN ON SALESMAN.PCODE=TRANSFEROUT.salespersonno)LEFT JOIN " & S_C & " ON P_SC.Pcode=PARTY.Pcode" & _
+                         "party.pcode=TRANSFEROUT.pcode) LEFT JOIN PARTY AS SALESMAN ON SALESMAN.PCODE=TRANSFEROUT.salespersonno)LEFT JOIN " & S_C & " ON (P_SC.Pcode=PARTY.Pcode AND P_SC.m_date1=FORMAT(TRANSFEROUT.invdate,'YYMM'))" & _
                          " WHERE SALESMAN.PCODE IN(" & msrn & ") AND TRANSFEROUT.INVDATE " & _
                          "between # " & p_Dt1 & "# and # " & p_Dt2 & "#  " & _
                          "GROUP BY SALESMAN.PNAME, party.pname,PARTY.PCODE, format(TRANSFEROUT.invdate,'MMM'), FORMAT(TRANSFEROUT.invdate,'YYMM'), party.city "
-                        sssq = " SELECT msrname,PARTY1 AS party, city, sum(GROSS1) AS gross, " & _
+                        sssq = " SELECT msrname,PARTY1 AS party, city, sum(GROSS1)-IIF(max(camt1) is null,0,max(camt1)) AS gross, " & _
                          " mdate,  m_date FROM (" & sq & " UNION ALL " & ssssq & _
                          ") GROUP BY msrname, party1, city , " & _
                          " mdate,  m_date ORDER BY msrname, party1, " & _
@@ -303,6 +303,8 @@ Partial Public Class EvneVex
                 ProcKey = pmsSetProcess("Please Wait !!! Preparing Report.....", rpt_title)
             Else
                 If (pmsProcessStatus(ProcKey, "")) Then
+                    SS.Close()
+                    Cn.Close()
                     Exit Sub
                 End If
 
@@ -363,12 +365,15 @@ Partial Public Class EvneVex
         ctr = 0
         ctr1 = 0
         CUR_ROW = 2
-        For CUR_ROW = 2 To myform.MSHFlexGrid1.Rows - 1
+        For CUR_ROW = 1 To myform.MSHFlexGrid1.Rows - 1
             n = 3
             cdate1 = cdt1
             cdate2 = cdt2
             If myform.MSHFlexGrid1.get_TextMatrix(CUR_ROW, 0) <> "" Then
                 ctr = 0
+                total1 = 0
+                amt = 0
+                amt1 = 0
                 Do While cdate1 <= cdate2
                     total1 = total1 + Val(myform.MSHFlexGrid1.get_TextMatrix(CUR_ROW, n))
                     n = n + 1
