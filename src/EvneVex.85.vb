@@ -67,12 +67,14 @@ Partial Public Class EvneVex
             ' A result of 5 abandons the launch and returns Nothing before anything is pushed on
             ' the report stack.
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                ConobjIM.Close()
                 Return Nothing
             End If
         Else
             'if in case either cdt1 or cdt2 is blank then by selecting datachange letter....
             If (IsDate(cdt1) = False Or cdt1 = CDate("12:00:00 AM") Or IsDate(cdt2) = False Or cdt2 = CDate("12:00:00 AM")) Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    ConobjIM.Close()
                     Return Nothing
                 End If
             End If
@@ -126,7 +128,7 @@ Partial Public Class EvneVex
         'retrieve info from Cusparty form
         Call Sk_LoadCusparty(Querystr, 1, SaleType, SaleTypeKey, SaleTypeGp, 1, ConobjIM, 0, "", "VALUE ON NET AMT", LoadMSR, 0, ReportTitle1, PartyKey, PartyGp, 1, ConobjIM, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, ReportCaption, "", "", False)
         ' A rejected picker leaves the function with Nothing and the stack unchanged.
-        If SK_FrmCusparty.cbCheckReject.Checked Then Exit Function
+        If SK_FrmCusparty.cbCheckReject.Checked Then ConobjIM.Close() : Exit Function
         ' And binds tighter than Or. Both sale-type rows ticked or both unticked give 3, only the
         ' first gives 1, only the second gives 2.
         If SK_FrmCusparty.MSHFlexGrid1.get_TextMatrix(1, 1) = 1 And SK_FrmCusparty.MSHFlexGrid1.get_TextMatrix(2, 1) = 1 Or SK_FrmCusparty.MSHFlexGrid1.get_TextMatrix(1, 1) = 0 And SK_FrmCusparty.MSHFlexGrid1.get_TextMatrix(2, 1) = 0 Then
@@ -153,7 +155,7 @@ Partial Public Class EvneVex
 
 
         ' A grid holding only its header row offers nothing to choose, so the report is skipped.
-        If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then Exit Function
+        If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then ConobjIM.Close() : Exit Function
         ' Column 3 of each ticked row is joined with commas, for example codes 12, 15 and 20 give
         ' "12,15,20".
         For i = 1 To SK_FrmCusparty.MSHFlexGrid2.Rows - 1
@@ -221,7 +223,7 @@ Partial Public Class EvneVex
     ''' steps as the volume launcher and offers products instead of MSRs.
     ''' </summary>
     Function NK_SDRS_DepotMnthSKUwseValVol_Main(ByVal myform As Object, ByVal constring As String, ByVal UseReportDateUniv As Object, ByVal cddt1 As Date, ByVal cddt2 As Date, ByVal DispStack As Object, ByVal DispRecord As Object, ByVal LoginOperator As String, Optional ByVal RptMenuPath As String = "", Optional ByVal RptLegend As String = "", Optional ByVal letterformat As Integer = 0) As Object
-        On Error Resume Next
+        On Error GoTo ErrHandler
         Dim BrivatiaLogObj As New clsPmsErrorLog
         Dim ConobjIM As New ADODB.Connection
         ConobjIM.Open(constring)
@@ -268,12 +270,14 @@ Partial Public Class EvneVex
             rs3.Close()
 
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                ConobjIM.Close()
                 Return Nothing
             End If
         Else
             'if in case either cdt1 or cdt2 is blank then by selecting datachange letter....
             If (IsDate(cdt1) = False Or cdt1 = CDate("12:00:00 AM") Or IsDate(cdt2) = False Or cdt2 = CDate("12:00:00 AM")) Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    ConobjIM.Close()
                     Return Nothing
                 End If
             End If
@@ -310,7 +314,7 @@ Partial Public Class EvneVex
         'retrieve info from Cusparty form
         Call Sk_LoadCusparty(Querystr, 1, SaleType, SaleTypeKey, SaleTypeGp, 1, ConobjIM, 0, "", "VALUE ON NET AMT", LoadSKU, 0, ReportTitle1, PartyKey, PartyGp, 1, ConobjIM, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, ReportCaption, "", "", False)
 
-        If SK_FrmCusparty.cbCheckReject.Checked Then Exit Function
+        If SK_FrmCusparty.cbCheckReject.Checked Then ConobjIM.Close() : Exit Function
         If SK_FrmCusparty.MSHFlexGrid1.get_TextMatrix(1, 1) = 1 And SK_FrmCusparty.MSHFlexGrid1.get_TextMatrix(2, 1) = 1 Or SK_FrmCusparty.MSHFlexGrid1.get_TextMatrix(1, 1) = 0 And SK_FrmCusparty.MSHFlexGrid1.get_TextMatrix(2, 1) = 0 Then
             includeST = 3
         ElseIf SK_FrmCusparty.MSHFlexGrid1.get_TextMatrix(1, 1) = 1 Then
@@ -332,7 +336,7 @@ Partial Public Class EvneVex
         Dim NoOfCustHrcy As Integer
         SD1 = 0
 
-        If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then Exit Function
+        If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then ConobjIM.Close() : Exit Function
         For i = 1 To SK_FrmCusparty.MSHFlexGrid2.Rows - 1
             If SK_FrmCusparty.MSHFlexGrid2.get_TextMatrix(i, 1) = 1 Then
                 If SkuCode = "" Then
@@ -356,7 +360,7 @@ Partial Public Class EvneVex
         End If
 
         ' This launcher also stops when the collected product codes are all blank.
-        If SkuCode = "" Then Exit Function
+        If SkuCode = "" Then ConobjIM.Close() : Exit Function
 
         If SK_FrmCusparty.Check1.Checked Then
             NarrInt = 1
@@ -384,6 +388,9 @@ Partial Public Class EvneVex
         retval11.Add("2", DispRecord)
         ConobjIM.Close()
         Return retval11
+ErrHandler:
+        If ConobjIM.State = ADODB.ObjectStateEnum.adStateOpen Then ConobjIM.Close()
+        Return Nothing
     End Function
 
 End Class
