@@ -211,7 +211,11 @@ Partial Public Class EvneVex
                 If Val(RecCount) = 1 Then
                     PRGBAR1 = pmsSetProcess("Please Wait !!! Preparing Report.....", fldtxt)
                 Else
-                    If pmsProcessStatus(PRGBAR1, "") Then Exit Sub
+                    If pmsProcessStatus(PRGBAR1, "") Then
+                        RS11.Close()
+                        CN.Close()
+                        Exit Sub
+                    End If
                 End If
                 xdesp = "Gathering Information....."
             End If
@@ -228,14 +232,14 @@ Partial Public Class EvneVex
                 XDHSTR = myform.MSHFlexGrid1.get_TextMatrix(0, ColCnt)
                 SDDepot = CDbl(RS11.Fields("PNO1").Value)
                 If P_RTYPE = 1 Then
-                    XSTRQ = "SELECT SUM(QUANTITY) AS QTY," & SaleAmt & " AS AMT FROM (SALEDETAIL LEFT JOIN SALE ON SALE.INVNO=SALEDETAIL.INVNO)  WHERE FORMAT(SALE.INVDATE,'MMM') ='" & XDHSTR & "' AND SALEDETAIL.PNO1 IN(" & SDDepot & ")"
+                    XSTRQ = "SELECT SUM(QUANTITY) AS QTY," & SaleAmt & " AS AMT FROM (SALEDETAIL LEFT JOIN SALE ON SALE.INVNO=SALEDETAIL.INVNO)  WHERE FORMAT(SALE.INVDATE,'MMM') ='" & XDHSTR & "' AND SALEDETAIL.PNO1 IN(" & SDDepot & ") AND SALE.INVDATE between # " & p_Dt1 & "# and # " & p_Dt2 & "#"
 
                 ElseIf P_RTYPE = 2 Then
-                    XSTRQ = "SELECT SUM(QUANTITY) AS QTY," & CreditAmt & " AS AMT FROM (transferoutDETAIL LEFT JOIN transferout ON transferout.INVNO=transferoutDETAIL.INVNO)  WHERE FORMAT(transferout.INVDATE,'MMM') ='" & XDHSTR & "' AND transferoutDETAIL.PNO1 IN(" & SDDepot & ")"
+                    XSTRQ = "SELECT SUM(QUANTITY) AS QTY," & CreditAmt & " AS AMT FROM (transferoutDETAIL LEFT JOIN transferout ON transferout.INVNO=transferoutDETAIL.INVNO)  WHERE FORMAT(transferout.INVDATE,'MMM') ='" & XDHSTR & "' AND transferoutDETAIL.PNO1 IN(" & SDDepot & ") AND transferout.INVDATE between # " & p_Dt1 & "# and # " & p_Dt2 & "#"
 
                 Else
-                    strSqli = "SELECT SUM(QUANTITY) AS QTY1," & SaleAmt & " AS AMT1 FROM (SALEDETAIL LEFT JOIN SALE ON SALE.INVNO=SALEDETAIL.INVNO)  WHERE FORMAT(SALE.INVDATE,'MMM') ='" & XDHSTR & "' AND SALEDETAIL.PNO1 IN(" & SDDepot & ")"
-                    strSqlc = "SELECT SUM(QUANTITY) AS QTY1," & CreditAmt & " AS AMT1 FROM (transferoutDETAIL LEFT JOIN transferout ON transferout.INVNO=transferoutDETAIL.INVNO)  WHERE FORMAT(transferout.INVDATE,'MMM') ='" & XDHSTR & "' AND transferoutDETAIL.PNO1 IN(" & SDDepot & ")"
+                    strSqli = "SELECT SUM(QUANTITY) AS QTY1," & SaleAmt & " AS AMT1 FROM (SALEDETAIL LEFT JOIN SALE ON SALE.INVNO=SALEDETAIL.INVNO)  WHERE FORMAT(SALE.INVDATE,'MMM') ='" & XDHSTR & "' AND SALEDETAIL.PNO1 IN(" & SDDepot & ") AND SALE.INVDATE between # " & p_Dt1 & "# and # " & p_Dt2 & "#"
+                    strSqlc = "SELECT SUM(QUANTITY) AS QTY1," & CreditAmt & " AS AMT1 FROM (transferoutDETAIL LEFT JOIN transferout ON transferout.INVNO=transferoutDETAIL.INVNO)  WHERE FORMAT(transferout.INVDATE,'MMM') ='" & XDHSTR & "' AND transferoutDETAIL.PNO1 IN(" & SDDepot & ") AND transferout.INVDATE between # " & p_Dt1 & "# and # " & p_Dt2 & "#"
                     XSTRQ = "SELECT SUM(QTY1) AS QTY,SUM(AMT1) AS AMT FROM (" & strSqli & " UNION ALL " & strSqlc & ")"
                 End If
                 RS_Is = Nothing : RS_Is = New ADODB.Recordset
@@ -261,7 +265,7 @@ Partial Public Class EvneVex
 
 
                 If IN_CD = 1 Then
-                    XSTRQ = "SELECT SUM(creditdetail.quantity) AS QTY," & ScPer & " AS AMT FROM (creditdetail LEFT JOIN credit ON credit.creditno=creditdetail.creditno)  WHERE creditdetail.PNO1 IN(" & SDDepot & ") AND FORMAT(CREDIT.CREDITDATE ,'MMM') ='" & XDHSTR & "' "
+                    XSTRQ = "SELECT SUM(creditdetail.quantity) AS QTY," & ScPer & " AS AMT FROM (creditdetail LEFT JOIN credit ON credit.creditno=creditdetail.creditno)  WHERE creditdetail.PNO1 IN(" & SDDepot & ") AND FORMAT(CREDIT.CREDITDATE ,'MMM') ='" & XDHSTR & "' AND CREDIT.CREDITDATE between # " & p_Dt1 & "# and # " & p_Dt2 & "# "
 
                     RS_Is = Nothing : RS_Is = New ADODB.Recordset
                     RS_Is.Open(XSTRQ, CN, CursorTypeEnum.adOpenStatic)
