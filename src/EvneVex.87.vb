@@ -74,11 +74,13 @@ Partial Public Class EvneVex
             ' A dialog result of 5 ends the procedure without a report, and the function returns
             ' Nothing.
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                cn.Close()
                 Exit Function
             End If
         Else
             If Not IsDate(cdt1) = True Or cdt1 = CDate("12:00:00 AM") Or Not IsDate(cdt2) = True Or cdt2 = CDate("12:00:00 AM") Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    cn.Close()
                     Exit Function
                 End If
             End If
@@ -134,6 +136,7 @@ Partial Public Class EvneVex
         'Retrieving Customer / Party Details
         '-------MSR STarts Here
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            cn.Close()
             Exit Function
         Else
             ' A grid with a single row holds only its header, so there is nothing to read.
@@ -164,6 +167,7 @@ Partial Public Class EvneVex
 
             myc = 0
             If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then
+                cn.Close()
                 Exit Function
             End If
             ' Column 1 is 1 for a ticked row, and column 3 holds the MSR number. Ticked numbers
