@@ -62,11 +62,13 @@ Partial Public Class EvneVex
             xrs2.Close()
             ' A return of 5 from the date dialog ends the launcher without a report.
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                xcn.Close()
                 Exit Function
             End If
         Else
             If (Not IsDate(cdt1) Or cdt1 = "12:00:00 AM") Or (Not IsDate(cdt2) Or cdt2 = "12:00:00 AM") Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    xcn.Close()
                     Exit Function
                 End If
             End If
@@ -92,7 +94,7 @@ Partial Public Class EvneVex
 
         Sk_LoadCusparty(cusparty, 1, lefthead, prdauthority, cusid, 1, xcn, 0, "", "", grpstring, 0, invhead, lowergrid, uppergrid, 1, xcn, "", _
         0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, bwisegrphead, "", "", False)
-        If SK_FrmCusparty.cbCheckReject.Checked = True Then Exit Function
+        If SK_FrmCusparty.cbCheckReject.Checked = True Then xcn.Close() : Exit Function
         ' A single row means only the header is present, so there is nothing to choose.
         If SK_FrmCusparty.MSHFlexGrid1.rows = 1 Then Exit Function
         ' Both entry-type rows ticked or both unticked give EntryType 3; a single tick gives 1 for
@@ -105,7 +107,7 @@ Partial Public Class EvneVex
             EntryType = 2
         End If
         cnt = 0
-        If SK_FrmCusparty.MSHFlexGrid2.rows = 1 Then Exit Function
+        If SK_FrmCusparty.MSHFlexGrid2.rows = 1 Then xcn.Close() : Exit Function
         ' Column 3 of each ticked row is joined with commas, e.g. ticks on products 12 and 40 give
         ' "12,40".
         For i = 1 To SK_FrmCusparty.MSHFlexGrid2.rows - 1
