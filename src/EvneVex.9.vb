@@ -36,11 +36,11 @@ Partial Public Class EvneVex
             rs.Close()
             ' The date dialog still opens here even after the fallback; a result of 5 abandons the
             ' report.
-            If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+            If Sk_CallDateDialog(constring, 0) = 5 Then cn.Close() : Exit Function
         Else
             ' With the shared report date in use, the dialog opens only when a date is missing.
             If IsDate(cdt1) = False Or cdt1 = "12:00:00 AM" Or IsDate(cdt2) = False Or cdt2 = "12:00:00 AM" Then
-                If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+                If Sk_CallDateDialog(constring, 0) = 5 Then cn.Close() : Exit Function
             End If
         End If
         ' Month comes first in both strings.
@@ -56,7 +56,7 @@ Partial Public Class EvneVex
         Dim columlength As String = "3000,1000"
         Dim rptcaption As String = "Select Invoice Type / SalesMan Wise Report"
         Sk_LoadCusparty(tablename, 1, "", "3000", "1", 1, cn, 1, "", "", query, 0, itemheader, columlength, itemlength, 1, cn, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, rptcaption, "", "", False)
-        If SK_FrmCusparty.cbCheckReject.Checked = True Then Exit Function
+        If SK_FrmCusparty.cbCheckReject.Checked = True Then cn.Close() : Exit Function
         Dim selectedparty As String
         Dim recordfound As Integer
         ' Column 1 holding 1 marks a checked row; the column 3 codes join with commas.
@@ -82,6 +82,7 @@ Partial Public Class EvneVex
         End If
         If selectedparty = "" Then
             MsgBox("NO SELECTION..")
+            cn.Close()
             Exit Function
         End If
         ' Rows 1 and 2 of the invoice-type grid give the mode: only row 1 checked gives 1, only
