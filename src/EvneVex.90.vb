@@ -190,7 +190,7 @@ Partial Public Class EvneVex
         xrow = 3
         slno = 1
 
-        Do While rs1.EOF = False
+        Do While rs1.State = ADODB.ObjectStateEnum.adStateOpen AndAlso rs1.EOF = False
             nos3 = rs1.AbsolutePosition
             x = nos3
             myhead = "CO-SD SKU Wise Monthwise Val Vol" & " From : " & Format(cdt1, "dd/MM/yy") & " To " & Format(cdt2, "dd/MM/yy")
@@ -199,7 +199,11 @@ Partial Public Class EvneVex
             If Val(x) = 1 Then
                 cnt = pmsSetProcess("Please Wait !!! Preparing Report.....", myhead)
             Else
-                If pmsProcessStatus(cnt, "") Then Exit Sub
+                If pmsProcessStatus(cnt, "") Then
+                    rs1.Close()
+                    mycon.Close()
+                    Exit Sub
+                End If
             End If
             myTitle = "Gathering Information....."
 
@@ -235,7 +239,7 @@ Partial Public Class EvneVex
                     ' With both sources, purchases and transfers-in for the month are merged, then
                     ' summed again per product into the same qty, amt and nos11 names used by the
                     ' single-source queries.
-                    mysql = "select sum(qty1) as qty, sum(amt1) as amt, sum(nos1) as nos11,pno1 from (" & mysql1 & " union " & mysql2 & ") group by pno1"
+                    mysql = "select sum(qty1) as qty, sum(amt1) as amt, sum(nos1) as nos11,pno1 from (" & mysql1 & " union all " & mysql2 & ") group by pno1"
                 End If
 
                 rs = Nothing
