@@ -47,10 +47,10 @@ Partial Public Class EvneVex
                 cdt2 = cddt2
             End If
             adocmp1.Close()
-            If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+            If Sk_CallDateDialog(constring, 0) = 5 Then objadocn1.Close() : Exit Function
         Else
             If IsDate(cdt1) = False Or cdt1 = "12:00:00 AM" Or IsDate(cdt2) = False Or cdt2 = "12:00:00 AM" Then
-                If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+                If Sk_CallDateDialog(constring, 0) = 5 Then objadocn1.Close() : Exit Function
             End If
         End If
         Dim cdt11, cdt22 As String
@@ -92,6 +92,7 @@ Partial Public Class EvneVex
         strhead = "Select Invoice Type / Product Wise Report"
         Sk_LoadCusparty(strcp, 1, str1, j, level, 1, objadocn1, 0, "", "", str12, 0, s_name1, s_len1, str11, 1, objadocn1, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, strhead, "", "", False)
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            objadocn1.Close()
             Exit Function
         End If
         If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
@@ -111,6 +112,7 @@ Partial Public Class EvneVex
         Dim l3 As Integer
         l3 = 0
         If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then
+            objadocn1.Close()
             Exit Function
         End If
         ' Column 3 of each checked row goes into a comma list, for example "12,15,40".
