@@ -150,9 +150,9 @@ Partial Public Class EvneVex
         Loop
         Dim a_no_bill(Val(myform.MSHFlexGrid1.get_Cols)) As Double
         Dim cmonths As Long
-        ' DateDiff counts month boundaries crossed, not whole months. For example, 1 Jan to 31 Mar
-        ' gives 2, and two dates in the same month give 0.
-        cmonths = DateDiff(DateInterval.Month, cdt1, cdt2)
+        ' cmonths is the number of months that got columns above. For example, 1 Jan to 31 Mar
+        ' gives 3, and two dates in the same month give 1.
+        cmonths = (length - 6) \ 2
         If RsTemp1.RecordCount > 0 Then
             RsTemp1.MoveFirst()
             ' Data rows start at grid row 2, after the two heading rows.
@@ -167,7 +167,13 @@ Partial Public Class EvneVex
                 If Val(RECCNT) = 1 Then
                     ActiveProcess = pmsSetProcess("Please Wait !!! Preparing Report.....", tstrsql2)
                 Else
-                    If pmsProcessStatus(ActiveProcess, "") Then Exit Sub
+                    If pmsProcessStatus(ActiveProcess, "") Then
+                        If RsTemp1.State = 1 Then RsTemp1.Close()
+                        If RsTemp111.State = 1 Then RsTemp111.Close()
+                        If Rs_COMPANY1.State = 1 Then Rs_COMPANY1.Close()
+                        MCN.Close()
+                        Exit Sub
+                    End If
                 End If
                 tSQL = "Gathering Information....."
                 With RsTemp111
@@ -204,7 +210,7 @@ Partial Public Class EvneVex
                             End With
                             ' The LY average is QTY/12. For example, a QTY of 120 shows as 10.00.
                             myform.MSHFlexGrid1.set_TextMatrix(FIRST, 4, Format((RsTemp1.Fields("QTY").Value) / 12, "#########0.00"))
-                            ' With no whole months in the range, the TY average cell stays empty.
+                            ' With no month columns in the range, the TY average cell stays empty.
                             If cmonths > 0 Then
                                 myform.MSHFlexGrid1.set_TextMatrix(FIRST, 5, Format((RsTemp111.Fields("QTY").Value) / cmonths, "#########0.00"))
                             End If
