@@ -54,11 +54,17 @@ Partial Public Class EvneVex
             Dbcmpyrecordset.Close()
             ' The date dialog is shown in this branch either way; a result of 5 ends the function
             ' without producing a report or recording settings.
-            If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+            If Sk_CallDateDialog(constring, 0) = 5 Then
+                dbmaconnection.Close()
+                Exit Function
+            End If
         Else
             ' With the shared report dates, the dialog is shown only when a date is still unset.
             If IsDate(cdt1) = False Or cdt1 = "12:00:00 AM" Or (IsDate(cdt2) = False Or cdt2 = "12:00:00 AM") Then
-                If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+                If Sk_CallDateDialog(constring, 0) = 5 Then
+                    dbmaconnection.Close()
+                    Exit Function
+                End If
             End If
         End If
 
@@ -103,6 +109,7 @@ Partial Public Class EvneVex
         ' A checked reject box means the selection was abandoned, so nothing is recorded or
         ' reported.
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            dbmaconnection.Close()
             Exit Function
         End If
 
@@ -125,7 +132,10 @@ Partial Public Class EvneVex
         Cnt1 = 0
 
         ' One row is only the header, so there are no headquarters to choose from.
-        If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then Exit Function
+        If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then
+            dbmaconnection.Close()
+            Exit Function
+        End If
 
         ' Builds a comma list from column 3 of the checked rows.
         For I = 1 To SK_FrmCusparty.MSHFlexGrid2.Rows - 1
