@@ -202,7 +202,11 @@ Partial Public Class EvneVex
             If Val(SerialNo) = 1 Then
                 ProcessTimer = SK_ModGlobal.pmsSetProcess("Please Wait !!! Preparing Report.....", ProgBarText)
             Else
-                If SK_ModGlobal.pmsProcessStatus(ProcessTimer, "") Then Exit Sub
+                If SK_ModGlobal.pmsProcessStatus(ProcessTimer, "") Then
+                    If cRs1.State = 1 Then cRs1.Close()
+                    If pmsCn.State = 1 Then pmsCn.Close()
+                    Exit Sub
+                End If
             End If
 
             ProgDetailText = "Gathering Information....."
