@@ -49,10 +49,10 @@ Partial Public Class EvneVex
 
 
             ' The date dialog is always shown here; a result of 5 ends with no report.
-            If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+            If Sk_CallDateDialog(constring, 0) = 5 Then Mycn.Close() : Exit Function
         Else
             If IsDate(cdt1) = False Or cdt1 = "12:00:00 AM" Or IsDate(cdt2) = False Or cdt2 = "12:00:00 AM" Then
-                If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+                If Sk_CallDateDialog(constring, 0) = 5 Then Mycn.Close() : Exit Function
             End If
         End If
 
@@ -87,6 +87,7 @@ Partial Public Class EvneVex
         Call Sk_LoadCusparty(tStr, 1, tstr1, tstr2, tstr3, 1, Mycn, 0, "No Of Month In A Cycle", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, tstr7, "", "", False)
 
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            Mycn.Close()
             Exit Function
         Else
             ' Row 1 is SALE and row 2 is TRANSFEROUT. Both ticked or both clear gives 3, SALE
