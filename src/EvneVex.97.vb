@@ -59,6 +59,7 @@ Partial Public Class EvneVex
             '*******************************************************************
             '*******************************************************************
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                cn.Close()
                 Exit Function
             End If
         Else
@@ -66,6 +67,7 @@ Partial Public Class EvneVex
             If IsDate(cdt1) = False Or cdt1 = "12:00:00 AM" Or IsDate(cdt2) = False Or cdt2 = "12:00:00 AM" Then
                 '*******************************************************************
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    cn.Close()
                     Exit Function
                 End If
                 '*******************************************************************
@@ -153,12 +155,14 @@ Partial Public Class EvneVex
             '*******************************************************************
             '*******************************************************************
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                cn.Close()
                 Exit Function
             End If
         Else
             If IsDate(cdt1) = False Or cdt1 = "12:00:00 AM" Or IsDate(cdt2) = False Or cdt2 = "12:00:00 AM" Then
                 '*******************************************************************
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    cn.Close()
                     Exit Function
                 End If
                 '*******************************************************************
@@ -179,6 +183,7 @@ Partial Public Class EvneVex
         Dim count As Integer
         ' When cbCheckReject is checked, the run ends with no report and returns Nothing.
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            cn.Close()
             Exit Function
         End If
         Dim g As Object
@@ -187,6 +192,7 @@ Partial Public Class EvneVex
         count = 0
         ' A single row is only the header, so there is nothing to choose from.
         If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+            cn.Close()
             Exit Function
         End If
         ' A row is taken when column 1 holds 1; column 3 supplies the godown number, joined as
@@ -220,6 +226,7 @@ Partial Public Class EvneVex
         ' An empty list means no stack entry and no report, and the function returns Nothing.
         If tempstr2 = "" Then
             SK_FrmCusparty.Close()
+            cn.Close()
         Else
             DispStack = DispStack + 1
             DispRecord(DispStack, 0) = "Godown Wise Stock Ledger|PMS|" & 5
