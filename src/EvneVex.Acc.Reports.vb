@@ -8,6 +8,7 @@ Partial Public Class EvneVex
         Dim mIntCount As Integer
         Dim mAcCon As New Connection
         mAcCon.Open(constring)
+        Try
         Dim mRsRg_AccountInFooterdetail As New Recordset
 
         If mRsRg_AccountInFooterdetail.State = 1 Then mRsRg_AccountInFooterdetail.Close()
@@ -22,7 +23,9 @@ Partial Public Class EvneVex
             End While
         End If
         mRsRg_AccountInFooterdetail.Close()
+        Finally
         If mAcCon.State = 1 Then mAcCon.Close()
+        End Try
         Return mIntCount
     End Function
     Public Function RG_AcNameInFooterdetail(ByVal constring As String, ByVal P_Type As Object, ByVal P_Dt1 As Object, ByVal P_Dt2 As Object, ByRef P_Marray As Object, ByRef P_Marray_SMan As Object, ByRef P_Marray_GTot As Object, ByRef P_Marray_Day As Object, ByRef P_Marray_Tot As Object) As Object
@@ -33,6 +36,7 @@ Partial Public Class EvneVex
         Dim mIntCount As Integer
         Dim mAcCon As New Connection
         mAcCon.Open(constring)
+        Try
         Dim mRsRg_AcNameInFooterdetail As New Recordset
         mRsRg_AcNameInFooterdetail.Open("Select Distinct Party.Pname As Party  From Footerdetail INNER JOIN Party On Footerdetail.Pcode = Party.Pcode Where Footerdetail.type In (" & P_Type & ") And Footerdetail.mdate Between #" & P_Dt1 & "# And #" & P_Dt2 & "# Order By Party.Pname ASC", mAcCon, CursorTypeEnum.adOpenStatic)
         mRsCount = mRsRg_AcNameInFooterdetail.RecordCount
@@ -56,6 +60,8 @@ Partial Public Class EvneVex
             End While
         End If
         mRsRg_AcNameInFooterdetail.Close()
+        Finally
         If mAcCon.State = 1 Then mAcCon.Close()
+        End Try
     End Function
 End Class
