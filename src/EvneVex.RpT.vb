@@ -75,6 +75,8 @@ Partial Public Class EvneVex
                         ProcKey = pmsSetProcess("Please Wait !!! Preparing Report.....", slc)
                     Else
                         If pmsProcessStatus(ProcKey, "") = True Then
+                            rsTempDynamic.Close()
+                            CnnString.Close()
                             Exit Sub
                         End If
                     End If
