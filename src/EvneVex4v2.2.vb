@@ -80,7 +80,8 @@ Partial Public Class EvneVex
                 rstComplist_Comp = Nothing
                 rstComplist_Comp = New ADODB.Recordset
                 rstComplist_Comp.Open("Select * From Company", CnTemp1, ADODB.CursorTypeEnum.adOpenStatic)
-                Dim Cnt As Double
+                Dim Cnt As Double = 0
+                CmpAppStr = ""
                 Cnt = rstComplist_Comp.RecordCount
                 ' Only the first Company row of each data file is recorded.
                 If Cnt > 0 Then
