@@ -76,6 +76,7 @@ Partial Public Class EvneVex
 
         ' A ticked reject box means the selection was cancelled, so no report runs.
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            mycon.Close()
             Exit Function
         Else
             ' Column 1 holds the tick flag and column 3 the company code. Only one company is
@@ -95,6 +96,7 @@ Partial Public Class EvneVex
 
             If companyslct = "" Then
                 MsgBox("Please Select Company First !!!! ")
+                mycon.Close()
                 Exit Function
             End If
 
@@ -106,6 +108,7 @@ Partial Public Class EvneVex
             Call Sk_LoadCusparty(partytr, 1, "Select Type", "1500", 1, 1, mycon, 0, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, ButtonCaption, "", "", False)
 
             If SK_FrmCusparty.cbCheckReject.Checked = True Then
+                mycon.Close()
                 Exit Function
             End If
             ' A single row is only the header, so no invoice type was offered.
