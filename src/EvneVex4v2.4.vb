@@ -64,12 +64,14 @@ Partial Public Class EvneVex
 
 
                 If i = 5 Then
+                    oConn.Close()
                     Exit Function
                 End If
             Else
                 If IsDate(cdt1) = False Or cdt1 = "12:00:00 AM" Or (IsDate(cdt2) = False Or cdt2 = "12:00:00 AM") Then
                     i = Sk_CallDateDialog(constring, 0)
                     If i = 5 Then
+                        oConn.Close()
                         Exit Function
                     End If
                 End If
