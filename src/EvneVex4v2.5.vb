@@ -33,6 +33,7 @@ Partial Public Class EvneVex
         If Not IsDBNull(rs.Fields("godown").Value) Then
             godown = 1 ' 1 means godown is active.
         End If
+        rs.Close()
         'One message box will come up for first reports==========================================
         '===in every report there will be changes as per report heading/different date reqd======
         '===be carefull copy the code of the required report only=================================
@@ -58,10 +59,10 @@ Partial Public Class EvneVex
             End If
             rsCompany.Close()
             ' A return of 5 ends the report before anything is pushed on the display stack.
-            If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+            If Sk_CallDateDialog(constring, 0) = 5 Then cn2.Close() : Exit Function
         Else
             If (Not IsDate(cdt1) Or cdt1 = CDate("12:00:00 AM")) Or (Not IsDate(cdt2) Or cdt2 = CDate("12:00:00 AM")) Then
-                If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+                If Sk_CallDateDialog(constring, 0) = 5 Then cn2.Close() : Exit Function
             Else
             End If
         End If
@@ -100,6 +101,7 @@ Partial Public Class EvneVex
         'check for rejection of report
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
             MsgBox("User has aborted report preparation!", MsgBoxStyle.Information, "Report Cancel")
+            cn2.Close()
             Exit Function
         End If
 
@@ -134,7 +136,7 @@ Partial Public Class EvneVex
         Dim inrowcnt As Integer
         Dim Int_rowcount2 As Integer
         ' A header-only supplier grid means no supplier had entries in the period.
-        If SK_FrmCusparty.MSHFlexGrid3.Rows = 1 Then Exit Function
+        If SK_FrmCusparty.MSHFlexGrid3.Rows = 1 Then cn2.Close() : Exit Function
         ' Checked supplier rows are joined with commas, column 3 into sk_retval1 and column 2 into
         ' sk_retval, in grid order. For example, two checked rows with column 3 "A1" and "B2" give
         ' "A1,B2".
@@ -177,6 +179,7 @@ Partial Public Class EvneVex
         ' The function exits before DispStack is raised, so an empty selection leaves the stack as
         ' it was.
         If sk_retval = "" Then
+            cn2.Close()
             Exit Function
         End If
         ' This pushes a new level holding the menu path with id 5, the form, the connection string
@@ -188,7 +191,7 @@ Partial Public Class EvneVex
         DispRecord(DispStack, 3) = cdt1s
         DispRecord(DispStack, 4) = cdt2s
         DispRecord(DispStack, 5) = CStr(cdt1)
-        DispRecord(DispStack, 6) = CStr(cdt1)
+        DispRecord(DispStack, 6) = CStr(cdt2)
         DispRecord(DispStack, 7) = sk_retval1
         DispRecord(DispStack, 8) = sk_retval
         DispRecord(DispStack, 9) = dtflag
