@@ -48,11 +48,13 @@ Partial Public Class EvneVex
 
             ' A return of 5 from the date dialog ends the report with no output.
             If Sk_CallDateDialog(constring) = 5 Then
+                myconn.Close()
                 Exit Function
             End If
         Else
             If Not IsDate(cdt1) = True Or cdt1 = "12:00:00 AM" Or Not IsDate(cdt2) = True Or cdt2 = "12:00:00 AM" Then
                 If Sk_CallDateDialog(constring) = 5 Then
+                    myconn.Close()
                     Exit Function
                 End If
             End If
@@ -81,6 +83,7 @@ Partial Public Class EvneVex
         ' each detail line, so the queries join the detail tables. Any other value uses the
         ' salesperson on the invoice header.
         sk_salepersonshow = tmprs("salespersonshow").Value
+        tmprs.Close()
 
         Dim txttitle As String
         Dim sk_connectgroup As String
@@ -136,11 +139,12 @@ Partial Public Class EvneVex
 
         txttitle = " Select Invoice Type SalesMan Group Wise Report"
 
-        Sk_LoadCusparty(cond10, 1, sk_title10, sk_value10, sk_report_no10, 1, myconn, 0, "", "", sk_strsearch10, 0, catcondition, sk_value11, sk_report_no11, 1, myconn, sk_strsearch11, 0, sk_title13, sk_value13, sk_report_no13, 1, myconn, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, 0, txttitle)
+        Sk_LoadCusparty(cond10, 1, sk_title10, sk_value10, sk_report_no10, 1, myconn, 0, "", "", sk_strsearch10, 0, sk_title11, sk_value11, sk_report_no11, 1, myconn, sk_strsearch11, 0, sk_title13, sk_value13, sk_report_no13, 1, myconn, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, 0, txttitle)
 
         ' The dialog's result is read back from its grids after it returns. Reject ends the
         ' report.
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            myconn.Close()
             Exit Function
         Else
             Dim sk_billwisecom_partyreport As Integer
@@ -166,6 +170,7 @@ Partial Public Class EvneVex
 
             ' A grid holding only its header row has nothing to pick from.
             If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then
+                myconn.Close()
                 Exit Function
             End If
 
@@ -200,6 +205,7 @@ Partial Public Class EvneVex
             Dim sk_place As String
 
             If SK_FrmCusparty.MSHFlexGrid3.Rows = 1 Then
+                myconn.Close()
                 Exit Function
             End If
 
@@ -267,6 +273,7 @@ Partial Public Class EvneVex
 
 
             If SK_FrmCusparty.cbCheckReject.Checked = True Then
+                myconn.Close()
                 Exit Function
             Else
 
@@ -274,6 +281,7 @@ Partial Public Class EvneVex
 
                 checkcurr = 0
                 If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+                    myconn.Close()
                     Exit Function
                 End If
                 ' The chosen invoices keep their prefix, for example 'SALE-101','TOUT-7'.
