@@ -163,14 +163,16 @@ Partial Public Class EvneVex
                     nCntHandle = pmsSetProcess("Please Wait !!! Preparing Report.....", nMsg)
                 Else
                     If pmsProcessStatus(nCntHandle, "") Then
+                        parsec.Close()
+                        MainConn.Close()
                         Exit Sub
                     End If
                 End If
                 nStatus = "Gathering Information....."
 
-                If parsec.Fields("ss").Value > 0 Or _
-                                parsec.Fields("ssfree").Value > 0 Or _
-                                   parsec.Fields("ssrepl").Value > 0 Then
+                If (Not IsDBNull(parsec.Fields("ss").Value) AndAlso parsec.Fields("ss").Value > 0) Or _
+                                (Not IsDBNull(parsec.Fields("ssfree").Value) AndAlso parsec.Fields("ssfree").Value > 0) Or _
+                                   (Not IsDBNull(parsec.Fields("ssrepl").Value) AndAlso parsec.Fields("ssrepl").Value > 0) Then
                     .MSHFlexGrid1.set_TextMatrix(pp, 0, parsec.Fields("pno1").Value)
                     .MSHFlexGrid1.set_TextMatrix(pp, 1, parsec.Fields("pname").Value)
 
