@@ -97,12 +97,14 @@ Partial Public Class EvneVex
 			' A return of 5 ends the function before anything is pushed on DispStack, so the
 			' caller gets Nothing back.
 			If Sk_CallDateDialog(constring, 0) = 5 Then
+				cn.Close()
 				Exit Function
 			End If
 			
 		Else
 			If IsDate(Module1.cdt1) = False Or Module1.cdt1 = "12:00:00 AM" Or (IsDate(Module1.cdt2) = False Or Module1.cdt2 = "12:00:00 AM") Then
 				If Sk_CallDateDialog(constring, 0) = 5 Then
+					cn.Close()
 					Exit Function
 				End If
 			End If
@@ -136,6 +138,7 @@ Partial Public Class EvneVex
 		rs = New ADODB.Recordset
 		Call Sk_LoadCusparty(cQuer1, 0, cLab1, cPer1, cWid1, 1, cn, 0, "", "", cQuer2, 0, cLab2, cPer2, cWid2, 1, cn, cQuer3, 0, cLab3, cPer3, cWid3, 1, cn, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, "Select The Range", "", "", False)
 		If SK_FrmCusparty.cbCheckReject.Checked = True Then
+			cn.Close()
 			Exit Function
 		End If
 		cnt = 0
