@@ -143,7 +143,12 @@ Partial Public Class EvneVex
         Do While mRs1.EOF = False
 
             If LetterFormat = 0 Then
-                If pmsProcessStatus(msg, "") Then Exit Sub
+                If pmsProcessStatus(msg, "") Then
+                    If mRs1.State = ADODB.ObjectStateEnum.adStateOpen Then mRs1.Close()
+                    mRs1 = Nothing
+                    mCn.Close()
+                    Exit Sub
+                End If
             End If
 
             myFrm.MSHFlexGrid1.set_TextMatrix(P_row, 0, LTrim(RTrim(mRs1.Fields("invno").Value)))
