@@ -76,13 +76,14 @@ Partial Public Class EvneVex
             ' A dialog result of 5 ends without a report.
             If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then
 
-
+                adoCn.Close()
                 Exit Function
             End If
 
         Else
             If Not IsDate(cdt1) Or cdt1 = CDate("12:00:00 AM") Or Not IsDate(cdt2) Or cdt2 = CDate("12:00:00 AM") Then
                 If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then
+                    adoCn.Close()
                     Exit Function
                 End If
 
@@ -106,7 +107,8 @@ Partial Public Class EvneVex
 
 
         If Sk_ModCusparty.SK_FrmCusparty.cbCheckReject.Checked Then
-
+            Sk_ModCusparty.SK_FrmCusparty.Close()
+            adoCn.Close()
             Exit Function
         Else
 
@@ -118,7 +120,8 @@ Partial Public Class EvneVex
             i = 0
             ' A single row is only the header, so there are no salespeople to pick.
             If Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
-
+                Sk_ModCusparty.SK_FrmCusparty.Close()
+                adoCn.Close()
                 Exit Function
 
             End If
@@ -144,6 +147,7 @@ Partial Public Class EvneVex
 
             If bySalesMan = "" Then
                 MsgBox("Pls Select SalesMan...!!!")
+                adoCn.Close()
                 Exit Function
             Else
 
