@@ -164,6 +164,8 @@ Partial Public Class EvneVex
                         Rr = pmsSetProcess("Please Wait !!! Preparing Report.....", mpname)
                     Else
                         If pmsProcessStatus(Rr, mpname) Then
+                            If rSale1.State = 1 Then rSale1.Close()
+                            LConn.Close()
                             Exit Sub
                         End If
                     End If
@@ -183,7 +185,7 @@ Partial Public Class EvneVex
                 End If
 
 
-                If (Not IsDBNull(rSale1.Fields("pcode").Value)) And rSale1.Fields("pcode").Value <> 0 Then
+                If (Not IsDBNull(rSale1.Fields("pcode").Value)) AndAlso rSale1.Fields("pcode").Value <> 0 Then
                     sqlpcode = rSale1.Fields("pcode").Value
                 Else
                     sqlpcode = pcode
@@ -240,6 +242,9 @@ Partial Public Class EvneVex
                         myform.MSHFlexGrid1.set_TextMatrix(Tr, colnoone, Format(rSale.Fields("invdate").Value, "dd/MM/yy"))
                         '-----------------------------
                         colnoone = colnoone + 1
+                        myform.MSHFlexGrid1.set_TextMatrix(Tr, colnoone, rSale.Fields("pname").Value)
+                        '-----------------------------
+                        colnoone = colnoone + 1
                         myform.MSHFlexGrid1.set_TextMatrix(Tr, colnoone, rSale1.Fields("pname").Value)
                         '-----------------------------
                         colnoone = colnoone + 1
@@ -274,6 +279,8 @@ Partial Public Class EvneVex
 
         Else
             MsgBox("THERE IS NO SCHEME")
+            If rSale1.State = 1 Then rSale1.Close()
+            LConn.Close()
             Exit Sub
         End If
 
