@@ -60,11 +60,13 @@ Partial Public Class EvneVex
 
             ' A dialog result of 5 ends the function without a report.
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                conn.Close()
                 Exit Function
             End If
         Else
             If Not IsDate(cdt1) Or cdt1 = CDate("12:00:00 AM") Or Not IsDate(cdt2) Or cdt2 = CDate("12:00:00 AM") Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    conn.Close()
                     Exit Function
                 End If
             End If
@@ -95,6 +97,7 @@ Partial Public Class EvneVex
 
         ' When the reject box is checked, no report is built and the function returns no value.
         If Reject = True Then
+            conn.Close()
         Else
             ' Both invoice types ticked, or neither, gives 3. Only row 1 ticked gives 1, and only
             ' row 2 ticked gives 2.
@@ -113,6 +116,7 @@ Partial Public Class EvneVex
             ' A grid with only its header row has no groups, so the function returns without
             ' building a report.
             If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then
+                conn.Close()
                 Exit Function
             End If
 
