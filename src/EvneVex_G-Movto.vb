@@ -37,6 +37,8 @@ Partial Public Class EvneVex
         Dim taccode As String = ""
         Dim rscon As New ADODB.Recordset
         Dim TCD(15) As String
+        ' Starts as a number: added to the formatted tax below, Nothing would join it as text.
+        dblNewVatAmt1 = 0
 
         myform.Label3.Font = New Font(myform.Label3.Font.name.ToString, myform.Label3.Font.size, FontStyle.Bold)
         myform.Text = "GST SALE BASED TAX REPORT"
@@ -133,7 +135,7 @@ Partial Public Class EvneVex
             rscon = New ADODB.Recordset
             rscon.Open(SQL1, cn, ADODB.CursorTypeEnum.adOpenStatic)
 
-            Do While (rscon.EOF = False)
+            Do While (rscon.State = 1 AndAlso rscon.EOF = False)
                 If taccode = "" Then
                     taccode = rscon.Fields("account").Value
                 Else
@@ -143,6 +145,7 @@ Partial Public Class EvneVex
             Loop
 
             If taccode = "" Then
+                If cn.State = 1 Then cn.Close()
                 Exit Sub
             End If
 
@@ -168,6 +171,7 @@ Partial Public Class EvneVex
             Rs0.Open(sCondition, cn, ADODB.CursorTypeEnum.adOpenStatic)
 
             If Rs0.RecordCount = 0 Then
+                If cn.State = 1 Then cn.Close()
                 Exit Sub
             End If
 
@@ -181,6 +185,7 @@ Partial Public Class EvneVex
                 If Val(I2) = 1 Then
                     SK = pmsSetProcess("Please Wait !!! Preparing Report.....", "Input Tax Preparation.....")
                 ElseIf pmsProcessStatus(SK, "") Then
+                    If cn.State = 1 Then cn.Close()
                     Exit Sub
                 End If
 
@@ -245,8 +250,8 @@ Partial Public Class EvneVex
                         rsTempTax.Filter = ADODB.FilterGroupEnum.adFilterNone
 
                         taxname = RsPur.Fields("taxper").Value
-                        gno = tibill
-                        sno = Qtyfree
+                        gno = Rs0.Fields("quantity2").Value
+                        sno = Rs0.Fields("freequantity2").Value
                         tino = RsPur.Fields("purchaserate").Value
 
                         purTxDef = RsPur.Fields("discountper").Value
@@ -293,8 +298,9 @@ Partial Public Class EvneVex
                         stotaxamt2 = 0
                         stotaxamt = 0
                         GstTotal = 0
+                        Stotaxper2 = 0
 
-                        Do While (rsSal.EOF = False)
+                        Do While (rsSal.State = 1 AndAlso rsSal.EOF = False)
                             GstTotal = GstTotal + Stotaxper
 
                             Stx = rsSal.Fields("taxsur").Value
@@ -484,7 +490,7 @@ Partial Public Class EvneVex
                                 ' sharing one name would count it twice. Each amount is rounded to
                                 ' two decimals before it is added.
                                 If rsAda.RecordCount > 0 Then rsAda.MoveFirst()
-                                Do While (rsAda.EOF = False)
+                                Do While (rsAda.State = 1 AndAlso rsAda.EOF = False)
                                     If rsSal.Fields("tx").Value = rsAda.Fields("pname").Value Then
                                         dblNewVatAmt1 = dblNewVatAmt1 + Format(Val(dblTaxAmt), "########0.00")
 
@@ -620,7 +626,7 @@ Partial Public Class EvneVex
         rscon = New ADODB.Recordset
         rscon.Open(SQL1, cn, ADODB.CursorTypeEnum.adOpenStatic)
 
-        Do While (rscon.EOF = False)
+        Do While (rscon.State = 1 AndAlso rscon.EOF = False)
             If taccode = "" Then
                 taccode = rscon.Fields("account").Value
             Else
@@ -630,6 +636,7 @@ Partial Public Class EvneVex
         Loop
 
         If taccode = "" Then
+            If cn.State = 1 Then cn.Close()
             Exit Sub
         End If
 
@@ -689,13 +696,14 @@ Partial Public Class EvneVex
             cfg = 0
 
 
-            Do While (Rs0.EOF = False)
+            Do While (Rs0.State = 1 AndAlso Rs0.EOF = False)
 
                 I1 = Rs0.AbsolutePosition
                 I2 = I1
                 If Val(I2) = 1 Then
                     SK = pmsSetProcess("Please Wait !!! Preparing Report.....", "Input Tax Preparation.....")
                 ElseIf pmsProcessStatus(SK, "") Then
+                    If cn.State = 1 Then cn.Close()
                     Exit Sub
                 End If
 
@@ -717,7 +725,7 @@ Partial Public Class EvneVex
 
                     If RsPur.RecordCount > 0 Then
 
-                        Do While (RsPur.EOF = False)
+                        Do While (RsPur.State = 1 AndAlso RsPur.EOF = False)
                             tibill = tibill + Val(RsPur.Fields("qtybilled").Value)
                             Qtyfree = Qtyfree + Val(RsPur.Fields("qtyfree").Value)
 
@@ -804,8 +812,9 @@ Partial Public Class EvneVex
                 stotaxamt2 = 0
                 stotaxamt = 0
                 GstTotal = 0
+                Stotaxper2 = 0
 
-                Do While (rsSal.EOF = False)
+                Do While (rsSal.State = 1 AndAlso rsSal.EOF = False)
                     GstTotal = GstTotal + Stotaxper
 
                     Stx = rsSal.Fields("taxsur").Value
@@ -979,7 +988,7 @@ Partial Public Class EvneVex
             Loop
 
             ' Writes the last head, which the loop leaves open, and always moves on to a new row.
-            If j > 1 Then
+            If j > 0 Then
                 myform.MSHFlexGrid1.set_TextMatrix(i, 1, Format(Val(cfg), "########0.00"))
                 myform.MSHFlexGrid1.set_TextMatrix(i, 2, Format(Val(dblNewVatAmt1), "########0.00"))
                 myform.MSHFlexGrid1.set_TextMatrix(i, 3, Format(Val(cfg) + Val(dblNewVatAmt1), "########0.00"))
@@ -1040,6 +1049,7 @@ Partial Public Class EvneVex
             j = 0
             invno = ""
             tmppno1 = ""
+            Excise = 0
 
             ' Collects the sale tax accounts. taccode is not cleared first, so these codes are
             ' appended to the ones already collected.
@@ -1051,7 +1061,7 @@ Partial Public Class EvneVex
             rscon = New ADODB.Recordset
             rscon.Open(SQL1, cn, ADODB.CursorTypeEnum.adOpenStatic)
 
-            Do While (rscon.EOF = False)
+            Do While (rscon.State = 1 AndAlso rscon.EOF = False)
                 If taccode = "" Then
                     taccode = rscon.Fields("account").Value
                 Else
@@ -1085,7 +1095,7 @@ Partial Public Class EvneVex
                 tmppno1 = Rs0.Fields("taxper").Value
                 j = 0
 
-                Do While (Rs0.EOF = False)
+                Do While (Rs0.State = 1 AndAlso Rs0.EOF = False)
 
                     j = j + 1
 
@@ -1153,8 +1163,9 @@ Partial Public Class EvneVex
                     stotaxamt2 = 0
                     stotaxamt = 0
                     GstTotal = 0
+                    Stotaxper2 = 0
 
-                    Do While (rsSal.EOF = False)
+                    Do While (rsSal.State = 1 AndAlso rsSal.EOF = False)
                         GstTotal = GstTotal + Stotaxper
 
                         Stx = rsSal.Fields("taxsur").Value
@@ -1323,7 +1334,7 @@ Partial Public Class EvneVex
 
                 Loop
 
-                If j > 1 Then
+                If j > 0 Then
                     myform.MSHFlexGrid1.set_TextMatrix(i, 1, Format(Val(cfg), "########0.00"))
                     myform.MSHFlexGrid1.set_TextMatrix(i, 2, Format(Val(dblNewVatAmt1), "########0.00"))
                     myform.MSHFlexGrid1.set_TextMatrix(i, 3, Format(Val(cfg) + Val(dblNewVatAmt1), "########0.00"))
@@ -1390,8 +1401,13 @@ Partial Public Class EvneVex
                 pmsCloseProcess(SK)
                 If cn.State = 1 Then cn.Close()
 
+            Else
+                pmsCloseProcess(SK)
+                If cn.State = 1 Then cn.Close()
             End If
 
+        Else
+            If cn.State = 1 Then cn.Close()
         End If
 
     End Sub
