@@ -182,7 +182,10 @@ Partial Public Class EvneVex
 
 
         'inward detail
-        If tmpstring1 = "" Then Exit Sub
+        If tmpstring1 = "" Then
+            myConnection.Close()
+            Exit Sub
+        End If
 
         inMarks = ""
         For Each invVal As Object In invList
@@ -215,6 +218,9 @@ Partial Public Class EvneVex
                 Pgprocess = pmsSetProcess("Please Wait !!! Preparing Report.....", EventFilter)
             Else
                 If pmsProcessStatus(Pgprocess, "") Then
+                    Rs.Close()
+                    Rs = Nothing
+                    myConnection.Close()
                     Exit Sub
                 End If
             End If
@@ -278,6 +284,7 @@ Partial Public Class EvneVex
                 Rs = Nothing
             End If
         End If
+        myConnection.Close()
 
     End Sub
 End Class
