@@ -102,11 +102,15 @@ Partial Public Class EvneVex
             ' Rejecting the dialog leaves the function before a value is assigned, so the result
             ' is Nothing rather than an empty string.
             If (Sk_ModCusparty.SK_FrmCusparty.cbCheckReject.Checked = True) Then
+                If rsttempint.State = 1 Then rsttempint.Close()
+                If conselect.State = 1 Then conselect.Close()
                 Exit Function 'useful only for selection
             End If
             boffound = 0
             ' A single row is the header alone, so nothing is listed to choose from.
             If Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid4.Rows = 1 Then
+                If rsttempint.State = 1 Then rsttempint.Close()
+                If conselect.State = 1 Then conselect.Close()
                 Exit Function
 
             End If
