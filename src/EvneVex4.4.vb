@@ -88,6 +88,7 @@ Partial Public Class EvneVex
             strAccountType = xrec.Fields("accounttype").Value
         Else
             MsgBox("party Not Found")
+            con.Close()
             Exit Function
         End If
 
@@ -437,6 +438,7 @@ Partial Public Class EvneVex
 
         End If
         WriteUserlog(myform.Text, Mid(myform.Label3.Text, 1, 200), "", "")
+        con.Close()
 
 
     End Function
