@@ -13,6 +13,7 @@ Partial Public Class EvneVex
         Dim CRs As New ADODB.Connection
         ' This single connection is shared by every dialog load and query in the method.
         CRs.Open(constring)
+        Try
         myform.mshflexgrid1.rows = 0
         myform.mshflexgrid1.cols = 0
         myform.label3.text = ""
@@ -517,6 +518,9 @@ Partial Public Class EvneVex
         retval11.Add("2", DispRecord)
         CRs.Close()
         Return retval11
+        Finally
+            If CRs.State = ADODB.ObjectStateEnum.adStateOpen Then CRs.Close()
+        End Try
 
     End Function
 
