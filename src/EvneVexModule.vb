@@ -664,7 +664,7 @@ Partial Public Class EvneVex
                             If rst2.Fields("status").Value = "F" Or rst2.Fields("status").Value = "B" Or rst2.Fields("status").Value = "E" Then
                                 st = rst2.Fields("scheme").Value
 
-                                If st = "" Then
+                                If st = "" Or InStr(st, "+") = 0 Then
                                     rta = rst2.Fields("rate1").Value * rst2.Fields("quantity").Value
                                 Else
                                     pff = InStr(st, "+")
@@ -758,7 +758,7 @@ Partial Public Class EvneVex
                             If rst2.Fields("status").Value = "F" Or rst2.Fields("status").Value = "B" Or rst2.Fields("status").Value = "E" Then
                                 st = rst2.Fields("scheme").Value
 
-                                If st = "" Then
+                                If st = "" Or InStr(st, "+") = 0 Then
                                     rta = rst2.Fields("rate1").Value * rst2.Fields("quantity").Value
                                 Else
                                     pff = InStr(st, "+")
@@ -1009,6 +1009,7 @@ Partial Public Class EvneVex
         V2Ledger_p = I
         ' Logs the form caption and at most the first 200 characters of Label3.
         Call WriteUserlog(myform.Text, Mid(myform.Label3.Text, 1, 200), "", "")
+        cn1.Close()
 
     End Function
 
