@@ -189,7 +189,7 @@ Partial Public Class EvneVex
             ' becomes 10*12/12*5 = 50, and newrate is 50/5 = 10.
             If rs.Fields("status").Value = "F" Or rs.Fields("status").Value = "B" Or rs.Fields("status").Value = "E" Then
                 scheme = rs.Fields("scheme").Value
-                If scheme = "" Then
+                If scheme = "" Or VB.InStr(scheme, "+") = 0 Then
                     rate1 = rs.Fields("rate1").Value * rs.Fields("quantity").Value
                 Else
                     slno = VB.InStr(scheme, "+")
@@ -237,7 +237,7 @@ Partial Public Class EvneVex
         Do While rs.EOF = False
             If rs.Fields("status").Value = "F" Or rs.Fields("status").Value = "B" Or rs.Fields("status").Value = "E" Then
                 scheme = rs.Fields("scheme").Value
-                If scheme = "" Then
+                If scheme = "" Or VB.InStr(scheme, "+") = 0 Then
                     rate1 = rs.Fields("rate1").Value * rs.Fields("quantity").Value
                 Else
                     slno = VB.InStr(scheme, "+")
