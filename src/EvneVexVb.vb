@@ -290,6 +290,7 @@ Partial Public Class EvneVex
                     Loop
                 End If
             End If
+            If RSGODOWn.State = 1 Then RSGODOWn.Close()
         End If
         If Val(gddcount) > 0 Then
             selstr1 = "Select distinct product.pname,Product.groupname,Product.pno1,Product.noofcase from  (product left join saledetail  on product.pno1=saledetail.pno1)left join godown on saledetail.godownname=godown.godownname where product.groupname in(" & Prnstr & ") and saledetail.godownname in(" & Pgodownstr & ")   "
