@@ -56,6 +56,7 @@ Public Module Module1
         rs1.Open("SELECT * FROM parameter", G_con, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
         ' A failed read leaves decimalupto empty, so the value falls to two places.
         Dim decimalupto = rs1.Fields("decimalupto").Value
+        rs1.Close()
         If decimalupto = 4 Then
             DecimalUpto24Num = Format(Val(target), "########0.0000")
         ElseIf decimalupto = 3 Then
