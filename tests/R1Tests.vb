@@ -100,6 +100,14 @@ Public Class R1Tests
         Assert.That(line, Does.Contain(Row("1", "200", "3000.00", "0", "0", "0", "1.00", "200.00", "3000.00")))
     End Sub
 
+    ' Purchases and transfers-in: a transfer-in equal to the month's purchase (sametransferin.sql) adds to it.
+    <Test>
+    Public Sub CoSDSKUwiseMnthwiseValVolSameTransferIn()
+        Dim rows = Cells(RunEntryOn("sametransferin", "Nk_Co_SDSKUwiseMnthwiseValVol_Main", Year(), Tick("TRANSFERIN")))
+        Dim line = rows.First(Function(r) r.StartsWith(Row("3", "PARACETAMOL 500 TAB")))
+        Assert.That(line, Does.Contain(Row("2", "400", "6000.00")))
+    End Sub
+
     ' Sales by HSN code (product pack) with the tax plan's account columns.
     <Test>
     Public Sub CommodityWiseSale()
@@ -224,6 +232,14 @@ Public Class R1Tests
         Assert.That(rows, Has.Some.StartsWith(Row("G TOTAL : ", "", "9440.00", "", "5300.00", "", "3180.00", "", "960.00")))
     End Sub
 
+    ' Two parties named CITY MEDICALS (samepname: the second in MADURAI buys BETA PHARMA): each row keeps its own companies.
+    <TestCase("AS_ContributionAnalysisPartyVsCompany_Report_121211_MAIN")>
+    <TestCase("AS_ContributionAnalysisPartyVsCompany_Report_121211_MAIN_g170318")>
+    Public Sub ContributionAnalysisSamePartyName(ByVal routine As String)
+        Dim rows = Cells(RunEntryOn("samepname", routine, Year(), Tick("ALPHA LABS", "BETA PHARMA")))
+        Assert.That(rows, Has.Some.EqualTo(Row("CITY MEDICALS", "MADURAI", "240.00", "4.51", "", "", "240.00", "100.00")))
+    End Sub
+
     <Test>
     Public Sub ContributionAnalysisBrandWiseMonthly()
         Dim rows = Cells(RunEntry("AS_ContributionAnalysisPartyVsCompany_Report_121211_MAIN_g170318", Year(), Tick()))
@@ -245,6 +261,15 @@ Public Class R1Tests
         Dim rows = Cells(RunEntry("as_dailysalestracker_290712_Main", Year(), Tick()))
         Assert.That(rows, Has.Some.StartsWith("RAVI KUMAR"))
         Assert.That(rows.Single(Function(r) r.StartsWith("GRAND TOTAL : ")), Does.Contain(Row("1.00", "2000.00", "2.00", "", "", "1.00", "1680.00", "2.00", "", "", "2.00", "1400.00", "2.00")))
+    End Sub
+
+    ' A salesman who sells one company only (onecompsm.sql) leaves nothing in the next salesman's total; a bill's
+    ' day is named as it falls.
+    <Test>
+    Public Sub DailySalesTrackerOneCompanySalesman()
+        Dim rows = Cells(RunEntryOn("onecompsm", "as_dailysalestracker_290712_Main", Year(), Tick()))
+        Assert.That(rows.First(Function(r) r.StartsWith("SM TOTAL : ")), Does.Contain(Row("1.00", "2000.00", "2.00", "", "", "1.00", "1680.00")))
+        Assert.That(rows, Has.Some.Contains(Row("06/05/24", "Mon", "1", "2000.00")))
     End Sub
 
     ' ---- Branches the reports above rest on ----

@@ -346,4 +346,24 @@ Public Class R2Tests
         Assert.That(rows, Has.Some.StartsWith(Row("2003", "10/08/24", "ANTACID GEL 200ML", "10", "64", "12", "76.8", "2002", "01/08/24", "50", "12")))
         Assert.That(rows, Has.Some.StartsWith(Row("DIFF. AMT TO PAY", "", "16.80")))
     End Sub
+
+    ' A period holding only sale 2003: its line shows the 60.00 input tax of its 10 units, and the one head of each
+    ' section is still written and totalled.
+    <Test>
+    Public Sub GstInputOutputOneLine()
+        Dim rows = Cells(RunEntryOn("r2", "MR_GstInputOutput_g23022019", Period(#8/10/2024#, #8/10/2024#), Tick("Show Detail")))
+        Assert.That(rows, Has.Some.EqualTo(Row("2003", "10/08/24", "ANTACID GEL 200ML", "10", "64", "12", "76.8", "2002", "01/08/24", "50", "12", "60.00")))
+        Assert.That(rows, Has.Some.StartsWith(Row("GST12", "500.00", "60.00", "560.00", "505.00")))
+        Assert.That(rows, Has.Some.StartsWith(Row("GST12", "640.00", "76.80", "716.80", "646.40")))
+        Assert.That(rows, Has.Some.StartsWith(Row("DIFF. AMT TO PAY", "", "16.80")))
+    End Sub
+
+    ' Purchase 2002 carries excise 1 a unit (tests/data/extra/gstexcise.sql): it adds 10 to the input tax base (61.20),
+    ' not to the sale's, whose tax stays 76.80.
+    <Test>
+    Public Sub GstInputOutputExcise()
+        Dim rows = Cells(RunEntryOn("gstexcise", "MR_GstInputOutput_g23022019", Year(), Tick()))
+        Assert.That(rows, Has.Some.EqualTo(Row("GST12", "500.00", "61.20", "561.20", "505.00")))
+        Assert.That(rows, Has.Some.EqualTo(Row("GST12", "640.00", "76.80", "716.80", "646.40")))
+    End Sub
 End Class

@@ -12,6 +12,13 @@ Public Class R4Tests
         Assert.That(rows, Has.Some.Matches("^TOTAL\t0\t0.00\t190\t5080.00\t120\t4360.00\t.*\t310\t9440.00$"))
     End Sub
 
+    ' A year whose file is missing is left out: ticking this year's file counts it once more, not twice.
+    <Test>
+    Public Sub MultipleYearSaleReportCompMissingYear()
+        Dim rows = Cells(RunEntryOn("missingyear", "SK_MultipleYearSaleReportComp_090210_Main", Pick("EVNEVEX TEST DISTRIBUTORS"), Year, Pick()))
+        Assert.That(rows, Has.Some.Matches("^TOTAL\t.*\t620\t18880.00$"))
+    End Sub
+
     ' By group, with the company ALPHA LABS and the group TABLETS ticked: only ALPHA LABS' tablets are listed.
     <Test>
     Public Sub MultipleYearSaleReportCompByGroup()
@@ -68,6 +75,20 @@ Public Class R4Tests
         Assert.That(rows, Has.Some.Matches("^SUN AGENCIES\t.*SALE-1004\t05/06/24\t960.00"))
         Dim total = rows.Single(Function(r) r.StartsWith("G TOTAL : "))
         Assert.That(total, Does.Contain(vbTab & "1" & vbTab & vbTab & "2000.00" & vbTab & "1" & vbTab & vbTab & "1680.00" & vbTab & "2" & vbTab & vbTab & "1400.00" & vbTab & "0" & vbTab & vbTab & "0.00" & vbTab & "2" & vbTab & vbTab & "1860.00"))
+    End Sub
+
+    ' The year's last day gets a week column: transfer 6301 (toutlastday) of 31/03/25 is listed.
+    <Test>
+    Public Sub OutletTrakerLastDay()
+        Dim rows = Cells(RunEntryOn("toutlastday", "as_OutletTraker_290712_Main", Year, Pick("Distribution", "TransferOut")))
+        Assert.That(rows, Has.Some.Matches("^CITY MEDICALS\t.*TOUT-6301\t31/03/25\t200.00"))
+    End Sub
+
+    ' A sale and a transfer of the same amount in the months before (lastmonthtout.sql) both count.
+    <Test>
+    Public Sub OutletTrakerSaleAndTransfer()
+        Dim rows = Cells(RunEntryOn("lastmonthtout", "as_OutletTraker_290712_Main", Period(#6/1/2024#, #3/31/2025#), Pick("Distribution", "TransferOut")))
+        Assert.That(rows, Has.Some.StartsWith("CITY MEDICALS" & vbTab & "1333.33" & vbTab & "4000.00"))
     End Sub
 
     <Test>
@@ -144,7 +165,7 @@ Public Class R4Tests
     <Test>
     Public Sub NonMvngStkReportVolVal()
         Dim rows = Cells(RunEntry("nk_NonMvngStkReportVolVal", Period(#4/1/2024#, #5/31/2025#), Pick()))
-        Assert.That(rows, Has.Some.StartsWith("4" & vbTab & "PARACETAMOL 500 TAB" & vbTab & vbTab & "145" & vbTab & "12.08" & vbTab & "11.15" & vbTab & vbTab & "0" & vbTab & "95" & vbTab & "2" & vbTab & "50" & vbTab & "1"))
+        Assert.That(rows, Has.Some.StartsWith("4" & vbTab & "PARACETAMOL 500 TAB" & vbTab & vbTab & "145" & vbTab & "12.08" & vbTab & "10.36" & vbTab & vbTab & "0" & vbTab & "95" & vbTab & "2" & vbTab & "50" & vbTab & "1"))
         Assert.That(rows, Has.Exactly(1).Contains(vbTab & "AMOXYCILLIN 250 CAP" & vbTab & vbTab & "52" & vbTab))
     End Sub
 

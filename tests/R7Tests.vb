@@ -39,6 +39,13 @@ Public Class R7Tests
         Assert.That(rows, Has.Some.Contains("TOTAL : 5" & T & T & "212.0" & T & "6180.00" & T & "105.0" & T & "3260.00"))
     End Sub
 
+    ' Sale and transfer: Ravi's transfer 6301 (toutlastday) adds its 3 free to the 5 free of his sales.
+    <Test>
+    Public Sub SalesManProdCompReportSaleAndTransfer()
+        Dim rows = Cells(RunEntryOn("toutlastday", "SalesManProdCompReport_MAIN", Period(FY1, FY2), Tick("TRANSFEROUT")))
+        Assert.That(rows, Has.Some.Contains("PARACETAMOL 500 TAB" & T & "10 X 10" & T & "110+8" & T & "2200.00"))
+    End Sub
+
     ' Both combined variants ask period, type and load; the load's bills (1001, 1002) are listed.
     <TestCase("Sk_SalesmanSaleReportCombined_250310")>
     <TestCase("Sk_SalesmanSaleReportCombined_250310_g170318")>
@@ -183,6 +190,13 @@ Public Class R7Tests
         Assert.That(rows, Has.Some.StartsWith("SUNIL DAS" & T & T & "3260.00" & T & "34.53"))
     End Sub
 
+    ' A day whose only bill (1003) is paid and has no credit: the outstanding and credit shares show 0.
+    <Test>
+    Public Sub SalesVsCompanyVsSalesManAllPaid()
+        Dim rows = Run("as_SalesVsCompanyVsSalesMan_111211_Main", Period(#5/20/2024#, #5/20/2024#), Tick())
+        Assert.That(rows, Has.Some.EqualTo("ALPHA LABS" & T & T & "800.00" & T & "57.14" & T & "0.00" & T & "0" & T & "0.00" & T & "0.00"))
+    End Sub
+
     ' Both variants list every sale bill without a lorry receipt.
     <TestCase("SK_SaleWithoutLrnoReport_Main")>
     <TestCase("SK_SaleWithoutLrnoReport_Main_g160318")>
@@ -211,8 +225,15 @@ Public Class R7Tests
     <Test>
     Public Sub SchemeDiff()
         Dim rows = Run("NK_SchemeDiff_Main", Period(FY1, FY2), Tick(), Tick())
-        Assert.That(rows, Has.Some.StartsWith("1001" & T & "06/05/24" & T & "PARACETAMOL 500 TAB" & T & "10+1" & T & "50 + 5"))
-        Assert.That(rows, Has.Some.StartsWith("1003" & T & "20/05/24" & T & "PARACETAMOL 500 TAB" & T & "10+1" & T & "40 + 0"))
+        Assert.That(rows, Has.Some.StartsWith("1001" & T & "06/05/24" & T & "CITY MEDICALS" & T & "PARACETAMOL 500 TAB" & T & "10+1" & T & "50 + 5"))
+        Assert.That(rows, Has.Some.StartsWith("1003" & T & "20/05/24" & T & "NEW HEALTH STORES" & T & "PARACETAMOL 500 TAB" & T & "10+1" & T & "40 + 0"))
+    End Sub
+
+    ' A scheme with no party code (Null, tests/data/extra/nullscheme.sql) covers all parties, as 0 does.
+    <Test>
+    Public Sub SchemeDiffNullParty()
+        Dim rows = Cells(RunEntryOn("nullscheme", "NK_SchemeDiff_Main", Period(FY1, FY2), Tick(), Tick()))
+        Assert.That(rows, Has.Some.StartsWith("1003" & T & "20/05/24" & T & "NEW HEALTH STORES" & T & "PARACETAMOL 500 TAB"))
     End Sub
 
     ' Free goods received on purchase 7001 (r7 data) against free goods given on sale.
@@ -237,6 +258,15 @@ Public Class R7Tests
         Dim rows = Run("nk_SD_RS_MONTH_SR_Main", Period(FY1, FY2), Tick())
         Assert.That(rows, Has.Some.StartsWith("1" & T & "NEW HEALTH STORES" & T & "MADURAI" & T & "0" & T & "1400.00"))
         Assert.That(rows, Has.Some.Contains("SR: RAVI KUMAR"))
+    End Sub
+
+    ' With credit, a month's credit note comes off that month's sale and transfer once (sdrscredit.sql); the first
+    ' party gets its quarter and year totals.
+    <Test>
+    Public Sub SDRSMonthSRCredit()
+        Dim rows = Cells(RunEntryOn("sdrscredit", "nk_SD_RS_MONTH_SR_Main", Period(FY1, FY2), Tick("SALE", "TRANSFEROUT", "INCLUDE CREDIT")))
+        Assert.That(rows, Has.Some.StartsWith("1" & T & "CITY MEDICALS" & T & "KOCHI" & T & "0" & T & "2000.00" & T & "2500.00" & T & "4500").And.EndsWith(T & "4500"))
+        Assert.That(rows, Has.Some.StartsWith("2" & T & "LIFE CARE PHARMACY" & T & "KOCHI" & T & "0" & T & "2660.00"))
     End Sub
 
     ' Shortage and surplus vouchers (r7 data), each with its total.
@@ -291,5 +321,12 @@ Public Class R7Tests
         Assert.That(rows(0), Does.StartWith("SL" & T & "PRODUCT" & T & "SKU" & T & "Apr" & T & "Apr" & T & "May").And.EndsWith("SH" & T & "SH" & T & "FY" & T & "FY"))
         Assert.That(rows(1), Does.StartWith(T & T & T & "VOL" & T & "VAL"))
         Assert.That(rows, Has.Some.StartsWith("4" & T & "PARACETAMOL 500 TAB" & T & T & "0.00" & T & "0.00" & T & "90.00" & T & "1800.00" & T & "50.00" & T & "1000.00" & T & "140.00" & T & "2800.00").And.EndsWith(T & "140.00" & T & "2800.00"))
+    End Sub
+
+    ' A sale of May 2023 (lastyearsale.sql) stays out of the May column of this year.
+    <Test>
+    Public Sub SdrsDepotMonthSkuValVolLastYear()
+        Dim rows = Cells(RunEntryOn("lastyearsale", "NK_SDRS_DepotMnthSKUwseValVol_Main", Period(FY1, FY2), Tick()))
+        Assert.That(rows, Has.Some.StartsWith("4" & T & "PARACETAMOL 500 TAB" & T & T & "0.00" & T & "0.00" & T & "90.00" & T & "1800.00" & T & "50.00"))
     End Sub
 End Class

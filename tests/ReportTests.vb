@@ -68,6 +68,14 @@ Public Class ReportTests
         Assert.That(rows, Has.Some.StartsWith("01/08/24" & vbTab & "By - GAMMA HEALTH ( 2800 )" & vbTab & "PUR-2002" & vbTab & "150" & vbTab & vbTab & "150.00 Dr."))
     End Sub
 
+    ' Credit note 1 in the tax ledger (tests/data/extra/schemecredit.sql): its line's scheme "5" has no free part, so the
+    ' CGST is 6% of 5 x 36 = 180, as with no scheme.
+    <Test>
+    Public Sub TaxLedgerCreditSchemeWithoutFree()
+        Dim rows = Cells(RunEntryOn("schemecredit", "ledgerpartywise_Main_p", Period(#4/1/2024#, #3/31/2025#), Tick("CGST 6%")))
+        Assert.That(rows, Has.Some.StartsWith("12/06/24" & vbTab & "By - LIFE CARE PHARMACY ( 180 )" & vbTab & "CDT - 1" & vbTab & "10.8"))
+    End Sub
+
     ' A purchase account's ledger with product detail: its footer entry shows once, so the total and balance are 100.
     <Test>
     Public Sub LedgerWithProdDetailFooterOnce()
