@@ -104,7 +104,7 @@ Partial Public Class EvneVex
                 compItems = 0
                 compOrdQty = 0 : compRecQty = 0 : compPendQty = 0 : compOrdAmt = 0 : compRecAmt = 0 : compPendAmt = 0
                 totItems = 0 : totOrdQty = 0 : totRecQty = 0 : totPendQty = 0 : totOrdAmt = 0 : totRecAmt = 0 : totPendAmt = 0
-                If rsAny.State = 1 AndAlso rsAny.RecordCount > 0 Then
+                If rsAny.State = ADODB.ObjectStateEnum.adStateOpen AndAlso rsAny.RecordCount > 0 Then
                     Do Until rsAny.EOF
                         absPos = rsAny.AbsolutePosition : recPos = absPos
                         rptTitle = "Pending Purchase Order From : " & Format(cdt1, "dd/MM/yy") & " To " & Format(cdt2, "dd/MM/yy")

@@ -157,7 +157,7 @@ Partial Public Class EvneVex
         CatTTi = 0
         DistTCnt = 2
 
-        Do Until rsloop1.State <> 1 OrElse rsloop1.EOF
+        Do Until rsloop1.State <> ADODB.ObjectStateEnum.adStateOpen OrElse rsloop1.EOF
             If JK_ReSetProgressbar("EMI Due List Interest Calculation ", "Preparing...", 0, 0, "", -1) = True Then
                 GoTo CleanUp
             End If

@@ -106,7 +106,7 @@ Partial Public Class EvneVex
         smpcode = 0
         psmcode = 0
         prow = 1
-        Do While mrs.State = 1 AndAlso mrs.EOF = False
+        Do While mrs.State = ADODB.ObjectStateEnum.adStateOpen AndAlso mrs.EOF = False
             If JK_ReSetProgressbar("EMI Due List Interest Calculation ", "Preparing...") = True Then
                 If mrs.State = ADODB.ObjectStateEnum.adStateOpen Then mrs.Close()
                 If mcn.State = ADODB.ObjectStateEnum.adStateOpen Then mcn.Close()
