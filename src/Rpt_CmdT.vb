@@ -1,6 +1,6 @@
 Partial Public Class EvneVex
 
-    ' Helpers of the register workers (W3, W7, W8 blocks) for SQL that takes its values as
+    ' Helpers of the register workers for SQL that takes its values as
     ' parameters. Rpt_CmdT: a Command on cn for sql whose ? marks take vals in order; a Date goes
     ' in as adDate, a whole number as adInteger, another number as adDouble, the rest as text;
     ' an array value fills as many ? marks as it has items (see Rpt_Marks).

@@ -1,6 +1,6 @@
 Partial Public Class EvneVex
 
-    ' Shared by the report workers written for the missing-worker blocks: writes the rows of one
+    ' Shared by the report workers: writes the rows of one
     ' query (SQL text or a Command with ? parameters) into myform's grid below the headings in
     ' row 0. heads, widths (twips) and aligns are comma lists, one entry a column. Columns named
     ' in sumCols (",3,4,") are shown as 0.00 and summed into a bold Total row. Date values are

@@ -1,4 +1,5 @@
-' The questions of the R1 entries that take their period and selections as parameters.
+' The questions of the area collection, company salesman, company comparison and daily salesman
+' entries that take their period and selections as parameters.
 Partial Class frmMDIForME
     ' Column col of the ticked rows of a selection list, comma-joined (quoted when asked);
     ' with none ticked, every row when allIfNone, else "".

@@ -1,5 +1,5 @@
 ''' <summary>
-''' Arguments for the R6 entries that take their period and selections as parameters, asked as their
+''' Arguments for the commission entries that take their period and selections as parameters, asked as their
 ''' nearest sibling entry asks them.
 ''' </summary>
 Partial Class frmMDIForME

@@ -1,5 +1,6 @@
-' The arguments of the W3, W6, W7 and W8 multi-year entries: the standard parameters, the data
-' files' password and the folder of the open company file (MultiYearArgs).
+' The arguments of the multi-year sale register, state sale and supplier product entries: the
+' standard parameters, the data files' password and the folder of the open company file
+' (MultiYearArgs).
 Partial Class frmMDIForME
     Private Function Args_MR_SalesRegisterParty_main(ByVal form As Extra1New) As Object()
         Return MultiYearArgs(form)

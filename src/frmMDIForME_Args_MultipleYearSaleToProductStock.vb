@@ -1,4 +1,5 @@
-' The arguments of the R4 entries that take more than the standard report parameters.
+' The arguments of the multiple-year sale, product stock, party credit, bill salesman and
+' non-moving stock entries that take more than the standard report parameters.
 Partial Class frmMDIForME
     ' Multi-year reports: the standard parameters, the data files' password, and the work area
     ' that holds the other years' files (the folder of the open company file).

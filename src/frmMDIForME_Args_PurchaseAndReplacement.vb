@@ -1,5 +1,5 @@
-' Arguments of the R5 entries that take their period and selections as parameters, asked as
-' their sibling entries ask them.
+' Arguments of the replacement and purchase register entries that take their period and
+' selections as parameters, asked as their sibling entries ask them.
 Partial Class frmMDIForME
 
     ' As NK_ReplaceInOutBillCopy_status_MAIN: the period, then the parties with replacements in it

@@ -1,4 +1,5 @@
-' The questions of the R7 entries that take their period and selections as parameters.
+' The questions of the salesman sale, salesman collection and sales register entries that take
+' their period and selections as parameters.
 Partial Class frmMDIForME
     ' Sale / transfer register as the salesman summary asks it: the period, then the invoice types
     ' (1 sale, 2 transfer, 3 both or none ticked) and whether to add the product-wise detail.

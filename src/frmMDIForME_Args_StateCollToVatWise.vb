@@ -1,4 +1,5 @@
-' The questions of the R8 entries that take their period and selections as parameters.
+' The questions of the state collection, HQ trial balance, untransacted party, stock detail and
+' tax-wise input credit entries that take their period and selections as parameters.
 Partial Class frmMDIForME
     ' As the multi-year area collection asks: the period, then the states (none = all); the
     ' current company's year is the one year reported.
