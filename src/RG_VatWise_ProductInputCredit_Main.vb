@@ -15,7 +15,7 @@ Partial Public Class EvneVex
         cdt1 = cddt1
         cdt2 = cddt2
         If UseReportDateUniv = False Or IsDate(cdt1) = False Or cdt1 = "12:00:00 AM" Or IsDate(cdt2) = False Or cdt2 = "12:00:00 AM" Then
-            If Sk_CallDateDialog(constring, 0) = 5 Then Return Nothing
+            If Sk_CallDateDialog(constring, 0) = DateButtonClick.CancelButton Then Return Nothing
         End If
         Dim dt1 As String = Format(cdt1, "MM/dd/yyyy")
         Dim dt2 As String = Format(cdt2, "MM/dd/yyyy")

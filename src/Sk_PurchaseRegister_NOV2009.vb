@@ -17,7 +17,7 @@ Partial Public Class EvneVex
         cdt1 = cddt1
         cdt2 = cddt2
         If UseReportDateUniv = False Or IsDate(cdt1) = False Or cdt1 = "12:00:00 AM" Or IsDate(cdt2) = False Or cdt2 = "12:00:00 AM" Then
-            If Sk_CallDateDialog(constring, 0) = 5 Then Return Nothing
+            If Sk_CallDateDialog(constring, 0) = DateButtonClick.CancelButton Then Return Nothing
         End If
         Sk_LoadCusparty("|SL|PURCHASE,TRANSFERIN,INCLUDE PURCHASE RETURN,INCLUDE DEBIT NOTE,ON AMT COL,|SL|NET AMT COL,PURCHASE AMT COL", 1, "SELECT", "3000", "1", 1, cn, 0, "", "", "|SL|DATE WISE,BILL WISE,PARTY WISE", 1, "SELECT", "3000", "1", 2, cn, "DAILY,|SL|MONTHLY", 1, "SELECT", "3000", "1", 2, cn, "ON AMOUNT,|SL|NET AMOUNT,PURCHASE AMOUNT", 1, "SELECT", "3000", "1", 2, cn, "", 0, 0, 0, 0, 0, 0, 0, False, "Select Invoice Type Daily/Monthly Wise AMT", "", "", False)
         If SK_FrmCusparty.cbCheckReject.Checked Or SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then Return Nothing

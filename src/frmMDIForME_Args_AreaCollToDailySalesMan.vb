@@ -29,7 +29,7 @@ Partial Class frmMDIForME
     ' The period, then the names of one list (quoted; none ticked = ""), for the multi-year
     ' monthly entries run on the current company's year alone.
     Private Function OneYearArgs(ByVal form As Extra1New, ByVal listSql As String, ByVal head As String, ByVal title As String) As Object()
-        If Sk_CallDateDialog(ADOStrcnn, 0) = 5 Then Return Nothing
+        If Sk_CallDateDialog(ADOStrcnn, 0) = DateButtonClick.CancelButton Then Return Nothing
         Sk_LoadCusparty(listSql, 0, head, "3500", "1", 1, ADOStrcnn, 0, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, title, "", "", False)
         If SK_FrmCusparty.cbCheckReject.Checked Then Return Nothing
         Dim names As String = Picked(SK_FrmCusparty.MSHFlexGrid1, 2, True, False)
@@ -45,7 +45,7 @@ Partial Class frmMDIForME
 
     ' As Sk_CompanySalesSalesmanWise_Main asks: the period, then invoice types, salesmen (none = all), companies and HQs.
     Private Function Args_Sk_CompanySalesSalesmanWise_G27052022(ByVal form As Extra1New) As Object()
-        If Sk_CallDateDialog(ADOStrcnn, 0) = 5 Then Return Nothing
+        If Sk_CallDateDialog(ADOStrcnn, 0) = DateButtonClick.CancelButton Then Return Nothing
         Sk_LoadCusparty("|SL|DISTRIBUTION,|CURP|TRANSFEROUT", 1, "SELECT", "3000", "1", 1, ADOStrcnn, 0, "", "", "Select Party.Pname From Party Where Party.accounttype = (30) Order By Party.Pname",
             0, "SALESMAN", "3500", "1", 1, ADOStrcnn, "Select distinct Party.Pname From Product INNER JOIN Party On Product.Company = Party.pcode Order By Party.Pname", 0, "COMPANY", "3500", "1", 1, ADOStrcnn,
             "Select district.districtname From district Order By district.districtname", 0, "HQtr", "3500", "1", 1, ADOStrcnn, "", 0, 0, 0, 0, 0, 0, 0, False, "Select Invoice Type/SalesMan/Company/HQtr", "", "", False)
@@ -59,7 +59,7 @@ Partial Class frmMDIForME
 
     ' As the all-company monthly comparison asks: the period, then companies and months (none = all).
     Private Function Args_MRV_CompPartyWiseSaleReport_G100821(ByVal form As Extra1New) As Object()
-        If Sk_CallDateDialog(ADOStrcnn, 0) = 5 Then Return Nothing
+        If Sk_CallDateDialog(ADOStrcnn, 0) = DateButtonClick.CancelButton Then Return Nothing
         Dim months As New List(Of String), d As Date = cdt1
         Do While d <= cdt2
             months.Add(Format(d, "MMM yy")) : d = d.AddMonths(1)
@@ -76,7 +76,7 @@ Partial Class frmMDIForME
 
     ' The period, then invoice types, salesmen (none = all) and quantities (QTY / FREE / RPL, none = all).
     Private Function Args_SK_DailySalesManReport(ByVal form As Extra1New) As Object()
-        If Sk_CallDateDialog(ADOStrcnn, 0) = 5 Then Return Nothing
+        If Sk_CallDateDialog(ADOStrcnn, 0) = DateButtonClick.CancelButton Then Return Nothing
         Sk_LoadCusparty("|SL|DISTRIBUTION,TRANSFEROUT", 1, "SELECT", "3000", "1", 1, ADOStrcnn, 0, "", "", "Select PARTY.Pname,PARTY.PCODE From Party where accounttype=30 order by Pname", 0, "SALESMAN,CODE", "3500,1", "1,1", 1, ADOStrcnn,
             "QTY,FREE,RPL", 1, "", "3500", "1", 1, ADOStrcnn, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, "Select Invoice Type / SalesMan / QTY / FREE / RPL", "", "", False)
         Dim f = SK_FrmCusparty

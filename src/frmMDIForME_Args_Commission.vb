@@ -17,7 +17,7 @@ Partial Class frmMDIForME
 
     ' As SK_SalesmanBillWiseComReport_050408PARTY_main asks: type, salesmen and account group.
     Private Function Args_SK_SalesmanBillWiseComReport_050408PARTY_Original10102020(ByVal form As Extra1New) As Object()
-        If Sk_CallDateDialog(ADOStrcnn, 0) = 5 Then Return Nothing
+        If Sk_CallDateDialog(ADOStrcnn, 0) = DateButtonClick.CancelButton Then Return Nothing
         Dim d1 As String = Format(cdt1, "MM/dd/yyyy"), d2 As String = Format(cdt2, "MM/dd/yyyy")
         Dim cn As New ADODB.Connection
         cn.Open(ADOStrcnn)
@@ -38,7 +38,7 @@ Partial Class frmMDIForME
     ' As SK_SalesCoMMissionPartyWise_Main_g160318 asks: type, commission kind and group; then the names
     ' (with the TDS %) and the product level.
     Private Function Args_NK_SalesCoMMissionPartyWise_201114(ByVal form As Extra1New) As Object()
-        If Sk_CallDateDialog(ADOStrcnn, 0) = 5 Then Return Nothing
+        If Sk_CallDateDialog(ADOStrcnn, 0) = DateButtonClick.CancelButton Then Return Nothing
         Dim d1 As String = Format(cdt1, "MM/dd/yyyy"), d2 As String = Format(cdt2, "MM/dd/yyyy")
         Dim cn As New ADODB.Connection
         cn.Open(ADOStrcnn)

@@ -1,7 +1,7 @@
 Partial Class frmMDIForME
     ' As MR_GPDetail_Main asks: the period, the groups, then products, parties and Transacted/All.
     Private Function Args_MR_GPDetail_g26042018(ByVal form As Extra1New) As Object()
-        If Sk_CallDateDialog(ADOStrcnn, 0) = 5 Then Return Nothing
+        If Sk_CallDateDialog(ADOStrcnn, 0) = DateButtonClick.CancelButton Then Return Nothing
         Dim cn As New ADODB.Connection
         cn.Open(ADOStrcnn)
         Sk_LoadCusparty("Select distinct [group].groupname,[group].gno from Product left join [group] on product.groupname=[group].groupname  order by [group].groupname", 0, "Group,No.", "3000,800", "1,1", 1, cn, 0, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, "Select The Range", "", "", False)
@@ -21,7 +21,7 @@ Partial Class frmMDIForME
 
     ' As MR_GstInputOutput_Main_SingleYear asks: the period, then Show Detail and the profit-on %.
     Private Function Args_MR_GstInputOutput_g23022019(ByVal form As Extra1New) As Object()
-        If Sk_CallDateDialog(ADOStrcnn, 0) = 5 Then Return Nothing
+        If Sk_CallDateDialog(ADOStrcnn, 0) = DateButtonClick.CancelButton Then Return Nothing
         Dim cn As New ADODB.Connection
         cn.Open(ADOStrcnn)
         Sk_LoadCusparty("Show Detail", 1, "Select:", "3000", "1", 1, cn, 0, "PROFIT ON %", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, "Select To Show Detail Report", "", "", False)

@@ -7,7 +7,7 @@ Partial Class frmMDIForME
     ' As LoyaltyDetailSummary_main_Original: the period, then the customers (none ticked = all)
     ' and the INVOICE WISE option.
     Private Function LoyaltyArgs(ByVal form As Extra1New) As Object()
-        If Sk_CallDateDialog(ADOStrcnn, 0) = 5 Then Return Nothing
+        If Sk_CallDateDialog(ADOStrcnn, 0) = DateButtonClick.CancelButton Then Return Nothing
         Dim cn As New ADODB.Connection
         cn.Open(ADOStrcnn)
         Sk_LoadCusparty("SELECT pname, pcode FROM party WHERE accounttype = 1 ORDER BY pname", 0, "Party Name, Sno", "2000, 2000", "1,1", 1, cn, 0, "", "", "|SL|INVOICE WISE", 1, "SELECT", "2000", "1", 1, cn, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, "Select The Range", "", "", False)
@@ -28,7 +28,7 @@ Partial Class frmMDIForME
     ' As Sk_MoneyReceiptRegister_NOV2009_Main: the period, then date/bill wise and daily/monthly;
     ' no hidden year start (the heading then names the period asked).
     Private Function Args_Sk_MoneyReceiptRegister_NOV2009_g311218(ByVal form As Extra1New) As Object()
-        If Sk_CallDateDialog(ADOStrcnn, 0) = 5 Then Return Nothing
+        If Sk_CallDateDialog(ADOStrcnn, 0) = DateButtonClick.CancelButton Then Return Nothing
         Dim cn As New ADODB.Connection
         cn.Open(ADOStrcnn)
         Sk_LoadCusparty("|SL|DATE WISE, BILL WISE", 1, "SELECT TYPE", 2000, "1", 2, cn, 0, "", "", "DAILY,|SL|MONTHLY", 1, "SELECT TYPE", 2000, "1", 2, cn, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, "Select Invoice Type Daily / Monthly Wise Report", "", "", False)
@@ -43,7 +43,7 @@ Partial Class frmMDIForME
     ' As as_MonthExecutiveProductGroupWiseSummary_Main: the period, then the salesmen (none ticked =
     ' all), passed as quoted names and as codes.
     Private Function Args_as_Report2_SummaryEXP(ByVal form As Extra1New) As Object()
-        If Sk_CallDateDialog(ADOStrcnn, 0) = 5 Then Return Nothing
+        If Sk_CallDateDialog(ADOStrcnn, 0) = DateButtonClick.CancelButton Then Return Nothing
         Dim cn As New ADODB.Connection
         cn.Open(ADOStrcnn)
         Sk_LoadCusparty("SELECT pname, pcode FROM party WHERE accounttype = 30 ORDER BY pname", 0, "SALESMAN NAME,CODE", "3600,3000", "1,1", 1, cn, 0, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, "Select The Range", "", "", False)

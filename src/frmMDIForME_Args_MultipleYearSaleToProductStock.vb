@@ -21,7 +21,7 @@ Partial Class frmMDIForME
 
     ' As SK_ProductStockReport_Main asks: the transaction types, transacted or all products, the rate.
     Private Function Args_SK_ProductStockReport_g221218(ByVal form As Extra1New) As Object()
-        If Sk_CallDateDialog(ADOStrcnn, 0) = 5 Then Return Nothing
+        If Sk_CallDateDialog(ADOStrcnn, 0) = DateButtonClick.CancelButton Then Return Nothing
         Sk_LoadCusparty("SALE,PACKING SLIP,SAMPLE,PURCHASE INVOICE,CHALLAN,CREDIT NOTE,STOCK TRANSFER IN,STOCK TRANSFER OUT,REPLACE IN,REPLACE OUT,STOCK SHORTAGE,STOCK SURPLUS,GODOWN BREAKAGE/EXPIRY,STOCK HOLD,STOCK RELEASE,RETURN TO SUPPLIER,SALES RETURN,PACK RETURN,TOUT RETURN,PURCHASE RETURN,TIN RETURN", 1, "", "3000", "1", 1, ADOStrcnn, 0, "", "",
                         " |SL|PRODUCT IN TRANSACTION,ALL PRODUCTS", 1, "", "3000", "1", 2, ADOStrcnn, "|SL|PURCHASE RATE,SALE RATE,TRADE RATE,INST RATE,NET RATE,MRP RATE", 1, "", "3000", "1", 2, ADOStrcnn,
                         "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, "Select Invoice Type / Rate Wise Products")
@@ -39,7 +39,7 @@ Partial Class frmMDIForME
 
     ' As Sk_PartyProdCreditRegister_NOV2009_Main asks: the credit types, parties, companies and returns to include.
     Private Function Args_Sk_PartyProdCreditRegister_NOV2009_g25022019(ByVal form As Extra1New) As Object()
-        If Sk_CallDateDialog(ADOStrcnn, 0) = 5 Then Return Nothing
+        If Sk_CallDateDialog(ADOStrcnn, 0) = DateButtonClick.CancelButton Then Return Nothing
         Dim r As String = Format(cdt1, "MM/dd/yyyy"), s As String = Format(cdt2, "MM/dd/yyyy")
         Dim parties As String = "Select Distinct Party.Pname As Party ,party.pcode From Credit " & _
         "INNER JOIN Party On Credit.Pcode = Party.Pcode where credit.creditdate between # " & r & "# and # " & s & "# " & _
@@ -55,7 +55,7 @@ Partial Class frmMDIForME
 
     ' Bill salesman-wise sales: the sale or transfer-out bills, the salesmen and head quarters.
     Private Function Args_AS_PrepairReport_041211(ByVal form As Extra1New) As Object()
-        If Sk_CallDateDialog(ADOStrcnn, 0) = 5 Then Return Nothing
+        If Sk_CallDateDialog(ADOStrcnn, 0) = DateButtonClick.CancelButton Then Return Nothing
         Sk_LoadCusparty("|SL|SALE,TRANSFEROUT", 1, "Select Type", "3000", "1", 1, ADOStrcnn, 0, "", "", "Select PARTY.Pname,PARTY.PCODE  From Party  where accounttype=30 order by Pname", 0, "SELECT SALESMAN,PCODE", "3500,1000", "1,1", 1, ADOStrcnn,
                         "select districtname, districtno from district order by districtname", 0, "SELECT HQTR,CODE", "3500,1000", "1,1", 1, ADOStrcnn, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, "Select Type / SalesMan / HQtr")
         Dim f = SK_FrmCusparty
@@ -66,7 +66,7 @@ Partial Class frmMDIForME
 
     ' Non-moving stock volume/value: sale, transfer-out or both, and the products.
     Private Function Args_nk_NonMvngStkReportVolVal(ByVal form As Extra1New) As Object()
-        If Sk_CallDateDialog(ADOStrcnn, 0) = 5 Then Return Nothing
+        If Sk_CallDateDialog(ADOStrcnn, 0) = DateButtonClick.CancelButton Then Return Nothing
         Sk_LoadCusparty("|SL|SALE,TRANSFEROUT", 1, "Select Type", "3000", "1", 1, ADOStrcnn, 0, "", "", "select pname, pno1 from product order by pname", 0, "SELECT PRODUCT,PNO", "3500,1000", "1,1", 1, ADOStrcnn)
         Dim f = SK_FrmCusparty
         If f.cbCheckReject.Checked Then Return Nothing

@@ -5,7 +5,7 @@ Partial Class frmMDIForME
     ' As NK_ReplaceInOutBillCopy_status_MAIN: the period, then the parties with replacements in it
     ' and the status types (none ticked = all), "Group By Party" in Check1.
     Private Function Args_NK_ReplaceInOutBillCopy_status_g160318(ByVal form As Extra1New) As Object()
-        If Sk_CallDateDialog(ADOStrcnn, 0) = 5 Then Return Nothing
+        If Sk_CallDateDialog(ADOStrcnn, 0) = DateButtonClick.CancelButton Then Return Nothing
         Dim d1 As String = Format(cdt1, "MM/dd/yyyy"), d2 As String = Format(cdt2, "MM/dd/yyyy")
         Dim cn As New ADODB.Connection
         cn.Open(ADOStrcnn)
@@ -24,7 +24,7 @@ Partial Class frmMDIForME
 
     ' As ReplInReplOutRegister_MAIN_g160318: the period, then the customers and suppliers.
     Private Function Args_ReplInReplOutRegister(ByVal form As Extra1New) As Object()
-        If Sk_CallDateDialog(ADOStrcnn, 0) = 5 Then Return Nothing
+        If Sk_CallDateDialog(ADOStrcnn, 0) = DateButtonClick.CancelButton Then Return Nothing
         Dim cn As New ADODB.Connection
         cn.Open(ADOStrcnn)
         Sk_LoadCusparty("select pname,pcode  from party where accounttype= 1 or accounttype= 2 order by pname", 0, "SELECT PNAME,PCODE", "3000,1000", "1", 1, cn, 0, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, "Select The Range", "", "", False)

@@ -4,7 +4,7 @@ Partial Class frmMDIForME
     ' Sale / transfer register as the salesman summary asks it: the period, then the invoice types
     ' (1 sale, 2 transfer, 3 both or none ticked) and whether to add the product-wise detail.
     Private Function AskPeriodAndType(ByRef detail As Integer) As Integer
-        If Sk_CallDateDialog(ADOStrcnn, 0) = 5 Then Return 0
+        If Sk_CallDateDialog(ADOStrcnn, 0) = DateButtonClick.CancelButton Then Return 0
         Sk_LoadCusparty("|SL|DISTRIBUTION,TRANSFEROUT", 1, "SELECT", 3000, 1, 1, ADOStrcnn, 0, "", "INCLUDE PRODUCT WISE SALE DETAIL")
         If SK_FrmCusparty.cbCheckReject.Checked Then Return 0
         Dim g = SK_FrmCusparty.MSHFlexGrid1
@@ -16,7 +16,7 @@ Partial Class frmMDIForME
 
     ' The period, then the salesmen (codes as a comma list; none ticked = all).
     Private Function AskPeriodAndSalesmen() As String
-        If Sk_CallDateDialog(ADOStrcnn, 0) = 5 Then Return Nothing
+        If Sk_CallDateDialog(ADOStrcnn, 0) = DateButtonClick.CancelButton Then Return Nothing
         Sk_LoadCusparty("Select PARTY.Pname,PARTY.PCODE  From Party  where accounttype=30 order by Pname", 0, "SELECT SALESMAN , SALESMAN NO", "5000,1500", "1,1", 1, ADOStrcnn)
         If SK_FrmCusparty.cbCheckReject.Checked Then Return Nothing
         Dim g = SK_FrmCusparty.MSHFlexGrid1, all As New List(Of String), ticked As New List(Of String)

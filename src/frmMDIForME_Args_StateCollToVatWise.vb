@@ -9,7 +9,7 @@ Partial Class frmMDIForME
 
     ' The HQ trial balance reads its HQs from temp (dstring): the period, then the HQs (none = all).
     Private Function Args_TrailBalanceHqtr(ByVal form As Extra1New) As Object()
-        If Sk_CallDateDialog(ADOStrcnn, 0) = 5 Then Return Nothing
+        If Sk_CallDateDialog(ADOStrcnn, 0) = DateButtonClick.CancelButton Then Return Nothing
         Sk_LoadCusparty("Select districtname, districtno From district Order By districtname", 0, "HQtr,CODE", "3500,1000", "1,1", 1, ADOStrcnn, 0, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, "Select HQtr", "", "", False)
         If SK_FrmCusparty.cbCheckReject.Checked OrElse SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then Return Nothing
         Dim hq() As String = Picked(SK_FrmCusparty.MSHFlexGrid1, 2, False, True).Split(","c)
@@ -31,7 +31,7 @@ Partial Class frmMDIForME
     ' As NK_UN_TRANSACTED_PARTY_MAIN asks: the period, then invoice types (with the last-invoice
     ' option), companies and districts (none = all); the year's start from the company row.
     Private Function Args_NK_UN_TRANSACTED_PARTY_g10052019(ByVal form As Extra1New) As Object()
-        If Sk_CallDateDialog(ADOStrcnn, 0) = 5 Then Return Nothing
+        If Sk_CallDateDialog(ADOStrcnn, 0) = DateButtonClick.CancelButton Then Return Nothing
         Sk_LoadCusparty("|SL|SALE, TRANSFEROUT", 1, "SELECT ", "2500,1000", "1,1", 1, ADOStrcnn, 0, "", "SHOW LAST INVOICE AND BALANCE OF EACH PARTY",
             "SELECT party.pname,party.pcode FROM party WHERE party.accounttype=2 ORDER BY pname", 0, "COMPANY NAME,PCODE", "3000,1000", "1,1", 1, ADOStrcnn,
             "SELECT district.districtname,district.districtno FROM district ORDER BY district.districtname", 0, "DISTRICT NAME,DISTIRCT NO", "3000,1000", "1,1", 1, ADOStrcnn,
@@ -56,7 +56,7 @@ Partial Class frmMDIForME
 
     ' As RG_VatWise_ProductInputCredit_Main asks: the period, then the GST tax accounts (none = all).
     Private Function Args_RG_VatWise_ProductInputCredit(ByVal form As Extra1New) As Object()
-        If Sk_CallDateDialog(ADOStrcnn, 0) = 5 Then Return Nothing
+        If Sk_CallDateDialog(ADOStrcnn, 0) = DateButtonClick.CancelButton Then Return Nothing
         Sk_LoadCusparty("select distinct party.pname, party.pcode from (taxplan inner join party on taxplan.account=party.pcode) inner join taxplanstructure on party.pcode=taxplanstructure.accountno where taxplanstructure.gsttype<>0 order by party.pname", 0, "TAX ACCOUNT,CODE", "4000,1000", "1,1", 1, ADOStrcnn, 0, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, "Select Tax Account", "", "", False)
         If SK_FrmCusparty.cbCheckReject.Checked OrElse SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then Return Nothing
         Dim ptax As String = Picked(SK_FrmCusparty.MSHFlexGrid1, 3, False, True)
