@@ -15,11 +15,11 @@ Partial Public Class EvneVex
         Dim mv As New Dictionary(Of String, Double())
         Dim rs As New ADODB.Recordset
         rs.Open(Rpt_CmdT(cn, sql, vals.ToArray()), cn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
-        Do While rs.State = 1 AndAlso Not rs.EOF
+        Do While rs.State = ADODB.ObjectStateEnum.adStateOpen AndAlso Not rs.EOF
             mv(CStr(rs.Fields("pno1").Value)) = New Double() {Val(rs.Fields("qin").Value & ""), Val(rs.Fields("qout").Value & "")}
             rs.MoveNext()
         Loop
-        If rs.State = 1 Then rs.Close()
+        If rs.State = ADODB.ObjectStateEnum.adStateOpen Then rs.Close()
         myform.Text = "EXTRACT OF WAREHOUSE STOCK REGISTER"
         myform.Label3.Text = "EXTRACT OF WAREHOUSE STOCK REGISTER FROM: " & Format(cdt1, "dd/MM/yyyy") & " TO: " & Format(cdt2, "dd/MM/yyyy")
         Dim heads() As String = Split("PRODUCT NAME,OPENING,RECEIPT,ISSUE,CLOSING", ",")
@@ -35,7 +35,7 @@ Partial Public Class EvneVex
         Dim v(4) As Double
         rs = New ADODB.Recordset
         rs.Open(Rpt_CmdT(cn, "select pno1, pname from product where pno1 in (" & Rpt_Marks(ps) & ") order by pname", ps), cn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
-        Do While rs.State = 1 AndAlso Not rs.EOF
+        Do While rs.State = ADODB.ObjectStateEnum.adStateOpen AndAlso Not rs.EOF
             v(1) = Val(ReturnOpeningStock_g170318(rs.Fields("pno1").Value, cdt1, constring) & "")
             v(2) = 0 : v(3) = 0
             If mv.ContainsKey(CStr(rs.Fields("pno1").Value)) Then
@@ -52,7 +52,7 @@ Partial Public Class EvneVex
             Next
             rs.MoveNext()
         Loop
-        If rs.State = 1 Then rs.Close()
+        If rs.State = ADODB.ObjectStateEnum.adStateOpen Then rs.Close()
         cn.Close()
         If myform.MSHFlexGrid1.Rows > 1 Then
             myform.MSHFlexGrid1.FixedRows = 1

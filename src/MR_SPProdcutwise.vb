@@ -26,7 +26,7 @@ Partial Public Class EvneVex
         Dim rs As New ADODB.Recordset
         rs.Open(Rpt_CmdT(cn, s, vals.ToArray()))
         SkFillGroupedGrid(myform, rs, h.ToArray(), h.Select(Function(x, i) If(i = 0, 3500, 1200)).ToArray(), 1, "Company/Product Wise Debit Register", If(gn = "", "SALESMAN", "GROUP") & " PRODUCT WISE SALE FROM: " & Format(cdt1, "dd/MM/yyyy") & " TO: " & Format(cdt2, "dd/MM/yyyy"))
-        If rs.State = 1 Then rs.Close()
+        If rs.State = ADODB.ObjectStateEnum.adStateOpen Then rs.Close()
         cn.Close()
         WriteUserlog(myform.Text, Mid(myform.Label3.Text, 1, 200), constring, LoginOperator)
     End Sub

@@ -31,7 +31,7 @@ Partial Public Class EvneVex
         Dim cols() As Integer = {5, 7, 8, n - 9, n - 8, n - 7, n - 6, n - 5, n - 4, n - 3, n - 2}
         Dim tot(n - 1) As Double
         Dim c As Integer
-        Do While rs.State = 1 AndAlso Not rs.EOF
+        Do While rs.State = ADODB.ObjectStateEnum.adStateOpen AndAlso Not rs.EOF
             g.Rows = m4 + 1
             For c = 0 To 4
                 g.set_TextMatrix(m4, c, rs.Fields(c).Value & "")
@@ -43,7 +43,7 @@ Partial Public Class EvneVex
             m4 = m4 + 1
             rs.MoveNext()
         Loop
-        If rs.State = 1 Then rs.Close()
+        If rs.State = ADODB.ObjectStateEnum.adStateOpen Then rs.Close()
         cn.Close()
         g.Rows = m4 + 1
         g.set_TextMatrix(m4, 0, "TOTAL")

@@ -13,7 +13,7 @@ Partial Public Class EvneVex
         Dim a1, a2, a3 As Integer
         rs.Open("select outstandingage1, outstandingage2, outstandingage3 from parameter", cn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
         a1 = Val(rs.Fields("outstandingage1").Value & "") : a2 = Val(rs.Fields("outstandingage2").Value & "") : a3 = Val(rs.Fields("outstandingage3").Value & "")
-        If rs.State = 1 Then rs.Close()
+        If rs.State = ADODB.ObjectStateEnum.adStateOpen Then rs.Close()
         If a1 <= 0 Then a1 = 30
         If a2 <= a1 Then a2 = a1 + 30
         If a3 <= a2 Then a3 = a2 + 30
@@ -38,7 +38,7 @@ Partial Public Class EvneVex
             "select pcode, invdate as dt, gross-paid as bal from sale where paid<gross and invdate<=? union all " &
             "select pcode, invdate, gross-paid from transferout where paid<gross and invdate<=?) as t on t.pcode=party.pcode" &
             " where mledger.sno in (" & Rpt_Marks(ms) & ") order by mledger.sno, party.pname, party.pcode", td, td, ms), cn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
-        Do While rs.State = 1 AndAlso Not rs.EOF
+        Do While rs.State = ADODB.ObjectStateEnum.adStateOpen AndAlso Not rs.EOF
             If key <> rs.Fields("sno").Value & "|" & rs.Fields("pcode").Value Then
                 key = rs.Fields("sno").Value & "|" & rs.Fields("pcode").Value
                 r = myForm.MSHFlexGrid1.Rows
@@ -59,7 +59,7 @@ Partial Public Class EvneVex
             Next
             rs.MoveNext()
         Loop
-        If rs.State = 1 Then rs.Close()
+        If rs.State = ADODB.ObjectStateEnum.adStateOpen Then rs.Close()
         cn.Close()
         If myForm.MSHFlexGrid1.Rows > 1 Then
             myForm.MSHFlexGrid1.FixedRows = 1

@@ -64,7 +64,7 @@ Partial Public Class EvneVex
     Private Function Rpt_AddRows(ByVal myform As Object, ByVal rs As ADODB.Recordset, ByVal nText As Integer, ByVal tot() As Double) As Integer
         Dim c, r, n As Integer
         Dim v As Object
-        Do While rs.State = 1 AndAlso Not rs.EOF
+        Do While rs.State = ADODB.ObjectStateEnum.adStateOpen AndAlso Not rs.EOF
             r = myform.MSHFlexGrid1.Rows
             myform.MSHFlexGrid1.Rows = r + 1
             For c = 0 To rs.Fields.Count - 1
@@ -231,7 +231,7 @@ Partial Public Class EvneVex
             Dim rs As New ADODB.Recordset
             rs.Open(Rpt_CmdT(cn, s, vals.ToArray()))
             SkFillGroupedGrid(myform, rs, h, Split(w, ",").Select(Function(x) CInt(x)).ToArray(), 2, title, label)
-            If rs.State = 1 Then rs.Close()
+            If rs.State = ADODB.ObjectStateEnum.adStateOpen Then rs.Close()
         Else
             Rpt_FillGrid(myform, cn, Rpt_CmdT(cn, s, vals.ToArray()), String.Join(",", h), w, al, sums)
         End If

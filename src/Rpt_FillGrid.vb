@@ -21,7 +21,7 @@ Partial Public Class EvneVex
             myform.MSHFlexGrid1.set_ColWidth(c, Val(w(c)))
             myform.MSHFlexGrid1.set_ColAlignment(c, Val(a(c)))
         Next
-        Do While rs.State = 1 AndAlso Not rs.EOF
+        Do While rs.State = ADODB.ObjectStateEnum.adStateOpen AndAlso Not rs.EOF
             r = r + 1
             myform.MSHFlexGrid1.Rows = r + 1
             For c = 0 To h.Length - 1
@@ -39,7 +39,7 @@ Partial Public Class EvneVex
             Next
             rs.MoveNext()
         Loop
-        If rs.State = 1 Then rs.Close()
+        If rs.State = ADODB.ObjectStateEnum.adStateOpen Then rs.Close()
         If sumCols <> "" And r > 0 Then Rpt_TotalRow(myform, "Total", sumCols, tot)
         If myform.MSHFlexGrid1.Rows > 1 Then myform.MSHFlexGrid1.FixedRows = 1
         Return r

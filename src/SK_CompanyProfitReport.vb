@@ -18,7 +18,7 @@ Partial Public Class EvneVex
             Dim rs As New ADODB.Recordset
             rs.Open(Rpt_CmdT(cn, "select comp, format(dt,'dd/mm/yyyy')" & k & ", " & sums & " from (" & src & ") as x group by comp, dt" & k & " order by comp, dt" & k, vals.ToArray()))
             SkFillGroupedGrid(myform, rs, Split("COMPANY / DATE," & If(DateVisibility = 1, "PRODUCT,", "") & "QTY,SALE AMOUNT,COST,PROFIT", ","), If(DateVisibility = 1, New Integer() {3000, 3000, 1000, 1500, 1500, 1500}, New Integer() {3000, 1000, 1500, 1500, 1500}), If(DateVisibility = 1, 2, 1), title, label)
-            If rs.State = 1 Then rs.Close()
+            If rs.State = ADODB.ObjectStateEnum.adStateOpen Then rs.Close()
         Else
             myform.Text = title
             myform.Label3.Text = label

@@ -65,7 +65,7 @@ Public Class SK_FrmCuspartyForm
             End If
             Try
                 Dim rs As New ADODB.Recordset
-                rs.Open(text, cn, 3, 1)
+                rs.Open(text, cn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockReadOnly)
                 nf = rs.Fields.Count
                 Do While Not rs.EOF
                     Dim r(nf + 1) As String

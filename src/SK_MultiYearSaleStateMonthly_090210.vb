@@ -34,7 +34,7 @@ Partial Public Class EvneVex
             Next
             Dim rs As New ADODB.Recordset
             rs.Open(Rpt_CmdT(myconnectorary(i), "select g, ty, month(dt), sum(v) from (" & sql & ") as x group by g, ty, month(dt)", vals.ToArray()))
-            Do While rs.State = 1 AndAlso Not rs.EOF
+            Do While rs.State = ADODB.ObjectStateEnum.adStateOpen AndAlso Not rs.EOF
                 Dim key As String = rs.Fields(0).Value & vbTab & i.ToString("00") & Format(cdtary(i), "yyyy") & "-" & Format(cdtary1(i), "yy") & vbTab & rs.Fields(1).Value
                 If Not rows.ContainsKey(key) Then rows(key) = New Double(months.Count) {}
                 For c = 0 To months.Count - 1
@@ -43,7 +43,7 @@ Partial Public Class EvneVex
                 If c < months.Count Then rows(key)(c) = rows(key)(c) + Val(rs.Fields(3).Value & "") : rows(key)(months.Count) = rows(key)(months.Count) + Val(rs.Fields(3).Value & "")
                 rs.MoveNext()
             Loop
-            If rs.State = 1 Then rs.Close()
+            If rs.State = ADODB.ObjectStateEnum.adStateOpen Then rs.Close()
         Next
         myform.Text = cttlname1
         myform.Label3.Text = cttlname

@@ -35,7 +35,7 @@ Partial Public Class EvneVex
 
         ' One column a company that has a line, by name as in the summary.
         Dim cols As New SortedList(Of String, Integer)
-        Do While rs.State = 1 AndAlso Not rs.EOF
+        Do While rs.State = ADODB.ObjectStateEnum.adStateOpen AndAlso Not rs.EOF
             If Not cols.ContainsKey(rs.Fields("cname").Value & "|" & rs.Fields("cno").Value) Then cols.Add(rs.Fields("cname").Value & "|" & rs.Fields("cno").Value, 0)
             rs.MoveNext()
         Loop
@@ -61,8 +61,8 @@ Partial Public Class EvneVex
         Dim bill(n), party(n), hq(n), grand(n) As Double
         Dim hqName As String = Nothing, pName As String = Nothing, bKey As String = Nothing, h As String
         Dim r As Integer
-        If rs.State = 1 AndAlso rs.RecordCount > 0 Then rs.MoveFirst()
-        Do While rs.State = 1 AndAlso Not rs.EOF
+        If rs.State = ADODB.ObjectStateEnum.adStateOpen AndAlso rs.RecordCount > 0 Then rs.MoveFirst()
+        Do While rs.State = ADODB.ObjectStateEnum.adStateOpen AndAlso Not rs.EOF
             If JK_ReSetProgressbar("HQtr Wise Party [Detail] Company Sale", "Preparing...", 0, 0, "", -1) = True Then
                 rs.Close() : p_con.Close()
                 Exit Sub
@@ -104,7 +104,7 @@ Partial Public Class EvneVex
             HqrPartyTotalRow(g, "HQtr TOTAL : ", hq, False)
             HqrPartyTotalRow(g, "G TOTAL : ", grand, True)
         End If
-        If rs.State = 1 Then rs.Close()
+        If rs.State = ADODB.ObjectStateEnum.adStateOpen Then rs.Close()
         g.FixedRows = 1
         JK_CloseProgressbar()
         WriteUserlog(myform.Text, Mid(myform.Label3.Text, 1, 200), constring, LoginOperator)

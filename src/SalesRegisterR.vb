@@ -31,7 +31,7 @@ Partial Public Class EvneVex
         Dim tot(h.Length - 1) As Double
         myform.MSHFlexGrid1.Rows = itotal
         Rpt_AddRows(myform, rs, 4, tot)
-        If rs.State = 1 Then rs.Close()
+        If rs.State = ADODB.ObjectStateEnum.adStateOpen Then rs.Close()
         cn.Close()
         Rpt_TotalRow(myform, "TOTAL", ",4,5,6,", tot)
         WriteUserlog("COMPARATIVE ANALYSIS SALE R", Mid(myform.Label3.Text, 1, 200), constring, LoginOperator)

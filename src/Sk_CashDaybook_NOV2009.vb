@@ -16,7 +16,7 @@ Partial Public Class EvneVex
         Dim rs As New ADODB.Recordset
         If Year(dt10) > 1900 And dt10 < cdt1 Then
             rs.Open(Rpt_CmdT(cn, "select sum(rc) as r, sum(py) as p from (" & q & ") as t", dt10, cdt1.AddDays(-1), dt10, cdt1.AddDays(-1), dt10, cdt1.AddDays(-1)), cn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
-            If rs.State = 1 Then
+            If rs.State = ADODB.ObjectStateEnum.adStateOpen Then
                 bal = Val(rs.Fields("r").Value & "") - Val(rs.Fields("p").Value & "")
                 rs.Close()
             End If
@@ -40,7 +40,7 @@ Partial Public Class EvneVex
         Dim dr, dp, tr, tp As Double
         rs = New ADODB.Recordset
         rs.Open(Rpt_CmdT(cn, q & " order by 1, 2", Rpt_MDY(strch1), Rpt_MDY(strch2), Rpt_MDY(strch1), Rpt_MDY(strch2), Rpt_MDY(strch1), Rpt_MDY(strch2)), cn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
-        Do While rs.State = 1 AndAlso Not rs.EOF
+        Do While rs.State = ADODB.ObjectStateEnum.adStateOpen AndAlso Not rs.EOF
             If day <> "" And day <> Format(CDate(rs.Fields("dt").Value), "dd/MM/yyyy") Then
                 Rpt_TotalRow(myform, "DAY TOTAL", ",4,5,6,", New Double() {0, 0, 0, 0, dr, dp, bal})
                 dr = 0 : dp = 0
@@ -60,7 +60,7 @@ Partial Public Class EvneVex
             myform.MSHFlexGrid1.set_TextMatrix(r, 6, Format(bal, "0.00"))
             rs.MoveNext()
         Loop
-        If rs.State = 1 Then rs.Close()
+        If rs.State = ADODB.ObjectStateEnum.adStateOpen Then rs.Close()
         If day <> "" Then Rpt_TotalRow(myform, "DAY TOTAL", ",4,5,6,", New Double() {0, 0, 0, 0, dr, dp, bal})
         Rpt_TotalRow(myform, "TOTAL", ",4,5,6,", New Double() {0, 0, 0, 0, tr, tp, bal})
         cn.Close()

@@ -23,7 +23,7 @@ Partial Public Class EvneVex
         Dim rs As New ADODB.Recordset
         rs.Open(Rpt_CmdT(cn, "select comp, format(dt,'dd/mm/yyyy'), bno, pn, sum(qty), sum(free), sum(" & amt & ") from (" & src & ") as x group by comp, dt, bno, pn order by comp, dt, bno", vals.ToArray()))
         SkFillGroupedGrid(myform, rs, New String() {"COMPANY / DATE", "BILL NO", "PARTY", "QTY", "FREE", If(Selamttype = "", "AMOUNT", Selamttype)}, New Integer() {3000, 1200, 3500, 1000, 1000, 1500}, 3, title, title & " FROM: " & Format(cdt1, "dd/MM/yyyy") & " TO: " & Format(cdt2, "dd/MM/yyyy"))
-        If rs.State = 1 Then rs.Close()
+        If rs.State = ADODB.ObjectStateEnum.adStateOpen Then rs.Close()
         cn.Close()
         WriteUserlog(myform.Text, Mid(myform.Label3.Text, 1, 200), constring, LoginOperator)
     End Sub

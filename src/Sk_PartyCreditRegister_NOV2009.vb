@@ -26,7 +26,7 @@ Partial Public Class EvneVex
             Dim rs As New ADODB.Recordset
             rs.Open(Rpt_CmdT(cn, "select pc from (" & src & ") as x group by pc having sum(" & amt & ") > ?", vals.ToArray()))
             pcs = New Object() {}
-            Do While rs.State = 1 AndAlso Not rs.EOF
+            Do While rs.State = ADODB.ObjectStateEnum.adStateOpen AndAlso Not rs.EOF
                 pcs = pcs.Concat(New Object() {rs.Fields(0).Value}).ToArray()
                 rs.MoveNext()
             Loop

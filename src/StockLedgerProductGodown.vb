@@ -27,7 +27,7 @@ Partial Public Class EvneVex
         Dim p As Object
         Dim d1 As Date = Rpt_MDY(vcsdt1), d2 As Date = Rpt_MDY(vcsdt2)
         Dim proc As Object = pmsSetProcess("Please Wait !!! Preparing Report.....", "GODOWN WISE PRODUCT LEDGER")
-        Do While prs.State = 1 AndAlso Not prs.EOF
+        Do While prs.State = ADODB.ObjectStateEnum.adStateOpen AndAlso Not prs.EOF
             If pmsProcessStatus(proc, prs.Fields("pname").Value & "") = True Then Exit Do
             p = prs.Fields("pno1").Value
             bal = Val(ReturnOpeningStock_g170318(p, cdt1, constring, gcode) & "")
@@ -44,7 +44,7 @@ Partial Public Class EvneVex
             Dim vals As New List(Of Object)
             sql = "select t.dt, t.typ, t.docno, party.pname as pn, t.qi as qin, t.qo as qout from (" & Rpt_StockMoves(True, d1, d2, " and {p}=? and {g}=?", New Object() {p, gcode}, vals) & ") as t left join party on t.pc=party.pcode order by 1, 2"
             rs.Open(Rpt_CmdT(cn, sql, vals.ToArray()), cn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
-            Do While rs.State = 1 AndAlso Not rs.EOF
+            Do While rs.State = ADODB.ObjectStateEnum.adStateOpen AndAlso Not rs.EOF
                 bal = bal + Val(rs.Fields("qin").Value & "") - Val(rs.Fields("qout").Value & "")
                 tin = tin + Val(rs.Fields("qin").Value & "")
                 tout = tout + Val(rs.Fields("qout").Value & "")

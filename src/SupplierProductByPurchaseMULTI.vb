@@ -14,11 +14,11 @@ Partial Public Class EvneVex
         Dim rs As New ADODB.Recordset
         cn.Open(constring)
         rs.Open("select dbname from companysub order by cname", cn, ADODB.CursorTypeEnum.adOpenStatic)
-        Do While rs.State = 1 AndAlso Not rs.EOF
+        Do While rs.State = ADODB.ObjectStateEnum.adStateOpen AndAlso Not rs.EOF
             If rs.Fields(0).Value & "" <> "" Then files.Add(Sk_GetConStrR(WArea1 & If(Left(rs.Fields(0).Value & "", 1) = "\", "", "\") & rs.Fields(0).Value & ".accdb", D_pwd))
             rs.MoveNext()
         Loop
-        If rs.State = 1 Then rs.Close()
+        If rs.State = ADODB.ObjectStateEnum.adStateOpen Then rs.Close()
         cn.Close()
         Dim h() As String = {"SUPPLIER", "PRODUCT", "QTY", "FREE", "AMOUNT"}
         Dim c As Integer
@@ -37,7 +37,7 @@ Partial Public Class EvneVex
             cn.Open(f)
             rs = New ADODB.Recordset
             rs.Open("select yearfrom, yearto, name from company", cn, ADODB.CursorTypeEnum.adOpenStatic)
-            If rs.State <> 1 Then Continue For
+            If rs.State <> ADODB.ObjectStateEnum.adStateOpen Then Continue For
             Dim y1 As Date = rs.Fields("yearfrom").Value
             Dim d1 As Date = DateSerial(Year(y1), Month(cdt1), cdt1.Day)
             If d1 < y1 Then d1 = d1.AddYears(1)
@@ -57,7 +57,7 @@ Partial Public Class EvneVex
             rs.Open(Rpt_CmdT(cn, "select sp, pn, sum(q), sum(fr), sum(amt) from (" & sql & ") as x group by sp, pn order by sp, pn", vals.ToArray()))
             Dim tot(h.Length - 1) As Double
             Rpt_AddRows(myform, rs, 2, tot)
-            If rs.State = 1 Then rs.Close()
+            If rs.State = ADODB.ObjectStateEnum.adStateOpen Then rs.Close()
             cn.Close()
             Rpt_TotalRow(myform, "TOTAL", ",2,3,4,", tot)
         Next

@@ -15,7 +15,7 @@ Partial Public Class EvneVex
         Dim rs As New ADODB.Recordset
         rs.Open(Rpt_CmdT(cn, "select party.pname, format(dt,'mmm yyyy'), sum(iif(qty>0,qty,0)), sum(iif(qty<0,-qty,0)), sum(qty), sum(" & If(NarrInt = 1, "netamt", "amt") & ") from (" & src & ") as x left join party on x.sp=party.pcode group by party.pname, format(dt,'mmm yyyy') order by party.pname, min(dt)", vals.ToArray()))
         SkFillGroupedGrid(myform, rs, New String() {"SALESMAN / MONTH", "SALE QTY", "RETURN QTY", "NET QTY", "VALUE"}, New Integer() {3000, 1300, 1300, 1300, 1500}, 1, "SD-RS Mnthwise SR RS Vol Report", "SD-RS MONTHWISE SR RS VOLUME FROM: " & Format(cdt1, "dd/MM/yyyy") & " TO: " & Format(cdt2, "dd/MM/yyyy"))
-        If rs.State = 1 Then rs.Close()
+        If rs.State = ADODB.ObjectStateEnum.adStateOpen Then rs.Close()
         cn.Close()
         WriteUserlog(myform.Text, Mid(myform.Label3.Text, 1, 200), constring, LoginOperator)
     End Sub
