@@ -29,7 +29,7 @@ Partial Public Class EvneVex
         For c = 0 To heads.Length - 1
             myform.MSHFlexGrid1.set_TextMatrix(0, c, heads(c))
             myform.MSHFlexGrid1.set_ColWidth(c, IIf(c = 0, 4000, 1400))
-            myform.MSHFlexGrid1.set_ColAlignment(c, IIf(c = 0, 1, 7))
+            myform.MSHFlexGrid1.set_ColAlignment(c, IIf(c = 0, MSHierarchicalFlexGridLib.AlignmentSettings.flexAlignLeftCenter, MSHierarchicalFlexGridLib.AlignmentSettings.flexAlignRightCenter))
         Next
         Dim tot(4) As Double
         Dim v(4) As Double

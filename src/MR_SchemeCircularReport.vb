@@ -95,7 +95,7 @@ Partial Public Class EvneVex
         For c = 0 To hd.Length - 1
             g.set_TextMatrix(0, c, hd(c))
             g.set_ColWidth(c, CInt(wd(c)))
-            g.set_ColAlignment(c, IIf(c >= 3 + d And c <= 5 + d Or c = 7 + d Or c = 9 + d, 7, 1))
+            g.set_ColAlignment(c, IIf(c >= 3 + d And c <= 5 + d Or c = 7 + d Or c = 9 + d, MSHierarchicalFlexGridLib.AlignmentSettings.flexAlignRightCenter, MSHierarchicalFlexGridLib.AlignmentSettings.flexAlignLeftCenter))
         Next
         For r = 0 To lines.Count - 1
             For c = 0 To hd.Length - 1

@@ -26,7 +26,7 @@ Partial Public Class EvneVex
         For c = 0 To heads.Length - 1
             myForm.MSHFlexGrid1.set_TextMatrix(0, c, heads(c))
             myForm.MSHFlexGrid1.set_ColWidth(c, IIf(c = 1, 3500, IIf(c = 2, 1800, 1300)))
-            myForm.MSHFlexGrid1.set_ColAlignment(c, IIf(c < 3, 1, 7))
+            myForm.MSHFlexGrid1.set_ColAlignment(c, IIf(c < 3, MSHierarchicalFlexGridLib.AlignmentSettings.flexAlignLeftCenter, MSHierarchicalFlexGridLib.AlignmentSettings.flexAlignRightCenter))
         Next
         Dim tot(7) As Double
         Dim key As String = ""

@@ -53,7 +53,7 @@ Partial Public Class EvneVex
         For c = 0 To h.Length - 1
             myform.MSHFlexGrid1.set_TextMatrix(0, c, h(c))
             myform.MSHFlexGrid1.set_ColWidth(c, If(c = 0, 2500, 1200))
-            myform.MSHFlexGrid1.set_ColAlignment(c, If(c < 3, 1, 7))
+            myform.MSHFlexGrid1.set_ColAlignment(c, If(c < 3, MSHierarchicalFlexGridLib.AlignmentSettings.flexAlignLeftCenter, MSHierarchicalFlexGridLib.AlignmentSettings.flexAlignRightCenter))
         Next
         Dim kv As KeyValuePair(Of String, Double())
         For Each kv In rows

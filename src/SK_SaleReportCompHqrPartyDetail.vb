@@ -54,7 +54,7 @@ Partial Public Class EvneVex
         g.set_TextMatrix(0, n + 3, "TOTAL")
         For c = 0 To n + 3
             g.set_ColWidth(c, IIf(c = 0, 3000, IIf(c < 3, 1200, 1500)))
-            g.set_ColAlignment(c, IIf(c < 3, 1, 7))
+            g.set_ColAlignment(c, IIf(c < 3, MSHierarchicalFlexGridLib.AlignmentSettings.flexAlignLeftCenter, MSHierarchicalFlexGridLib.AlignmentSettings.flexAlignRightCenter))
         Next
 
         ' Totals of the bill, party, HQtr and report: one slot a company and the last for TOTAL.

@@ -44,12 +44,12 @@ Partial Public Class EvneVex
         For c = 0 To 3
             g.set_TextMatrix(0, c, heads(c))
             g.set_ColWidth(c, IIf(c = 3, 3000, 1300))
-            g.set_ColAlignment(c, 1)
+            g.set_ColAlignment(c, MSHierarchicalFlexGridLib.AlignmentSettings.flexAlignLeftCenter)
         Next
         For c = 0 To pick.Count - 1
             g.set_TextMatrix(0, 4 + c, names(pick(c) - 1))
             g.set_ColWidth(4 + c, 1300)
-            g.set_ColAlignment(4 + c, 7)
+            g.set_ColAlignment(4 + c, MSHierarchicalFlexGridLib.AlignmentSettings.flexAlignRightCenter)
         Next
         Dim v(9), tot(9) As Double
         Dim nCnt As Integer

@@ -90,7 +90,7 @@ Partial Public Class EvneVex
         For c = 0 To n + 6
             g.set_TextMatrix(0, c, heads(c))
             g.set_ColWidth(c, IIf(c = 2, 2800, IIf(c < 2, 1100, 1200)))
-            g.set_ColAlignment(c, IIf(c < 3, 1, 7))
+            g.set_ColAlignment(c, IIf(c < 3, MSHierarchicalFlexGridLib.AlignmentSettings.flexAlignLeftCenter, MSHierarchicalFlexGridLib.AlignmentSettings.flexAlignRightCenter))
         Next
         ' sums(0) = this salesman, sums(1) = grand total; per column, then total, comm, tds, net.
         Dim sums(1, n + 3) As Double

@@ -16,7 +16,7 @@ Partial Public Class EvneVex
             For c = 0 To h.Length - 1
                 myform.MSHFlexGrid1.set_TextMatrix(0, c, h(c))
                 myform.MSHFlexGrid1.set_ColWidth(c, If(c = 2, 3500, 1300))
-                myform.MSHFlexGrid1.set_ColAlignment(c, If(c < 4, 1, 7))
+                myform.MSHFlexGrid1.set_ColAlignment(c, If(c < 4, MSHierarchicalFlexGridLib.AlignmentSettings.flexAlignLeftCenter, MSHierarchicalFlexGridLib.AlignmentSettings.flexAlignRightCenter))
             Next
             myform.MSHFlexGrid1.FixedRows = 1
         End If

@@ -17,7 +17,7 @@ Partial Public Class EvneVex
             For c = 0 To h.Length - 1
                 .MSHFlexGrid1.set_TextMatrix(0, c, h(c))
                 .MSHFlexGrid1.set_ColWidth(c, w(c))
-                .MSHFlexGrid1.set_ColAlignment(c, If(c < nt, 1, 7))
+                .MSHFlexGrid1.set_ColAlignment(c, If(c < nt, MSHierarchicalFlexGridLib.AlignmentSettings.flexAlignLeftCenter, MSHierarchicalFlexGridLib.AlignmentSettings.flexAlignRightCenter))
             Next
             If rs.RecordCount <= 0 Then
                 MsgBox("No Record Found..")

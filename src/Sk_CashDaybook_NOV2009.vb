@@ -31,7 +31,7 @@ Partial Public Class EvneVex
         For c = 0 To heads.Length - 1
             myform.MSHFlexGrid1.set_TextMatrix(0, c, heads(c))
             myform.MSHFlexGrid1.set_ColWidth(c, Val(widths(c)))
-            myform.MSHFlexGrid1.set_ColAlignment(c, IIf(c < 4, 1, 7))
+            myform.MSHFlexGrid1.set_ColAlignment(c, IIf(c < 4, MSHierarchicalFlexGridLib.AlignmentSettings.flexAlignLeftCenter, MSHierarchicalFlexGridLib.AlignmentSettings.flexAlignRightCenter))
         Next
         myform.MSHFlexGrid1.FixedRows = 1
         myform.MSHFlexGrid1.set_TextMatrix(1, 2, "OPENING BALANCE")

@@ -29,7 +29,7 @@ Partial Public Class EvneVex
         For c = 0 To h.Length - 1
             myform.MSHFlexGrid1.set_TextMatrix(0, c, h(c))
             myform.MSHFlexGrid1.set_ColWidth(c, If(c < 2, 3500, 1300))
-            myform.MSHFlexGrid1.set_ColAlignment(c, If(c < 2, 1, 7))
+            myform.MSHFlexGrid1.set_ColAlignment(c, If(c < 2, MSHierarchicalFlexGridLib.AlignmentSettings.flexAlignLeftCenter, MSHierarchicalFlexGridLib.AlignmentSettings.flexAlignRightCenter))
         Next
         Dim f As String
         For Each f In files
