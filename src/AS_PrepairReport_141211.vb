@@ -15,7 +15,7 @@ Partial Public Class EvneVex
             g = If(bs, "Left(" & t & ".invno," & sizer & ")", "party.pname")
             If sales <> "" Then sales = sales & " UNION ALL "
             sales = sales & "SELECT " & g & " AS groupname, " & t & ".invdate AS invdate, Count(" & t & ".invno) AS bills, Min(" & t & ".invno) & '-' & Max(" & t & ".invno) AS BillFromTo, Sum(" & t & ".gross) AS saleamt, 0 AS curcashcoll, 0 AS curChequeColl, 0 AS curTotalCheque, 0 AS prevcashcoll, 0 AS prevChequeColl FROM " & t & " LEFT JOIN party ON " & t & ".salespersonno = party.pcode WHERE " & t & ".invdate Between ? And ? And " & If(bs, g, t & ".salespersonno") & " In " & SkIn(AllCreditorCodes, vals) & " GROUP BY " & g & ", " & t & ".invdate"
-            vals.Insert(vals.Count - 1, CDate(cdt1).Date) : vals.Insert(vals.Count - 1, CDate(cdt2).Date)
+            vals.Insert(vals.Count - 1, cdt1.Date) : vals.Insert(vals.Count - 1, cdt2.Date)
         Next
         Dim coll As String = Replace(If(bs, AS_GetAmt_171211_BillSeries(AllCreditorCodes, SPCode, sizer), AS_GetAmt_171211(AllCreditorCodes, SPCode)), " order by groupname,invdate", "")
         Dim query As String = "SELECT groupname, invdate, Sum(bills) AS nbills, Max(BillFromTo) AS billft, Sum(saleamt) AS sale, Sum(curcashcoll) AS cash, Sum(curChequeColl) AS chq, Sum(curTotalCheque) AS nchq, Sum(prevcashcoll) AS pcash, Sum(prevChequeColl) AS pchq, Sum(curcashcoll) + Sum(curChequeColl) + Sum(prevcashcoll) + Sum(prevChequeColl) AS totcoll FROM (" & sales & " UNION ALL SELECT groupname, invdate, 0 AS bills, '' AS BillFromTo, 0 AS saleamt, curcashcoll, curChequeColl, curTotalCheque, prevcashcoll, prevChequeColl FROM (" & coll & ")) GROUP BY groupname, invdate ORDER BY groupname, invdate"

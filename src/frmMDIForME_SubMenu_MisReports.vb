@@ -308,7 +308,7 @@ Partial Class frmMDIForME
                 Case "dispstack" : args(i) = DispStack
                 Case "disprecord" : args(i) = DispRecord
                 Case "loginoperator" : args(i) = LoginOperator
-                Case "rptmenupath" : args(i) = "MIS Reports\" & CType(item.OwnerItem, ToolStripMenuItem).Text & "\" & item.Text
+                Case "rptmenupath" : args(i) = "MIS Reports\" & item.OwnerItem.Text & "\" & item.Text
                 Case Else : args(i) = Type.Missing
             End Select
         Next
