@@ -12,8 +12,7 @@ Partial Public Class EvneVex
         Dim ser() As Object = Rpt_Likes(Headinv)
         Dim vals As New List(Of Object)
         Dim src As String = Rpt_BillSrc(Choose(If(taxcash = 2 Or taxcash = 3, taxcash, 1), 3, 1, 2), cdt1, cdt2, " and {t}.pcode in (" & Rpt_Marks(pcs) & ")" & If(ser.Length > 0, " and " & Rpt_LikeAny("{t}.invno", ser.Length), ""), New Object() {pcs, ser}, vals)
-        Dim b As Integer = If(taxcash1 = 2 Or taxcash1 = 3, taxcash1, 1)
-        Rpt_ShowBills(myform, cn, src, vals, 4, False, Choose(b, "SALE VAL=saleamt", "NET SALE=saleamt-disc-cdisc", "ON AMT=onamt") & "|TAX=tax|BILL AMOUNT=netamt", "Sales Register Party Detail", "SALES REGISTER PARTY DETAIL FROM: " & Format(cdt1, "dd/MM/yyyy") & " TO: " & Format(cdt2, "dd/MM/yyyy"))
+        Rpt_ShowBills(myform, cn, src, vals, 4, False, Choose(If(taxcash1 = 2 Or taxcash1 = 3, taxcash1, 1), "SALE VAL=saleamt", "NET SALE=saleamt-disc-cdisc", "ON AMT=onamt") & "|TAX=tax|BILL AMOUNT=netamt", "Sales Register Party Detail", "SALES REGISTER PARTY DETAIL FROM: " & Format(cdt1, "dd/MM/yyyy") & " TO: " & Format(cdt2, "dd/MM/yyyy"))
         cn.Close()
         WriteUserlog(myform.Text, Mid(myform.Label3.Text, 1, 200), constring, LoginOperator)
     End Sub
