@@ -1,3 +1,3 @@
-''' <summary>Declared by ReturnBalance (EvneVex.2.vb), which calls no member of it.</summary>
+''' <summary>Declared by ReturnBalance, which calls no member of it.</summary>
 Public Class clsCheckDate
 End Class
