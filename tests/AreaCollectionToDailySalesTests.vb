@@ -1,7 +1,7 @@
 ' Block R1 (issue 15): each entry run from the MIS Reports menu on the seed data (r1 adds bank copy,
 ' claim, loyalty card and bill collection rows), dialogs answered in turn.
 <TestFixture, Apartment(Threading.ApartmentState.STA)>
-Public Class R1Tests
+Public Class AreaCollectionToDailySalesTests
     Private Shared Function Year() As Action(Of Form)
         Return Period(#4/1/2024#, #3/31/2025#)
     End Function
