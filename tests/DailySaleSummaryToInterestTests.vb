@@ -1,6 +1,6 @@
 ' Block R2 (issue 16): each entry run from the MIS Reports menu on the seed data, dialogs answered in turn.
 <TestFixture, Apartment(Threading.ApartmentState.STA)>
-Public Class R2Tests
+Public Class DailySaleSummaryToInterestTests
     Private Shared Function Year() As Action(Of Form)
         Return Period(#4/1/2024#, #3/31/2025#)
     End Function
