@@ -1,6 +1,6 @@
 ' Block R3 (issue 17): report entries run from the MIS Reports menu on the shared seed.
 <TestFixture, Apartment(Threading.ApartmentState.STA)>
-Public Class R3Tests
+Public Class InterestPurchaseToMultiYearCollectionTests
     Private Shared ReadOnly Year() As Action(Of Form) = {Period(#4/1/2024#, #3/31/2025#)}
 
     Private Shared Function Row(ByVal ParamArray cells() As String) As String
