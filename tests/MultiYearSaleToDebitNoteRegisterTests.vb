@@ -1,6 +1,6 @@
 ' Block R4: the MIS Reports entries from MultipleYearSaleReportComp to ProductWiseDebitNoteRegister, run from the menu.
 <TestFixture, Apartment(Threading.ApartmentState.STA)>
-Public Class R4Tests
+Public Class MultiYearSaleToDebitNoteRegisterTests
     Private ReadOnly Year As Action(Of Form) = Period(#4/1/2024#, #3/31/2025#)
 
     ' The multi-year reports list the years from the company list (r4.sql: this year's file); none ticked = this year alone.
