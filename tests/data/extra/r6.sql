@@ -1,4 +1,4 @@
--- Extra rows for tests/R6Tests.vb (load after seed.sql): replacement out 6001 to CITY MEDICALS on 10 May 2024
+-- Extra rows for tests/RootCoverageToSalesmanCommissionTests.vb (load after seed.sql): replacement out 6001 to CITY MEDICALS on 10 May 2024
 -- (10 x PARACETAMOL, 4 fixed for 80) and replacement in 6001 against it on 25 May 2024 (3 back, 60).
 INSERT INTO replaceout (invno, invdate, pcode, gross, total, noitem, remarks, printcopy) VALUES
  ('6001', '2024-05-10 00:00:00', 301, 200, 200, 1, 'BROKEN STRIPS', 0);

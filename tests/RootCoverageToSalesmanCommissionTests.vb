@@ -1,5 +1,5 @@
 <TestFixture, Apartment(Threading.ApartmentState.STA)>
-Public Class R6Tests
+Public Class RootCoverageToSalesmanCommissionTests
     Private Shared ReadOnly FY1 As Date = #4/1/2024#, FY2 As Date = #3/31/2025#
     Private Shared ReadOnly T As String = vbTab
 
