@@ -1,7 +1,7 @@
 ' Block R7 (issue 21): the salesman outstanding/sale/commission/collection, sales register,
 ' scheme, SD-RS and shortage/surplus entries, run from the MIS Reports menu on the seeded data.
 <TestFixture, Apartment(Threading.ApartmentState.STA)>
-Public Class R7Tests
+Public Class SalesmanOutstandingToShortageSurplusTests
     Private ReadOnly FY1 As Date = #4/1/2024#, FY2 As Date = #3/31/2025#
     Private Const T As String = vbTab
 
