@@ -1,5 +1,5 @@
 <TestFixture, Apartment(Threading.ApartmentState.STA)>
-Public Class R8Tests
+Public Class StatAndStockToVoucherTests
     ' Record statistics: entries of each kind in the period, with the last date; IN (SELECT ...) inside a union.
     <Test>
     Public Sub StatReportDatewise()
