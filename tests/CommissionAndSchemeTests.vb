@@ -1,7 +1,7 @@
 ' Blocks W1 (issue 7, commission) and W2 (issue 8, scheme circular / scheme ledger), run from the
 ' MIS Reports menu on the seed plus tests/data/extra/w12.sql (commissions 12001/12002, company schemes 12001/12002).
 <TestFixture, Apartment(Threading.ApartmentState.STA)>
-Public Class W12Tests
+Public Class CommissionAndSchemeTests
     Private ReadOnly FY1 As Date = #4/1/2024#, FY2 As Date = #3/31/2025#, S1 As Date = #5/1/2024#, S2 As Date = #6/30/2024#
     Private Const T As String = vbTab
 
