@@ -2,7 +2,7 @@
 ' ledger and transfer reports, the sales registers and HSN/GST/extract reports, and the other
 ' reports, run from the MIS Reports menu on the seed (plus tests/data/extra/w3678.sql).
 <TestFixture, Apartment(Threading.ApartmentState.STA)>
-Public Class W3678Tests
+Public Class RegisterStockAndTaxReportTests
     Private ReadOnly Year As Action(Of Form) = Period(#4/1/2024#, #3/31/2025#)
     Private Const T As String = vbTab
 
