@@ -1,7 +1,7 @@
 ' Blocks W4 and W5 (issues 10, 11): the salesman sale, collection, outstanding and profit entries, the
 ' collection sheets and the executive product-group summary, run from the MIS Reports menu on the seed.
 <TestFixture, Apartment(Threading.ApartmentState.STA)>
-Public Class W45Tests
+Public Class SalesmanAndCollectionSheetTests
     Private ReadOnly FY1 As Date = #4/1/2024#, FY2 As Date = #3/31/2025#
     Private Const T As String = vbTab
 
