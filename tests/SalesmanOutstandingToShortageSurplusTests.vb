@@ -9,7 +9,7 @@ Public Class SalesmanOutstandingToShortageSurplusTests
         Return Cells(RunEntry(routine, answers))
     End Function
 
-    Private Function RunR7(ByVal routine As String, ByVal ParamArray answers() As Action(Of Form)) As List(Of String)
+    Private Function RunWithExtraRows(ByVal routine As String, ByVal ParamArray answers() As Action(Of Form)) As List(Of String)
         Return Cells(RunEntryOn("r7", routine, answers))
     End Function
 
@@ -56,7 +56,7 @@ Public Class SalesmanOutstandingToShortageSurplusTests
                                               For r As Integer = 1 To g.Rows - 1 : loads.Add(g.get_TextMatrix(r, 2)) : Next
                                               Tick("7001")(f)
                                           End Sub
-        Dim rows = RunR7(routine, Period(FY1, FY2), Tick(), pickLoad)
+        Dim rows = RunWithExtraRows(routine, Period(FY1, FY2), Tick(), pickLoad)
         Assert.That(loads, [Is].EqualTo({"7001"}))
         Assert.That(rows, Has.Some.StartsWith("SALE-1001" & T & "06/05/24" & T & "CITY MEDICALS" & T & "MG ROAD" & T & "KOCHI" & T & "2000.00" & T & "1000.00"))
         Assert.That(rows, Has.Some.StartsWith("BILLS USED:1001 To 1002" & T & T & "SNO: 7001"))
@@ -66,7 +66,7 @@ Public Class SalesmanOutstandingToShortageSurplusTests
     ' Commission 7001 (r7 data): 2% on ALPHA LABS products; Sunil sold 800 of them on bill 1003.
     <Test>
     Public Sub SalesmanWiseComReportSummary()
-        Dim rows = RunR7("SK_SalesmanWiseComReportSuMMary_050408_MAIN", Period(FY1, FY2), Tick())
+        Dim rows = RunWithExtraRows("SK_SalesmanWiseComReportSuMMary_050408_MAIN", Period(FY1, FY2), Tick())
         Assert.That(rows, Has.Some.StartsWith("RAVI KUMAR" & T))
         Assert.That(rows, Has.Some.EqualTo("SUNIL DAS" & T & "1400.00" & T & "800.00" & T & "16.00"))
     End Sub
@@ -85,7 +85,7 @@ Public Class SalesmanOutstandingToShortageSurplusTests
     ' its 2% off his commission.
     <Test>
     Public Sub SalesmanWiseComReportSummaryWithReturns()
-        Dim rows = RunR7("SK_SalesmanWiseComReportSuMMary_050408_MAIN", Period(FY1, FY2), UseLevel())
+        Dim rows = RunWithExtraRows("SK_SalesmanWiseComReportSuMMary_050408_MAIN", Period(FY1, FY2), UseLevel())
         Assert.That(rows, Has.Some.EqualTo("SUNIL DAS" & T & "1400.00" & T & "700.00" & T & "14.00"))
     End Sub
 
@@ -136,7 +136,7 @@ Public Class SalesmanOutstandingToShortageSurplusTests
     ' (the five discount-split headings show only with the three-discount option, as the rows do).
     <Test>
     Public Sub SalesRegister()
-        Dim rows = RunR7("SalesRegister", Period(FY1, FY2), Tick())
+        Dim rows = RunWithExtraRows("SalesRegister", Period(FY1, FY2), Tick())
         Assert.That(rows(0), Does.EndWith("SALES" & T & "DISC" & T & "OUTPUT VAT" & T & "CASH DISC" & T & "FREIGHT/OTHER ADJ" & T & "ROUND OFF" & T & "GROSS" & T & "NARRATION"))
         Assert.That(rows, Has.Some.EqualTo("SALE-EVX1002" & T & "15/05/24" & T & "LIFE CARE PHARMACY" & T & "MARINE DRIVE" & T & "KOCHI" & T & T & T & "0.00" & T & "1680.00" & T & "0.00" & T & "0.00" & T & "0.00" & T & "0.00" & T & "0.00" & T & "1680.00" & T))
         Dim total() As String = rows.Single(Function(r) r.Contains("TOTAL : ")).Split(ChrW(9))
@@ -167,7 +167,7 @@ Public Class SalesmanOutstandingToShortageSurplusTests
         Assert.That(rows, Has.Some.EqualTo("PARACETAMOL 500 TAB" & T & "100" & T & "1500.00" & T & "27.27" & T & "200.00" & T & "3000.00" & T & "42.86" & T & "145.00" & T & "2800.00" & T & "52.83" & T & "155" & T & "2325.00" & T & "28.20"))
         Assert.That(rows, Has.Some.StartsWith("TOTAL : " & T & T & "5500.00" & T & T & T & "7000.00" & T & T & T & "5300.00" & T & T & T & "8245.00"))
         Assert.That(rows, Has.None.Contains("COUGH SYRUP"))
-        rows = RunR7("SalesStockCompany_Main", Period(FY1, FY2), Tick("ALPHA LABS"), Tick("Distribution", "Transferout"))
+        rows = RunWithExtraRows("SalesStockCompany_Main", Period(FY1, FY2), Tick("ALPHA LABS"), Tick("Distribution", "Transferout"))
         Assert.That(rows, Has.Some.StartsWith("AMOXYCILLIN 250 CAP").And.Contains(T & "110.00" & T & "4400.00" & T & "49.44" & T & "57.00" & T & "2750.00" & T))
         Assert.That(rows, Has.Some.StartsWith("Total Purchase During Period : " & T & "8900.00"))
         Assert.That(rows, Has.Some.StartsWith("Total Sales During Period : " & T & "5550.00"))
@@ -209,7 +209,7 @@ Public Class SalesmanOutstandingToShortageSurplusTests
     ' Company scheme 7001 (r7 data): target 100 PARACETAMOL; City Medicals bought 100, New Health 40.
     <Test>
     Public Sub SchemeCircularCompParty()
-        Dim rows = RunR7("MR_SchemeCircularCompParty_main", Period(FY1, FY2), Tick("ALPHA LABS"))
+        Dim rows = RunWithExtraRows("MR_SchemeCircularCompParty_main", Period(FY1, FY2), Tick("ALPHA LABS"))
         Assert.That(rows, Has.Some.StartsWith("301" & T & "CITY MEDICALS" & T & "TABLETS" & T & "PARACETAMOL 500 TAB" & T & "100" & T & "100" & T & "0" & T & "PARACETAMOL 500 TAB" & T & "10"))
         Assert.That(rows, Has.Some.StartsWith("303" & T & "NEW HEALTH STORES" & T & "TABLETS" & T & "PARACETAMOL 500 TAB" & T & "40" & T & "100" & T & "60"))
     End Sub
@@ -217,7 +217,7 @@ Public Class SalesmanOutstandingToShortageSurplusTests
     ' The company total of scheme 7001: 140 sold against 200 in the scheme, 60 short.
     <Test>
     Public Sub SchemeCircularCompPartyTotal()
-        Dim rows = RunR7("MR_SchemeCircularCompParty_main", Period(FY1, FY2), Tick("ALPHA LABS"))
+        Dim rows = RunWithExtraRows("MR_SchemeCircularCompParty_main", Period(FY1, FY2), Tick("ALPHA LABS"))
         Assert.That(rows, Has.Some.StartsWith(T & "Comp Total:" & T & T & T & "140" & T & "200" & T & "60"))
     End Sub
 
@@ -240,7 +240,7 @@ Public Class SalesmanOutstandingToShortageSurplusTests
     <TestCase("RG_SchemeVerifying")>
     <TestCase("RG_SchemeVerifying_g01082018")>
     Public Sub SchemeVerifying(ByVal routine As String)
-        Dim rows = RunR7(routine, Period(FY1, FY2))
+        Dim rows = RunWithExtraRows(routine, Period(FY1, FY2))
         Assert.That(rows, Has.Some.EqualTo("PARACETAMOL 500 TAB" & T & "P1A" & T & "100+2" & T & "140+5" & T & "3" & T & "20" & T & "60"))
         Assert.That(rows, Has.Some.StartsWith(T & T & T & "G.Total : 1" & T & "3"))
     End Sub
@@ -272,7 +272,7 @@ Public Class SalesmanOutstandingToShortageSurplusTests
     ' Shortage and surplus vouchers (r7 data), each with its total.
     <Test>
     Public Sub ShortageSurplusBillwise()
-        Dim rows = RunR7("Sk_ShortageSurplusBillwise_main", Period(FY1, FY2))
+        Dim rows = RunWithExtraRows("Sk_ShortageSurplusBillwise_main", Period(FY1, FY2))
         Assert.That(rows, Has.Some.EqualTo("SH7001" & T & "25/06/24" & T & "BREAKAGE" & T & "2" & T & "84.00"))
         Assert.That(rows, Has.Some.EqualTo("SP7001" & T & "26/06/24" & T & "EXCESS FOUND" & T & "1" & T & "48.00"))
     End Sub
@@ -281,7 +281,7 @@ Public Class SalesmanOutstandingToShortageSurplusTests
     <TestCase("Sk_ShortageSurplusProductwise")>
     <TestCase("Sk_ShortageSurplusProductwise_g01082018")>
     Public Sub ShortageSurplusProductwise(ByVal routine As String)
-        Dim rows = RunR7(routine, Period(FY1, FY2))
+        Dim rows = RunWithExtraRows(routine, Period(FY1, FY2))
         Assert.That(rows, Has.Some.EqualTo("VITAMIN C TAB" & T & "1" & T & "24.00" & T & "2" & T & "48.00" & T & "-1" & T & "-24.00"))
         Assert.That(rows, Has.Some.EqualTo("TOTAL : " & T & "4" & T & "84.00" & T & "2" & T & "48.00" & T & "2" & T & "36.00"))
     End Sub
