@@ -1,4 +1,4 @@
-' Block R1 (issue 15): each entry run from the MIS Reports menu on the seed data (r1 adds bank copy,
+' Block R1 (issue 15): each entry run from the MIS Reports menu on the seed data (bankclaimcard.sql adds bank copy,
 ' claim, loyalty card and bill collection rows), dialogs answered in turn.
 <TestFixture, Apartment(Threading.ApartmentState.STA)>
 Public Class AreaCollectionToDailySalesTests
@@ -21,14 +21,14 @@ Public Class AreaCollectionToDailySalesTests
 
     <Test>
     Public Sub BankReport()
-        Dim rows = Cells(RunEntryOn("r1", "bankreport_main", Year(), Tick("CITY MEDICALS")))
+        Dim rows = Cells(RunEntryOn("bankclaimcard", "bankreport_main", Year(), Tick("CITY MEDICALS")))
         Assert.That(rows, Has.Some.StartsWith(Row("1000", "20/06/24", "CITY MEDICALS", "STATE BANK", "SBI MG ROAD", "MG ROAD", "ERNAKULAM", "KOCHI", "1001", "06/05/24", "2000.00")))
         Assert.That(rows, Has.Some.StartsWith(Row("", "", "G Total : ", "", "", "", "", "", "", "", "4500.00", "5", "4")))
     End Sub
 
     <Test>
     Public Sub BillCollectionReport()
-        Dim rows = Cells(RunEntryOn("r1", "Sk_BillCollectionReport_250310_Main", Year(), Tick()))
+        Dim rows = Cells(RunEntryOn("bankclaimcard", "Sk_BillCollectionReport_250310_Main", Year(), Tick()))
         Assert.That(rows, Has.Some.EqualTo(Row("1000", "10/06/24", "RAVI KUMAR", "1000.00", "1000.00", "0.00", "0.00", "1", "1", "RAVI KUMAR")))
         Assert.That(rows, Has.Some.StartsWith(Row("", "", "GRAND TOTAL : ", "2400.00", "1000.00", "1400.00", "0.00")))
     End Sub
@@ -51,7 +51,7 @@ Public Class AreaCollectionToDailySalesTests
 
     <Test>
     Public Sub CardList()
-        Dim rows = Cells(RunEntryOn("r1", "MR_CardList_Main", Year()))
+        Dim rows = Cells(RunEntryOn("bankclaimcard", "MR_CardList_Main", Year()))
         Assert.That(rows, Has.Some.EqualTo(Row("1000", "02/05/24", "CITY MEDICALS", "250", "01/05/2025", "GOLD-5001", "GOLD", "5001", "100")))
         Assert.That(rows, Has.Some.StartsWith(Row("", "", "Total : 1", "250")))
     End Sub
@@ -59,14 +59,14 @@ Public Class AreaCollectionToDailySalesTests
     ' A June period lists no card: the one card was issued on 02/05/24.
     <Test>
     Public Sub CardListOtherPeriod()
-        Dim rows = Cells(RunEntryOn("r1", "MR_CardList_Main", Period(#6/1/2024#, #6/30/2024#)))
+        Dim rows = Cells(RunEntryOn("bankclaimcard", "MR_CardList_Main", Period(#6/1/2024#, #6/30/2024#)))
         Assert.That(rows, Has.Some.Contains("CARD NAME"))
         Assert.That(rows, Has.None.Contains("CITY MEDICALS"))
     End Sub
 
     <Test>
     Public Sub CardTypeReport()
-        Dim rows = Cells(RunEntryOn("r1", "MR_CardTypeReport_Main", Year()))
+        Dim rows = Cells(RunEntryOn("bankclaimcard", "MR_CardTypeReport_Main", Year()))
         Assert.That(rows, Has.Some.StartsWith(Row("1000", "02/05/24", "CITY MEDICALS", "15/01/80", "RAJAN", "M", "OWNER", "9400001000", "1000", "01/05/25", "GOLD-5001", "250")))
         Assert.That(rows, Has.Some.Contains(Row("Total : 1", "", "", "", "", "", "", "", "", "250", "", "", "40")))
     End Sub
@@ -87,7 +87,7 @@ Public Class AreaCollectionToDailySalesTests
 
     <Test>
     Public Sub ClaimRegister()
-        Dim rows = Cells(RunEntryOn("r1", "SK_ClaimRegister_Main", Year(), Tick("ALPHA LABS")))
+        Dim rows = Cells(RunEntryOn("bankclaimcard", "SK_ClaimRegister_Main", Year(), Tick("ALPHA LABS")))
         Assert.That(rows, Has.Some.StartsWith("ALPHA LABS"))
         Assert.That(rows, Has.Some.EqualTo(Row("1000", "10/05/24", "AL/101", "01/05/24", "PUR-1", "02/05/24", "PARACETAMOL 500 TAB", "DAMAGED", "150.00", "BROKEN STRIPS", "100.00", "15/06/2024", "CREDIT NOTE")))
     End Sub
@@ -111,7 +111,7 @@ Public Class AreaCollectionToDailySalesTests
     ' Sales by HSN code (product pack) with the tax plan's account columns.
     <Test>
     Public Sub CommodityWiseSale()
-        Dim rows = Cells(RunEntryOn("r1", "RG_CommodityWiseSale_Main_g27052019", Year(), Tick("SALE")))
+        Dim rows = Cells(RunEntryOn("bankclaimcard", "RG_CommodityWiseSale_Main_g27052019", Year(), Tick("SALE")))
         Assert.That(rows, Has.Some.EqualTo(Row("3004", "20", "0", "0", "500.00", "0", "500.00", "0", "500.00", "0.00", "0.00", "0.00", "0.00", "500.00", "0.00", "0.00", "0.00")))
         Assert.That(rows, Has.Some.StartsWith(Row("Total", "20", "0", "0", "500.00")))
     End Sub
@@ -323,21 +323,21 @@ Public Class AreaCollectionToDailySalesTests
         Assert.That(Messages, [Is].Empty)
     End Sub
 
-    ' ---- Gap fill: reports that needed r1 rows ----
+    ' ---- Gap fill: reports that needed bankclaimcard.sql rows ----
 
-    ' Currency counts of the collections (tests/data/extra/r1.sql): notes received and refunded per bill.
+    ' Currency counts of the collections (tests/data/extra/bankclaimcard.sql): notes received and refunded per bill.
     <Test>
     Public Sub CurrencyTransactionReport()
-        Dim rows = Cells(RunEntryOn("r1", "as_CurrencyTransactionReport_151011_Main", Year(), Tick(), Tick()))
+        Dim rows = Cells(RunEntryOn("bankclaimcard", "as_CurrencyTransactionReport_151011_Main", Year(), Tick(), Tick()))
         Assert.That(rows, Has.Some.EqualTo(Row("SALE-1000", "10/07/24", "LIFE CARE PHARMACY", "", "KOCHI", "500.00", "500.00", "0", "1", "1", "0", "0", "0", "0", "0", "0", "600.00", "0", "0", "1", "0", "0", "0", "0", "0", "0", "100.00", "500.00")))
         Assert.That(rows, Has.Some.StartsWith(Row("G Total : 2", "", "", "", "", "2500.00", "2500.00", "2", "1", "1")))
         Assert.That(rows, Has.Some.EndsWith(Row("2600.00", "0", "0", "1", "0", "0", "0", "0", "0", "0", "100.00", "2500.00")))
     End Sub
 
-    ' Purchase orders to the makers (r1.sql), product by product.
+    ' Purchase orders to the makers (bankclaimcard.sql), product by product.
     <Test>
     Public Sub CompanyProductwise()
-        Dim rows = Cells(RunEntryOn("r1", "NK_CompanyProductwise220713_Main", Year(), Tick()))
+        Dim rows = Cells(RunEntryOn("bankclaimcard", "NK_CompanyProductwise220713_Main", Year(), Tick()))
         Assert.That(rows, Has.Some.EqualTo(Row("PARACETAMOL 500 TAB", "300.0", "10.0", "4500.00")))
         Assert.That(rows, Has.Some.EqualTo(Row("TOTAL : 2", "350.0", "10.0", "6500.00")))
         Assert.That(rows, Has.Some.EqualTo(Row("G TOTAL : 3", "450.0", "10.0", "9300.00")))

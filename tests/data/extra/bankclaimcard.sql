@@ -1,4 +1,4 @@
--- Extra rows for the R1 tests (load after seed.sql): a bank copy, a claim, a loyalty card, two bill collections, currency counts and purchase orders.
+-- Extra rows (load after seed.sql): a bank copy, a claim, a loyalty card, two bill collections, currency counts and purchase orders.
 -- Bank copy 1000 (STATE BANK) sends bills 1001 and 1005 of CITY MEDICALS.
 INSERT INTO bankcopy (sno, sdate, bankcode, partybank, add1, add2, bankcity, remarks) VALUES
  ('1000', '2024-06-20 00:00:00', 402, 'SBI MG ROAD', 'MG ROAD', 'ERNAKULAM', 'KOCHI', 'SENT BY COURIER');
