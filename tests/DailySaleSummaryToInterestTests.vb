@@ -155,12 +155,12 @@ Public Class DailySaleSummaryToInterestTests
         Assert.That(Messages, [Is].Empty)
     End Sub
 
-    ' R2 MEDICOS (tests/data/extra/r2.sql) is charged 18%: its bill 2001 of 1000, due 01/07/24, is paid 400 on 01/10/24,
+    ' R2 MEDICOS (tests/data/extra/interestorderemi.sql) is charged 18%: its bill 2001 of 1000, due 01/07/24, is paid 400 on 01/10/24,
     ' 92 days late (45.37 interest); the 600 left runs to 31/03/25, 273 days past due, for 98.93 in all.
     <Test>
     Public Sub InterestDueDate()
         For Each routine As String In {"NK_interest_DueDate_Main", "NK_interest_DueDate_Main_Original"}
-            Dim rows = Cells(RunEntryOn("r2", routine, Year(), Ok()))
+            Dim rows = Cells(RunEntryOn("interestorderemi", routine, Year(), Ok()))
             Assert.That(rows, Has.Some.Matches("^\t\t\t\t400.00\t600.00\tMRT-2001\t01/10/(20)?24\t92\t18%\t45.37$"), routine)
             Assert.That(rows, Has.Some.Contains(Row("1", "1000.00", "400.00", "600.00", "", "", "", "", "98.93")), routine)
         Next
@@ -170,7 +170,7 @@ Public Class DailySaleSummaryToInterestTests
     <Test>
     Public Sub InterestDueDateSummary()
         For Each routine As String In {"NK_interest_DueDate_Main", "NK_interest_DueDate_Main_Original"}
-            Dim rows = Cells(RunEntryOn("r2", routine, Year(), Pick("SUMMARY")))
+            Dim rows = Cells(RunEntryOn("interestorderemi", routine, Year(), Pick("SUMMARY")))
             Assert.That(rows, Has.Some.Contains(Row("1000.00", "0.00", "600.00", "", "98.93", "698.93")), routine)
         Next
     End Sub
@@ -187,7 +187,7 @@ Public Class DailySaleSummaryToInterestTests
     <Test>
     Public Sub InterestDueDateCompound()
         For Each routine As String In {"NK_interest_DueDate_Main", "NK_interest_DueDate_Main_Original"}
-            Dim rows = Cells(RunEntryOn("r2", routine, Year(), Pick("SUMMARY", "COMPOUND INTEREST")))
+            Dim rows = Cells(RunEntryOn("interestorderemi", routine, Year(), Pick("SUMMARY", "COMPOUND INTEREST")))
             Assert.That(rows, Has.Some.Contains(Row("1000.00", "0.00", "600.00", "", "102.98", "702.98")), routine)
         Next
     End Sub
@@ -232,16 +232,16 @@ Public Class DailySaleSummaryToInterestTests
         Assert.That(Blank(RunEntry("Sk_GodownTransactionProductWise_MAIN_g300418", Cancel(), Tick("MAIN"))))
     End Sub
 
-    ' ---- Gap fill: reports that needed r2 rows (tests/data/extra/r2.sql) ----
+    ' ---- Gap fill: reports that needed interestorderemi.sql rows (tests/data/extra/interestorderemi.sql) ----
 
     ' Order 2000 reaches sale 2002 through quotation Q2000 (sale.lrno). The order's three lines each meet the
     ' bill's two lines in the code's joins, so each product column holds the bill's 70 and QTY the ordered sum.
     <Test>
     Public Sub GPDetail()
-        Dim rows = Cells(RunEntryOn("r2", "MR_GPDetail_Main", Year(), Tick(), Tick()))
+        Dim rows = Cells(RunEntryOn("interestorderemi", "MR_GPDetail_Main", Year(), Tick(), Tick()))
         Assert.That(rows, Has.Some.EqualTo(Row("05/07/24", "2002", "LIFE CARE PHARMACY", "KOCHI", "Q2000", "02/07/24", "ORD-2000", "31/07/24", "120", "", "", "70", "MAIN")))
         Assert.That(rows, Has.Some.StartsWith(Row("", "", "TOTAL", "", "", "", "", "", "", "70", "70", "70")))
-        rows = Cells(RunEntryOn("r2", "MR_GPDetail_g26042018", Year(), Tick(), Tick()))
+        rows = Cells(RunEntryOn("interestorderemi", "MR_GPDetail_g26042018", Year(), Tick(), Tick()))
         Assert.That(rows, Has.Some.EqualTo(Row("05/07/24", "2002", "LIFE CARE PHARMACY", "KOCHI", "ORD-2000", "31/07/24", "120", "", "", "70.00")))
         Assert.That(rows, Has.Some.EqualTo(Row("", "", "TOTAL", "", "", "", "", "70.00", "70.00", "70.00")))
     End Sub
@@ -261,7 +261,7 @@ Public Class DailySaleSummaryToInterestTests
     ' The original report follows the order to pack 2000 (products of group PHYSICAL).
     <Test>
     Public Sub GPDetailOriginal()
-        Dim rows = Cells(RunEntryOn("r2", "MR_GPDetail_Main_Original", Year(), Tick()))
+        Dim rows = Cells(RunEntryOn("interestorderemi", "MR_GPDetail_Main_Original", Year(), Tick()))
         Assert.That(rows, Has.Some.EqualTo(Row("06/07/24", "2000", "LIFE CARE PHARMACY", "KOCHI", "ORD-2000", "31/07/24", "120", "120.00")))
     End Sub
 
@@ -269,10 +269,10 @@ Public Class DailySaleSummaryToInterestTests
     ' (emi.* gives 7 columns here: the listing's month and percent touch-ups of columns 8 and 9 find none.)
     <Test>
     Public Sub EmiDueListAndList()
-        Dim rows = Cells(RunEntryOn("r2", "MR_EmiDueList", Year(), Tick(), Tick()))
+        Dim rows = Cells(RunEntryOn("interestorderemi", "MR_EmiDueList", Year(), Tick(), Tick()))
         Assert.That(rows, Has.Some.StartsWith(Row("2000", "CITY MEDICALS", "1001", "9400002000", "2000.00", "2000.00")))
         Assert.That(rows, Has.Some.StartsWith(Row("", "G Total : ", "", "", "2000.00", "2000.00")))
-        rows = Cells(RunEntryOn("r2", "MR_EmiList", Year()))
+        rows = Cells(RunEntryOn("interestorderemi", "MR_EmiList", Year()))
         Assert.That(rows, Has.Some.EqualTo(Row("06/05/2024", "2000", "1001", "3000", "9400002000", "CITY MEDICALS", "301")))
     End Sub
 
@@ -288,7 +288,7 @@ Public Class DailySaleSummaryToInterestTests
 
     <Test>
     Public Sub CommitmentHQtrWise()
-        Dim rows = Cells(RunEntryOn("r2", "K_Disp_ReportCommTT30_Main", Year(), Tick("District Wise"), Tick()))
+        Dim rows = Cells(RunEntryOn("interestorderemi", "K_Disp_ReportCommTT30_Main", Year(), Tick("District Wise"), Tick()))
         Assert.That(rows, Has.Some.StartsWith("KOCHI"))
         Assert.That(rows, Has.Some.EqualTo(Row("2000", "25/06/24", "10/07/24", "1500.00", "1005", "18/06/24", "2500.00", "0.00", "2500.00", "RAVI KUMAR")))
         Assert.That(rows, Has.Some.StartsWith(Row("GRAND TOTAL : ", "", "", "1500.00", "", "", "2500.00", "0.00", "2500.00")))
@@ -296,7 +296,7 @@ Public Class DailySaleSummaryToInterestTests
 
     <Test>
     Public Sub ExpenseReportMonthly()
-        Dim rows = Cells(RunEntryOn("r2", "SK_ExpenseReport_NOV2009_Main", Year(), Tick("EXPENSES")))
+        Dim rows = Cells(RunEntryOn("interestorderemi", "SK_ExpenseReport_NOV2009_Main", Year(), Tick("EXPENSES")))
         Assert.That(rows, Has.Some.EqualTo(Row("TRAVEL EXPENSE", "0.00", "0.00", "300.00", "0.00", "0.00", "0.00", "0.00", "0.00", "0.00", "0.00", "0.00", "0.00", "300.00", "25.00")))
         Assert.That(rows, Has.Some.EqualTo(Row("TOTAL : ", "0.00", "0.00", "300.00", "5000.00", "0.00", "0.00", "0.00", "0.00", "0.00", "0.00", "0.00", "0.00", "5300.00", "441.67")))
     End Sub
@@ -304,21 +304,21 @@ Public Class DailySaleSummaryToInterestTests
     ' A period from 28 April to 25 July keeps July, whose rent (20 July) counts.
     <Test>
     Public Sub ExpenseReportMonthlyLastMonth()
-        Dim rows = Cells(RunEntryOn("r2", "SK_ExpenseReport_NOV2009_Main", Period(#4/28/2024#, #7/25/2024#), Tick("EXPENSES")))
+        Dim rows = Cells(RunEntryOn("interestorderemi", "SK_ExpenseReport_NOV2009_Main", Period(#4/28/2024#, #7/25/2024#), Tick("EXPENSES")))
         Assert.That(rows, Has.Some.StartsWith(Row("TOTAL : ", "0.00", "0.00", "300.00", "5000.00", "5300.00")))
     End Sub
 
     ' Only the voucher paid through a salesman (RAVI KUMAR, sale type RETAIL, KERALA) counts.
     <Test>
     Public Sub ExpenseSaleTypeStateSalesman()
-        Dim rows = Cells(RunEntryOn("r2", "as_ExpenseReport_SaleType_State_SalesManWise_main", Year(), Tick(), Tick()))
+        Dim rows = Cells(RunEntryOn("interestorderemi", "as_ExpenseReport_SaleType_State_SalesManWise_main", Year(), Tick(), Tick()))
         Assert.That(rows, [Is].SupersetOf({Row("RETAIL", "", ""), Row("KERALA", "", ""), Row("RAVI KUMAR", "", ""), Row("Jun 24", "300.00", "300.00")}))
         Assert.That(rows, Has.None.Contains("OFFICE RENT"))
     End Sub
 
     <Test>
     Public Sub ImportantDateAndMeeting()
-        Dim rows = Cells(RunEntryOn("r2", "As_ImportantDateAndMeetingReport_240511_Main", Year(), Tick()))
+        Dim rows = Cells(RunEntryOn("interestorderemi", "As_ImportantDateAndMeetingReport_240511_Main", Year(), Tick()))
         Assert.That(rows, Has.Some.EqualTo(Row("12/06/24", "CITY MEDICALS", "MG ROAD", "KOCHI", "0484-200301,", "ORDER REVIEW", "Continue")))
         Assert.That(rows, Has.Some.EqualTo(Row("01/07/24", "NEW HEALTH STORES", "TOWN HALL ROAD", "MADURAI", "0452-200303,", "PAYMENT FOLLOW UP", "Dis-Continue")))
         Assert.That(rows, Has.Some.StartsWith(Row("", "GROUP TOTAL : 2")))
@@ -328,7 +328,7 @@ Public Class DailySaleSummaryToInterestTests
     ' purchase 2001 arrives on the day of sale 2002, and purchase 2000 on the first day for a product with no dispatch.
     <Test>
     Public Sub ExtractRegister()
-        Dim rows = Cells(RunEntryOn("r2", "MR_ExtractRegister_Main", Year(), Tick(), Tick(), Tick()))
+        Dim rows = Cells(RunEntryOn("interestorderemi", "MR_ExtractRegister_Main", Year(), Tick(), Tick(), Tick()))
         Assert.That(rows, Has.Some.EqualTo(Row("05/07/24", "105", "100", "Q2000", "02/07/24", "ORD-2000", "31/07/24", "2002", "50", "155", "MAIN")))
         Assert.That(rows, Has.Some.StartsWith(Row("01/04/24", "100", "40", "", "", "", "", "", "0", "140")))
         Assert.That(rows, Has.Some.StartsWith(Row("Total", "", "100", "", "", "", "", "", "150")))
@@ -338,11 +338,11 @@ Public Class DailySaleSummaryToInterestTests
     ' is the input tax (60), 76.80 the output tax, 16.80 to pay; with Show Detail, the bill-wise lines come first.
     <Test>
     Public Sub GstInputOutputTaxed()
-        Dim rows = Cells(RunEntryOn("r2", "MR_GstInputOutput_g23022019", Year(), Tick()))
+        Dim rows = Cells(RunEntryOn("interestorderemi", "MR_GstInputOutput_g23022019", Year(), Tick()))
         Assert.That(rows, Has.Some.EqualTo(Row("GST12", "500.00", "60.00", "560.00", "505.00")))
         Assert.That(rows, Has.Some.EqualTo(Row("GST12", "640.00", "76.80", "716.80", "646.40")))
         Assert.That(rows, Has.Some.StartsWith(Row("DIFF. AMT TO PAY", "", "16.80")))
-        rows = Cells(RunEntryOn("r2", "MR_GstInputOutput_g23022019", Year(), Tick("Show Detail")))
+        rows = Cells(RunEntryOn("interestorderemi", "MR_GstInputOutput_g23022019", Year(), Tick("Show Detail")))
         Assert.That(rows, Has.Some.StartsWith(Row("2003", "10/08/24", "ANTACID GEL 200ML", "10", "64", "12", "76.8", "2002", "01/08/24", "50", "12")))
         Assert.That(rows, Has.Some.StartsWith(Row("DIFF. AMT TO PAY", "", "16.80")))
     End Sub
@@ -351,7 +351,7 @@ Public Class DailySaleSummaryToInterestTests
     ' section is still written and totalled.
     <Test>
     Public Sub GstInputOutputOneLine()
-        Dim rows = Cells(RunEntryOn("r2", "MR_GstInputOutput_g23022019", Period(#8/10/2024#, #8/10/2024#), Tick("Show Detail")))
+        Dim rows = Cells(RunEntryOn("interestorderemi", "MR_GstInputOutput_g23022019", Period(#8/10/2024#, #8/10/2024#), Tick("Show Detail")))
         Assert.That(rows, Has.Some.EqualTo(Row("2003", "10/08/24", "ANTACID GEL 200ML", "10", "64", "12", "76.8", "2002", "01/08/24", "50", "12", "60.00")))
         Assert.That(rows, Has.Some.StartsWith(Row("GST12", "500.00", "60.00", "560.00", "505.00")))
         Assert.That(rows, Has.Some.StartsWith(Row("GST12", "640.00", "76.80", "716.80", "646.40")))

@@ -1,4 +1,4 @@
--- R2 extra rows: party 2001 R2 MEDICOS (KOCHI) charged 18% interest; its unpaid bill 2001 (1000, due 2024-07-01).
+-- Extra rows (after seed.sql) for the interest, order, EMI, expense, extract and GST reports: party 2001 R2 MEDICOS (KOCHI) charged 18% interest; its unpaid bill 2001 (1000, due 2024-07-01).
 INSERT INTO party (pcode, pname, accounttype, partydistrict, msrno, city, address1, statecode, [state], interestrate) VALUES
  (2001, 'R2 MEDICOS', 1, 1, 1, 'KOCHI', 'PARK AVENUE', 1, 'KERALA', 18);
 INSERT INTO sale (invno, invdate, pcode, salespersonno, amount, gross, total, paid, invoicetype, [type], seriesname, csno, autoinc, noitem, prodwisediscount, prodwisetax, cashdiscount, frieght, roundedoff, otheradj, printcopy, duedate) VALUES
