@@ -11,7 +11,7 @@ Public Class InterestPurchaseToMultiYearCollectionTests
         Return RunOn(Nothing, routine, answers)
     End Function
 
-    ' The same on the seed plus tests/data/extra/r3.sql (or the seed alone when data is Nothing).
+    ' The same on the seed plus tests/data/extra/<data>.sql (or the seed alone when data is Nothing).
     Private Shared Function RunOn(ByVal data As String, ByVal routine As String, ByVal ParamArray answers() As Action(Of Form)) As List(Of String)
         Dim rows = Cells(RunEntryOn(data, routine, Year.Concat(answers).ToArray()))
         Assert.That(Messages, [Is].Empty)
@@ -129,7 +129,7 @@ Public Class InterestPurchaseToMultiYearCollectionTests
     ' Due date interest on purchases: DELTA DRUGS (12%) owes 1600 from 09/06/24, simple interest to 31/03/25.
     <Test>
     Public Sub InterestPurchase()
-        Dim rows = RunOn("r3", "NK_interest_PURCHASE_Main", Tick())
+        Dim rows = RunOn("labourlorryloyalty", "NK_interest_PURCHASE_Main", Tick())
         Assert.That(rows, Has.Some.EqualTo(Row("3000", "10/05/24", "09/06/24", "1600.00", "0.00", "1600.00", "12%", "155.18", "1755.18")))
         Assert.That(rows, Has.Some.EqualTo(Row("", "", "GRAND TOTAL : 1", "1600.00", "0.00", "1600.00", "", "155.18", "1755.18")))
     End Sub
@@ -169,7 +169,7 @@ Public Class InterestPurchaseToMultiYearCollectionTests
     ' SNO is Val(sno) in a UNION with a text column; the stand-in gives it as the text 1.0.
     <Test>
     Public Sub LabourLedger()
-        Dim rows = RunOn("r3", "MR_Labourledger_Main", Tick())
+        Dim rows = RunOn("labourlorryloyalty", "MR_Labourledger_Main", Tick())
         Assert.That(rows, Has.Some.EqualTo(Row("1.0", "02/05/2024", "PUR", "MURUGAN", "PARACETAMOL 500 TAB", "P1A", "200", "0.5", "100")))
         Assert.That(rows, Has.Some.EqualTo(Row("2.0", "03/06/2024", "PUR", "RAJU", "COUGH SYRUP 100ML", "C3A", "150", "1", "150")))
         Assert.That(rows, Has.Some.EqualTo(Row("", "", "", "Total:", "", "", "450.00", "", "300.00")))
@@ -178,7 +178,7 @@ Public Class InterestPurchaseToMultiYearCollectionTests
     ' Labour ledger grouped by name: each labourer's heading, rows and total.
     <Test>
     Public Sub LabourLedgerByName()
-        Dim rows = RunOn("r3", "MR_Labourledger_Main", UseLevel())
+        Dim rows = RunOn("labourlorryloyalty", "MR_Labourledger_Main", UseLevel())
         Assert.That(rows, Has.Some.EqualTo(Row("", "", "", "MURUGAN", "", "", "", "")))
         Assert.That(rows, Has.Some.EqualTo(Row("", "", "", "Total:", "", "300.00", "", "150.00")))
     End Sub
@@ -187,7 +187,7 @@ Public Class InterestPurchaseToMultiYearCollectionTests
     <Test>
     Public Sub LCNumber()
         For Each routine In {"MR_LCNum_Main", "MR_LCNum_Main_G140318"}
-            Dim rows = RunOn("r3", routine, Tick())
+            Dim rows = RunOn("labourlorryloyalty", routine, Tick())
             Assert.That(rows, Has.Some.EqualTo(Row("3001", "08/05/2024", "ROAD", "CITY MEDICALS", "MG ROAD", "2000.00")), routine)
             Assert.That(rows, Has.None.Contains("LR-77"), routine)
         Next
@@ -196,7 +196,7 @@ Public Class InterestPurchaseToMultiYearCollectionTests
     ' LC register: the order quoted as Q-1 and billed on sale 3001, product by product.
     <Test>
     Public Sub LCRegister()
-        Dim rows = RunOn("r3", "MR_LCRegister_Main", Tick(), Tick())
+        Dim rows = RunOn("labourlorryloyalty", "MR_LCRegister_Main", Tick(), Tick())
         Assert.That(rows, Has.Some.StartsWith(Row("25/06/24", "3001", "CITY MEDICALS", "KOCHI", "Q-1", "04/05/24", "ORD-1")).And.Some.EndsWith(Row("100", "", "60", "MAIN")))
         Assert.That(rows, Has.Some.EqualTo(Row("", "", "TOTAL", "", "", "", "", "", "", "60", "60", "")))
     End Sub
@@ -204,7 +204,7 @@ Public Class InterestPurchaseToMultiYearCollectionTests
     ' Lorry ledger: each stock transfer by lorry with its fare.
     <Test>
     Public Sub LorryLedger()
-        Dim rows = RunOn("r3", "MR_Lorryledger_Main", Tick())
+        Dim rows = RunOn("labourlorryloyalty", "MR_Lorryledger_Main", Tick())
         Assert.That(rows, Has.Some.EqualTo(Row("3001", "12/05/2024", "KL-07-1234", "ANIL", "2.00", "70", "140.00")))
         Assert.That(rows, Has.Some.EqualTo(Row("", "", "Total:", "", "", "110.00", "230.00")))
     End Sub
@@ -212,7 +212,7 @@ Public Class InterestPurchaseToMultiYearCollectionTests
     ' Loyalty detail (through Args_): each customer's TABLETS bills with their reward points.
     <Test>
     Public Sub LoyaltyDetail()
-        Dim rows = RunOn("r3", "LoyaltyDetailDetail", Tick())
+        Dim rows = RunOn("labourlorryloyalty", "LoyaltyDetailDetail", Tick())
         Assert.That(rows, Has.Some.EqualTo(Row("", "", "CITY MEDICALS", "0484-200301", "KOCHI", "")))
         Assert.That(rows, Has.Some.EqualTo(Row("3001", "25/06/24", "TABLETS", "1200.00", "2.00", "4.00")))
         Assert.That(rows, Has.Some.EqualTo(Row(" ", "", "TOTAL:", "3200.00", "6.00", "12.00")))
@@ -231,7 +231,7 @@ Public Class InterestPurchaseToMultiYearCollectionTests
     ' filled slab earns no point (1400 at 500 a point is 2 points).
     <Test>
     Public Sub LoyaltySummary()
-        Dim rows = RunOn("r3", "LoyaltyDetailSummary", Tick())
+        Dim rows = RunOn("labourlorryloyalty", "LoyaltyDetailSummary", Tick())
         Assert.That(rows(1), [Is].EqualTo(Row("CITY MEDICALS", "0484-200301", "3200.00", "6.00", "12.00", "KOCHI")))
         Assert.That(rows, Has.Some.EqualTo(Row("NEW HEALTH STORES", "0452-200303", "1400.00", "2.00", "4.00", "MADURAI")))
     End Sub
@@ -247,7 +247,7 @@ Public Class InterestPurchaseToMultiYearCollectionTests
     ' Data difference check: a purchase line whose rate differs from its batch's stock rate.
     <Test>
     Public Sub MainWithDetailCompare()
-        Dim rows = RunOn("r3", "Sk_MainWithDetailCompare_main", Tick())
+        Dim rows = RunOn("labourlorryloyalty", "Sk_MainWithDetailCompare_main", Tick())
         Assert.That(rows, Has.Some.EqualTo(Row("DD/9", "10/05/24", "PARACETAMOL 500 TAB", "P1A", "16.00", "15.00")))
     End Sub
 
@@ -255,7 +255,7 @@ Public Class InterestPurchaseToMultiYearCollectionTests
     ' under his name, a total for a salesman with more than one, and the grand total.
     <Test>
     Public Sub ManualReceiptIssue()
-        Dim rows = Cells(RunEntryOn("r3", "As_ManualReceiptIssueDetailReport_240511_Main", Period(#4/1/2024#, #3/31/2025#), Tick()))
+        Dim rows = Cells(RunEntryOn("labourlorryloyalty", "As_ManualReceiptIssueDetailReport_240511_Main", Period(#4/1/2024#, #3/31/2025#), Tick()))
         Assert.That(rows, Has.Some.StartsWith(Row("RAVI KUMAR", "")).And.Some.StartsWith(Row("MR2", "3001", "12/06/24", "500.00", "LIFE CARE PHARMACY")))
         Assert.That(rows, Has.Some.StartsWith(Row("SMan TOTA.2", "", "", "1500.00")).And.Some.StartsWith(Row("GRAND TOTA.:2", "", "", "2900.00")))
     End Sub
@@ -264,7 +264,7 @@ Public Class InterestPurchaseToMultiYearCollectionTests
     ' reads the period's month-first text with CDate, so the period ends on a day that fits both ways.
     <Test>
     Public Sub ManualReceiptIssueAll()
-        Dim rows = Cells(RunEntryOn("r3", "As_ManualReceiptIssueDetailReport_240511_Main", Period(#5/1/2024#, #5/12/2024#), Tick("ALL")))
+        Dim rows = Cells(RunEntryOn("labourlorryloyalty", "As_ManualReceiptIssueDetailReport_240511_Main", Period(#5/1/2024#, #5/12/2024#), Tick("ALL")))
         Assert.That(rows, Has.Some.StartsWith("RAVI KUMAR").And.Some.StartsWith(Row("MR50", "", "", "0.00")))
         Assert.That(rows, Has.Some.StartsWith("SMan TOTAL: 50").And.Some.StartsWith("GRAND TOTAL: 2"))
     End Sub
@@ -272,7 +272,7 @@ Public Class InterestPurchaseToMultiYearCollectionTests
     ' Manual receipt issue, NOT RECEIVED: each salesman's book numbers with no receipt written on them.
     <Test>
     Public Sub ManualReceiptIssueNotReceived()
-        Dim rows = Cells(RunEntryOn("r3", "As_ManualReceiptIssueDetailReport_240511_Main", Period(#5/1/2024#, #5/12/2024#), Tick("NOT RECEIVED")))
+        Dim rows = Cells(RunEntryOn("labourlorryloyalty", "As_ManualReceiptIssueDetailReport_240511_Main", Period(#5/1/2024#, #5/12/2024#), Tick("NOT RECEIVED")))
         Assert.That(rows, Has.Some.StartsWith("RAVI KUMAR").And.Some.StartsWith("MR3"))
         Assert.That(rows, Has.Some.StartsWith("SMan TOTAL: 48").And.Some.StartsWith("SMan TOTAL: 49").And.Some.StartsWith("GRAND TOTAL: 2"))
         Assert.That(Messages, [Is].Empty)
@@ -308,7 +308,7 @@ Public Class InterestPurchaseToMultiYearCollectionTests
     ' Executive expense summary (through Args_): each salesman's debit vouchers by month.
     <Test>
     Public Sub ExecutiveExpenseSummary()
-        Dim rows = RunOn("r3", "as_Report2_SummaryEXP", Tick())
+        Dim rows = RunOn("labourlorryloyalty", "as_Report2_SummaryEXP", Tick())
         Assert.That(rows, Has.Some.EqualTo(Row("May 24", "750.00")).And.Some.EqualTo(Row("Jun 24", "400.00")))
         Assert.That(rows, Has.Some.EqualTo(Row("GROSS : 2", "1150.00")))
     End Sub
@@ -347,7 +347,7 @@ Public Class InterestPurchaseToMultiYearCollectionTests
     ' Salesman manual receipt books: each book issued, with the receipts written on it.
     <Test>
     Public Sub ManualReceiptBills()
-        Dim rows = RunOn("r3", "SK_MReceiptDetail_100710_Main", Tick())
+        Dim rows = RunOn("labourlorryloyalty", "SK_MReceiptDetail_100710_Main", Tick())
         Assert.That(rows, Has.Some.StartsWith(Row("RAVI KUMAR", "02/05/24", "MR1 - MR50", "50", "2", "48", "1500.00")))
         Assert.That(rows, Has.Some.StartsWith("G TOTAL : 2"))
         ' The receipt-number column lists the receipts written on the book.
@@ -357,7 +357,7 @@ Public Class InterestPurchaseToMultiYearCollectionTests
     ' Multi-year collection by headquarters (through Args_): the open file listed as a year.
     <Test>
     Public Sub MultiYearCollectionHQtr()
-        Dim rows = Cells(RunEntryOn("r3", "SK_MultipleYearCollectionHqr_090210_Main", Tick(), Year(0), Tick()))
+        Dim rows = Cells(RunEntryOn("labourlorryloyalty", "SK_MultipleYearCollectionHqr_090210_Main", Tick(), Year(0), Tick()))
         Assert.That(Messages, [Is].Empty)
         Assert.That(rows, Has.Some.EqualTo(Row("KOCHI", "1500.00")).And.Some.EqualTo(Row("MADURAI", "1400.00")))
         Assert.That(rows, Has.Some.EqualTo(Row("TOTAL : ", "2900.00")))
@@ -399,7 +399,7 @@ Public Class InterestPurchaseToMultiYearCollectionTests
     ' Both LC choices ticked: every packing slip with its LC number.
     <Test>
     Public Sub LCNumberBoth()
-        Dim rows = RunOn("r3", "MR_LCNum_Main_G140318", Tick("With LC No"))
+        Dim rows = RunOn("labourlorryloyalty", "MR_LCNum_Main_G140318", Tick("With LC No"))
         Assert.That(rows, Has.Some.StartsWith(Row("3002", "07/06/2024", "VRL", "SUN AGENCIES", "WEST MASI STREET", "1860.00", "LR-77")))
         Assert.That(rows, Has.Some.StartsWith(Row("3001", "08/05/2024")))
     End Sub
@@ -407,7 +407,7 @@ Public Class InterestPurchaseToMultiYearCollectionTests
     ' Only "With LC No" ticked: the packing slip that has an LC number.
     <Test>
     Public Sub LCNumberWithLC()
-        Dim rows = RunOn("r3", "MR_LCNum_Main", Pick("With LC No"))
+        Dim rows = RunOn("labourlorryloyalty", "MR_LCNum_Main", Pick("With LC No"))
         Assert.That(rows, Has.Some.StartsWith(Row("3002", "07/06/2024", "VRL", "SUN AGENCIES", "WEST MASI STREET", "1860.00", "LR-77")))
         Assert.That(rows, Has.None.StartsWith(Row("3001", "08/05/2024")))
     End Sub
@@ -422,7 +422,7 @@ Public Class InterestPurchaseToMultiYearCollectionTests
     ' A lorry ledger period ending after the 12th: only the transfers inside it.
     <Test>
     Public Sub LorryLedgerShortPeriod()
-        Dim rows = Cells(RunEntryOn("r3", "MR_Lorryledger_Main", Period(#6/1/2024#, #6/15/2024#), Tick()))
+        Dim rows = Cells(RunEntryOn("labourlorryloyalty", "MR_Lorryledger_Main", Period(#6/1/2024#, #6/15/2024#), Tick()))
         Assert.That(Messages, [Is].Empty)
         Assert.That(rows, Has.Some.EqualTo(Row("3002", "15/06/2024", "KL-07-1234", "ANIL", "2.00", "30", "60.00")))
         Assert.That(rows, Has.None.StartsWith("3001").And.None.StartsWith("3003"))
@@ -431,7 +431,7 @@ Public Class InterestPurchaseToMultiYearCollectionTests
     ' A period cancelled in an Args_ dialog runs nothing.
     <Test>
     Public Sub LoyaltyCancelled()
-        Dim rows = Cells(RunEntryOn("r3", "LoyaltyDetailSummary", Cancel()))
+        Dim rows = Cells(RunEntryOn("labourlorryloyalty", "LoyaltyDetailSummary", Cancel()))
         Assert.That(rows, Has.None.Contains("CITY MEDICALS"))
     End Sub
 End Class

@@ -1,4 +1,4 @@
--- Block R3 extra data (load after seed.sql). Ids from 3000.
+-- Extra rows for the interest, labour, lorry, LC, receipt book and loyalty reports (load after seed.sql). Ids from 3000.
 -- DELTA DRUGS (3001, maker) charges 12% interest; its purchase 3000 (1600, due 2024-06-09) bought
 -- PARACETAMOL batch P1A at 16 where the stock row says 15.
 INSERT INTO party (pcode, pname, accounttype, partydistrict, city, address1, statecode, [state], interestrate) VALUES
