@@ -3,10 +3,10 @@
 Public Class MultiYearSaleToDebitNoteRegisterTests
     Private ReadOnly Year As Action(Of Form) = Period(#4/1/2024#, #3/31/2025#)
 
-    ' The multi-year reports list the years from the company list (r4.sql: this year's file); none ticked = this year alone.
+    ' The multi-year reports list the years from the company list (birthdaychallandebit.sql: this year's file); none ticked = this year alone.
     <Test>
     Public Sub MultipleYearSaleReportComp()
-        Dim rows = Cells(RunEntryOn("r4", "SK_MultipleYearSaleReportComp_090210_Main", Pick(), Year, Pick()))
+        Dim rows = Cells(RunEntryOn("birthdaychallandebit", "SK_MultipleYearSaleReportComp_090210_Main", Pick(), Year, Pick()))
         Assert.That(rows, Has.Some.Matches("^PARACETAMOL 500 TAB\t0\t0.00\t90\t1800\t50\t1000\t.*\t140\t2800$"))
         Assert.That(rows, Has.Some.Matches("^COMPANY TOTAL\t0\t0.00\t80\t2280.00\t25\t900.00\t.*\t105\t3180.00$"))
         Assert.That(rows, Has.Some.Matches("^TOTAL\t0\t0.00\t190\t5080.00\t120\t4360.00\t.*\t310\t9440.00$"))
@@ -22,7 +22,7 @@ Public Class MultiYearSaleToDebitNoteRegisterTests
     ' By group, with the company ALPHA LABS and the group TABLETS ticked: only ALPHA LABS' tablets are listed.
     <Test>
     Public Sub MultipleYearSaleReportCompByGroup()
-        Dim rows = Cells(RunEntryOn("r4", "SK_MultipleYearSaleReportComp_090210_Main", Pick(), Year, Pick("ALPHA LABS", "GROUP BY GROUP"), Pick("TABLETS")))
+        Dim rows = Cells(RunEntryOn("birthdaychallandebit", "SK_MultipleYearSaleReportComp_090210_Main", Pick(), Year, Pick("ALPHA LABS", "GROUP BY GROUP"), Pick("TABLETS")))
         Assert.That(rows, Has.Some.Matches("^PARACETAMOL 500 TAB\t0\t0.00\t90\t1800\t50\t1000\t.*\t140\t2800$"))
         Assert.That(rows, Has.None.Contains("VITAMIN C TAB").And.None.Contains("AMOXYCILLIN 250 CAP"))
     End Sub
@@ -38,7 +38,7 @@ Public Class MultiYearSaleToDebitNoteRegisterTests
 
     <Test>
     Public Sub MultipleYearSaleReportHqr()
-        Dim rows = Cells(RunEntryOn("r4", "SK_MultipleYearSaleReportHqr_090210_Main", Pick(), Year, Pick()))
+        Dim rows = Cells(RunEntryOn("birthdaychallandebit", "SK_MultipleYearSaleReportHqr_090210_Main", Pick(), Year, Pick()))
         Assert.That(rows, Has.Some.Matches("^HQR TOTAL\t0\t0.00\t125\t3680.00\t80\t2500.00\t.*\t205\t6180.00$"))
         Assert.That(rows, Has.Some.Matches("^HQR TOTAL\t0\t0.00\t65\t1400.00\t40\t1860.00\t.*\t105\t3260.00$"))
         Assert.That(rows, Has.Some.Matches("^TOTAL\t0\t0.00\t190\t5080.00\t120\t4360.00\t.*\t310\t9440.00$"))
@@ -47,7 +47,7 @@ Public Class MultiYearSaleToDebitNoteRegisterTests
     ' This year's file ticked as a second year: each party's two rows merge into one that keeps its HQ and phone.
     <Test>
     Public Sub MultipleYearSaleReportHqrParty()
-        Dim rows = Cells(RunEntryOn("r4", "SK_MultipleYearSaleReportHqrParty_090210_main", Pick("EVNEVEX TEST DISTRIBUTORS"), Year, Pick()))
+        Dim rows = Cells(RunEntryOn("birthdaychallandebit", "SK_MultipleYearSaleReportHqrParty_090210_main", Pick("EVNEVEX TEST DISTRIBUTORS"), Year, Pick()))
         Assert.That(rows, Has.Some.Matches("^CITY MEDICALS\tKOCHI\t0484-200301\t0\t0.00\t0\t0.00\t140\t4000.00\t0\t0.00\t160\t5000.00\t.*\t300\t9000\t"))
         Assert.That(rows, Has.Some.Matches("^TOTAL : \t\t\t0\t0.00\t0\t0.00\t380\t10160.00\t0\t0.00\t240\t8720.00\t.*\t620\t18880\t"))
     End Sub
@@ -169,18 +169,18 @@ Public Class MultiYearSaleToDebitNoteRegisterTests
         Assert.That(rows, Has.Exactly(1).Contains(vbTab & "AMOXYCILLIN 250 CAP" & vbTab & vbTab & "52" & vbTab))
     End Sub
 
-    ' Birth and important days (r4.sql) within 30 days from the period's start; the age depends on today, so it is not asserted.
+    ' Birth and important days (birthdaychallandebit.sql) within 30 days from the period's start; the age depends on today, so it is not asserted.
     <Test>
     Public Sub PartyBirthDateAndImportantDateReport()
-        Dim rows = Cells(RunEntryOn("r4", "As_PartyBirthDateAndImportantDateReport_040611_MAIN", Year, Pick("IN 30 DAYS FROM 01/04/24")))
+        Dim rows = Cells(RunEntryOn("birthdaychallandebit", "As_PartyBirthDateAndImportantDateReport_040611_MAIN", Year, Pick("IN 30 DAYS FROM 01/04/24")))
         Assert.That(rows, Has.Some.Matches("^03/04\t\t\d+\tCITY MEDICALS\t.*\tKOCHI\tKERALA\t.*\t03/04/80\t$"))
         Assert.That(rows, Has.Some.Matches("^\t20/04\t\d*\tSUN AGENCIES\t.*\t20/04/15$"))
     End Sub
 
-    ' The salesman in service (r4.sql) in April 2025: his load less his sale, product by product.
+    ' The salesman in service (birthdaychallandebit.sql) in April 2025: his load less his sale, product by product.
     <Test>
     Public Sub ProductChallan()
-        Dim report = RunEntryOn("r4", "ProductChallan_MAIN", Period(#4/1/2025#, #4/30/2025#), Pick("ANIL MENON"))
+        Dim report = RunEntryOn("birthdaychallandebit", "ProductChallan_MAIN", Period(#4/1/2025#, #4/30/2025#), Pick("ANIL MENON"))
         Dim rows = Cells(report)
         Assert.That(report.Label3.Text, Does.StartWith("SalesMan Wise Challan ANIL MENON As On  30/04/25"))
         Assert.That(rows, Has.Some.EqualTo("PARACETAMOL 500 TAB" & vbTab & vbTab & "60" & vbTab & "42" & vbTab & "18"))
@@ -190,7 +190,7 @@ Public Class MultiYearSaleToDebitNoteRegisterTests
     ' Road challan of the same salesman: issued 60, sold 42 (boxes-units), sale amount 840.
     <Test>
     Public Sub ProductLedgerBySalesManTime()
-        Dim rows = Cells(RunEntryOn("r4", "ProductLedgerBySalesMan_Time_Main_Original", Period(#4/1/2025#, #4/30/2025#), Pick("ANIL MENON"), Pick()))
+        Dim rows = Cells(RunEntryOn("birthdaychallandebit", "ProductLedgerBySalesMan_Time_Main_Original", Period(#4/1/2025#, #4/30/2025#), Pick("ANIL MENON"), Pick()))
         Assert.That(rows, Has.Some.StartsWith("PARACETAMOL 500 TAB" & vbTab & "840.00" & vbTab & "0-60" & vbTab & "0-18" & vbTab & "0-42" & vbTab & "0-18" & vbTab & "25.00"))
         Assert.That(rows, Has.Some.StartsWith("TOTAL : " & vbTab & "840.00"))
     End Sub
@@ -206,14 +206,14 @@ Public Class MultiYearSaleToDebitNoteRegisterTests
                                             DirectCast(f, SK_FrmCuspartyForm).MSHFlexGrid1.set_TextMatrix(1, 1, "0")
                                             Pick()(f)
                                         End Sub
-        Dim rows = Cells(RunEntryOn("r4", "ProductLedgerBySalesMan_Time_Main_Original", Period(#4/1/2025#, #4/30/2025#), ready, noType))
+        Dim rows = Cells(RunEntryOn("birthdaychallandebit", "ProductLedgerBySalesMan_Time_Main_Original", Period(#4/1/2025#, #4/30/2025#), ready, noType))
         Assert.That(rows, Has.Some.StartsWith("PARACETAMOL 500 TAB" & vbTab & "0" & vbTab & "0" & vbTab & "0-60"))
     End Sub
 
-    ' Debit note 4001 (r4.sql, April 2025) returned to BETA PHARMA.
+    ' Debit note 4001 (birthdaychallandebit.sql, April 2025) returned to BETA PHARMA.
     <Test>
     Public Sub ProductWiseReturnSupplier()
-        Dim rows = Cells(RunEntryOn("r4", "NK_PRODUCT_WISE_RETURN_SUPPLIER_MAIN", Period(#4/1/2025#, #4/30/2025#), Pick()))
+        Dim rows = Cells(RunEntryOn("birthdaychallandebit", "NK_PRODUCT_WISE_RETURN_SUPPLIER_MAIN", Period(#4/1/2025#, #4/30/2025#), Pick()))
         Assert.That(rows, Has.Some.EqualTo(vbTab & "BETA PHARMA" & New String(CChar(vbTab), 6)))
         Assert.That(rows, Has.Some.EqualTo("3" & vbTab & "COUGH SYRUP 100ML" & vbTab & "5" & vbTab & "0.00" & vbTab & "0" & vbTab & "5.00" & vbTab & "0" & vbTab & "5"))
         Assert.That(rows, Has.Some.EqualTo("4" & vbTab & "VITAMIN C TAB" & vbTab & vbTab & "3" & vbTab & "0" & vbTab & "3.00" & vbTab & "0" & vbTab & "3"))
@@ -230,7 +230,7 @@ Public Class MultiYearSaleToDebitNoteRegisterTests
     <TestCase("AS_ProductWiseDebitNoteRegister_090311_MAIN", "G TOTAL : 1")>
     <TestCase("AS_ProductWiseDebitNoteRegister_090311_MAIN_G140318", "GRAND TOTAL : 1")>
     Public Sub ProductWiseDebitNoteRegister(ByVal routine As String, ByVal total As String)
-        Dim rows = Cells(RunEntryOn("r4", routine, Period(#4/1/2025#, #4/30/2025#), Pick(), Pick()))
+        Dim rows = Cells(RunEntryOn("birthdaychallandebit", routine, Period(#4/1/2025#, #4/30/2025#), Pick(), Pick()))
         Assert.That(rows, Has.Some.EqualTo("VITAMIN C TAB" & vbTab & "P004" & vbTab & "V4A" & vbTab & "3" & vbTab & "0" & vbTab & "54.00"))
         Assert.That(rows, Has.Some.EqualTo("COUGH SYRUP 100ML" & vbTab & "P003" & vbTab & "C3A" & vbTab & "5" & vbTab & "0" & vbTab & "140.00"))
         Assert.That(rows, Has.Some.EqualTo(total & vbTab & vbTab & vbTab & "8" & vbTab & "0" & vbTab & "194.00"))
@@ -256,11 +256,11 @@ Public Class MultiYearSaleToDebitNoteRegisterTests
         End If
     End Sub
 
-    ' Production 4001 under plan PLAN-4001 (r4.sql, April 2025); the two versions of each report take the same path.
+    ' Production 4001 under plan PLAN-4001 (birthdaychallandebit.sql, April 2025); the two versions of each report take the same path.
     <TestCase("ProcessingReportDateWise_MAIN")>
     <TestCase("ProcessingReportDateWise_MAIN_g190318")>
     Public Sub ProcessingReportDateWise(ByVal routine As String)
-        Dim rows = Cells(RunEntryOn("r4", routine, Period(#4/1/2025#, #4/30/2025#), Pick()))
+        Dim rows = Cells(RunEntryOn("birthdaychallandebit", routine, Period(#4/1/2025#, #4/30/2025#), Pick()))
         Assert.That(rows, Has.Some.Matches("^PRC-4001\t08/04/25\tPLAN-4001\tB4001\t04/2025\t.*\t0\t\t20\tTEST BATCH\t$"))
         Assert.That(rows, Has.Some.StartsWith("Total-1"))
     End Sub
@@ -268,7 +268,7 @@ Public Class MultiYearSaleToDebitNoteRegisterTests
     <TestCase("ProcessingReportDateWiseProduct_MAIN")>
     <TestCase("ProcessingReportDateWiseProduct_MAIN_g170318")>
     Public Sub ProcessingReportDateWiseProduct(ByVal routine As String)
-        Dim rows = Cells(RunEntryOn("r4", routine, Period(#4/1/2025#, #4/30/2025#), Pick("PLAN-4001")))
+        Dim rows = Cells(RunEntryOn("birthdaychallandebit", routine, Period(#4/1/2025#, #4/30/2025#), Pick("PLAN-4001")))
         Assert.That(rows, Has.Some.EqualTo("3" & vbTab & "COUGH SYRUP 100ML" & vbTab & "10" & vbTab))
         Assert.That(rows, Has.Some.EqualTo("5" & vbTab & "ANTACID GEL 200ML" & vbTab & vbTab & "20"))
     End Sub
@@ -287,7 +287,7 @@ Public Class MultiYearSaleToDebitNoteRegisterTests
     ' No salesman ticked: the code's own message box (Mono draws its text, so only the box is seen), and no report.
     <Test>
     Public Sub ProductChallanNoSalesman()
-        Dim rows = Cells(RunEntryOn("r4", "ProductChallan_MAIN", Period(#4/1/2025#, #4/30/2025#), Pick()))
+        Dim rows = Cells(RunEntryOn("birthdaychallandebit", "ProductChallan_MAIN", Period(#4/1/2025#, #4/30/2025#), Pick()))
         Assert.That(Messages, Has.Count.EqualTo(1))
         Assert.That(rows, Has.None.Contains("PARACETAMOL"))
     End Sub
@@ -295,16 +295,16 @@ Public Class MultiYearSaleToDebitNoteRegisterTests
     ' Birth days only, in 7 days: the important day on 20 April is left out.
     <Test>
     Public Sub PartyBirthDateOnlyInSevenDays()
-        Dim rows = Cells(RunEntryOn("r4", "As_PartyBirthDateAndImportantDateReport_040611_MAIN", Year, Pick("BIRTH DATE", "IN 7 DAYS FROM 01/04/24")))
+        Dim rows = Cells(RunEntryOn("birthdaychallandebit", "As_PartyBirthDateAndImportantDateReport_040611_MAIN", Year, Pick("BIRTH DATE", "IN 7 DAYS FROM 01/04/24")))
         Assert.That(rows, Has.Some.Contains(vbTab & "CITY MEDICALS" & vbTab))
         Assert.That(rows, Has.None.Contains("SUN AGENCIES"))
     End Sub
 
-    ' 30 days from 1 April end on 30 April, so LIFE CARE's important day on 15 May (r4.sql) is left out. The address
+    ' 30 days from 1 April end on 30 April, so LIFE CARE's important day on 15 May (birthdaychallandebit.sql) is left out. The address
     ' column and the label show the party's address and the report's title.
     <Test>
     Public Sub PartyBirthDateInThirtyDays()
-        Dim report = RunEntryOn("r4", "As_PartyBirthDateAndImportantDateReport_040611_MAIN", Year, Pick("IN 30 DAYS FROM 01/04/24"))
+        Dim report = RunEntryOn("birthdaychallandebit", "As_PartyBirthDateAndImportantDateReport_040611_MAIN", Year, Pick("IN 30 DAYS FROM 01/04/24"))
         Assert.That(Cells(report), Has.None.Contains("LIFE CARE PHARMACY").And.Some.Contains(vbTab & "CITY MEDICALS" & vbTab & "MG ROAD" & vbTab))
         Assert.That(report.Label3.Text, Does.StartWith("Party Birth Date"))
     End Sub

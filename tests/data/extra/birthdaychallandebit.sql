@@ -1,4 +1,4 @@
--- R4 extra rows (ids from 4000). The company list names this year's own file as a second year, for the multi-year reports.
+-- Extra rows for the multi-year, birth day, challan, debit note and processing reports (ids from 4000). The company list names this year's own file as a second year, for the multi-year reports.
 INSERT INTO companylist (companyno, datafile) VALUES ('4001', 'pms17');
 -- Birth day of CITY MEDICALS' owner on 3 April, an important day of SUN AGENCIES on 20 April and of LIFE CARE PHARMACY on 15 May.
 INSERT INTO partydetail (pcode, dob, impdate) VALUES (301, '1980-04-03 00:00:00', NULL), (304, NULL, '2015-04-20 00:00:00'), (302, NULL, '2019-05-15 00:00:00');
