@@ -23,7 +23,7 @@ Public Class ProductStockToReplacementRegisterTests
     ' Replace-in products of the parties (none ticked = all).
     <Test>
     Public Sub ProductWiseReplaceIn()
-        Dim rows = Cells(RunEntryOn("r5", "ProdwiseRInRegister_MAIN", Year, Tick()))
+        Dim rows = Cells(RunEntryOn("replacementpurchaseorder", "ProdwiseRInRegister_MAIN", Year, Tick()))
         Assert.That(rows, Has.Some.EqualTo("3" & T & "COUGH SYRUP 100ML" & T & "10" & T & "0" & T & "360.00"))
         Assert.That(rows, Has.Some.EqualTo(T & "Total : 1" & T & T & T & "360.00"))
     End Sub
@@ -31,7 +31,7 @@ Public Class ProductStockToReplacementRegisterTests
     ' Replace-in and replace-out products, each part with its total.
     <Test>
     Public Sub ProductWiseReplaceInOut()
-        Dim rows = Cells(RunEntryOn("r5", "ProdwiseRInROutegister_MAIN", Year, Tick("LIFE CARE PHARMACY")))
+        Dim rows = Cells(RunEntryOn("replacementpurchaseorder", "ProdwiseRInROutegister_MAIN", Year, Tick("LIFE CARE PHARMACY")))
         Assert.That(rows, Has.Some.EqualTo("3" & T & "COUGH SYRUP 100ML" & T & "10" & T & "0" & T & "360.00"))
         Assert.That(rows, Has.Some.EqualTo("4" & T & "VITAMIN C TAB" & T & "10" & T & "0" & T & "240.00"))
         Assert.That(rows, Has.Some.EqualTo(T & "Total : 1" & T & T & T & "240.00"))
@@ -40,7 +40,7 @@ Public Class ProductStockToReplacementRegisterTests
     ' The same with a RIM column; the party list holds only parties with replacements.
     <Test>
     Public Sub ProductWiseReplaceInOutRim()
-        Dim rows = Cells(RunEntryOn("r5", "ProdwiseRInROutegisterPustakP_main", Year, Tick()))
+        Dim rows = Cells(RunEntryOn("replacementpurchaseorder", "ProdwiseRInROutegisterPustakP_main", Year, Tick()))
         Assert.That(rows, Has.Some.StartsWith("3" & T & "COUGH SYRUP 100ML" & T & "10" & T & "0" & T & "360.00"))
         Assert.That(rows, Has.Some.StartsWith("4" & T & "VITAMIN C TAB" & T & "10" & T & "0" & T & "240.00"))
     End Sub
@@ -63,10 +63,10 @@ Public Class ProductStockToReplacementRegisterTests
         Assert.That(rows, Has.Some.StartsWith(T & "GRAND TOTAL : 2" & T & T & T & "0.00" & T & "13000.00"))
     End Sub
 
-    ' Purchased quantities and values per product of the ticked suppliers; GAMMA HEALTH (r5 data) is the list's last.
+    ' Purchased quantities and values per product of the ticked suppliers; GAMMA HEALTH (replacementpurchaseorder.sql) is the list's last.
     <Test>
     Public Sub PurchaseProductBySupplier()
-        Dim rows = Cells(RunEntryOn("r5", "PurchaseReportProductBySupplier_MAIN", Year, Tick("ALPHA LABS", "GAMMA HEALTH")))
+        Dim rows = Cells(RunEntryOn("replacementpurchaseorder", "PurchaseReportProductBySupplier_MAIN", Year, Tick("ALPHA LABS", "GAMMA HEALTH")))
         Assert.That(rows, Has.Some.EqualTo("1" & T & "PARACETAMOL 500 TAB" & T & "200" & T & "0.00" & T & "0.00" & T & "3000.00" & T & "0.00" & T & "0.00" & T & "3000.00"))
         Assert.That(rows, Has.Some.EqualTo("5" & T & "ANTACID GEL 200ML" & T & "40" & T & "0.00" & T & "0.00" & T & "2000.00" & T & "0.00" & T & "240.00" & T & "2240.00"))
         Assert.That(rows, Has.None.Contains("COUGH SYRUP 100ML"))
@@ -111,7 +111,7 @@ Public Class ProductStockToReplacementRegisterTests
     ' entry and from the report it wraps (whose arguments Args_ asks the same way).
     <TestCase("NK_ReplaceInOutBillCopy_status_MAIN"), TestCase("NK_ReplaceInOutBillCopy_status_g160318")>
     Public Sub ReplacementBillCopyStatus(ByVal routine As String)
-        Dim rows = Cells(RunEntryOn("r5", routine, Year, Tick()))
+        Dim rows = Cells(RunEntryOn("replacementpurchaseorder", routine, Year, Tick()))
         Assert.That(rows, Has.Some.StartsWith("5001" & T & "25/05/24" & T & "LIFE CARE PHARMACY" & T & "KOCHI" & T & "COUGH SYRUP 100ML").And.EndsWith("360.00" & T & "EXPIRY"))
         Assert.That(rows, Has.Some.Contains("Grand Total: 1" & New String(CChar(T), 6) & "10" & T & "0" & T & "10"))
     End Sub
@@ -119,14 +119,14 @@ Public Class ProductStockToReplacementRegisterTests
     ' A status ticked that no replacement has leaves the expiry replacement out.
     <Test>
     Public Sub ReplacementBillCopyOtherStatus()
-        Dim rows = Cells(RunEntryOn("r5", "NK_ReplaceInOutBillCopy_status_g160318", Year, Tick("BREAKAGE")))
+        Dim rows = Cells(RunEntryOn("replacementpurchaseorder", "NK_ReplaceInOutBillCopy_status_g160318", Year, Tick("BREAKAGE")))
         Assert.That(rows, Has.None.Contains("COUGH SYRUP 100ML"))
     End Sub
 
     ' Bill copies of replacements in and out; both variants take the same path.
     <TestCase("AS_ReplaceInOutBillCopyRegister_150911_MAIN"), TestCase("AS_ReplaceInOutBillCopyRegister_150911_MAIN_g160318")>
     Public Sub ReplacementBillCopy(ByVal routine As String)
-        Dim rows = Cells(RunEntryOn("r5", routine, Year, Tick()))
+        Dim rows = Cells(RunEntryOn("replacementpurchaseorder", routine, Year, Tick()))
         Assert.That(rows, Has.Some.StartsWith("5001" & T & "08/06/24" & T & "LIFE CARE PHARMACY" & T & "KOCHI" & T & "VITAMIN C TAB").And.EndsWith("240.00"))
         Assert.That(rows, Has.Some.Contains("Grand Total: 2").And.EndsWith("750.00" & T & T & T & "0.00" & T & T & "0.00" & T & "600.00"))
     End Sub
@@ -144,7 +144,7 @@ Public Class ProductStockToReplacementRegisterTests
     ' Replacement stock per product: in 10 syrups, out 10 tablets.
     <Test>
     Public Sub ReplacementStockLedger()
-        Dim rows = Cells(RunEntryOn("r5", "NK_ReplacementStockLedger_main_g160318", Year, Tick()))
+        Dim rows = Cells(RunEntryOn("replacementpurchaseorder", "NK_ReplacementStockLedger_main_g160318", Year, Tick()))
         Assert.That(rows, Has.Some.EqualTo("COUGH SYRUP 100ML" & T & "1x100" & T & "0" & T & "0.00" & T & "10" & T & "360.00" & T & "0" & T & "0.00" & T & "10" & T & "360.00"))
         Assert.That(rows, Has.Some.EqualTo("VITAMIN C TAB" & T & "10x15" & T & "0" & T & "0.00" & T & "0" & T & "0.00" & T & "10" & T & "240.00" & T & "-10" & T & "-240.00"))
         Assert.That(rows, Has.Some.EqualTo("TOTAL-2" & T & T & "0.00" & T & "0.00" & T & "10.00" & T & "360.00" & T & "10.00" & T & "240.00" & T & "0.00" & T & "120.00"))
@@ -152,14 +152,14 @@ Public Class ProductStockToReplacementRegisterTests
 
     <Test>
     Public Sub ReplaceInRegister()
-        Dim rows = Cells(RunEntryOn("r5", "ReplInRegister_main", Year, Tick()))
+        Dim rows = Cells(RunEntryOn("replacementpurchaseorder", "ReplInRegister_main", Year, Tick()))
         Assert.That(rows, Has.Some.EqualTo("5001" & T & "25/05/24" & T & "LIFE CARE PHARMACY" & T & "MARINE DRIVE" & T & "KOCHI" & T & "360.00" & T & "0.00" & T & "0.00" & T & "0.00" & T & "360.00" & T & "RI-5001" & T & "EXPIRY"))
         Assert.That(rows, Has.Some.StartsWith(T & T & "Total : 1" & T & T & T & "360.00"))
     End Sub
 
     <Test>
     Public Sub ReplaceOutRegister()
-        Dim rows = Cells(RunEntryOn("r5", "ReplOutRegister_MAIN", Year, Tick()))
+        Dim rows = Cells(RunEntryOn("replacementpurchaseorder", "ReplOutRegister_MAIN", Year, Tick()))
         Assert.That(rows, Has.Some.StartsWith("5001" & T & "08/06/24" & T & "LIFE CARE PHARMACY").And.EndsWith("240.00" & T & "AGAINST RI-5001"))
         Assert.That(rows, Has.Some.StartsWith(T & T & "Total : 1" & T & T & T & "240.00"))
     End Sub
@@ -167,7 +167,7 @@ Public Class ProductStockToReplacementRegisterTests
     ' Replace in and out bills; the entry without its own questions gets them from Args_.
     <TestCase("ReplInReplOutRegister_MAIN_g160318"), TestCase("ReplInReplOutRegister")>
     Public Sub ReplaceInOutRegister(ByVal routine As String)
-        Dim rows = Cells(RunEntryOn("r5", routine, Year, Tick("LIFE CARE PHARMACY")))
+        Dim rows = Cells(RunEntryOn("replacementpurchaseorder", routine, Year, Tick("LIFE CARE PHARMACY")))
         Assert.That(rows, Has.Some.StartsWith("5001" & T & "25/05/24" & T & "LIFE CARE PHARMACY" & T & "MARINE DRIVE" & T & "KOCHI" & T & "360.00"))
         Assert.That(rows, Has.Some.StartsWith("5001" & T & "08/06/24" & T & "LIFE CARE PHARMACY").And.Contains("240.00" & T & T & "AGAINST RI-5001"))
     End Sub
@@ -175,13 +175,13 @@ Public Class ProductStockToReplacementRegisterTests
     ' Cancelling the period asked by Args_ ends the entry before the report writes its grid.
     <TestCase("NK_ReplaceInOutBillCopy_status_g160318"), TestCase("ReplInReplOutRegister")>
     Public Sub ArgsPeriodCancelled(ByVal routine As String)
-        Assert.That(Cells(RunEntryOn("r5", routine, Cancel())), Has.None.Contains("5001"))
+        Assert.That(Cells(RunEntryOn("replacementpurchaseorder", routine, Cancel())), Has.None.Contains("5001"))
     End Sub
 
     ' Cancelling the party selection of Args_ ends the entry as well.
     <Test>
     Public Sub ArgsSelectionCancelled()
-        Assert.That(Cells(RunEntryOn("r5", "ReplInReplOutRegister", Year, Cancel())), Has.None.Contains("5001"))
+        Assert.That(Cells(RunEntryOn("replacementpurchaseorder", "ReplInReplOutRegister", Year, Cancel())), Has.None.Contains("5001"))
     End Sub
 
     ' With no replacement in the period, the status report's party list is empty and it stops.
@@ -221,7 +221,7 @@ Public Class ProductStockToReplacementRegisterTests
     ' Purchase orders bill-wise (preselected): orders 5001 and 5002.
     <Test>
     Public Sub PurchaseOrderBillWise()
-        Dim rows = Cells(RunEntryOn("r5", "As_PurchaseOrderReport_200511_MAIN", Year, Tick()))
+        Dim rows = Cells(RunEntryOn("replacementpurchaseorder", "As_PurchaseOrderReport_200511_MAIN", Year, Tick()))
         Assert.That(rows, Has.Some.EqualTo("5001" & T & "25/04/24" & T & "ALPHA LABS" & T & "2" & T & "6500.00" & T & "APRIL ORDER" & T & T))
         Assert.That(rows, Has.Some.EqualTo(T & "G.TOTAL : 2" & T & T & "3" & T & "9300.00" & T & T & T))
     End Sub
@@ -229,7 +229,7 @@ Public Class ProductStockToReplacementRegisterTests
     ' PRODUCT WISE instead: ordered quantities, free and amounts per product.
     <Test>
     Public Sub PurchaseOrderProductWise()
-        Dim rows = Cells(RunEntryOn("r5", "As_PurchaseOrderReport_200511_MAIN", Year, Choose(1, 2)))
+        Dim rows = Cells(RunEntryOn("replacementpurchaseorder", "As_PurchaseOrderReport_200511_MAIN", Year, Choose(1, 2)))
         Assert.That(rows, Has.Some.EqualTo("PARACETAMOL 500 TAB" & T & "300" & T & "10" & T & "4500.00"))
         Assert.That(rows, Has.Some.EqualTo("G TOTAL : 3" & T & "450" & T & "10" & T & "9300.00"))
     End Sub
@@ -255,7 +255,7 @@ Public Class ProductStockToReplacementRegisterTests
     ' Pending purchase orders: ordered less purchased from the same maker in the year.
     <Test>
     Public Sub PurchasePendingOrder()
-        Dim rows = Cells(RunEntryOn("r5", "As_PurchasePendingOrderReport_220511_main", Year, Tick()))
+        Dim rows = Cells(RunEntryOn("replacementpurchaseorder", "As_PurchasePendingOrderReport_220511_main", Year, Tick()))
         Assert.That(rows, Has.Some.EqualTo("ALPHA LABS" & T & "P001" & T & "1" & T & "PARACETAMOL 500 TAB" & T & "10 X 10" & T & "310" & T & "200" & T & "110" & T & "4500.00" & T & "3000.00" & T & "1500.00"))
         Assert.That(rows, Has.Some.EqualTo("G TOTAL : 3" & New String(CChar(T), 5) & "460" & T & "450" & T & "10" & T & "9300.00" & T & "11200.00" & T & "-1900.00"))
     End Sub
@@ -263,7 +263,7 @@ Public Class ProductStockToReplacementRegisterTests
     ' "Show SuMMary Only" ticked: one line a maker.
     <Test>
     Public Sub PurchasePendingOrderSummary()
-        Dim rows = Cells(RunEntryOn("r5", "As_PurchasePendingOrderReport_220511_main", Year, UseLevel()))
+        Dim rows = Cells(RunEntryOn("replacementpurchaseorder", "As_PurchasePendingOrderReport_220511_main", Year, UseLevel()))
         Assert.That(rows, Has.Some.EqualTo("ALPHA LABS" & T & "KOCHI" & T & "6500.00" & T & "7000.00" & T & "-500.00"))
         Assert.That(rows, Has.Some.EqualTo("G TOTAL : 2" & T & T & "9300.00" & T & "13000.00" & T & "-3700.00"))
     End Sub
@@ -271,7 +271,7 @@ Public Class ProductStockToReplacementRegisterTests
     ' Supplier-wise purchase register of the open year's file, with a column per GST tax account.
     <Test>
     Public Sub PurchaseRegisterParty()
-        Dim rows = Cells(RunEntryOn("r5", "MR_PurchaseRegisterParty_main", Year, Tick(), Tick()))
+        Dim rows = Cells(RunEntryOn("replacementpurchaseorder", "MR_PurchaseRegisterParty_main", Year, Tick(), Tick()))
         Assert.That(rows(0), Does.Contain("GST 12% INPUT" & T & "Net Pur +GST 12% INPUT"))
         Assert.That(rows, Has.Some.StartsWith("GAMMA HEALTH, KOCHI" & T & "KAKKANAD" & T & T & "KOCHI" & T & T & T & T & "2240.00").And.EndsWith("2000.00" & T & "240.00" & T & "2240.00" & T & "1" & T))
         Assert.That(rows, Has.Some.StartsWith("TOTAL").And.Contains("15000.00" & T & "2000.00" & T & "240.00" & T & "2240.00"))
@@ -280,7 +280,7 @@ Public Class ProductStockToReplacementRegisterTests
     ' The same year's file ticked as another company: a second section with the same rows.
     <Test>
     Public Sub PurchaseRegisterPartyTwoCompanies()
-        Dim rows = Cells(RunEntryOn("r5", "MR_PurchaseRegisterParty_main", Year, Tick("EVNEVEX TEST DISTRIBUTORS"), Tick()))
+        Dim rows = Cells(RunEntryOn("replacementpurchaseorder", "MR_PurchaseRegisterParty_main", Year, Tick("EVNEVEX TEST DISTRIBUTORS"), Tick()))
         Assert.That(rows.Where(Function(r) r.StartsWith("EVNEVEX TEST DISTRIBUTORS")).Count(), [Is].EqualTo(2))
         Assert.That(rows.Where(Function(r) r.StartsWith("GAMMA HEALTH, KOCHI")).Count(), [Is].EqualTo(2))
     End Sub
@@ -288,7 +288,7 @@ Public Class ProductStockToReplacementRegisterTests
     ' Multi-head purchase register: the purchases taxed under the (all) GST accounts.
     <Test>
     Public Sub PurchaseRegisterMultiHead()
-        Dim rows = Cells(RunEntryOn("r5", "MR_PurchaseRegisterR_MAIN", Year, Tick(), Tick(), Tick()))
+        Dim rows = Cells(RunEntryOn("replacementpurchaseorder", "MR_PurchaseRegisterR_MAIN", Year, Tick(), Tick(), Tick()))
         Assert.That(rows, Has.Some.StartsWith("GH/5001" & T & "04/07/24" & T & "PUR-5001" & T & "05/07/24" & T & "GAMMA HEALTH" & T & "KAKKANAD" & T & "KOCHI" & T & "CREDIT"))
         Assert.That(rows, Has.Some.StartsWith(T & "G TOTAL : 1").And.Contains("2240.00"))
         Assert.That(rows, Has.None.Contains("AL/101"))

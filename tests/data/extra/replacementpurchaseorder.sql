@@ -1,4 +1,4 @@
--- R5 extra rows (after seed.sql): replacement in 5001 (LIFE CARE PHARMACY, 10 x COUGH SYRUP at 36 = 360, expiry)
+-- Extra rows (after seed.sql): replacement in 5001 (LIFE CARE PHARMACY, 10 x COUGH SYRUP at 36 = 360, expiry)
 -- and replacement out 5001 (LIFE CARE PHARMACY, 10 x VITAMIN C TAB at 24 = 240), both in May-June 2024.
 INSERT INTO replacein (creditno, creditdate, pcode, amount, gross, lessdiscount, noofitem, printcopy, prodtax, refno, remarks, roundedoff, rploutno) VALUES
  ('5001', '2024-05-25 00:00:00', 302, 360, 360, 0, 1, 0, 0, 'RI-5001', 'EXPIRY', 0, '5001');
