@@ -37,7 +37,7 @@ Public Class RootCoverageToSalesmanCommissionTests
     <TestCase("RG_RplInOutRegister_Detail_g01082018")>
     <TestCase("RG_RplInOutRegister_Detail_g160318")>
     Public Sub RplInOutRegisterDetail(ByVal routine As String)
-        Dim rows = Run("r6", routine, Period(FY1, FY2), Tick())
+        Dim rows = Run("replacementcommission", routine, Period(FY1, FY2), Tick())
         Assert.That(rows, Has.Some.EqualTo(String.Join(T, "6001", "10/05/2024", "PARACETAMOL 500 TAB", "P1A", "10", "4", "80.00", "BROKEN STRIPS")))
         Assert.That(rows, Has.Some.EqualTo(String.Join(T, "6001", "25/05/2024", "PARACETAMOL 500 TAB", "P1A", "", "3", "60.00", "RETURNED")))
         Assert.That(rows, Has.Some.Contains("Total Balance Qty. : 1"))
@@ -47,7 +47,7 @@ Public Class RootCoverageToSalesmanCommissionTests
     <TestCase("RG_RplInOutRegister_Summary")>
     <TestCase("RG_RplInOutRegister_Summary_g01082018")>
     Public Sub RplInOutRegisterSummary(ByVal routine As String)
-        Dim rows = Run("r6", routine, Period(FY1, FY2))
+        Dim rows = Run("replacementcommission", routine, Period(FY1, FY2))
         Assert.That(rows, Has.Some.EqualTo(String.Join(T, "6001", "10/05/2024", "PARACETAMOL 500 TAB", "P1A", "10", "4", "80.00")))
         Assert.That(rows, Has.Some.EqualTo(String.Join(T, "", "", "Total : 1", "", "", "3", "60.00")))
         Assert.That(rows, Has.Some.Contains("Balance Amt. : 20.00"))
@@ -55,7 +55,7 @@ Public Class RootCoverageToSalesmanCommissionTests
 
     <Test>
     Public Sub RplInOutPartyWise()
-        Dim rows = Run("r6", "Sk_RplInOutReport_071009_main", Period(FY1, FY2), Tick())
+        Dim rows = Run("replacementcommission", "Sk_RplInOutReport_071009_main", Period(FY1, FY2), Tick())
         Assert.That(rows, Has.Some.StartsWith(String.Join(T, "6001", "10/05/24", "PARACETAMOL 500 TAB", "10.0", "200.00")))
         Assert.That(rows, Has.Some.StartsWith(String.Join(T, "6001", "25/05/24", "PARACETAMOL 500 TAB", "3.0", "60.00")))
         Assert.That(rows, Has.Some.StartsWith("TOTAL QTY OUT" & T & "10.0"))
@@ -166,7 +166,7 @@ Public Class RootCoverageToSalesmanCommissionTests
 
     <Test>
     Public Sub SalesmanLevelPartySale()
-        Dim rows = Run("r6", "Sk_SalesmanLevelPartySale_280510_main", Period(FY1, FY2), Tick(), Tick())
+        Dim rows = Run("replacementcommission", "Sk_SalesmanLevelPartySale_280510_main", Period(FY1, FY2), Tick(), Tick())
         Assert.That(rows, Has.Some.EqualTo(String.Join(T, "CITY MEDICALS", "4500.00", "0.00", "0.00", "4500.00", "0.00", "2", "2")))
         Assert.That(rows, Has.Some.StartsWith(String.Join(T, "GRAND TOTAL : ", "9440.00")))
     End Sub
@@ -181,7 +181,7 @@ Public Class RootCoverageToSalesmanCommissionTests
     <TestCase("Sk_SalesmanLevelProdSale_280510_Main")>
     <TestCase("Sk_SalesmanLevelProdSale_280510_Main_g210318")>
     Public Sub SalesmanLevelProdSale(ByVal routine As String)
-        Dim rows = Run("r6", routine, Period(FY1, FY2), Tick(), Tick())
+        Dim rows = Run("replacementcommission", routine, Period(FY1, FY2), Tick(), Tick())
         Assert.That(rows, Has.Some.EqualTo(String.Join(T, "PARACETAMOL 500 TAB", "25.00", "100+5", "2000.00", "0.00", "0.00", "2000.00", "0.00")))
         Assert.That(rows, Has.Some.EndsWith(String.Join(T, "", "", "9440.00", "0.00", "0.00", "9440.00", "0.00")))
     End Sub
@@ -194,11 +194,11 @@ Public Class RootCoverageToSalesmanCommissionTests
         Assert.That(rows, Has.Some.EndsWith(String.Join(T, "", "", "9840.00", "0.00", "0.00", "9840.00", "0.00")))
     End Sub
 
-    ' The salesman commission (5% on ALPHA LABS, tests/data/extra/r6.sql) by product, for the whole level.
+    ' The salesman commission (5% on ALPHA LABS, tests/data/extra/replacementcommission.sql) by product, for the whole level.
     <TestCase("SK_SalesCoMMissionPartyWise_Main_g160318")>
     <TestCase("SK_SalesCoMMissionPartyWise_Main_Original12102020")>
     Public Sub SalesCommissionProductWise(ByVal routine As String)
-        Dim rows = Run("r6", routine, Period(FY1, FY2), Tick(), Tick(), Tick())
+        Dim rows = Run("replacementcommission", routine, Period(FY1, FY2), Tick(), Tick(), Tick())
         Assert.That(rows, Has.Some.EqualTo(String.Join(T, "AMOXYCILLIN 250 CAP", "ALPHA LABS", "50.00", "2500.00", "5.00", "125.00")))
         Assert.That(rows, Has.Some.EndsWith(String.Join(T, "", "140.00", "4300.00", "", "215.00")))
     End Sub
@@ -206,14 +206,14 @@ Public Class RootCoverageToSalesmanCommissionTests
     ' Started with the arguments its sibling asks for (Args_NK_SalesCoMMissionPartyWise_201114).
     <Test>
     Public Sub SalesCommissionPartyWise201114()
-        Dim rows = Run("r6", "NK_SalesCoMMissionPartyWise_201114", Period(FY1, FY2), Tick("PARTY COMMISSION"), Tick(), Tick())
+        Dim rows = Run("replacementcommission", "NK_SalesCoMMissionPartyWise_201114", Period(FY1, FY2), Tick("PARTY COMMISSION"), Tick(), Tick())
         Assert.That(rows, Has.Some.EqualTo(String.Join(T, "NEW HEALTH STORES", "", "", "", "", "")))
         Assert.That(rows, Has.Some.EqualTo(String.Join(T, "G TOTAL ", "", "140.00", "4300.00", "", "215.00")))
     End Sub
 
     <Test>
     Public Sub SalesmanBillWiseCommission()
-        Dim rows = Run("r6", "SK_SalesmanBillWiseComReport_050408_MAIN_Original_06102020", Period(FY1, FY2), Tick(), Tick())
+        Dim rows = Run("replacementcommission", "SK_SalesmanBillWiseComReport_050408_MAIN_Original_06102020", Period(FY1, FY2), Tick(), Tick())
         Assert.That(rows, Has.Some.EqualTo(String.Join(T, "SALE-1001", "06/05/24", "2000.00", "1000.00", "2000.00", "100.00")))
         Assert.That(rows, Has.Some.EqualTo(String.Join(T, "GRAND TOTAL : ", "", "5900.00", "2400.00", "5300.00", "265.00")))
     End Sub
@@ -221,7 +221,7 @@ Public Class RootCoverageToSalesmanCommissionTests
     ' Started with the arguments its sibling asks for (Args_SK_SalesmanBillWiseComReport_050408PARTY_Original10102020).
     <Test>
     Public Sub SalesmanCommissionPartyWise()
-        Dim rows = Run("r6", "SK_SalesmanBillWiseComReport_050408PARTY_Original10102020", Period(FY1, FY2), Tick())
+        Dim rows = Run("replacementcommission", "SK_SalesmanBillWiseComReport_050408PARTY_Original10102020", Period(FY1, FY2), Tick())
         Assert.That(rows, Has.Some.EqualTo(String.Join(T, "SALE-1003", "20/05/24", "NEW HEALTH STORES", "1400.00", "1400.00", "5.00", "800.00", "40.00")))
         Assert.That(rows, Has.Some.EqualTo(String.Join(T, "GRAND TOTAL : ", "", "", "5900.00", "2400.00", "", "5300.00", "265.00")))
     End Sub
@@ -239,7 +239,7 @@ Public Class RootCoverageToSalesmanCommissionTests
     ' A cancelled selection in an Args_ function leaves the report unrun.
     <Test>
     Public Sub SalesmanCommissionPartyWiseCancelled()
-        Dim report = RunEntryOn("r6", "SK_SalesmanBillWiseComReport_050408PARTY_Original10102020", Period(FY1, FY2), Cancel())
+        Dim report = RunEntryOn("replacementcommission", "SK_SalesmanBillWiseComReport_050408PARTY_Original10102020", Period(FY1, FY2), Cancel())
         Assert.That(Cells(report), Has.None.Contains("SALE-"))
     End Sub
 
@@ -255,7 +255,7 @@ Public Class RootCoverageToSalesmanCommissionTests
     ' A standard entry with no selection of its own stops at a cancelled period.
     <Test>
     Public Sub RplInOutSummaryPeriodCancelled()
-        Dim report = RunEntryOn("r6", "RG_RplInOutRegister_Summary", Cancel())
+        Dim report = RunEntryOn("replacementcommission", "RG_RplInOutRegister_Summary", Cancel())
         Assert.That(report.MSHFlexGrid1.Rows, [Is].EqualTo(0))
     End Sub
 
@@ -263,7 +263,7 @@ Public Class RootCoverageToSalesmanCommissionTests
     ' and the run is written to the user log under the report's title.
     <Test>
     Public Sub RplInOutDetailOneParty()
-        Dim rows = Run("r6", "RG_RplInOutRegister_Detail", Period(FY1, FY2), Tick("LIFE CARE PHARMACY"))
+        Dim rows = Run("replacementcommission", "RG_RplInOutRegister_Detail", Period(FY1, FY2), Tick("LIFE CARE PHARMACY"))
         Assert.That(rows, Has.None.Contains("CITY MEDICALS"))
         Assert.That(rows, Has.Some.Contains("Total Balance Qty. : 0"))
         Dim cn As New ADODB.Connection
