@@ -10,7 +10,7 @@ Public Class SalesmanOutstandingToShortageSurplusTests
     End Function
 
     Private Function RunWithExtraRows(ByVal routine As String, ByVal ParamArray answers() As Action(Of Form)) As List(Of String)
-        Return Cells(RunEntryOn("r7", routine, answers))
+        Return Cells(RunEntryOn("loadschemeshortage", routine, answers))
     End Function
 
     ' Outstanding bills by salesman and HQ: 1003 is paid, so four bills remain.
@@ -63,7 +63,7 @@ Public Class SalesmanOutstandingToShortageSurplusTests
         Assert.That(Messages, [Is].Empty)
     End Sub
 
-    ' Commission 7001 (r7 data): 2% on ALPHA LABS products; Sunil sold 800 of them on bill 1003.
+    ' Commission 7001 (loadschemeshortage.sql): 2% on ALPHA LABS products; Sunil sold 800 of them on bill 1003.
     <Test>
     Public Sub SalesmanWiseComReportSummary()
         Dim rows = RunWithExtraRows("SK_SalesmanWiseComReportSuMMary_050408_MAIN", Period(FY1, FY2), Tick())
@@ -81,7 +81,7 @@ Public Class SalesmanOutstandingToShortageSurplusTests
         Assert.That(rows, Has.Some.EqualTo("TOTAL " & T & "3400.00" & T & T & "68.00"))
     End Sub
 
-    ' With sales returns included, Sunil's return of 100 on bill 1003 (r7 data) comes off his 800 and
+    ' With sales returns included, Sunil's return of 100 on bill 1003 (loadschemeshortage.sql) comes off his 800 and
     ' its 2% off his commission.
     <Test>
     Public Sub SalesmanWiseComReportSummaryWithReturns()
@@ -132,7 +132,7 @@ Public Class SalesmanOutstandingToShortageSurplusTests
         Assert.That(rows, Has.Some.StartsWith("CDT-1" & T & "12/06/24" & T & "LIFE CARE PHARMACY").And.EndsWith("180.00"))
     End Sub
 
-    ' One row per sale bill, the tax account (r7 data) between the discount and cash-discount columns
+    ' One row per sale bill, the tax account (loadschemeshortage.sql) between the discount and cash-discount columns
     ' (the five discount-split headings show only with the three-discount option, as the rows do).
     <Test>
     Public Sub SalesRegister()
@@ -160,7 +160,7 @@ Public Class SalesmanOutstandingToShortageSurplusTests
     End Sub
 
     ' One company's products: opening, purchase, sale and closing stock with their shares; with both
-    ' types ticked the purchase takes the transfers in and the sale the transfers out (r7.sql).
+    ' types ticked the purchase takes the transfers in and the sale the transfers out (loadschemeshortage.sql).
     <Test>
     Public Sub SalesStockCompany()
         Dim rows = Run("SalesStockCompany_Main", Period(FY1, FY2), Tick("ALPHA LABS"), Tick())
@@ -206,7 +206,7 @@ Public Class SalesmanOutstandingToShortageSurplusTests
         Assert.That(rows, Has.Some.StartsWith("GRAND TOTAL").And.EndsWith("9440.00"))
     End Sub
 
-    ' Company scheme 7001 (r7 data): target 100 PARACETAMOL; City Medicals bought 100, New Health 40.
+    ' Company scheme 7001 (loadschemeshortage.sql): target 100 PARACETAMOL; City Medicals bought 100, New Health 40.
     <Test>
     Public Sub SchemeCircularCompParty()
         Dim rows = RunWithExtraRows("MR_SchemeCircularCompParty_main", Period(FY1, FY2), Tick("ALPHA LABS"))
@@ -236,7 +236,7 @@ Public Class SalesmanOutstandingToShortageSurplusTests
         Assert.That(rows, Has.Some.StartsWith("1003" & T & "20/05/24" & T & "NEW HEALTH STORES" & T & "PARACETAMOL 500 TAB"))
     End Sub
 
-    ' Free goods received on purchase 7001 (r7 data) against free goods given on sale.
+    ' Free goods received on purchase 7001 (loadschemeshortage.sql) against free goods given on sale.
     <TestCase("RG_SchemeVerifying")>
     <TestCase("RG_SchemeVerifying_g01082018")>
     Public Sub SchemeVerifying(ByVal routine As String)
@@ -269,7 +269,7 @@ Public Class SalesmanOutstandingToShortageSurplusTests
         Assert.That(rows, Has.Some.StartsWith("2" & T & "LIFE CARE PHARMACY" & T & "KOCHI" & T & "0" & T & "2660.00"))
     End Sub
 
-    ' Shortage and surplus vouchers (r7 data), each with its total.
+    ' Shortage and surplus vouchers (loadschemeshortage.sql), each with its total.
     <Test>
     Public Sub ShortageSurplusBillwise()
         Dim rows = RunWithExtraRows("Sk_ShortageSurplusBillwise_main", Period(FY1, FY2))

@@ -1,4 +1,4 @@
--- R7 extra rows (after seed.sql): load 7001 (company order of RAVI KUMAR, May 2024) carrying bills 1001 and 1002;
+-- Extra rows (after seed.sql): load 7001 (company order of RAVI KUMAR, May 2024) carrying bills 1001 and 1002;
 -- shortage SH7001 (PARACETAMOL 3 x 20 = 60, VITAMIN C 1 x 24 = 24) and surplus SP7001 (VITAMIN C 2 x 24 = 48) in June 2024.
 INSERT INTO companyorder (sno, [date], fromdate, todate, salespersonno, pcode, gross, total, noofitem, printcopy, narration) VALUES
  ('7001', '2024-05-06 00:00:00', '2024-05-01 00:00:00', '2024-05-31 00:00:00', 201, 301, 2200, 2200, 2, 0, 'LOAD 7001');
