@@ -64,7 +64,7 @@ Public Class StatAndStockToVoucherTests
     ' Breakage and expiry taken back on credit note 8001, per product of BETA PHARMA.
     <Test>
     Public Sub StockReconciliationAllBreakageComp()
-        Dim rows = Cells(RunEntryOn("r8", "StockReconciliationAllBreakageComp_main", Period(#5/1/2024#, #6/30/2024#), Tick("BETA PHARMA")))
+        Dim rows = Cells(RunEntryOn("breakagevehicletarget", "StockReconciliationAllBreakageComp_main", Period(#5/1/2024#, #6/30/2024#), Tick("BETA PHARMA")))
         Assert.That(rows, Has.Some.StartsWith(" 3" & vbTab & "COUGH SYRUP 100ML" & vbTab & "1 X 100" & vbTab & "0" & vbTab & "0.00" & vbTab & "4" & vbTab & "0" & vbTab & "144.00"))
         Assert.That(rows, Has.Some.StartsWith(" 4" & vbTab & "VITAMIN C TAB" & vbTab & "10 X 15" & vbTab & "0" & vbTab & "0.00" & vbTab & "0" & vbTab & "3" & vbTab & "72.00"))
         Assert.That(rows, Has.Some.StartsWith("" & vbTab & "GRAND-2" & vbTab & "" & vbTab & "0.0" & vbTab & "0.00" & vbTab & "4.0" & vbTab & "3.0" & vbTab & "216.00"))
@@ -104,7 +104,7 @@ Public Class StatAndStockToVoucherTests
     ' Company-wise ALL SOPC of the current file: opening, sales, closing and collections per maker.
     <Test>
     Public Sub StockReportDetail()
-        Dim rows = Cells(RunEntryOn("r8", "MR_StockReportDetail_Main", Period(#5/1/2024#, #6/30/2024#), Tick(), Tick()))
+        Dim rows = Cells(RunEntryOn("breakagevehicletarget", "MR_StockReportDetail_Main", Period(#5/1/2024#, #6/30/2024#), Tick(), Tick()))
         Assert.That(rows, Has.Some.StartsWith("TOTAL SALES" & vbTab & "10800.00"))
         Assert.That(rows, Has.Some.StartsWith("ALPHA LABS" & vbTab & "200.0" & vbTab & "5500.00" & vbTab & "36.42" & vbTab & "300.0" & vbTab & "0.00" & vbTab & "0.00" & vbTab & "217.0" & vbTab & "5700.00"))
         Assert.That(rows, Has.Some.StartsWith("GAMMA HEALTH" & vbTab & "100.0" & vbTab & "5000.00" & vbTab & "33.11" & vbTab & "0.0" & vbTab & "0.00" & vbTab & "0.00" & vbTab & "15.0" & vbTab & "960.00"))
@@ -114,7 +114,7 @@ Public Class StatAndStockToVoucherTests
     ' sales and each maker's opening stock, purchases and sales.
     <Test>
     Public Sub StockReportDetailOriginal()
-        Dim rows = Cells(RunEntryOn("r8", "MR_StockReportDetail_Main_Original", Period(#5/1/2024#, #6/30/2024#), Tick(), Tick()))
+        Dim rows = Cells(RunEntryOn("breakagevehicletarget", "MR_StockReportDetail_Main_Original", Period(#5/1/2024#, #6/30/2024#), Tick(), Tick()))
         Assert.That(rows, Has.Some.StartsWith("EVNEVEX TEST DISTRIBUTORS"))
         Assert.That(rows, Has.Some.StartsWith("TOTAL SALES" & vbTab & "10800.00"))
         Assert.That(rows, Has.Some.StartsWith("ALPHA LABS" & vbTab & "200.0" & vbTab & "5500.00" & vbTab & "36.42" & vbTab & "300.0" & vbTab & "0.00" & vbTab & "0.00" & vbTab & "217.0" & vbTab & "5700.00"))
@@ -124,7 +124,7 @@ Public Class StatAndStockToVoucherTests
     ' Salesman targets: one row a target month (the other cells read ledger fields the target query lacks).
     <Test>
     Public Sub TargetSalesWise()
-        Dim rows = Cells(RunEntryOn("r8", "TargetSalesWiseMain", Period(#5/1/2024#, #6/30/2024#), Tick("RAVI KUMAR")))
+        Dim rows = Cells(RunEntryOn("breakagevehicletarget", "TargetSalesWiseMain", Period(#5/1/2024#, #6/30/2024#), Tick("RAVI KUMAR")))
         Assert.That(rows, Has.Some.StartsWith("01/05/24"))
         Assert.That(rows, Has.Some.StartsWith("01/06/24"))
         Assert.That(rows, Has.Some.Contains("TOTAL : "))
@@ -202,7 +202,7 @@ Public Class StatAndStockToVoucherTests
     <Test>
     Public Sub VehicleSummary()
         For Each routine As String In {"MR_vehiclesummary", "MR_vehiclesummary_g18102019"}
-            Dim rows = Cells(RunEntryOn("r8", routine, Period(#6/1/2024#, #6/30/2024#), Tick()))
+            Dim rows = Cells(RunEntryOn("breakagevehicletarget", routine, Period(#6/1/2024#, #6/30/2024#), Tick()))
             Assert.That(rows, Has.Some.EqualTo("KL-07-AB-1234" & vbTab & "1000.00" & vbTab & "2"), routine)
             Assert.That(rows, Has.Some.EqualTo("TN-59-CD-5678" & vbTab & "360.00" & vbTab & "1"), routine)
             Assert.That(rows, Has.Some.EqualTo("TOTAL : 2" & vbTab & "1360.00" & vbTab & "3"), routine)
@@ -222,7 +222,7 @@ Public Class StatAndStockToVoucherTests
     <Test>
     Public Sub VoucherTypeMnodetail()
         For Each routine As String In {"SK_VoucherTypeMnodetail_Main", "SK_VoucherTypeMnodetail_Main_g31072019"}
-            Dim rows = Cells(RunEntryOn("r8", routine, Period(#6/1/2024#, #6/30/2024#), Tick()))
+            Dim rows = Cells(RunEntryOn("breakagevehicletarget", routine, Period(#6/1/2024#, #6/30/2024#), Tick()))
             Assert.That(rows, Has.Some.StartsWith("JOURNAL"), routine)
             Assert.That(rows, Has.Some.EqualTo("J8001" & vbTab & "25/06/24" & vbTab & "CITY MEDICALS" & vbTab & "150.00" & vbTab & "0.00" & vbTab & "DISCOUNT ALLOWED"), routine)
         Next
@@ -270,11 +270,11 @@ Public Class StatAndStockToVoucherTests
         Assert.That(rows, Has.None.Contains("GRAND TOTAL"))
     End Sub
 
-    ' With a GST tax account, its tax plan and a taxed purchase (r8): the product's closing stock traced
+    ' With a GST tax account, its tax plan and a taxed purchase (breakagevehicletarget.sql): the product's closing stock traced
     ' back to that purchase (40) and the rest to the opening, with the tax on each.
     <Test>
     Public Sub VatWiseProductInputCredit()
-        Dim rows = Cells(RunEntryOn("r8", "RG_VatWise_ProductInputCredit", Period(#4/1/2024#, #3/31/2025#), Tick()))
+        Dim rows = Cells(RunEntryOn("breakagevehicletarget", "RG_VatWise_ProductInputCredit", Period(#4/1/2024#, #3/31/2025#), Tick()))
         Assert.That(rows, Has.Some.StartsWith(vbTab & "GST12"))
         Assert.That(rows, Has.Some.StartsWith("5" & vbTab & "ANTACID GEL 200ML" & vbTab & "SYRUPS").And.Contains("G5A" & vbTab & "127" & vbTab & "8001" & vbTab & "10/07/24" & vbTab & "GH/8001").And.EndsWith("40" & vbTab & "50.00" & vbTab & "2000.00" & vbTab & "0" & vbTab & "0.00" & vbTab & "240.00" & vbTab & "2240.00"))
         Assert.That(rows, Has.Some.Contains("G TOTAL").And.EndsWith("127" & vbTab & vbTab & "6350.00" & vbTab & vbTab & "0.00" & vbTab & "762.00" & vbTab & "7112.00"))

@@ -1,4 +1,4 @@
--- R8 extra rows (after seed.sql): credit note 8001 (CITY MEDICALS, 2024-06-15) taking back damaged stock:
+-- Extra rows (after seed.sql): credit note 8001 (CITY MEDICALS, 2024-06-15) taking back damaged stock:
 -- 4 x COUGH SYRUP at 36 = 144 as breakage ('B') and 3 x VITAMIN C at 24 = 72 as expiry ('E');
 -- one other company file (CompanySub 8001) offered by the multi-company stock report.
 -- sale bills 8001 and 8003 (CITY MEDICALS) carried by KL-07-AB-1234 and 8002 (SUN AGENCIES) by TN-59-CD-5678 in late June 2024;
