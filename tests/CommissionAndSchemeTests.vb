@@ -1,5 +1,5 @@
 ' Blocks W1 (issue 7, commission) and W2 (issue 8, scheme circular / scheme ledger), run from the
-' MIS Reports menu on the seed plus tests/data/extra/w12.sql (commissions 12001/12002, company schemes 12001/12002).
+' MIS Reports menu on the seed plus tests/data/extra/commissionscheme.sql (commissions 12001/12002, company schemes 12001/12002).
 <TestFixture, Apartment(Threading.ApartmentState.STA)>
 Public Class CommissionAndSchemeTests
     Private ReadOnly FY1 As Date = #4/1/2024#, FY2 As Date = #3/31/2025#, S1 As Date = #5/1/2024#, S2 As Date = #6/30/2024#
@@ -19,7 +19,7 @@ Public Class CommissionAndSchemeTests
     End Function
 
     Private Function Run(ByVal routine As String, ByVal ParamArray answers() As Action(Of Form)) As List(Of String)
-        Return Cells(RunEntryOn("w12", routine, answers))
+        Return Cells(RunEntryOn("commissionscheme", routine, answers))
     End Function
 
     ' Company-wise salesman commission: ALPHA 2%, BETA 3%, GAMMA none; the Ref By notice comes

@@ -1,4 +1,4 @@
--- W12 extra rows (after seed.sql). Commission 12001 for account group 30 (salesmen): ALPHA LABS 2%, BETA PHARMA 3%,
+-- Extra rows (after seed.sql). Commission 12001 for account group 30 (salesmen): ALPHA LABS 2%, BETA PHARMA 3%,
 -- group TABLETS 1%, SYRUPS 2%; commission 12002 for group 1 (customers, party commission): ALPHA LABS 5%, group CAPSULES 4%.
 INSERT INTO commission (sno, salesman, acgroup, fromdate, todate) VALUES
  ('12001', 0, 30, '2024-04-01 00:00:00', '2025-03-31 00:00:00'), ('12002', 0, 1, '2024-04-01 00:00:00', '2025-03-31 00:00:00');
