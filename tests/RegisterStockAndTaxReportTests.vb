@@ -1,6 +1,6 @@
 ' Blocks W3, W6, W7, W8 (issues 9, 12, 13, 14): Form11Registers' registers, the godown, stock
 ' ledger and transfer reports, the sales registers and HSN/GST/extract reports, and the other
-' reports, run from the MIS Reports menu on the seed (plus tests/data/extra/w3678.sql).
+' reports, run from the MIS Reports menu on the seed (plus tests/data/extra/godowntransfergst.sql).
 <TestFixture, Apartment(Threading.ApartmentState.STA)>
 Public Class RegisterStockAndTaxReportTests
     Private ReadOnly Year As Action(Of Form) = Period(#4/1/2024#, #3/31/2025#)
@@ -128,7 +128,7 @@ Public Class RegisterStockAndTaxReportTests
     <TestCase("StockLedgerProductGodown_Main")>
     <TestCase("StockLedgerProductGodown_Main_g170318")>
     Public Sub StockLedgerProductGodown(ByVal routine As String)
-        Dim rows = Run("w3678", routine, Year, Pick("PARACETAMOL 500 TAB", "SURGICAL GLOVES", "MAIN"))
+        Dim rows = Run("godowntransfergst", routine, Year, Pick("PARACETAMOL 500 TAB", "SURGICAL GLOVES", "MAIN"))
         Assert.That(rows, Has.Some.EqualTo(Row("02/05/2024", "PURCHASE", "AL/101", "ALPHA LABS", "200.00", "0.00", "300.00")))
         Assert.That(rows, Has.Some.EqualTo(Row("22/06/2024", "STOCK TRANSFER", "36001", "", "0.00", "20.00", "135.00")))
         Assert.That(rows, Has.Some.EqualTo(Row("CLOSING", "", "", "", "210.00", "168.00", "142.00")))
@@ -145,7 +145,7 @@ Public Class RegisterStockAndTaxReportTests
 
     <Test>
     Public Sub StockTransferReport()
-        Dim rows = Run("w3678", "StockTransferReport_MAIN", Year)
+        Dim rows = Run("godowntransfergst", "StockTransferReport_MAIN", Year)
         Assert.That(rows, Has.Some.EqualTo(Row("22/06/2024", "36001", "MAIN", "BRANCH", "PARACETAMOL 500 TAB", "P1A", "20.00")))
         Assert.That(rows, Has.Some.EqualTo(Row("06/07/2024", "36002", "BRANCH", "MAIN", "PARACETAMOL 500 TAB", "P1A", "5.00")))
         Assert.That(rows, Has.Some.EqualTo(Row("Total", "", "", "", "", "", "25.00")))
@@ -153,14 +153,14 @@ Public Class RegisterStockAndTaxReportTests
 
     <Test>
     Public Sub ProdwiseReplaceOutRegister()
-        Dim rows = Run("w3678", "ProdwiseROutRegister_main", Year, Pick())
+        Dim rows = Run("godowntransfergst", "ProdwiseROutRegister_main", Year, Pick())
         Assert.That(rows, Has.Some.EqualTo(Row("1", "PARACETAMOL 500 TAB", "3", "0", "60.00")))
         Assert.That(rows, Has.Some.EqualTo(Row("", "Total : 1", "", "", "60.00")))
     End Sub
 
     <Test>
     Public Sub ReplacementStockLedger()
-        Dim rows = Run("w3678", "NK_ReplacementStockLedger_main", Year, Pick())
+        Dim rows = Run("godowntransfergst", "NK_ReplacementStockLedger_main", Year, Pick())
         Assert.That(rows, Has.Some.StartsWith(Row("PARACETAMOL 500 TAB", "10x10", "0", "0.00", "0", "0.00", "3", "60.00", "-3", "-60.00")))
         Assert.That(rows, Has.Some.StartsWith(Row("TOTAL-2", "", "0.00")))
     End Sub
@@ -195,7 +195,7 @@ Public Class RegisterStockAndTaxReportTests
     ' in), 25 issued (10 sold and 2 replaced, 4 short, 6 packed, 3 processed).
     <Test>
     Public Sub ExtractRegisterOriginal()
-        Dim rows = Run("w3678", "MR_ExtractRegister_Main_Original", Year, Pick())
+        Dim rows = Run("godowntransfergst", "MR_ExtractRegister_Main_Original", Year, Pick())
         Assert.That(rows, Has.Some.EqualTo(Row("SURGICAL GLOVES", "50.00", "7.00", "25.00", "32.00")))
         Assert.That(rows, Has.Some.EqualTo(Row("TOTAL", "50.00", "7.00", "25.00", "32.00")))
     End Sub
@@ -220,7 +220,7 @@ Public Class RegisterStockAndTaxReportTests
     ' The open year's file alone (no other company ticked), registered and unregistered parties.
     <Test>
     Public Sub SalesRegisterParty()
-        Dim rows = Run("w3678", "MR_SalesRegisterParty_main", Year, Pick(), Pick("Registered", "Un Registered"))
+        Dim rows = Run("godowntransfergst", "MR_SalesRegisterParty_main", Year, Pick(), Pick("Registered", "Un Registered"))
         Assert.That(rows, Has.Some.StartsWith(Row("LIFE CARE PHARMACY", "MARINE DRIVE", "KOCHI", "KOCHI", "", "0.00", "", "1980.00")))
         Assert.That(rows, Has.Some.StartsWith(Row("TOTAL", "", "", "", "", "0.00", "", "9740.00")))
     End Sub
@@ -233,11 +233,11 @@ Public Class RegisterStockAndTaxReportTests
         Assert.That(Cells(report).All(Function(r) r.Trim(ChrW(9)) = ""))
     End Sub
 
-    ' Bill series 1 ticked, then the tax plans (w3678.sql: CGST 6%, SGST 6%; none ticked = all): the
+    ' Bill series 1 ticked, then the tax plans (godowntransfergst.sql: CGST 6%, SGST 6%; none ticked = all): the
     ' series' bills party by party.
     <Test>
     Public Sub SalesRegisterPartyDetail()
-        Dim rows = Run("w3678", "SalesRegisterPartyDetail_Main", Year, Pick("1"), Pick())
+        Dim rows = Run("godowntransfergst", "SalesRegisterPartyDetail_Main", Year, Pick("1"), Pick())
         Assert.That(rows, Has.Some.EqualTo(Row("15/05/2024", "1002", "1680.00", "0.00", "1680.00")))
         Assert.That(rows, Has.Some.EqualTo(Row("TOTAL : CITY MEDICALS", "", "4500.00", "0.00", "4500.00")))
         Assert.That(rows.Last(), [Is].EqualTo(Row("GRAND TOTAL", "", "9440.00", "0.00", "9440.00")))
@@ -248,7 +248,7 @@ Public Class RegisterStockAndTaxReportTests
     ' Master ledger 36001: its two parties' unpaid bills, all older than 90 days on 31/03/25.
     <Test>
     Public Sub AgeOutMasterParty()
-        Dim rows = Run("w3678", "NK_AgeOutMASTERParty_MAIN", Year, Pick())
+        Dim rows = Run("godowntransfergst", "NK_AgeOutMASTERParty_MAIN", Year, Pick())
         Assert.That(rows, Has.Some.EqualTo(Row("36001", "CITY MEDICALS", "KOCHI", "3500.00", "0.00", "0.00", "0.00", "3500.00")))
         Assert.That(rows, Has.Some.EqualTo(Row("TOTAL", "", "", "5480.00", "0.00", "0.00", "0.00", "5480.00")))
     End Sub
@@ -272,7 +272,7 @@ Public Class RegisterStockAndTaxReportTests
     ' The open year (company list) month by month per state: sale, collection and credit.
     <Test>
     Public Sub MultiYearSaleStateMonthly()
-        Dim rows = Run("w3678", "SK_MultiYearSaleStateMonthly_090210_Main", Pick(), Year, Pick())
+        Dim rows = Run("godowntransfergst", "SK_MultiYearSaleStateMonthly_090210_Main", Pick(), Year, Pick())
         Assert.That(rows, Has.Some.StartsWith(Row("KERALA", "2024-25", "SALE", "0.00", "3680.00", "2800.00")).And.EndsWith("6480.00"))
         Assert.That(rows, Has.Some.StartsWith(Row("TAMIL NADU", "2024-25", "COLLECTION", "0.00", "0.00", "1400.00")).And.EndsWith("1400.00"))
     End Sub
@@ -326,12 +326,12 @@ Public Class RegisterStockAndTaxReportTests
         Dim rows = Run(Nothing, routine, Year, Cancel())
         Assert.That(rows.All(Function(r) r.Trim(ChrW(9)) = ""))
     End Sub
-    ' ---- taxed data (w3678.sql: GLUCOSE POWDER, HSN 1702, GST 12% = CGST 6% + SGST 6%) ----
+    ' ---- taxed data (godowntransfergst.sql: GLUCOSE POWDER, HSN 1702, GST 12% = CGST 6% + SGST 6%) ----
 
     ' Sale HSN summary: bill 36002's 10 at 30 with its CGST and SGST columns.
     <Test>
     Public Sub CommodityWiseSaleTaxed()
-        Dim rows = Run("w3678", "RG_CommodityWiseSale_Main", Year, Pick("SALE"))
+        Dim rows = Run("godowntransfergst", "RG_CommodityWiseSale_Main", Year, Pick("SALE"))
         Assert.That(rows(0), Does.Contain(Row("CGST 6%", "Net Sale", "On Amt.", "SGST 6%")))
         Assert.That(rows, Has.Some.EqualTo(Row("1702", "10", "0", "0", "300.00", "0", "300.00", "0", "300.00", "300.00", "18.00", "300.00", "300.00", "18.00", "300.00", "36.00", "300.00", "18.00", "18.00", "0.00")))
         Assert.That(rows, Has.Some.StartsWith(Row("Total", "10", "0", "0", "300.00")).And.EndsWith(Row("36.00", "300.00", "18.00", "18.00", "0.00")))
@@ -341,7 +341,7 @@ Public Class RegisterStockAndTaxReportTests
     <TestCase("MR_GstInputOutput_Main")>
     <TestCase("MR_GstInputOutput_Main_SingleYear")>
     Public Sub GstInputOutputTaxed(ByVal routine As String)
-        Dim rows = Run("w3678", routine, Year, Pick(), Pick())
+        Dim rows = Run("godowntransfergst", routine, Year, Pick(), Pick())
         Assert.That(rows, Has.Some.EqualTo(Row("GST 12%", "220.00", "26.40", "246.40", "222.20")))
         Assert.That(rows, Has.Some.EqualTo(Row("GST 12%", "300.00", "36.00", "336.00", "303.00")))
         Assert.That(rows, Has.Some.EqualTo(Row("DIFF. AMT TO PAY", "", "9.60", "", "")))
@@ -350,12 +350,12 @@ Public Class RegisterStockAndTaxReportTests
     ' Purchase 36002 bought batch GP1 at 22, the stock holds it at 20.
     <Test>
     Public Sub MainWithDetailCompareRateDiff()
-        Dim rows = Run("w3678", "Sk_MainWithDetailCompare_main_g170318", Year, Pick())
+        Dim rows = Run("godowntransfergst", "Sk_MainWithDetailCompare_main_g170318", Year, Pick())
         Assert.That(rows, Has.Some.EqualTo(Row("GH/36002", "23/06/24", "GLUCOSE POWDER", "GP1", "22.00", "20.00")))
         Assert.That(rows, Has.None.StartsWith("AL/101").And.None.StartsWith("BP/55"))
     End Sub
 
-    ' The company file ticked (w3678.sql lists this year's own file): the register reads it as
+    ' The company file ticked (godowntransfergst.sql lists this year's own file): the register reads it as
     ' <folder>\pms17.mdb, so the test first puts a copy of the year's file there.
     <Test>
     Public Sub SalesRegisterR()
@@ -365,7 +365,7 @@ Public Class RegisterStockAndTaxReportTests
                 IO.File.Copy(IO.Path.Combine(dir, "pms17.accdb"), IO.Path.Combine(dir, "pms17.mdb"))
                 Year(f)
             End Sub
-        Dim rows = Run("w3678", "MR_SalesRegisterR_Main", copyThenPeriod, Pick("EVNEVEX TEST DISTRIBUTORS"), Pick(), Pick())
+        Dim rows = Run("godowntransfergst", "MR_SalesRegisterR_Main", copyThenPeriod, Pick("EVNEVEX TEST DISTRIBUTORS"), Pick(), Pick())
         Assert.That(rows, Has.Some.EqualTo(Row("20/05/2024", "1003", "NEW HEALTH STORES", "SALE", "1400.00", "0.00", "1400.00")))
         Assert.That(rows, Has.Some.EqualTo(Row("TOTAL", "", "", "", "9440.00", "0.00", "9440.00")))
     End Sub

@@ -1,4 +1,4 @@
--- W3678 extra rows (after seed.sql; ids from 36000): godown 36001 BRANCH with transfer 36001 of
+-- Extra rows (after seed.sql; ids from 36000): godown 36001 BRANCH with transfer 36001 of
 -- 20 PARACETAMOL from MAIN on 2024-06-22 (and 36002 of 5 back on 2024-07-06); product 36001
 -- SURGICAL GLOVES (group PHYSICAL,
 -- GAMMA HEALTH, opening 50 in MAIN) sold on bill 36001 (LIFE CARE PHARMACY, 2024-06-25):
