@@ -116,11 +116,11 @@ Public Class SalesmanAndCollectionSheetTests
         Assert.That(rows.Last(), [Is].EqualTo("GRAND TOTAL" & T & T & "40.00" & T & "0.00" & T & "1860.00"))
     End Sub
 
-    ' Bill collections (w45.sql) grouped by salesman / HQtr / collector, in both entries.
+    ' Bill collections (billcollectionload.sql) grouped by salesman / HQtr / collector, in both entries.
     <TestCase("as_BillWiseCollectionReport_230911_Main")>
     <TestCase("as_BillWiseCollectionReport_230911_Main_g170318")>
     Public Sub BillWiseCollection(ByVal routine As String)
-        Dim rows = Cells(RunEntryOn("w45", routine, Period(FY1, FY2), Tick("RAVI KUMAR", "SUNIL DAS", "KOCHI", "MADURAI", "GROUP BY SALESMAN", "GROUP BY HQtr", "GROUP BY HEADQUARTER")))
+        Dim rows = Cells(RunEntryOn("billcollectionload", routine, Period(FY1, FY2), Tick("RAVI KUMAR", "SUNIL DAS", "KOCHI", "MADURAI", "GROUP BY SALESMAN", "GROUP BY HQtr", "GROUP BY HEADQUARTER")))
         Assert.That(rows, Has.Some.EqualTo("1001" & T & "10/06/2024" & T & "CITY MEDICALS" & T & "C" & T & "2000.00" & T & "0.00" & T & "1000.00" & T & "0.00"))
         Assert.That(rows, Has.Some.StartsWith("TOTAL : SUNIL DAS / MADURAI" & T))
         Assert.That(rows.Last(), [Is].EqualTo("GRAND TOTAL" & T & T & T & T & "3400.00" & T & "0.00" & T & "2400.00" & T & "1400.00"))
@@ -163,11 +163,11 @@ Public Class SalesmanAndCollectionSheetTests
         Assert.That(rows.Last(), [Is].EqualTo("GRAND TOTAL" & T & T & "310.00" & T & "7.00" & T & "9440.00"))
     End Sub
 
-    ' The g170318 summary reports only with LOAD WISE SELECTION ticked; the load window (w45.sql: load 45001,
+    ' The g170318 summary reports only with LOAD WISE SELECTION ticked; the load window (billcollectionload.sql: load 45001,
     ' none ticked = all) leaves MOHAN LAL's bill 45001 alone.
     <Test>
     Public Sub SalesmanSaleReportLoadWise()
-        Dim rows = Cells(RunEntryOn("w45", "Sk_SalesmanSaleReport_250310_Main_g170318", Period(FY1, FY2), Tick("DISTRIBUTION", "LOAD WISE SELECTION"), Tick()))
+        Dim rows = Cells(RunEntryOn("billcollectionload", "Sk_SalesmanSaleReport_250310_Main_g170318", Period(FY1, FY2), Tick("DISTRIBUTION", "LOAD WISE SELECTION"), Tick()))
         Assert.That(rows, Has.Some.EqualTo("LIFE CARE PHARMACY" & T & "1" & T & "200.00" & T & "0.00" & T & "200.00"))
         Assert.That(rows, Has.None.Contains("RAVI KUMAR"))
         Assert.That(rows.Last(), [Is].EqualTo("GRAND TOTAL" & T & T & "200.00" & T & "0.00" & T & "200.00"))
@@ -182,20 +182,20 @@ Public Class SalesmanAndCollectionSheetTests
     End Sub
 
     ' Level wise salesman / party / product, sale and transfer-out: the salesmen, then parties, HQtrs and bill
-    ' series 1 (w45.sql) untouched = all.
+    ' series 1 (billcollectionload.sql) untouched = all.
     <Test>
     Public Sub SalesmanLevelProdSaleParty()
-        Dim rows = Cells(RunEntryOn("w45", "Sk_SalesmanLevelProdSaleParty_280510_Main", Period(FY1, FY2), Tick("RAVI KUMAR", "SUNIL DAS", "TRANSFEROUT"), Tick()))
+        Dim rows = Cells(RunEntryOn("billcollectionload", "Sk_SalesmanLevelProdSaleParty_280510_Main", Period(FY1, FY2), Tick("RAVI KUMAR", "SUNIL DAS", "TRANSFEROUT"), Tick()))
         Assert.That(rows, Has.Some.EqualTo("TOTAL : RAVI KUMAR / LIFE CARE PHARMACY" & T & T & "55.00" & T & "0.00" & T & "1680.00"))
         Assert.That(rows, Has.None.Contains("MOHAN LAL"))
         Assert.That(rows.Last(), [Is].EqualTo("GRAND TOTAL" & T & T & "310.00" & T & "7.00" & T & "9440.00"))
     End Sub
 
-    ' Road challan of MOHAN LAL (w45.sql; only salesmen in service are listed): load 45001 issued 30
+    ' Road challan of MOHAN LAL (billcollectionload.sql; only salesmen in service are listed): load 45001 issued 30
     ' PARACETAMOL, his bill sold 10 (200), 20 come back.
     <Test>
     Public Sub ProductLedgerBySalesManTime()
-        Dim report = RunEntryOn("w45", "ProductLedgerBySalesMan_Time_Main", Period(FY1, FY2), Tick("MOHAN LAL"), Tick())
+        Dim report = RunEntryOn("billcollectionload", "ProductLedgerBySalesMan_Time_Main", Period(FY1, FY2), Tick("MOHAN LAL"), Tick())
         Dim rows = Cells(report)
         Assert.That(report.Label3.Text, Does.StartWith("Road Challan Salesman Wise Special Report"))
         Assert.That(rows, Has.Some.EqualTo("BILLS USED : 45001" & T & T & T & T & T & T & T & T))
