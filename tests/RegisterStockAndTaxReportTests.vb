@@ -60,10 +60,10 @@ Public Class RegisterStockAndTaxReportTests
     End Sub
 
     ' DAILY: the cash book; the cash receipt of 10 June and the cash payment voucher of 15 June
-    ' (registers27.sql) with the running balance.
+    ' (paymentpricecredit.sql) with the running balance.
     <Test>
     Public Sub Form11CashDaybook()
-        Dim rows = Run("registers27", "Form11Registers", Pick("DAILY"), Year)
+        Dim rows = Run("paymentpricecredit", "Form11Registers", Pick("DAILY"), Year)
         Assert.That(rows, Has.Some.EqualTo(Row("", "", "OPENING BALANCE", "", "", "", "0.00")))
         Assert.That(rows, Has.Some.EqualTo(Row("10/06/2024", "MRT-1", "CITY MEDICALS", "CASH RECEIVED", "1000.00", "0.00", "1000.00")))
         Assert.That(rows, Has.Some.EqualTo(Row("15/06/2024", "VHR-2701", "ALPHA LABS", "FREIGHT PAID", "0.00", "400.00", "600.00")))
@@ -297,10 +297,10 @@ Public Class RegisterStockAndTaxReportTests
     End Sub
 
     ' With the sales returns: the credit notes and bill returns come off; the price-difference note
-    ' on PARACETAMOL (registers27.sql) takes 20 off its amount and nothing off its quantity.
+    ' on PARACETAMOL (paymentpricecredit.sql) takes 20 off its amount and nothing off its quantity.
     <Test>
     Public Sub SPProductwise()
-        Dim rows = Run("registers27", "MR_SPProdcutwise_Main", Year, Pick("Incl. Free In Net Wt.", "Inc. Sales Return(F5)"))
+        Dim rows = Run("paymentpricecredit", "MR_SPProdcutwise_Main", Year, Pick("Incl. Free In Net Wt.", "Inc. Sales Return(F5)"))
         Assert.That(rows, Has.Some.EqualTo(Row("PARACETAMOL 500 TAB", "100.00", "5.00", "10.50", "1980.00")))
         Assert.That(rows, Has.Some.EqualTo(Row("GRAND TOTAL", "303.00", "7.00", "35.45", "9112.00")))
     End Sub
