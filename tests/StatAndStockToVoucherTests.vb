@@ -83,7 +83,7 @@ Public Class StatAndStockToVoucherTests
     ' (2, 128) and packing return 2801 (4, 80); the run is logged.
     <Test>
     Public Sub StockReconciliationAllSummaryGS()
-        Dim report = RunEntryOn("slips28", "StockReconciliationAllSummaryGS_Main", Period(#5/1/2024#, #6/30/2024#), Tick("MAIN"))
+        Dim report = RunEntryOn("packreturn", "StockReconciliationAllSummaryGS_Main", Period(#5/1/2024#, #6/30/2024#), Tick("MAIN"))
         Assert.That(report.Label3.Text, Does.Contain("Godown : MAIN From : 01/05/24 To 30/06/24"))
         Assert.That(Cells(report), Has.Some.StartsWith("500" & vbTab & "15100.00" & vbTab & "561" & vbTab & "388.00" & vbTab & "317" & vbTab & "9440.00" & vbTab & "744" & vbTab))
         Dim rs As New ADODB.Recordset
