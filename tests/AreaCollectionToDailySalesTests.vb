@@ -1,4 +1,4 @@
-' Block R1 (issue 15): each entry run from the MIS Reports menu on the seed data (bankclaimcard.sql adds bank copy,
+' The entries from the area collection report to the daily sales tracker, each run from the MIS Reports menu on the seed data (bankclaimcard.sql adds bank copy,
 ' claim, loyalty card and bill collection rows), dialogs answered in turn.
 <TestFixture, Apartment(Threading.ApartmentState.STA)>
 Public Class AreaCollectionToDailySalesTests
@@ -323,7 +323,7 @@ Public Class AreaCollectionToDailySalesTests
         Assert.That(Messages, [Is].Empty)
     End Sub
 
-    ' ---- Gap fill: reports that needed bankclaimcard.sql rows ----
+    ' ---- Reports on the rows of bankclaimcard.sql ----
 
     ' Currency counts of the collections (tests/data/extra/bankclaimcard.sql): notes received and refunded per bill.
     <Test>

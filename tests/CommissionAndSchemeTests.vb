@@ -1,4 +1,4 @@
-' Blocks W1 (issue 7, commission) and W2 (issue 8, scheme circular / scheme ledger), run from the
+' The commission entries and the scheme circular and scheme ledger entries, run from the
 ' MIS Reports menu on the seed plus tests/data/extra/commissionscheme.sql (commissions 12001/12002, company schemes 12001/12002).
 <TestFixture, Apartment(Threading.ApartmentState.STA)>
 Public Class CommissionAndSchemeTests

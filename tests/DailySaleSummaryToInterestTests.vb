@@ -1,4 +1,4 @@
-' Block R2 (issue 16): each entry run from the MIS Reports menu on the seed data, dialogs answered in turn.
+' The entries from the daily sale summary to the due date interest reports, each run from the MIS Reports menu on the seed data, dialogs answered in turn.
 <TestFixture, Apartment(Threading.ApartmentState.STA)>
 Public Class DailySaleSummaryToInterestTests
     Private Shared Function Year() As Action(Of Form)
@@ -232,7 +232,7 @@ Public Class DailySaleSummaryToInterestTests
         Assert.That(Blank(RunEntry("Sk_GodownTransactionProductWise_MAIN_g300418", Cancel(), Tick("MAIN"))))
     End Sub
 
-    ' ---- Gap fill: reports that needed interestorderemi.sql rows (tests/data/extra/interestorderemi.sql) ----
+    ' ---- Reports on the rows of tests/data/extra/interestorderemi.sql ----
 
     ' Order 2000 reaches sale 2002 through quotation Q2000 (sale.lrno). The order's three lines each meet the
     ' bill's two lines in the code's joins, so each product column holds the bill's 70 and QTY the ordered sum.

@@ -1,4 +1,4 @@
-' Block R3 (issue 17): report entries run from the MIS Reports menu on the shared seed.
+' The entries from the purchase interest report to the multi-year collection reports, run from the MIS Reports menu on the shared seed.
 <TestFixture, Apartment(Threading.ApartmentState.STA)>
 Public Class InterestPurchaseToMultiYearCollectionTests
     Private Shared ReadOnly Year() As Action(Of Form) = {Period(#4/1/2024#, #3/31/2025#)}

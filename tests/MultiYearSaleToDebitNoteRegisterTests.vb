@@ -1,4 +1,4 @@
-' Block R4: the MIS Reports entries from MultipleYearSaleReportComp to ProductWiseDebitNoteRegister, run from the menu.
+' The MIS Reports entries from MultipleYearSaleReportComp to ProductWiseDebitNoteRegister, run from the menu.
 <TestFixture, Apartment(Threading.ApartmentState.STA)>
 Public Class MultiYearSaleToDebitNoteRegisterTests
     Private ReadOnly Year As Action(Of Form) = Period(#4/1/2024#, #3/31/2025#)

@@ -1,4 +1,4 @@
-' Block R5: product-wise stock, replacement, purchase register, remarks, reconcile and bank reports.
+' Product-wise stock, replacement, purchase register, remarks, reconcile and bank reports.
 <TestFixture, Apartment(Threading.ApartmentState.STA)>
 Public Class ProductStockToReplacementRegisterTests
     Private ReadOnly Year As Action(Of Form) = Period(#4/1/2024#, #3/31/2025#)

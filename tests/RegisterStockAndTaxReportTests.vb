@@ -1,4 +1,4 @@
-' Blocks W3, W6, W7, W8 (issues 9, 12, 13, 14): Form11Registers' registers, the godown, stock
+' Form11Registers' registers, the godown, stock
 ' ledger and transfer reports, the sales registers and HSN/GST/extract reports, and the other
 ' reports, run from the MIS Reports menu on the seed (plus tests/data/extra/godowntransfergst.sql).
 <TestFixture, Apartment(Threading.ApartmentState.STA)>
@@ -15,7 +15,7 @@ Public Class RegisterStockAndTaxReportTests
         Return String.Join(T, cells)
     End Function
 
-    ' ---- W3: the registers Form11Registers offers ----
+    ' ---- The registers Form11Registers offers ----
 
     ' SALE MONTHLY (ticked at the start): bills and net amount month by month.
     <Test>
@@ -111,7 +111,7 @@ Public Class RegisterStockAndTaxReportTests
         Assert.That(rows.All(Function(r) r.Trim(ChrW(9)) = ""))
     End Sub
 
-    ' ---- W6: godown, stock ledger, transfer and replacement ----
+    ' ---- Godown, stock ledger, transfer and replacement ----
 
     ' Batch-wise stock of every godown: PARACETAMOL 100 + 200 - 145 = 155.
     <Test>
@@ -180,7 +180,7 @@ Public Class RegisterStockAndTaxReportTests
         Assert.That(rows.All(Function(r) r.Trim(ChrW(9)) = ""))
     End Sub
 
-    ' ---- W7: sales registers, HSN/GST and extract ----
+    ' ---- Sales registers, HSN/GST and extract ----
 
     ' Sale HSN summary: the seed's bill lines carry tax plan "0", which no tax plan names, so the
     ' report says no transaction exists and writes no rows.
@@ -243,7 +243,7 @@ Public Class RegisterStockAndTaxReportTests
         Assert.That(rows.Last(), [Is].EqualTo(Row("GRAND TOTAL", "", "9440.00", "0.00", "9440.00")))
     End Sub
 
-    ' ---- W8: other reports ----
+    ' ---- Other reports ----
 
     ' Master ledger 36001: its two parties' unpaid bills, all older than 90 days on 31/03/25.
     <Test>

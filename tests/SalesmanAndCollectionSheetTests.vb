@@ -1,4 +1,4 @@
-' Blocks W4 and W5 (issues 10, 11): the salesman sale, collection, outstanding and profit entries, the
+' The salesman sale, collection, outstanding and profit entries, the
 ' collection sheets and the executive product-group summary, run from the MIS Reports menu on the seed.
 <TestFixture, Apartment(Threading.ApartmentState.STA)>
 Public Class SalesmanAndCollectionSheetTests

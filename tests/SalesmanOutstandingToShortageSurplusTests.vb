@@ -1,4 +1,4 @@
-' Block R7 (issue 21): the salesman outstanding/sale/commission/collection, sales register,
+' The salesman outstanding/sale/commission/collection, sales register,
 ' scheme, SD-RS and shortage/surplus entries, run from the MIS Reports menu on the seeded data.
 <TestFixture, Apartment(Threading.ApartmentState.STA)>
 Public Class SalesmanOutstandingToShortageSurplusTests
