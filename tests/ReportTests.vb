@@ -53,7 +53,7 @@ Public Class ReportTests
     Public Sub UserLogRow()
         Dim report = RunEntry("CompanyWiseInvestment_Main", Tick())
         Dim rs As New ADODB.Recordset
-        rs.Open("select operator, title, details from userlog", ADOStrcnn, 3, 1)
+        rs.Open("select operator, title, details from userlog", ADOStrcnn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockReadOnly)
         Assert.That(rs.RecordCount, [Is].EqualTo(1))
         Assert.That(rs.Fields("title").Value, [Is].EqualTo(report.Text))
         Assert.That(rs.Fields("details").Value, [Is].EqualTo(report.Label3.Text))

@@ -87,7 +87,7 @@ Public Class StatAndStockToVoucherTests
         Assert.That(report.Label3.Text, Does.Contain("Godown : MAIN From : 01/05/24 To 30/06/24"))
         Assert.That(Cells(report), Has.Some.StartsWith("500" & vbTab & "15100.00" & vbTab & "561" & vbTab & "388.00" & vbTab & "317" & vbTab & "9440.00" & vbTab & "744" & vbTab))
         Dim rs As New ADODB.Recordset
-        rs.Open("select details from userlog", ADOStrcnn, 3, 1)
+        rs.Open("select details from userlog", ADOStrcnn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockReadOnly)
         Assert.That(CStr(rs.Fields("details").Value), Does.Contain("Godown : MAIN"))
     End Sub
 
