@@ -7,8 +7,7 @@ Public Class RegisterStockAndTaxReportTests
     Private Const T As String = vbTab
 
     Private Function Run(ByVal data As String, ByVal routine As String, ByVal ParamArray answers() As Action(Of Form)) As List(Of String)
-        Dim rows = Cells(RunEntryOn(data, routine, answers))
-        Return rows
+        Return Cells(RunEntryOn(data, routine, answers))
     End Function
 
     Private Shared Function Row(ByVal ParamArray cells() As String) As String
