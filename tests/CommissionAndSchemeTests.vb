@@ -57,7 +57,7 @@ Public Class CommissionAndSchemeTests
     <Test>
     Public Sub CommissionCancelled()
         Dim rows = Run("SK_SalesCoMMissionCompGroupWise_MAIN", Period(FY1, FY2), Cancel())
-        Assert.That(rows.All(Function(r) r.Trim(ChrW(9)) = ""))
+        Assert.That(rows.All(Function(r) r.Trim(ControlChars.Tab) = ""))
         Assert.That(Messages, [Is].Empty)
     End Sub
 
@@ -119,7 +119,7 @@ Public Class CommissionAndSchemeTests
     Public Sub SchemeCircularNoScheme()
         Dim rows = Cells(RunEntry("MR_SchemeCircularCompParty_main_g06072019", Period(S1, S2), Tick()))
         Assert.That(Messages, [Is].EqualTo({"EvneVex: OK"}))
-        Assert.That(rows.All(Function(r) r.Trim(ChrW(9)) = ""))
+        Assert.That(rows.All(Function(r) r.Trim(ControlChars.Tab) = ""))
     End Sub
 
     ' Party then company: every party, company and group (nothing ticked).
@@ -160,6 +160,6 @@ Public Class CommissionAndSchemeTests
     <Test>
     Public Sub SchemeLedgerCancelled()
         Dim rows = Run("SK_SchemeLedger_MAIN", Cancel())
-        Assert.That(rows.All(Function(r) r.Trim(ChrW(9)) = ""))
+        Assert.That(rows.All(Function(r) r.Trim(ControlChars.Tab) = ""))
     End Sub
 End Class

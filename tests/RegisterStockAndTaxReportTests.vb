@@ -107,7 +107,7 @@ Public Class RegisterStockAndTaxReportTests
     <Test>
     Public Sub Form11Cancelled()
         Dim rows = Run(Nothing, "Form11Registers", Cancel())
-        Assert.That(rows.All(Function(r) r.Trim(ChrW(9)) = ""))
+        Assert.That(rows.All(Function(r) r.Trim(ControlChars.Tab) = ""))
     End Sub
 
     ' ---- Godown, stock ledger, transfer and replacement ----
@@ -139,7 +139,7 @@ Public Class RegisterStockAndTaxReportTests
     <Test>
     Public Sub StockLedgerNoGodown()
         Dim rows = Run(Nothing, "StockLedgerProductGodown_Main", Year, Pick("PARACETAMOL 500 TAB"))
-        Assert.That(rows.All(Function(r) r.Trim(ChrW(9)) = ""))
+        Assert.That(rows.All(Function(r) r.Trim(ControlChars.Tab) = ""))
     End Sub
 
     <Test>
@@ -176,7 +176,7 @@ Public Class RegisterStockAndTaxReportTests
     <Test>
     Public Sub GodownPeriodCancelled()
         Dim rows = Run(Nothing, "StockTransferReport_MAIN", Cancel())
-        Assert.That(rows.All(Function(r) r.Trim(ChrW(9)) = ""))
+        Assert.That(rows.All(Function(r) r.Trim(ControlChars.Tab) = ""))
     End Sub
 
     ' ---- Sales registers, HSN/GST and extract ----
@@ -187,7 +187,7 @@ Public Class RegisterStockAndTaxReportTests
     Public Sub CommodityWiseSaleNoTransaction()
         Dim report = RunEntry("RG_CommodityWiseSale_Main", Year, Pick())
         Assert.That(Messages, Has.Count.EqualTo(1))
-        Assert.That(Cells(report).All(Function(r) r.Trim(ChrW(9)) = ""))
+        Assert.That(Cells(report).All(Function(r) r.Trim(ControlChars.Tab) = ""))
     End Sub
 
     ' Products of group PHYSICAL: SURGICAL GLOVES 50 opening, 7 received (5 surplus, 2 replaced
@@ -229,7 +229,7 @@ Public Class RegisterStockAndTaxReportTests
     Public Sub SalesRegisterRNoData()
         Dim report = RunEntry("MR_SalesRegisterR_Main", Year)
         Assert.That(Messages, Has.Count.EqualTo(1))
-        Assert.That(Cells(report).All(Function(r) r.Trim(ChrW(9)) = ""))
+        Assert.That(Cells(report).All(Function(r) r.Trim(ControlChars.Tab) = ""))
     End Sub
 
     ' Bill series 1 ticked, then the tax plans (godowntransfergst.sql: CGST 6%, SGST 6%; none ticked = all): the
@@ -323,7 +323,7 @@ Public Class RegisterStockAndTaxReportTests
     <TestCase("RG_HSNBillCopyDateWise_Main")>
     Public Sub SelectionCancelled(ByVal routine As String)
         Dim rows = Run(Nothing, routine, Year, Cancel())
-        Assert.That(rows.All(Function(r) r.Trim(ChrW(9)) = ""))
+        Assert.That(rows.All(Function(r) r.Trim(ControlChars.Tab) = ""))
     End Sub
     ' ---- taxed data (godowntransfergst.sql: GLUCOSE POWDER, HSN 1702, GST 12% = CGST 6% + SGST 6%) ----
 

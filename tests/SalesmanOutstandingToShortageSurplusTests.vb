@@ -139,7 +139,7 @@ Public Class SalesmanOutstandingToShortageSurplusTests
         Dim rows = RunWithExtraRows("SalesRegister", Period(FY1, FY2), Tick())
         Assert.That(rows(0), Does.EndWith("SALES" & T & "DISC" & T & "OUTPUT VAT" & T & "CASH DISC" & T & "FREIGHT/OTHER ADJ" & T & "ROUND OFF" & T & "GROSS" & T & "NARRATION"))
         Assert.That(rows, Has.Some.EqualTo("SALE-EVX1002" & T & "15/05/24" & T & "LIFE CARE PHARMACY" & T & "MARINE DRIVE" & T & "KOCHI" & T & T & T & "0.00" & T & "1680.00" & T & "0.00" & T & "0.00" & T & "0.00" & T & "0.00" & T & "0.00" & T & "1680.00" & T))
-        Dim total() As String = rows.Single(Function(r) r.Contains("TOTAL : ")).Split(ChrW(9))
+        Dim total() As String = rows.Single(Function(r) r.Contains("TOTAL : ")).Split(ControlChars.Tab)
         Assert.That({total(2), total(8), total(14)}, [Is].EqualTo({"TOTAL : 4", "9440.00", "9440.00"}))
     End Sub
 
@@ -292,7 +292,7 @@ Public Class SalesmanOutstandingToShortageSurplusTests
     <Test>
     Public Sub ArgsPeriodCancelled()
         Dim rows = Run("RG_SalesManWiseMonthlyCollection_Summary", Cancel())
-        Assert.That(rows.All(Function(r) r.Trim(ChrW(9)) = ""))
+        Assert.That(rows.All(Function(r) r.Trim(ControlChars.Tab) = ""))
         Assert.That(Messages, [Is].Empty)
     End Sub
 
@@ -310,7 +310,7 @@ Public Class SalesmanOutstandingToShortageSurplusTests
     <Test>
     Public Sub SalesStockCompanyCancelled()
         Dim rows = Run("SalesStockCompany_Main", Period(FY1, FY2), Cancel())
-        Assert.That(rows.All(Function(r) r.Trim(ChrW(9)) = ""))
+        Assert.That(rows.All(Function(r) r.Trim(ControlChars.Tab) = ""))
     End Sub
 
     ' SD-RS month-wise SKU value/volume: two heading rows (month, then VOL/VAL) and each product's
