@@ -255,7 +255,7 @@ Public Class InterestPurchaseToMultiYearCollectionTests
     ' under his name, a total for a salesman with more than one, and the grand total.
     <Test>
     Public Sub ManualReceiptIssue()
-        Dim rows = Cells(RunEntryOn("labourlorryloyalty", "As_ManualReceiptIssueDetailReport_240511_Main", Period(#4/1/2024#, #3/31/2025#), Tick()))
+        Dim rows = Cells(RunEntryOn("labourlorryloyalty", "As_ManualReceiptIssueDetailReport_240511_Main", Year(0), Tick()))
         Assert.That(rows, Has.Some.StartsWith(Row("RAVI KUMAR", "")).And.Some.StartsWith(Row("MR2", "3001", "12/06/24", "500.00", "LIFE CARE PHARMACY")))
         Assert.That(rows, Has.Some.StartsWith(Row("SMan TOTA.2", "", "", "1500.00")).And.Some.StartsWith(Row("GRAND TOTA.:2", "", "", "2900.00")))
     End Sub
