@@ -4,6 +4,7 @@
 ' Only the members the program calls. Widths and heights are in twips, 15 to a pixel.
 Imports System.Drawing
 Imports System.Windows.Forms
+Imports MSHierarchicalFlexGridLib
 
 Namespace MSHierarchicalFlexGridLib
     ' Constants rather than an Enum: a file imports AlignmentSettings for its names and also calls Format(x, "0.00"),
@@ -54,7 +55,7 @@ Namespace AxMSHierarchicalFlexGridLib
             Public Align As Integer = -1
         End Class
         Friend Class Column
-            Public Width As Integer = -1, Align As Integer = 9, AlignFixed As Integer = -1, Data As Object = 0
+            Public Width As Integer = -1, Align As Integer = AlignmentSettings.flexAlignGeneral, AlignFixed As Integer = -1, Data As Object = 0
         End Class
 
         Friend mCells As New List(Of Cell()), mColumns As New List(Of Column)  ' one array of cells a row
@@ -87,7 +88,7 @@ Namespace AxMSHierarchicalFlexGridLib
         End Function
         ' The current cell, or every cell of Row..RowSel x Col..ColSel when FillStyle is 1 (repeat).
         Private Sub ForSel(f As Action(Of Cell))
-            If mFill <> 1 Then f(CellAt(mRow, mCol)) : Changed(False) : Return
+            If mFill <> FillStyleSettings.flexFillRepeat Then f(CellAt(mRow, mCol)) : Changed(False) : Return
             For r = Math.Min(mRow, mRowSel) To Math.Max(mRow, mRowSel)
                 For c = Math.Min(mCol, mColSel) To Math.Max(mCol, mColSel)
                     f(CellAt(r, c))
@@ -278,7 +279,7 @@ Namespace AxMSHierarchicalFlexGridLib
         End Property
         Public Property CellAlignment As Integer
             Get
-                Dim a = CellAt(mRow, mCol).Align : Return If(a < 0, 9, a)
+                Dim a = CellAt(mRow, mCol).Align : Return If(a < 0, AlignmentSettings.flexAlignGeneral, a)
             End Get
             Set(value As Integer)
                 ForSel(Sub(x) x.Align = value)
@@ -329,7 +330,7 @@ Namespace AxMSHierarchicalFlexGridLib
         ' Sorts the rows below the fixed ones by the columns Col..ColSel (SortSettings 1-8; odd ascending, even descending).
         Public WriteOnly Property Sort As Integer
             Set(value As Integer)
-                If value < 1 OrElse value > 8 Then Return
+                If value < SortSettings.flexSortGenericAscending OrElse value > SortSettings.flexSortStringDescending Then Return
                 Dim c1 = Math.Min(mCol, mColSel), c2 = Math.Max(mCol, mColSel), fr = mFixedRows
                 Dim body = mCells.GetRange(fr, mCells.Count - fr), order = Enumerable.Range(0, body.Count).ToList()
                 order.Sort(Function(i, j)
@@ -348,12 +349,12 @@ Namespace AxMSHierarchicalFlexGridLib
         End Function
         Private Shared Function CompareText(a As String, b As String, how As Integer) As Integer
             Select Case how
-                Case 1, 2
+                Case SortSettings.flexSortGenericAscending, SortSettings.flexSortGenericDescending
                     If IsNumeric(a) AndAlso IsNumeric(b) Then Return CDbl(a).CompareTo(CDbl(b))
                     Return String.Compare(a, b, StringComparison.CurrentCulture)
-                Case 3, 4
+                Case SortSettings.flexSortNumericAscending, SortSettings.flexSortNumericDescending
                     Return If(IsNumeric(a), CDbl(a), 0).CompareTo(If(IsNumeric(b), CDbl(b), 0))
-                Case 5, 6
+                Case SortSettings.flexSortStringNoCaseAscending, SortSettings.flexSortStringNoCaseDescending
                     Return String.Compare(a, b, StringComparison.CurrentCultureIgnoreCase)
             End Select
             Return String.CompareOrdinal(a, b)
@@ -449,7 +450,7 @@ Namespace AxMSHierarchicalFlexGridLib
             If x IsNot Nothing AndAlso x.Text <> "" Then
                 Dim a = x.Align
                 If a < 0 Then a = If(fixd, ColAlignmentFixed(c), mColumns(c).Align)
-                If a < 0 OrElse a > 8 Then a = If(IsNumeric(x.Text), 7, 1) ' general: numbers right, text left
+                If a < 0 OrElse a > AlignmentSettings.flexAlignRightBottom Then a = If(IsNumeric(x.Text), AlignmentSettings.flexAlignRightCenter, AlignmentSettings.flexAlignLeftCenter) ' general: numbers right, text left
                 Using sf As New StringFormat(If(mWrap, 0, StringFormatFlags.NoWrap)), b As New SolidBrush(fore)
                     sf.Alignment = CType(a \ 3, StringAlignment) : sf.LineAlignment = CType(a Mod 3, StringAlignment)
                     g.DrawString(x.Text, CellFont(x), b, New RectangleF(rc.X + 2, rc.Y + 1, rc.Width - 4, rc.Height - 2), sf)
