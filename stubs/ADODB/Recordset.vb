@@ -299,7 +299,7 @@ Namespace ADODB
             End Get
             Set(v As Object)
                 If row Is Nothing Then Throw Recordset.NoRecord()
-                v = V0(v)
+                v = ValueOf(v)
                 If v Is Nothing Then v = DBNull.Value
                 If col.DataType IsNot GetType(Object) AndAlso v IsNot DBNull.Value Then v = Convert.ChangeType(v, col.DataType)
                 row(col) = v
@@ -332,7 +332,7 @@ Namespace ADODB
             Return If(f Is Nothing, ToString(), f.ToString(format, p))
         End Function
 
-        Private Shared Function V0(o As Object) As Object
+        Private Shared Function ValueOf(o As Object) As Object
             Return If(TypeOf o Is Field, DirectCast(o, Field).Value, o)
         End Function
 
@@ -365,46 +365,46 @@ Namespace ADODB
         End Operator
 
         Public Shared Operator +(a As Field, b As Object) As Object
-            Return Operators.AddObject(a.Value, V0(b))
+            Return Operators.AddObject(a.Value, ValueOf(b))
         End Operator
         Public Shared Operator +(a As Object, b As Field) As Object
-            Return Operators.AddObject(V0(a), b.Value)
+            Return Operators.AddObject(ValueOf(a), b.Value)
         End Operator
         Public Shared Operator +(a As Field, b As Field) As Object
             Return Operators.AddObject(a.Value, b.Value)
         End Operator
         Public Shared Operator -(a As Field, b As Object) As Object
-            Return Operators.SubtractObject(a.Value, V0(b))
+            Return Operators.SubtractObject(a.Value, ValueOf(b))
         End Operator
         Public Shared Operator -(a As Object, b As Field) As Object
-            Return Operators.SubtractObject(V0(a), b.Value)
+            Return Operators.SubtractObject(ValueOf(a), b.Value)
         End Operator
         Public Shared Operator -(a As Field, b As Field) As Object
             Return Operators.SubtractObject(a.Value, b.Value)
         End Operator
         Public Shared Operator *(a As Field, b As Object) As Object
-            Return Operators.MultiplyObject(a.Value, V0(b))
+            Return Operators.MultiplyObject(a.Value, ValueOf(b))
         End Operator
         Public Shared Operator *(a As Object, b As Field) As Object
-            Return Operators.MultiplyObject(V0(a), b.Value)
+            Return Operators.MultiplyObject(ValueOf(a), b.Value)
         End Operator
         Public Shared Operator *(a As Field, b As Field) As Object
             Return Operators.MultiplyObject(a.Value, b.Value)
         End Operator
         Public Shared Operator /(a As Field, b As Object) As Object
-            Return Operators.DivideObject(a.Value, V0(b))
+            Return Operators.DivideObject(a.Value, ValueOf(b))
         End Operator
         Public Shared Operator /(a As Object, b As Field) As Object
-            Return Operators.DivideObject(V0(a), b.Value)
+            Return Operators.DivideObject(ValueOf(a), b.Value)
         End Operator
         Public Shared Operator /(a As Field, b As Field) As Object
             Return Operators.DivideObject(a.Value, b.Value)
         End Operator
         Public Shared Operator &(a As Field, b As Object) As Object
-            Return Operators.ConcatenateObject(a.Value, V0(b))
+            Return Operators.ConcatenateObject(a.Value, ValueOf(b))
         End Operator
         Public Shared Operator &(a As Object, b As Field) As Object
-            Return Operators.ConcatenateObject(V0(a), b.Value)
+            Return Operators.ConcatenateObject(ValueOf(a), b.Value)
         End Operator
         Public Shared Operator &(a As Field, b As Field) As Object
             Return Operators.ConcatenateObject(a.Value, b.Value)
@@ -418,8 +418,8 @@ Namespace ADODB
 
         ' A NULL compares as "" with text and as 0 with numbers, as VB's Nothing does.
         Private Shared Function Cmp(a As Object, b As Object) As Integer
-            a = V0(a)
-            b = V0(b)
+            a = ValueOf(a)
+            b = ValueOf(b)
             If a Is DBNull.Value Then a = If(TypeOf b Is String, "", Nothing)
             If b Is DBNull.Value Then b = If(TypeOf a Is String, "", Nothing)
             Return Operators.CompareObject(a, b, False)
