@@ -483,56 +483,56 @@ Namespace ADODB
         Public Function GetTypeCode() As TypeCode Implements IConvertible.GetTypeCode
             Return Convert.GetTypeCode(Value)
         End Function
-        Private Function C() As IConvertible
+        Private Function AsConvertible() As IConvertible
             Return DirectCast(Value, IConvertible)
         End Function
         Public Function ToBoolean(p As IFormatProvider) As Boolean Implements IConvertible.ToBoolean
-            Return C.ToBoolean(p)
+            Return AsConvertible.ToBoolean(p)
         End Function
         Public Function ToChar(p As IFormatProvider) As Char Implements IConvertible.ToChar
-            Return C.ToChar(p)
+            Return AsConvertible.ToChar(p)
         End Function
         Public Function ToSByte(p As IFormatProvider) As SByte Implements IConvertible.ToSByte
-            Return C.ToSByte(p)
+            Return AsConvertible.ToSByte(p)
         End Function
         Public Function ToByte(p As IFormatProvider) As Byte Implements IConvertible.ToByte
-            Return C.ToByte(p)
+            Return AsConvertible.ToByte(p)
         End Function
         Public Function ToInt16(p As IFormatProvider) As Short Implements IConvertible.ToInt16
-            Return C.ToInt16(p)
+            Return AsConvertible.ToInt16(p)
         End Function
         Public Function ToUInt16(p As IFormatProvider) As UShort Implements IConvertible.ToUInt16
-            Return C.ToUInt16(p)
+            Return AsConvertible.ToUInt16(p)
         End Function
         Public Function ToInt32(p As IFormatProvider) As Integer Implements IConvertible.ToInt32
-            Return C.ToInt32(p)
+            Return AsConvertible.ToInt32(p)
         End Function
         Public Function ToUInt32(p As IFormatProvider) As UInteger Implements IConvertible.ToUInt32
-            Return C.ToUInt32(p)
+            Return AsConvertible.ToUInt32(p)
         End Function
         Public Function ToInt64(p As IFormatProvider) As Long Implements IConvertible.ToInt64
-            Return C.ToInt64(p)
+            Return AsConvertible.ToInt64(p)
         End Function
         Public Function ToUInt64(p As IFormatProvider) As ULong Implements IConvertible.ToUInt64
-            Return C.ToUInt64(p)
+            Return AsConvertible.ToUInt64(p)
         End Function
         Public Function ToSingle(p As IFormatProvider) As Single Implements IConvertible.ToSingle
-            Return C.ToSingle(p)
+            Return AsConvertible.ToSingle(p)
         End Function
         Public Function ToDouble(p As IFormatProvider) As Double Implements IConvertible.ToDouble
-            Return C.ToDouble(p)
+            Return AsConvertible.ToDouble(p)
         End Function
         Public Function ToDecimal(p As IFormatProvider) As Decimal Implements IConvertible.ToDecimal
-            Return C.ToDecimal(p)
+            Return AsConvertible.ToDecimal(p)
         End Function
         Public Function ToDateTime(p As IFormatProvider) As Date Implements IConvertible.ToDateTime
-            Return C.ToDateTime(p)
+            Return AsConvertible.ToDateTime(p)
         End Function
         Public Overloads Function ToString(p As IFormatProvider) As String Implements IConvertible.ToString
-            Return C.ToString(p)
+            Return AsConvertible.ToString(p)
         End Function
         Public Function ToType(t As System.Type, p As IFormatProvider) As Object Implements IConvertible.ToType
-            Return C.ToType(t, p)
+            Return AsConvertible.ToType(t, p)
         End Function
     End Class
 
