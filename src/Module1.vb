@@ -36,8 +36,8 @@ Public Module Module1
         Dim aconnet As String = "provider=sqloledb;" & _
                "Server=server\mssql8; " & _
                "Database=tsstest; " & _
-               "User Id=test; " & _
-               "password=test"
+               "User Id=" & System.Configuration.ConfigurationManager.AppSettings("SqlUserId") & "; " & _
+               "password=" & System.Configuration.ConfigurationManager.AppSettings("SqlPassword")
         ' G_con1 is only constructed here, not opened.
         ' G_con1 = New OleDbConnection(aconnet)   (no OleDb provider under Mono; only the uncalled asDatabaseDetailForCrystalReport reads G_con1)
         ' Stays False if G_con.Open throws before reaching this line.
