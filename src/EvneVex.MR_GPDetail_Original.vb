@@ -112,12 +112,12 @@ Partial Public Class EvneVex
             sSQL1 = "Select product.pname,Product.pno1 from Product where ucase(ltrim(rtrim(Product.groupname)))='VERTUAL'" _
             & " order by product.pname"
         Else
-            sSQL1 = "Select distinct product.pname,Product.pno1 from ((((((orderin left join orderindetail on orderin.sno=orderindetail.sno)left join quotation on cstr(orderin.sno)=QUOTATION.ORDERNO)left join PACK on quotation.invno=PACK.lrno)  left join PACKdetail on PACK.invno=PACKdetail.invno)left join product on PACKdetail.pno1=product.pno1)left join party on PACK.pcode=party.pcode)left join district on party.partydistrict=district.districtno where ucase(ltrim(rtrim(Product.groupname)))='PHYSICAL' and PARTY.PCODE in(" & P_TPROD1 & ") and PACK.invdate between # " & p_Dt1 & "# and # " & p_Dt2 & "# order by product.pname"
+            sSQL1 = "Select distinct product.pname,Product.pno1 from ((((((orderin left join orderindetail on orderin.sno=orderindetail.sno)left join quotation on cstr(orderin.sno)=QUOTATION.ORDERNO)left join PACK on quotation.invno=PACK.lrno)  left join PACKdetail on PACK.invno=PACKdetail.invno)left join product on PACKdetail.pno1=product.pno1)left join party on PACK.pcode=party.pcode)left join district on party.partydistrict=district.districtno where ucase(ltrim(rtrim(Product.groupname)))='PHYSICAL' and PARTY.PCODE in(" & Rpt_Marks(Rpt_Items(P_TPROD1)) & ") and PACK.invdate between ? and ? order by product.pname"
         End If
         'Using Connection String Open Method
         rsprProduct = Nothing
         rsprProduct = New ADODB.Recordset
-        rsprProduct.Open(sSQL1, conPMS, ADODB.CursorTypeEnum.adOpenStatic)
+        rsprProduct.Open(Rpt_CmdT(conPMS, sSQL1, If(trans = 0, New Object() {}, New Object() {Rpt_Items(P_TPROD1), Rpt_MDY(p_Dt1), Rpt_MDY(p_Dt2)})), , ADODB.CursorTypeEnum.adOpenStatic)
         If rsprProduct.RecordCount > 0 Then
             RowCnt = Val(rsprProduct.RecordCount)
             ReDim ArrProduct(RowCnt, 2)
@@ -193,13 +193,13 @@ Partial Public Class EvneVex
 
             sSQL1 = ""
             sSQL1 = " Select orderin.sno as sno2,orderin.date as orddate2,orderin.refno as sno,orderin.validdate as orddate,PARTY.PNAME AS PARTY,PARTY.PCODE,PARTY.PARTYDISTRICT,district.districtname,PACKdetail.pno1,Product.saleableno,product.pname,sum(orderindetail.quantity) as ordqty,sum(PACKdetail.quantity) as outqty,PACK.invno,PACK.AUTOINC,PACK.invdate " _
-            & " from ((((((orderin left join orderindetail on orderin.sno=orderindetail.sno)left join quotation on cstr(orderin.sno)=QUOTATION.ORDERNO)left join PACK on quotation.invno=PACK.lrno)  left join PACKdetail on PACK.invno=PACKdetail.invno)left join product on PACKdetail.pno1=product.pno1)left join party on PACK.pcode=party.pcode)left join district on party.partydistrict=district.districtno where ucase(ltrim(rtrim(Product.groupname)))='PHYSICAL' and PARTY.PCODE in(" & TempPostn & ") and PACK.invdate between # " & p_Dt1 & "# and # " & p_Dt2 & "# " _
+            & " from ((((((orderin left join orderindetail on orderin.sno=orderindetail.sno)left join quotation on cstr(orderin.sno)=QUOTATION.ORDERNO)left join PACK on quotation.invno=PACK.lrno)  left join PACKdetail on PACK.invno=PACKdetail.invno)left join product on PACKdetail.pno1=product.pno1)left join party on PACK.pcode=party.pcode)left join district on party.partydistrict=district.districtno where ucase(ltrim(rtrim(Product.groupname)))='PHYSICAL' and PARTY.PCODE in(" & Rpt_Marks(Rpt_Items(TempPostn)) & ") and PACK.invdate between ? and ? " _
             & " group by orderin.sno,orderin.date,orderin.refno ,orderin.validdate,PARTY.PNAME ,PARTY.PCODE,PARTY.PARTYDISTRICT,district.districtname,PACKdetail.pno1,Product.saleableno,product.pname ,PACK.invno,PACK.AUTOINC,PACK.invdate" _
             & " order by PACK.invdate,PACK.AUTOINC,orderin.date,orderin.sno"
             'Using Connection String Open Method
             rs = Nothing
             rs = New ADODB.Recordset
-            rs.Open(sSQL1, conPMS, ADODB.CursorTypeEnum.adOpenStatic)
+            rs.Open(Rpt_CmdT(conPMS, sSQL1, Rpt_Items(TempPostn), Rpt_MDY(p_Dt1), Rpt_MDY(p_Dt2)), , ADODB.CursorTypeEnum.adOpenStatic)
             i = 0
             If rs.RecordCount > 0 Then
                 Do While Not rs.EOF
