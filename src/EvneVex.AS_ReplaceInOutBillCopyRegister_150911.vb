@@ -109,7 +109,7 @@ Partial Public Class EvneVex
             sqlstringReplacein = sqlstringReplacein + "replaceindetail.taxtype, replaceindetail.taxamount, replaceindetail.amount "
             sqlstringReplacein = sqlstringReplacein + "FROM (((product LEFT OUTER JOIN party Company ON [product].[company] = [Company].[pcode]) RIGHT OUTER JOIN replaceindetail ON [product].[pno1] = replaceindetail.pno1) "
             sqlstringReplacein = sqlstringReplacein + "RIGHT OUTER JOIN (replacein LEFT OUTER JOIN party ON replacein.pcode = party.pcode) ON replaceindetail.creditno = replacein.creditno) "
-            sqlstringReplacein = sqlstringReplacein + "where replacein.creditdate between #" + Format(cdt1, "MM/dd/yyyy") + "# and #" + Format(cdt2, "MM/dd/yyyy") + "# and replacein.pcode in (" + PartyCode + ")"
+            sqlstringReplacein = sqlstringReplacein + "where replacein.creditdate between #" + Format(cdt1, "MM/dd/yyyy") + "# and #" + Format(cdt2, "MM/dd/yyyy") + "# and replacein.pcode in (" + Rpt_Marks(Rpt_Items(PartyCode)) + ")"
 
             sqlstringReplaceout = "SELECT 'Replacement OUT' as tbltype,replaceout.invno as creditno, replaceout.invdate as creditdate, "
             sqlstringReplaceout = sqlstringReplaceout + "party.pname, party.city,  "
@@ -121,7 +121,7 @@ Partial Public Class EvneVex
             sqlstringReplaceout = sqlstringReplaceout + "FROM  (((product LEFT OUTER JOIN party Company ON [product].[company] = [Company].[pcode]) "
             sqlstringReplaceout = sqlstringReplaceout + "RIGHT OUTER JOIN replaceoutdetail ON [product].[pno1] = replaceoutdetail.pno1) "
             sqlstringReplaceout = sqlstringReplaceout + "RIGHT OUTER JOIN (replaceout LEFT OUTER JOIN party ON replaceout.pcode = party.pcode) ON replaceoutdetail.invno = replaceout.invno) "
-            sqlstringReplaceout = sqlstringReplaceout + "where replaceout.invdate between #" + Format(cdt1, "MM/dd/yyyy") + "# and #" + Format(cdt2, "MM/dd/yyyy") + "# and replaceout.pcode in (" + PartyCode + ")"
+            sqlstringReplaceout = sqlstringReplaceout + "where replaceout.invdate between #" + Format(cdt1, "MM/dd/yyyy") + "# and #" + Format(cdt2, "MM/dd/yyyy") + "# and replaceout.pcode in (" + Rpt_Marks(Rpt_Items(PartyCode)) + ")"
 
             If grp Then
                 sqlorder = " order by pname,tbltype,creditdate,creditno"
@@ -138,7 +138,7 @@ Partial Public Class EvneVex
             End If
 
             Dim rs As New ADODB.Recordset
-            rs.Open(sqlstring, mysn, ADODB.CursorTypeEnum.adOpenStatic)
+            rs.Open(Rpt_CmdT(mysn, sqlstring, Rpt_Items(PartyCode), If(rptFrom = 1 Or rptFrom = 2, New Object() {}, Rpt_Items(PartyCode))), , ADODB.CursorTypeEnum.adOpenStatic)
             If rs.RecordCount > 0 Then
                 Dim totpartybills As Long
                 Dim partytypes As Integer
