@@ -50,16 +50,16 @@ Partial Public Class EvneVex
             strCR = "SELECT distinct party.pname,party.pcode FROM (((journal INNER JOIN journaldetail AS CRParty ON journal.mno = CRParty.mno) " & _
                 "INNER JOIN journaldetail AS DRParty ON journal.mno = DRParty.mno) INNER JOIN party AS SMParty ON CRParty.pcode = SMParty.pcode) " & _
                       "INNER JOIN party ON DRParty.pcode = party.pcode WHERE CRParty.acctype='Cr' and  (((DRParty.acctype)='Dr') AND ((SMParty.accounttype)=30)) " & _
-                         "and ucase(format(journal.mdate,'MMM yy')) in (" & mName & ") union " & _
+                         "and ucase(format(journal.mdate,'MMM yy')) in (" & Rpt_Marks(Rpt_Items(mName)) & ") union " & _
                              " SELECT distinct party.pname,party.pcode FROM (((voucher INNER JOIN voucherdetail AS CRParty ON voucher.mno = CRParty.mno) " & _
                               "INNER JOIN voucherdetail AS DRParty ON voucher.mno = DRParty.mno) INNER JOIN party AS SMParty ON CRParty.pcode = SMParty.pcode) " & _
                                "INNER JOIN party ON DRParty.pcode = party.pcode WHERE  DRParty.acctype='Dr' and  (((CRParty.acctype)='Cr') AND ((SMParty.accounttype)=30)) " & _
-                                  "and ucase(format(voucher.mdate,'MMM yy')) in (" & mName & ")"
+                                  "and ucase(format(voucher.mdate,'MMM yy')) in (" & Rpt_Marks(Rpt_Items(mName)) & ")"
 
             cnt = 0
             rst = Nothing
             rst = New ADODB.Recordset
-            rst.Open(strCR, cn, ADODB.CursorTypeEnum.adOpenStatic)
+            rst.Open(Rpt_CmdT(cn, strCR, Rpt_Items(mName), Rpt_Items(mName)), , ADODB.CursorTypeEnum.adOpenStatic)
             cnt = rst.RecordCount
 
             Dim SaleTypeTotal(cnt + 1) As Object
@@ -134,10 +134,10 @@ Partial Public Class EvneVex
                                                   "PartyDetail.saletype = Saletype.Sno) ON JournalDetailCRSide.pcode = DRParty.pcode " & _
                                                       "WHERE (((JournalDetailCRSide.acctype)='Cr') AND " & _
                                                           "((JournalDetailDRSide.acctype)='Dr') AND ((DRParty.accounttype)=30)) and " & _
-                                                             "ucase(format(journal.mdate,'MMM yy')) in (" & mName & ") and " & _
-                                                                "saletype.saletype in (" & asSaleTypeName & ") and" & _
-                                                                   "  state.statename in (" & asStateName & ") and" & _
-                                                                      " drparty.pname in (" & asSMName & ") " & _
+                                                             "ucase(format(journal.mdate,'MMM yy')) in (" & Rpt_Marks(Rpt_Items(mName)) & ") and " & _
+                                                                "saletype.saletype in (" & Rpt_Marks(Rpt_Items(asSaleTypeName)) & ") and" & _
+                                                                   "  state.statename in (" & Rpt_Marks(Rpt_Items(asStateName)) & ") and" & _
+                                                                      " drparty.pname in (" & Rpt_Marks(Rpt_Items(asSMName)) & ") " & _
                                                                           " group by Saletype.Saletype, state.statename, DRParty.pname, DRParty.pcode, format(journal.mdate,'MMM yy'), " & _
                                                                              "val(format(journal.mdate,'MM')),val(format(journal.mdate,'yyyy')), " & _
                                                                                   "ExpenseAccountParty.pname"
@@ -151,10 +151,10 @@ Partial Public Class EvneVex
                                            "PartyDetail.pcode) LEFT JOIN Saletype ON PartyDetail.saletype = Saletype.Sno) ON JournalDetailCRSide.pcode = DRParty.pcode)" & _
                                                " LEFT JOIN party AS ExpenseAccountParty ON JournalDetailDRSide.pcode = ExpenseAccountParty.pcode WHERE " & _
                                                    "(((JournalDetailCRSide.acctype)='Cr') AND ((JournalDetailDRSide.acctype)='Dr') AND " & _
-                                                       "((DRParty.accounttype)=30)) and ucase(format(voucher.mdate,'MMM yy')) in (" & mName & ") and " & _
-                                                          "saletype.saletype in (" & asSaleTypeName & ") and" & _
-                                                               "  state.statename in (" & asStateName & ") and" & _
-                                                                    " drparty.pname in (" & asSMName & ") " & _
+                                                       "((DRParty.accounttype)=30)) and ucase(format(voucher.mdate,'MMM yy')) in (" & Rpt_Marks(Rpt_Items(mName)) & ") and " & _
+                                                          "saletype.saletype in (" & Rpt_Marks(Rpt_Items(asSaleTypeName)) & ") and" & _
+                                                               "  state.statename in (" & Rpt_Marks(Rpt_Items(asStateName)) & ") and" & _
+                                                                    " drparty.pname in (" & Rpt_Marks(Rpt_Items(asSMName)) & ") " & _
                                                                          " group by Saletype.Saletype, state.statename, DRParty.pname, DRParty.pcode, format(voucher.mdate,'MMM yy'), " & _
                                                                              "val(format(voucher.mdate,'MM')),val(format(voucher.mdate,'yyyy')), " & _
                                                                                   "ExpenseAccountParty.pname"
@@ -181,7 +181,7 @@ Partial Public Class EvneVex
             rst = Nothing
             rst = New ADODB.Recordset
 
-            rst.Open(strPayComSqlCr, cn, ADODB.CursorTypeEnum.adOpenStatic)
+            rst.Open(Rpt_CmdT(cn, strPayComSqlCr, Rpt_Items(mName), Rpt_Items(asSaleTypeName), Rpt_Items(asStateName), Rpt_Items(asSMName), Rpt_Items(mName), Rpt_Items(asSaleTypeName), Rpt_Items(asStateName), Rpt_Items(asSMName)), , ADODB.CursorTypeEnum.adOpenStatic)
             ctr = rst.RecordCount
 
             If ctr > 0 Then
