@@ -12,7 +12,7 @@ Partial Public Class EvneVex
         myform.mshflexgrid1.rows = 0
         myform.mshflexgrid1.set_cols(0)
 
-        aRs.Open("select processing.* from processing where processing.DATEOFPROCESSING between # " & p_Dt1 & "# and # " & p_Dt2 & "#  and planforprocessing in (" & P_TCOM & ") order by dateofprocessing", acon, CursorTypeEnum.adOpenStatic)
+        aRs.Open(Rpt_CmdT(acon, "select processing.* from processing where processing.DATEOFPROCESSING between # " & p_Dt1 & "# and # " & p_Dt2 & "#  and planforprocessing in (" & Rpt_Marks(Rpt_Items(P_TCOM)) & ") order by dateofprocessing", Rpt_Items(P_TCOM)), , CursorTypeEnum.adOpenStatic)
         If Err.Number <> 0 Then
             MsgBox(Err.Description)
             If acon.State = 1 Then acon.Close()
