@@ -116,6 +116,8 @@ Partial Public Class EvneVex
 
             ' Slots 0 to 7 of the new stack entry keep what is needed to run this report again.
             DispStack = DispStack + 1
+            ' DispStack is ByVal, so the new top goes back to the caller through Module1.DispStack.
+            Module1.DispStack = DispStack
 
             DispRecord(DispStack, 0) = "Production Report Date Wise"
             DispRecord(DispStack, 1) = myform
