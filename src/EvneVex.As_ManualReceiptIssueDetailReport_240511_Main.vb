@@ -173,19 +173,19 @@ Partial Public Class EvneVex
 
             ' DispStack is passed ByVal, so the new count reaches the caller only through retval11
             ' key "1". The row written into DispRecord is visible to the caller, and its first
-            ' dimension must allow index DispStack, with columns 0 to 9.
+            ' dimension must allow index DispStack, with columns 0 to 10.
             DispStack = DispStack + 1
             DispRecord(DispStack, 0) = "Company/Product Wise Debit Register|PMS|" & 8
             DispRecord(DispStack, 1) = myform
             DispRecord(DispStack, 2) = constring
-            DispRecord(DispStack, 2) = startdt
-            DispRecord(DispStack, 3) = enddt
-            DispRecord(DispStack, 4) = rcpissdtstr
-            DispRecord(DispStack, 5) = ReportType
-            DispRecord(DispStack, 6) = Partycaption
-            DispRecord(DispStack, 7) = CStr(k)
-            DispRecord(DispStack, 8) = CStr(cdt1)
-            DispRecord(DispStack, 9) = CStr(cdt2)
+            DispRecord(DispStack, 3) = startdt
+            DispRecord(DispStack, 4) = enddt
+            DispRecord(DispStack, 5) = rcpissdtstr
+            DispRecord(DispStack, 6) = ReportType
+            DispRecord(DispStack, 7) = Partycaption
+            DispRecord(DispStack, 8) = CStr(k)
+            DispRecord(DispStack, 9) = CStr(cdt1)
+            DispRecord(DispStack, 10) = CStr(cdt2)
             As_ManualReceiptIssueDetailReport_240511(myform, constring, startdt, enddt, rcpissdtstr, ReportType, Partycaption, k)
             ' retval11 is reused across calls. Clear drops the previous run's entries.
             retval11.Clear()
