@@ -651,7 +651,7 @@ Partial Public Class EvneVex
         SK_ModCusparty.SK_FrmCusparty.Close()
         ' DispStack is passed ByVal, so the new depth reaches the caller only through retval11.
         ' DispRecord is an array, so these writes land in the caller's array, which must already
-        ' have a row DispStack+1 and at least 19 columns.
+        ' have a row DispStack+1 and at least 20 columns.
         DispStack = DispStack + 1
 
         ' Columns 1 to 17 hold the same values the generator is called with below, in argument
@@ -684,7 +684,7 @@ Partial Public Class EvneVex
 
         DispRecord(DispStack, 18) = XStr2
 
-        DispRecord(DispStack, 18) = ChkTrans
+        DispRecord(DispStack, 19) = ChkTrans
 
         ' ChkTrans is True only when the Ref By flag was already on or was set during this call.
         ' In group-wise mode it stays False.
