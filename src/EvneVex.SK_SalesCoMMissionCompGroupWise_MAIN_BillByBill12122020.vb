@@ -1331,7 +1331,7 @@ Partial Public Class EvneVex
 
         ' DispRecord is an array, so the writes below reach the caller's array even though it is
         ' passed ByVal. Its first dimension must have room for DispStack + 1, and its second must
-        ' reach index 18.
+        ' reach index 19.
         DispStack = DispStack + 1
         ' The row keeps the form, connection, range and every choice at fixed positions, so
         ' anything that reads it back depends on this order.
@@ -1354,7 +1354,7 @@ Partial Public Class EvneVex
         DispRecord(DispStack, 16) = CStr(BillWs)
         DispRecord(DispStack, 17) = CStr(SalePersonno)
         DispRecord(DispStack, 18) = GrShowCName
-        DispRecord(DispStack, 18) = UseInvDateDiffRange
+        DispRecord(DispStack, 19) = UseInvDateDiffRange
         ' Without extra databases, the SK_ routine prints from the current database. With them,
         ' the MR_ routine gets every connection in cn1 along with its period in dtFrm and dtTo.
         If UseReferenceName = False Then
