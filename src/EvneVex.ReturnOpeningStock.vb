@@ -292,7 +292,7 @@ Partial Public Class EvneVex
         ' cursor ADO reports -1.
         RsTemp1.Open(STRING3, CN, CursorTypeEnum.adOpenStatic)
 
-        If RsTemp1.RecordCount > 0 Then
+        If RsTemp1.State = 1 AndAlso RsTemp1.RecordCount > 0 Then
             RsTemp1.MoveFirst()
 
             Do While RsTemp1.EOF = False
