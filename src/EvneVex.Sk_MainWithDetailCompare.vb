@@ -790,7 +790,7 @@ Partial Public Class EvneVex
                 prsts = prsts & ",Sale.noitem As Mn"
                 prsts = prsts & ",(" & ocharges & ") As Dn"
                 prsts = prsts & ",'1' As Type"
-                prsts = prsts & " From Sale Where Sale.noitem <> (iif((" & ocharges & ") <>null,(" & ocharges & "),0))"
+                prsts = prsts & " From Sale Where Sale.noitem <> (iif((" & ocharges & ") Is Not Null,(" & ocharges & "),0))"
 
                 ocharges = "Select Count(Transferoutdetail.Invno) From Transferoutdetail Where Transferoutdetail.Invno = Transferout.Invno"
                 ssts = "Select 'TOUT-' + Transferout.Invno As Invno"
@@ -798,7 +798,7 @@ Partial Public Class EvneVex
                 ssts = ssts & ",Transferout.noitem As Mn"
                 ssts = ssts & ",(" & ocharges & ") As Dn"
                 ssts = ssts & ",'2' As Type"
-                ssts = ssts & " From Transferout Where Transferout.noitem <> (iif((" & ocharges & ") <>null,(" & ocharges & "),0))"
+                ssts = ssts & " From Transferout Where Transferout.noitem <> (iif((" & ocharges & ") Is Not Null,(" & ocharges & "),0))"
 
                 ocharges = "Select Count(Purchasedetail.Sno) From Purchasedetail Where Purchasedetail.Sno = Purchase.Sno"
                 asts = "Select 'PUR-' + Purchase.Sno As Invno"
@@ -809,7 +809,7 @@ Partial Public Class EvneVex
                 asts = asts & ",Purchase.noitem As Mn"
                 asts = asts & ",(" & ocharges & ") As Dn"
                 asts = asts & ",'3' As Type"
-                asts = asts & " From Purchase Where Purchase.noitem <> (iif((" & ocharges & ") <>null,(" & ocharges & "),0))"
+                asts = asts & " From Purchase Where Purchase.noitem <> (iif((" & ocharges & ") Is Not Null,(" & ocharges & "),0))"
 
                 ocharges = "Select Count(Transferindetail.Sno) From Transferindetail Where Transferindetail.Sno = Transferin.Sno"
                 bsts = "Select 'TIN-' + Transferin.Sno As Invno"
@@ -817,7 +817,7 @@ Partial Public Class EvneVex
                 bsts = bsts & ",Transferin.noitem As Mn"
                 bsts = bsts & ",(" & ocharges & ") As Dn"
                 bsts = bsts & ",'4' As Type"
-                bsts = bsts & " From Transferin Where Transferin.noitem <> (iif((" & ocharges & ") <>null,(" & ocharges & "),0))"
+                bsts = bsts & " From Transferin Where Transferin.noitem <> (iif((" & ocharges & ") Is Not Null,(" & ocharges & "),0))"
 
                 ocharges = "Select Count(Creditdetail.Creditno) From Creditdetail Where Creditdetail.Creditno = Credit.Creditno"
                 csts = "Select 'CDT-' + Credit.Creditno As Invno"
@@ -825,7 +825,7 @@ Partial Public Class EvneVex
                 csts = csts & ",Credit.noofitem As Mn"
                 csts = csts & ",(" & ocharges & ") As Dn"
                 csts = csts & ",'5' As Type"
-                csts = csts & " From Credit Where Credit.noofitem <> (iif((" & ocharges & ") <>null,(" & ocharges & "),0))"
+                csts = csts & " From Credit Where Credit.noofitem <> (iif((" & ocharges & ") Is Not Null,(" & ocharges & "),0))"
 
                 ocharges = "Select Count(Debitdetail.Creditno) From Debitdetail Where Debitdetail.Creditno = Debit.Creditno"
                 dsts = "Select 'DBT-' + Debit.Creditno As Invno"
@@ -833,7 +833,7 @@ Partial Public Class EvneVex
                 dsts = dsts & ",Debit.noofitem As Mn"
                 dsts = dsts & ",(" & ocharges & ") As Dn"
                 dsts = dsts & ",'6' As Type"
-                dsts = dsts & " From Debit Where Debit.noofitem <> (iif((" & ocharges & ") <>null,(" & ocharges & "),0))"
+                dsts = dsts & " From Debit Where Debit.noofitem <> (iif((" & ocharges & ") Is Not Null,(" & ocharges & "),0))"
 
                 ocharges = "Select Count(Moneydetail.Mno) From Moneydetail Where Moneydetail.Mno = [Money].Mno"
                 ests = "Select 'MRN-' + [Money].Mno As Invno"
@@ -841,7 +841,7 @@ Partial Public Class EvneVex
                 ests = ests & ",[Money].noofitem As Mn"
                 ests = ests & ",(" & ocharges & ") As Dn"
                 ests = ests & ",'7' As Type"
-                ests = ests & " From [Money] Where [Money].noofitem <> (iif((" & ocharges & ") <>null,(" & ocharges & "),0))"
+                ests = ests & " From [Money] Where [Money].noofitem <> (iif((" & ocharges & ") Is Not Null,(" & ocharges & "),0))"
 
                 ocharges = "Select Count(Voucherdetail.Mno) From Voucherdetail Where Voucherdetail.Mno = [Voucher].Mno"
                 fsts = "Select 'VCH-' + [Voucher].Mno As Invno"
@@ -849,7 +849,7 @@ Partial Public Class EvneVex
                 fsts = fsts & ",[Voucher].noofitem As Mn"
                 fsts = fsts & ",(" & ocharges & ") As Dn"
                 fsts = fsts & ",'8' As Type"
-                fsts = fsts & " From [Voucher] Where [Voucher].noofitem <> (iif((" & ocharges & ") <>null,(" & ocharges & "),0))"
+                fsts = fsts & " From [Voucher] Where [Voucher].noofitem <> (iif((" & ocharges & ") Is Not Null,(" & ocharges & "),0))"
 
                 ocharges = "Select Count(Journaldetail.Mno) From Journaldetail Where Journaldetail.Mno = [Journal].Mno"
                 gsts = "Select 'JRN-' + [Journal].Mno As Invno"
@@ -857,7 +857,7 @@ Partial Public Class EvneVex
                 gsts = gsts & ",[Journal].noofitem As Mn"
                 gsts = gsts & ",(" & ocharges & ") As Dn"
                 gsts = gsts & ",'9' As Type"
-                gsts = gsts & " From [Journal] Where [Journal].noofitem <> (iif((" & ocharges & ") <>null,(" & ocharges & "),0))"
+                gsts = gsts & " From [Journal] Where [Journal].noofitem <> (iif((" & ocharges & ") Is Not Null,(" & ocharges & "),0))"
 
                 ocharges = "Select Count(Packdetail.Invno) From Packdetail Where Packdetail.Invno = Pack.Invno"
                 hsts = "Select 'PACK-' + Pack.Invno As Invno"
@@ -865,7 +865,7 @@ Partial Public Class EvneVex
                 hsts = hsts & ",Pack.noitem As Mn"
                 hsts = hsts & ",(" & ocharges & ") As Dn"
                 hsts = hsts & ",'91' As Type"
-                hsts = hsts & " From Pack Where Pack.noitem <> (iif((" & ocharges & ") <>null,(" & ocharges & "),0))"
+                hsts = hsts & " From Pack Where Pack.noitem <> (iif((" & ocharges & ") Is Not Null,(" & ocharges & "),0))"
 
                 ocharges = "Select Count(Challandetail.Sno) From Challandetail Where Challandetail.Sno = Challan.Sno"
                 ists = "Select 'CHLN-' + Challan.Sno As Invno"
@@ -873,7 +873,7 @@ Partial Public Class EvneVex
                 ists = ists & ",Challan.noitem As Mn"
                 ists = ists & ",(" & ocharges & ") As Dn"
                 ists = ists & ",'92' As Type"
-                ists = ists & " From Challan Where Challan.noitem <> (iif((" & ocharges & ") <>null,(" & ocharges & "),0))"
+                ists = ists & " From Challan Where Challan.noitem <> (iif((" & ocharges & ") Is Not Null,(" & ocharges & "),0))"
 
                 ocharges = "Select Count(Replaceindetail.Creditno) From Replaceindetail Where Replaceindetail.Creditno = Replacein.Creditno"
                 jsts = "Select 'RIN-' + Replacein.Creditno As Invno"
@@ -881,7 +881,7 @@ Partial Public Class EvneVex
                 jsts = jsts & ",Replacein.noofitem As Mn"
                 jsts = jsts & ",(" & ocharges & ") As Dn"
                 jsts = jsts & ",'93' As Type"
-                jsts = jsts & " From Replacein Where Replacein.noofitem <> (iif((" & ocharges & ") <>null,(" & ocharges & "),0))"
+                jsts = jsts & " From Replacein Where Replacein.noofitem <> (iif((" & ocharges & ") Is Not Null,(" & ocharges & "),0))"
 
                 ocharges = "Select Count(Replaceoutdetail.Invno) From Replaceoutdetail Where Replaceoutdetail.Invno = Replaceout.Invno"
                 ksts = "Select 'ROUT-' + Replaceout.Invno As Invno"
@@ -889,7 +889,7 @@ Partial Public Class EvneVex
                 ksts = ksts & ",Replaceout.noitem As Mn"
                 ksts = ksts & ",(" & ocharges & ") As Dn"
                 ksts = ksts & ",'94' As Type"
-                ksts = ksts & " From Replaceout Where Replaceout.noitem <> (iif((" & ocharges & ") <>null,(" & ocharges & "),0))"
+                ksts = ksts & " From Replaceout Where Replaceout.noitem <> (iif((" & ocharges & ") Is Not Null,(" & ocharges & "),0))"
 
                 ocharges = "Select Count(Shortagedetail.Invno) From Shortagedetail Where Shortagedetail.Invno = Shortage.Invno"
                 lsts = "Select 'SHTG-' + Shortage.Invno As Invno"
@@ -897,7 +897,7 @@ Partial Public Class EvneVex
                 lsts = lsts & ",Shortage.noitem As Mn"
                 lsts = lsts & ",(" & ocharges & ") As Dn"
                 lsts = lsts & ",'95' As Type"
-                lsts = lsts & " From Shortage Where Shortage.noitem <> (iif((" & ocharges & ") <>null,(" & ocharges & "),0))"
+                lsts = lsts & " From Shortage Where Shortage.noitem <> (iif((" & ocharges & ") Is Not Null,(" & ocharges & "),0))"
 
                 ocharges = "Select Count(Surplusdetail.Invno) From Surplusdetail Where Surplusdetail.Invno = Surplus.Invno"
                 msts = "Select 'SUR-' + Surplus.Invno As Invno"
@@ -905,7 +905,7 @@ Partial Public Class EvneVex
                 msts = msts & ",Surplus.noitem As Mn"
                 msts = msts & ",(" & ocharges & ") As Dn"
                 msts = msts & ",'96' As Type"
-                msts = msts & " From Surplus Where Surplus.noitem <> (iif((" & ocharges & ") <>null,(" & ocharges & "),0))"
+                msts = msts & " From Surplus Where Surplus.noitem <> (iif((" & ocharges & ") Is Not Null,(" & ocharges & "),0))"
 
                 ocharges = "Select Count(Breakagedetail.Invno) From Breakagedetail Where Breakagedetail.Invno = Breakage.Invno"
                 osts = "Select 'BRK-' + Breakage.Invno As Invno"
@@ -913,7 +913,7 @@ Partial Public Class EvneVex
                 osts = osts & ",Breakage.noitem As Mn"
                 osts = osts & ",(" & ocharges & ") As Dn"
                 osts = osts & ",'97' As Type"
-                osts = osts & " From Breakage Where Breakage.noitem <> (iif((" & ocharges & ") <>null,(" & ocharges & "),0))"
+                osts = osts & " From Breakage Where Breakage.noitem <> (iif((" & ocharges & ") Is Not Null,(" & ocharges & "),0))"
 
                 ocharges = "Select Count(Holddetail.Invno) From Holddetail Where Holddetail.Invno = Hold.Invno"
                 qsts = "Select 'HOLD-' + Hold.Invno As Invno"
@@ -921,7 +921,7 @@ Partial Public Class EvneVex
                 qsts = qsts & ",Hold.noitem As Mn"
                 qsts = qsts & ",(" & ocharges & ") As Dn"
                 qsts = qsts & ",'98' As Type"
-                qsts = qsts & " From Hold Where Hold.noitem <> (iif((" & ocharges & ") <>null,(" & ocharges & "),0))"
+                qsts = qsts & " From Hold Where Hold.noitem <> (iif((" & ocharges & ") Is Not Null,(" & ocharges & "),0))"
 
                 ocharges = "Select Count(Releasedetail.Invno) From Releasedetail Where Releasedetail.Invno = Release.Invno"
                 tsts = "Select 'RLS-' + Release.Invno As Invno"
@@ -929,7 +929,7 @@ Partial Public Class EvneVex
                 tsts = tsts & ",Release.noitem As Mn"
                 tsts = tsts & ",(" & ocharges & ") As Dn"
                 tsts = tsts & ",'99' As Type"
-                tsts = tsts & " From Release Where Release.noitem <> (iif((" & ocharges & ") <>null,(" & ocharges & "),0))"
+                tsts = tsts & " From Release Where Release.noitem <> (iif((" & ocharges & ") Is Not Null,(" & ocharges & "),0))"
 
                 ocharges = "Select Count(Sampledetail.Invno) From Sampledetail Where Sampledetail.Invno = Sample.Invno"
                 usts = "Select 'SMP-' + Sample.Invno As Invno"
@@ -937,7 +937,7 @@ Partial Public Class EvneVex
                 usts = usts & ",Sample.noitem As Mn"
                 usts = usts & ",(" & ocharges & ") As Dn"
                 usts = usts & ",'991' As Type"
-                usts = usts & " From Sample Where Sample.noitem <> (iif((" & ocharges & ") <>null,(" & ocharges & "),0))"
+                usts = usts & " From Sample Where Sample.noitem <> (iif((" & ocharges & ") Is Not Null,(" & ocharges & "),0))"
 
 
                 ' Type is text, so the sort compares characters, not numbers: '1' through '9',
