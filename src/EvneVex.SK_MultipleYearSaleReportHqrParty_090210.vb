@@ -185,7 +185,7 @@ Partial Public Class EvneVex
             End If
             ColHeadStr = String.Empty
             StartCol = 0
-            If Val(TotFlag) > 0 Then
+            If Val(P_Rt2) > 0 Then
                 StartCol = 3
             Else
                 StartCol = 1
@@ -207,7 +207,7 @@ Partial Public Class EvneVex
                 p_Dt1 = Format(H_Dt1, "MM/dd/yyyy")
                 H_Dt2 = DateSerial(yr2, mon2, day2)
                 p_Dt2 = Format(H_Dt2, "MM/dd/yyyy")
-                smonth = Format(M_ConCdt1(i), "MMM yy") & "-" & Format(M_ConCdt2(i), "MMM yy")
+                smonth = Format(M_ConCdt1(i), "MMM yy") & " - " & Format(M_ConCdt2(i), "MMM yy")
                 [cstr] = "Select '1' As Type,product.groupname as grpname,SM.pname as partyname,district.districtname As Hqr,Product.Pname As Product,Sale.Invdate As Sdate,'' As Smonth, Sum(Saledetail.Quantity) As Qty,Sum(Saledetail.Quantity * Saledetail.Rate-Saledetail.discount) As Amount " & PcodeStr & " From ((((Sale LEFT JOIN Saledetail On Sale.Invno = Saledetail.Invno) LEFT JOIN Product On Saledetail.Pno1 = Product.Pno1) LEFT JOIN Party On Sale.Pcode = Party.Pcode) LEFT JOIN party AS SM ON sale.salespersonno = SM.pcode) LEFT JOIN District On Party.Partydistrict = district.districtno Where sale.pcode = (0) And Product.Pno1 = (0)  Group By product.groupname,SM.pname,district.districtname,Product.Pname,Sale.Invdate" & PcodeStr
                 If Val(P_Rt44) = 1 Then
                     If LTrim(RTrim(groupnme)) <> "" And LTrim(RTrim(P_THQR)) <> "" Then
@@ -376,7 +376,7 @@ Partial Public Class EvneVex
                                 Exit For
                             End If
                         Next
-                        If Val(TotFlag) > 0 Then
+                        If Val(P_Rt2) > 0 Then
                             .MSHFlexGrid1.set_TextMatrix(prow, 1, nGrp)
                             .MSHFlexGrid1.set_TextMatrix(prow, 2, PartyPhone)
                         End If
