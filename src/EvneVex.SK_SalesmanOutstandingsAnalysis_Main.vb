@@ -208,7 +208,7 @@ Partial Public Class EvneVex
         DispRecord(DispStack, 11) = CStr(exactdetail)
         DispRecord(DispStack, 12) = CStr(lastdate)
         DispRecord(DispStack, 13) = CStr(dformat)
-        SK_SalesmanOutstandingsAnalysis(myform, constring, dt1, dt2, cdt1, cdt2, nod, str9, str13, cdval, exactdetail, lastdate, dformat, LoginOperator)
+        SK_SalesmanOutstandingsAnalysis(myform, constring, dt1, dt2, cdt1, cdt2, nod, str9, str13, cdval, exactdetail, lastdate, dformat, selectby, LoginOperator)
         ' Key 1 carries the new stack depth back, because DispStack is passed by value.
         retval11.Clear()
         retval11.Add("1", DispStack)
