@@ -101,7 +101,7 @@ Partial Public Class EvneVex
         comrst2.Close()
 
         commandStringcom = "SELECT COMPANY FROM COMMISSIONDETAIL "
-        commandStringgro = "SELECT GNO FROM COMMISSIONDETAIL "
+        commandStringgro = "SELECT GNO FROM COMMISSIONDETAIL WHERE GNO IS NOT NULL "
         commandStringpro = "SELECT PNO1 FROM COMMISSIONDETAIL "
         commandStringparty = "SELECT PARTYCODE FROM COMMISSIONDETAIL "
         commandStringpr05 = "SELECT DISTINCT LevelProducts.Pno1 FROM COMMISSIONDETAIL INNER JOIN LevelProducts ON COMMISSIONDETAIL.ProdLevel4 = LevelProducts.Levelno"
@@ -210,7 +210,7 @@ Partial Public Class EvneVex
                 " INNER JOIN (CoMMissiondetail INNER JOIN CoMMission ON CoMMissiondetail.Sno = CoMMission.Sno) ON party_1.accounttype = CoMMission.acGroup)" & _
                 " INNER JOIN party ON product.company = party.pcode)" & commandString & " Where CoMMission.acGroup In (" & P_group & ") AND SALE.INVDATE between # " & p_Dt1 & "# and # " & p_Dt2 & "# " & _
                 " And CoMMission.Fromdate <= #" & p_Dt2 & "# And CoMMission.Todate >= #" & p_Dt1 & "# " & _
-                " AND PRODUCT.COMPANY NOT IN(" & commandStringcom & ") AND PRODUCT.PNO1 NOT IN(" & commandStringpro & ") AND PRODUCT.GROUPNAME NOT IN('" & commandStringgro & "') AND PRODUCT.PNO1 NOT IN(" & commandStringpr05 & ") AND sale.pcode NOT IN(" & commandStringparty & ")" & _
+                " AND PRODUCT.COMPANY NOT IN(" & commandStringcom & ") AND PRODUCT.PNO1 NOT IN(" & commandStringpro & ") AND PRODUCT.GROUPNAME NOT IN(" & commandStringgro & ") AND PRODUCT.PNO1 NOT IN(" & commandStringpr05 & ") AND sale.pcode NOT IN(" & commandStringparty & ")" & _
                 " and CoMMissiondetail.CoMMissionper in( " & commandStringper & ")"
 
                 commandStringpro6 = "SELECT " & selectstring1 & " P_NAME.PNAME,party.pname AS comp1, party_1.pname AS partyname, product.pname AS productname, transferoutdetail.quantity, transferoutdetail.rate, transferoutdetail.discount, CoMMissiondetail.CoMMissionper" & _
@@ -219,7 +219,7 @@ Partial Public Class EvneVex
                 " INNER JOIN (CoMMissiondetail INNER JOIN CoMMission ON CoMMissiondetail.Sno = CoMMission.Sno) ON party_1.accounttype = CoMMission.acGroup)" & _
                 " INNER JOIN party ON product.company = party.pcode) " & commandString1 & " Where CoMMission.acGroup In (" & P_group & ") AND transferout.INVDATE between # " & p_Dt1 & "# and # " & p_Dt2 & "# " & _
                 " And CoMMission.Fromdate <= #" & p_Dt2 & "# And CoMMission.Todate >= #" & p_Dt1 & "# " & _
-                " AND PRODUCT.COMPANY NOT IN(" & commandStringcom & ") AND PRODUCT.PNO1 NOT IN(" & commandStringpro & ") AND PRODUCT.GROUPNAME NOT IN('" & commandStringgro & "') AND PRODUCT.PNO1 NOT IN(" & commandStringpr05 & ") AND transferout.pcode NOT IN(" & commandStringparty & ")" & _
+                " AND PRODUCT.COMPANY NOT IN(" & commandStringcom & ") AND PRODUCT.PNO1 NOT IN(" & commandStringpro & ") AND PRODUCT.GROUPNAME NOT IN(" & commandStringgro & ") AND PRODUCT.PNO1 NOT IN(" & commandStringpr05 & ") AND transferout.pcode NOT IN(" & commandStringparty & ")" & _
                 " and CoMMissiondetail.CoMMissionper in( " & commandStringper & ")"
 
                 GroupSaleString = Commsiondetailstring & " UNION " & Commsiondetailstring2 & " UNION " & Commsiondetailstring4 & " UNION " & commandStringpro1 & " UNION " & commandStringpro3 & " UNION " & commandStringpro5
@@ -316,7 +316,7 @@ Partial Public Class EvneVex
                 " INNER JOIN party ON product.company = party.pcode) INNER JOIN (CoMMissiondetail INNER JOIN CoMMission ON CoMMissiondetail.Sno = CoMMission.Sno)" & _
                 " ON saledetail.SalesPersonNo = CoMMission.Salesman) " & commandString & "  Where party_1.pname In (" & P_Party & ") AND SALE.INVDATE between # " & p_Dt1 & "# and # " & p_Dt2 & "# " & _
                 " And CoMMission.Fromdate <= #" & p_Dt2 & "# And CoMMission.Todate >= #" & p_Dt1 & "# " & _
-                " AND PRODUCT.COMPANY NOT IN(" & commandStringcom & ") AND PRODUCT.PNO1 NOT IN(" & commandStringpro & ") AND PRODUCT.GROUPNAME NOT IN('" & commandStringgro & "') AND PRODUCT.PNO1 NOT IN(" & commandStringpr05 & ") AND sale.pcode NOT IN(" & commandStringparty & ")"
+                " AND PRODUCT.COMPANY NOT IN(" & commandStringcom & ") AND PRODUCT.PNO1 NOT IN(" & commandStringpro & ") AND PRODUCT.GROUPNAME NOT IN(" & commandStringgro & ") AND PRODUCT.PNO1 NOT IN(" & commandStringpr05 & ") AND sale.pcode NOT IN(" & commandStringparty & ")"
 
             commandStringpro6 = "SELECT " & selectstring1 & " P_NAME.PNAME,party.pname AS comp1, party_1.pname AS partyname, product.pname AS productname, transferoutdetail.quantity, transferoutdetail.rate, transferoutdetail.discount, CoMMissiondetail.CoMMissionper" & _
                 " FROM (((party AS party_1 INNER JOIN ((transferout INNER JOIN transferoutdetail ON transferout.invno = transferoutdetail.invno)" & _
@@ -324,7 +324,7 @@ Partial Public Class EvneVex
                 " INNER JOIN party ON product.company = party.pcode) INNER JOIN (CoMMissiondetail INNER JOIN CoMMission ON CoMMissiondetail.Sno = CoMMission.Sno)" & _
                 " ON transferoutdetail.SalesPersonNo = CoMMission.Salesman)" & commandString1 & " Where party_1.pname In (" & P_Party & ") AND transferout.INVDATE between # " & p_Dt1 & "# and # " & p_Dt2 & "# " & _
                 " And CoMMission.Fromdate <= #" & p_Dt2 & "# And CoMMission.Todate >= #" & p_Dt1 & "# " & _
-                " AND PRODUCT.COMPANY NOT IN(" & commandStringcom & ") AND PRODUCT.PNO1 NOT IN(" & commandStringpro & ") AND PRODUCT.GROUPNAME NOT IN('" & commandStringgro & "') AND PRODUCT.PNO1 NOT IN(" & commandStringpr05 & ") AND transferout.pcode NOT IN(" & commandStringparty & ")"
+                " AND PRODUCT.COMPANY NOT IN(" & commandStringcom & ") AND PRODUCT.PNO1 NOT IN(" & commandStringpro & ") AND PRODUCT.GROUPNAME NOT IN(" & commandStringgro & ") AND PRODUCT.PNO1 NOT IN(" & commandStringpr05 & ") AND transferout.pcode NOT IN(" & commandStringparty & ")"
 
             SalesmanSaleString = Commsiondetailstring & " UNION " & Commsiondetailstring2 & " UNION " & Commsiondetailstring4 & " UNION " & commandStringpro1 & " UNION " & commandStringpro3 & " UNION " & commandStringpro5
             SalesmanToutString = Commsiondetailstring1 & " UNION " & Commsiondetailstring3 & " UNION " & Commsiondetailstring5 & " UNION " & commandStringpro2 & " UNION " & commandStringpro4 & " UNION " & commandStringpro6
@@ -426,7 +426,7 @@ Partial Public Class EvneVex
                 " INNER JOIN (CoMMissiondetail INNER JOIN CoMMission ON CoMMissiondetail.Sno = CoMMission.Sno) ON party_1.accounttype = CoMMission.acGroup)" & _
                 " INNER JOIN party ON product.company = party.pcode)" & commandString & " Where CoMMission.acGroup In (" & P_group & ") AND SALE.INVDATE between # " & p_Dt1 & "# and # " & p_Dt2 & "# " & _
                 " And CoMMission.Fromdate <= #" & p_Dt2 & "# And CoMMission.Todate >= #" & p_Dt1 & "# " & _
-                " AND PRODUCT.COMPANY NOT IN(" & commandStringcom & ") AND PRODUCT.PNO1 NOT IN(" & commandStringpro & ") AND PRODUCT.GROUPNAME NOT IN('" & commandStringgro & "') AND PRODUCT.PNO1 NOT IN(" & commandStringpr05 & ") AND sale.pcode NOT IN(" & commandStringparty & ")" & _
+                " AND PRODUCT.COMPANY NOT IN(" & commandStringcom & ") AND PRODUCT.PNO1 NOT IN(" & commandStringpro & ") AND PRODUCT.GROUPNAME NOT IN(" & commandStringgro & ") AND PRODUCT.PNO1 NOT IN(" & commandStringpr05 & ") AND sale.pcode NOT IN(" & commandStringparty & ")" & _
                 "and CoMMissiondetail.CoMMissionper in( " & commandStringper & ")"
 
                 commandStringpro6 = "SELECT " & selectstring1 & " P_NAME.PNAME,party.pname AS comp1, party_1.pname AS partyname, product.pname AS productname, transferoutdetail.quantity, transferoutdetail.rate, transferoutdetail.discount, CoMMissiondetail.CoMMissionper" & _
@@ -435,7 +435,7 @@ Partial Public Class EvneVex
                 " INNER JOIN (CoMMissiondetail INNER JOIN CoMMission ON CoMMissiondetail.Sno = CoMMission.Sno) ON party_1.accounttype = CoMMission.acGroup)" & _
                 " INNER JOIN party ON product.company = party.pcode)" & commandString1 & "  Where CoMMission.acGroup In (" & P_group & ") AND transferout.INVDATE between # " & p_Dt1 & "# and # " & p_Dt2 & "# " & _
                 " And CoMMission.Fromdate <= #" & p_Dt2 & "# And CoMMission.Todate >= #" & p_Dt1 & "# " & _
-                " AND PRODUCT.COMPANY NOT IN(" & commandStringcom & ") AND PRODUCT.PNO1 NOT IN(" & commandStringpro & ") AND PRODUCT.GROUPNAME NOT IN('" & commandStringgro & "') AND PRODUCT.PNO1 NOT IN(" & commandStringpr05 & ") AND transferout.pcode NOT IN(" & commandStringparty & ")" & _
+                " AND PRODUCT.COMPANY NOT IN(" & commandStringcom & ") AND PRODUCT.PNO1 NOT IN(" & commandStringpro & ") AND PRODUCT.GROUPNAME NOT IN(" & commandStringgro & ") AND PRODUCT.PNO1 NOT IN(" & commandStringpr05 & ") AND transferout.pcode NOT IN(" & commandStringparty & ")" & _
                 " and CoMMissiondetail.CoMMissionper in( " & commandStringper & ")"
 
                 GroupSaleString = Commsiondetailstring & " UNION " & Commsiondetailstring2 & " UNION " & Commsiondetailstring4 & " UNION " & commandStringpro1 & " UNION " & commandStringpro3 & " UNION " & commandStringpro5
@@ -525,7 +525,7 @@ Partial Public Class EvneVex
                 " INNER JOIN party ON product.company = party.pcode) INNER JOIN (CoMMissiondetail INNER JOIN CoMMission ON CoMMissiondetail.Sno = CoMMission.Sno)" & _
                 " ON sale.SalesPersonNo = CoMMission.Salesman) " & commandString & " Where party_1.pname In (" & P_Party & ") AND SALE.INVDATE between # " & p_Dt1 & "# and # " & p_Dt2 & "# " & _
                 " And CoMMission.Fromdate <= #" & p_Dt2 & "# And CoMMission.Todate >= #" & p_Dt1 & "# " & _
-                " AND PRODUCT.COMPANY NOT IN(" & commandStringcom & ") AND PRODUCT.PNO1 NOT IN(" & commandStringpro & ") AND PRODUCT.GROUPNAME NOT IN('" & commandStringgro & "') AND PRODUCT.PNO1 NOT IN(" & commandStringpr05 & ") AND sale.pcode NOT IN(" & commandStringparty & ")"
+                " AND PRODUCT.COMPANY NOT IN(" & commandStringcom & ") AND PRODUCT.PNO1 NOT IN(" & commandStringpro & ") AND PRODUCT.GROUPNAME NOT IN(" & commandStringgro & ") AND PRODUCT.PNO1 NOT IN(" & commandStringpr05 & ") AND sale.pcode NOT IN(" & commandStringparty & ")"
 
             commandStringpro6 = "SELECT " & selectstring1 & " P_NAME.PNAME,party.pname AS comp1, party_1.pname AS partyname, product.pname AS productname, transferoutdetail.quantity, transferoutdetail.rate, transferoutdetail.discount, CoMMissiondetail.CoMMissionper" & _
                 " FROM (((party AS party_1 INNER JOIN ((transferout INNER JOIN transferoutdetail ON transferout.invno = transferoutdetail.invno)" & _
@@ -533,7 +533,7 @@ Partial Public Class EvneVex
                 " INNER JOIN party ON product.company = party.pcode) INNER JOIN (CoMMissiondetail INNER JOIN CoMMission ON CoMMissiondetail.Sno = CoMMission.Sno)" & _
                 " ON transferout.SalesPersonNo = CoMMission.Salesman)" & commandString1 & " Where party_1.pname In (" & P_Party & ") AND transferout.INVDATE between # " & p_Dt1 & "# and # " & p_Dt2 & "# " & _
                 " And CoMMission.Fromdate <= #" & p_Dt2 & "# And CoMMission.Todate >= #" & p_Dt1 & "# " & _
-                " AND PRODUCT.COMPANY NOT IN(" & commandStringcom & ") AND PRODUCT.PNO1 NOT IN(" & commandStringpro & ") AND PRODUCT.GROUPNAME NOT IN('" & commandStringgro & "') AND PRODUCT.PNO1 NOT IN(" & commandStringpr05 & ") AND transferout.pcode NOT IN(" & commandStringparty & ")"
+                " AND PRODUCT.COMPANY NOT IN(" & commandStringcom & ") AND PRODUCT.PNO1 NOT IN(" & commandStringpro & ") AND PRODUCT.GROUPNAME NOT IN(" & commandStringgro & ") AND PRODUCT.PNO1 NOT IN(" & commandStringpr05 & ") AND transferout.pcode NOT IN(" & commandStringparty & ")"
 
             SalesmanSaleString = Commsiondetailstring & " UNION " & Commsiondetailstring2 & " UNION " & Commsiondetailstring4 & " UNION " & commandStringpro1 & " UNION " & commandStringpro3 & " UNION " & commandStringpro5
             SalesmanToutString = Commsiondetailstring1 & " UNION " & Commsiondetailstring3 & " UNION " & Commsiondetailstring5 & " UNION " & commandStringpro2 & " UNION " & commandStringpro4 & " UNION " & commandStringpro6
