@@ -24,7 +24,7 @@ Partial Public Class EvneVex
 		myform.Label3.Text = ("Production Report Date Wise  From " & VB.Format(cdt1, "dd/MM/yyyy") & " To " & VB.Format(cdt2, "dd/MM/yyyy"))
 		If rstreport.State = 1 Then rstreport.Close()
 		Err.Clear()
-		rstreport.Open("select processing.* from processing where processing.DATEOFPROCESSING between # " & p_Dt1 & "# and # " & p_Dt2 & "#  and planforprocessing in (" & P_TCOM & ") order by dateofprocessing", p_con, CursorTypeEnum.adOpenStatic)
+		rstreport.Open(Rpt_CmdT(p_con, "select processing.* from processing where processing.DATEOFPROCESSING between # " & p_Dt1 & "# and # " & p_Dt2 & "#  and planforprocessing in (" & Rpt_Marks(Rpt_Items(P_TCOM)) & ") order by dateofprocessing", Rpt_Items(P_TCOM)), , CursorTypeEnum.adOpenStatic)
 		If Err.Number <> 0 Then
 			MsgBox(Err.Description)
 			If p_con.State = 1 Then p_con.Close()
