@@ -43,6 +43,14 @@ Public Class CommissionAndSchemeTests
         Assert.That(Messages, [Is].Empty)
     End Sub
 
+    ' The run's record in the display stack keeps the group list in column 18 (the flag is in 19).
+    <TestCase("SK_SalesCoMMissionCompGroupWise_MAIN_BillByBill12122020")>
+    <TestCase("SK_SalesCoMMissionCompGroupWise_MAIN_WorkingCopyChangedForMultiYear_17092020")>
+    Public Sub CommissionRecordKeepsGroups(ByVal routine As String)
+        Run(routine, Period(FY1, FY2), Pick("SALE", "COMPANY WISE", "SALESMAN COMMISSION", "ON SALE"), Press(1), Tick(), Tick())
+        Assert.That(Module1.DispRecord(Module1.DispStack, 18), [Is].EqualTo("30,1"))
+    End Sub
+
     ' Group-wise on collection: only the paid part of each bill counts (1001 half, 1003 all);
     ' TABLETS 1%, SYRUPS 2%, CAPSULES no rate for salesmen.
     <Test>
@@ -68,6 +76,16 @@ Public Class CommissionAndSchemeTests
         Assert.That(rows, Has.Some.EqualTo("COUGH SYRUP 100ML" & T & "BETA PHARMA" & T & "30.00" & T & "1080.00" & T & "3.00" & T & "32.40"))
         Assert.That(rows, Has.Some.EqualTo("ANTACID GEL 200ML" & T & "GAMMA HEALTH" & T & "15.00" & T & "960.00" & T & "2.00" & T & "19.20"))
         Assert.That(rows, Has.Some.StartsWith("SUNIL DAS"))
+    End Sub
+
+    ' Product-wise commission with a company, a group and a default rate (whose row has no group):
+    ' each sale counts once, a sale of the group at the group's rate alone.
+    <TestCase("SALESMAN COMMISSION")>
+    <TestCase("PARTY COMMISSION")>
+    Public Sub CommissionProductWiseGroupRate(ByVal head As String)
+        Dim rows = Cells(RunEntryOn("groupdefaultcommission", "SK_SalesCoMMissionPartyWise_Main", Period(FY1, FY2), Pick("SALE", head), Tick(), Tick()))
+        Assert.That(rows.Where(Function(r) r.StartsWith("COUGH SYRUP 100ML")), Has.All.Contains(T & "3.00" & T))
+        Assert.That(rows, Has.Some.EqualTo("GRAND TOTAL : " & T & T & "260.00" & T & "8440.00" & T & T & "186.20"))
     End Sub
 
     ' Bill-wise party commission (both versions joined to the pre-10-10-2020 worker).

@@ -316,6 +316,13 @@ Public Class DailySaleSummaryToInterestTests
         Assert.That(rows, Has.None.Contains("OFFICE RENT"))
     End Sub
 
+    ' A salesman whose name holds an apostrophe (quotesalesmanexpense.sql) is listed with his expense.
+    <Test>
+    Public Sub ExpenseSaleTypeStateSalesmanQuote()
+        Dim rows = Cells(RunEntryOn("quotesalesmanexpense", "as_ExpenseReport_SaleType_State_SalesManWise_main", Year(), Tick(), Tick()))
+        Assert.That(rows, [Is].SupersetOf({Row("JOHN D'SOUZA", "", ""), Row("Jun 24", "300.00", "300.00")}))
+    End Sub
+
     <Test>
     Public Sub ImportantDateAndMeeting()
         Dim rows = Cells(RunEntryOn("interestorderemi", "As_ImportantDateAndMeetingReport_240511_Main", Year(), Tick()))

@@ -278,6 +278,14 @@ Public Class InterestPurchaseToMultiYearCollectionTests
         Assert.That(Messages, [Is].Empty)
     End Sub
 
+    ' Manual receipt issue: the run's record keeps the connection string in column 2 and the period from column 3 on.
+    <Test>
+    Public Sub ManualReceiptIssueRecord()
+        RunEntryOn("labourlorryloyalty", "As_ManualReceiptIssueDetailReport_240511_Main", Year(0), Tick())
+        Assert.That(Module1.DispRecord(Module1.DispStack, 2), [Is].EqualTo(Module1.ADOStrcnn))
+        Assert.That(Module1.DispRecord(Module1.DispStack, 3), [Is].EqualTo("04/01/2024"))
+    End Sub
+
     ' Master monthly party (2019 version): each customer's primary sale by month under its headquarters.
     <Test>
     Public Sub MasterMonthlyPartyG13022019()

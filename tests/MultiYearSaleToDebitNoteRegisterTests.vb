@@ -52,6 +52,21 @@ Public Class MultiYearSaleToDebitNoteRegisterTests
         Assert.That(rows, Has.Some.Matches("^TOTAL : \t\t\t0\t0.00\t0\t0.00\t380\t10160.00\t0\t0.00\t240\t8720.00\t.*\t620\t18880\t"))
     End Sub
 
+    ' By period (MONTHLY BREAK UP unticked), this year alone: each HQ's quantity and amount under the year's column.
+    <Test>
+    Public Sub MultipleYearSaleReportHqrPartyPeriod()
+        Dim rows = Cells(RunEntryOn("birthdaychallandebit", "SK_MultipleYearSaleReportHqrParty_090210_main", Pick(), Year, Pick("ONLY HQtr SUMMARY")))
+        Assert.That(rows, Has.Some.EqualTo("KOCHI" & vbTab & "205" & vbTab & "6180"))
+    End Sub
+
+    ' By period with a second year's file: the layout has no HQ or phone column, so no phone lands among the figures.
+    <Test>
+    Public Sub MultipleYearSaleReportHqrPartyPeriodTwoYears()
+        Dim rows = Cells(RunEntryOn("birthdaychallandebit", "SK_MultipleYearSaleReportHqrParty_090210_main", Pick("EVNEVEX TEST DISTRIBUTORS"), Year, Pick("ONLY HQtr SUMMARY")))
+        Assert.That(rows, Has.None.Contains("0484-200302"))
+        Assert.That(rows, Has.Some.StartsWith("TOTAL : " & vbTab & "620" & vbTab & "18880.00"))
+    End Sub
+
     <Test>
     Public Sub OrderinBillwise()
         Dim rows = Cells(RunEntry("NK_OrderinBillwise210713_Main", Year, Pick()))
@@ -263,6 +278,22 @@ Public Class MultiYearSaleToDebitNoteRegisterTests
         Dim rows = Cells(RunEntryOn("birthdaychallandebit", routine, Period(#4/1/2025#, #4/30/2025#), Pick()))
         Assert.That(rows, Has.Some.Matches("^PRC-4001\t08/04/25\tPLAN-4001\tB4001\t04/2025\t.*\t0\t\t20\tTEST BATCH\t$"))
         Assert.That(rows, Has.Some.StartsWith("Total-1"))
+    End Sub
+
+    ' A plan whose name holds an apostrophe (quoteplan.sql).
+    <TestCase("ProcessingReportDateWise_MAIN")>
+    <TestCase("ProcessingReportDateWise_MAIN_g190318")>
+    Public Sub ProcessingReportDateWiseQuotePlan(ByVal routine As String)
+        Dim rows = Cells(RunEntryOn("quoteplan", routine, Period(#4/1/2025#, #4/30/2025#), Pick()))
+        Assert.That(rows, Has.Some.StartsWith("PRC-4002" & vbTab & "08/04/25" & vbTab & "O'NEIL PLAN"))
+    End Sub
+
+    ' The report's entry goes on the display stack as a new top.
+    <Test>
+    Public Sub ProcessingReportDateWiseStack()
+        RunEntryOn("birthdaychallandebit", "ProcessingReportDateWise_MAIN_g190318", Period(#4/1/2025#, #4/30/2025#), Pick())
+        Assert.That(Module1.DispStack, [Is].EqualTo(1))
+        Assert.That(Module1.DispRecord(1, 0), [Is].EqualTo("Production Report Date Wise"))
     End Sub
 
     <TestCase("ProcessingReportDateWiseProduct_MAIN")>

@@ -354,6 +354,14 @@ Public Class RegisterStockAndTaxReportTests
         Assert.That(rows, Has.None.StartsWith("AL/101").And.None.StartsWith("BP/55"))
     End Sub
 
+    ' MISMATCH NO-ITEM: a bill whose item count matches its lines is not listed; money receipt 1 counts 1 item for 2 lines.
+    <Test>
+    Public Sub MainWithDetailCompareItemCount()
+        Dim rows = Run(Nothing, "Sk_MainWithDetailCompare_main_g170318", Year, Pick("MISMATCH NO-ITEM"))
+        Assert.That(rows, Has.None.StartsWith("SALE-1001"))
+        Assert.That(rows, Has.Some.EqualTo(Row("MRN-1", "10/06/2024", "1", "2")))
+    End Sub
+
     ' The company file ticked (godowntransfergst.sql lists this year's own file): the register reads it as
     ' <folder>\pms17.mdb, so the test first puts a copy of the year's file there.
     <Test>

@@ -203,6 +203,13 @@ Public Class RootCoverageToSalesmanCommissionTests
         Assert.That(rows, Has.Some.EndsWith(String.Join(T, "", "140.00", "4300.00", "", "215.00")))
     End Sub
 
+    ' Party commission on sale and transfer together still takes the account-group rules (5% on ALPHA LABS).
+    <Test>
+    Public Sub SalesCommissionProductWiseSaleAndTransferGroupRule()
+        Dim rows = Run("replacementcommission", "SK_SalesCoMMissionPartyWise_Main_g160318", Period(FY1, FY2), Pick("SALE", "TRANSFEROUT", "PARTY COMMISSION"), Tick(), Tick())
+        Assert.That(rows, Has.Some.EqualTo(String.Join(T, "G TOTAL ", "", "140.00", "4300.00", "", "215.00")))
+    End Sub
+
     ' Started with the arguments its sibling asks for (Args_NK_SalesCoMMissionPartyWise_201114).
     <Test>
     Public Sub SalesCommissionPartyWise201114()
@@ -234,6 +241,14 @@ Public Class RootCoverageToSalesmanCommissionTests
         Assert.That(rows, Has.Some.EqualTo(String.Join(T, "TOUT-6101", "12/05/24", "CITY MEDICALS", "1000.00", "", "5.00", "1000.00", "50.00")))
         Assert.That(rows, Has.Some.EqualTo(String.Join(T, "SALE-1001", "06/05/24", "CITY MEDICALS", "2000.00", "1000.00", "5.00", "2000.00", "100.00")))
         Assert.That(rows, Has.Some.EqualTo(String.Join(T, "GRAND TOTAL : ", "", "", "6900.00", "2400.00", "", "6300.00", "315.00")))
+    End Sub
+
+    ' A TABLETS group rule (2%) beside the default rule (1%): TABLETS lines take the group rate alone.
+    <Test>
+    Public Sub SalesmanCommissionPartyWiseGroupRule()
+        Dim rows = Run("defaultandgroupcommission", "SK_SalesmanBillWiseComReport_050408PARTY_Original10102020", Period(FY1, FY2), Tick())
+        Assert.That(rows, Has.Some.EqualTo(String.Join(T, "SALE-1001", "06/05/24", "CITY MEDICALS", "2000.00", "1000.00", "1.00", "1000.00", "10.00")))
+        Assert.That(rows, Has.Some.EndsWith(String.Join(T, "", "9440.00", "134.40")))
     End Sub
 
     ' A cancelled selection in an Args_ function leaves the report unrun.

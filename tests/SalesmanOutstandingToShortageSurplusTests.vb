@@ -31,6 +31,14 @@ Public Class SalesmanOutstandingToShortageSurplusTests
         Assert.That(rows, Has.Some.StartsWith("GRAND TOTAL :").And.Contains("8040.00" & T & "1000.00" & T & "7040.00"))
     End Sub
 
+    ' Due date wise, June 2024: only the bills due in June (1001, 1002) remain.
+    <Test>
+    Public Sub SalesmanOutstandingsAnalysisDueDate()
+        Dim rows = Run("SK_SalesmanOutstandingsAnalysis_Main", Period(FY1, FY2), Pick("DUE DATE WISE"), Period(#6/1/2024#, #6/30/2024#))
+        Assert.That(rows, Has.None.Contains("SALE-1004"))
+        Assert.That(rows, Has.Some.StartsWith("SALES MAN TOTAL :").And.Contains("3680.00" & T & "1000.00" & T & "2680.00"))
+    End Sub
+
     ' Product rows with one quantity/amount pair per salesman.
     <Test>
     Public Sub SalesManProdCompReport()
