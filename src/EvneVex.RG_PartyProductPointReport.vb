@@ -115,9 +115,9 @@ Partial Public Class EvneVex
                 pPoint = 0
                 gAmt = 0
             End If
-            If P2 <> pcd2 Then
-                gAmt = 0
+            If P2 <> pcd2 Or P1 <> pcd1 Then
                 If partyPnt = 0 Then
+                    gAmt = 0
                     Form11.MSHFlexGrid1.Rows = Form11.MSHFlexGrid1.Rows + 1
                     snor = snor + 1
                     P3 = RSsmN.Fields("product").Value
@@ -166,8 +166,10 @@ Partial Public Class EvneVex
 
 
         If partyPnt = 0 Then
-            Form11.MSHFlexGrid1.Rows = Form11.MSHFlexGrid1.Rows + 1
-            snor = snor + 1
+            If sTot > 1 Then
+                Form11.MSHFlexGrid1.Rows = Form11.MSHFlexGrid1.Rows + 1
+                snor = snor + 1
+            End If
             Form11.MSHFlexGrid1.TextMatrix(snor, 0) = P3
 
             If rndVal = 1 Then
