@@ -604,7 +604,7 @@ Partial Public Class EvneVex
                 totdis3 = totdis3 + alldis3
                 totdis4 = totdis4 + alldis4
                 totdis5 = totdis5 + alldis5
-                flate = 9
+                flate = 14
             End If
 
             If ptotal.RecordCount > 0 Then ptotal.MoveFirst()
