@@ -218,7 +218,7 @@ Partial Public Class EvneVex
             "SELECT PARTY.PNAME,PRODUCT.PNAME AS PRODUCT,product.pack1, PRODUCT.PACK2,product.groupname, SUM(saledetail.amount) AS AMT, SUM(saledetail.discount) AS DIS, SUM(saledetail.quantity) AS QTY,COUNT(saledetail.pno1)AS NCOUNT" _
             & " FROM ((saledetail LEFT JOIN sale ON sale.invno=saledetail.invno)" _
             & "LEFT JOIN product ON product.pno1=saledetail.pno1) LEFT JOIN party ON party.pcode=product.company" _
-            & " WHERE product.company IN(" & P_TPROD2 & ") AND SALE.PCODE IN(" & P_TPROD1 & ")" _
+            & " WHERE product.company IN(" & P_TPROD2 & ") AND SALE.PCODE IN(" & P_TPROD1 & ") AND sale.invdate BETWEEN ? AND ?" _
             & " GROUP BY product.pname, product.pack1,product.pack2,party.pname,product.groupname " & ORDERSTR & " "
 
         ElseIf STYPE = 2 Then
@@ -263,7 +263,7 @@ Partial Public Class EvneVex
              "SELECT PARTY.PNAME,PRODUCT.PNAME AS PRODUCT,product.pack1, PRODUCT.PACK2,product.groupname, SUM(TRANSFEROUTdetail.amount) AS AMT, SUM(TRANSFEROUTdetail.discount) AS DIS, SUM(TRANSFEROUTdetail.quantity) AS QTY,COUNT(TRANSFEROUTdetail.pno1)AS NCOUNT" _
             & " FROM ((TRANSFEROUTdetail LEFT JOIN TRANSFEROUT ON TRANSFEROUT.invno=TRANSFEROUTdetail.invno)" _
             & "LEFT JOIN product ON product.pno1=TRANSFEROUTdetail.pno1) LEFT JOIN party ON party.pcode=product.company" _
-            & " WHERE product.company IN(" & P_TPROD2 & ") AND transferout.PCODE IN(" & P_TPROD1 & ")" _
+            & " WHERE product.company IN(" & P_TPROD2 & ") AND transferout.PCODE IN(" & P_TPROD1 & ") AND transferout.invdate BETWEEN ? AND ?" _
             & " GROUP BY product.pname, product.pack1,product.pack2,party.pname,product.groupname " & ORDERSTR & " "
 
         Else
@@ -306,7 +306,7 @@ Partial Public Class EvneVex
             "SELECT PARTY.PNAME,PRODUCT.PNAME AS PRODUCT,product.pack1, PRODUCT.PACK2,product.groupname, SUM(saledetail.amount) AS AMT1, SUM(saledetail.discount) AS DIS1, SUM(saledetail.quantity) AS QTY1,COUNT(saledetail.pno1)AS NCOUNT1" _
             & " FROM ((saledetail LEFT JOIN sale ON sale.invno=saledetail.invno)" _
             & "LEFT JOIN product ON product.pno1=saledetail.pno1) LEFT JOIN party ON party.pcode=product.company" _
-            & " WHERE product.company IN(" & P_TPROD2 & ") AND SALE.PCODE IN(" & P_TPROD1 & ")" _
+            & " WHERE product.company IN(" & P_TPROD2 & ") AND SALE.PCODE IN(" & P_TPROD1 & ") AND sale.invdate BETWEEN ? AND ?" _
             & " GROUP BY product.pname, product.pack1,product.pack2,party.pname,product.groupname "
 
             'SQL QUERY FOR TRANSFER OUT
@@ -314,7 +314,7 @@ Partial Public Class EvneVex
             "SELECT PARTY.PNAME,PRODUCT.PNAME AS PRODUCT,product.pack1, PRODUCT.PACK2,product.groupname, SUM(TRANSFEROUTdetail.amount) AS AMT1, SUM(TRANSFEROUTdetail.discount) AS DIS1, SUM(TRANSFEROUTdetail.quantity) AS QTY1,COUNT(TRANSFEROUTdetail.pno1)AS NCOUNT1" _
             & " FROM ((TRANSFEROUTdetail LEFT JOIN TRANSFEROUT ON TRANSFEROUT.invno=TRANSFEROUTdetail.invno)" _
             & "LEFT JOIN product ON product.pno1=TRANSFEROUTdetail.pno1) LEFT JOIN party ON party.pcode=product.company" _
-            & " WHERE product.company IN(" & P_TPROD2 & ") AND transferout.PCODE IN(" & P_TPROD1 & ")" _
+            & " WHERE product.company IN(" & P_TPROD2 & ") AND transferout.PCODE IN(" & P_TPROD1 & ") AND transferout.invdate BETWEEN ? AND ?" _
             & " GROUP BY product.pname, product.pack1,product.pack2,party.pname,product.groupname"
 
             SQL2 = SQL & " UNION ALL " & SQL1
@@ -325,7 +325,7 @@ Partial Public Class EvneVex
 
         rst = Nothing
         rst = New ADODB.Recordset
-        rst.Open(SQL, myconn, ADODB.CursorTypeEnum.adOpenStatic)
+        rst.Open(Rpt_CmdT(myconn, SQL, Rpt_MDY(p_Dt1), Rpt_MDY(p_Dt2), If(STYPE = 1 Or STYPE = 2, New Object() {}, New Object() {Rpt_MDY(p_Dt1), Rpt_MDY(p_Dt2)})), , ADODB.CursorTypeEnum.adOpenStatic)
 
         If rst.RecordCount > 0 Then
             myform.MSHFlexGrid1.Rows = Val(rst.RecordCount + 2)
