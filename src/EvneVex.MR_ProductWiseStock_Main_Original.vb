@@ -207,12 +207,12 @@ Partial Public Class EvneVex
         DispRecord(DispStack, 6) = CStr(cdt2)
         DispRecord(DispStack, 7) = Trantypestr
         DispRecord(DispStack, 8) = CStr(trantype1)
-        DispRecord(DispStack, 7) = CStr(groupnostr)
-        DispRecord(DispStack, 7) = CStr(pcodestr)
-        DispRecord(DispStack, 7) = Trantypestr
-        DispRecord(DispStack, 7) = pnamestr1
-        DispRecord(DispStack, 7) = CStr(pnostr)
-        DispRecord(DispStack, 7) = fgt
+        DispRecord(DispStack, 9) = CStr(groupnostr)
+        DispRecord(DispStack, 10) = CStr(pcodestr)
+        DispRecord(DispStack, 11) = Trantypestr
+        DispRecord(DispStack, 12) = pnamestr1
+        DispRecord(DispStack, 13) = CStr(pnostr)
+        DispRecord(DispStack, 14) = fgt
         Call MR_ProductWiseStock_Original(myform, constring, dbdtsqltex1, dbdtsqltex2, cdt1, cdt2, trantype1, CStr(groupnostr), CStr(pcodestr), Trantypestr, pnamestr1, CStr(pnostr), fgt, LoginOperator, RptMenuPath, RptLegend, letterformat)
         ' The same dictionary is reused, so it is cleared before the two entries are added again.
         retval11.Clear()
