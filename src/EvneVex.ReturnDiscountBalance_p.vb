@@ -69,7 +69,7 @@ Partial Public Class EvneVex
         ' Only transfers flagged postinginaccount = true count toward the total.
         ss2 = "select sum(transferout." & ss12 & ") as billtot from  transferout where invdate between #" & Mid(openingdate, 4, 2) & "-" & Mid(openingdate, 1, 2) & "-" & Mid(openingdate, 7, 4) & "# and #" & Mid(f, 4, 2) & "-" & Mid(f, 1, 2) & "-" & Mid(f, 7, 4) & "# and postinginaccount = true"
         ss3 = "select sum(wholesale." & ss12 & ") as billtot from  wholesale where invdate between #" & Mid(openingdate, 4, 2) & "-" & Mid(openingdate, 1, 2) & "-" & Mid(openingdate, 7, 4) & "# and #" & Mid(f, 4, 2) & "-" & Mid(f, 1, 2) & "-" & Mid(f, 7, 4) & "#"
-        ss11 = ss1 & " UNION  " & ss2 & " UNION " & ss3
+        ss11 = ss1 & " UNION ALL " & ss2 & " UNION ALL " & ss3
         rs2 = Nothing
         rs2 = New ADODB.Recordset
         ' The static cursor makes RecordCount usable. Each UNION branch yields one sum row.
@@ -92,7 +92,7 @@ Partial Public Class EvneVex
         ss1 = "select sum(purchase.cashdiscountamount) as billtot from  purchase where sdate between #" & Mid(openingdate, 4, 2) & "-" & Mid(openingdate, 1, 2) & "-" & Mid(openingdate, 7, 4) & "# and #" & Mid(f, 4, 2) & "-" & Mid(f, 1, 2) & "-" & Mid(f, 7, 4) & "# "
         ss2 = "select sum(transferin.cashdiscountamount) as billtot from  transferin where sdate between #" & Mid(openingdate, 4, 2) & "-" & Mid(openingdate, 1, 2) & "-" & Mid(openingdate, 7, 4) & "# and #" & Mid(f, 4, 2) & "-" & Mid(f, 1, 2) & "-" & Mid(f, 7, 4) & "# and postinginaccount = true"
         ss3 = "select sum(credit.cashdiscountamt) as billtot from  credit where creditdate between #" & Mid(openingdate, 4, 2) & "-" & Mid(openingdate, 1, 2) & "-" & Mid(openingdate, 7, 4) & "# and #" & Mid(f, 4, 2) & "-" & Mid(f, 1, 2) & "-" & Mid(f, 7, 4) & "# and postinginaccount = true"
-        ss11 = ss1 & " UNION  " & ss2 & " UNION " & ss3
+        ss11 = ss1 & " UNION ALL " & ss2 & " UNION ALL " & ss3
         rs2 = Nothing
         rs2 = New ADODB.Recordset
         rs2.Open(ss11, cts, ADODB.CursorTypeEnum.adOpenStatic)
@@ -122,7 +122,7 @@ Partial Public Class EvneVex
         ss3 = "select sum(journaldetail.dramount) as mt1 from  (journaldetail left join journal on journal.mno=journaldetail.mno)where journal.mdate between #" & Mid(openingdate, 4, 2) & "-" & Mid(openingdate, 1, 2) & "-" & Mid(openingdate, 7, 4) & "# and #" & Mid(f, 4, 2) & "-" & Mid(f, 1, 2) & "-" & Mid(f, 7, 4) & "# and journaldetail.pcode = " & LTrim(Str(acc))
         ss4 = "select sum(footerdetail.dramount) as mt1 from  footerdetail  where mdate between #" & Mid(openingdate, 4, 2) & "-" & Mid(openingdate, 1, 2) & "-" & Mid(openingdate, 7, 4) & "# and #" & Mid(f, 4, 2) & "-" & Mid(f, 1, 2) & "-" & Mid(f, 7, 4) & "# and pcode = " & LTrim(Str(acc))
         ss7 = "select sum(mjournaldetail.dramount) as mt1 from  (mjournaldetail left join mjournal on mjournaldetail.mno=mjournal.mno)where mjournal.mdate between #" & Mid(openingdate, 4, 2) & "-" & Mid(openingdate, 1, 2) & "-" & Mid(openingdate, 7, 4) & "# and #" & Mid(f, 4, 2) & "-" & Mid(f, 1, 2) & "-" & Mid(f, 7, 4) & "# and mjournaldetail.pcode = " & LTrim(Str(acc))
-        ss11 = ss1 & " UNION  " & ss2 & " UNION " & ss3 & " UNION " & ss4 & " UNION " & ss7
+        ss11 = ss1 & " UNION ALL " & ss2 & " UNION ALL " & ss3 & " UNION ALL " & ss4 & " UNION ALL " & ss7
         rs2 = Nothing
         rs2 = New ADODB.Recordset
         rs2.Open(ss11, cts, ADODB.CursorTypeEnum.adOpenStatic)
@@ -144,7 +144,7 @@ Partial Public Class EvneVex
         ss3 = "select sum(journaldetail.cramount) as mf1 from  (journaldetail left join journal on journal.mno=journaldetail.mno)where journal.mdate between #" & Mid(openingdate, 4, 2) & "-" & Mid(openingdate, 1, 2) & "-" & Mid(openingdate, 7, 4) & "# and #" & Mid(f, 4, 2) & "-" & Mid(f, 1, 2) & "-" & Mid(f, 7, 4) & "# and journaldetail.pcode = " & LTrim(Str(acc))
         ss4 = "select sum(footerdetail.cramount) as mf1 from  footerdetail where mdate between #" & Mid(openingdate, 4, 2) & "-" & Mid(openingdate, 1, 2) & "-" & Mid(openingdate, 7, 4) & "# and #" & Mid(f, 4, 2) & "-" & Mid(f, 1, 2) & "-" & Mid(f, 7, 4) & "# and pcode = " & LTrim(Str(acc))
         ss7 = "select sum(mjournaldetail.cramount) as mf1 from  (mjournaldetail left join mjournal on mjournaldetail.mno=mjournal.mno)where mjournal.mdate between #" & Mid(openingdate, 4, 2) & "-" & Mid(openingdate, 1, 2) & "-" & Mid(openingdate, 7, 4) & "# and #" & Mid(f, 4, 2) & "-" & Mid(f, 1, 2) & "-" & Mid(f, 7, 4) & "# and mjournaldetail.pcode = " & LTrim(Str(acc))
-        ss11 = ss1 & " UNION  " & ss2 & " UNION " & ss3 & " UNION " & ss4 & " UNION " & ss7
+        ss11 = ss1 & " UNION ALL " & ss2 & " UNION ALL " & ss3 & " UNION ALL " & ss4 & " UNION ALL " & ss7
         rs2 = Nothing
         rs2 = New ADODB.Recordset
         rs2.Open(ss11, cts, ADODB.CursorTypeEnum.adOpenStatic)
