@@ -215,8 +215,9 @@ Partial Public Class EvneVex
             .set_ColAlignmentFixed(ColIndex, 7)
 
             ColIndex = ColIndex + 1
-            Dim sepcr As Integer
+            Dim sepcr As Integer, SplitCol As Integer
             sepcr = ColIndex
+            SplitCol = ColIndex
             ' One header column is added per distinct party in footerdetail, in name order.
             ' RsSplitrecordcount, read before this loop, is the number of these columns.
             Do Until rssep.EOF
@@ -435,7 +436,7 @@ Partial Public Class EvneVex
                                 Else
                                     Ftotal = Val(SplitSMtotal1(nCol))
                                 End If
-                                .set_TextMatrix(.Rows - 1, nCol + 10, Format(Ftotal, "#0.00"))
+                                .set_TextMatrix(.Rows - 1, nCol + SplitCol, Format(Ftotal, "#0.00"))
                             Next nCol
                             nCol = 0
                             .Row = .Rows - 1
@@ -566,8 +567,8 @@ Partial Public Class EvneVex
 
                 If IsDataExit = True Then
                     For I = 0 To RsSplitrecordcount - 1
-                        rs9.Filter = " mno='" & rs5.Fields("invno").Value & "' and type='" & Left(rs5.Fields("ttype").Value, 4) & "' and pname='" & Replace(Trim(.get_TextMatrix(0, I + 10)), "'", "''") & "'"
-                        rs8.Filter = " mno='" & rs5.Fields("invno").Value & "' and type='" & Left(rs5.Fields("ttype").Value, 4) & "' and pname='" & Replace(Trim(.get_TextMatrix(0, I + 10)), "'", "''") & "'"
+                        rs9.Filter = " mno='" & rs5.Fields("invno").Value & "' and type='" & Left(rs5.Fields("ttype").Value, 4) & "' and pname='" & Replace(Trim(.get_TextMatrix(0, I + SplitCol)), "'", "''") & "'"
+                        rs8.Filter = " mno='" & rs5.Fields("invno").Value & "' and type='" & Left(rs5.Fields("ttype").Value, 4) & "' and pname='" & Replace(Trim(.get_TextMatrix(0, I + SplitCol)), "'", "''") & "'"
                         rs11 = rs9
                         rs12 = rs8
                         Cramt = 0
@@ -578,8 +579,8 @@ Partial Public Class EvneVex
                         ' Each split cell is the party's credit minus its debit on this bill:
                         ' credit 500 and debit 120 show 380.00. A party with neither shows 0.00.
                         rowplusminus = Cramt - dramt
-                        ' Split amounts are written from column 10 on.
-                        .set_TextMatrix(.Rows - 1, I + 10, Format(Val(rowplusminus), "#0.00"))
+                        ' Split amounts are written from the first party column on.
+                        .set_TextMatrix(.Rows - 1, I + SplitCol, Format(Val(rowplusminus), "#0.00"))
 
                         ' SplitSMtotal1 holds the current salesman's split totals and is emptied
                         ' when the salesman changes. SplitSMtotal2 runs over the whole report and
@@ -638,7 +639,7 @@ Partial Public Class EvneVex
                     Else
                         Ftotal = Val(SplitSMtotal1(nCol))
                     End If
-                    .set_TextMatrix(.Rows - 1, nCol + 10, Format(Ftotal, "#0.00"))
+                    .set_TextMatrix(.Rows - 1, nCol + SplitCol, Format(Ftotal, "#0.00"))
                 Next nCol
                 nCol = 0
                 .Row = .Rows - 1
@@ -690,7 +691,7 @@ Partial Public Class EvneVex
                     Else
                         Ftotal = Val(SplitSMtotal2(nCol))
                     End If
-                    .set_TextMatrix(.Rows - 2, nCol + 10, Format(Ftotal, "#0.00"))
+                    .set_TextMatrix(.Rows - 2, nCol + SplitCol, Format(Ftotal, "#0.00"))
                 Next nCol
                 nCol = 0
                 .Row = .Rows - 2
