@@ -15,6 +15,10 @@ Partial Public Class EvneVex
         Dim j, i, jj, m As Integer
         Dim dd, mm, yy, vType, vno As String
         cn.Open(constring)
+        If Err.Number <> 0 Then
+            MsgBox(Err.Description)
+            Exit Function
+        End If
         myform.mshflexgrid1.rows = 0
         myform.mshflexgrid1.set_cols(0)
         myform.Label3.Text = ""
