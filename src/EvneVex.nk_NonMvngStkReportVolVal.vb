@@ -70,7 +70,10 @@ Partial Public Class EvneVex
 
         RsTemp111 = Nothing
         RsTemp111 = New ADODB.Recordset
-        RsTemp111.Open(tstrsql1, MCN, ADODB.CursorTypeEnum.adOpenStatic)
+        ' RsTemp111 takes the same totals over the period's bills alone (TY); RsTemp1 below keeps
+        ' the totals over all bills (LY).
+        tSQL = Replace(Replace(tstrsql1, "saledetail.pno1=product.pno1)", "saledetail.pno1=product.pno1 and saledetail.invno in (select invno from sale where invdate between ? and ?))"), "transferoutdetail.pno1=product.pno1)", "transferoutdetail.pno1=product.pno1 and transferoutdetail.invno in (select invno from transferout where invdate between ? and ?))")
+        RsTemp111.Open(Rpt_CmdT(MCN, tSQL, cdt1, cdt2, If(P_RTYPE = 1 Or P_RTYPE = 2, New Object() {}, New Object() {cdt1, cdt2})), , ADODB.CursorTypeEnum.adOpenStatic)
 
         RsTemp1 = Nothing
         RsTemp1 = New ADODB.Recordset
@@ -193,8 +196,8 @@ Partial Public Class EvneVex
                                 CV1 = 0
                             End If
                         End With
-                        ' A product is listed when its total spread over cmonths is below the same
-                        ' kind of total spread over 12. With cmonths = 0, CV/cmonths is Infinity
+                        ' A product is listed when its period total spread over cmonths is below its
+                        ' whole total spread over 12. With cmonths = 0, CV/cmonths is Infinity
                         ' or NaN, so the test is False and no product is listed.
                         If (CV / cmonths) < (CV1 / 12) And Not IsDBNull(CV1) Then
                             i_add = i_add + 1
