@@ -131,6 +131,11 @@ Partial Public Class EvneVex
         rs1 = Nothing
         rs1 = New Recordset
         rs1.Open(strsql, conn, CursorTypeEnum.adOpenStatic)
+        If Err.Number <> 0 Then
+            MsgBox(Err.Description)
+            If conn.State = 1 Then conn.Close()
+            Exit Sub
+        End If
 
         If rs1.RecordCount > 0 Then
             rs1.MoveFirst()
