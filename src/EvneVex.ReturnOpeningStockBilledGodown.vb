@@ -59,6 +59,9 @@ Partial Public Class EvneVex
         If dat < osdate Then
 
             ReturnOpeningStockBilledGodown = sd
+            If rst.State = 1 Then rst.Close()
+            If rsthd.State = 1 Then rsthd.Close()
+            If cnt1.State = 1 Then cnt1.Close()
             Exit Function
         End If
         rst = Nothing
@@ -205,11 +208,13 @@ Partial Public Class EvneVex
         Else
             sd = sd + rst.Fields("Temp").Value
         End If
-        ' State 1 means the recordset is still open. Only rsthd is closed here.
+        ' State 1 means the recordset is still open. rsthd, the last rst and the connection are closed here.
         If Not IsNothing(rsthd) Then
             If rsthd.State = 1 Then rsthd.Close()
             rsthd = Nothing
         End If
+        If rst.State = 1 Then rst.Close()
+        If cnt1.State = 1 Then cnt1.Close()
         ReturnOpeningStockBilledGodown = sd
 
     End Function
