@@ -126,12 +126,16 @@ Partial Public Class EvneVex
 
             If Sk_CallDateDialog(constring, 0) = 5 Then
                 ' A dialog result of 5 ends the report before anything is selected or run.
+                If cn.State = 1 Then cn.Close()
                 Exit Function
             End If
 
         Else
             If IsDate(cdt1) = False Or cdt1 = "12:00:00 AM" Or IsDate(cdt2) = False Or cdt2 = "12:00:00 AM" Then
-                If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+                If Sk_CallDateDialog(constring, 0) = 5 Then
+                    If cn.State = 1 Then cn.Close()
+                    Exit Function
+                End If
             End If
         End If
 
@@ -214,6 +218,7 @@ Partial Public Class EvneVex
             ' A grid with one row holds only its header, so there is nothing to choose and the
             ' function ends.
             If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then
+                If cn.State = 1 Then cn.Close()
                 Exit Function
             End If
             For RowCount = 1 To SK_FrmCusparty.MSHFlexGrid2.Rows - 1
@@ -246,12 +251,14 @@ Partial Public Class EvneVex
             End If
 
             If strPartyCode = "" Then
+                If cn.State = 1 Then cn.Close()
                 Exit Function
             End If
 
             'check if company has been selected
             ctgrid3 = 0
             If SK_FrmCusparty.MSHFlexGrid3.Rows = 1 Then
+                If cn.State = 1 Then cn.Close()
                 Exit Function
             End If
             For RowCount = 1 To SK_FrmCusparty.MSHFlexGrid3.Rows - 1
@@ -287,6 +294,7 @@ Partial Public Class EvneVex
 
 
             If strPartyCode = "" Or strBrandCode = "" Then
+                If cn.State = 1 Then cn.Close()
                 Exit Function
             End If
 
@@ -320,6 +328,7 @@ Partial Public Class EvneVex
             cn.Close()
 
         End If
+        If cn.State = 1 Then cn.Close()
 
     End Function
 
