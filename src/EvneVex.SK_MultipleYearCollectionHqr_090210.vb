@@ -342,6 +342,7 @@ Partial Public Class EvneVex
 			rst = Nothing
 			rst = New ADODB.Recordset
 
+			Err.Clear()
 			If Val(P_Rt1) > 0 Or Val(P_Rt3) > 0 Then
 				rst.Open(strSQl & " Order By district.districtname,area.areaname,Party.Pname,SM.pname", M_Con(p), ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified, -1)
 			Else
@@ -355,7 +356,12 @@ Partial Public Class EvneVex
 					End If
 				End If
 			End If
-
+			If Err.Number <> 0 Then
+				MsgBox(Err.Description)
+				Call pmsCloseProcess(pintrecordcnt)
+				If pvconnx.State = 1 Then pvconnx.Close()
+				Exit Sub
+			End If
 
 			Tcount = rst.RecordCount
 
