@@ -238,9 +238,9 @@ Partial Public Class EvneVex
                 For Row = 1 To SK_FrmCusparty.MSHFlexGrid1.rows - 1
                     If SK_FrmCusparty.MSHFlexGrid1.TextMatrix(Row, 1) = 1 Then
                         If RepDistContCode = "" Then
-                            RepDistContCode = "'" & SK_FrmCusparty.MSHFlexGrid1.TextMatrix(Row, 2) & "'"
+                            RepDistContCode = "'" & Replace(SK_FrmCusparty.MSHFlexGrid1.TextMatrix(Row, 2), "'", "''") & "'"
                         Else
-                            RepDistContCode = RepDistContCode & ",'" & SK_FrmCusparty.MSHFlexGrid1.TextMatrix(Row, 2) & "'"
+                            RepDistContCode = RepDistContCode & ",'" & Replace(SK_FrmCusparty.MSHFlexGrid1.TextMatrix(Row, 2), "'", "''") & "'"
                         End If
                     End If
                 Next Row
@@ -273,9 +273,9 @@ Partial Public Class EvneVex
                         For Row = 1 To SK_FrmCusparty.MSHFlexGrid1.rows - 1
                             If SK_FrmCusparty.MSHFlexGrid1.TextMatrix(Row, 1) = 1 Then
                                 If RepAreaCont = "" Then
-                                    RepAreaCont = "'" & SK_FrmCusparty.MSHFlexGrid1.TextMatrix(Row, 2) & "'"
+                                    RepAreaCont = "'" & Replace(SK_FrmCusparty.MSHFlexGrid1.TextMatrix(Row, 2), "'", "''") & "'"
                                 Else
-                                    RepAreaCont = RepAreaCont & ",'" & SK_FrmCusparty.MSHFlexGrid1.TextMatrix(Row, 2) & "'"
+                                    RepAreaCont = RepAreaCont & ",'" & Replace(SK_FrmCusparty.MSHFlexGrid1.TextMatrix(Row, 2), "'", "''") & "'"
                                 End If
                             End If
                         Next Row
@@ -308,9 +308,9 @@ Partial Public Class EvneVex
                         For Row = 1 To SK_FrmCusparty.MSHFlexGrid1.rows - 1
                             If SK_FrmCusparty.MSHFlexGrid1.TextMatrix(Row, 1) = 1 Then
                                 If RepSmanCont = "" Then
-                                    RepSmanCont = "'" & SK_FrmCusparty.MSHFlexGrid1.TextMatrix(Row, 2) & "'"
+                                    RepSmanCont = "'" & Replace(SK_FrmCusparty.MSHFlexGrid1.TextMatrix(Row, 2), "'", "''") & "'"
                                 Else
-                                    RepSmanCont = RepSmanCont & ",'" & SK_FrmCusparty.MSHFlexGrid1.TextMatrix(Row, 2) & "'"
+                                    RepSmanCont = RepSmanCont & ",'" & Replace(SK_FrmCusparty.MSHFlexGrid1.TextMatrix(Row, 2), "'", "''") & "'"
                                 End If
                             End If
                         Next
