@@ -105,7 +105,13 @@ Partial Public Class EvneVex
         Else
             sqlstra = sqlstra & " Union all " & strc & " ORDER BY PNAME,invdate,invno"
         End If
+        Err.Clear()
         rs.Open(sqlstra, mysqlconn, ADODB.CursorTypeEnum.adOpenStatic)
+        If Err.Number <> 0 Then
+            MsgBox(Err.Description)
+            If mysqlconn.State = 1 Then mysqlconn.Close()
+            Exit Sub
+        End If
         Dim llcntr As Integer
         Dim llpname As String
         Dim ldintrate As Double
