@@ -300,7 +300,7 @@ Partial Public Class EvneVex
 								d = 1
 								If rsgrd.RecordCount > 0 Then rsgrd.MoveFirst()
 								Do While Not rsgrd.EOF
-									If quer1.Fields.Item("pname").Value = rsgrd.Fields.Item("pname").Value Then
+									If quer1.State = 1 AndAlso Not quer1.EOF AndAlso quer1.Fields.Item("pname").Value = rsgrd.Fields.Item("pname").Value Then
 										amt(d) = amt(d) + Format(subamt, "########0.00")
 										gamt(d) = gamt(d) + Format(subamt, "########0.00")
 										TAX(d) = TAX(d) + Format(taxable, "#########0.00")
