@@ -132,7 +132,7 @@ Partial Public Class EvneVex
         Do While Not rs.EOF
             llpname = rs.Fields("PNAME").Value
             If UCase(llpname) <> UCase(tpname) Then
-                If rs.Fields("intrate").Value > 0 Then
+                If Val(rs.Fields("intrate").Value & "") > 0 Then
                     If llcntr > 1 Then
 
                         myform.MSHFlexGrid1.Col = 2
