@@ -174,7 +174,7 @@ Partial Public Class EvneVex
             sup_name = rset1.Fields("PNAME").Value
 
             If UCase(sup_name) <> UCase(H_Inv_NoST1) Then
-                If rset1.Fields("intrate").Value > 0 Then
+                If Val(rset1.Fields("intrate").Value & "") > 0 Then
                     If K1 > 1 Then
 
                         myform.MSHFlexGrid1.Col = 2
