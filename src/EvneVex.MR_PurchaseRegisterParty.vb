@@ -175,7 +175,7 @@ Partial Public Class EvneVex
 						Dise = rs.Fields.Item("discountper").Value
 						Dim orgmrp As Object = 0
 						orgmrp = rs.Fields.Item("orgmrp").Value
-						If orgmrp <> 0 Then
+						If Val(orgmrp & "") <> 0 Then
 							mnmrp = orgmrp
 						Else
 							mnmrp = rs.Fields.Item("mrp").Value
