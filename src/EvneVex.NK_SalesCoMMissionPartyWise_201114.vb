@@ -114,9 +114,9 @@ Partial Public Class EvneVex
 
                     QRY9 = "SELECT P_NAME.PNAME,party.pname AS comp1, party_1.pname AS partyname, product.pname AS productname, transferoutdetail.quantity, transferoutdetail.rate, " & _
                             "transferoutdetail.discount, CoMMissiondetail.CoMMissionper " & _
-                            "FROM (((party AS party_1 INNER JOIN ((transferout INNER JOIN transferoutdetail ON transferout.invno = transferoutdetail.invno) INNER JOIN product ON transferoutdetail.pno1 = product.pno1) " & _
+                            "FROM ((((party AS party_1 INNER JOIN ((transferout INNER JOIN transferoutdetail ON transferout.invno = transferoutdetail.invno) INNER JOIN product ON transferoutdetail.pno1 = product.pno1) " & _
                             "ON party_1.pcode = transferoutdetail.SalesPersonNo) INNER JOIN CoMMissiondetail ON transferout.pcode = CoMMissiondetail.Partycode) INNER JOIN CoMMission ON (party_1.accounttype = CoMMission.acGroup) AND " & _
-                            "(CoMMissiondetail.Sno = CoMMission.Sno)) INNER JOIN party ON product.company = party.pcode Where CoMMission.acGroup In (" & P_group & ")" & _
+                            "(CoMMissiondetail.Sno = CoMMission.Sno)) INNER JOIN party ON product.company = party.pcode)" & PardCont & " Where CoMMission.acGroup In (" & P_group & ")" & _
                             " AND transferout.INVDATE between # " & p_Dt1 & "# and # " & p_Dt2 & "# " & _
                             " And CoMMission.Fromdate <= #" & p_Dt2 & "# And CoMMission.Todate >= #" & p_Dt1 & "# " & _
                             " AND PRODUCT.COMPANY NOT IN(" & sup1 & ")" & _
@@ -294,7 +294,7 @@ Partial Public Class EvneVex
                        "INNER JOIN product ON transferoutdetail.pno1 = product.pno1) ON party_1.pcode = transferoutdetail.SalesPersonNo) " & _
                        "INNER JOIN CoMMissiondetail ON transferout.pcode = CoMMissiondetail.Partycode) " & _
                        "INNER JOIN CoMMission ON (CoMMission.Salesman = party_1.pcode) AND (CoMMissiondetail.Sno = CoMMission.Sno)) " & _
-                       "INNER JOIN party ON product.company = party.pcode) " & Acccode & " Where party_1.pname In (" & P_Type & ")" & _
+                       "INNER JOIN party ON product.company = party.pcode) " & PardCont & " Where party_1.pname In (" & P_Type & ")" & _
                        " AND transferout.INVDATE between # " & p_Dt1 & "# and # " & p_Dt2 & "# " & _
                        " And CoMMission.Fromdate <= #" & p_Dt2 & "# And CoMMission.Todate >= #" & p_Dt1 & "# " & _
                        " AND PRODUCT.COMPANY NOT IN(" & sup1 & ")" & _
@@ -318,11 +318,11 @@ Partial Public Class EvneVex
 
                 QRY10 = "SELECT P_NAME.PNAME,party.pname AS comp1, party_1.pname AS partyname, product.pname AS productname, transferoutdetail.quantity, transferoutdetail.rate, " & _
                         "transferoutdetail.discount, CoMMissiondetail.CoMMissionper " & _
-                        "FROM (CoMMissiondetail INNER JOIN CoMMission ON CoMMissiondetail.Sno = CoMMission.Sno) " & _
+                        "FROM ((CoMMissiondetail INNER JOIN CoMMission ON CoMMissiondetail.Sno = CoMMission.Sno) " & _
                         "INNER JOIN ((party AS party_1 INNER JOIN ((transferout INNER JOIN transferoutdetail ON transferout.invno = " & _
                         "transferoutdetail.invno) INNER JOIN product ON transferoutdetail.pno1 = product.pno1) ON party_1.pcode = " & _
                         "transferoutdetail.SalesPersonNo) INNER JOIN party ON product.company = party.pcode) ON (CoMMission.Salesman = " & _
-                        "party_1.pcode) AND (CoMMissiondetail.Pno1 = transferoutdetail.pno1) Where party_1.pname In (" & P_Type & ")" & _
+                        "party_1.pcode) AND (CoMMissiondetail.Pno1 = transferoutdetail.pno1))" & PardCont & " Where party_1.pname In (" & P_Type & ")" & _
                         " AND transferout.INVDATE between # " & p_Dt1 & "# and # " & p_Dt2 & "# " & _
                         " And CoMMission.Fromdate <= #" & p_Dt2 & "# And CoMMission.Todate >= #" & p_Dt1 & "# " & _
                         " AND PRODUCT.COMPANY NOT IN(" & sup1 & ")" & _
@@ -346,11 +346,11 @@ Partial Public Class EvneVex
 
                 QRY11 = "SELECT P_NAME.PNAME,party.pname AS comp1, party_1.pname AS partyname, product.pname AS productname, transferoutdetail.quantity, transferoutdetail.rate, " & _
                         "transferoutdetail.discount, CoMMissiondetail.CoMMissionper " & _
-                        "FROM ((party AS party_1 INNER JOIN ((transferout INNER JOIN transferoutdetail ON transferout.invno = transferoutdetail.invno) " & _
+                        "FROM (((party AS party_1 INNER JOIN ((transferout INNER JOIN transferoutdetail ON transferout.invno = transferoutdetail.invno) " & _
                         "INNER JOIN product ON transferoutdetail.pno1 = product.pno1) ON party_1.pcode = transferoutdetail.SalesPersonNo) " & _
                         "INNER JOIN party ON product.company = party.pcode) INNER JOIN (CoMMissiondetail INNER JOIN CoMMission ON " & _
                         "CoMMissiondetail.Sno = CoMMission.Sno) ON (transferoutdetail.SalesPersonNo = CoMMission.Salesman) AND " & _
-                        "(product.company = CoMMissiondetail.Company) Where party_1.pname In (" & P_Type & ")" & _
+                        "(product.company = CoMMissiondetail.Company))" & PardCont & " Where party_1.pname In (" & P_Type & ")" & _
                         " AND transferout.INVDATE between # " & p_Dt1 & "# and # " & p_Dt2 & "# " & _
                         " And CoMMission.Fromdate <= #" & p_Dt2 & "# And CoMMission.Todate >= #" & p_Dt1 & "# " & _
                         " AND transferout.pcode NOT IN(" & sup4 & ")" & _
@@ -374,11 +374,11 @@ Partial Public Class EvneVex
 
                 QRY12 = "SELECT P_NAME.PNAME,party.pname AS comp1, party_1.pname AS partyname, product.pname AS productname, transferoutdetail.quantity, transferoutdetail.rate, " & _
                         "transferoutdetail.discount, CoMMissiondetail.CoMMissionper " & _
-                        "FROM ((party AS party_1 INNER JOIN ((transferout INNER JOIN transferoutdetail ON transferout.invno = transferoutdetail.invno) " & _
+                        "FROM (((party AS party_1 INNER JOIN ((transferout INNER JOIN transferoutdetail ON transferout.invno = transferoutdetail.invno) " & _
                         "INNER JOIN product ON transferoutdetail.pno1 = product.pno1) ON party_1.pcode = transferoutdetail.SalesPersonNo) " & _
                         "INNER JOIN party ON product.company = party.pcode) INNER JOIN (CoMMissiondetail INNER JOIN CoMMission ON " & _
                         "CoMMissiondetail.Sno = CoMMission.Sno) ON (CoMMissiondetail.Gno = product.groupname) AND " & _
-                        "(transferoutdetail.SalesPersonNo = CoMMission.Salesman) Where party_1.pname In (" & P_Type & ")" & _
+                        "(transferoutdetail.SalesPersonNo = CoMMission.Salesman))" & PardCont & " Where party_1.pname In (" & P_Type & ")" & _
                         " AND transferout.INVDATE between # " & p_Dt1 & "# and # " & p_Dt2 & "# " & _
                         " And CoMMission.Fromdate <= #" & p_Dt2 & "# And CoMMission.Todate >= #" & p_Dt1 & "# " & _
                         " AND PRODUCT.COMPANY NOT IN(" & sup1 & ")" & _
@@ -403,12 +403,12 @@ Partial Public Class EvneVex
 
                 QRY13 = "SELECT P_NAME.PNAME,party.pname AS comp1, party_1.pname AS partyname, product.pname AS productname, transferoutdetail.quantity, transferoutdetail.rate, " & _
                         "transferoutdetail.discount, CoMMissiondetail.CoMMissionper " & _
-                        "FROM (((party AS party_1 INNER JOIN ((transferout INNER JOIN transferoutdetail ON transferout.invno = transferoutdetail.invno) " & _
+                        "FROM ((((party AS party_1 INNER JOIN ((transferout INNER JOIN transferoutdetail ON transferout.invno = transferoutdetail.invno) " & _
                         "INNER JOIN product ON transferoutdetail.pno1 = product.pno1) ON party_1.pcode = transferoutdetail.SalesPersonNo) " & _
                         "INNER JOIN party ON product.company = party.pcode) INNER JOIN (CoMMissiondetail INNER JOIN CoMMission ON " & _
                         "CoMMissiondetail.Sno = CoMMission.Sno) ON transferoutdetail.SalesPersonNo = CoMMission.Salesman) " & _
-                        "INNER JOIN LevelProducts ON (LevelProducts.Levelno = CoMMissiondetail.ProdLevel4) AND (product.pno1 = LevelProducts.Pno1)" & _
-                        "Where party_1.pname In (" & P_Type & ")" & _
+                        "INNER JOIN LevelProducts ON (LevelProducts.Levelno = CoMMissiondetail.ProdLevel4) AND (product.pno1 = LevelProducts.Pno1))" & _
+                        PardCont & "Where party_1.pname In (" & P_Type & ")" & _
                         " AND transferout.INVDATE between # " & p_Dt1 & "# and # " & p_Dt2 & "# " & _
                         " And CoMMission.Fromdate <= #" & p_Dt2 & "# And CoMMission.Todate >= #" & p_Dt1 & "# " & _
                         " AND PRODUCT.COMPANY NOT IN(" & sup1 & ")" & _
@@ -432,10 +432,10 @@ Partial Public Class EvneVex
 
                 QRY14 = "SELECT P_NAME.PNAME,party.pname AS comp1, party_1.pname AS partyname, product.pname AS productname, transferoutdetail.quantity, transferoutdetail.rate, " & _
                         "transferoutdetail.discount, CoMMissiondetail.CoMMissionper " & _
-                        "FROM ((party AS party_1 INNER JOIN ((transferout INNER JOIN transferoutdetail ON transferout.invno = transferoutdetail.invno) " & _
+                        "FROM (((party AS party_1 INNER JOIN ((transferout INNER JOIN transferoutdetail ON transferout.invno = transferoutdetail.invno) " & _
                         "INNER JOIN product ON transferoutdetail.pno1 = product.pno1) ON party_1.pcode = transferoutdetail.SalesPersonNo) " & _
                         "INNER JOIN party ON product.company = party.pcode) INNER JOIN (CoMMissiondetail INNER JOIN CoMMission ON " & _
-                        "CoMMissiondetail.Sno = CoMMission.Sno) ON transferoutdetail.SalesPersonNo = CoMMission.Salesman Where party_1.pname In (" & P_Type & ")" & _
+                        "CoMMissiondetail.Sno = CoMMission.Sno) ON transferoutdetail.SalesPersonNo = CoMMission.Salesman)" & PardCont & " Where party_1.pname In (" & P_Type & ")" & _
                         " AND transferout.INVDATE between # " & p_Dt1 & "# and # " & p_Dt2 & "# " & _
                         " And CoMMission.Fromdate <= #" & p_Dt2 & "# And CoMMission.Todate >= #" & p_Dt1 & "# " & _
                         " AND PRODUCT.COMPANY NOT IN(" & sup1 & ")" & _
@@ -830,7 +830,13 @@ Partial Public Class EvneVex
                 End If
             End If
 
+            Err.Clear()
             RS9.Open(STRQRY, CN, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
+            If Err.Number <> 0 Then
+                MsgBox(Err.Description)
+                If CN.State = 1 Then CN.Close()
+                Exit Function
+            End If
 
             fcaption = "COMMISSION REPORT PARTY WISE FROM " & cdt1 & " TO " & cdt2
             If RS9.RecordCount > 0 Then RS9.MoveFirst()
