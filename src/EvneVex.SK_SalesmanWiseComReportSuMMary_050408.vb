@@ -749,7 +749,13 @@ Partial Public Class EvneVex
         objRs2 = Nothing
         objRs2 = New ADODB.Recordset()
 
+        Err.Clear()
         objRs2.Open(Query7, objCon1, ADODB.CursorTypeEnum.adOpenStatic)
+        If Err.Number <> 0 Then
+            MsgBox(Err.Description)
+            If objCon1.State = 1 Then objCon1.Close()
+            Exit Sub
+        End If
         If (objRs2.RecordCount > 0) Then
             objRs2.MoveFirst()
         End If
