@@ -62,7 +62,13 @@ Partial Public Class EvneVex
         ' The recordsets are static so that RecordCount is available and RsTmp can be rewound with
         ' MoveFirst. RsTmp is walked for the headings, for each HSN and plan row, and for the
         ' total row.
+        Err.Clear()
         RsFPlan1.Open(chstr1, myConn, ADODB.CursorTypeEnum.adOpenStatic)
+        If Err.Number <> 0 Then
+            MsgBox(Err.Description)
+            If myConn.State = 1 Then myConn.Close()
+            Exit Sub
+        End If
         pcode1 = ""
         ' Account codes are joined into an IN list without quotes, so they must be numeric.
         While Not RsFPlan1.EOF
