@@ -14,6 +14,10 @@ Partial Public Class EvneVex
         Dim k As New clsPmsErrorLog
         Dim con As New ADODB.Connection
         con.Open(constring)
+        If Err.Number <> 0 Then
+            MsgBox(Err.Description)
+            Exit Sub
+        End If
         Dim PNoCol As Double
         Dim ViewMode As Integer
         Dim g_slino As Integer
