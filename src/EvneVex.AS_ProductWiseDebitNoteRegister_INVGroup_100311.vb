@@ -7,6 +7,10 @@ Partial Public Class EvneVex
         Dim ErrLog As New clsPmsErrorLog
         Dim ConMain As New ADODB.Connection
         ConMain.Open(constring)
+        If Err.Number <> 0 Then
+            MsgBox(Err.Description)
+            Exit Sub
+        End If
         Dim Mode As Integer
         Dim srno As Double
         Dim j, k As Integer
