@@ -87,7 +87,7 @@ Partial Public Class EvneVex
             End If
 
             sup1 = "SELECT COMPANY FROM COMMISSIONDETAIL "
-            sup2 = "SELECT GNO FROM COMMISSIONDETAIL "
+            sup2 = "SELECT GNO FROM COMMISSIONDETAIL WHERE GNO IS NOT NULL "
             sup3 = "SELECT PNO1 FROM COMMISSIONDETAIL "
             sup4 = "SELECT PARTYCODE FROM COMMISSIONDETAIL "
             cat2 = "SELECT DISTINCT LevelProducts.Pno1 FROM COMMISSIONDETAIL INNER JOIN LevelProducts ON COMMISSIONDETAIL.ProdLevel4 = LevelProducts.Levelno"
@@ -252,7 +252,7 @@ Partial Public Class EvneVex
                            " And CoMMission.Fromdate <= #" & p_Dt2 & "# And CoMMission.Todate >= #" & p_Dt1 & "# " & _
                            " AND PRODUCT.COMPANY NOT IN(" & sup1 & ")" & _
                            " AND PRODUCT.PNO1 NOT IN(" & sup3 & ")" & _
-                           " AND PRODUCT.GROUPNAME NOT IN('" & sup2 & "')" & _
+                           " AND PRODUCT.GROUPNAME NOT IN(" & sup2 & ")" & _
                            " AND PRODUCT.PNO1 NOT IN(" & cat2 & ")" & _
                            " AND sale.pcode NOT IN(" & sup4 & ") and CoMMissiondetail.CoMMissionper in( " & qry17 & ")" & prolist1
 
@@ -266,7 +266,7 @@ Partial Public Class EvneVex
                             " And CoMMission.Fromdate <= #" & p_Dt2 & "# And CoMMission.Todate >= #" & p_Dt1 & "# " & _
                             " AND PRODUCT.COMPANY NOT IN(" & sup1 & ")" & _
                             " AND PRODUCT.PNO1 NOT IN(" & sup3 & ")" & _
-                            " AND PRODUCT.GROUPNAME NOT IN('" & sup2 & "')" & _
+                            " AND PRODUCT.GROUPNAME NOT IN(" & sup2 & ")" & _
                             " AND PRODUCT.PNO1 NOT IN(" & cat2 & ")" & _
                             " AND transferout.pcode NOT IN(" & sup4 & ") and CoMMissiondetail.CoMMissionper in( " & qry17 & ")"
 
@@ -426,7 +426,7 @@ Partial Public Class EvneVex
                        " And CoMMission.Fromdate <= #" & p_Dt2 & "# And CoMMission.Todate >= #" & p_Dt1 & "# " & _
                        " AND PRODUCT.COMPANY NOT IN(" & sup1 & ")" & _
                        " AND PRODUCT.PNO1 NOT IN(" & sup3 & ")" & _
-                       " AND PRODUCT.GROUPNAME NOT IN('" & sup2 & "')" & _
+                       " AND PRODUCT.GROUPNAME NOT IN(" & sup2 & ")" & _
                        " AND PRODUCT.PNO1 NOT IN(" & cat2 & ")" & _
                        " AND sale.pcode NOT IN(" & sup4 & ")" & "" & prolist1
 
@@ -440,7 +440,7 @@ Partial Public Class EvneVex
                         " And CoMMission.Fromdate <= #" & p_Dt2 & "# And CoMMission.Todate >= #" & p_Dt1 & "# " & _
                         " AND PRODUCT.COMPANY NOT IN(" & sup1 & ")" & _
                         " AND PRODUCT.PNO1 NOT IN(" & sup3 & ")" & _
-                        " AND PRODUCT.GROUPNAME NOT IN('" & sup2 & "')" & _
+                        " AND PRODUCT.GROUPNAME NOT IN(" & sup2 & ")" & _
                         " AND PRODUCT.PNO1 NOT IN(" & cat2 & ")" & _
                         " AND transferout.pcode NOT IN(" & sup4 & ")" & prolist1
 
@@ -608,7 +608,7 @@ Partial Public Class EvneVex
                            " And CoMMission.Fromdate <= #" & p_Dt2 & "# And CoMMission.Todate >= #" & p_Dt1 & "# " & _
                            " AND PRODUCT.COMPANY NOT IN(" & sup1 & ")" & _
                            " AND PRODUCT.PNO1 NOT IN(" & sup3 & ")" & _
-                           " AND PRODUCT.GROUPNAME NOT IN('" & sup2 & "')" & _
+                           " AND PRODUCT.GROUPNAME NOT IN(" & sup2 & ")" & _
                            " AND PRODUCT.PNO1 NOT IN(" & cat2 & ")" & _
                            " AND sale.pcode NOT IN(" & sup4 & ")and CoMMissiondetail.CoMMissionper in( " & qry17 & ")" & prolist1
 
@@ -622,7 +622,7 @@ Partial Public Class EvneVex
                             " And CoMMission.Fromdate <= #" & p_Dt2 & "# And CoMMission.Todate >= #" & p_Dt1 & "# " & _
                             " AND PRODUCT.COMPANY NOT IN(" & sup1 & ")" & _
                             " AND PRODUCT.PNO1 NOT IN(" & sup3 & ")" & _
-                            " AND PRODUCT.GROUPNAME NOT IN('" & sup2 & "')" & _
+                            " AND PRODUCT.GROUPNAME NOT IN(" & sup2 & ")" & _
                             " AND PRODUCT.PNO1 NOT IN(" & cat2 & ")" & _
                             " AND transferout.pcode NOT IN(" & sup4 & ") and CoMMissiondetail.CoMMissionper in( " & qry17 & ")"
 
@@ -782,7 +782,7 @@ Partial Public Class EvneVex
                        " And CoMMission.Fromdate <= #" & p_Dt2 & "# And CoMMission.Todate >= #" & p_Dt1 & "# " & _
                        " AND PRODUCT.COMPANY NOT IN(" & sup1 & ")" & _
                        " AND PRODUCT.PNO1 NOT IN(" & sup3 & ")" & _
-                       " AND PRODUCT.GROUPNAME NOT IN('" & sup2 & "')" & _
+                       " AND PRODUCT.GROUPNAME NOT IN(" & sup2 & ")" & _
                        " AND PRODUCT.PNO1 NOT IN(" & cat2 & ")" & _
                        " AND sale.pcode NOT IN(" & sup4 & ")" & prolist1
 
@@ -796,7 +796,7 @@ Partial Public Class EvneVex
                         " And CoMMission.Fromdate <= #" & p_Dt2 & "# And CoMMission.Todate >= #" & p_Dt1 & "# " & _
                         " AND PRODUCT.COMPANY NOT IN(" & sup1 & ")" & _
                         " AND PRODUCT.PNO1 NOT IN(" & sup3 & ")" & _
-                        " AND PRODUCT.GROUPNAME NOT IN('" & sup2 & "')" & _
+                        " AND PRODUCT.GROUPNAME NOT IN(" & sup2 & ")" & _
                         " AND PRODUCT.PNO1 NOT IN(" & cat2 & ")" & _
                         " AND transferout.pcode NOT IN(" & sup4 & ")" & prolist1
 
