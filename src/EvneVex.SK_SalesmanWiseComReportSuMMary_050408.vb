@@ -65,7 +65,7 @@ Partial Public Class EvneVex
         .MSHFlexGrid1.set_ColAlignmentFixed(3, 7)
 
         Query1 = "SELECT COMPANY FROM COMMISSIONDETAIL "
-        Query2 = "SELECT GNO FROM COMMISSIONDETAIL "
+        Query2 = "SELECT GNO FROM COMMISSIONDETAIL WHERE GNO IS NOT NULL "
         Query3 = "SELECT PNO1 FROM COMMISSIONDETAIL "
         Query4 = "SELECT PARTYCODE FROM COMMISSIONDETAIL "
         Query5 = "SELECT DISTINCT LevelProducts.Pno1 FROM COMMISSIONDETAIL INNER JOIN LevelProducts ON COMMISSIONDETAIL.ProdLevel4 = LevelProducts.Levelno"
@@ -231,7 +231,7 @@ Partial Public Class EvneVex
                           "product.company = party.pcode)" & PartyName & " Where Commission.acGroup In (" & P_group & ") " & _
                           "AND SALE.INVDATE between # " & p_Dt1 & "# and # " & p_Dt2 & "#  And Commission.Fromdate <= #" & p_Dt2 & "# And Commission.Todate >= #" & p_Dt1 & "#  " & _
                           "AND PRODUCT.COMPANY NOT IN(" & Query1 & ") AND PRODUCT.PNO1 NOT IN(" & Query3 & ") " & _
-                          "AND PRODUCT.GROUPNAME NOT IN('" & Query2 & "') AND PRODUCT.PNO1 NOT IN(" & Query5 & ") " & _
+                          "AND PRODUCT.GROUPNAME NOT IN(" & Query2 & ") AND PRODUCT.PNO1 NOT IN(" & Query5 & ") " & _
                           "AND sale.pcode NOT IN(" & Query4 & ") and Commissiondetail.Commissionper in( " & ComPer & ")" & ProdLevel4
                 'CR11
                 Query19 = "SELECT " & Partyname3 & " P_NAME.PNAME,party.pname AS comp1, party_1.pname AS partyname, product.pname AS productname, transferoutdetail.quantity, " & _
@@ -245,7 +245,7 @@ Partial Public Class EvneVex
                           "party.pcode) " & PartyName1 & " Where Commission.acGroup In (" & P_group & ") " & _
                           "AND transferout.INVDATE between # " & p_Dt1 & "# and # " & p_Dt2 & "#  And Commission.Fromdate <= #" & p_Dt2 & "# And Commission.Todate >= #" & p_Dt1 & "#  " & _
                           "AND PRODUCT.COMPANY NOT IN(" & Query1 & ") AND PRODUCT.PNO1 NOT IN(" & Query3 & ") " & _
-                          "AND PRODUCT.GROUPNAME NOT IN('" & Query2 & "') AND PRODUCT.PNO1 NOT IN(" & Query5 & ") " & _
+                          "AND PRODUCT.GROUPNAME NOT IN(" & Query2 & ") AND PRODUCT.PNO1 NOT IN(" & Query5 & ") " & _
                           "AND transferout.pcode NOT IN(" & Query4 & ") and Commissiondetail.Commissionper in( " & ComPer & ")" & ProdLevel4
 
                 SaleGroupQuery = Query8 & " UNION " & Query10 & " UNION " & Query12 & " UNION " & Query14 & " UNION " & _
@@ -402,7 +402,7 @@ Partial Public Class EvneVex
                     "AND SALE.INVDATE between # " & p_Dt1 & "# and # " & p_Dt2 & "#  " & _
                     "And Commission.Fromdate <= #" & p_Dt2 & "# And Commission.Todate >= #" & p_Dt1 & "#  " & _
                      "AND PRODUCT.COMPANY NOT IN(" & Query1 & ") AND PRODUCT.PNO1 NOT IN(" & Query3 & ") " & _
-                    "AND PRODUCT.GROUPNAME NOT IN('" & Query2 & "') AND PRODUCT.PNO1 NOT IN(" & Query5 & ") " & _
+                    "AND PRODUCT.GROUPNAME NOT IN(" & Query2 & ") AND PRODUCT.PNO1 NOT IN(" & Query5 & ") " & _
                     "AND sale.pcode NOT IN(" & Query4 & ")" & ProdLevel4
             'CR111
             Query19 = "SELECT " & Partyname3 & " P_NAME.PNAME,party.pname AS comp1, party_1.pname AS partyname, product.pname AS productname, transferoutdetail.quantity, " & _
@@ -416,7 +416,7 @@ Partial Public Class EvneVex
                     "AND transferout.INVDATE between # " & p_Dt1 & "# and # " & p_Dt2 & "#  " & _
                     "And Commission.Fromdate <= #" & p_Dt2 & "# And Commission.Todate >= #" & p_Dt1 & "#  " & _
                     "AND PRODUCT.COMPANY NOT IN(" & Query1 & ") AND PRODUCT.PNO1 NOT IN(" & Query3 & ") " & _
-                    "AND PRODUCT.GROUPNAME NOT IN('" & Query2 & "') AND PRODUCT.PNO1 NOT IN(" & Query5 & ") " & _
+                    "AND PRODUCT.GROUPNAME NOT IN(" & Query2 & ") AND PRODUCT.PNO1 NOT IN(" & Query5 & ") " & _
                     "AND transferout.pcode NOT IN(" & Query4 & ")" & ProdLevel4
             SaleQuery = Query8 & " UNION " & Query10 & " UNION " & Query12 & " UNION " & Query14 & " UNION " & Query16 & " UNION " & Query18
             ToutQuery = Query9 & " UNION " & Query11 & " UNION " & Query13 & " UNION " & Query15 & " UNION " & Query17 & " UNION " & Query19
@@ -551,7 +551,7 @@ Partial Public Class EvneVex
                             "ON product.company = party.pcode)" & PartyName & " Where Commission.acGroup In (" & P_group & ") " & _
                     "AND SALE.INVDATE between # " & p_Dt1 & "# and # " & p_Dt2 & "#  And Commission.Fromdate <= #" & p_Dt2 & "# And Commission.Todate >= #" & p_Dt1 & "#  " & _
                     "AND PRODUCT.COMPANY NOT IN(" & Query1 & ") AND PRODUCT.PNO1 NOT IN(" & Query3 & ") " & _
-                    "AND PRODUCT.GROUPNAME NOT IN('" & Query2 & "') AND PRODUCT.PNO1 NOT IN(" & Query5 & ") " & _
+                    "AND PRODUCT.GROUPNAME NOT IN(" & Query2 & ") AND PRODUCT.PNO1 NOT IN(" & Query5 & ") " & _
                     "AND sale.pcode NOT IN(" & Query4 & ")and Commissiondetail.Commissionper in( " & ComPer & ")" & ProdLevel4
                 Query19 = "SELECT " & Partyname3 & " P_NAME.PNAME,party.pname AS comp1, party_1.pname AS partyname, product.pname AS productname, transferoutdetail.quantity, " & _
                             "transferoutdetail.rate, transferoutdetail.discount, " & _
@@ -563,7 +563,7 @@ Partial Public Class EvneVex
                             "ON product.company = party.pcode)" & PartyName1 & "  Where Commission.acGroup In (" & P_group & ") " & _
                     "AND transferout.INVDATE between # " & p_Dt1 & "# and # " & p_Dt2 & "#  And Commission.Fromdate <= #" & p_Dt2 & "# And Commission.Todate >= #" & p_Dt1 & "#  " & _
                     "AND PRODUCT.COMPANY NOT IN(" & Query1 & ") AND PRODUCT.PNO1 NOT IN(" & Query3 & ") " & _
-                    "AND PRODUCT.GROUPNAME NOT IN('" & Query2 & "') AND PRODUCT.PNO1 NOT IN(" & Query5 & ") " & _
+                    "AND PRODUCT.GROUPNAME NOT IN(" & Query2 & ") AND PRODUCT.PNO1 NOT IN(" & Query5 & ") " & _
                     "AND transferout.pcode NOT IN(" & Query4 & ") and Commissiondetail.Commissionper in( " & ComPer & ")"
                 SaleGroupQuery = Query8 & " UNION " & Query10 & " UNION " & Query12 & " UNION " & Query14 & " UNION " & Query16 & " UNION " & Query18
                 ToutGroupQuery = Query9 & " UNION " & Query11 & " UNION " & Query13 & " UNION " & Query15 & " UNION " & Query17 & " UNION " & Query19
@@ -699,7 +699,7 @@ Partial Public Class EvneVex
                         "INNER JOIN Commission ON Commissiondetail.Sno = Commission.Sno) ON sale.SalesPersonNo = Commission.Salesman) " & PartyName & " Where party_1.pname In (" & Party & ") " & _
                 "AND SALE.INVDATE between # " & p_Dt1 & "# and # " & p_Dt2 & "#  And Commission.Fromdate <= #" & p_Dt2 & "# And Commission.Todate >= #" & p_Dt1 & "#  " & _
                 "AND PRODUCT.COMPANY NOT IN(" & Query1 & ") AND PRODUCT.PNO1 NOT IN(" & Query3 & ") " & _
-                "AND PRODUCT.GROUPNAME NOT IN('" & Query2 & "') AND PRODUCT.PNO1 NOT IN(" & Query5 & ") " & _
+                "AND PRODUCT.GROUPNAME NOT IN(" & Query2 & ") AND PRODUCT.PNO1 NOT IN(" & Query5 & ") " & _
                 "AND sale.pcode NOT IN(" & Query4 & ")" & ProdLevel4
             Query19 = "SELECT " & Partyname3 & " P_NAME.PNAME,party.pname AS comp1, party_1.pname AS partyname, product.pname AS productname, transferoutdetail.quantity, " & _
                         "transferoutdetail.rate, transferoutdetail.discount, " & _
@@ -710,7 +710,7 @@ Partial Public Class EvneVex
                         "INNER JOIN Commission ON Commissiondetail.Sno = Commission.Sno) ON transferout.SalesPersonNo = Commission.Salesman)" & PartyName1 & " Where party_1.pname In (" & Party & ") " & _
                 "AND transferout.INVDATE between # " & p_Dt1 & "# and # " & p_Dt2 & "#  And Commission.Fromdate <= #" & p_Dt2 & "# And Commission.Todate >= #" & p_Dt1 & "#  " & _
                 "AND PRODUCT.COMPANY NOT IN(" & Query1 & ") AND PRODUCT.PNO1 NOT IN(" & Query3 & ") " & _
-                "AND PRODUCT.GROUPNAME NOT IN('" & Query2 & "') AND PRODUCT.PNO1 NOT IN(" & Query5 & ") " & _
+                "AND PRODUCT.GROUPNAME NOT IN(" & Query2 & ") AND PRODUCT.PNO1 NOT IN(" & Query5 & ") " & _
                 "AND transferout.pcode NOT IN(" & Query4 & ")" & ProdLevel4
             SaleQuery = Query8 & " UNION " & Query10 & " UNION " & Query12 & " UNION " & Query14 & " UNION " & Query16 & " UNION " & Query18
             ToutQuery = Query9 & " UNION " & Query11 & " UNION " & Query13 & " UNION " & Query15 & " UNION " & Query17 & " UNION " & Query19
