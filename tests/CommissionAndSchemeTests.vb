@@ -105,6 +105,15 @@ Public Class CommissionAndSchemeTests
         Assert.That(rows, Has.Some.StartsWith("GRAND TOTAL :").And.EndsWith("12700.00" & T & "9440.00" & T & "220.60"))
     End Sub
 
+    ' Salesman summary with a company, a group and a default rate (whose row has no group): a sale of the
+    ' group counts at the group's rate alone, not again at the default rate.
+    <Test>
+    Public Sub CommissionSummaryGroupRate()
+        Dim rows = Cells(RunEntryOn("groupdefaultcommission", "SK_SalesmanWiseComReportSuMMary_050408_MAIN_g140318", Period(FY1, FY2), Tick(), Tick()))
+        Assert.That(rows, Has.Some.EqualTo("RAVI KUMAR" & T & "7860.00" & T & "6180.00" & T & "128.40"))
+        Assert.That(rows, Has.Some.StartsWith("GRAND TOTAL :").And.EndsWith("9440.00" & T & "206.20"))
+    End Sub
+
     ' Scheme circular, company then party: City Medicals reached the PARACETAMOL target of 100 and
     ' earns 10 AMOXYCILLIN; BETA's SYRUPS line counts BETA's syrups only.
     <TestCase("MR_SchemeCircular_main", "")>

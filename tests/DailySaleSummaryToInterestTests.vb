@@ -166,6 +166,15 @@ Public Class DailySaleSummaryToInterestTests
         Next
     End Sub
 
+    ' Parties with no interest rate (the seed's other parties) get no name block: only R2 MEDICOS is listed.
+    <Test>
+    Public Sub InterestDueDateNoRateParty()
+        For Each routine As String In {"NK_interest_DueDate_Main", "NK_interest_DueDate_Main_Original"}
+            Dim rows = Cells(RunEntryOn("interestorderemi", routine, Year(), Ok()))
+            Assert.That(rows, Has.Some.Contains("R2 MEDICOS").And.None.Contains("CITY MEDICALS"), routine)
+        Next
+    End Sub
+
     ' The summary layout of the same bill: nothing is entered as paid on it, so the PAID totals read 0.00, not the balance.
     <Test>
     Public Sub InterestDueDateSummary()

@@ -352,6 +352,14 @@ Public Class InterestPurchaseToMultiYearCollectionTests
         Assert.That(rows, Has.Some.Matches("^COUGH SYRUP 100ML\t.*\t02\t60\t2160\.00\t"))
     End Sub
 
+    ' For May 2024 only May's bills count: CITY MEDICALS's June bill 1005 stays out, so PARACETAMOL has bills 1001 and 1003.
+    <Test>
+    Public Sub FastMovingPeriod()
+        Dim rows = Cells(RunEntry("NK_MOST_FASTMOVINGREPORT_Main", Period(#5/1/2024#, #5/31/2024#), Tick(), Tick()))
+        Assert.That(rows(1), [Is].EqualTo(Row("PARACETAMOL 500 TAB", "10x10", "02", "90", "1800.00", "0.00", "1800.00", "ALPHA LABS", "TABLETS")))
+        Assert.That(rows, Has.Some.StartsWith(Row("TOTAL : 4", "", "", "", "5080.00", "0.00", "5080.00")))
+    End Sub
+
     ' Salesman manual receipt books: each book issued, with the receipts written on it.
     <Test>
     Public Sub ManualReceiptBills()
@@ -378,6 +386,14 @@ Public Class InterestPurchaseToMultiYearCollectionTests
         Dim rows = Cells(RunEntryOn("febreceipt", "SK_MultipleYearCollectionHqr_090210_Main", Tick(), Period(#1/1/2025#, #3/31/2025#), Tick()))
         Assert.That(Messages, [Is].Empty)
         Assert.That(rows, Has.Some.EqualTo(Row("KOCHI", "300.00")).And.None.Contains("MADURAI"))
+    End Sub
+
+    ' An HQtr whose name has an apostrophe (tests/data/extra/quotehqtr.sql) is reported like any other: ST. MARY'S collected 500.
+    <Test>
+    Public Sub MultiYearCollectionHQtrNameWithApostrophe()
+        Dim rows = Cells(RunEntryOn("quotehqtr", "SK_MultipleYearCollectionHqr_090210_Main", Tick(), Year(0), Tick("ST. MARY'S")))
+        Assert.That(Messages, [Is].Empty)
+        Assert.That(rows, Has.Some.EqualTo(Row("ST. MARY'S", "500.00")))
     End Sub
 
     ' Monthly break-up from 15/04/24 to 10/02/25: February, ending before its 15th, keeps its column and receipt.

@@ -225,6 +225,18 @@ Public Class MultiYearSaleToDebitNoteRegisterTests
         Assert.That(rows, Has.Some.StartsWith("PARACETAMOL 500 TAB" & vbTab & "0" & vbTab & "0" & vbTab & "0-60"))
     End Sub
 
+    ' The later entry with neither invoice type ticked: its transfer-out part has the sale part's columns, so the
+    ' ledger runs as for a sale (issued 60, sold 42).
+    <Test>
+    Public Sub ProductLedgerBySalesManTimeMainNoType()
+        Dim noType As Action(Of Form) = Sub(f As Form)
+                                            DirectCast(f, SK_FrmCuspartyForm).MSHFlexGrid1.set_TextMatrix(1, 1, "0")
+                                            Pick()(f)
+                                        End Sub
+        Dim rows = Cells(RunEntryOn("birthdaychallandebit", "ProductLedgerBySalesMan_Time_Main", Period(#4/1/2025#, #4/30/2025#), Pick("ANIL MENON"), noType))
+        Assert.That(rows, Has.Some.StartsWith("PARACETAMOL 500 TAB" & vbTab & "840.00" & vbTab & "0-60" & vbTab & "0-18" & vbTab & "0-42"))
+    End Sub
+
     ' Debit note 4001 (birthdaychallandebit.sql, April 2025) returned to BETA PHARMA.
     <Test>
     Public Sub ProductWiseReturnSupplier()
@@ -346,6 +358,22 @@ Public Class MultiYearSaleToDebitNoteRegisterTests
         Dim rows = Cells(RunEntry("AS_PrepairReport_041211", Year, Pick("SUNIL DAS")))
         Assert.That(rows, Has.None.Contains("RAVI KUMAR").And.None.Contains("GRAND TOTAL"))
         Assert.That(rows, Has.Some.StartsWith("SM TOTAL : 2" & vbTab & vbTab & vbTab & vbTab & "3260.00"))
+    End Sub
+
+    ' A footer entry on a bill with no discount columns (multidiscount 0): its party's column, right after CASH DISC,
+    ' shows the 50, and the gross amount stays.
+    <Test>
+    Public Sub PrepairReportFooterSplit()
+        Dim rows = Cells(RunEntryOn("footersplit", "AS_PrepairReport_041211", Year, Pick()))
+        Assert.That(rows, Has.Some.StartsWith("SALESMAN / DATE" & vbTab & "BILL NO" & vbTab & "PARTY NAME" & vbTab & "HQtr NAME" & vbTab & "SALE AMT" & vbTab & "OTHER DISC" & vbTab & "TAX" & vbTab & "CASH DISC" & vbTab & "FREIGHT A/C" & vbTab & "R OFF" & vbTab & "GROSS AMT"))
+        Assert.That(rows, Has.Some.Matches("^18/06/24\tSALE-1005\tCITY MEDICALS\tKOCHI\t2500.00\t[^\t]*\t[^\t]*\t[^\t]*\t50.00\t[^\t]*\t2500.00\t"))
+    End Sub
+
+    ' A quarter with no sale: the products sold in the year are listed, with no sale in the period (TY blank).
+    <Test>
+    Public Sub NonMvngStkReportVolValQuarter()
+        Dim rows = Cells(RunEntry("nk_NonMvngStkReportVolVal", Period(#10/1/2024#, #12/31/2024#), Pick()))
+        Assert.That(rows, Has.Some.StartsWith("4" & vbTab & "PARACETAMOL 500 TAB" & vbTab & vbTab & "145" & vbTab & "12.08" & vbTab & vbTab & vbTab & "0" & vbTab))
     End Sub
 
     ' Cancelling the period asked by an Args_ function: the entry is not called and the grid stays empty.

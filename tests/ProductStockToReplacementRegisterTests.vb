@@ -218,6 +218,16 @@ Public Class ProductStockToReplacementRegisterTests
         Assert.That(rows, Has.Some.StartsWith("PARACETAMOL 500 TAB" & T & "100").And.EndsWith(T & "155"))
     End Sub
 
+    ' Its history record keeps each choice in its own slot, in the report call's order: the groups, the product
+    ' names and the cases flag.
+    <Test>
+    Public Sub ProductWiseDayWiseStockOriginalHistory()
+        RunEntry("MR_ProductWiseStock_Main_Original", Year, Tick(), Tick())
+        Assert.That(Module1.DispRecord(Module1.DispStack, 9), [Is].EqualTo("2,3,1"))
+        Assert.That(Module1.DispRecord(Module1.DispStack, 12), Does.Contain("'PARACETAMOL 500 TAB'"))
+        Assert.That(Module1.DispRecord(Module1.DispStack, 14), [Is].EqualTo(False))
+    End Sub
+
     ' Purchase orders bill-wise (preselected): orders 5001 and 5002.
     <Test>
     Public Sub PurchaseOrderBillWise()
@@ -275,6 +285,22 @@ Public Class ProductStockToReplacementRegisterTests
         Assert.That(rows(0), Does.Contain("GST 12% INPUT" & T & "Net Pur +GST 12% INPUT"))
         Assert.That(rows, Has.Some.StartsWith("GAMMA HEALTH, KOCHI" & T & "KAKKANAD" & T & T & "KOCHI" & T & T & T & T & "2240.00").And.EndsWith("2000.00" & T & "240.00" & T & "2240.00" & T & "1" & T))
         Assert.That(rows, Has.Some.StartsWith("TOTAL").And.Contains("15000.00" & T & "2000.00" & T & "240.00" & T & "2240.00"))
+    End Sub
+
+    ' A tax plan line whose account was never set (tests/data/extra/purchasecess.sql) goes to no tax account's column:
+    ' GST 12% INPUT holds the bill's 2000 and 240 once.
+    <Test>
+    Public Sub PurchaseRegisterPartyTaxLineWithoutAccount()
+        Dim rows = Cells(RunEntryOn("purchasecess", "MR_PurchaseRegisterParty_main", Year, Tick(), Tick()))
+        Assert.That(rows, Has.Some.StartsWith("GAMMA HEALTH, KOCHI").And.Contains("2000.00" & T & "2000.00" & T & "2000.00" & T & "240.00" & T & "2240.00"))
+        Assert.That(rows, Has.Some.StartsWith("TOTAL").And.Contains("2000.00" & T & "2000.00" & T & "2000.00" & T & "240.00" & T & "2240.00"))
+    End Sub
+
+    ' A line with no original MRP (tests/data/extra/mrptax.sql) is taxed on its MRP: 40 at 80 give 3200.00 on which 12% is 384.00.
+    <Test>
+    Public Sub PurchaseRegisterPartyMrpTaxWithoutOriginalMrp()
+        Dim rows = Cells(RunEntryOn("mrptax", "MR_PurchaseRegisterParty_main", Year, Tick(), Tick()))
+        Assert.That(rows, Has.Some.StartsWith("GAMMA HEALTH, KOCHI").And.Contains("2000.00" & T & "3200.00" & T & "384.00" & T & "2384.00"))
     End Sub
 
     ' The same year's file ticked as another company: a second section with the same rows.

@@ -103,6 +103,23 @@ Public Class RegisterStockAndTaxReportTests
         Assert.That(rows, Has.Some.EqualTo(Row("", "G TOTAL : 4", "1000.00", "1680.00", "1860.00", "2500.00")))
     End Sub
 
+    ' PARTY WISE CS POINT as a party summary (cspoint.sql): CITY MEDICALS' two products give 4 + 9 points.
+    <Test>
+    Public Sub Form11PartyWiseCsPointSummary()
+        Dim rows = Run("cspoint", "Form11Registers", Pick("PARTY WISE CS POINT"), Year, UseLevel())
+        Assert.That(rows, Has.Some.EqualTo(Row("CITY MEDICALS", "13.00")))
+        Assert.That(rows, Has.Some.EqualTo(Row("LIFE CARE PHARMACY", "15.00")))
+    End Sub
+
+    ' PARTY WISE CS POINT by product: LIFE CARE PHARMACY's one product, the last of CITY MEDICALS too,
+    ' is listed once, under it.
+    <Test>
+    Public Sub Form11PartyWiseCsPointProducts()
+        Dim rows = Run("cspoint", "Form11Registers", Pick("PARTY WISE CS POINT"), Year, Tick())
+        Assert.That(rows(rows.IndexOf(Row("LIFE CARE PHARMACY", "")) + 1), [Is].EqualTo(Row("POINT TAB B", "15.00")))
+        Assert.That(rows.Where(Function(r) r = Row("POINT TAB B", "15.00")).Count(), [Is].EqualTo(1))
+    End Sub
+
     ' The register picker cancelled: no report.
     <Test>
     Public Sub Form11Cancelled()

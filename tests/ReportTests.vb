@@ -94,4 +94,16 @@ Public Class ReportTests
         Dim rows = Cells(RunEntryOn("roundoff", "ledgerpartywise_Main_p", Period(#10/1/2024#, #3/31/2025#), Tick("ROUNDED OFF")))
         Assert.That(rows, Has.Some.StartsWith(vbTab & "Op. Bal. :" & vbTab & vbTab & vbTab & vbTab & "10.00 Cr."))
     End Sub
+
+    ' The cash discount account's ledger from October: two equal cash discounts of 10 before it, on a sale and on a
+    ' wholesale bill, both count in the opening balance.
+    <Test>
+    Public Sub CashDiscountLedgerOpening()
+        Dim rows = Cells(RunEntryOn("cashdiscunion", "ledgerpartywise_Main_p", Period(#10/1/2024#, #3/31/2025#),
+            Sub(f As Form)
+                DirectCast(f, SK_FrmCuspartyForm).Check1.Checked = True
+                Tick("CASH DISCOUNT")(f)
+            End Sub))
+        Assert.That(rows, Has.Some.StartsWith(vbTab & "Op. Bal. :" & vbTab & vbTab & vbTab & vbTab & vbTab & vbTab & vbTab & "20.00 Dr."))
+    End Sub
 End Class

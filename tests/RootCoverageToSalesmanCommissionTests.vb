@@ -210,6 +210,22 @@ Public Class RootCoverageToSalesmanCommissionTests
         Assert.That(rows, Has.Some.EqualTo(String.Join(T, "G TOTAL ", "", "140.00", "4300.00", "", "215.00")))
     End Sub
 
+    ' Salesman taken from the bill lines (toutlinecomm.sql): the transfer to CITY MEDICALS shows with its commission.
+    <Test>
+    Public Sub SalesCommissionProductWiseTransferLineSalesman()
+        Dim rows = Run("toutlinecomm", "SK_SalesCoMMissionPartyWise_Main_g160318", Period(FY1, FY2), Pick("TRANSFEROUT", "PARTY COMMISSION"), Tick(), Tick())
+        Assert.That(rows, Has.Some.EqualTo(String.Join(T, "PARACETAMOL 500 TAB", "ALPHA LABS", "50.00", "1000.00", "5.00", "50.00")))
+        Assert.That(rows, Has.Some.EqualTo(String.Join(T, "G TOTAL ", "", "50.00", "1000.00", "", "50.00")))
+    End Sub
+
+    ' The same with the pre-12-10-2020 worker (NK_SalesCoMMissionPartyWise_Original12102020).
+    <Test>
+    Public Sub SalesCommissionProductWiseTransferLineSalesmanOriginal()
+        Dim rows = Run("toutlinecomm", "SK_SalesCoMMissionPartyWise_Main_Original12102020", Period(FY1, FY2), Pick("TRANSFEROUT", "PARTY COMMISSION"), Tick(), Tick())
+        Assert.That(rows, Has.Some.EqualTo(String.Join(T, "PARACETAMOL 500 TAB", "ALPHA LABS", "50.00", "1000.00", "5.00", "50.00")))
+        Assert.That(rows, Has.Some.EqualTo(String.Join(T, "GRAND TOTAL : ", "", "50.00", "1000.00", "", "50.00")))
+    End Sub
+
     ' Started with the arguments its sibling asks for (Args_NK_SalesCoMMissionPartyWise_201114).
     <Test>
     Public Sub SalesCommissionPartyWise201114()
@@ -218,11 +234,35 @@ Public Class RootCoverageToSalesmanCommissionTests
         Assert.That(rows, Has.Some.EqualTo(String.Join(T, "G TOTAL ", "", "140.00", "4300.00", "", "215.00")))
     End Sub
 
+    ' Transfers with the salesman taken from the bill lines (toutlinecomm.sql): RAVI KUMAR's transfer earns its 5%.
+    <Test>
+    Public Sub SalesCommissionPartyWise201114TransferByLine()
+        Dim rows = Run("toutlinecomm", "NK_SalesCoMMissionPartyWise_201114", Period(FY1, FY2), Pick("TRANSFEROUT", "SALESMAN COMMISSION"), Tick(), Tick())
+        Assert.That(rows, Has.Some.EqualTo(String.Join(T, "PARACETAMOL 500 TAB", "ALPHA LABS", "50.00", "1000.00", "5.00", "50.00")))
+        Assert.That(rows, Has.Some.EqualTo(String.Join(T, "G TOTAL ", "", "50.00", "1000.00", "", "50.00")))
+    End Sub
+
+    ' A group rate (SYRUPS 3%) beside the default rate (1%) (groupdefaultcommission.sql): a syrup sale counts once, at 3%.
+    <Test>
+    Public Sub SalesCommissionPartyWise201114GroupRate()
+        Dim rows = Run("groupdefaultcommission", "NK_SalesCoMMissionPartyWise_201114", Period(FY1, FY2), Pick("SALE", "SALESMAN COMMISSION"), Tick(), Tick())
+        Assert.That(rows.Where(Function(r) r.StartsWith("COUGH SYRUP 100ML")), Has.All.Contains(T & "3.00" & T))
+        Assert.That(rows, Has.Some.EqualTo(String.Join(T, "G TOTAL ", "", "260.00", "8440.00", "", "186.20")))
+    End Sub
+
     <Test>
     Public Sub SalesmanBillWiseCommission()
         Dim rows = Run("replacementcommission", "SK_SalesmanBillWiseComReport_050408_MAIN_Original_06102020", Period(FY1, FY2), Tick(), Tick())
         Assert.That(rows, Has.Some.EqualTo(String.Join(T, "SALE-1001", "06/05/24", "2000.00", "1000.00", "2000.00", "100.00")))
         Assert.That(rows, Has.Some.EqualTo(String.Join(T, "GRAND TOTAL : ", "", "5900.00", "2400.00", "5300.00", "265.00")))
+    End Sub
+
+    ' Sale and transfer with the salesman taken from the bill lines (toutlinecomm.sql): the transfer bill counts too.
+    <Test>
+    Public Sub SalesmanBillWiseCommissionSaleAndTransferLineSalesman()
+        Dim rows = Run("toutlinecomm", "SK_SalesmanBillWiseComReport_050408_MAIN_Original_06102020", Period(FY1, FY2), Tick("TRANSFEROUT"), Tick())
+        Assert.That(rows, Has.Some.EqualTo(String.Join(T, "TOUT-6101", "12/05/24", "1000.00", "", "1000.00", "50.00")))
+        Assert.That(rows, Has.Some.EqualTo(String.Join(T, "GRAND TOTAL : ", "", "6900.00", "2400.00", "6300.00", "315.00")))
     End Sub
 
     ' Started with the arguments its sibling asks for (Args_SK_SalesmanBillWiseComReport_050408PARTY_Original10102020).

@@ -151,6 +151,18 @@ Public Class SalesmanOutstandingToShortageSurplusTests
         Assert.That({total(2), total(8), total(14)}, [Is].EqualTo({"TOTAL : 4", "9440.00", "9440.00"}))
     End Sub
 
+    ' With the three-discount option (threediscount.sql) the tax account, cash discount, freight, round-off and gross
+    ' stay under their headings, after the five discount-split columns and DISC.
+    <Test>
+    Public Sub SalesRegisterThreeDiscount()
+        Dim rows = Cells(RunEntryOn("threediscount", "SalesRegister", Period(FY1, FY2), Tick()))
+        Dim head() As String = rows(0).Split(ControlChars.Tab)
+        Dim bill() As String = rows.Single(Function(r) r.StartsWith("SALE-EVX1002" & T)).Split(ControlChars.Tab)
+        Dim total() As String = rows.Single(Function(r) r.Contains("TOTAL : ")).Split(ControlChars.Tab)
+        Assert.That({bill(Array.IndexOf(head, "OUTPUT VAT")), bill(Array.IndexOf(head, "GROSS"))}, [Is].EqualTo({"0.00", "1680.00"}))
+        Assert.That(total(Array.IndexOf(head, "GROSS")), [Is].EqualTo("9440.00"))
+    End Sub
+
     ' Lines are matched to a salesman by the name in saledetail.batchtoprint; the seed's lines carry
     ' none, so with the unknown-executive option they all come under that heading.
     <Test>

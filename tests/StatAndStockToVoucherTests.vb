@@ -61,6 +61,20 @@ Public Class StatAndStockToVoucherTests
         Assert.That(rows, Has.Some.StartsWith("" & vbTab & "Total-2" & vbTab & "" & vbTab & "" & vbTab & "4400.00" & vbTab & "" & vbTab & "4800.00" & vbTab & "" & vbTab & "4000.00" & vbTab & "" & vbTab & "6700.00"))
     End Sub
 
+    ' A July purchase with no free quantity entered (Null, nullfreepurchase.sql) still counts as received and in the closing.
+    <Test>
+    Public Sub StockRecGodownGroupNullFree()
+        Dim rows = Cells(RunEntryOn("nullfreepurchase", "StockRecGodownGroup_Main", Period(#7/1/2024#, #7/31/2024#), Tick("MAIN"), Tick("TABLETS")))
+        Assert.That(rows, Has.Some.StartsWith(" 4" & vbTab & "VITAMIN C TAB" & vbTab & "10X15" & vbTab & "150" & vbTab & "2700.00" & vbTab & "50" & vbTab & "900.00" & vbTab & "0" & vbTab & "0.00" & vbTab & "200" & vbTab & "3600.00"))
+    End Sub
+
+    ' The same in the 2018 summary.
+    <Test>
+    Public Sub StockRecGodownGroupG170318NullFree()
+        Dim rows = Cells(RunEntryOn("nullfreepurchase", "StockRecGodownGroup_Main_g170318", Period(#7/1/2024#, #7/31/2024#), Tick("MAIN"), Tick("Sale Rate", "TABLETS")))
+        Assert.That(rows, Has.Some.StartsWith(" 4" & vbTab & "VITAMIN C TAB" & vbTab & "10X15" & vbTab & "150" & vbTab & "3600.00" & vbTab & "50" & vbTab & "900.00" & vbTab & "0" & vbTab & "0.00" & vbTab & "200" & vbTab & "4800.00"))
+    End Sub
+
     ' Breakage and expiry taken back on credit note 8001, per product of BETA PHARMA.
     <Test>
     Public Sub StockReconciliationAllBreakageComp()
