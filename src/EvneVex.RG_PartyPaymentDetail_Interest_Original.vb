@@ -105,7 +105,13 @@ Partial Public Class EvneVex
         Else
             sqlstra = sqlstra & " Union all " & strc & " ORDER BY PNAME,invdate,invno"
         End If
+        Err.Clear()
         rs.Open(sqlstra, mysqlconn, ADODB.CursorTypeEnum.adOpenStatic)
+        If Err.Number <> 0 Then
+            MsgBox(Err.Description)
+            If mysqlconn.State = 1 Then mysqlconn.Close()
+            Exit Sub
+        End If
         Dim llcntr As Integer
         Dim llpname As String
         Dim ldintrate As Double
@@ -126,7 +132,7 @@ Partial Public Class EvneVex
         Do While Not rs.EOF
             llpname = rs.Fields("PNAME").Value
             If UCase(llpname) <> UCase(tpname) Then
-                If rs.Fields("intrate").Value > 0 Then
+                If Val(rs.Fields("intrate").Value & "") > 0 Then
                     If llcntr > 1 Then
 
                         myform.MSHFlexGrid1.Col = 2
