@@ -210,6 +210,14 @@ Public Class MultiYearSaleToDebitNoteRegisterTests
         Assert.That(rows, Has.Some.StartsWith("TOTAL : " & vbTab & "840.00"))
     End Sub
 
+    ' The invoice type dialog answered with neither type ticked.
+    Private Shared Function NoInvoiceType() As Action(Of Form)
+        Return Sub(f As Form)
+                   DirectCast(f, SK_FrmCuspartyForm).MSHFlexGrid1.set_TextMatrix(1, 1, "0")
+                   Pick()(f)
+               End Sub
+    End Function
+
     ' Use Ready Stock ticked and neither invoice type: the products come from the union of the order, sale and transfer lists; issued 60.
     <Test>
     Public Sub ProductLedgerBySalesManTimeReadyStock()
@@ -217,11 +225,7 @@ Public Class MultiYearSaleToDebitNoteRegisterTests
                                            DirectCast(f, SK_FrmCuspartyForm).Check1.Checked = True
                                            Pick("ANIL MENON")(f)
                                        End Sub
-        Dim noType As Action(Of Form) = Sub(f As Form)
-                                            DirectCast(f, SK_FrmCuspartyForm).MSHFlexGrid1.set_TextMatrix(1, 1, "0")
-                                            Pick()(f)
-                                        End Sub
-        Dim rows = Cells(RunEntryOn("birthdaychallandebit", "ProductLedgerBySalesMan_Time_Main_Original", Period(#4/1/2025#, #4/30/2025#), ready, noType))
+        Dim rows = Cells(RunEntryOn("birthdaychallandebit", "ProductLedgerBySalesMan_Time_Main_Original", Period(#4/1/2025#, #4/30/2025#), ready, NoInvoiceType()))
         Assert.That(rows, Has.Some.StartsWith("PARACETAMOL 500 TAB" & vbTab & "0" & vbTab & "0" & vbTab & "0-60"))
     End Sub
 
@@ -229,11 +233,7 @@ Public Class MultiYearSaleToDebitNoteRegisterTests
     ' ledger runs as for a sale (issued 60, sold 42).
     <Test>
     Public Sub ProductLedgerBySalesManTimeMainNoType()
-        Dim noType As Action(Of Form) = Sub(f As Form)
-                                            DirectCast(f, SK_FrmCuspartyForm).MSHFlexGrid1.set_TextMatrix(1, 1, "0")
-                                            Pick()(f)
-                                        End Sub
-        Dim rows = Cells(RunEntryOn("birthdaychallandebit", "ProductLedgerBySalesMan_Time_Main", Period(#4/1/2025#, #4/30/2025#), Pick("ANIL MENON"), noType))
+        Dim rows = Cells(RunEntryOn("birthdaychallandebit", "ProductLedgerBySalesMan_Time_Main", Period(#4/1/2025#, #4/30/2025#), Pick("ANIL MENON"), NoInvoiceType()))
         Assert.That(rows, Has.Some.StartsWith("PARACETAMOL 500 TAB" & vbTab & "840.00" & vbTab & "0-60" & vbTab & "0-18" & vbTab & "0-42"))
     End Sub
 

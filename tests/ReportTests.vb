@@ -1,5 +1,13 @@
 <TestFixture, Apartment(Threading.ApartmentState.STA)>
 Public Class ReportTests
+    ' The account ticked on the selection dialog, with its detail box (Check1) ticked.
+    Private Shared Function WithDetail(ByVal name As String) As Action(Of Form)
+        Return Sub(f As Form)
+                   DirectCast(f, SK_FrmCuspartyForm).Check1.Checked = True
+                   Tick(name)(f)
+               End Sub
+    End Function
+
     ' The state list ticked, the period answered: the grid shows each Kerala party's bills aged by due date.
     <Test>
     Public Sub AgeOutState()
@@ -79,11 +87,7 @@ Public Class ReportTests
     ' A purchase account's ledger with product detail: its footer entry shows once, so the total and balance are 100.
     <Test>
     Public Sub LedgerWithProdDetailFooterOnce()
-        Dim rows = Cells(RunEntryOn("footerledger", "ledgerpartywise_Main_p", Period(#4/1/2024#, #3/31/2025#),
-            Sub(f As Form)
-                DirectCast(f, SK_FrmCuspartyForm).Check1.Checked = True
-                Tick("PURCHASE A/C")(f)
-            End Sub))
+        Dim rows = Cells(RunEntryOn("footerledger", "ledgerpartywise_Main_p", Period(#4/1/2024#, #3/31/2025#), WithDetail("PURCHASE A/C")))
         Assert.That(rows.Where(Function(r) r.Contains("PUR-7")).Count(), [Is].EqualTo(1))
         Assert.That(rows, Has.Some.Contains("TOTAL : " & vbTab & vbTab & vbTab & vbTab & vbTab & "100" & vbTab & "0" & vbTab & "100.00 Dr."))
     End Sub
@@ -99,11 +103,7 @@ Public Class ReportTests
     ' wholesale bill, both count in the opening balance.
     <Test>
     Public Sub CashDiscountLedgerOpening()
-        Dim rows = Cells(RunEntryOn("cashdiscunion", "ledgerpartywise_Main_p", Period(#10/1/2024#, #3/31/2025#),
-            Sub(f As Form)
-                DirectCast(f, SK_FrmCuspartyForm).Check1.Checked = True
-                Tick("CASH DISCOUNT")(f)
-            End Sub))
+        Dim rows = Cells(RunEntryOn("cashdiscunion", "ledgerpartywise_Main_p", Period(#10/1/2024#, #3/31/2025#), WithDetail("CASH DISCOUNT")))
         Assert.That(rows, Has.Some.StartsWith(vbTab & "Op. Bal. :" & vbTab & vbTab & vbTab & vbTab & vbTab & vbTab & vbTab & "20.00 Dr."))
     End Sub
 End Class
