@@ -10,6 +10,10 @@ Partial Public Class EvneVex
         Dim Conn As New ADODB.Connection
         ADOStrcnn = Constring
         Call Conn.Open(Constring)
+        If Err.Number <> 0 Then
+            MsgBox(Err.Description)
+            Exit Function
+        End If
         Dim S As String
         Dim M1 As String
         Dim Pn As String
@@ -316,7 +320,7 @@ Partial Public Class EvneVex
                     If Rs2.Fields("sdate").Value = DT2 Then
 
                         If PC = 9 Then ST = "cashdiscountamount"
-                        ss = Rs2.Fields(ST).Value
+                        ss = Val(Rs2.Fields(ST).Value & "")
                         If ss <> 0 Then
                             myform.MSHFlexGrid1.Rows = myform.MSHFlexGrid1.Rows + 1
 
@@ -380,7 +384,7 @@ Partial Public Class EvneVex
                     If Rs2.Fields("invdate").Value = DT2 Then
 
                         If PC = 9 Then ST = "cashdiscount"
-                        ss = Rs2.Fields(ST).Value
+                        ss = Val(Rs2.Fields(ST).Value & "")
                         If ss <> 0 Then
                             myform.MSHFlexGrid1.Rows = myform.MSHFlexGrid1.Rows + 1
                             myform.MSHFlexGrid1.set_TextMatrix(I, 0, Format(DT2, "dd/MM/yy"))
@@ -423,7 +427,7 @@ Partial Public Class EvneVex
                 If RsCredit.Fields("creditdate").Value = DT2 Then
 
                     If PC = 9 Then ST = "cashdiscountamt"
-                    ss = Format(RsCredit.Fields(ST).Value, "########0.00")
+                    ss = Format(Val(RsCredit.Fields(ST).Value & ""), "########0.00")
                     If ss <> 0 Then
                         myform.MSHFlexGrid1.Rows = myform.MSHFlexGrid1.Rows + 1
                         myform.MSHFlexGrid1.set_TextMatrix(I, 0, Format(DT2, "dd/MM/yy"))
