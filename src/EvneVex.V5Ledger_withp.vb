@@ -1,12 +1,16 @@
 Partial Public Class EvneVex
     Public Function V5Ledger_withp(ByVal myform As Object, ByVal p_Dt1 As String, ByVal p_Dt2 As String, ByVal p_dt11 As Date, ByVal p_dt22 As Date, ByVal PC As Integer, ByVal Constring As String, ByVal I As Integer)
-        ' Any failing statement is skipped and the next one runs. A missing field, a failed open
+        ' Any failing statement is skipped and the next one runs. A missing field, a failed query
         ' or a missing header can therefore leave cells blank with no message.
         On Error Resume Next
         Dim clserror As New clsPmsErrorLog
         Dim cnn As New ADODB.Connection
         ADOStrcnn = Constring
         cnn.Open(Constring)
+        If Err.Number <> 0 Then
+            MsgBox(Err.Description)
+            Exit Function
+        End If
         Dim strsql As String
         Dim rsfin As New ADODB.Recordset
         Dim rsSale As New ADODB.Recordset
@@ -327,7 +331,7 @@ Partial Public Class EvneVex
                 While myrs6.EOF = False
                     If myrs6.Fields("sdate").Value = Dat Then
                         If PC = 10 Then tagname = "frieght"
-                        xfd = myrs6.Fields(tagname).Value
+                        xfd = Val(myrs6.Fields(tagname).Value & "")
                         If xfd <> 0 Then
                             myform.MSHFlexGrid1.Rows = myform.MSHFlexGrid1.Rows + 1
                             myform.MSHFlexGrid1.set_TextMatrix(I, 0, Format(Dat, "dd/MM/yy"))
@@ -403,7 +407,7 @@ Partial Public Class EvneVex
                         ' The value is rounded to two places before the zero test, so an amount
                         ' that formats as 0.00 produces no row. The purchase path above tests the
                         ' raw value.
-                        xfd = Format(myrs6.Fields(tagname).Value, "########0.00")
+                        xfd = Format(Val(myrs6.Fields(tagname).Value & ""), "########0.00")
                         If xfd <> 0 Then
                             myform.MSHFlexGrid1.Rows = myform.MSHFlexGrid1.Rows + 1
                             myform.MSHFlexGrid1.set_TextMatrix(I, 0, Format(Dat, "dd/MM/yy"))
@@ -454,7 +458,7 @@ Partial Public Class EvneVex
                     ' Credit notes read the column "freight", debit notes read "otheradj", and the
                     ' purchase and sale tables read "frieght".
                     If PC = 10 Then tagname = "freight"
-                    xfd = Format(rsCredit.Fields(tagname).Value, "########0.00")
+                    xfd = Format(Val(rsCredit.Fields(tagname).Value & ""), "########0.00")
                     If xfd <> 0 Then
                         myform.MSHFlexGrid1.Rows = myform.MSHFlexGrid1.Rows + 1
                         myform.MSHFlexGrid1.set_TextMatrix(I, 0, Format(Dat, "dd/MM/yy"))
@@ -497,7 +501,7 @@ Partial Public Class EvneVex
             While rsDebit.EOF = False
                 If rsDebit.Fields("creditdate").Value = Dat Then
                     If PC = 10 Then tagname = "otheradj"
-                    xfd = Format(rsDebit.Fields(tagname).Value, "########0.00")
+                    xfd = Format(Val(rsDebit.Fields(tagname).Value & ""), "########0.00")
                     If xfd <> 0 Then
                         myform.MSHFlexGrid1.Rows = myform.MSHFlexGrid1.Rows + 1
                         myform.MSHFlexGrid1.set_TextMatrix(I, 0, Format(Dat, "dd/MM/yy"))
