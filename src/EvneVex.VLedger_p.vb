@@ -14,6 +14,10 @@ Partial Public Class EvneVex
         ADOStrcnn = Constring
 
         objConn.Open(Constring)
+        If Err.Number <> 0 Then
+            MsgBox(Err.Description)
+            Exit Function
+        End If
 
         Dim rs As New ADODB.Recordset
         Dim rs1 As New ADODB.Recordset
@@ -783,7 +787,7 @@ Partial Public Class EvneVex
 
                                 If rs7.RecordCount > 0 Then
                                     myform.MSHFlexGrid1.set_TextMatrix(I, 6, rs7.Fields("narration").Value)
-                                    If (rs41.Fields("mop").Value.ToString() <> "C") Then
+                                    If (rs7.Fields("mop").Value.ToString() <> "C") Then
                                         myform.MSHFlexGrid1.set_TextMatrix(I, 8, "No. " & LTrim(RTrim(rs7.Fields("mopno").Value)) & " Dt." & Format(rs7.Fields("mopdate").Value, "dd/MM/yy") & ", " & LTrim(RTrim(rs7.Fields("moppay").Value)) & ", " & LTrim(RTrim(rs7.Fields("mopbank").Value)) & " C. Dt." & Format(rs7.Fields("cleardate").Value, "dd/MM/yy"))
                                     End If
 
