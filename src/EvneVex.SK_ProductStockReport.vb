@@ -631,7 +631,13 @@ Partial Public Class EvneVex
             .MSHFlexGrid1.set_ColAlignment(totp, 7)
             .MSHFlexGrid1.set_ColAlignmentFixed(totp, 7)
 
+            Err.Clear()
             rs.Open(opstk & " Order By Product,Type1,Type", con, ADODB.CursorTypeEnum.adOpenStatic)
+            If Err.Number <> 0 Then
+                MsgBox(Err.Description)
+                con.Close()
+                Exit Sub
+            End If
             PrintRecCount = rs.RecordCount
 
             If PrintRecCount > 0 Then
@@ -679,7 +685,7 @@ Partial Public Class EvneVex
                         Next
                     End If
                     prd = rs.Fields("Product").Value
-                    If rs.Fields("Qty").Value <> 0 Then
+                    If Val(rs.Fields("Qty").Value & "") <> 0 Then
                         Opsq = Format(Val(rs.Fields("Qty").Value), "#######0.##")
                     Else
                         Opsq = 0
@@ -690,7 +696,7 @@ Partial Public Class EvneVex
                         Opst = 0
                     End If
 
-                    If rs.Fields("Rate").Value <> 0 Then
+                    If Val(rs.Fields("Rate").Value & "") <> 0 Then
                         Rates = rs.Fields("Rate").Value
                     Else
                         Rates = 0
