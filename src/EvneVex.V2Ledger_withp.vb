@@ -322,7 +322,7 @@ Partial Public Class EvneVex
 
                                 dAmt3 = taxcal_p(T_16.Fields("purchaserate").Value, dTmpRate, T_16.Fields("qtybilled").Value, _
                                                   T_16.Fields("qtyfree").Value, T_16.Fields("discountper").Value, _
-                                                   T_16.Fields("taxper").Value, (T_16.Fields("excise").Value + T_16.Fields("cstsuffered").Value), PC, _
+                                                   T_16.Fields("taxper").Value, (Val(T_16.Fields("excise").Value & "") + Val(T_16.Fields("cstsuffered").Value & "")), PC, _
                                                   0, 0, Nothing, Constring)
 
 
@@ -409,7 +409,7 @@ Partial Public Class EvneVex
                                 End If
 
                                 dAmt3 = taxcal_p(T_16.Fields("rate").Value, dTmpRate, T_16.Fields("quantity").Value, T_16.Fields("freequantity").Value, T_16.Fields("discountper").Value, T_16.Fields("taxper").Value, 0, PC, _
-                                0, (T_16.Fields("disfornet").Value + T_16.Fields("discountrs").Value), Nothing, Constring)
+                                0, (Val(T_16.Fields("disfornet").Value & "") + Val(T_16.Fields("discountrs").Value & "")), Nothing, Constring)
 
 
 
@@ -478,7 +478,7 @@ Partial Public Class EvneVex
 
                             If (T_16.Fields("status").Value = "F" Or T_16.Fields("status").Value = "B" Or _
                                 T_16.Fields("status").Value = "E") Then
-                                s_prm = T_16.Fields("scheme").Value
+                                s_prm = T_16.Fields("scheme").Value & ""
                                 If s_prm = "" Or InStr(s_prm, "+") = 0 Then
 
                                     dAmt9 = T_16.Fields("rate1").Value * T_16.Fields("quantity").Value
@@ -575,7 +575,7 @@ Partial Public Class EvneVex
 
                             If (T_16.Fields("status").Value = "F" Or T_16.Fields("status").Value = "B" Or _
                                 T_16.Fields("status").Value = "E") Then
-                                s_prm = T_16.Fields("scheme").Value
+                                s_prm = T_16.Fields("scheme").Value & ""
                                 If s_prm = "" Or InStr(s_prm, "+") = 0 Then
 
                                     dAmt9 = T_16.Fields("rate1").Value * T_16.Fields("quantity").Value
