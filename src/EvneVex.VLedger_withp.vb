@@ -98,7 +98,7 @@ Partial Public Class EvneVex
             If Rs14.RecordCount > 0 Then Rs14.MoveFirst()
 
             PTTLCMP = 0
-            sqlstr = "select wholesale.* from  wholesale where invdate between #" & p_Dt1 & "# and #" & p_Dt2 & "# order by [invdate],[invno]"
+            sqlstr = "select wholesale.*,party.pname from  (wholesale left join party on party.pcode=wholesale.pcode) where invdate between #" & p_Dt1 & "# and #" & p_Dt2 & "# order by [invdate],[invno]"
             Rs16 = Nothing
             Rs16 = New ADODB.Recordset
             Rs16.Open(sqlstr, cnn, ADODB.CursorTypeEnum.adOpenStatic)
@@ -345,7 +345,7 @@ Partial Public Class EvneVex
                             Else
                                 myform.MSHFlexGrid1.set_TextMatrix(I, 8, Format(Val(slb * -1), "########0.00") & " Cr.")
                             End If
-                            myform.MSHFlexGrid1.set_TextMatrix(I, 6, Rs22.Fields("remarks").Value)
+                            myform.MSHFlexGrid1.set_TextMatrix(I, 9, Rs22.Fields("remarks").Value)
 
                             I = CInt(I) + 1
                         End If
