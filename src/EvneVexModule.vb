@@ -492,7 +492,7 @@ Partial Public Class EvneVex
 
                                 ' Excise and CST suffered are added and passed to taxcal_p as one
                                 ' amount. The orgmrp-or-mrp choice above gives the MRP argument.
-                                ps = taxcal_p(rst2.Fields("purchaserate").Value, tmrp, rst2.Fields("qtybilled").Value, rst2.Fields("qtyfree").Value, rst2.Fields("discountper").Value, rst2.Fields("taxper").Value, rst2.Fields("excise").Value + rst2.Fields("cstsuffered").Value, PC, 0, 0, Nothing, Constring)
+                                ps = taxcal_p(rst2.Fields("purchaserate").Value, tmrp, rst2.Fields("qtybilled").Value, rst2.Fields("qtyfree").Value, rst2.Fields("discountper").Value, rst2.Fields("taxper").Value, Val(rst2.Fields("excise").Value & "") + Val(rst2.Fields("cstsuffered").Value & ""), PC, 0, 0, Nothing, Constring)
 
                                 pa = pa + ps
                                 rst2.MoveNext()
@@ -597,7 +597,7 @@ Partial Public Class EvneVex
 
                                 ' Sales pass no excise (0) and send disfornet + discountrs as the
                                 ' rupee discount argument.
-                                ps = taxcal_p(rst2.Fields("rate").Value, tmrp, rst2.Fields("quantity").Value, rst2.Fields("freequantity").Value, rst2.Fields("discountper").Value, rst2.Fields("taxper").Value, 0, PC, 0, rst2.Fields("disfornet").Value + rst2.Fields("discountrs").Value, Nothing, Constring)
+                                ps = taxcal_p(rst2.Fields("rate").Value, tmrp, rst2.Fields("quantity").Value, rst2.Fields("freequantity").Value, rst2.Fields("discountper").Value, rst2.Fields("taxper").Value, 0, PC, 0, Val(rst2.Fields("disfornet").Value & "") + Val(rst2.Fields("discountrs").Value & ""), Nothing, Constring)
                                 pa = pa + ps
 
                                 rst2.MoveNext()
