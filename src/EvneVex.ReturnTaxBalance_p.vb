@@ -75,7 +75,7 @@ Partial Public Class EvneVex
                 dlp = rs1.Fields("mrp").Value
             End If
             ' Excise and CST suffered are passed to taxcal_p as one combined value.
-            itemamount = taxcal_p(rs1.Fields("purchaserate").Value, dlp, rs1.Fields("qtybilled").Value, rs1.Fields("qtyfree").Value, rs1.Fields("discountper").Value, tax, rs1.Fields("excise").Value + rs1.Fields("cstsuffered").Value, acc, 0, 0, Nothing, constring)
+            itemamount = taxcal_p(rs1.Fields("purchaserate").Value, dlp, rs1.Fields("qtybilled").Value, rs1.Fields("qtyfree").Value, rs1.Fields("discountper").Value, tax, Val(rs1.Fields("excise").Value & "") + Val(rs1.Fields("cstsuffered").Value & ""), acc, 0, 0, Nothing, constring)
             purchaseamount += itemamount
             rs1.MoveNext()
         Loop
@@ -105,7 +105,7 @@ Partial Public Class EvneVex
             Else
                 dlp = rs1.Fields("mrp").Value
             End If
-            itemamount = taxcal_p(rs1.Fields("purchaserate").Value, dlp, rs1.Fields("qtybilled").Value, rs1.Fields("qtyfree").Value, rs1.Fields("discountper").Value, tax, rs1.Fields("excise").Value + rs1.Fields("cstsuffered").Value, acc, 0, 0, Nothing, constring)
+            itemamount = taxcal_p(rs1.Fields("purchaserate").Value, dlp, rs1.Fields("qtybilled").Value, rs1.Fields("qtyfree").Value, rs1.Fields("discountper").Value, tax, Val(rs1.Fields("excise").Value & "") + Val(rs1.Fields("cstsuffered").Value & ""), acc, 0, 0, Nothing, constring)
             purchaseamount += itemamount
             rs1.MoveNext()
         Loop
@@ -134,7 +134,7 @@ Partial Public Class EvneVex
             End If
             ' taxrate is never assigned, so 0 is passed here. The rupee discounts disfornet and
             ' discountrs are passed as one sum.
-            itemamount = taxcal_p(rs.Fields("rate").Value, dlp, rs.Fields("quantity").Value, rs.Fields("freequantity").Value, rs.Fields("discountper").Value, rs.Fields("taxper").Value, taxrate, acc, 0, rs.Fields("disfornet").Value + rs.Fields("discountrs").Value, Nothing, constring)
+            itemamount = taxcal_p(rs.Fields("rate").Value, dlp, rs.Fields("quantity").Value, rs.Fields("freequantity").Value, rs.Fields("discountper").Value, rs.Fields("taxper").Value, taxrate, acc, 0, Val(rs.Fields("disfornet").Value & "") + Val(rs.Fields("discountrs").Value & ""), Nothing, constring)
             saleamount += itemamount
             rs.MoveNext()
         Loop
@@ -161,7 +161,7 @@ Partial Public Class EvneVex
             Else
                 dlp = rs.Fields("mrp").Value
             End If
-            itemamount = taxcal_p(rs.Fields("rate").Value, dlp, rs.Fields("quantity").Value, rs.Fields("freequantity").Value, rs.Fields("discountper").Value, rs.Fields("taxper").Value, taxrate, acc, 0, rs.Fields("disfornet").Value + rs.Fields("discountrs").Value, Nothing, constring)
+            itemamount = taxcal_p(rs.Fields("rate").Value, dlp, rs.Fields("quantity").Value, rs.Fields("freequantity").Value, rs.Fields("discountper").Value, rs.Fields("taxper").Value, taxrate, acc, 0, Val(rs.Fields("disfornet").Value & "") + Val(rs.Fields("discountrs").Value & ""), Nothing, constring)
             saleamount += itemamount
             rs.MoveNext()
         Loop
