@@ -68,7 +68,13 @@ Partial Public Class EvneVex
         strsql = "select distinct format(sale.invdate,'MMM-yy') aS INVDATE, format(sale.invdate,'yy') as ye ,format(sale.invdate,'MM') as mo from (sale left join saledetail on saledetail.invno=sale.invno) left join product on product.pno1=saledetail.pno1 where product.company in(" & P_TPROD1 & ") and sale.invdate between # " & p_Dt1 & "# and # " & p_Dt2 & "# and sale.gross>sale.paid UNION select FORMAT(transferout.invdate,'MMM-YY') AS INVDATE,format(transferout.invdate,'yy') as ye, format(transferout.invdate,'MM') as mo from (transferout left join transferoutdetail on transferoutdetail.invno=transferout.invno) left join product on product.pno1=transferoutdetail.pno1 where product.company in(" & P_TPROD1 & ") and transferout.invdate between # " & p_Dt1 & "# and # " & p_Dt2 & "# and transferout.gross>transferout.paid ORDER BY ye, mo"
         RsQ = Nothing
         RsQ = New ADODB.Recordset
+        Err.Clear()
         RsQ.Open(strsql, dbcon, ADODB.CursorTypeEnum.adOpenStatic)
+        If Err.Number <> 0 Then
+            MsgBox(Err.Description)
+            If dbcon.State = 1 Then dbcon.Close()
+            Exit Sub
+        End If
         If RsQ.RecordCount > 0 Then RsQ.MoveFirst() Else RsQ.Close() : dbcon.Close() : Exit Sub
 
         Do While Not RsQ.EOF
