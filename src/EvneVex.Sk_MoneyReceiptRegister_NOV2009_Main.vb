@@ -17,6 +17,10 @@ Partial Public Class EvneVex
         Dim clsPmsErrorLog1 As New clsPmsErrorLog
         Dim mkConnection As New ADODB.Connection
         mkConnection.Open(constring)
+        If Err.Number <> 0 Then
+            MsgBox(Err.Description)
+            Exit Function
+        End If
         myform.mshflexgrid1.rows = 0
         myform.mshflexgrid1.cols = 0
         myform.label3.text = ""
