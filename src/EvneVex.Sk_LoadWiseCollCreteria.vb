@@ -100,7 +100,7 @@ Partial Public Class EvneVex
             MRs.Open(InvType1 & " UNION " & InvType & " Order By Invdate,Invno", L_SCon, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
             CountRecord = MRs.RecordCount
             If CountRecord > 0 Then
-                Do While Not MRs.EOF
+                Do While MRs.State = 1 AndAlso Not MRs.EOF
                     If MRs.Fields("Type").Value = "SALE" Then
                         If DBCreditSno = "" Then
                             DBCreditSno = "'" & MRs.Fields("Invno").Value & "'"
