@@ -13,6 +13,10 @@ Partial Public Class EvneVex
 
 
         db2.Open(constring)
+        If Err.Number <> 0 Then
+            MsgBox(Err.Description)
+            Exit Function
+        End If
         If letterformat = 0 Then
             myform.Show()
 
@@ -199,7 +203,13 @@ Partial Public Class EvneVex
 
             objprice = Nothing
             objprice = New ADODB.Recordset
+            Err.Clear()
             objprice.Open(sadd, db2, ADODB.CursorTypeEnum.adOpenStatic)
+            If Err.Number <> 0 Then
+                MsgBox(Err.Description)
+                If db2.State = 1 Then db2.Close()
+                Exit Function
+            End If
             Dim totaaakno As Long
             Dim totalproddis As Double
             Dim totalpursum As Double
@@ -408,7 +418,7 @@ Partial Public Class EvneVex
 
                             .MSHFlexGrid1.Rows = .MSHFlexGrid1.Rows + 1
                             aq = aq + 1
-                            If objprice.Fields("city").Value <> "" Then
+                            If objprice.Fields("city").Value & "" <> "" Then
                                 .MSHFlexGrid1.Row = aq
                                 .MSHFlexGrid1.Col = 1
                                 .MSHFlexGrid1.CellBackColor = Color.Yellow
@@ -417,7 +427,7 @@ Partial Public Class EvneVex
                                 .MSHFlexGrid1.Rows = .MSHFlexGrid1.Rows + 1
                                 aq = aq + 1
                             End If
-                            If objprice.Fields("bstno").Value <> "" Then
+                            If objprice.Fields("bstno").Value & "" <> "" Then
                                 .MSHFlexGrid1.Row = aq
                                 .MSHFlexGrid1.Col = 0
                                 .MSHFlexGrid1.CellBackColor = Color.Yellow
@@ -430,7 +440,7 @@ Partial Public Class EvneVex
                                 .MSHFlexGrid1.Rows = .MSHFlexGrid1.Rows + 1
                                 aq = aq + 1
                             End If
-                            If objprice.Fields("cstno").Value <> "" Then
+                            If objprice.Fields("cstno").Value & "" <> "" Then
                                 .MSHFlexGrid1.Row = aq
                                 .MSHFlexGrid1.Col = 0
                                 .MSHFlexGrid1.CellBackColor = Color.Yellow
@@ -504,14 +514,14 @@ Partial Public Class EvneVex
                     End If
 
                     With obj1
-                        .MSHFlexGrid1.set_TextMatrix(aq, 6, Format(objprice.Fields("proddis").Value, "########0.00"))
-                        .MSHFlexGrid1.set_TextMatrix(aq, 7, Format(objprice.Fields("total").Value - objprice.Fields("proddis").Value, "########0.00"))
+                        .MSHFlexGrid1.set_TextMatrix(aq, 6, Format(Val(objprice.Fields("proddis").Value & ""), "########0.00"))
+                        .MSHFlexGrid1.set_TextMatrix(aq, 7, Format(objprice.Fields("total").Value - Val(objprice.Fields("proddis").Value & ""), "########0.00"))
 
                     End With
-                    totalon = totalon + Format(objprice.Fields("total").Value - objprice.Fields("proddis").Value, "########0.00")
-                    subnet = subnet + Format(objprice.Fields("total").Value - objprice.Fields("proddis").Value, "########0.00")
-                    totalproddis = totalproddis + Format(objprice.Fields("proddis").Value, "########0.00")
-                    subdis = subdis + Format(objprice.Fields("proddis").Value, "########0.00")
+                    totalon = totalon + Format(objprice.Fields("total").Value - Val(objprice.Fields("proddis").Value & ""), "########0.00")
+                    subnet = subnet + Format(objprice.Fields("total").Value - Val(objprice.Fields("proddis").Value & ""), "########0.00")
+                    totalproddis = totalproddis + Format(Val(objprice.Fields("proddis").Value & ""), "########0.00")
+                    subdis = subdis + Format(Val(objprice.Fields("proddis").Value & ""), "########0.00")
                     With obj1
                         .MSHFlexGrid1.set_TextMatrix(aq, 8, Format(objprice.Fields("exciseamt").Value, "########0.00"))
                     End With
@@ -544,13 +554,13 @@ Partial Public Class EvneVex
                         taxa_ddp = 0
                         nt99 = objprice1.Fields("taxper").Value
                         netqamt = objprice1.Fields("qtybilled").Value
-                        ponstkall1 = objprice1.Fields("qtyfree").Value
+                        ponstkall1 = Val(objprice1.Fields("qtyfree").Value & "")
                         Dim pona_ddp As Double
                         Dim rate_ddp As Double
                         Dim disper As Double
                         Dim qtf As Double
                         rate_ddp = objprice1.Fields("purchaserate").Value
-                        disper = objprice1.Fields("discountper").Value
+                        disper = Val(objprice1.Fields("discountper").Value & "")
                         qtf = 0
                         qtf = objprice1.Fields("orgmrp").Value
                         If qtf <> 0 Then
@@ -560,7 +570,7 @@ Partial Public Class EvneVex
                         End If
 
                         Dim nt35 As Double
-                        nt35 = objprice1.Fields("Excise").Value + objprice1.Fields("CstSuffered").Value
+                        nt35 = Val(objprice1.Fields("Excise").Value & "") + Val(objprice1.Fields("CstSuffered").Value & "")
                         pur = pur + (ponstkall1 * rate_ddp)
                         sadd = "select taxplan.*,party.pname,party.pcode from  taxplan left join party on party.pcode=taxplan.account where taxname ='" & Replace(LTrim(RTrim(nt99)), "'", "''") & "' order by orderby"
                         objprice3 = Nothing
@@ -700,9 +710,9 @@ Partial Public Class EvneVex
                                         pwithexp(cont10) = pwithexp(cont10) + Format(objprice1.Fields("total").Value, "########0.00")
                                         discalc(cont10) = discalc(cont10) + Format(objprice1.Fields("total").Value, "########0.00")
 
-                                        tpurandtot(cont10) = tpurandtot(cont10) + Format(objprice1.Fields("total").Value + objprice1.Fields("excisecstamt").Value - objprice1.Fields("discountamount").Value, "########0.00")
-                                        texcise(cont10) = texcise(cont10) + Format(objprice1.Fields("total").Value + objprice1.Fields("excisecstamt").Value - objprice1.Fields("discountamount").Value, "########0.00")
-                                        pwithqs(cont10) = pwithqs(cont10) + Format(objprice1.Fields("total").Value + objprice1.Fields("excisecstamt").Value - objprice1.Fields("discountamount").Value, "########0.00")
+                                        tpurandtot(cont10) = tpurandtot(cont10) + Format(objprice1.Fields("total").Value + Val(objprice1.Fields("excisecstamt").Value & "") - objprice1.Fields("discountamount").Value, "########0.00")
+                                        texcise(cont10) = texcise(cont10) + Format(objprice1.Fields("total").Value + Val(objprice1.Fields("excisecstamt").Value & "") - objprice1.Fields("discountamount").Value, "########0.00")
+                                        pwithqs(cont10) = pwithqs(cont10) + Format(objprice1.Fields("total").Value + Val(objprice1.Fields("excisecstamt").Value & "") - objprice1.Fields("discountamount").Value, "########0.00")
 
                                         totwithexc(cont10) = totwithexc(cont10) + Format(ctaxap_dd + postaxo, "########0.00")
                                         discal(cont10) = discal(cont10) + Format(ctaxap_dd + postaxo, "########0.00")
