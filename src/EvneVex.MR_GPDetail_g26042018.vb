@@ -6,6 +6,10 @@ Partial Public Class EvneVex
         Dim sno, x, r, mno, n33, n34, n13, LPCODE, LPCODE1, LORDDT, LORDDT1, n11, n12 As Object
         Dim DBComCn As New ADODB.Connection
         DBComCn.Open(constring)
+        If Err.Number <> 0 Then
+            MsgBox(Err.Description)
+            Exit Sub
+        End If
         sno = 0
         Dim LINDEX As Integer, INDEXARRAY As Integer, k As Integer
         Dim lprogcap As String
@@ -171,7 +175,13 @@ Partial Public Class EvneVex
 
             rs1 = Nothing
             rs1 = New ADODB.Recordset
+            Err.Clear()
             rs1.Open(StrSelect, DBComCn, CursorTypeEnum.adOpenStatic)
+            If Err.Number <> 0 Then
+                MsgBox(Err.Description)
+                If DBComCn.State = 1 Then DBComCn.Close()
+                Exit Sub
+            End If
             k = 0
             LPCODE = ""
             LPCODE1 = ""
