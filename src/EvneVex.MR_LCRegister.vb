@@ -13,6 +13,10 @@ Partial Public Class EvneVex
         Dim c_r, c3 As Object
 
         cn.Open(constring)
+        If Err.Number <> 0 Then
+            MsgBox(Err.Description)
+            Exit Sub
+        End If
         I = 0
         Dim X, colwith, crow As Integer
         Dim MA, k3 As Object
@@ -195,7 +199,13 @@ Partial Public Class EvneVex
         End If
         rs1 = Nothing
         rs1 = New ADODB.Recordset
+        Err.Clear()
         rs1.Open(qn, cn, ADODB.CursorTypeEnum.adOpenStatic)
+        If Err.Number <> 0 Then
+            MsgBox(Err.Description)
+            If cn.State = 1 Then cn.Close()
+            Exit Sub
+        End If
 
         X = 0
         QT_row = 0
