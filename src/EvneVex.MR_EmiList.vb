@@ -4,8 +4,8 @@ Imports System.IO
 Imports VB = Microsoft.VisualBasic
 Partial Public Class EvneVex
     Public Function MR_EmiList(ByVal myform As Object, ByVal constring As String, ByVal UseReportDateUniv As Object, ByVal cddt1 As Date, ByVal cddt2 As Date, ByVal DispStack As Object, ByVal DispRecord(,) As Object, ByVal LoginOperator As String, Optional ByVal RptMenuPath As String = "", Optional ByVal RptLegend As String = "", Optional ByVal letterformat As Integer = 0)
-        ' With errors resumed, any failing statement is skipped and the next one still runs, so
-        ' later steps continue after a failed open or query.
+        ' With errors resumed, a failing statement is skipped and the next one still runs; a
+        ' failed listing query is shown in a message and ends the function.
         On Error Resume Next
 
         Dim i As Integer, Total#
@@ -121,7 +121,14 @@ Partial Public Class EvneVex
 
         r = New ADODB.Recordset
 
+        Err.Clear()
         r.Open(s$, cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+        If Err.Number <> 0 Then
+            MsgBox(Err.Description)
+            If cn.State = 1 Then cn.Close()
+            Call JK_CloseProgressbar()
+            Exit Function
+        End If
 
         nr = myform.MSHFlexGrid1.Rows
         ' With no records the grid keeps these 4 rows, 3 from above plus 1 here, and the loop
