@@ -73,7 +73,14 @@ Partial Public Class EvneVex
         End If
         p_rs = Nothing
         p_rs = New ADODB.Recordset
+        Err.Clear()
         p_rs.Open(p_rs13, p_con, ADODB.CursorTypeEnum.adOpenStatic)
+        If Err.Number <> 0 Then
+            MsgBox(Err.Description)
+            JK_CloseProgressbar()
+            If p_con.State = 1 Then p_con.Close()
+            Exit Sub
+        End If
 
         myform.MSHFlexGrid1.Clear()
         myform.MSHFlexGrid1.Rows = 1
@@ -184,7 +191,7 @@ Partial Public Class EvneVex
                 End If
                 compare2 = p_rs.Fields("Party").Value
                 temp3 = p_rs.Fields("Compno").Value
-                If p_rs.Fields("Amount").Value > 0 Then
+                If Val(p_rs.Fields("Amount").Value & "") > 0 Then
                     amt = p_rs.Fields("Amount").Value
                 Else
                     amt = 0
