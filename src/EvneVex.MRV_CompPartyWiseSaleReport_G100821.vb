@@ -123,7 +123,13 @@ Partial Public Class EvneVex
         str = "select sum(quantity*rate) as sss,party.pcode,party.pname,comp.pcode as compcode,comp.pname as [company],ucase(format(sale.invdate,'MMM yyyy')) as mnth from (((sale left join saledetail on sale.invno=saledetail.invno)left join product on saledetail.pno1=product.pno1)left join party on sale.pcode=party.pcode)left join party as [comp] on product.company=comp.pcode where invdate between #" & p_Dt1 & "# and #" & p_Dt2 & "# and (format(sale.invdate,'MMM yy')) in (" & c_cmnth & ") and Product.company in (" & c_code & ") group  by party.pcode,party.pname,comp.pcode,comp.pname,ucase(format(sale.invdate,'MMM yyyy')) order by comp.pname,party.pname"
         rs = Nothing
         rs = New Recordset
+        Err.Clear()
         rs.Open(str, cnn, CursorTypeEnum.adOpenStatic)
+        If Err.Number <> 0 Then
+            MsgBox(Err.Description)
+            Call MRV_ReleaseReport(cnn, rs, rs1)
+            Exit Sub
+        End If
         rs1 = Nothing
         rs1 = New Recordset
         rs1.Open(str, cnn, CursorTypeEnum.adOpenStatic)
