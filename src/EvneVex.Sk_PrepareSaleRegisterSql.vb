@@ -48,12 +48,12 @@ Partial Public Class EvneVex
 		l_Rs = Nothing
 		l_Rs = New ADODB.Recordset
 		l_Rs.Open("Select * From Parameter", Cn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
-		If l_Rs.Fields("SaleReportWord").Value <> "" Then
+		If l_Rs.Fields("SaleReportWord").Value & "" <> "" Then
 			l_SRDesc = "'" & l_Rs.Fields("SaleReportWord").Value & "-'"
 		Else
 			l_SRDesc = "''"
 		End If
-		If l_Rs.Fields("ToutReportWord").Value <> "" Then
+		If l_Rs.Fields("ToutReportWord").Value & "" <> "" Then
 			l_TOQDesc = "'" & l_Rs.Fields("ToutReportWord").Value & "-'"
 		Else
 			l_TOQDesc = "''"
@@ -276,7 +276,13 @@ Partial Public Class EvneVex
 		P_Acr = l_Cols + 1
 		l_Rs = Nothing
 		l_Rs = New ADODB.Recordset
+		Err.Clear()
 		l_Rs.Open(l_Grp, Cn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
+		If Err.Number <> 0 Then
+			MsgBox(Err.Description)
+			If Cn.State = 1 Then Cn.Close()
+			Exit Function
+		End If
 		Do While Not l_Rs.EOF
 			If P_ClRt1 = 1 Then
 				l_Cols = P_Tgt.Cols
