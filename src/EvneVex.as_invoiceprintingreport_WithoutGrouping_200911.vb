@@ -341,7 +341,13 @@ Partial Public Class EvneVex
         rscriteria.DataSource = Nothing
         If rscriteria.State = 1 Then rscriteria.Close()
         ' A static cursor is used so that AbsolutePosition can be read below.
+        Err.Clear()
         rscriteria.Open(strsql, cnSaleReport, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
+        If Err.Number <> 0 Then
+            MsgBox(Err.Description)
+            If (cnSaleReport.State = 1) Then cnSaleReport.Close()
+            Exit Sub
+        End If
 
         '----------------------------------------
         Dim zcntr As Integer
