@@ -150,7 +150,13 @@ Partial Public Class EvneVex
         '####################################################################################################
         rset1 = Nothing
         rset1 = New ADODB.Recordset
+        Err.Clear()
         rset1.Open(sql, Conn, ADODB.CursorTypeEnum.adOpenStatic)
+        If Err.Number <> 0 Then
+            MsgBox(Err.Description)
+            If Conn.State = 1 Then Conn.Close()
+            Exit Sub
+        End If
 
         K1 = 0
         Do While rset1.EOF = False
