@@ -317,6 +317,7 @@ CREATE TABLE IF NOT EXISTS emidetail (
 );
 CREATE TABLE IF NOT EXISTS footerdetail (
   acctype TEXT COLLATE NOCASE,
+  autoinc INTEGER,
   cramount REAL,
   dramount REAL,
   mdate DATETIME,
