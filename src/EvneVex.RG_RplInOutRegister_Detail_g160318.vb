@@ -5,7 +5,8 @@ Partial Public Class EvneVex
     Public Sub RG_RplInOutRegister_Detail_g160318(ByVal myform As Object, ByVal constring As String, ByVal UseReportDateUniv As Object, ByVal cddt1 As Date, ByVal cddt2 As Date, ByVal DispStack As Integer, ByVal DispRecord(,) As Object, ByVal LoginOperator As String)
 
         ' Any failing statement is skipped and the next one runs, so no error reaches the caller.
-        ' A failed query simply adds no rows to the grid.
+        ' A failed party query is shown in a message and ends the report; another failed query
+        ' simply adds no rows to the grid.
         On Error Resume Next
 
         Dim Sk_connection1 As New ADODB.Connection
@@ -237,7 +238,13 @@ Partial Public Class EvneVex
 
             Rs_Party = New ADODB.Recordset
 
+            Err.Clear()
             Rs_Party.Open(Sk_SqlString, Sk_connection1, ADODB.CursorTypeEnum.adOpenStatic)
+            If Err.Number <> 0 Then
+                MsgBox(Err.Description)
+                If Sk_connection1.State = ADODB.ObjectStateEnum.adStateOpen Then Sk_connection1.Close()
+                Exit Sub
+            End If
 
             While Not Rs_Party.EOF
 
@@ -377,10 +384,10 @@ Partial Public Class EvneVex
                 Sk_SqlString = "SELECT replacein.Rploutno, replacein.creditdate, product.pname, replaceindetail.batchno, replaceindetail.quantity, " & _
                                " replaceindetail.amount,replacein.remarks " & _
                                "FROM (replacein LEFT JOIN replaceindetail ON replacein.creditno = replaceindetail.creditno) " & _
-                               "LEFT JOIN product ON replaceindetail.pno1 = product.pno1 where replacein.Rploutno IN (" & invnolist & ") " & _
+                               "LEFT JOIN product ON replaceindetail.pno1 = product.pno1 where replacein.Rploutno IN (" & Rpt_Marks(Rpt_Items(invnolist)) & ") " & _
                                 "order by val(replacein.Rploutno)"
 
-                OutRep.Open(Sk_SqlString, Sk_connection1, ADODB.CursorTypeEnum.adOpenStatic)
+                OutRep.Open(Rpt_CmdT(Sk_connection1, Sk_SqlString, Rpt_Items(invnolist)), , ADODB.CursorTypeEnum.adOpenStatic)
 
                 recon = 0
 
