@@ -72,12 +72,18 @@ Partial Public Class EvneVex
             .MSHFlexGrid1.ColAlignment(5) = 1
 
         End With
-        P2_Query = "Select Distinct Type As vchtype From Mjournal Where Type in (" & P_TSalesman & ") and mdate between #" & p_Dt1 & "# And #" & p_Dt2 & "#"
+        P2_Query = "Select Distinct Type As vchtype From Mjournal Where Type in (" & Rpt_Marks(Rpt_Items(P_TSalesman)) & ") and mdate between #" & p_Dt1 & "# And #" & p_Dt2 & "#"
 
         rs_output1 = Nothing
 
         rs_output1 = New ADODB.Recordset
-        rs_output1.Open(P2_Query, MCn, 3, -1)
+        Err.Clear()
+        rs_output1.Open(Rpt_CmdT(MCn, P2_Query, Rpt_Items(P_TSalesman)), , 3, -1)
+        If Err.Number <> 0 Then
+            MsgBox(Err.Description)
+            If MCn.State = 1 Then MCn.Close()
+            Exit Sub
+        End If
         While rs_output1.EOF = False
 
 
