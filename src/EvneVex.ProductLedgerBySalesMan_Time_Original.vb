@@ -50,7 +50,13 @@ Partial Public Class EvneVex
         prodCount = CDbl(rsProdCount.Fields("PCount").Value)
         rsProducts = Nothing
         rsProducts = New ADODB.Recordset
+        Err.Clear()
         rsProducts.Open(P_S, cn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
+        If Err.Number <> 0 Then
+            MsgBox(Err.Description)
+            If cn.State = 1 Then cn.Close()
+            Exit Sub
+        End If
         If rsProducts.RecordCount > 0 Then
             rsProducts.MoveFirst()
         End If
@@ -132,7 +138,7 @@ Partial Public Class EvneVex
                 End If
                 statusMsg = "Gathering Information....."
                 pno1 = CDbl(rsProducts.Fields("PNO1").Value)
-                noofcase = CInt(rsProducts.Fields("noofcase").Value)
+                noofcase = Val(rsProducts.Fields("noofcase").Value & "")
                 If noofcase = 0 Then
                     noofcase = 1
                 End If
@@ -417,7 +423,7 @@ Partial Public Class EvneVex
                     rsProd = Nothing
                     rsProd = New ADODB.Recordset
                     rsProd.Open(P_S, cn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
-                    noofcase = CInt(rsProd.Fields("noofcase").Value)
+                    noofcase = Val(rsProd.Fields("noofcase").Value & "")
                     myform.MSHFlexGrid1.TextMatrix(row, 0) = rsProd.Fields("pname").Value
                     If noofcase = 0 Then
                         noofcase = 1
@@ -692,7 +698,7 @@ Partial Public Class EvneVex
                         If Q_ucase = 1 Then
                             rsProd = New ADODB.Recordset
                             rsProd.Open(Rpt_CmdT(cn, "select product.noofcase from product where product.pno1 = ?", rsReturns.Fields("pno1").Value), , ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
-                            noofcase = CInt(rsProd.Fields("noofcase").Value)
+                            noofcase = Val(rsProd.Fields("noofcase").Value & "")
                             rsProd.Close()
                             If noofcase = 0 Then
                                 noofcase = 1
