@@ -132,7 +132,13 @@ Partial Public Class EvneVex
 		 
 		rs = Nothing
 		rs = New ADODB.Recordset
+		Err.Clear()
 		rs.Open("" & strsql1 & " UNION " & strsql2 & " Order By Party,Type1,Invdate,Invno,Product", cn, ADODB.CursorTypeEnum.adOpenStatic)
+		If Err.Number <> 0 Then
+			MsgBox(Err.Description)
+			If cn.State = 1 Then cn.Close()
+			Exit Sub
+		End If
 		
 		RecCnt = rs.RecordCount
 		If RecCnt > 0 Then
@@ -314,7 +320,7 @@ Partial Public Class EvneVex
                     t_Qty = Val(t_Qty) + Val(myform.MSHFlexGrid1.get_TextMatrix(Frow, 3))
                 ElseIf rs.Fields("Type1").Value = 2 Then
                     Qty2in = Val(Qty2in) + Val(myform.MSHFlexGrid1.get_TextMatrix(Frow, 3))
-                    csrep = rs.Fields("Pack2").Value
+                    csrep = rs.Fields("Pack2").Value & ""
                     d_pqty = (Val(myform.MSHFlexGrid1.get_TextMatrix(Frow, 3)) * Val(csrep))
                     d_pqty1 = Val(d_pqty1) + Val(d_pqty)
                 End If
@@ -330,11 +336,11 @@ Partial Public Class EvneVex
                 myform.MSHFlexGrid1.set_TextMatrix(Frow, 7, Pno)
 
                 If rs.Fields("Type1").Value = 2 Then
-                    nCre = rs.Fields("Ncase").Value
+                    nCre = rs.Fields("Ncase").Value & ""
                 Else
                     nCre = ""
                 End If
-                nSale = rs.Fields("DPack").Value
+                nSale = rs.Fields("DPack").Value & ""
                 strpack2 = rs.Fields("Pack2").Value
                 Cst = 0
                 tamt = 0
