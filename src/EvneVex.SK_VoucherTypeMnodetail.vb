@@ -107,10 +107,16 @@ Partial Public Class EvneVex
 
         End With
 
-        Sql = "Select Distinct Type As vchtype From Mjournal Where Type in (" & P_TSalesman & ") and  mdate between #" & p_Dt1 & "# And #" & p_Dt2 & "#"
+        Sql = "Select Distinct Type As vchtype From Mjournal Where Type in (" & Rpt_Marks(Rpt_Items(P_TSalesman)) & ") and  mdate between #" & p_Dt1 & "# And #" & p_Dt2 & "#"
         rsms = Nothing
         rsms = New ADODB.Recordset
-        rsms.Open(Sql, cn, ADODB.CursorTypeEnum.adOpenStatic)
+        Err.Clear()
+        rsms.Open(Rpt_CmdT(cn, Sql, Rpt_Items(P_TSalesman)), , ADODB.CursorTypeEnum.adOpenStatic)
+        If Err.Number <> 0 Then
+            MsgBox(Err.Description)
+            If cn.State = 1 Then cn.Close()
+            Exit Sub
+        End If
 
         Do While rsms.EOF = False
 
