@@ -86,7 +86,13 @@ Partial Public Class EvneVex
         Dim RS1 As Object
         RS1 = Nothing
         RS1 = New ADODB.Recordset
+        Err.Clear()
         RS1.Open(pStr, dbcon1, ADODB.CursorTypeEnum.adOpenStatic)
+        If Err.Number <> 0 Then
+            MsgBox(Err.Description)
+            If dbcon1.State = 1 Then dbcon1.Close()
+            Exit Sub
+        End If
         While RS1.EOF = False
             pname_old = RS1.Fields("pname").Value
             If pname_old <> pname_New Then
@@ -179,10 +185,10 @@ Partial Public Class EvneVex
 
             oStr = "SELECT replacein.Rploutno, replacein.creditdate, product.pname, replaceindetail.batchno, replaceindetail.quantity, " & _
                    " replaceindetail.amount,replacein.remarks FROM (replacein LEFT JOIN replaceindetail ON replacein.creditno = replaceindetail.creditno)" & _
-                   " LEFT JOIN product ON replaceindetail.pno1 = product.pno1 where replacein.Rploutno IN (" & invstr & ") order by val(replacein.Rploutno)"
+                   " LEFT JOIN product ON replaceindetail.pno1 = product.pno1 where replacein.Rploutno IN (" & Rpt_Marks(Rpt_Items(invstr)) & ") order by val(replacein.Rploutno)"
             RS = Nothing
             RS = New ADODB.Recordset
-            RS.Open(oStr, dbcon1, ADODB.CursorTypeEnum.adOpenStatic)
+            RS.Open(Rpt_CmdT(dbcon1, CStr(oStr), Rpt_Items(invstr)), , ADODB.CursorTypeEnum.adOpenStatic)
             Kount = 0
             While RS.EOF = False
                 myform.MSHFlexGrid1.set_TextMatrix(RowSet, 0, RS.Fields("Rploutno").Value)
