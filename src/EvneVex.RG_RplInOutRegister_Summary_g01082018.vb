@@ -5,6 +5,7 @@ ByVal DispStack As Object, ByVal DispRecord(,) As Object, ByVal LoginOperator As
 
         ' Any failing statement is skipped and execution carries on with the next one. A null
         ' field therefore leaves that cell or that total unchanged instead of stopping the report.
+        ' Only a failed out query is shown in a message and ends the report.
         On Error Resume Next
 
         Dim tb As ADODB.Recordset
@@ -113,7 +114,13 @@ ByVal DispStack As Object, ByVal DispRecord(,) As Object, ByVal LoginOperator As
                  " LEFT JOIN product ON replaceoutdetail.pno1 = product.pno1" & _
                  " where replaceout.invdate between #" & fd1 & "# and #" & td1 & "# order by val(replaceout.invno)"
 
+        Err.Clear()
         tb.Open(cmdstr, db, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
+        If Err.Number <> 0 Then
+            MsgBox(Err.Description)
+            If db.State = 1 Then db.Close()
+            Exit Sub
+        End If
 
         ' Each detail line adds its order number to invnoout without quotes. An order with several
         ' lines repeats its number, which the IN list later tolerates.
@@ -175,10 +182,10 @@ ByVal DispStack As Object, ByVal DispRecord(,) As Object, ByVal LoginOperator As
         ' own credit date.
         cmdstr = "SELECT replacein.Rploutno, replacein.creditdate, product.pname, replaceindetail.batchno, replaceindetail.quantity,  replaceindetail.amount" & _
                  " FROM (replacein LEFT JOIN replaceindetail ON replacein.creditno = replaceindetail.creditno)" & _
-                 " LEFT JOIN product ON replaceindetail.pno1 = product.pno1 where replacein.Rploutno IN (" & invnoout & ") order by val(replacein.Rploutno)"
+                 " LEFT JOIN product ON replaceindetail.pno1 = product.pno1 where replacein.Rploutno IN (" & Rpt_Marks(Rpt_Items(invnoout)) & ") order by val(replacein.Rploutno)"
 
 
-        tb.Open(cmdstr, db, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
+        tb.Open(Rpt_CmdT(db, cmdstr, Rpt_Items(invnoout)), , ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
 
         While Not tb.EOF
             myform.MSHFlexGrid1.set_TextMatrix(indx, 0, tb.Fields("Rploutno").Value)
