@@ -347,10 +347,10 @@ Partial Public Class EvneVex
 
     ''' <summary>
     ''' Builds a command from SQL text with one "?" marker per comma-separated value, and binds each
-    ''' value as an adDouble parameter through Val. The markers and parameters are appended in the
+    ''' numeric value as an adDouble parameter through Val. The markers and parameters are appended in the
     ''' same order because ADO binds them by position. For example, "12,15" gives "?,?" with the
     ''' values 12 and 15. An empty list adds no markers and no parameters. A non-numeric entry binds
-    ''' as 0.
+    ''' as text.
     ''' </summary>
     Private Shared Function RplValueListCommand(ByVal cn As ADODB.Connection, ByVal sqlBefore As String, ByVal values As String, ByVal sqlAfter As String) As ADODB.Command
         Dim cmd As New ADODB.Command
@@ -360,7 +360,7 @@ Partial Public Class EvneVex
             For Each v As String In values.Split(","c)
                 If marks.Length > 0 Then marks.Append(",")
                 marks.Append("?")
-                cmd.Parameters.Append(cmd.CreateParameter("", ADODB.DataTypeEnum.adDouble, ADODB.ParameterDirectionEnum.adParamInput, 0, Val(v)))
+                cmd.Parameters.Append(cmd.CreateParameter("", If(IsNumeric(v), ADODB.DataTypeEnum.adDouble, ADODB.DataTypeEnum.adVarWChar), ADODB.ParameterDirectionEnum.adParamInput, 0, If(IsNumeric(v), CObj(Val(v)), v)))
             Next
         End If
         cmd.CommandText = sqlBefore & marks.ToString() & sqlAfter
