@@ -153,6 +153,14 @@ Public Class MultiYearSaleToDebitNoteRegisterTests
         Assert.That(rows, Has.Some.Matches("^GRAND TOTAL : \t\t15100.00\t+20895.00$"))
     End Sub
 
+    ' COUGH SYRUP 100ML's only batch entered on the year's last day (tests/data/extra/latebatch.sql): it has no rate, so its
+    ' amounts are 0, not the rate of the product above it.
+    <Test>
+    Public Sub ProductStockReportNoRate()
+        Dim rows = Cells(RunEntryOn("latebatch", "SK_ProductStockReport_Main", Year, Pick()))
+        Assert.That(rows, Has.Some.Matches("^COUGH SYRUP 100ML\t100\t0.00\t.*\t200\t0.00$"))
+    End Sub
+
     ' Asked by Args_SK_ProductStockReport_g221218 as the Transacted Products entry asks: the same report.
     <Test>
     Public Sub ProductStockReportComparative()
@@ -208,6 +216,13 @@ Public Class MultiYearSaleToDebitNoteRegisterTests
         Dim rows = Cells(RunEntryOn("birthdaychallandebit", "ProductLedgerBySalesMan_Time_Main_Original", Period(#4/1/2025#, #4/30/2025#), Pick("ANIL MENON"), Pick()))
         Assert.That(rows, Has.Some.StartsWith("PARACETAMOL 500 TAB" & vbTab & "840.00" & vbTab & "0-60" & vbTab & "0-18" & vbTab & "0-42" & vbTab & "0-18" & vbTab & "25.00"))
         Assert.That(rows, Has.Some.StartsWith("TOTAL : " & vbTab & "840.00"))
+    End Sub
+
+    ' A product with no units a case (nocaseprod.sql) after one of 100 a case: its 30 issued show as 30 cases of one, not as the other's 0-30.
+    <Test>
+    Public Sub ProductLedgerBySalesManTimeNoCase()
+        Dim rows = Cells(RunEntryOn("nocaseprod", "ProductLedgerBySalesMan_Time_Main_Original", Period(#4/1/2025#, #4/30/2025#), Pick("VINOD NAIR"), Pick()))
+        Assert.That(rows, Has.Some.StartsWith("ZINC TAB" & vbTab & "100.00" & vbTab & "30-0" & vbTab & "20-0" & vbTab & "10-0"))
     End Sub
 
     ' The invoice type dialog answered with neither type ticked.

@@ -63,6 +63,30 @@ Public Class ProductStockToReplacementRegisterTests
         Assert.That(rows, Has.Some.StartsWith(T & "GRAND TOTAL : 2" & T & T & T & "0.00" & T & "13000.00"))
     End Sub
 
+    ' The seeded bills have no discount and their suppliers no TIN (Null): TOTAL is the purchase less 0.00, and no empty TIN row shows.
+    <Test>
+    Public Sub PurchaseRegisterSingleCompanyNoDiscount()
+        Dim rows = Cells(RunEntry("PurchaseRegisterSingleCompany_Main", Year, Tick()))
+        Assert.That(rows, Has.Some.StartsWith("PUR-AL/101" & T & "01/05/24" & T & "1" & T & "02/05/24" & T & "0.00" & T & "7000.00" & T & "0.00" & T & "7000.00"))
+        Assert.That(rows, Has.Some.StartsWith(T & "GRAND TOTAL : 2" & T & T & T & "0.00" & T & "13000.00" & T & "0.00" & T & "13000.00"))
+        Assert.That(rows, Has.None.StartsWith("TIN-"))
+    End Sub
+
+    ' GH/7 (prscnullfree.sql): the second line has no free quantity (Null), so FREEVAL is the first line's 10 at 15.
+    <Test>
+    Public Sub PurchaseRegisterSingleCompanyNullFree()
+        Dim rows = Cells(RunEntryOn("prscnullfree", "PurchaseRegisterSingleCompany_Main", Year, Tick("GAMMA HEALTH")))
+        Assert.That(rows, Has.Some.StartsWith("PUR-GH/7" & T & "01/08/24" & T & "31" & T & "02/08/24" & T & "0.00" & T & "2000.00" & T & "0.00" & T & "2000.00" & T & "0.00" & T & "150.00" & T))
+    End Sub
+
+    ' GH/8 (prsctaxdisc.sql) under VAT 5%: the second line has no discount and neither line excise (Null), so the
+    ' VAT columns hold PUR AMT 2000, NET PUR 1900, ON AMT 900 + 1000 and the tax on it, 95.
+    <Test>
+    Public Sub PurchaseRegisterSingleCompanyTaxNullDiscount()
+        Dim rows = Cells(RunEntryOn("prsctaxdisc", "PurchaseRegisterSingleCompany_Main", Year, Tick("GAMMA HEALTH")))
+        Assert.That(rows, Has.Some.StartsWith("PUR-GH/8" & T & "01/08/24" & T & "32").And.Contains(T & "2000.00" & T & "1900.00" & T & "1900.00" & T & "95.00" & T & "1995.00" & T))
+    End Sub
+
     ' Purchased quantities and values per product of the ticked suppliers; GAMMA HEALTH (replacementpurchaseorder.sql) is the list's last.
     <Test>
     Public Sub PurchaseProductBySupplier()

@@ -84,11 +84,13 @@ Public Class ReportTests
         Assert.That(rows, Has.Some.StartsWith("12/06/24" & vbTab & "By - LIFE CARE PHARMACY ( 180 )" & vbTab & "CDT - 1" & vbTab & "10.8"))
     End Sub
 
-    ' A purchase account's ledger with product detail: its footer entry shows once, so the total and balance are 100.
+    ' A purchase account's ledger with product detail: its footer entry shows once, with the bill's party, so the total and
+    ' balance are 100.
     <Test>
     Public Sub LedgerWithProdDetailFooterOnce()
         Dim rows = Cells(RunEntryOn("footerledger", "ledgerpartywise_Main_p", Period(#4/1/2024#, #3/31/2025#), WithDetail("PURCHASE A/C")))
         Assert.That(rows.Where(Function(r) r.Contains("PUR-7")).Count(), [Is].EqualTo(1))
+        Assert.That(rows.Single(Function(r) r.Contains("PUR-7")), Does.Contain("GAMMA HEALTH"))
         Assert.That(rows, Has.Some.Contains("TOTAL : " & vbTab & vbTab & vbTab & vbTab & vbTab & "100" & vbTab & "0" & vbTab & "100.00 Dr."))
     End Sub
 
@@ -105,5 +107,60 @@ Public Class ReportTests
     Public Sub CashDiscountLedgerOpening()
         Dim rows = Cells(RunEntryOn("cashdiscunion", "ledgerpartywise_Main_p", Period(#10/1/2024#, #3/31/2025#), WithDetail("CASH DISCOUNT")))
         Assert.That(rows, Has.Some.StartsWith(vbTab & "Op. Bal. :" & vbTab & vbTab & vbTab & vbTab & vbTab & vbTab & vbTab & "20.00 Dr."))
+    End Sub
+
+    ' The cash discount account's ledger: purchase 2 has no cash discount amount, so it brings no row after sale 1012's
+    ' discount of 15.
+    <Test>
+    Public Sub CashDiscountLedgerPurchaseWithoutDiscount()
+        Dim rows = Cells(RunEntryOn("v4nullpurdisc", "ledgerpartywise_Main_p", Period(#4/1/2024#, #3/31/2025#), Tick("CASH DISCOUNT")))
+        Assert.That(rows, Has.Some.Contains("SALE-1012"))
+        Assert.That(rows, Has.None.Contains("PUR-2"))
+    End Sub
+
+    ' The freight account's ledger with product detail: purchase 3 has no freight, so it brings no row after sale 1013's
+    ' freight of 20.
+    <Test>
+    Public Sub FreightLedgerPurchaseWithoutFreight()
+        Dim rows = Cells(RunEntryOn("v5nullfreight", "ledgerpartywise_Main_p", Period(#4/1/2024#, #3/31/2025#), WithDetail("FREIGHT")))
+        Assert.That(rows, Has.Some.Contains("SALE-1013"))
+        Assert.That(rows, Has.None.Contains("PUR-3"))
+    End Sub
+
+    ' A purchase account's ledger: cash voucher 1 (mop C) shows no cheque details.
+    <Test>
+    Public Sub PurchaseLedgerCashVoucher()
+        Dim rows = Cells(RunEntryOn("vledgercashvch", "ledgerpartywise_Main_p", Period(#4/1/2024#, #3/31/2025#), Tick("PURCHASE A/C")))
+        Assert.That(rows, Has.Some.StartsWith("01/07/24" & vbTab & "To CASH" & vbTab & "VHR-1" & vbTab & "50"))
+        Assert.That(rows, Has.None.Contains("No. "))
+    End Sub
+
+    ' The tax ledger with product detail, its purchase line entered with no excise or CST suffered (tests/data/extra/taxnoexcise.sql):
+    ' the purchase's CGST, 6% of 2500, still shows.
+    <Test>
+    Public Sub TaxLedgerWithDetailPurchaseNoExcise()
+        Dim rows = Cells(RunEntryOn("taxnoexcise", "ledgerpartywise_Main_p", Period(#4/1/2024#, #3/31/2025#), WithDetail("CGST 6%")))
+        Assert.That(rows, Has.Some.StartsWith("01/08/24" & vbTab & "By - GAMMA HEALTH ( 2800 )" & vbTab & "PUR-2002" & vbTab & vbTab & vbTab & vbTab & "150" & vbTab & vbTab & "150.00 Dr."))
+    End Sub
+
+    ' The same without the detail: the purchase's CGST shows as in TaxLedgerPurchaseTax.
+    <Test>
+    Public Sub TaxLedgerPurchaseNoExcise()
+        Dim rows = Cells(RunEntryOn("taxnoexcise", "ledgerpartywise_Main_p", Period(#4/1/2024#, #3/31/2025#), Tick("CGST 6%")))
+        Assert.That(rows, Has.Some.StartsWith("01/08/24" & vbTab & "By - GAMMA HEALTH ( 2800 )" & vbTab & "PUR-2002" & vbTab & "150" & vbTab & vbTab & "150.00 Dr."))
+    End Sub
+
+    ' A purchase account's ledger with product detail: debit note D1's remark goes to the narration column, not the debit one.
+    <Test>
+    Public Sub LedgerWithProdDetailDebitNoteRemark()
+        Dim rows = Cells(RunEntryOn("purdebitremark", "ledgerpartywise_Main_p", Period(#4/1/2024#, #3/31/2025#), WithDetail("PURCHASE A/C")))
+        Assert.That(rows, Has.Some.StartsWith("10/07/24" & vbTab & "By - ALPHA LABS 500" & vbTab & "DBT - D1" & vbTab & vbTab & vbTab & vbTab & vbTab & "500" & vbTab & "500.00 Cr." & vbTab & "RATE DIFFERENCE"))
+    End Sub
+
+    ' A sale account's ledger with product detail: wholesale bill W1 shows its party.
+    <Test>
+    Public Sub LedgerWithProdDetailWholesaleParty()
+        Dim rows = Cells(RunEntryOn("wholesaleledger", "ledgerpartywise_Main_p", Period(#4/1/2024#, #3/31/2025#), WithDetail("SALE A/C")))
+        Assert.That(rows, Has.Some.StartsWith("12/07/24" & vbTab & "To - CITY MEDICALS (400)" & vbTab & "WHL-W1"))
     End Sub
 End Class

@@ -44,6 +44,28 @@ Public Class RootCoverageToSalesmanCommissionTests
         Assert.That(rows, Has.Some.Contains("Total Balance Amt. : 20.00"))
     End Sub
 
+    ' A replacement out numbered with a letter (rplletterno.sql) lists the replacement in against it.
+    <Test>
+    Public Sub RplInOutRegisterDetailLetterNo()
+        Dim rows = Run("rplletterno", "RG_RplInOutRegister_Detail_g160318", Period(FY1, FY2), Tick())
+        Assert.That(rows, Has.Some.EqualTo(String.Join(T, "R6101", "20/05/2024", "PARACETAMOL 500 TAB", "P1A", "", "2", "40.00", "BACK")))
+    End Sub
+
+    ' The same, in the sibling detail entries.
+    <TestCase("RG_RplInOutRegister_Detail")>
+    <TestCase("RG_RplInOutRegister_Detail_g01082018")>
+    Public Sub RplInOutRegisterDetailLetterNoSibling(ByVal routine As String)
+        Dim rows = Run("rplletterno", routine, Period(FY1, FY2), Tick())
+        Assert.That(rows, Has.Some.EqualTo(String.Join(T, "R6101", "20/05/2024", "PARACETAMOL 500 TAB", "P1A", "", "2", "40.00", "BACK")))
+    End Sub
+
+    ' A replacement out numbered with a letter (rplletterno.sql) lists the replacement in against it in the summary.
+    <Test>
+    Public Sub RplInOutRegisterSummaryLetterNo()
+        Dim rows = Run("rplletterno", "RG_RplInOutRegister_Summary_g01082018", Period(FY1, FY2))
+        Assert.That(rows, Has.Some.EqualTo(String.Join(T, "R6101", "20/05/2024", "PARACETAMOL 500 TAB", "P1A", "", "2", "40.00")))
+    End Sub
+
     <TestCase("RG_RplInOutRegister_Summary")>
     <TestCase("RG_RplInOutRegister_Summary_g01082018")>
     Public Sub RplInOutRegisterSummary(ByVal routine As String)
@@ -59,6 +81,13 @@ Public Class RootCoverageToSalesmanCommissionTests
         Assert.That(rows, Has.Some.StartsWith(String.Join(T, "6001", "10/05/24", "PARACETAMOL 500 TAB", "10.0", "200.00")))
         Assert.That(rows, Has.Some.StartsWith(String.Join(T, "6001", "25/05/24", "PARACETAMOL 500 TAB", "3.0", "60.00")))
         Assert.That(rows, Has.Some.StartsWith("TOTAL QTY OUT" & T & "10.0"))
+    End Sub
+
+    ' A product with no second pack (rplnopack.sql) adds nothing to the packs returned, not the pack before it.
+    <Test>
+    Public Sub RplInOutPartyWiseNoPack()
+        Dim rows = Run("rplnopack", "Sk_RplInOutReport_071009_main", Period(FY1, FY2), Tick())
+        Assert.That(rows, Has.Some.StartsWith("TOTAL QTY IN" & T & "5.0 (30.0)"))
     End Sub
 
     <Test>
@@ -126,6 +155,14 @@ Public Class RootCoverageToSalesmanCommissionTests
         Dim rows = Run(Nothing, "SK_SaleReportCompHqrPartySuMMary_MAIN", Period(FY1, FY2), Tick())
         Assert.That(rows, Has.Some.EqualTo(String.Join(T, "SUN AGENCIES", "0.00", "900.00", "960.00", "1860.00")))
         Assert.That(rows, Has.Some.EqualTo(String.Join(T, "G TOTAL : ", "5300.00", "3180.00", "960.00", "9440.00")))
+    End Sub
+
+    ' A line with no discount recorded (nulldischq.sql) gives NEW HEALTH STORES no GAMMA HEALTH amount; the
+    ' party's BETA PHARMA amount before it is not added there again.
+    <Test>
+    Public Sub SaleReportCompHqrPartyNullDiscount()
+        Dim rows = Run("nulldischq", "SK_SaleReportCompHqrPartySuMMary_MAIN", Period(FY1, FY2), Tick())
+        Assert.That(rows, Has.Some.EqualTo(String.Join(T, "NEW HEALTH STORES", "800.00", "600.00", "0.00", "1400.00")))
     End Sub
 
     <TestCase("as_SaleReportHqtr_ProductGroupWise_191111_Main")>

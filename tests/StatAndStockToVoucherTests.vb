@@ -242,6 +242,20 @@ Public Class StatAndStockToVoucherTests
         Next
     End Sub
 
+    ' A voucher type named with an apostrophe (vchapostrophe.sql) lists its journal's credit line.
+    <Test>
+    Public Sub VoucherTypeMnodetailApostrophe()
+        Dim rows = Cells(RunEntryOn("vchapostrophe", "SK_VoucherTypeMnodetail_Main_g31072019", Period(#6/1/2024#, #6/30/2024#), Tick()))
+        Assert.That(rows, Has.Some.EqualTo("PJ6101" & vbTab & "20/06/24" & vbTab & "CITY MEDICALS" & vbTab & "120.00" & vbTab & "0.00" & vbTab & "RATE DIFFERENCE"))
+    End Sub
+
+    ' The same in the first multi-type voucher entry.
+    <Test>
+    Public Sub VoucherTypeMnodetailMainApostrophe()
+        Dim rows = Cells(RunEntryOn("vchapostrophe", "SK_VoucherTypeMnodetail_Main", Period(#6/1/2024#, #6/30/2024#), Tick()))
+        Assert.That(rows, Has.Some.EqualTo("PJ6101" & vbTab & "20/06/24" & vbTab & "CITY MEDICALS" & vbTab & "120.00" & vbTab & "0.00" & vbTab & "RATE DIFFERENCE"))
+    End Sub
+
     ' Multi vouchers (multivch.sql): a type missing from vchtype is left out, and the grand total follows a last type of one row.
     <Test>
     Public Sub VoucherTypeMnodetailGrandTotal()
