@@ -6,8 +6,8 @@ Partial Public Class EvneVex
     ''' </summary>
     Public Sub K_Report_All(ByVal myform As Object, ByVal constring As String, ByVal cdt1 As Date, ByVal cdt2 As Date, ByVal p_Dt1 As String, ByVal p_Dt2 As String, ByVal K_SlList As String, ByVal k_sllist1 As Object, ByVal K_RepNo As Integer, ByVal K_reptitle As String, ByVal LoginOperator As String)
         ' Every runtime error is skipped and execution goes on with the next statement. A failed
-        ' query or an unreadable field does not stop the report, and the grid keeps whatever was
-        ' written before the failure.
+        ' source query shows its message and ends the report; an unreadable field does not stop it,
+        ' and the grid keeps whatever was written before the failure.
         On Error Resume Next
         Dim i, k As Object
         Dim K_ErrMsg As New clsPmsErrorLog ' Class
@@ -168,6 +168,7 @@ Partial Public Class EvneVex
         myform.MSHFlexGrid1.TextMatrix(1, 8) = ""
 
 
+        Err.Clear()
         ' An empty string means that source was not selected. Its flg entry is set True so its
         ' loop below is skipped, and sql_chq stays empty.
         If cleardate1 = "" Then
@@ -195,6 +196,11 @@ Partial Public Class EvneVex
             rs_journal.Open(rec_typ, s, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified, -1)
             flg(2) = False
             sql_journal = "JOURNAL"
+        End If
+        If Err.Number <> 0 Then
+            MsgBox(Err.Description)
+            If s.State = 1 Then s.Close()
+            Exit Sub
         End If
 
         With myform.MSHFlexGrid1
