@@ -85,7 +85,7 @@ Partial Public Class EvneVex
                 orderBy = "order by party.pname, product.pname"
                 strSql = _
                              "SELECT party.pname AS CompanyName, companyorder.pcode, product.pname, product.pno1,product.pno, " & _
-                             " SUM(companyorderdetail.quantity+companyorderdetail.free) AS OrdQty, SUM(companyorderdetail.amount) AS OrdAmt, " & _
+                             " SUM(companyorderdetail.quantity+iif(isnull(companyorderdetail.free),0,companyorderdetail.free)) AS OrdQty, SUM(companyorderdetail.amount) AS OrdAmt, " & _
                              " product.pack1, product.pack2 FROM ((product RIGHT OUTER JOIN companyorderdetail ON product.pno1 = companyorderdetail.pno1) " & _
                              "RIGHT OUTER JOIN (party RIGHT OUTER JOIN companyorder ON party.pcode = companyorder.pcode) ON companyorderdetail.sno = companyorder.sno) " & _
                              "where companyorder.[date] between #" & Format(cdt1, "MM/dd/yyyy") & "# and #" & Format(cdt2, "MM/dd/yyyy") & "# and  companyorder.pcode in (" & cCode & ") " & _
@@ -98,7 +98,13 @@ Partial Public Class EvneVex
                 rsAny = Nothing
                 rsAny = New ADODB.Recordset
                 '~~> Opening Recordset.
+                Err.Clear()
                 rsAny.Open(strSql, CN, ADODB.CursorTypeEnum.adOpenStatic)
+                If Err.Number <> 0 Then
+                    MsgBox(Err.Description)
+                    If CN.State = ADODB.ObjectStateEnum.adStateOpen Then CN.Close()
+                    Exit Sub
+                End If
                 Dim lastComp As String
                 lastComp = ""
                 compItems = 0
@@ -145,9 +151,9 @@ Partial Public Class EvneVex
                         compOrdQty = compOrdQty + rsAny.Fields("ordqty").Value
                         totOrdQty = totOrdQty + rsAny.Fields("ordqty").Value
                         ibd = 0
-                        ibd = AS_GetDataFromPurchaseTIN_220511(rsAny.Fields("pno1").Value, rsAny.Fields("pcode").Value, "purchasedetail", "SUM(purchasedetail.qtybilled + purchasedetail.qtyfree)", SearchOn, constring)
+                        ibd = AS_GetDataFromPurchaseTIN_220511(rsAny.Fields("pno1").Value, rsAny.Fields("pcode").Value, "purchasedetail", "SUM(purchasedetail.qtybilled + iif(isnull(purchasedetail.qtyfree),0,purchasedetail.qtyfree))", SearchOn, constring)
                         If includeTin Then
-                            ibd = ibd + AS_GetDataFromPurchaseTIN_220511(rsAny.Fields("pno1").Value, rsAny.Fields("pcode").Value, "transferindetail", "SUM(transferindetail.qtybilled + transferindetail.qtyfree)", SearchOn, constring)
+                            ibd = ibd + AS_GetDataFromPurchaseTIN_220511(rsAny.Fields("pno1").Value, rsAny.Fields("pcode").Value, "transferindetail", "SUM(transferindetail.qtybilled + iif(isnull(transferindetail.qtyfree),0,transferindetail.qtyfree))", SearchOn, constring)
                         End If
                         .set_TextMatrix(.Rows - 1, 6, ibd)
                         compRecQty = compRecQty + ibd
