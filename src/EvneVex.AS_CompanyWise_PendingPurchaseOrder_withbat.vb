@@ -62,7 +62,7 @@ Partial Public Class EvneVex
                 CndGrp = "order by party.pname, product.pname,stock.batchno"
 
                 LineStr2 = "SELECT party.pname AS CompanyName, companyorder.pcode, product.pname,stock.batchno, product.pno1,product.pno, " _
-                    & " SUM(companyorderdetail.quantity+companyorderdetail.free) AS OrdQty, SUM(companyorderdetail.amount) AS OrdAmt, " _
+                    & " SUM(companyorderdetail.quantity+iif(isnull(companyorderdetail.free),0,companyorderdetail.free)) AS OrdQty, SUM(companyorderdetail.amount) AS OrdAmt, " _
                     & " product.pack1, product.pack2" _
                     & " FROM ((product RIGHT OUTER JOIN companyorderdetail ON product.pno1 = companyorderdetail.pno1) RIGHT OUTER JOIN (party RIGHT OUTER JOIN companyorder ON party.pcode = companyorder.pcode) ON companyorderdetail.sno = companyorder.sno)" _
                     & " left join stock on  companyorderdetail.pno1=stock.pno1 and companyorderdetail.batchno=stock.batchno " _
@@ -125,8 +125,8 @@ Partial Public Class EvneVex
                         RowBatchNo = IIf(IsDBNull(RsReports.Fields("batchno").Value), "", RsReports.Fields("batchno").Value)
                         RowPcode = IIf(IsDBNull(RsReports.Fields("pcode").Value), 0, RsReports.Fields("pcode").Value)
                         CurRate = 0
-                        CurRate = AS_GetDataFromPurchaseTIN_withbat(RowPno1, RowBatchNo, RowPcode, "purchasedetail", "SUM(purchasedetail.qtybilled + purchasedetail.qtyfree)", SearchOn, constring)
-                        If includeTin Then CurRate = CurRate + AS_GetDataFromPurchaseTIN_withbat(RowPno1, RowBatchNo, RowPcode, "transferindetail", "SUM(transferindetail.qtybilled + transferindetail.qtyfree)", SearchOn, constring)
+                        CurRate = AS_GetDataFromPurchaseTIN_withbat(RowPno1, RowBatchNo, RowPcode, "purchasedetail", "SUM(purchasedetail.qtybilled + iif(isnull(purchasedetail.qtyfree),0,purchasedetail.qtyfree))", SearchOn, constring)
+                        If includeTin Then CurRate = CurRate + AS_GetDataFromPurchaseTIN_withbat(RowPno1, RowBatchNo, RowPcode, "transferindetail", "SUM(transferindetail.qtybilled + iif(isnull(transferindetail.qtyfree),0,transferindetail.qtyfree))", SearchOn, constring)
                         .set_TextMatrix(.Rows - 1, 7, CurRate)
                         PendItemAmt = PendItemAmt + CurRate
                         PendItemAmtGED = PendItemAmtGED + CurRate
