@@ -48,7 +48,13 @@ Partial Public Class EvneVex
         mRs1 = Nothing
 
         mRs1 = New ADODB.Recordset
+        Err.Clear()
         mRs1.Open(SQLstring, mCn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
+        If Err.Number <> 0 Then
+            MsgBox(Err.Description)
+            If mCn.State = ADODB.ObjectStateEnum.adStateOpen Then mCn.Close()
+            Exit Sub
+        End If
         myFrm.MSHFlexGrid1.Rows = 2
         myFrm.MSHFlexGrid1.set_Cols(13)
         myFrm.MSHFlexGrid1.FixedRows = 1
