@@ -66,6 +66,7 @@ Partial Public Class EvneVex
         P_Cond1 = "Select Count(CompanyOrderbilldetails.Sno) From CompanyOrderbilldetails INNER JOIN Companyorder On Companyorder.sno = CompanyOrderbilldetails.Sno Where CompanyOrderbilldetails.Invno = Sale.Invno And CompanyOrderbilldetails.Sno In (" & P_TCSno & ") And CompanyOrderbilldetails.Type = 'SALE' And Companyorder.fromdate <= Sale.Invdate And Companyorder.todate >= Sale.Invdate Or CompanyOrderbilldetails.Invno = Sale.Invno And CompanyOrderbilldetails.Sno In (" & P_TCSno & ") And CompanyOrderbilldetails.Type = 'SALE' And Companyorder.date = Sale.Invdate"
         P_Cond2 = "Select Count(CompanyOrderbilldetails.Sno) From CompanyOrderbilldetails INNER JOIN Companyorder On Companyorder.sno = CompanyOrderbilldetails.Sno Where CompanyOrderbilldetails.Invno = Transferout.Invno And CompanyOrderbilldetails.Sno In (" & P_TCSno & ") And CompanyOrderbilldetails.Type = 'TOUT' And Companyorder.fromdate <= Transferout.Invdate And Companyorder.todate >= Transferout.Invdate Or CompanyOrderbilldetails.Invno = Transferout.Invno And CompanyOrderbilldetails.Sno In (" & P_TCSno & ") And CompanyOrderbilldetails.Type = 'TOUT' And Companyorder.date = Transferout.Invdate"
 
+        Err.Clear()
         If P_RTYPE = 1 Then
             Rs.Open("SELECT party.pname As Salesman, district.districtname As HQR, " & P_SaleReportWord & " + sale.invno As Invno, sale.invdate As Invdate, party_1.pname As Party, party_1.address1 As Add1, party_1.address2 As Add2, party_1.city As City, sale.invoicetype As Invtype, Product.pname As Product, saledetail.batchtoprint As Scheme, saledetail.discount As Dis,Saledetail.Quantity As Qty,Saledetail.freeQuantity+saledetail.repqty As Free, sale.cashdiscount As Cashdis, sale.prodwisetax As Prodtax, sale.frieght As Freight,sale.Otheradj As Otheradj, sale.roundedoff As Rnd, sale.gross As Gross,Sale.total As total,Saledetail.Amount As Amount,Product.weight As Weight,Sale.Paid As Paid,(" & P_CashS & ") As CashP,(" & P_ChqS & ") As ChqP,sale.invno As Invno1 " & " FROM ((((sale INNER JOIN saledetail ON sale.invno = saledetail.invno) LEFT JOIN product ON saledetail.pno1 = product.pno1) LEFT JOIN party ON sale.salespersonno = party.pcode) LEFT JOIN party AS party_1 ON sale.pcode = party_1.pcode) LEFT JOIN district ON party_1.partydistrict = district.districtno Where iif((" & P_Cond1 & ")Is Not Null,(" & P_Cond1 & "),0) > (0) Order By Sale.Invdate,Len(Sale.Invno),Sale.Invno", con2, ADODB.CursorTypeEnum.adOpenStatic)
         ElseIf P_RTYPE = 2 Then
@@ -75,6 +76,11 @@ Partial Public Class EvneVex
             PQTRY1 = "SELECT '2' As Type4,party.pname As Salesman, district.districtname As HQR, " & P_ToutReportWord & " + Transferout.invno As Invno, Transferout.invdate As Invdate, party_1.pname As Party, party_1.address1 As Add1, party_1.address2 As Add2, party_1.city As City, Transferout.invoicetype As Invtype, Product.pname As Product, Transferoutdetail.batchtoprint As Scheme, Transferoutdetail.discount As Dis,Transferoutdetail.Quantity As Qty,Transferoutdetail.freeQuantity+transferoutdetail.repqty As Free, Transferout.cashdiscount As Cashdis, Transferout.prodwisetax As Prodtax, Transferout.frieght As Freight,Transferout.Otheradj As Otheradj, Transferout.roundedoff As Rnd, Transferout.gross As Gross,Transferout.total As total,Transferoutdetail.Amount As Amount,Product.weight As Weight,Transferout.Paid As Paid,Len(Transferout.Invno) As Linv,(" & P_CashT & ") As CashP,(" & P_ChqT & ") As ChqP,Transferout.invno As Invno1 " & " FROM ((((Transferout INNER JOIN Transferoutdetail ON Transferout.invno = Transferoutdetail.invno) LEFT JOIN product ON Transferoutdetail.pno1 = product.pno1) LEFT JOIN party ON Transferout.salespersonno = party.pcode) LEFT JOIN party AS party_1 ON Transferout.pcode = party_1.pcode) LEFT JOIN district ON party_1.partydistrict = district.districtno Where iif((" & P_Cond2 & ")Is Not Null,(" & P_Cond2 & "),0) > (0)"
             Rs.Open("" & PQTRY & " UNION " & PQTRY1 & " Order By Invdate,Linv,Invno", con2, ADODB.CursorTypeEnum.adOpenStatic)
 
+        End If
+        If Err.Number <> 0 Then
+            MsgBox(Err.Description)
+            If con2.State = 1 Then con2.Close()
+            Exit Function
         End If
         Utra1 = 0
         Utra1 = Rs.RecordCount
@@ -639,7 +645,7 @@ Partial Public Class EvneVex
                     P_Tgt.set_TextMatrix(Ac, 7, Val(P_Tgt.get_TextMatrix(Ac, 5)) * Val(Tweight))
                     P_Tgt.set_TextMatrix(Ac, 7, Format(Val(P_Tgt.get_TextMatrix(Ac, 7)), "########0.00"))
                     P_Tgt.set_TextMatrix(Ac, 7, Val(P_Tgt.get_TextMatrix(Ac, 7)))
-                    If Rs!CMRPRPL.Value = "1" Then
+                    If Rs!CMRPRPL.Value & "" = "1" Then
                         Tretamt = Val(P_Tgt.get_TextMatrix(Ac, 1)) * Val(P_Tgt.get_TextMatrix(Ac, 2))
                     Else
                         Tretamt = Rs!NetAmt.Value
@@ -682,7 +688,7 @@ Partial Public Class EvneVex
                             Else
                                 Tvalue1 = 0
                             End If
-                            If Rs!CMRP.Value = 1 Then
+                            If Val(Rs!CMRP.Value & "") = 1 Then
                                 Tqty = Val(Tvalue1)
                             Else
                                 Tqty = Val(Tvalue)
@@ -713,7 +719,7 @@ Partial Public Class EvneVex
                             Else
                                 Tvalue1 = 0
                             End If
-                            If Rs!CMRP.Value = 1 Then
+                            If Val(Rs!CMRP.Value & "") = 1 Then
                                 Tqty = Val(Tvalue1)
                             Else
                                 Tqty = Val(Tvalue)
@@ -745,7 +751,7 @@ Partial Public Class EvneVex
                             Else
                                 Tvalue1 = 0
                             End If
-                            If Rs!CMRP.Value = 1 Then
+                            If Val(Rs!CMRP.Value & "") = 1 Then
                                 Tqty = Val(Tvalue1)
                             Else
                                 Tqty = Val(Tvalue)
@@ -777,7 +783,7 @@ Partial Public Class EvneVex
                             Else
                                 Tvalue1 = 0
                             End If
-                            If Rs!CMRP.Value = 1 Then
+                            If Val(Rs!CMRP.Value & "") = 1 Then
                                 Tqty = Val(Tvalue1)
                             Else
                                 Tqty = Val(Tvalue)
