@@ -691,7 +691,7 @@ Partial Public Class EvneVex
 					P_Tgt.TextMatrix(V64, 7) = Val(P_Tgt.TextMatrix(V64, 5)) * Val(Wt1)
 					P_Tgt.TextMatrix(V64, 7) = Format(Val(P_Tgt.TextMatrix(V64, 7)), "########0.00")
 					P_Tgt.TextMatrix(V64, 7) = Val(P_Tgt.TextMatrix(V64, 7))
-					If rs.Fields("CMRPRPL").Value = "1" Then
+					If rs.Fields("CMRPRPL").Value & "" = "1" Then
 						V60c = Val(P_Tgt.TextMatrix(V64, 1)) * Val(P_Tgt.TextMatrix(V64, 2))
 					Else
 						V60c = rs.Fields("NetAmt").Value
@@ -744,7 +744,7 @@ Partial Public Class EvneVex
 							Else
 								V101 = 0
 							End If
-							If rs.Fields("CMRP").Value = 1 Then
+							If Val(rs.Fields("CMRP").Value & "") = 1 Then
 								V2 = Val(V101)
 							Else
 								V2 = Val(V22)
@@ -781,7 +781,7 @@ Partial Public Class EvneVex
 							Else
 								V101 = 0
 							End If
-							If rs.Fields("CMRP").Value = 1 Then
+							If Val(rs.Fields("CMRP").Value & "") = 1 Then
 								V2 = Val(V101)
 							Else
 								V2 = Val(V22)
@@ -818,7 +818,7 @@ Partial Public Class EvneVex
 							Else
 								V101 = 0
 							End If
-							If rs.Fields("CMRP").Value = 1 Then
+							If Val(rs.Fields("CMRP").Value & "") = 1 Then
 								V2 = Val(V101)
 							Else
 								V2 = Val(V22)
@@ -860,7 +860,7 @@ Partial Public Class EvneVex
 							Else
 								V101 = 0
 							End If
-							If rs.Fields("CMRP").Value = 1 Then
+							If Val(rs.Fields("CMRP").Value & "") = 1 Then
 								V2 = Val(V101)
 							Else
 								V2 = Val(V22)
