@@ -208,7 +208,13 @@ Partial Public Class EvneVex
             End If
             rs1 = Nothing
             rs1 = New ADODB.Recordset
+            Err.Clear()
             rs1.Open(strr, cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+            If Err.Number <> 0 Then
+                MsgBox(Err.Description)
+                If cn.State = 1 Then cn.Close()
+                Exit Sub
+            End If
             Dim saleTable As New DataTable()
             saleTable.Columns.Add("invdate", GetType(String))
             saleTable.Columns.Add("Salesman", GetType(String))
