@@ -161,10 +161,16 @@ Partial Public Class EvneVex
                 Rc2 = New ADODB.Recordset
                 Rc3 = New ADODB.Recordset
 
+                Err.Clear()
                 Rc.Open(xsql, xCnn, ADODB.CursorTypeEnum.adOpenStatic)
                 Rc1.Open(rcSumParty, xCnn, ADODB.CursorTypeEnum.adOpenStatic)
                 Rc2.Open(rcSumAmt, xCnn, ADODB.CursorTypeEnum.adOpenStatic)
                 Rc3.Open(rcSumParty2, xCnn, ADODB.CursorTypeEnum.adOpenStatic)
+                If Err.Number <> 0 Then
+                    MsgBox(Err.Description)
+                    If xCnn.State = ADODB.ObjectStateEnum.adStateOpen Then xCnn.Close()
+                    Exit Sub
+                End If
 
                 Dim strqryResult As String
                 Dim sum1 As Long
