@@ -241,6 +241,7 @@ Partial Public Class EvneVex
 
                 rsComp = Nothing
                 rsComp = New ADODB.Recordset
+                Err.Clear()
                 rsComp.Open(StrCompSQL, cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
 
                 rsPartySale = Nothing
@@ -254,6 +255,11 @@ Partial Public Class EvneVex
                 rsParty = Nothing
                 rsParty = New ADODB.Recordset
                 rsParty.Open(StrSql2, cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+                If Err.Number <> 0 Then
+                    MsgBox(Err.Description)
+                    If cn.State = 1 Then cn.Close()
+                    Exit Sub
+                End If
 
                 NoOfPartyTot = 0
                 NoOfBillTot = 0
