@@ -48,7 +48,12 @@ Partial Public Class EvneVex
 
 
 
+        Err.Clear()
         skcn.Open(constring)
+        If Err.Number <> 0 Then
+            MsgBox(Err.Description)
+            Exit Function
+        End If
 
         ' The target grid and captions are cleared before the picker form is loaded.
         myform.mshflexgrid1.rows = 0
