@@ -21,7 +21,12 @@ Partial Public Class EvneVex
         Dim SelectReportType, SelectRejectFilter, Cnt, SelectField As Integer
         Dim txtFormulaField1, txtFormulaField2 As String
 
+        Err.Clear()
         dbmaconnection.Open(constring)
+        If Err.Number <> 0 Then
+            MsgBox(Err.Description)
+            Exit Function
+        End If
 
         myform.mshflexgrid1.rows = 0
         myform.mshflexgrid1.set_cols(0)
