@@ -42,6 +42,7 @@ Partial Public Class EvneVex
 
             If SaRs1.RecordCount = 0 Then
                 SaRs1.Close()
+                saco.Close()
                 Exit Sub
             End If
 
@@ -117,9 +118,9 @@ Partial Public Class EvneVex
                             .set_TextMatrix(.Rows - 1, 5, IIf(IsDBNull(SaRs.Fields("narration").Value), "", SaRs.Fields("narration").Value))
 
                             Dim mip As String = ""
-                            If SaRs.Fields("mop").Value = "C" Then
+                            If SaRs.Fields("mop").Value & "" = "C" Then
                                 mip = "CASH"
-                            ElseIf SaRs.Fields("mop").Value = "H" Then
+                            ElseIf SaRs.Fields("mop").Value & "" = "H" Then
                                 mip = "CHEQUE"
                             End If
                             .set_TextMatrix(.Rows - 1, 6, mip)
@@ -151,7 +152,7 @@ Partial Public Class EvneVex
                                 mipcleardate = Format(SaRs.Fields("cleardate").Value, "dd/MM/yy")
                             End If
 
-                            If SaRs.Fields("mop").Value = "H" Then
+                            If SaRs.Fields("mop").Value & "" = "H" Then
                                 .set_TextMatrix(.Rows - 1, 7, mipno & ", " & mipdate & ", " & mipbank & ", " & moppay & ", " & mipcleardate)
                             Else
                                 .set_TextMatrix(.Rows - 1, 7, "")
