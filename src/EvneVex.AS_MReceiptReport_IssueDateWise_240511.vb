@@ -65,6 +65,7 @@ Partial Public Class EvneVex
 		
 		If RsIssue.RecordCount = 0 Then
 			RsIssue.Close()
+			ADOCon.Close()
 			Exit Sub
 		End If
 		
