@@ -38,7 +38,7 @@ Partial Public Class EvneVex
         ' so the first data row is 2.
         X = 1
 
-        qrystr1 = "Select Target.*,s.pname As Salesman From ([Target] Left Join Party As S On Target.SalesManNo=S.pcode) Where targetdate Between ? And ?  Order By target.targetmonth"
+        qrystr1 = "Select Target.*,s.pname As Salesman,(Select Sum(targetdetail.quantity) From targetdetail Where targetdetail.targetno=Target.targetno) As Quantity From ([Target] Left Join Party As S On Target.SalesManNo=S.pcode) Where targetdate Between ? And ?  And Target.SalesManNo In (" & Rpt_Marks(Rpt_Items(p_tprod1)) & ") Order By target.targetmonth"
         Dim cmdTarget As New ADODB.Command
         cmdTarget.ActiveConnection = G_con
         cmdTarget.CommandType = ADODB.CommandTypeEnum.adCmdText
@@ -47,6 +47,7 @@ Partial Public Class EvneVex
         ' and cdt2 instead.
         cmdTarget.Parameters.Append(cmdTarget.CreateParameter("pDt1", ADODB.DataTypeEnum.adDate, ADODB.ParameterDirectionEnum.adParamInput, , Date.Parse(p_Dt1, System.Globalization.CultureInfo.InvariantCulture)))
         cmdTarget.Parameters.Append(cmdTarget.CreateParameter("pDt2", ADODB.DataTypeEnum.adDate, ADODB.ParameterDirectionEnum.adParamInput, , Date.Parse(p_Dt2, System.Globalization.CultureInfo.InvariantCulture)))
+        For Each sm As Object In Rpt_Items(p_tprod1) : cmdTarget.Parameters.Append(cmdTarget.CreateParameter("pSm", ADODB.DataTypeEnum.adInteger, ADODB.ParameterDirectionEnum.adParamInput, , sm)) : Next
         ' A static cursor makes RecordCount and AbsolutePosition return real values; a
         ' forward-only cursor would report -1.
         rs.Open(cmdTarget, , ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockPessimistic)
@@ -70,7 +71,7 @@ Partial Public Class EvneVex
             myform.MSHFlexGrid1.Rows = myform.MSHFlexGrid1.Rows + 1
             ' SBCR is a running balance rounded to two decimals. For example, 100.00 + 50 credit -
             ' 20 debit gives 130.00.
-            X += 1 : Y = 0 : myform.MSHFlexGrid1.set_TextMatrix(X, Y, Format(rs.Fields("targetmonth").Value, "dd/MM/yy")) : Y += 1 : myform.MSHFlexGrid1.set_TextMatrix(X, Y, rs.Fields("PNAME").Value) : Y += 1 : myform.MSHFlexGrid1.set_TextMatrix(X, Y, rs.Fields("INVNO").Value) : Y += 1 : myform.MSHFlexGrid1.set_TextMatrix(X, Y, Format(rs.Fields("DBT").Value, "#######0.00")) : SBTAMT += rs.Fields("DBT").Value : Y += 1 : myform.MSHFlexGrid1.set_TextMatrix(X, Y, Format(rs.Fields("CDT").Value, "#######0.00")) : SCTAMT += rs.Fields("CDT").Value : Y += 1 : SBCR = Format(SBCR + rs.Fields("CDT").Value - rs.Fields("DBT").Value, "#########0.00") : myform.MSHFlexGrid1.set_TextMatrix(X, Y, Format(SBCR, "#######0.00")) : Y += 1
+            X += 1 : Y = 0 : myform.MSHFlexGrid1.set_TextMatrix(X, Y, Format(rs.Fields("targetmonth").Value, "dd/MM/yy")) : Y += 1 : myform.MSHFlexGrid1.set_TextMatrix(X, Y, rs.Fields("Salesman").Value) : Y += 1 : myform.MSHFlexGrid1.set_TextMatrix(X, Y, rs.Fields("Quantity").Value) : Y += 1 : myform.MSHFlexGrid1.set_TextMatrix(X, Y, Format(rs.Fields("amount").Value, "#######0.00")) : SBTAMT += rs.Fields("amount").Value : Y += 1 : myform.MSHFlexGrid1.set_TextMatrix(X, Y, Format(rs.Fields("CDT").Value, "#######0.00")) : SCTAMT += rs.Fields("CDT").Value : Y += 1 : SBCR = Format(SBCR + rs.Fields("CDT").Value - rs.Fields("DBT").Value, "#########0.00") : myform.MSHFlexGrid1.set_TextMatrix(X, Y, Format(SBCR, "#######0.00")) : Y += 1
             If Not IsDBNull(rs.Fields("REM").Value) Then : myform.MSHFlexGrid1.set_TextMatrix(X, Y, rs.Fields("REM").Value) : Y += 1 : End If
             rs.MoveNext()
         End While
