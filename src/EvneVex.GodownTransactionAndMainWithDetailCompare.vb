@@ -125,6 +125,8 @@ Partial Public Class EvneVex
                 ' Each launch takes the next slot on the history stack, and slot 0 names the
                 ' report.
                 DispStack = DispStack + 1
+                ' DispStack is ByVal, so the new top goes back to the caller through Module1.DispStack.
+                Module1.DispStack = DispStack
                 DispRecord(DispStack, 0) = "DAILY SALES TRACKER"
                 DispRecord(DispStack, 1) = myform
                 DispRecord(DispStack, 2) = constring
