@@ -48,7 +48,7 @@ Partial Public Class EvneVex
                                 Exit Do
                             End If
                         Loop
-                        If smonth <> "" Then
+                        If smonth <> "" And InStr(monstr, smonth) = 0 Then
                             If monstr = "" Then
                                 monstr = smonth
                             Else
