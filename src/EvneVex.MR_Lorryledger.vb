@@ -65,7 +65,7 @@ Partial Public Class EvneVex
         srno = 0
         j = 1
         n = 0
-        cq = " select transferno,sdate,lrno,drivername,FareChargePerQty as fare,sum(quantity) as qty,sum(TotalFarechargeperqtyamt) as amt from stocktransfer where stocktransfer.lrno in (" & pcCode & ") and stocktransfer.sdate between # " & p_Dt1 & "# and # " & p_Dt2 & " # group by transferno,sdate,lrno,drivername,FareChargePerQty "
+        cq = " select transferno,sdate,lrno,drivername,FareChargePerQty as fare,sum(quantity) as qty,sum(TotalFarechargeperqtyamt) as amt from stocktransfer where iif(isnull(stocktransfer.lrno) or stocktransfer.lrno='','BLANK',stocktransfer.lrno) in (" & pcCode & ") and stocktransfer.sdate between # " & p_Dt1 & "# and # " & p_Dt2 & " # group by transferno,sdate,lrno,drivername,FareChargePerQty "
         rs.Open(cq, c, 3)
         If rs.RecordCount > 0 Then
             rs.MoveFirst()
