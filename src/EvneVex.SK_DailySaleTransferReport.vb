@@ -240,6 +240,7 @@ Partial Public Class EvneVex
                         End If
 
                         mCol = 4
+                        mTotalSale = 0 : mTotalTOut = 0
                         For K = LBound(Pn1) To UBound(Pn1)   ' fill qty and amt
                             If JK_Modprogress.JK_ReSetProgressbar("SalesMan Group Wise Report ", "Preparing...", 0, 0, "", -1) Then
                                 Exit Sub
