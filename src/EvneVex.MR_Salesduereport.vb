@@ -77,7 +77,7 @@ Partial Public Class EvneVex
 			If rs.State = 1 Then rs.Close()
 			rs = Nothing
 		End If
-		query = "select party.pname,party.pcode,party.city,party.address1,party.address2,party.address3,sale.invno,sale.invdate,sale.duedate,sale.gross,sale.paid from sale left join party on sale.pcode=party.pcode  where sale.pcode in (" & p_tprod & ") and int(sale.gross-sale.paid)> 0 and sale.invoicetype=2 and sale.duedate between # " & p_Dt1 & "# and # " & p_Dt2 & " # order by party.pname,sale.invdate"
+		query = "select party.pname,party.pcode,party.city,party.address1,party.address2,party.address3,sale.invno,sale.invdate,sale.duedate,sale.gross,sale.paid,sale.type from sale left join party on sale.pcode=party.pcode  where sale.pcode in (" & p_tprod & ") and int(sale.gross-sale.paid)> 0 and sale.invoicetype=2 and sale.duedate between # " & p_Dt1 & "# and # " & p_Dt2 & " # order by party.pname,sale.invdate"
 		rs = Nothing
 		rs = New ADODB.Recordset
 		rs.Open(query, cn, ADODB.CursorTypeEnum.adOpenStatic)
