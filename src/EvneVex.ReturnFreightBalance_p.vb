@@ -11,8 +11,9 @@ Partial Public Class EvneVex
     Public Function ReturnFreightBalance_p(ByVal acc As Integer, ByVal cdtt As Date, ByVal cdtt2 As Date, Optional ByVal Con As ADODB.Connection = Nothing, Optional ByVal constring As String = "") As Object
         'returns closing amount for a given account, instead of giving a report
         Dim RsCompany As ADODB.Recordset
-        ' Any failing Open, field read or conversion is skipped and execution carries on. A total
-        ' whose read fails keeps its earlier value, which is 0 unless it was set before.
+        ' A connection that fails to open shows its error and returns nothing. Any other failing
+        ' Open, field read or conversion is skipped and execution carries on. A total whose read
+        ' fails keeps its earlier value, which is 0 unless it was set before.
         On Error Resume Next
         Dim rr As New clsPmsErrorLog
         Dim dttfrom As Date
@@ -22,7 +23,12 @@ Partial Public Class EvneVex
         ' A non-empty constring opens a new connection. Otherwise the caller's Con is used, and
         ' the Close at the end closes that connection as well.
         If constring <> "" Then
+            Err.Clear()
             ModCon.Open(constring)
+            If Err.Number <> 0 Then
+                MsgBox(Err.Description)
+                Exit Function
+            End If
         Else
             ModCon = Con
         End If
