@@ -42,7 +42,7 @@ Partial Public Class EvneVex
         rssql = New ADODB.Recordset
         ' The recorded opening stock has no date filter, and it counts paid plus free quantity.
         ' Str gives positive numbers a leading space, e.g. Str(42) is " 42", so it is trimmed.
-        rssql.Open("select sum(quantity+quantityfree) as temp from prodstockopening where pno1 = " & LTrim(Str(pco)) & " and godownname='" & godown & "'", cn, adOpenStatic, adLockUnspecified)
+        rssql.Open("select sum(quantity+iif(isnull(quantityfree),0,quantityfree)) as temp from prodstockopening where pno1 = " & LTrim(Str(pco)) & " and godownname='" & godown & "'", cn, adOpenStatic, adLockUnspecified)
         stockval = 0
         ' SUM over no matching rows yields Null. In that case the total stays unchanged; this
         ' holds for every step below.
@@ -63,7 +63,7 @@ Partial Public Class EvneVex
         ' The Mid positions assume the date converts to text as dd/mm/yyyy, and rearrange it to a
         ' #mm-dd-yyyy# literal. BETWEEN includes both ends. Purchases add billed, free and
         ' replacement quantity.
-        rssql.Open("select sum(qtybilled+qtyfree+qtyrepl) as temp from purchasedetail where sno in (select purchase.sno from purchase where sdate between #" & Mid(fdate, 4, 2) & "-" & Mid(fdate, 1, 2) & "-" & Mid(fdate, 7, 4) & "# and #" & Mid(tdate, 4, 2) & "-" & Mid(tdate, 1, 2) & "-" & Mid(tdate, 7, 4) & "#) and pno1 = " & RTrim(LTrim(Str(pco))) & " and godownname='" & godown & "'", cn, adOpenStatic, adLockUnspecified)
+        rssql.Open("select sum(qtybilled+iif(isnull(qtyfree),0,qtyfree)+iif(isnull(qtyrepl),0,qtyrepl)) as temp from purchasedetail where sno in (select purchase.sno from purchase where sdate between #" & Mid(fdate, 4, 2) & "-" & Mid(fdate, 1, 2) & "-" & Mid(fdate, 7, 4) & "# and #" & Mid(tdate, 4, 2) & "-" & Mid(tdate, 1, 2) & "-" & Mid(tdate, 7, 4) & "#) and pno1 = " & RTrim(LTrim(Str(pco))) & " and godownname='" & godown & "'", cn, adOpenStatic, adLockUnspecified)
         If IsDBNull(rssql.Fields("Temp").Value) Then
             stockval = stockval
         Else
@@ -73,7 +73,7 @@ Partial Public Class EvneVex
         rssql = Nothing
         rssql = New ADODB.Recordset
         ' Credit lines count only when status is 'F'. They add to stock.
-        rssql.Open("select sum(quantity+quantityfree) as temp from creditdetail where (creditno in (select credit.creditno from credit where creditdate between #" & Mid(fdate, 4, 2) & "-" & Mid(fdate, 1, 2) & "-" & Mid(fdate, 7, 4) & "# and #" & Mid(tdate, 4, 2) & "-" & Mid(tdate, 1, 2) & "-" & Mid(tdate, 7, 4) & "#) and (status='F' and pno1=" & RTrim(LTrim(Str(pco))) & ")) and godownname='" & godown & "'", cn, adOpenStatic, adLockUnspecified)
+        rssql.Open("select sum(quantity+iif(isnull(quantityfree),0,quantityfree)) as temp from creditdetail where (creditno in (select credit.creditno from credit where creditdate between #" & Mid(fdate, 4, 2) & "-" & Mid(fdate, 1, 2) & "-" & Mid(fdate, 7, 4) & "# and #" & Mid(tdate, 4, 2) & "-" & Mid(tdate, 1, 2) & "-" & Mid(tdate, 7, 4) & "#) and (status='F' and pno1=" & RTrim(LTrim(Str(pco))) & ")) and godownname='" & godown & "'", cn, adOpenStatic, adLockUnspecified)
         If IsDBNull(rssql.Fields("Temp").Value) Then
             stockval = stockval
         Else
@@ -83,7 +83,7 @@ Partial Public Class EvneVex
         rssql = Nothing
         rssql = New ADODB.Recordset
         ' Transfers in count only when their header has postinginreport set.
-        rssql.Open("select sum(qtybilled+qtyfree+qtyrepl) as temp from transferindetail where sno in (select transferin.sno from transferin where ((sdate between #" & Mid(fdate, 4, 2) & "-" & Mid(fdate, 1, 2) & "-" & Mid(fdate, 7, 4) & "# and #" & Mid(tdate, 4, 2) & "-" & Mid(tdate, 1, 2) & "-" & Mid(tdate, 7, 4) & "#) and postinginreport=true) and pno1 = " & RTrim(LTrim(Str(pco))) & ") and godownname='" & godown & "'", cn, adOpenStatic, adLockUnspecified)
+        rssql.Open("select sum(qtybilled+iif(isnull(qtyfree),0,qtyfree)+iif(isnull(qtyrepl),0,qtyrepl)) as temp from transferindetail where sno in (select transferin.sno from transferin where ((sdate between #" & Mid(fdate, 4, 2) & "-" & Mid(fdate, 1, 2) & "-" & Mid(fdate, 7, 4) & "# and #" & Mid(tdate, 4, 2) & "-" & Mid(tdate, 1, 2) & "-" & Mid(tdate, 7, 4) & "#) and postinginreport=true) and pno1 = " & RTrim(LTrim(Str(pco))) & ") and godownname='" & godown & "'", cn, adOpenStatic, adLockUnspecified)
         If IsDBNull(rssql.Fields("Temp").Value) Then
             stockval = stockval
         Else
@@ -93,7 +93,7 @@ Partial Public Class EvneVex
         rssql = Nothing
         rssql = New ADODB.Recordset
         ' Held quantity is taken out of stock here and added back by the release step.
-        rssql.Open("select sum(quantity+freequantity) as temp from holddetail where invno in (select hold.invno from hold where invdate between #" & Mid(fdate, 4, 2) & "-" & Mid(fdate, 1, 2) & "-" & Mid(fdate, 7, 4) & "# and #" & Mid(tdate, 4, 2) & "-" & Mid(tdate, 1, 2) & "-" & Mid(tdate, 7, 4) & "#) and pno1 = " & RTrim(LTrim(Str(pco))) & " and godownname='" & godown & "'", cn, adOpenStatic, adLockUnspecified)
+        rssql.Open("select sum(quantity+iif(isnull(freequantity),0,freequantity)) as temp from holddetail where invno in (select hold.invno from hold where invdate between #" & Mid(fdate, 4, 2) & "-" & Mid(fdate, 1, 2) & "-" & Mid(fdate, 7, 4) & "# and #" & Mid(tdate, 4, 2) & "-" & Mid(tdate, 1, 2) & "-" & Mid(tdate, 7, 4) & "#) and pno1 = " & RTrim(LTrim(Str(pco))) & " and godownname='" & godown & "'", cn, adOpenStatic, adLockUnspecified)
         If IsDBNull(rssql.Fields("Temp").Value) Then
             stockval = stockval
         Else
@@ -103,7 +103,7 @@ Partial Public Class EvneVex
         rssql = Nothing
         rssql = New ADODB.Recordset
         ' Surplus adds to stock.
-        rssql.Open("select sum(quantity+freequantity) as temp from surplusdetail where invno in (select surplus.invno from surplus where invdate between #" & Mid(fdate, 4, 2) & "-" & Mid(fdate, 1, 2) & "-" & Mid(fdate, 7, 4) & "# and #" & Mid(tdate, 4, 2) & "-" & Mid(tdate, 1, 2) & "-" & Mid(tdate, 7, 4) & "#) and pno1 = " & RTrim(LTrim(Str(pco))) & " and godownname='" & godown & "'", cn, adOpenStatic, adLockUnspecified)
+        rssql.Open("select sum(quantity+iif(isnull(freequantity),0,freequantity)) as temp from surplusdetail where invno in (select surplus.invno from surplus where invdate between #" & Mid(fdate, 4, 2) & "-" & Mid(fdate, 1, 2) & "-" & Mid(fdate, 7, 4) & "# and #" & Mid(tdate, 4, 2) & "-" & Mid(tdate, 1, 2) & "-" & Mid(tdate, 7, 4) & "#) and pno1 = " & RTrim(LTrim(Str(pco))) & " and godownname='" & godown & "'", cn, adOpenStatic, adLockUnspecified)
         If IsDBNull(rssql.Fields("Temp").Value) Then
             stockval = stockval
         Else
@@ -113,7 +113,7 @@ Partial Public Class EvneVex
         rssql = Nothing
         rssql = New ADODB.Recordset
         ' Sales remove billed, free and replacement quantity.
-        rssql.Open("select sum(quantity+freequantity+repqty) as temp from saledetail where invno in (select sale.invno from sale where invdate between #" & Mid(fdate, 4, 2) & "-" & Mid(fdate, 1, 2) & "-" & Mid(fdate, 7, 4) & "# and #" & Mid(tdate, 4, 2) & "-" & Mid(tdate, 1, 2) & "-" & Mid(tdate, 7, 4) & "#) and pno1 = " & RTrim(LTrim(Str(pco))) & " and godownname='" & godown & "'", cn, adOpenStatic, adLockUnspecified)
+        rssql.Open("select sum(quantity+iif(isnull(freequantity),0,freequantity)+iif(isnull(repqty),0,repqty)) as temp from saledetail where invno in (select sale.invno from sale where invdate between #" & Mid(fdate, 4, 2) & "-" & Mid(fdate, 1, 2) & "-" & Mid(fdate, 7, 4) & "# and #" & Mid(tdate, 4, 2) & "-" & Mid(tdate, 1, 2) & "-" & Mid(tdate, 7, 4) & "#) and pno1 = " & RTrim(LTrim(Str(pco))) & " and godownname='" & godown & "'", cn, adOpenStatic, adLockUnspecified)
         If IsDBNull(rssql.Fields("Temp").Value) Then
             stockval = stockval
         Else
@@ -123,7 +123,7 @@ Partial Public Class EvneVex
         rssql = Nothing
         rssql = New ADODB.Recordset
         ' Samples count only when their header has postinginreport set, and they reduce stock.
-        rssql.Open("select sum(quantity+freequantity+repqty) as temp from sampledetail where invno in (select sample.invno from sample where ((invdate between #" & Mid(fdate, 4, 2) & "-" & Mid(fdate, 1, 2) & "-" & Mid(fdate, 7, 4) & "# and #" & Mid(tdate, 4, 2) & "-" & Mid(tdate, 1, 2) & "-" & Mid(tdate, 7, 4) & "#) and postinginreport=true) and pno1 = " & RTrim(LTrim(Str(pco))) & ") and godownname='" & godown & "'", cn, adOpenStatic, adLockUnspecified)
+        rssql.Open("select sum(quantity+iif(isnull(freequantity),0,freequantity)+iif(isnull(repqty),0,repqty)) as temp from sampledetail where invno in (select sample.invno from sample where ((invdate between #" & Mid(fdate, 4, 2) & "-" & Mid(fdate, 1, 2) & "-" & Mid(fdate, 7, 4) & "# and #" & Mid(tdate, 4, 2) & "-" & Mid(tdate, 1, 2) & "-" & Mid(tdate, 7, 4) & "#) and postinginreport=true) and pno1 = " & RTrim(LTrim(Str(pco))) & ") and godownname='" & godown & "'", cn, adOpenStatic, adLockUnspecified)
         If IsDBNull(rssql.Fields("Temp").Value) Then
             stockval = stockval
         Else
@@ -134,7 +134,7 @@ Partial Public Class EvneVex
         rssql = New ADODB.Recordset
         ' Transfers out count only when their header has postinginreport set, and they reduce
         ' stock.
-        rssql.Open("select sum(quantity+freequantity+repqty) as temp from transferoutdetail where invno in (select transferout.invno from transferout where ((invdate between #" & Mid(fdate, 4, 2) & "-" & Mid(fdate, 1, 2) & "-" & Mid(fdate, 7, 4) & "# and #" & Mid(tdate, 4, 2) & "-" & Mid(tdate, 1, 2) & "-" & Mid(tdate, 7, 4) & "#) and postinginreport=true) and pno1 = " & RTrim(LTrim(Str(pco))) & ") and godownname='" & godown & "'", cn, adOpenStatic, adLockUnspecified)
+        rssql.Open("select sum(quantity+iif(isnull(freequantity),0,freequantity)+iif(isnull(repqty),0,repqty)) as temp from transferoutdetail where invno in (select transferout.invno from transferout where ((invdate between #" & Mid(fdate, 4, 2) & "-" & Mid(fdate, 1, 2) & "-" & Mid(fdate, 7, 4) & "# and #" & Mid(tdate, 4, 2) & "-" & Mid(tdate, 1, 2) & "-" & Mid(tdate, 7, 4) & "#) and postinginreport=true) and pno1 = " & RTrim(LTrim(Str(pco))) & ") and godownname='" & godown & "'", cn, adOpenStatic, adLockUnspecified)
         If IsDBNull(rssql.Fields("Temp").Value) Then
             stockval = stockval
         Else
@@ -144,7 +144,7 @@ Partial Public Class EvneVex
         rssql = Nothing
         rssql = New ADODB.Recordset
         ' Debit lines count only when status is 'F'. They reduce stock.
-        rssql.Open("select sum(quantity+quantityfree) as temp from debitdetail where (creditno in (select debit.creditno from debit where creditdate between #" & Mid(fdate, 4, 2) & "-" & Mid(fdate, 1, 2) & "-" & Mid(fdate, 7, 4) & "# and #" & Mid(tdate, 4, 2) & "-" & Mid(tdate, 1, 2) & "-" & Mid(tdate, 7, 4) & "#) and (status='F' and pno1=" & RTrim(LTrim(Str(pco))) & ")) and godownname='" & godown & "'", cn, adOpenStatic, adLockUnspecified)
+        rssql.Open("select sum(quantity+iif(isnull(quantityfree),0,quantityfree)) as temp from debitdetail where (creditno in (select debit.creditno from debit where creditdate between #" & Mid(fdate, 4, 2) & "-" & Mid(fdate, 1, 2) & "-" & Mid(fdate, 7, 4) & "# and #" & Mid(tdate, 4, 2) & "-" & Mid(tdate, 1, 2) & "-" & Mid(tdate, 7, 4) & "#) and (status='F' and pno1=" & RTrim(LTrim(Str(pco))) & ")) and godownname='" & godown & "'", cn, adOpenStatic, adLockUnspecified)
         If IsDBNull(rssql.Fields("Temp").Value) Then
             stockval = stockval
         Else
@@ -154,7 +154,7 @@ Partial Public Class EvneVex
         rssql = Nothing
         rssql = New ADODB.Recordset
         ' Breakage reduces stock.
-        rssql.Open("select sum(quantity+freequantity) as temp from breakagedetail where invno in (select breakage.invno from breakage where ((invdate between #" & Mid(fdate, 4, 2) & "-" & Mid(fdate, 1, 2) & "-" & Mid(fdate, 7, 4) & "# and #" & Mid(tdate, 4, 2) & "-" & Mid(tdate, 1, 2) & "-" & Mid(tdate, 7, 4) & "#)) and pno1 = " & RTrim(LTrim(Str(pco))) & ") and godownname='" & godown & "'", cn, adOpenStatic, adLockUnspecified)
+        rssql.Open("select sum(quantity+iif(isnull(freequantity),0,freequantity)) as temp from breakagedetail where invno in (select breakage.invno from breakage where ((invdate between #" & Mid(fdate, 4, 2) & "-" & Mid(fdate, 1, 2) & "-" & Mid(fdate, 7, 4) & "# and #" & Mid(tdate, 4, 2) & "-" & Mid(tdate, 1, 2) & "-" & Mid(tdate, 7, 4) & "#)) and pno1 = " & RTrim(LTrim(Str(pco))) & ") and godownname='" & godown & "'", cn, adOpenStatic, adLockUnspecified)
         If IsDBNull(rssql.Fields("Temp").Value) Then
             stockval = stockval
         Else
@@ -164,7 +164,7 @@ Partial Public Class EvneVex
         rssql = Nothing
         rssql = New ADODB.Recordset
         ' Shortage reduces stock.
-        rssql.Open("select sum(quantity+freequantity) as temp from shortagedetail where invno in (select shortage.invno from shortage where ((invdate between #" & Mid(fdate, 4, 2) & "-" & Mid(fdate, 1, 2) & "-" & Mid(fdate, 7, 4) & "# and #" & Mid(tdate, 4, 2) & "-" & Mid(tdate, 1, 2) & "-" & Mid(tdate, 7, 4) & "#)) and pno1 = " & RTrim(LTrim(Str(pco))) & ") and godownname='" & godown & "'", cn, adOpenStatic, adLockUnspecified)
+        rssql.Open("select sum(quantity+iif(isnull(freequantity),0,freequantity)) as temp from shortagedetail where invno in (select shortage.invno from shortage where ((invdate between #" & Mid(fdate, 4, 2) & "-" & Mid(fdate, 1, 2) & "-" & Mid(fdate, 7, 4) & "# and #" & Mid(tdate, 4, 2) & "-" & Mid(tdate, 1, 2) & "-" & Mid(tdate, 7, 4) & "#)) and pno1 = " & RTrim(LTrim(Str(pco))) & ") and godownname='" & godown & "'", cn, adOpenStatic, adLockUnspecified)
         If IsDBNull(rssql.Fields("Temp").Value) Then
             stockval = stockval
         Else
@@ -174,7 +174,7 @@ Partial Public Class EvneVex
         rssql = Nothing
         rssql = New ADODB.Recordset
         ' Replacements received count only when status is 'F'. They add to stock.
-        rssql.Open("select sum(quantity+quantityfree) as temp from replaceindetail where (creditno in (select replacein.creditno from replacein where creditdate between #" & Mid(fdate, 4, 2) & "-" & Mid(fdate, 1, 2) & "-" & Mid(fdate, 7, 4) & "# and #" & Mid(tdate, 4, 2) & "-" & Mid(tdate, 1, 2) & "-" & Mid(tdate, 7, 4) & "#) and (status='F' and pno1=" & RTrim(LTrim(Str(pco))) & ")) and godownname='" & godown & "'", cn, adOpenStatic, adLockUnspecified)
+        rssql.Open("select sum(quantity+iif(isnull(quantityfree),0,quantityfree)) as temp from replaceindetail where (creditno in (select replacein.creditno from replacein where creditdate between #" & Mid(fdate, 4, 2) & "-" & Mid(fdate, 1, 2) & "-" & Mid(fdate, 7, 4) & "# and #" & Mid(tdate, 4, 2) & "-" & Mid(tdate, 1, 2) & "-" & Mid(tdate, 7, 4) & "#) and (status='F' and pno1=" & RTrim(LTrim(Str(pco))) & ")) and godownname='" & godown & "'", cn, adOpenStatic, adLockUnspecified)
         If IsDBNull(rssql.Fields("Temp").Value) Then
             stockval = stockval
         Else
@@ -184,7 +184,7 @@ Partial Public Class EvneVex
         rssql = Nothing
         rssql = New ADODB.Recordset
         ' Replacements sent out reduce stock.
-        rssql.Open("select sum(quantity+freequantity) as temp from replaceoutdetail where invno in (select replaceout.invno from replaceout where invdate between #" & Mid(fdate, 4, 2) & "-" & Mid(fdate, 1, 2) & "-" & Mid(fdate, 7, 4) & "# and #" & Mid(tdate, 4, 2) & "-" & Mid(tdate, 1, 2) & "-" & Mid(tdate, 7, 4) & "#) and pno1 = " & RTrim(LTrim(Str(pco))) & " and godownname='" & godown & "'", cn, adOpenStatic, adLockUnspecified)
+        rssql.Open("select sum(quantity+iif(isnull(freequantity),0,freequantity)) as temp from replaceoutdetail where invno in (select replaceout.invno from replaceout where invdate between #" & Mid(fdate, 4, 2) & "-" & Mid(fdate, 1, 2) & "-" & Mid(fdate, 7, 4) & "# and #" & Mid(tdate, 4, 2) & "-" & Mid(tdate, 1, 2) & "-" & Mid(tdate, 7, 4) & "#) and pno1 = " & RTrim(LTrim(Str(pco))) & " and godownname='" & godown & "'", cn, adOpenStatic, adLockUnspecified)
         If IsDBNull(rssql.Fields("Temp").Value) Then
             stockval = stockval
         Else
@@ -194,7 +194,7 @@ Partial Public Class EvneVex
         rssql = Nothing
         rssql = New ADODB.Recordset
         ' Release puts back quantity that the hold step took out.
-        rssql.Open("select sum(quantity+freequantity) as temp from releasedetail where invno in (select release.invno from release where invdate between #" & Mid(fdate, 4, 2) & "-" & Mid(fdate, 1, 2) & "-" & Mid(fdate, 7, 4) & "# and #" & Mid(tdate, 4, 2) & "-" & Mid(tdate, 1, 2) & "-" & Mid(tdate, 7, 4) & "#) and pno1 = " & RTrim(LTrim(Str(pco))) & " and godownname='" & godown & "'", cn, adOpenStatic, adLockUnspecified)
+        rssql.Open("select sum(quantity+iif(isnull(freequantity),0,freequantity)) as temp from releasedetail where invno in (select release.invno from release where invdate between #" & Mid(fdate, 4, 2) & "-" & Mid(fdate, 1, 2) & "-" & Mid(fdate, 7, 4) & "# and #" & Mid(tdate, 4, 2) & "-" & Mid(tdate, 1, 2) & "-" & Mid(tdate, 7, 4) & "#) and pno1 = " & RTrim(LTrim(Str(pco))) & " and godownname='" & godown & "'", cn, adOpenStatic, adLockUnspecified)
         If IsDBNull(rssql.Fields("Temp").Value) Then
             stockval = stockval
         Else
@@ -205,7 +205,7 @@ Partial Public Class EvneVex
         rssql = New ADODB.Recordset
         ' Packing removes its quantity net of the converted part. For example, 10 + 2 free + 0
         ' replacement - 3 converted removes 9.
-        rssql.Open("select sum(quantity+freequantity+repqty-convqty) as temp from packdetail where invno in (select pack.invno from pack where invdate between #" & Mid(fdate, 4, 2) & "-" & Mid(fdate, 1, 2) & "-" & Mid(fdate, 7, 4) & "# and #" & Mid(tdate, 4, 2) & "-" & Mid(tdate, 1, 2) & "-" & Mid(tdate, 7, 4) & "#) and pno1 = " & RTrim(LTrim(Str(pco))) & " and godownname='" & godown & "'", cn, adOpenStatic, adLockUnspecified)
+        rssql.Open("select sum(quantity+iif(isnull(freequantity),0,freequantity)+iif(isnull(repqty),0,repqty)-convqty) as temp from packdetail where invno in (select pack.invno from pack where invdate between #" & Mid(fdate, 4, 2) & "-" & Mid(fdate, 1, 2) & "-" & Mid(fdate, 7, 4) & "# and #" & Mid(tdate, 4, 2) & "-" & Mid(tdate, 1, 2) & "-" & Mid(tdate, 7, 4) & "#) and pno1 = " & RTrim(LTrim(Str(pco))) & " and godownname='" & godown & "'", cn, adOpenStatic, adLockUnspecified)
         If IsDBNull(rssql.Fields("Temp").Value) Then
             stockval = stockval
         Else
@@ -227,7 +227,7 @@ Partial Public Class EvneVex
         rssql = New ADODB.Recordset
         ' Sales returns are matched to sale invoice numbers, so a return is windowed by the date
         ' of its sale, not its own date. Only status 'F' lines count.
-        rssql.Open("select sum(quantity+quantityfree) as temp from salesreturndetail where (creditno in (select sale.invno from sale where invdate between #" & Mid(fdate, 4, 2) & "-" & Mid(fdate, 1, 2) & "-" & Mid(fdate, 7, 4) & "# and #" & Mid(tdate, 4, 2) & "-" & Mid(tdate, 1, 2) & "-" & Mid(tdate, 7, 4) & "#) and (status='F' and pno1=" & RTrim(LTrim(Str(pco))) & ")) and godownname='" & godown & "'", cn, adOpenStatic, adLockUnspecified)
+        rssql.Open("select sum(quantity+iif(isnull(quantityfree),0,quantityfree)) as temp from salesreturndetail where (creditno in (select sale.invno from sale where invdate between #" & Mid(fdate, 4, 2) & "-" & Mid(fdate, 1, 2) & "-" & Mid(fdate, 7, 4) & "# and #" & Mid(tdate, 4, 2) & "-" & Mid(tdate, 1, 2) & "-" & Mid(tdate, 7, 4) & "#) and (status='F' and pno1=" & RTrim(LTrim(Str(pco))) & ")) and godownname='" & godown & "'", cn, adOpenStatic, adLockUnspecified)
         If IsDBNull(rssql.Fields("Temp").Value) Then
             stockval = stockval
         Else
@@ -238,7 +238,7 @@ Partial Public Class EvneVex
         rssql = New ADODB.Recordset
         ' Transfer-out returns are windowed by the date of the transfer out they belong to. Only
         ' status 'F' lines count.
-        rssql.Open("select sum(quantity+quantityfree) as temp from toutreturndetail where (creditno in (select transferout.invno from transferout where invdate between #" & Mid(fdate, 4, 2) & "-" & Mid(fdate, 1, 2) & "-" & Mid(fdate, 7, 4) & "# and #" & Mid(tdate, 4, 2) & "-" & Mid(tdate, 1, 2) & "-" & Mid(tdate, 7, 4) & "#) and (status='F' and pno1=" & RTrim(LTrim(Str(pco))) & ")) and godownname='" & godown & "'", cn, adOpenStatic, adLockUnspecified)
+        rssql.Open("select sum(quantity+iif(isnull(quantityfree),0,quantityfree)) as temp from toutreturndetail where (creditno in (select transferout.invno from transferout where invdate between #" & Mid(fdate, 4, 2) & "-" & Mid(fdate, 1, 2) & "-" & Mid(fdate, 7, 4) & "# and #" & Mid(tdate, 4, 2) & "-" & Mid(tdate, 1, 2) & "-" & Mid(tdate, 7, 4) & "#) and (status='F' and pno1=" & RTrim(LTrim(Str(pco))) & ")) and godownname='" & godown & "'", cn, adOpenStatic, adLockUnspecified)
         If IsDBNull(rssql.Fields("Temp").Value) Then
             stockval = stockval
         Else
