@@ -4,8 +4,9 @@ Partial Public Class EvneVex
     Public Function V2Ledger_p(ByVal myform As Object, ByVal p_Dt1 As String, ByVal p_Dt2 As String, ByVal p_dt11 As Date, _
                                 ByVal p_dt22 As Date, ByVal PC As Integer, ByVal Constring As String, ByVal I As Integer) As Object
 
-        ' Any failing statement is skipped and the next one runs. A failed query, a missing party
-        ' or a null field leaves earlier values in place and the report keeps going.
+        ' A connection that fails to open shows its error and hands back I unchanged. Past it, any
+        ' failing statement is skipped and the next one runs. A failed query, a missing party or a
+        ' null field read straight leaves earlier values in place and the report keeps going.
         On Error Resume Next
 
         Dim k As New clsPmsErrorLog
@@ -13,7 +14,13 @@ Partial Public Class EvneVex
         ' ReturnTaxBalance_p below is passed ADOStrcnn, so it must hold this connection string
         ' first.
         ADOStrcnn = Constring
+        Err.Clear()
         cn1.Open(Constring)
+        If Err.Number <> 0 Then
+            MsgBox(Err.Description)
+            V2Ledger_p = I
+            Exit Function
+        End If
 
         ' The queries wrap the dates in # themselves, so any # the caller sent is stripped to
         ' avoid a doubled delimiter.
@@ -492,7 +499,7 @@ Partial Public Class EvneVex
 
                                 ' Excise and CST suffered are added and passed to taxcal_p as one
                                 ' amount. The orgmrp-or-mrp choice above gives the MRP argument.
-                                ps = taxcal_p(rst2.Fields("purchaserate").Value, tmrp, rst2.Fields("qtybilled").Value, rst2.Fields("qtyfree").Value, rst2.Fields("discountper").Value, rst2.Fields("taxper").Value, Val(rst2.Fields("excise").Value & "") + Val(rst2.Fields("cstsuffered").Value & ""), PC, 0, 0, Nothing, Constring)
+                                ps = taxcal_p(rst2.Fields("purchaserate").Value, tmrp, rst2.Fields("qtybilled").Value, Val(rst2.Fields("qtyfree").Value & ""), Val(rst2.Fields("discountper").Value & ""), rst2.Fields("taxper").Value, Val(rst2.Fields("excise").Value & "") + Val(rst2.Fields("cstsuffered").Value & ""), PC, 0, 0, Nothing, Constring)
 
                                 pa = pa + ps
                                 rst2.MoveNext()
@@ -597,7 +604,7 @@ Partial Public Class EvneVex
 
                                 ' Sales pass no excise (0) and send disfornet + discountrs as the
                                 ' rupee discount argument.
-                                ps = taxcal_p(rst2.Fields("rate").Value, tmrp, rst2.Fields("quantity").Value, rst2.Fields("freequantity").Value, rst2.Fields("discountper").Value, rst2.Fields("taxper").Value, 0, PC, 0, Val(rst2.Fields("disfornet").Value & "") + Val(rst2.Fields("discountrs").Value & ""), Nothing, Constring)
+                                ps = taxcal_p(rst2.Fields("rate").Value, tmrp, rst2.Fields("quantity").Value, Val(rst2.Fields("freequantity").Value & ""), Val(rst2.Fields("discountper").Value & ""), rst2.Fields("taxper").Value, 0, PC, 0, Val(rst2.Fields("disfornet").Value & "") + Val(rst2.Fields("discountrs").Value & ""), Nothing, Constring)
                                 pa = pa + ps
 
                                 rst2.MoveNext()
@@ -662,7 +669,7 @@ Partial Public Class EvneVex
                             ' 10*100/12*12 = 1000, so rta1 = 1000/12 = 83.33. An empty scheme
                             ' leaves rta1 equal to rate1.
                             If rst2.Fields("status").Value = "F" Or rst2.Fields("status").Value = "B" Or rst2.Fields("status").Value = "E" Then
-                                st = rst2.Fields("scheme").Value
+                                st = rst2.Fields("scheme").Value & ""
 
                                 If st = "" Or InStr(st, "+") = 0 Then
                                     rta = rst2.Fields("rate1").Value * rst2.Fields("quantity").Value
@@ -694,7 +701,7 @@ Partial Public Class EvneVex
 
                             ' Credit and debit notes pass taxtype where purchases and sales pass
                             ' taxper.
-                            pan = taxcal_p(rta1, tmrp, rst2.Fields("quantity").Value, rst2.Fields("quantityfree").Value, rst2.Fields("discountper").Value, rst2.Fields("taxtype").Value, 0, PC, 0, 0, Nothing, Constring)
+                            pan = taxcal_p(rta1, tmrp, rst2.Fields("quantity").Value, Val(rst2.Fields("quantityfree").Value & ""), Val(rst2.Fields("discountper").Value & ""), rst2.Fields("taxtype").Value, 0, PC, 0, 0, Nothing, Constring)
                             If pan <> 0 Then
                                 vrc1 = vrc1 + 1
                                 pa = pa + pan
@@ -756,7 +763,7 @@ Partial Public Class EvneVex
                             ' credit note lines above. With scheme "10+2", rate1 100 and quantity
                             ' 12, rta1 = 83.33.
                             If rst2.Fields("status").Value = "F" Or rst2.Fields("status").Value = "B" Or rst2.Fields("status").Value = "E" Then
-                                st = rst2.Fields("scheme").Value
+                                st = rst2.Fields("scheme").Value & ""
 
                                 If st = "" Or InStr(st, "+") = 0 Then
                                     rta = rst2.Fields("rate1").Value * rst2.Fields("quantity").Value
@@ -783,7 +790,7 @@ Partial Public Class EvneVex
                                 tmrp = rst2.Fields("mrp").Value
                             End If
 
-                            pan = taxcal_p(rta1, tmrp, rst2.Fields("quantity").Value, rst2.Fields("quantityfree").Value, rst2.Fields("discountper").Value, rst2.Fields("taxtype").Value, 0, PC, 0, 0, Nothing, Constring)
+                            pan = taxcal_p(rta1, tmrp, rst2.Fields("quantity").Value, Val(rst2.Fields("quantityfree").Value & ""), Val(rst2.Fields("discountper").Value & ""), rst2.Fields("taxtype").Value, 0, PC, 0, 0, Nothing, Constring)
 
                             If pan <> 0 Then
                                 vrc1 = vrc1 + 1
