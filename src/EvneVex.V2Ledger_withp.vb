@@ -321,7 +321,7 @@ Partial Public Class EvneVex
                                 End If
 
                                 dAmt3 = taxcal_p(T_16.Fields("purchaserate").Value, dTmpRate, T_16.Fields("qtybilled").Value, _
-                                                  T_16.Fields("qtyfree").Value, T_16.Fields("discountper").Value, _
+                                                  Val(T_16.Fields("qtyfree").Value & ""), Val(T_16.Fields("discountper").Value & ""), _
                                                    T_16.Fields("taxper").Value, (Val(T_16.Fields("excise").Value & "") + Val(T_16.Fields("cstsuffered").Value & "")), PC, _
                                                   0, 0, Nothing, Constring)
 
@@ -408,7 +408,7 @@ Partial Public Class EvneVex
                                     dTmpRate = CDbl(T_16.Fields("mrp").Value)
                                 End If
 
-                                dAmt3 = taxcal_p(T_16.Fields("rate").Value, dTmpRate, T_16.Fields("quantity").Value, T_16.Fields("freequantity").Value, T_16.Fields("discountper").Value, T_16.Fields("taxper").Value, 0, PC, _
+                                dAmt3 = taxcal_p(T_16.Fields("rate").Value, dTmpRate, T_16.Fields("quantity").Value, Val(T_16.Fields("freequantity").Value & ""), Val(T_16.Fields("discountper").Value & ""), T_16.Fields("taxper").Value, 0, PC, _
                                 0, (Val(T_16.Fields("disfornet").Value & "") + Val(T_16.Fields("discountrs").Value & "")), Nothing, Constring)
 
 
@@ -509,7 +509,7 @@ Partial Public Class EvneVex
                             End If
 
                             dAmt10 = taxcal_p(dVal9, dTmpRate, T_16.Fields("quantity").Value, _
-                            T_16.Fields("quantityfree").Value, T_16.Fields("discountper").Value, T_16.Fields("taxtype").Value, 0, PC, 0, 0, Nothing, Constring)
+                            Val(T_16.Fields("quantityfree").Value & ""), Val(T_16.Fields("discountper").Value & ""), T_16.Fields("taxtype").Value, 0, PC, 0, 0, Nothing, Constring)
 
 
                             If dAmt10 <> 0 Then
@@ -606,7 +606,7 @@ Partial Public Class EvneVex
                             End If
 
                             dAmt10 = taxcal_p(dVal9, dTmpRate, T_16.Fields("quantity").Value, _
-                            T_16.Fields("quantityfree").Value, T_16.Fields("discountper").Value, T_16.Fields("taxtype").Value, 0, PC, 0, 0, Nothing, Constring)
+                            Val(T_16.Fields("quantityfree").Value & ""), Val(T_16.Fields("discountper").Value & ""), T_16.Fields("taxtype").Value, 0, PC, 0, 0, Nothing, Constring)
 
 
                             If dAmt10 <> 0 Then
