@@ -75,7 +75,7 @@ Partial Public Class EvneVex
                 dlp = rs1.Fields("mrp").Value
             End If
             ' Excise and CST suffered are passed to taxcal_p as one combined value.
-            itemamount = taxcal_p(rs1.Fields("purchaserate").Value, dlp, rs1.Fields("qtybilled").Value, rs1.Fields("qtyfree").Value, rs1.Fields("discountper").Value, tax, Val(rs1.Fields("excise").Value & "") + Val(rs1.Fields("cstsuffered").Value & ""), acc, 0, 0, Nothing, constring)
+            itemamount = taxcal_p(rs1.Fields("purchaserate").Value, dlp, rs1.Fields("qtybilled").Value, Val(rs1.Fields("qtyfree").Value & ""), Val(rs1.Fields("discountper").Value & ""), tax, Val(rs1.Fields("excise").Value & "") + Val(rs1.Fields("cstsuffered").Value & ""), acc, 0, 0, Nothing, constring)
             purchaseamount += itemamount
             rs1.MoveNext()
         Loop
@@ -105,7 +105,7 @@ Partial Public Class EvneVex
             Else
                 dlp = rs1.Fields("mrp").Value
             End If
-            itemamount = taxcal_p(rs1.Fields("purchaserate").Value, dlp, rs1.Fields("qtybilled").Value, rs1.Fields("qtyfree").Value, rs1.Fields("discountper").Value, tax, Val(rs1.Fields("excise").Value & "") + Val(rs1.Fields("cstsuffered").Value & ""), acc, 0, 0, Nothing, constring)
+            itemamount = taxcal_p(rs1.Fields("purchaserate").Value, dlp, rs1.Fields("qtybilled").Value, Val(rs1.Fields("qtyfree").Value & ""), Val(rs1.Fields("discountper").Value & ""), tax, Val(rs1.Fields("excise").Value & "") + Val(rs1.Fields("cstsuffered").Value & ""), acc, 0, 0, Nothing, constring)
             purchaseamount += itemamount
             rs1.MoveNext()
         Loop
@@ -134,7 +134,7 @@ Partial Public Class EvneVex
             End If
             ' taxrate is never assigned, so 0 is passed here. The rupee discounts disfornet and
             ' discountrs are passed as one sum.
-            itemamount = taxcal_p(rs.Fields("rate").Value, dlp, rs.Fields("quantity").Value, rs.Fields("freequantity").Value, rs.Fields("discountper").Value, rs.Fields("taxper").Value, taxrate, acc, 0, Val(rs.Fields("disfornet").Value & "") + Val(rs.Fields("discountrs").Value & ""), Nothing, constring)
+            itemamount = taxcal_p(rs.Fields("rate").Value, dlp, rs.Fields("quantity").Value, Val(rs.Fields("freequantity").Value & ""), Val(rs.Fields("discountper").Value & ""), rs.Fields("taxper").Value, taxrate, acc, 0, Val(rs.Fields("disfornet").Value & "") + Val(rs.Fields("discountrs").Value & ""), Nothing, constring)
             saleamount += itemamount
             rs.MoveNext()
         Loop
@@ -161,7 +161,7 @@ Partial Public Class EvneVex
             Else
                 dlp = rs.Fields("mrp").Value
             End If
-            itemamount = taxcal_p(rs.Fields("rate").Value, dlp, rs.Fields("quantity").Value, rs.Fields("freequantity").Value, rs.Fields("discountper").Value, rs.Fields("taxper").Value, taxrate, acc, 0, Val(rs.Fields("disfornet").Value & "") + Val(rs.Fields("discountrs").Value & ""), Nothing, constring)
+            itemamount = taxcal_p(rs.Fields("rate").Value, dlp, rs.Fields("quantity").Value, Val(rs.Fields("freequantity").Value & ""), Val(rs.Fields("discountper").Value & ""), rs.Fields("taxper").Value, taxrate, acc, 0, Val(rs.Fields("disfornet").Value & "") + Val(rs.Fields("discountrs").Value & ""), Nothing, constring)
             saleamount += itemamount
             rs.MoveNext()
         Loop
@@ -188,7 +188,7 @@ Partial Public Class EvneVex
             ' scheme. With scheme "10+2", rate1 12 and quantity 5: bb 10, cc 2, a1 12, rate1
             ' becomes 10*12/12*5 = 50, and newrate is 50/5 = 10.
             If rs.Fields("status").Value = "F" Or rs.Fields("status").Value = "B" Or rs.Fields("status").Value = "E" Then
-                scheme = rs.Fields("scheme").Value
+                scheme = rs.Fields("scheme").Value & ""
                 If scheme = "" Or VB.InStr(scheme, "+") = 0 Then
                     rate1 = rs.Fields("rate1").Value * rs.Fields("quantity").Value
                 Else
@@ -213,7 +213,7 @@ Partial Public Class EvneVex
             End If
 
             ' Credit-note tax adds to the balance alongside purchase tax.
-            noteamount = taxcal_p(newrate, dlp, rs.Fields("quantity").Value, rs.Fields("quantityfree").Value, rs.Fields("discountper").Value, rs.Fields("taxtype").Value, 0, acc, 0, 0, Nothing, constring)
+            noteamount = taxcal_p(newrate, dlp, rs.Fields("quantity").Value, Val(rs.Fields("quantityfree").Value & ""), Val(rs.Fields("discountper").Value & ""), rs.Fields("taxtype").Value, 0, acc, 0, 0, Nothing, constring)
             Purchasecrnoteamount += noteamount
 
             rs.MoveNext()
@@ -236,7 +236,7 @@ Partial Public Class EvneVex
 
         Do While rs.EOF = False
             If rs.Fields("status").Value = "F" Or rs.Fields("status").Value = "B" Or rs.Fields("status").Value = "E" Then
-                scheme = rs.Fields("scheme").Value
+                scheme = rs.Fields("scheme").Value & ""
                 If scheme = "" Or VB.InStr(scheme, "+") = 0 Then
                     rate1 = rs.Fields("rate1").Value * rs.Fields("quantity").Value
                 Else
@@ -261,7 +261,7 @@ Partial Public Class EvneVex
             End If
 
             ' Debit-note tax is subtracted in the final formula.
-            noteamount = taxcal_p(newrate, dlp, rs.Fields("quantity").Value, rs.Fields("quantityfree").Value, rs.Fields("discountper").Value, rs.Fields("taxtype").Value, 0, acc, 0, 0, Nothing, constring)
+            noteamount = taxcal_p(newrate, dlp, rs.Fields("quantity").Value, Val(rs.Fields("quantityfree").Value & ""), Val(rs.Fields("discountper").Value & ""), rs.Fields("taxtype").Value, 0, acc, 0, 0, Nothing, constring)
             purchaseadjustamount += noteamount
             rs.MoveNext()
         Loop
