@@ -38,7 +38,7 @@ Partial Public Class EvneVex
 
         ' The opening quantity has no date filter. Str puts a leading space before a non-negative
         ' number, and LTrim strips it before it is joined into the SQL.
-        rs.Open("select sum(quantity+quantityfree) as temp from prodstockopening where pno1 = " + LTrim(Str(pco)) + " and godownname='" + ggg + "'", con, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+        rs.Open("select sum(quantity+iif(isnull(quantityfree),0,quantityfree)) as temp from prodstockopening where pno1 = " + LTrim(Str(pco)) + " and godownname='" + ggg + "'", con, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
         stockqty = 0
 
 
@@ -62,7 +62,7 @@ Partial Public Class EvneVex
         ' Each date is cut from its text form and rebuilt as a #mm-dd-yyyy# literal. This only
         ' works when a Date converts to dd?mm?yyyy with two-digit day and month, so dd/mm/yyyy
         ' becomes #mm-dd-yyyy#.
-        rs.Open("select sum(qtybilled+qtyfree+qtyrepl) as temp from purchasedetail where sno in (select purchase.sno from purchase where sdate between #" + Mid(fdate, 4, 2) + "-" + Mid(fdate, 1, 2) + "-" + Mid(fdate, 7, 4) + "# and #" + Mid(tdate, 4, 2) + "-" + Mid(tdate, 1, 2) + "-" + Mid(tdate, 7, 4) + "#) and pno1 = " + RTrim(LTrim(Str(pco))) + " and godownname='" + ggg + "'", con, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+        rs.Open("select sum(qtybilled+iif(isnull(qtyfree),0,qtyfree)+iif(isnull(qtyrepl),0,qtyrepl)) as temp from purchasedetail where sno in (select purchase.sno from purchase where sdate between #" + Mid(fdate, 4, 2) + "-" + Mid(fdate, 1, 2) + "-" + Mid(fdate, 7, 4) + "# and #" + Mid(tdate, 4, 2) + "-" + Mid(tdate, 1, 2) + "-" + Mid(tdate, 7, 4) + "#) and pno1 = " + RTrim(LTrim(Str(pco))) + " and godownname='" + ggg + "'", con, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
 
         If IsDBNull(rs.Fields("Temp").Value) = True Then
         Else
@@ -72,7 +72,7 @@ Partial Public Class EvneVex
         If rs.State = 1 Then rs.Close()
         ' Only credit notes with status 'F' are counted. The same rule applies to debit notes,
         ' replace-in notes and both return tables.
-        rs.Open("select sum(quantity+quantityfree) as temp from creditdetail where (creditno in (select credit.creditno from credit where creditdate between #" + Mid(fdate, 4, 2) + "-" + Mid(fdate, 1, 2) + "-" + Mid(fdate, 7, 4) + "# and #" + Mid(tdate, 4, 2) + "-" + Mid(tdate, 1, 2) + "-" + Mid(tdate, 7, 4) + "#) and (status='F' and pno1=" + RTrim(LTrim(Str(pco))) + ")) and godownname='" + ggg + "'", con, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+        rs.Open("select sum(quantity+iif(isnull(quantityfree),0,quantityfree)) as temp from creditdetail where (creditno in (select credit.creditno from credit where creditdate between #" + Mid(fdate, 4, 2) + "-" + Mid(fdate, 1, 2) + "-" + Mid(fdate, 7, 4) + "# and #" + Mid(tdate, 4, 2) + "-" + Mid(tdate, 1, 2) + "-" + Mid(tdate, 7, 4) + "#) and (status='F' and pno1=" + RTrim(LTrim(Str(pco))) + ")) and godownname='" + ggg + "'", con, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
 
         If IsDBNull(rs.Fields("Temp").Value) = True Then
         Else
@@ -82,7 +82,7 @@ Partial Public Class EvneVex
         If rs.State = 1 Then rs.Close()
         ' Only transfer-in documents flagged postinginreport=true are counted. Sample and
         ' transfer-out apply the same flag.
-        rs.Open("select sum(qtybilled+qtyfree+qtyrepl) as temp from transferindetail where sno in (select transferin.sno from transferin where ((sdate between #" + Mid(fdate, 4, 2) + "-" + Mid(fdate, 1, 2) + "-" + Mid(fdate, 7, 4) + "# and #" + Mid(tdate, 4, 2) + "-" + Mid(tdate, 1, 2) + "-" + Mid(tdate, 7, 4) + "#) and postinginreport=true) and pno1 = " + RTrim(LTrim(Str(pco))) + ") and godownname='" + ggg + "'", con, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+        rs.Open("select sum(qtybilled+iif(isnull(qtyfree),0,qtyfree)+iif(isnull(qtyrepl),0,qtyrepl)) as temp from transferindetail where sno in (select transferin.sno from transferin where ((sdate between #" + Mid(fdate, 4, 2) + "-" + Mid(fdate, 1, 2) + "-" + Mid(fdate, 7, 4) + "# and #" + Mid(tdate, 4, 2) + "-" + Mid(tdate, 1, 2) + "-" + Mid(tdate, 7, 4) + "#) and postinginreport=true) and pno1 = " + RTrim(LTrim(Str(pco))) + ") and godownname='" + ggg + "'", con, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
 
         If IsDBNull(rs.Fields("Temp").Value) = True Then
         Else
@@ -91,7 +91,7 @@ Partial Public Class EvneVex
         'Hold
         If rs.State = 1 Then rs.Close()
         ' Quantities on hold leave stock.
-        rs.Open("select sum(quantity+freequantity) as temp from holddetail where invno in (select hold.invno from hold where invdate between #" + Mid(fdate, 4, 2) + "-" + Mid(fdate, 1, 2) + "-" + Mid(fdate, 7, 4) + "# and #" + Mid(tdate, 4, 2) + "-" + Mid(tdate, 1, 2) + "-" + Mid(tdate, 7, 4) + "#) and pno1 = " + RTrim(LTrim(Str(pco))) + " and godownname='" + ggg + "'", con, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+        rs.Open("select sum(quantity+iif(isnull(freequantity),0,freequantity)) as temp from holddetail where invno in (select hold.invno from hold where invdate between #" + Mid(fdate, 4, 2) + "-" + Mid(fdate, 1, 2) + "-" + Mid(fdate, 7, 4) + "# and #" + Mid(tdate, 4, 2) + "-" + Mid(tdate, 1, 2) + "-" + Mid(tdate, 7, 4) + "#) and pno1 = " + RTrim(LTrim(Str(pco))) + " and godownname='" + ggg + "'", con, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
 
         If IsDBNull(rs.Fields("Temp").Value) = True Then
         Else
@@ -100,7 +100,7 @@ Partial Public Class EvneVex
         ''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''surplus
         If rs.State = 1 Then rs.Close()
         ' Surplus adds to stock.
-        rs.Open("select sum(quantity+freequantity) as temp from surplusdetail where invno in (select surplus.invno from surplus where invdate between #" + Mid(fdate, 4, 2) + "-" + Mid(fdate, 1, 2) + "-" + Mid(fdate, 7, 4) + "# and #" + Mid(tdate, 4, 2) + "-" + Mid(tdate, 1, 2) + "-" + Mid(tdate, 7, 4) + "#) and pno1 = " + RTrim(LTrim(Str(pco))) + " and godownname='" + ggg + "'", con, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+        rs.Open("select sum(quantity+iif(isnull(freequantity),0,freequantity)) as temp from surplusdetail where invno in (select surplus.invno from surplus where invdate between #" + Mid(fdate, 4, 2) + "-" + Mid(fdate, 1, 2) + "-" + Mid(fdate, 7, 4) + "# and #" + Mid(tdate, 4, 2) + "-" + Mid(tdate, 1, 2) + "-" + Mid(tdate, 7, 4) + "#) and pno1 = " + RTrim(LTrim(Str(pco))) + " and godownname='" + ggg + "'", con, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
 
         If IsDBNull(rs.Fields("Temp").Value) = True Then
         Else
@@ -108,7 +108,7 @@ Partial Public Class EvneVex
         End If
         '''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''sale
         If rs.State = 1 Then rs.Close()
-        rs.Open("select sum(quantity+freequantity+repqty) as temp from saledetail where invno in (select sale.invno from sale where invdate between #" + Mid(fdate, 4, 2) + "-" + Mid(fdate, 1, 2) + "-" + Mid(fdate, 7, 4) + "# and #" + Mid(tdate, 4, 2) + "-" + Mid(tdate, 1, 2) + "-" + Mid(tdate, 7, 4) + "#) and pno1 = " + RTrim(LTrim(Str(pco))) + " and godownname='" + ggg + "'", con, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+        rs.Open("select sum(quantity+iif(isnull(freequantity),0,freequantity)+iif(isnull(repqty),0,repqty)) as temp from saledetail where invno in (select sale.invno from sale where invdate between #" + Mid(fdate, 4, 2) + "-" + Mid(fdate, 1, 2) + "-" + Mid(fdate, 7, 4) + "# and #" + Mid(tdate, 4, 2) + "-" + Mid(tdate, 1, 2) + "-" + Mid(tdate, 7, 4) + "#) and pno1 = " + RTrim(LTrim(Str(pco))) + " and godownname='" + ggg + "'", con, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
 
         If IsDBNull(rs.Fields("Temp").Value) = True Then
         Else
@@ -118,7 +118,7 @@ Partial Public Class EvneVex
 
         '''''''''''''''''''''''''''''''''''''''''''''''''''''sample
         If rs.State = 1 Then rs.Close()
-        rs.Open("select sum(quantity+freequantity+repqty) as temp from sampledetail where invno in (select sample.invno from sample where ((invdate between #" + Mid(fdate, 4, 2) + "-" + Mid(fdate, 1, 2) + "-" + Mid(fdate, 7, 4) + "# and #" + Mid(tdate, 4, 2) + "-" + Mid(tdate, 1, 2) + "-" + Mid(tdate, 7, 4) + "#) and postinginreport=true) and pno1 = " + RTrim(LTrim(Str(pco))) + ") and godownname='" + ggg + "'", con, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+        rs.Open("select sum(quantity+iif(isnull(freequantity),0,freequantity)+iif(isnull(repqty),0,repqty)) as temp from sampledetail where invno in (select sample.invno from sample where ((invdate between #" + Mid(fdate, 4, 2) + "-" + Mid(fdate, 1, 2) + "-" + Mid(fdate, 7, 4) + "# and #" + Mid(tdate, 4, 2) + "-" + Mid(tdate, 1, 2) + "-" + Mid(tdate, 7, 4) + "#) and postinginreport=true) and pno1 = " + RTrim(LTrim(Str(pco))) + ") and godownname='" + ggg + "'", con, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
 
         If IsDBNull(rs.Fields("Temp").Value) = True Then
         Else
@@ -126,7 +126,7 @@ Partial Public Class EvneVex
         End If
         ''''''''''''''''''''''''''''''''''''''Transfer Out
         If rs.State = 1 Then rs.Close()
-        rs.Open("select sum(quantity+freequantity+repqty) as temp from transferoutdetail where invno in (select transferout.invno from transferout where ((invdate between #" + Mid(fdate, 4, 2) + "-" + Mid(fdate, 1, 2) + "-" + Mid(fdate, 7, 4) + "# and #" + Mid(tdate, 4, 2) + "-" + Mid(tdate, 1, 2) + "-" + Mid(tdate, 7, 4) + "#) and postinginreport=true) and pno1 = " + RTrim(LTrim(Str(pco))) + ") and godownname='" + ggg + "'", con, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+        rs.Open("select sum(quantity+iif(isnull(freequantity),0,freequantity)+iif(isnull(repqty),0,repqty)) as temp from transferoutdetail where invno in (select transferout.invno from transferout where ((invdate between #" + Mid(fdate, 4, 2) + "-" + Mid(fdate, 1, 2) + "-" + Mid(fdate, 7, 4) + "# and #" + Mid(tdate, 4, 2) + "-" + Mid(tdate, 1, 2) + "-" + Mid(tdate, 7, 4) + "#) and postinginreport=true) and pno1 = " + RTrim(LTrim(Str(pco))) + ") and godownname='" + ggg + "'", con, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
 
         If IsDBNull(rs.Fields("Temp").Value) = True Then
         Else
@@ -136,7 +136,7 @@ Partial Public Class EvneVex
         'Debit Note
         If rs.State = 1 Then rs.Close()
         ' Debit notes use the same table shape as credit notes but subtract.
-        rs.Open("select sum(quantity+quantityfree) as temp from debitdetail where (creditno in (select debit.creditno from debit where creditdate between #" + Mid(fdate, 4, 2) + "-" + Mid(fdate, 1, 2) + "-" + Mid(fdate, 7, 4) + "# and #" + Mid(tdate, 4, 2) + "-" + Mid(tdate, 1, 2) + "-" + Mid(tdate, 7, 4) + "#) and (status='F' and pno1=" + RTrim(LTrim(Str(pco))) + ")) and godownname='" + ggg + "'", con, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+        rs.Open("select sum(quantity+iif(isnull(quantityfree),0,quantityfree)) as temp from debitdetail where (creditno in (select debit.creditno from debit where creditdate between #" + Mid(fdate, 4, 2) + "-" + Mid(fdate, 1, 2) + "-" + Mid(fdate, 7, 4) + "# and #" + Mid(tdate, 4, 2) + "-" + Mid(tdate, 1, 2) + "-" + Mid(tdate, 7, 4) + "#) and (status='F' and pno1=" + RTrim(LTrim(Str(pco))) + ")) and godownname='" + ggg + "'", con, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
         If IsDBNull(rs.Fields("Temp").Value) = True Then
         Else
             stockqty -= rs.Fields("Temp").Value
@@ -144,7 +144,7 @@ Partial Public Class EvneVex
 
         'BREAKAGE
         If rs.State = 1 Then rs.Close()
-        rs.Open("select sum(quantity+freequantity) as temp from breakagedetail where invno in (select breakage.invno from breakage where ((invdate between #" + Mid(fdate, 4, 2) + "-" + Mid(fdate, 1, 2) + "-" + Mid(fdate, 7, 4) + "# and #" + Mid(tdate, 4, 2) + "-" + Mid(tdate, 1, 2) + "-" + Mid(tdate, 7, 4) + "#)) and pno1 = " + RTrim(LTrim(Str(pco))) + ") and godownname='" + ggg + "'", con, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+        rs.Open("select sum(quantity+iif(isnull(freequantity),0,freequantity)) as temp from breakagedetail where invno in (select breakage.invno from breakage where ((invdate between #" + Mid(fdate, 4, 2) + "-" + Mid(fdate, 1, 2) + "-" + Mid(fdate, 7, 4) + "# and #" + Mid(tdate, 4, 2) + "-" + Mid(tdate, 1, 2) + "-" + Mid(tdate, 7, 4) + "#)) and pno1 = " + RTrim(LTrim(Str(pco))) + ") and godownname='" + ggg + "'", con, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
 
         If IsDBNull(rs.Fields("Temp").Value) = True Then
         Else
@@ -154,7 +154,7 @@ Partial Public Class EvneVex
 
         ''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''shortage
         If rs.State = 1 Then rs.Close()
-        rs.Open("select sum(quantity+freequantity) as temp from shortagedetail where invno in (select shortage.invno from shortage where ((invdate between #" + Mid(fdate, 4, 2) + "-" + Mid(fdate, 1, 2) + "-" + Mid(fdate, 7, 4) + "# and #" + Mid(tdate, 4, 2) + "-" + Mid(tdate, 1, 2) + "-" + Mid(tdate, 7, 4) + "#)) and pno1 = " + RTrim(LTrim(Str(pco))) + ") and godownname='" + ggg + "'", con, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+        rs.Open("select sum(quantity+iif(isnull(freequantity),0,freequantity)) as temp from shortagedetail where invno in (select shortage.invno from shortage where ((invdate between #" + Mid(fdate, 4, 2) + "-" + Mid(fdate, 1, 2) + "-" + Mid(fdate, 7, 4) + "# and #" + Mid(tdate, 4, 2) + "-" + Mid(tdate, 1, 2) + "-" + Mid(tdate, 7, 4) + "#)) and pno1 = " + RTrim(LTrim(Str(pco))) + ") and godownname='" + ggg + "'", con, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
 
         If IsDBNull(rs.Fields("Temp").Value) = True Then
         Else
@@ -162,7 +162,7 @@ Partial Public Class EvneVex
         End If
         ''''''''''''''''''''''''''''''''''Replace In Note
         If rs.State = 1 Then rs.Close()
-        rs.Open("select sum(quantity+quantityfree) as temp from replaceindetail where (creditno in (select replacein.creditno from replacein where creditdate between #" + Mid(fdate, 4, 2) + "-" + Mid(fdate, 1, 2) + "-" + Mid(fdate, 7, 4) + "# and #" + Mid(tdate, 4, 2) + "-" + Mid(tdate, 1, 2) + "-" + Mid(tdate, 7, 4) + "#) and (status='F' and pno1=" + RTrim(LTrim(Str(pco))) + ")) and godownname='" + ggg + "'", con, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+        rs.Open("select sum(quantity+iif(isnull(quantityfree),0,quantityfree)) as temp from replaceindetail where (creditno in (select replacein.creditno from replacein where creditdate between #" + Mid(fdate, 4, 2) + "-" + Mid(fdate, 1, 2) + "-" + Mid(fdate, 7, 4) + "# and #" + Mid(tdate, 4, 2) + "-" + Mid(tdate, 1, 2) + "-" + Mid(tdate, 7, 4) + "#) and (status='F' and pno1=" + RTrim(LTrim(Str(pco))) + ")) and godownname='" + ggg + "'", con, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
         If IsDBNull(rs.Fields("Temp").Value) = True Then
         Else
             stockqty += rs.Fields("Temp").Value
@@ -170,7 +170,7 @@ Partial Public Class EvneVex
 
         If rs.State = 1 Then rs.Close()
         ' Replace-out subtracts, which mirrors the replace-in addition above.
-        rs.Open("select sum(quantity+freequantity) as temp from replaceoutdetail where invno in (select replaceout.invno from replaceout where invdate between #" + Mid(fdate, 4, 2) + "-" + Mid(fdate, 1, 2) + "-" + Mid(fdate, 7, 4) + "# and #" + Mid(tdate, 4, 2) + "-" + Mid(tdate, 1, 2) + "-" + Mid(tdate, 7, 4) + "#) and pno1 = " + RTrim(LTrim(Str(pco))) + " and godownname='" + ggg + "'", con, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+        rs.Open("select sum(quantity+iif(isnull(freequantity),0,freequantity)) as temp from replaceoutdetail where invno in (select replaceout.invno from replaceout where invdate between #" + Mid(fdate, 4, 2) + "-" + Mid(fdate, 1, 2) + "-" + Mid(fdate, 7, 4) + "# and #" + Mid(tdate, 4, 2) + "-" + Mid(tdate, 1, 2) + "-" + Mid(tdate, 7, 4) + "#) and pno1 = " + RTrim(LTrim(Str(pco))) + " and godownname='" + ggg + "'", con, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
         If IsDBNull(rs.Fields("Temp").Value) = True Then
         Else
             stockqty -= rs.Fields("Temp").Value
@@ -178,7 +178,7 @@ Partial Public Class EvneVex
         ''''''''''''''''''''''''''''''''''''''''''''''''''''''release
         If rs.State = 1 Then rs.Close()
         ' Release adds back to stock.
-        rs.Open("select sum(quantity+freequantity) as temp from releasedetail where invno in (select release.invno from release where invdate between #" + Mid(fdate, 4, 2) + "-" + Mid(fdate, 1, 2) + "-" + Mid(fdate, 7, 4) + "# and #" + Mid(tdate, 4, 2) + "-" + Mid(tdate, 1, 2) + "-" + Mid(tdate, 7, 4) + "#) and pno1 = " + RTrim(LTrim(Str(pco))) + " and godownname='" + ggg + "'", con, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+        rs.Open("select sum(quantity+iif(isnull(freequantity),0,freequantity)) as temp from releasedetail where invno in (select release.invno from release where invdate between #" + Mid(fdate, 4, 2) + "-" + Mid(fdate, 1, 2) + "-" + Mid(fdate, 7, 4) + "# and #" + Mid(tdate, 4, 2) + "-" + Mid(tdate, 1, 2) + "-" + Mid(tdate, 7, 4) + "#) and pno1 = " + RTrim(LTrim(Str(pco))) + " and godownname='" + ggg + "'", con, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
         If IsDBNull(rs.Fields("Temp").Value) = True Then
         Else
             stockqty += rs.Fields("Temp").Value
@@ -187,7 +187,7 @@ Partial Public Class EvneVex
         If rs.State = 1 Then rs.Close()
         ' convqty is netted inside the sum before the result is subtracted. For example, quantity
         ' 10 + free 2 + rep 0 - conv 3 deducts 9.
-        rs.Open("select sum(quantity+freequantity+repqty-convqty) as temp from packdetail where invno in (select pack.invno from pack where invdate between #" + Mid(fdate, 4, 2) + "-" + Mid(fdate, 1, 2) + "-" + Mid(fdate, 7, 4) + "# and #" + Mid(tdate, 4, 2) + "-" + Mid(tdate, 1, 2) + "-" + Mid(tdate, 7, 4) + "#) and pno1 = " + RTrim(LTrim(Str(pco))) + " and godownname='" + ggg + "'", con, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+        rs.Open("select sum(quantity+iif(isnull(freequantity),0,freequantity)+iif(isnull(repqty),0,repqty)-convqty) as temp from packdetail where invno in (select pack.invno from pack where invdate between #" + Mid(fdate, 4, 2) + "-" + Mid(fdate, 1, 2) + "-" + Mid(fdate, 7, 4) + "# and #" + Mid(tdate, 4, 2) + "-" + Mid(tdate, 1, 2) + "-" + Mid(tdate, 7, 4) + "#) and pno1 = " + RTrim(LTrim(Str(pco))) + " and godownname='" + ggg + "'", con, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
         If IsDBNull(rs.Fields("Temp").Value) = True Then
         Else
             stockqty -= rs.Fields("Temp").Value
@@ -204,7 +204,7 @@ Partial Public Class EvneVex
         If rs.State = 1 Then rs.Close()
         ' The sales-return window comes from the date of the sale whose invno equals creditno, not
         ' from a date on the return itself.
-        rs.Open("select sum(quantity+quantityfree) as temp from salesreturndetail where (creditno in (select sale.invno from sale where invdate between #" + Mid(fdate, 4, 2) + "-" + Mid(fdate, 1, 2) + "-" + Mid(fdate, 7, 4) + "# and #" + Mid(tdate, 4, 2) + "-" + Mid(tdate, 1, 2) + "-" + Mid(tdate, 7, 4) + "#) and (status='F' and pno1=" + RTrim(LTrim(Str(pco))) + ")) and godownname='" + ggg + "'", con, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+        rs.Open("select sum(quantity+iif(isnull(quantityfree),0,quantityfree)) as temp from salesreturndetail where (creditno in (select sale.invno from sale where invdate between #" + Mid(fdate, 4, 2) + "-" + Mid(fdate, 1, 2) + "-" + Mid(fdate, 7, 4) + "# and #" + Mid(tdate, 4, 2) + "-" + Mid(tdate, 1, 2) + "-" + Mid(tdate, 7, 4) + "#) and (status='F' and pno1=" + RTrim(LTrim(Str(pco))) + ")) and godownname='" + ggg + "'", con, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
         If IsDBNull(rs.Fields("Temp").Value) = True Then
         Else
             stockqty += rs.Fields("Temp").Value
@@ -212,7 +212,7 @@ Partial Public Class EvneVex
         If rs.State = 1 Then rs.Close()
         ' The transfer-out return window comes from the date of the transfer-out whose invno
         ' equals creditno.
-        rs.Open("select sum(quantity+quantityfree) as temp from toutreturndetail where (creditno in (select transferout.invno from transferout where invdate between #" + Mid(fdate, 4, 2) + "-" + Mid(fdate, 1, 2) + "-" + Mid(fdate, 7, 4) + "# and #" + Mid(tdate, 4, 2) + "-" + Mid(tdate, 1, 2) + "-" + Mid(tdate, 7, 4) + "#) and (status='F' and pno1=" + RTrim(LTrim(Str(pco))) + ")) and godownname='" + ggg + "'", con, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+        rs.Open("select sum(quantity+iif(isnull(quantityfree),0,quantityfree)) as temp from toutreturndetail where (creditno in (select transferout.invno from transferout where invdate between #" + Mid(fdate, 4, 2) + "-" + Mid(fdate, 1, 2) + "-" + Mid(fdate, 7, 4) + "# and #" + Mid(tdate, 4, 2) + "-" + Mid(tdate, 1, 2) + "-" + Mid(tdate, 7, 4) + "#) and (status='F' and pno1=" + RTrim(LTrim(Str(pco))) + ")) and godownname='" + ggg + "'", con, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
         If IsDBNull(rs.Fields("Temp").Value) = True Then
         Else
             stockqty += rs.Fields("Temp").Value
