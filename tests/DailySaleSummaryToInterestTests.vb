@@ -42,6 +42,14 @@ Public Class DailySaleSummaryToInterestTests
         Assert.That(rows, Has.Some.StartsWith(Row("G TOTAL : ", "", "", "", "50", "2500.00", "70", "2940.00", "190", "4000.00", "310", "9440.00")))
     End Sub
 
+    ' Three bills on one day (billgap.sql, 15 July 2024, each 10 at 200): each bill's total columns show its own 10 and 200.
+    <Test>
+    Public Sub DailySaleTransferReportSameDay()
+        Dim rows = Cells(RunEntryOn("billgap", "SK_DailySaleTransferReport_main", Year(), Tick("SALE")))
+        Assert.That(rows, Has.Some.StartsWith(Row("SALE-5004", "CITY MEDICALS", "KOCHI", "CREDIT", "0", "0.00", "0", "0.00", "10", "200.00", "10", "200.00", "0.00")))
+        Assert.That(rows, Has.Some.StartsWith(Row("TOTAL : 3", "", "", "", "0", "0.00", "0", "0.00", "30", "600.00", "30", "600.00")))
+    End Sub
+
     <Test>
     Public Sub DailyStatusReport()
         Dim rows = Cells(RunEntry("SK_DailyStatusReport_Main", Year(), Tick("SALE")))
@@ -73,6 +81,14 @@ Public Class DailySaleSummaryToInterestTests
             Assert.That(rows, Has.Some.EqualTo(Row("02/05/24", "PUR-1", "", "200", "0", "0", "200", "0", "0", "0", "0", "300", "3-0", "15", "3000")), routine)
             Assert.That(rows, Has.Some.StartsWith(Row("", "T.Balance", "1600", "", "", "", "557", "", "", "", "317", "1840")), routine)
         Next
+    End Sub
+
+    ' A run of the daily sales tracker leaves its record on the display stack as the new top.
+    <Test>
+    Public Sub GodownTransactionProductWiseHistory()
+        RunEntry("Sk_GodownTransactionProductWise_MAIN_g300418", Year(), Tick("MAIN"))
+        Assert.That(Module1.DispStack, [Is].EqualTo(1))
+        Assert.That(Module1.DispRecord(1, 0), [Is].EqualTo("DAILY SALES TRACKER"))
     End Sub
 
     <Test>

@@ -209,6 +209,14 @@ Public Class InterestPurchaseToMultiYearCollectionTests
         Assert.That(rows, Has.Some.EqualTo(Row("", "", "Total:", "", "", "110.00", "230.00")))
     End Sub
 
+    ' The BLANK lorry number picked (blanklrno.sql): the transfers with a null or empty number, and only those.
+    <Test>
+    Public Sub LorryLedgerBlank()
+        Dim rows = RunOn("blanklrno", "MR_Lorryledger_Main", Tick("BLANK"))
+        Assert.That(rows, Has.Some.StartsWith("3201").And.Some.StartsWith("3202").And.None.StartsWith("3203"))
+        Assert.That(rows, Has.Some.EqualTo(Row("", "", "Total:", "", "", "9.00", "18.00")))
+    End Sub
+
     ' Loyalty detail (through Args_): each customer's TABLETS bills with their reward points.
     <Test>
     Public Sub LoyaltyDetail()
@@ -267,6 +275,14 @@ Public Class InterestPurchaseToMultiYearCollectionTests
         Dim rows = Cells(RunEntryOn("labourlorryloyalty", "As_ManualReceiptIssueDetailReport_240511_Main", Period(#5/1/2024#, #5/12/2024#), Tick("ALL")))
         Assert.That(rows, Has.Some.StartsWith("RAVI KUMAR").And.Some.StartsWith(Row("MR50", "", "", "0.00")))
         Assert.That(rows, Has.Some.StartsWith("SMan TOTAL: 50").And.Some.StartsWith("GRAND TOTAL: 2"))
+    End Sub
+
+    ' Manual receipt issue, ALL: a book number with no receipt on it (no mode of payment) shows no CASH and no cheque details.
+    <Test>
+    Public Sub ManualReceiptIssueAllNotReceived()
+        Dim rows = Cells(RunEntryOn("labourlorryloyalty", "As_ManualReceiptIssueDetailReport_240511_Main", Period(#5/1/2024#, #5/12/2024#), Tick("ALL")))
+        Assert.That(rows, Has.Some.EqualTo(Row("MR50", "", "", "0.00", "", "", "", "")))
+        Assert.That(rows, Has.Some.StartsWith(Row("MR1", "1", "10/06/24", "1000.00", "CITY MEDICALS", "CASH RECEIVED", "CASH")))
     End Sub
 
     ' Manual receipt issue, NOT RECEIVED: each salesman's book numbers with no receipt written on them.

@@ -48,8 +48,8 @@ Public Class MultiYearSaleToDebitNoteRegisterTests
     <Test>
     Public Sub MultipleYearSaleReportHqrParty()
         Dim rows = Cells(RunEntryOn("birthdaychallandebit", "SK_MultipleYearSaleReportHqrParty_090210_main", Pick("EVNEVEX TEST DISTRIBUTORS"), Year, Pick()))
-        Assert.That(rows, Has.Some.Matches("^CITY MEDICALS\tKOCHI\t0484-200301\t0\t0.00\t0\t0.00\t140\t4000.00\t0\t0.00\t160\t5000.00\t.*\t300\t9000\t"))
-        Assert.That(rows, Has.Some.Matches("^TOTAL : \t\t\t0\t0.00\t0\t0.00\t380\t10160.00\t0\t0.00\t240\t8720.00\t.*\t620\t18880\t"))
+        Assert.That(rows, Has.Some.Matches("^CITY MEDICALS\tKOCHI\t0484-200301\t0\t0.00\t140\t4000.00\t160\t5000.00\t.*\t300\t9000\t"))
+        Assert.That(rows, Has.Some.Matches("^TOTAL : \t\t\t0\t0.00\t380\t10160.00\t240\t8720.00\t.*\t620\t18880\t"))
     End Sub
 
     ' By period (MONTHLY BREAK UP unticked), this year alone: each HQ's quantity and amount under the year's column.

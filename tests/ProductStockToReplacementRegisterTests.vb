@@ -294,6 +294,24 @@ Public Class ProductStockToReplacementRegisterTests
         Assert.That(rows, Has.Some.EqualTo("G TOTAL : 3" & New String(CChar(T), 5) & "460" & T & "450" & T & "10" & T & "9300.00" & T & "11200.00" & T & "-1900.00"))
     End Sub
 
+    ' An order line and a purchase line with no free quantity entered (Null, nullfreeorder.sql): 50 ordered, 40 received, 10 pending.
+    <Test>
+    Public Sub PurchasePendingOrderNullFree()
+        Dim rows = Cells(RunEntryOn("nullfreeorder", "As_PurchasePendingOrderReport_220511_main", Year, Tick()))
+        Assert.That(rows, Has.Some.EqualTo("GAMMA HEALTH" & T & "P005" & T & "5" & T & "ANTACID GEL 200ML" & T & "1 X 200" & T & "50" & T & "40" & T & "10" & T & "2000.00" & T & "1600.00" & T & "400.00"))
+    End Sub
+
+    ' The same batch-wise (AS_CompanyWise_PendingPurchaseOrder_withbat).
+    <Test>
+    Public Sub PurchasePendingOrderBatchWiseNullFree()
+        Dim rows = Cells(RunEntryOn("nullfreeorder", "As_PurchasePendingOrderReport_220511_main", Year,
+                                    Sub(f As Form)
+                                        DirectCast(f, SK_FrmCuspartyForm).MSHFlexGrid4.set_TextMatrix(2, 1, "1")
+                                        Tick()(f)
+                                    End Sub))
+        Assert.That(rows, Has.Some.Contains("ANTACID GEL 200ML" & T & "G5A").And.Contains(T & "50" & T & "40" & T & "10" & T))
+    End Sub
+
     ' "Show SuMMary Only" ticked: one line a maker.
     <Test>
     Public Sub PurchasePendingOrderSummary()

@@ -150,6 +150,43 @@ Public Class ReportTests
         Assert.That(rows, Has.Some.StartsWith("01/08/24" & vbTab & "By - GAMMA HEALTH ( 2800 )" & vbTab & "PUR-2002" & vbTab & "150" & vbTab & vbTab & "150.00 Dr."))
     End Sub
 
+    ' The tax ledger, its purchase line entered with no free quantity and no discount % (tests/data/extra/taxnullfree.sql):
+    ' the purchase's CGST, 6% of 2500, still shows.
+    <Test>
+    Public Sub TaxLedgerPurchaseNullFree()
+        Dim rows = Cells(RunEntryOn("taxnullfree", "ledgerpartywise_Main_p", Period(#4/1/2024#, #3/31/2025#), Tick("CGST 6%")))
+        Assert.That(rows, Has.Some.StartsWith("01/08/24" & vbTab & "By - GAMMA HEALTH ( 2800 )" & vbTab & "PUR-2002" & vbTab & "150" & vbTab & vbTab & "150.00 Dr."))
+    End Sub
+
+    ' Credit note 1 in the tax ledger (tests/data/extra/schemecreditnull.sql): its second line has no scheme, so its CGST is
+    ' 6% of 5 x 50 = 15, after the first line's 6% of 4 x 50 = 12 under scheme 4+1.
+    <Test>
+    Public Sub TaxLedgerCreditLineWithoutScheme()
+        Dim rows = Cells(RunEntryOn("schemecreditnull", "ledgerpartywise_Main_p", Period(#4/1/2024#, #3/31/2025#), Tick("CGST 6%")))
+        Assert.That(rows, Has.Some.StartsWith("12/06/24" & vbTab & "By - LIFE CARE PHARMACY ( 180 )" & vbTab & "CDT - 1" & vbTab & "27" & vbTab))
+    End Sub
+
+    ' The same with the detail: the purchase's CGST shows as in TaxLedgerWithDetailPurchaseNoExcise.
+    <Test>
+    Public Sub TaxLedgerWithDetailPurchaseNullFree()
+        Dim rows = Cells(RunEntryOn("taxnullfree", "ledgerpartywise_Main_p", Period(#4/1/2024#, #3/31/2025#), WithDetail("CGST 6%")))
+        Assert.That(rows, Has.Some.StartsWith("01/08/24" & vbTab & "By - GAMMA HEALTH ( 2800 )" & vbTab & "PUR-2002" & vbTab & vbTab & vbTab & vbTab & "150" & vbTab & vbTab & "150.00 Dr."))
+    End Sub
+
+    ' The same from 9 September: the purchase's CGST of 150 is in the opening balance.
+    <Test>
+    Public Sub TaxLedgerOpeningPurchaseNullFree()
+        Dim rows = Cells(RunEntryOn("taxnullfree", "ledgerpartywise_Main_p", Period(#9/9/2024#, #3/31/2025#), Tick("CGST 6%")))
+        Assert.That(rows, Has.Some.StartsWith(vbTab & "OP BALANCE : " & vbTab & vbTab & vbTab & vbTab & "150.00 Dr."))
+    End Sub
+
+    ' Credit note 1 of schemecreditnull.sql from 11 July: both lines' CGST, 12 + 15, is in the opening balance.
+    <Test>
+    Public Sub TaxLedgerOpeningCreditLineWithoutScheme()
+        Dim rows = Cells(RunEntryOn("schemecreditnull", "ledgerpartywise_Main_p", Period(#7/11/2024#, #3/31/2025#), Tick("CGST 6%")))
+        Assert.That(rows, Has.Some.StartsWith(vbTab & "OP BALANCE : " & vbTab & vbTab & vbTab & vbTab & "27.00 Dr."))
+    End Sub
+
     ' A purchase account's ledger with product detail: debit note D1's remark goes to the narration column, not the debit one.
     <Test>
     Public Sub LedgerWithProdDetailDebitNoteRemark()

@@ -71,6 +71,15 @@ Public Class SalesmanOutstandingToShortageSurplusTests
         Assert.That(Messages, [Is].Empty)
     End Sub
 
+    ' Bill returns of bills without the MRP replacement flag (loadreturn.sql: 2 x 20 at MRP 25 on 1001) count at net: 40, and 168 with 1004's.
+    <TestCase("Sk_SalesmanSaleReportCombined_250310")>
+    <TestCase("Sk_SalesmanSaleReportCombined_250310_g170318")>
+    Public Sub SalesmanSaleReportCombinedReturn(ByVal routine As String)
+        Dim rows = Cells(RunEntryOn("loadreturn", routine, Period(FY1, FY2), Tick(), Tick("7001")))
+        Assert.That(rows, Has.Some.Contains("S:168.00" & T & "B:0.00" & T & "E:0.00" & T & T & "40.00"))
+        Assert.That(Messages, [Is].Empty)
+    End Sub
+
     ' Commission 7001 (loadschemeshortage.sql): 2% on ALPHA LABS products; Sunil sold 800 of them on bill 1003.
     <Test>
     Public Sub SalesmanWiseComReportSummary()

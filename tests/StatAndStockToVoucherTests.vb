@@ -68,11 +68,25 @@ Public Class StatAndStockToVoucherTests
         Assert.That(rows, Has.Some.StartsWith(" 4" & vbTab & "VITAMIN C TAB" & vbTab & "10X15" & vbTab & "150" & vbTab & "2700.00" & vbTab & "50" & vbTab & "900.00" & vbTab & "0" & vbTab & "0.00" & vbTab & "200" & vbTab & "3600.00"))
     End Sub
 
+    ' The same purchase in August's opening stock: VITAMIN C TAB opens at July's closing of 200.
+    <Test>
+    Public Sub StockRecGodownGroupNullFreeOpening()
+        Dim rows = Cells(RunEntryOn("nullfreepurchase", "StockRecGodownGroup_Main", Period(#8/1/2024#, #8/31/2024#), Tick("MAIN"), Tick("TABLETS")))
+        Assert.That(rows, Has.Some.StartsWith(" 4" & vbTab & "VITAMIN C TAB" & vbTab & "10X15" & vbTab & "200" & vbTab & "3600.00" & vbTab & "0" & vbTab & "0.00" & vbTab & "0" & vbTab & "0.00" & vbTab & "200" & vbTab & "3600.00"))
+    End Sub
+
     ' The same in the 2018 summary.
     <Test>
     Public Sub StockRecGodownGroupG170318NullFree()
         Dim rows = Cells(RunEntryOn("nullfreepurchase", "StockRecGodownGroup_Main_g170318", Period(#7/1/2024#, #7/31/2024#), Tick("MAIN"), Tick("Sale Rate", "TABLETS")))
         Assert.That(rows, Has.Some.StartsWith(" 4" & vbTab & "VITAMIN C TAB" & vbTab & "10X15" & vbTab & "150" & vbTab & "3600.00" & vbTab & "50" & vbTab & "900.00" & vbTab & "0" & vbTab & "0.00" & vbTab & "200" & vbTab & "4800.00"))
+    End Sub
+
+    ' The same purchase in August's opening stock of the 2018 summary.
+    <Test>
+    Public Sub StockRecGodownGroupG170318NullFreeOpening()
+        Dim rows = Cells(RunEntryOn("nullfreepurchase", "StockRecGodownGroup_Main_g170318", Period(#8/1/2024#, #8/31/2024#), Tick("MAIN"), Tick("Sale Rate", "TABLETS")))
+        Assert.That(rows, Has.Some.StartsWith(" 4" & vbTab & "VITAMIN C TAB" & vbTab & "10X15" & vbTab & "200" & vbTab & "4800.00" & vbTab & "0" & vbTab & "0.00" & vbTab & "0" & vbTab & "0.00" & vbTab & "200" & vbTab & "4800.00"))
     End Sub
 
     ' Breakage and expiry taken back on credit note 8001, per product of BETA PHARMA.
@@ -135,13 +149,15 @@ Public Class StatAndStockToVoucherTests
         Assert.That(rows, Has.Some.StartsWith("GAMMA HEALTH" & vbTab & "100.0" & vbTab & "5000.00"))
     End Sub
 
-    ' Salesman targets: one row a target month (the other cells read ledger fields the target query lacks).
+    ' Salesman targets: one row a target month of the ticked salesman, with his name, the target lines' quantity and
+    ' the target amount; SUNIL DAS's June target, not ticked, stays out.
     <Test>
     Public Sub TargetSalesWise()
         Dim rows = Cells(RunEntryOn("breakagevehicletarget", "TargetSalesWiseMain", Period(#5/1/2024#, #6/30/2024#), Tick("RAVI KUMAR")))
-        Assert.That(rows, Has.Some.StartsWith("01/05/24"))
-        Assert.That(rows, Has.Some.StartsWith("01/06/24"))
-        Assert.That(rows, Has.Some.Contains("TOTAL : "))
+        Assert.That(rows, Has.Some.StartsWith("01/05/24" & vbTab & "RAVI KUMAR" & vbTab & "200" & vbTab & "5000.00"))
+        Assert.That(rows, Has.Some.StartsWith("01/06/24" & vbTab & "RAVI KUMAR" & vbTab & "150" & vbTab & "6000.00"))
+        Assert.That(rows, Has.Some.Contains("TOTAL : " & vbTab & vbTab & "11000.00"))
+        Assert.That(rows, Has.None.Contains("SUNIL DAS"))
     End Sub
 
     ' Top parties of ALPHA LABS (company-wise, sale bills) by net sale.

@@ -2,7 +2,7 @@
 -- 4 x COUGH SYRUP at 36 = 144 as breakage ('B') and 3 x VITAMIN C at 24 = 72 as expiry ('E');
 -- one other company file (CompanySub 8001) offered by the multi-company stock report.
 -- sale bills 8001 and 8003 (CITY MEDICALS) carried by KL-07-AB-1234 and 8002 (SUN AGENCIES) by TN-59-CD-5678 in late June 2024;
--- monthly targets 8001 (May) and 8002 (June) of RAVI KUMAR.
+-- monthly targets 8001 (May: 100 + 100 at 25) and 8002 (June: 150 at 40) of RAVI KUMAR, and 8003 (June) of SUNIL DAS.
 -- journal voucher J8001 (2024-06-25, type JOURNAL): 150 discount allowed to CITY MEDICALS (Cr) against CASH (Dr).
 INSERT INTO credit (creditno, creditdate, pcode, salespersonno, amount, gross, paid, noofitem, postinginaccount, printcopy, remarks, cashdiscountamt, freight, lessdiscount, roundedoff) VALUES
  ('8001', '2024-06-15 00:00:00', 301, 201, 216, 216, 0, 2, -1, 0, 'DAMAGED STOCK', 0, 0, 0, 0);
@@ -20,7 +20,9 @@ INSERT INTO saledetail (invno, pno1, batchno, quantity, freequantity, repqty, ra
  ('8003', 1, 'P1A', 20, 0, 0, 20, 400, 400, 20, 25, 0, 0, 0, '0', 'MAIN', 201, 1);
 INSERT INTO target (targetno, salesmanno, msrno, districtno, targetdate, targetmonth, amount) VALUES
  (8001, 201, 1, 1, '2024-05-01 00:00:00', '2024-05-01 00:00:00', 5000),
- (8002, 201, 1, 1, '2024-06-01 00:00:00', '2024-06-01 00:00:00', 6000);
+ (8002, 201, 1, 1, '2024-06-01 00:00:00', '2024-06-01 00:00:00', 6000),
+ (8003, 202, 2, 2, '2024-06-01 00:00:00', '2024-06-01 00:00:00', 4000);
+INSERT INTO targetdetail (targetno, quantity, rate) VALUES (8001, 100, 25), (8001, 100, 25), (8002, 150, 40), (8003, 100, 40);
 INSERT INTO vchtype (vchname, [type], entype) VALUES ('JOURNAL', 1, 1);
 INSERT INTO mjournal (mno, mdate, narration, printcopy, salespersonno, [type]) VALUES ('J8001', '2024-06-25 00:00:00', 'DISCOUNT ALLOWED', 0, 201, 'JOURNAL');
 INSERT INTO mjournaldetail (mno, mdate, pcode, acctype, cramount, dramount, paid, autoinc, [type]) VALUES
